@@ -1,0 +1,271 @@
+Option Strict On
+
+Partial Public NotInheritable Class BlockMerger
+    Inherits Base
+    Implements IScanner
+
+    ''' <summary>
+    ''' Expects an empty buf. Fills it with the merged, gap-filled block list and stores that list
+    ''' in vs5.Table. When the thinning step runs, vs5.ExtentItems is replaced by the thinned list.
+    ''' </summary>
+    Private Sub MergeRecords(pStart As Integer, pStop As Integer, pVolumeSession As ArrayGeometry, buf As List(Of Block))
+
+        Trace.Assert(buf.Count = 0)
+
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108095943), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+        Dim runClusters As New Dictionary(Of Long, List(Of ExtentItem))(pVolumeSession.ExtentItems.Count)
+        Dim vs5 = pVolumeSession
+
+        Dim TEST_DEFRAG_BREAK As Boolean = True
+        If TEST_DEFRAG_BREAK OrElse vs5.ExtentItems.Count >= 1000000 Then
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108092118), vs5.ExtentItems.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+            ' Counts extent items per ClusterKey. TryGetValue leaves cnt at 0 for a key not seen
+            ' yet.
+            Dim dictHC As New Dictionary(Of Long, Integer)
+            For i = 0 To vs5.ExtentItems.Count - 1
+                Dim cnt As Integer = 0
+                Dim ch = vs5.ExtentItems(i).ClusterKey
+                dictHC.TryGetValue(ch, cnt)
+                dictHC.Item(ch) = cnt + 1
+            Next
+            Dim hiClust = dictHC.Keys.ToArray()
+            Dim cnta = dictHC.Values.ToArray()
+            ' Sorts the counts ascending and moves the keys with them, so the smallest clusters
+            ' are budgeted first.
+            Array.Sort(cnta, hiClust)
+            Dim keep2 As New HashSet(Of Long)
+            Dim tot As Integer = 0
+            ' Clusters under 100 items are taken while the running total stays below 500000. All
+            ' other clusters go into keep2, and their items are dropped below. Because the counts
+            ' ascend, once one cluster fails every later one fails too. Example: counts 3, 5 and
+            ' 120 give tot 8 and drop the 120-item cluster.
+            For i = 0 To cnta.Length - 1
+                Dim cnti = cnta(i)
+                If tot + cnti < 500000 AndAlso cnti < 100 Then
+                    tot = tot + cnti
+                Else
+                    keep2.Add(hiClust(i))
+                End If
+            Next
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108091935), tot, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+            Dim TooMany As Boolean = tot > 500000
+
+
+            Dim rnd = New Random
+            Dim reducedList As New List(Of ExtentItem)(1100000)
+            For i = 0 To vs5.ExtentItems.Count - 1
+                Dim clust = vs5.ExtentItems(i).ClusterKey
+                If keep2.Contains(clust) = False Then
+                    If (TooMany = False OrElse rnd.Next(2) <> 0) Then
+                        reducedList.Add(vs5.ExtentItems(i))
+                    End If
+                End If
+            Next
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108091940), reducedList.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+            vs5.ExtentItems = reducedList
+        End If
+
+
+        ' Sorting first keeps each per-cluster list in runClusters in sorted order.
+        vs5.ExtentItems.Sort()
+
+        For i = 0 To vs5.ExtentItems.Count - 1
+            Dim cl = vs5.ExtentItems(i)
+            Dim cil As List(Of ExtentItem) = Nothing
+            If runClusters.TryGetValue(cl.ClusterKey, cil) = False Then
+                cil = New List(Of ExtentItem)
+                runClusters.Add(cl.ClusterKey, cil)
+            End If
+            cil.Add(cl)
+        Next
+
+
+        buf.AddRange(vs5.Blocks)
+
+        MergeRanges(buf)
+
+        Dim usedBlocks As IntervalSet2
+
+
+        ' usedBlocks counts in 4096-byte units. Ranges from buf are removed from it by dividing
+        ' byte addresses by 4096.
+        usedBlocks = IntervalSet2.Intersect(vs5.AllocatedSpace, BuildExtentSummary(vs5))
+
+
+        If ImprovedtDefragAlgo = True Then
+            RemoveDamagedChunks(vs5, buf, usedBlocks)
+        End If
+
+        Dim ClusterMap As Dictionary(Of Guid, Integer) = Nothing
+        Dim newUIDL As List(Of StorageDevice2) = Nothing
+        ' ClusterMap and newUIDL are read after this call with no null check, so the call must
+        ' assign both.
+        BuildRepairPlan(vs5, buf, runClusters, ClusterMap, newUIDL)
+
+        For Each Current In buf
+
+            If Current.Refs IsNot Nothing Then
+                Dim tis = Current.Refs
+                For this = 0 To tis.Length - 1
+                    Dim f = tis(this)
+                    ' A reference whose Id has no entry in ClusterMap gets Slot -1.
+                    If ClusterMap.TryGetValue(f.Id, f.Slot) Then
+                        TraceLog.WriteToFile(StringResolver.Lookup(-2108095981), f.Id, f.Slot, Current, f, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    Else
+                        TraceLog.WriteToFile(StringResolver.Lookup(-2108095802), f.Id, Current, f, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        f.Slot = -1
+                    End If
+                Next
+            End If
+        Next
+
+        ' The overlap and gap scan below assumes buf ascends by Begin2.
+        buf.Sort()
+
+        LogExtentRanges(StringResolver.Lookup(-2108095840), buf)
+
+        If ImprovedtDefragAlgo Then
+            ' With ClearSourceList set, Defragment2 starts from an empty buf and the removal loop
+            ' does nothing.
+            If ClearSourceList Then
+                buf.Clear()
+            End If
+
+            ' Integer division drops partial units, so a block not aligned to 4096 bytes leaves
+            ' its edge units in usedBlocks.
+            For Each b In buf
+                usedBlocks.RemoveRange(b.Begin2 \ 4096L, b.Length \ 4096L)
+            Next
+
+            Defragment2(pStart, pStop, vs5, usedBlocks, buf)
+
+            ReduceUntilStable(buf)
+        End If
+
+        If buf.Count <> 0 Then
+            Dim hasGaps As Boolean = False
+            Dim hasOverlap As Boolean = False
+            ' Space before the first block counts as a gap. Space after the last block is never
+            ' filled.
+            If buf(0).Begin2 > 0 Then
+                hasGaps = True
+            End If
+            For i = 0 To buf.Count - 2
+                ' Stops at the first overlap, which is thrown as an error even if gaps were found.
+                If buf(i).End2 > buf(i + 1).Begin2 Then
+                    hasOverlap = True
+                    Exit For
+                End If
+                If buf(i).End2 < buf(i + 1).Begin2 Then
+                    hasGaps = True
+                End If
+            Next
+            If hasOverlap Then
+                Throw New ArgumentException(StringResolver.Lookup(-2108092878))
+            ElseIf hasGaps Then
+                Dim filled As New List(Of Block)(buf.Count * 2)
+                Dim gapStart As Long = 0
+                For i = 0 To buf.Count - 1
+                    ' Example: blocks [0, 4096) and [8192, 12288) get a 4096-byte gap block
+                    ' starting at 4096 between them.
+                    If buf(i).Begin2 > gapStart Then
+                        filled.Add(DirectCast(buf(0).CreateGap(gapStart, buf(i).Begin2 - gapStart), Block))
+                    End If
+                    filled.Add(buf(i))
+                    gapStart = buf(i).End2
+                Next
+                Helpers.CopyListContents(filled, buf)
+            End If
+        End If
+
+        LogExtentRanges(StringResolver.Lookup(-2108095810), buf)
+
+        vs5.Table = New MergeResult(vs5, newUIDL.ToArray(), buf.ToArray())
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Keeps all Filesystem blocks and, of the rest, only those whose Level has the largest summed
+    ''' Length. Example: levels totalling 10 GB and 2 GB leave only the 10 GB level. Array.Sort is
+    ''' not stable, so with equal totals the winning level is not defined. When every block is
+    ''' Filesystem, the list is left as is.
+    ''' </summary>
+    Private Sub SortByGroupWeight(BufferList As List(Of Block))
+        If BufferList.Count <> 0 Then
+            Dim SizeBuf As New SortedList(Of RaidLevel, Long)
+            For Each c In BufferList
+                If c.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
+                Else
+                    Dim fs = c.Level
+                    Dim dif = c.Length
+                    Dim tot As Long = 0
+                    SizeBuf.TryGetValue(fs, tot)
+                    SizeBuf.Item(fs) = tot + dif
+                End If
+            Next
+            If SizeBuf.Count <> 0 Then
+                Dim sizea = SizeBuf.Keys.ToArray
+                Dim data = SizeBuf.Values.ToArray()
+
+                Array.Sort(data, sizea)
+                Array.Reverse(data)
+                Array.Reverse(sizea)
+
+
+                For i = 0 To data.Length - 1
+                    TraceLog.WriteToFile(StringResolver.Lookup(-2108095844), sizea(i), SizeFormatter.FormatSize(data(i)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                Next
+
+                'Create New List
+                Dim ndl As New List(Of Block)(BufferList.Count)
+                For Each r In BufferList
+                    If r.Level = sizea(0) Or r.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
+                        ndl.Add(r)
+                    End If
+                Next
+                Helpers.CopyListContents(ndl, BufferList)
+
+            End If
+        End If
+
+
+    End Sub
+
+
+    Private Sub ReduceUntilStable(BufferList As List(Of Block))
+
+        LogExtentRanges(StringResolver.Lookup(-2108095118), BufferList)
+
+        SortByGroupWeight(BufferList)
+        LogExtentRanges(StringResolver.Lookup(-2108095151), BufferList)
+        Dim cnt2 As Integer = 0
+
+        ' Repeats merging and pruning until a pass leaves the block count unchanged. A pass that
+        ' changes blocks without changing the count also ends the loop.
+        Do
+            Dim s2 As Integer = BufferList.Count
+
+            MergeAdjacentRanges(BufferList)
+
+            PruneBadStripes(BufferList)
+
+            cnt2 = cnt2 + 1
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108095174), cnt2, s2, BufferList.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+
+            If s2 = BufferList.Count Then
+
+                Exit Do
+            End If
+        Loop
+
+        CompactNodes(BufferList)
+        LogExtentRanges(StringResolver.Lookup(-2108094981), BufferList)
+
+    End Sub
+
+End Class

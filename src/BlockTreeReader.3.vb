@@ -1,0 +1,425 @@
+Imports System.Runtime.InteropServices
+Imports System.Security.Cryptography
+
+Partial Public NotInheritable Class BlockTreeReader
+    Inherits ScopedBase
+    Implements IScanner
+
+    <StructLayout(LayoutKind.Sequential, Pack:=1)>
+    Partial Friend NotInheritable Class BlockHeader
+
+        ''' <summary>
+        ''' Writes the header field by field, each integer in little-endian order (low byte first).
+        ''' Read consumes the same sequence, so any reorder, resize or new field must be mirrored
+        ''' there. The record is 48 bytes of timestamps, then the Identifier entries, then 44 fixed
+        ''' bytes.
+        ''' </summary>
+        Friend Sub Write()
+            Dim longValue As Long
+            Dim intValue As Integer
+            Dim uintValue As UInteger
+            Dim ushortValue As UShort
+            Dim ulongValue As ULong
+
+            longValue = CreatedUtc
+            ' Shifting a negative Long fills with sign bits, but the And 255L mask keeps each
+            ' value in 0..255, so CByte cannot overflow. For example, -1 writes eight FF bytes.
+            BinaryIo.Buffer(0) = CByte(longValue And 255L)
+            BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((longValue >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((longValue >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+
+            longValue = ModifiedUtc
+            BinaryIo.Buffer(0) = CByte(longValue And 255L)
+            BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((longValue >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((longValue >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+
+            longValue = ChangedUtc
+            BinaryIo.Buffer(0) = CByte(longValue And 255L)
+            BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((longValue >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((longValue >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+
+            longValue = AccessedUtc
+            BinaryIo.Buffer(0) = CByte(longValue And 255L)
+            BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((longValue >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((longValue >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+
+            longValue = ExpiresUtc
+            BinaryIo.Buffer(0) = CByte(longValue And 255L)
+            BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((longValue >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((longValue >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+
+            longValue = BackupUtc
+            BinaryIo.Buffer(0) = CByte(longValue And 255L)
+            BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((longValue >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((longValue >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+
+            ' Identifier has variable length, so the position of every later field depends on what
+            ' EntryList writes here.
+            EntryList.Write(Identifier)
+
+            uintValue = Revision
+            BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
+            BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
+            BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
+            BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+
+            intValue = NameIndex
+            BinaryIo.Buffer(0) = CByte(intValue And 255)
+            BinaryIo.Buffer(1) = CByte((intValue >> 8) And 255)
+            BinaryIo.Buffer(2) = CByte((intValue >> 16) And 255)
+            BinaryIo.Buffer(3) = CByte((intValue >> 24) And 255)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+
+            uintValue = Attributes
+            BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
+            BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
+            BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
+            BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+
+            uintValue = Length
+            BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
+            BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
+            BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
+            BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+
+            intValue = PayloadOffset
+            BinaryIo.Buffer(0) = CByte(intValue And 255)
+            BinaryIo.Buffer(1) = CByte((intValue >> 8) And 255)
+            BinaryIo.Buffer(2) = CByte((intValue >> 16) And 255)
+            BinaryIo.Buffer(3) = CByte((intValue >> 24) And 255)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+
+            ushortValue = MajorVersion
+            BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
+            ' A UShort shifted right by 8 is at most 255, so the high byte needs no mask.
+            BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 2)
+
+            ushortValue = MinorVersion
+            BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
+            BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 2)
+
+            ushortValue = NameLength
+            BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
+            BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 2)
+
+            ' CByte throws OverflowException if Kind holds a value above 255.
+            BinaryIo.Buffer(0) = CByte(Kind)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 1)
+
+            BinaryIo.Buffer(0) = SectorCount
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 1)
+
+            ulongValue = GetChecksum()
+            BinaryIo.Buffer(0) = CByte(ulongValue And 255UL)
+            BinaryIo.Buffer(1) = CByte((ulongValue >> 8) And 255UL)
+            BinaryIo.Buffer(2) = CByte((ulongValue >> 16) And 255UL)
+            BinaryIo.Buffer(3) = CByte((ulongValue >> 24) And 255UL)
+            BinaryIo.Buffer(4) = CByte((ulongValue >> 32) And 255UL)
+            BinaryIo.Buffer(5) = CByte((ulongValue >> 40) And 255UL)
+            BinaryIo.Buffer(6) = CByte((ulongValue >> 48) And 255UL)
+            BinaryIo.Buffer(7) = CByte((ulongValue >> 56) And 255UL)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+
+            uintValue = CUInt(Flags2)
+            BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
+            BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
+            BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
+            BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+
+            ' Only the index is written here; the entries in Segments are not part of the record.
+            uintValue = SegmentIndex
+            BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
+            BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
+            BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
+            BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
+            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+        End Sub
+
+        ''' <summary>
+        ''' Builds a header from the stream in the same order Write uses. BitConverter decodes in
+        ''' host byte order, which matches the little-endian bytes of Write on little-endian
+        ''' machines.
+        ''' </summary>
+        Friend Shared Function Read() As BlockHeader
+            Dim result As New BlockHeader
+
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            result.CreatedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            result.ModifiedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            result.ChangedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            result.AccessedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            result.ExpiresUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            result.BackupUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+
+            ' This must sit at the same point as EntryList.Write in Write, or every later field is
+            ' read from the wrong offset.
+            result.Identifier = EntryList.ReadEntries(Of EntryList.RangeEntry)()
+
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            result.Revision = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            result.NameIndex = BitConverter.ToInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            result.Attributes = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            result.Length = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            result.PayloadOffset = BitConverter.ToInt32(BinaryIo.Buffer, 0)
+
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 2)
+            result.MajorVersion = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 2)
+            result.MinorVersion = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 2)
+            result.NameLength = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
+
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 1)
+            ' Any byte is accepted here; nothing checks that it names a defined EntryKind.
+            result.Kind = CType(BinaryIo.Buffer(0), EntryKind)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 1)
+            result.SectorCount = BinaryIo.Buffer(0)
+
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            ' bytes refers to the shared buffer rather than a copy, so the checksum has to be
+            ' decoded before the next ReadInto overwrites it.
+            Dim bytes() As Byte = BinaryIo.Buffer
+            result.Checksum = CULng(bytes(0)) Or
+                (CULng(bytes(1)) << 8) Or
+                (CULng(bytes(2)) << 16) Or
+                (CULng(bytes(3)) << 24) Or
+                (CULng(bytes(4)) << 32) Or
+                (CULng(bytes(5)) << 40) Or
+                (CULng(bytes(6)) << 48) Or
+                (CULng(bytes(7)) << 56)
+
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            ' Any bit pattern is accepted, including bits that no EntryFlags member defines.
+            result.Flags2 = CType(BitConverter.ToUInt32(BinaryIo.Buffer, 0), EntryFlags)
+            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            result.SegmentIndex = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Hashes CreatedUtc, ModifiedUtc, AccessedUtc, BackupUtc, Revision, NameIndex, Attributes,
+        ''' Length, MajorVersion, MinorVersion and NameLength in that order, then the name bytes.
+        ''' ChangedUtc, ExpiresUtc, Identifier, PayloadOffset, Kind, SectorCount, Flags2 and
+        ''' SegmentIndex are not covered, so changing them leaves the result unchanged. The result
+        ''' is also stored in Checksum.
+        ''' </summary>
+        Friend Function ComputeChecksum(nameData() As Byte) As ULong
+            Dim data() As Byte = ByteArrayUtil.ConcatBytes(BitConverter.GetBytes(CreatedUtc), BitConverter.GetBytes(ModifiedUtc))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(AccessedUtc))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(BackupUtc))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(Revision))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(NameIndex))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(Attributes))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(Length))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(MajorVersion))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(MinorVersion))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(NameLength))
+
+            Dim nameBytes() As Byte
+            ' When NameLength is 0, nothing is appended and nameData is never read.
+            If NameLength > 0 Then
+                nameBytes = New Byte(NameLength - 1) {}
+                Array.Copy(nameData, CInt(MinorVersion), nameBytes, 0, CInt(NameLength))
+                data = ByteArrayUtil.ConcatBytes(data, nameBytes)
+            End If
+
+            ' SHA-1 yields 20 bytes; only the first 8 feed the checksum.
+            Dim sha As New SHA1Cng()
+            Dim hash() As Byte = sha.ComputeHash(data)
+            ' hash(0) becomes the low byte. For example, a digest starting 01 02 03 04 05 06 07 08
+            ' gives &H0807060504030201.
+            Checksum = CULng(hash(0)) Or
+                (CULng(hash(1)) << 8) Or
+                (CULng(hash(2)) << 16) Or
+                (CULng(hash(3)) << 24) Or
+                (CULng(hash(4)) << 32) Or
+                (CULng(hash(5)) << 40) Or
+                (CULng(hash(6)) << 48) Or
+                (CULng(hash(7)) << 56)
+            Return Checksum
+        End Function
+
+        ''' <summary>
+        ''' Size in bytes, counted in 512-byte sectors held in one byte, so it reads as 0 to 130560
+        ''' (255 × 512).
+        ''' </summary>
+        Friend Property SectorSize As Long
+            Get
+                Return CLng(SectorCount) * 512L
+            End Get
+            Set(value As Long)
+                ' By default Trace.Assert reports a failure but does not stop execution, so
+                ' out-of-range values still reach CByte below.
+                Trace.Assert(value > 0L)
+                Trace.Assert(value <= 130560L)
+                ' Integer division truncates. For example, 1000 stores 1 and reads back as 512,
+                ' and any value below 512 stores 0. 130560 stores 255. Values from 131072 up, or
+                ' below -511, make CByte throw OverflowException.
+                SectorCount = CByte(value \ 512L)
+            End Set
+        End Property
+
+        Private Function HasFlag(flag As EntryFlags) As Boolean
+            ' If flag has more than one bit, this returns True when any one of them is set.
+            Return (CUInt(Flags2) And CUInt(flag)) <> 0UI
+        End Function
+
+        Private Sub SetFlag(flag As EntryFlags, value As Boolean)
+            ' Clearing first means False removes the bit and True leaves it set, whatever its
+            ' previous state.
+            Flags2 = CType(CUInt(Flags2) And Not CUInt(flag), EntryFlags)
+            If value Then
+                Flags2 = Flags2 Or flag
+            End If
+        End Sub
+
+        Friend Function IsReadOnly() As Boolean
+            Return HasFlag(EntryFlags.[ReadOnly])
+        End Function
+
+        Friend Sub SetReadOnly(value As Boolean)
+            SetFlag(EntryFlags.[ReadOnly], value)
+        End Sub
+
+        Friend Function IsHidden() As Boolean
+            Return HasFlag(EntryFlags.Hidden)
+        End Function
+
+        Friend Sub SetHidden(value As Boolean)
+            SetFlag(EntryFlags.Hidden, value)
+        End Sub
+
+        Friend Function IsSystem() As Boolean
+            Return HasFlag(EntryFlags.System)
+        End Function
+
+        Friend Sub SetSystem(value As Boolean)
+            SetFlag(EntryFlags.System, value)
+        End Sub
+
+        Friend Function IsArchive() As Boolean
+            Return HasFlag(EntryFlags.Archive)
+        End Function
+
+        Friend Sub SetArchive(value As Boolean)
+            SetFlag(EntryFlags.Archive, value)
+        End Sub
+
+        Friend Function IsEncrypted() As Boolean
+            Return HasFlag(EntryFlags.Encrypted)
+        End Function
+
+        Friend Sub SetEncrypted(value As Boolean)
+            SetFlag(EntryFlags.Encrypted, value)
+        End Sub
+
+        Friend Sub AddSegment(entries As EntryList, entryOffset As Long)
+            ' Taken before Add, so SegmentIndex points at the segment just appended; the first
+            ' call gives 0.
+            SegmentIndex = CUInt(Segments.Count)
+            Segments.Add(New SegmentLink(entries, entryOffset))
+        End Sub
+
+        Friend Function HasSegments() As Boolean
+            Return CLng(SegmentIndex) > 0L
+        End Function
+
+        Friend Function CurrentSegment() As EntryList
+            ' Throws ArgumentOutOfRangeException when SegmentIndex is not below Segments.Count.
+            ' The record stores only the index, so a header from Read needs its Segments filled
+            ' before this call.
+            Return Segments(CInt(SegmentIndex)).Segment
+        End Function
+
+        Friend Function CurrentSegmentOffset() As Long
+            Return Segments(CInt(SegmentIndex)).Offset
+        End Function
+
+        ''' <summary>
+        ''' The record stores NameIndex, not the text, so the name is only as good as what
+        ''' StringInterner returns for that index.
+        ''' </summary>
+        Friend Function GetName() As String
+            Return StringInterner.Resolve(NameIndex)
+        End Function
+
+        Friend Sub SetName(name As String)
+            NameIndex = StringInterner.Intern(name)
+        End Sub
+
+        Friend Function IsDirty() As Boolean
+            Return HasFlag(EntryFlags.Dirty)
+        End Function
+
+        Friend Sub SetDirty(value As Boolean)
+            SetFlag(EntryFlags.Dirty, value)
+        End Sub
+
+        Public Overrides Function ToString() As String
+            ' The argument order must match the placeholders of the looked-up format string.
+            Return String.Format(StringResolver.Lookup(-2108036019), Attributes, Length, If(IsReadOnly(), StringResolver.Lookup(-2108036094), StringResolver.Lookup(-2108036033)), GetName(), Kind, BackupUtc)
+        End Function
+
+        Partial Friend NotInheritable Class SegmentLink
+            Public Sub New(entries As EntryList, entryOffset As Long)
+                Segment = entries
+                Offset = entryOffset
+            End Sub
+        End Class
+
+    End Class
+
+End Class

@@ -1,0 +1,16 @@
+Public NotInheritable Class DefaultNameProvider
+    Inherits KernelItem
+
+    Private _name As String
+
+    Public Sub New()
+        ' The name is resolved once at construction and never changes.
+        _name = StringResolver.Lookup(-2108116918)
+    End Sub
+
+    Friend Overrides ReadOnly Property Name As String
+        Get
+            Return _name
+        End Get
+    End Property
+End Class

@@ -1,0 +1,70 @@
+Friend NotInheritable Class LongPairRecord
+    Inherits Views.FolderNode
+
+    Private _firstValue As ULong
+    Friend _secondValue As ULong
+
+    Public Sub New(ByVal device As StorageDevice, ByVal firstValue As ULong, ByVal secondValue As ULong)
+        MyBase.New(device)
+        _firstValue = firstValue
+        _secondValue = secondValue
+    End Sub
+
+    Friend Overrides Sub Serialize()
+        MyBase.Serialize()
+        Dim value As ULong = _firstValue
+        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+        Dim offset As Integer = 0
+        buffer(offset + 0) = CByte(value And 255UL)
+        buffer(offset + 1) = CByte((value >> 8) And 255UL)
+        buffer(offset + 2) = CByte((value >> 16) And 255UL)
+        buffer(offset + 3) = CByte((value >> 24) And 255UL)
+        buffer(offset + 4) = CByte((value >> 32) And 255UL)
+        buffer(offset + 5) = CByte((value >> 40) And 255UL)
+        buffer(offset + 6) = CByte((value >> 48) And 255UL)
+        buffer(offset + 7) = CByte((value >> 56) And 255UL)
+        BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 8)
+        value = _secondValue
+        buffer = BinaryIo.ScratchBuffer
+        offset = 0
+        buffer(offset + 0) = CByte(value And 255UL)
+        buffer(offset + 1) = CByte((value >> 8) And 255UL)
+        buffer(offset + 2) = CByte((value >> 16) And 255UL)
+        buffer(offset + 3) = CByte((value >> 24) And 255UL)
+        buffer(offset + 4) = CByte((value >> 32) And 255UL)
+        buffer(offset + 5) = CByte((value >> 40) And 255UL)
+        buffer(offset + 6) = CByte((value >> 48) And 255UL)
+        buffer(offset + 7) = CByte((value >> 56) And 255UL)
+        BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 8)
+    End Sub
+
+    Friend Overrides Sub Load(ByVal scanner As IScanner)
+        MyBase.Load(scanner)
+        Dim buffer As Byte()
+        Dim offset As Integer
+        BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 8)
+        buffer = BinaryIo.ScratchBuffer
+        offset = 0
+        _firstValue = CULng(buffer(offset + 0)) Or (CULng(buffer(offset + 1)) << 8) Or (CULng(buffer(offset + 2)) << 16) Or (CULng(buffer(offset + 3)) << 24) Or _
+                      (CULng(buffer(offset + 4)) << 32) Or (CULng(buffer(offset + 5)) << 40) Or (CULng(buffer(offset + 6)) << 48) Or (CULng(buffer(offset + 7)) << 56)
+        BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 8)
+        buffer = BinaryIo.ScratchBuffer
+        offset = 0
+        _secondValue = CULng(buffer(offset + 0)) Or (CULng(buffer(offset + 1)) << 8) Or (CULng(buffer(offset + 2)) << 16) Or (CULng(buffer(offset + 3)) << 24) Or _
+                       (CULng(buffer(offset + 4)) << 32) Or (CULng(buffer(offset + 5)) << 40) Or (CULng(buffer(offset + 6)) << 48) Or (CULng(buffer(offset + 7)) << 56)
+    End Sub
+
+    Friend Overrides Function GetDescription() As String
+        Dim text As String
+        If GetTextId() = 0 Then
+            text = String.Format(StringResolver.Lookup(-2108082905), _firstValue, _secondValue)
+        Else
+            text = StringInterner.Resolve(GetTextId())
+        End If
+        Return text
+    End Function
+
+    Friend Overrides Sub SetDescription(ByVal value As String)
+        MyBase.SetDescription(value)
+    End Sub
+End Class

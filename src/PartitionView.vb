@@ -1,0 +1,102 @@
+Friend NotInheritable Class PartitionView
+    Inherits Views.PartitionGroup
+
+    Public Sub New(ByVal p As StorageDevice2)
+        Me.DisplayPartitionName = StringResolver.Lookup(-2108073870)
+        Me.Members.Add(p)
+    End Sub
+
+    Friend Overrides Sub Serialize()
+        MyBase.Serialize()
+    End Sub
+
+    Friend Overrides Sub Load()
+        MyBase.Load()
+    End Sub
+
+#Region "Feed properties"
+    Private dpn As String
+#End Region
+
+#Region "TagItemGroup properties overrides"
+    Public Overrides Property DisplayPartitionName As String
+        Get
+            Return dpn
+        End Get
+        Set(ByVal value As String)
+            dpn = value
+        End Set
+    End Property
+
+    Public Overrides Property DisplayName As String
+        Get
+            Return String.Format(StringResolver.Lookup(-2108073908), Me.Members(0).DisplayName)
+        End Get
+        Set(ByVal value As String)
+            Throw New InvalidOperationException
+        End Set
+    End Property
+
+    Public Overrides Property DisplayModel As String
+        Get
+            Return StringResolver.Lookup(-2108073870)
+        End Get
+        Set(ByVal value As String)
+            Throw New InvalidOperationException
+        End Set
+    End Property
+
+    Public Property DisplayStartOffset As String
+        Get
+            Return StringResolver.Lookup(-2108067374)
+        End Get
+        Set(ByVal value As String)
+            Throw New InvalidOperationException
+        End Set
+    End Property
+
+    Protected Overrides Function GetSummary() As String
+        Return StringResolver.Lookup(-2108073870)
+    End Function
+
+    Friend Overrides Function GetDetectionKey() As String
+        Return String.Format(StringResolver.Lookup(-2108073894), Me.Members(0).GetDetectionKey())
+    End Function
+
+    Friend Overrides Function GetSize() As Long
+        Return Me.Members(0).GetSize()
+    End Function
+
+    Friend Overrides Function GetWindowSize() As Long
+        Return Me.Members(0).GetWindowSize()
+    End Function
+
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
+        Return StorageDevice2.DiskKind.SimplePartition
+    End Function
+
+    Friend Overrides Sub AttachChild(ByVal ad As String, ByVal tt As StorageDevice2.AccessMode, _
+                                     ByVal ts As StorageDevice2.AccessMode2, ByVal so As Long, ByVal p As StorageDevice2)
+        Throw New InvalidOperationException
+    End Sub
+
+    Friend Overrides Sub Initialize()
+    End Sub
+
+    Friend Overrides Sub Refresh()
+    End Sub
+
+    Protected Overrides Function TryReadAt(ByVal aOffset As Long, ByVal aBuffer() As Byte, ByVal aStartWriteFromBuffer As Long, ByVal aToWriteCount As Integer, ByVal aBufferSize As Integer) As Boolean
+        Return Me.Members(0).TryReadCached(aOffset, aBuffer, aStartWriteFromBuffer, aToWriteCount, aBufferSize)
+    End Function
+
+    Friend Overrides Function TryReadRaw(ByVal aOffset As Long, ByVal aBuffer() As Byte, ByVal aStartWriteFromBuffer As Long, ByVal aToWriteCount As Integer, ByVal aBufferSize As Integer) As Boolean
+        Return Me.Members(0).TryReadRaw(aOffset, aBuffer, aStartWriteFromBuffer, aToWriteCount, aBufferSize)
+    End Function
+
+    Friend Overrides Function IsReady() As Boolean
+        Return True
+    End Function
+#End Region
+
+End Class

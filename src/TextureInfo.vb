@@ -1,0 +1,251 @@
+Imports System.Text
+
+Public NotInheritable Class TextureInfo
+    Inherits KernelRecord
+
+    Private bitDepth As Integer
+    Friend Format As String = String.Empty
+    Friend Origin As Long
+    Friend Extent As Long
+    Friend Spacing As Long
+    Friend Values As Long() = New Long() {}
+    Private minValue As Long
+    Private maxValue As Long
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ptrn As TextureInfo)
+        MyBase.New(CType(ptrn, KernelRecord))
+        SetBitDepth(ptrn.GetBitDepth())
+        Me.Format = ptrn.Format
+        Me.Origin = ptrn.Origin
+        Me.Extent = ptrn.Extent
+        Me.Spacing = ptrn.Spacing
+
+        ReDim Me.Values(ptrn.Values.Length - 1)
+        If Me.Values.Length > 0 Then
+            Array.Copy(ptrn.Values, Me.Values, Me.Values.Length)
+        End If
+
+        SetMinValue(ptrn.GetMinValue())
+        SetMaxValue(ptrn.GetMaxValue())
+    End Sub
+
+    Friend Function GetBitDepth() As Integer
+        Return bitDepth
+    End Function
+
+    Friend Sub SetBitDepth(value As Integer)
+        bitDepth = value
+    End Sub
+
+    Friend Function GetMinValue() As Long
+        Return minValue
+    End Function
+
+    Friend Sub SetMinValue(value As Long)
+        minValue = value
+    End Sub
+
+    Friend Function GetMaxValue() As Long
+        Return maxValue
+    End Function
+
+    Friend Sub SetMaxValue(value As Long)
+        maxValue = value
+    End Sub
+
+    Friend Overrides Sub Serialize()
+        MyBase.Serialize()
+
+        Dim value As Integer = GetBitDepth()
+        BinaryIo.fww(0) = CByte(value And 255)
+        BinaryIo.fww(1) = CByte((value >> 8) And 255)
+        BinaryIo.fww(2) = CByte((value >> 16) And 255)
+        BinaryIo.fww(3) = CByte((value >> 24) And 255)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+
+        Dim text As String = Format
+        Dim bytes As Byte()
+        If text Is Nothing Then
+            bytes = Nothing
+        Else
+            bytes = Encoding.UTF8.GetBytes(text)
+        End If
+        If bytes Is Nothing Then
+            value = -1
+        ElseIf bytes.Length = 0 Then
+            value = 0
+        Else
+            value = bytes.Length
+        End If
+        BinaryIo.fww(0) = CByte(value And 255)
+        BinaryIo.fww(1) = CByte((value >> 8) And 255)
+        BinaryIo.fww(2) = CByte((value >> 16) And 255)
+        BinaryIo.fww(3) = CByte((value >> 24) And 255)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        If bytes IsNot Nothing AndAlso bytes.Length > 0 Then
+            BinaryIo.fwl.Write(bytes, 0, bytes.Length)
+        End If
+
+        Dim number As Long = Origin
+        BinaryIo.fww(0) = CByte(number And 255L)
+        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
+        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
+        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
+        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
+        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
+        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
+        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+
+        number = Extent
+        BinaryIo.fww(0) = CByte(number And 255L)
+        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
+        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
+        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
+        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
+        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
+        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
+        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+
+        number = Spacing
+        BinaryIo.fww(0) = CByte(number And 255L)
+        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
+        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
+        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
+        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
+        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
+        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
+        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+
+        Dim items As Long() = Values
+        If items Is Nothing Then
+            value = -1
+        Else
+            value = items.Length
+        End If
+        BinaryIo.fww(0) = CByte(value And 255)
+        BinaryIo.fww(1) = CByte((value >> 8) And 255)
+        BinaryIo.fww(2) = CByte((value >> 16) And 255)
+        BinaryIo.fww(3) = CByte((value >> 24) And 255)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        If items IsNot Nothing AndAlso items.Length > 0 Then
+            Dim byteCount As Integer = items.Length * 8
+            If BinaryIo.fww.Length < byteCount Then
+                ReDim Preserve BinaryIo.fww(byteCount - 1)
+            End If
+            Buffer.BlockCopy(items, 0, BinaryIo.fww, 0, items.Length * 8)
+            BinaryIo.fwl.Write(BinaryIo.fww, 0, items.Length * 8)
+        End If
+
+        number = GetMinValue()
+        BinaryIo.fww(0) = CByte(number And 255L)
+        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
+        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
+        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
+        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
+        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
+        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
+        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+
+        number = GetMaxValue()
+        BinaryIo.fww(0) = CByte(number And 255L)
+        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
+        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
+        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
+        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
+        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
+        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
+        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
+        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+    End Sub
+
+    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
+        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+
+        BinaryIo.fwx(BinaryIo.fww, 0, 4)
+        SetBitDepth(BitConverter.ToInt32(BinaryIo.fww, 0))
+
+        BinaryIo.fwx(BinaryIo.fww, 0, 4)
+        Dim length As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        Dim bytes As Byte()
+        If length < 0 Then
+            bytes = Nothing
+        ElseIf length = 0 Then
+            bytes = New Byte() {}
+        Else
+            Dim data(length - 1) As Byte
+            BinaryIo.fwx(data, 0, length)
+            bytes = data
+        End If
+        If bytes Is Nothing Then
+            Format = Nothing
+        Else
+            Format = Encoding.UTF8.GetString(bytes)
+        End If
+
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        Origin = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        Extent = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        Spacing = BitConverter.ToInt64(BinaryIo.fww, 0)
+
+        BinaryIo.fwx(BinaryIo.fww, 0, 4)
+        Dim count As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        If count < 0 Then
+            Values = Nothing
+        Else
+            Dim items(count - 1) As Long
+            If count > 0 Then
+                Dim byteCount As Integer = count * 8
+                If BinaryIo.fww.Length < byteCount Then
+                    ReDim Preserve BinaryIo.fww(byteCount - 1)
+                End If
+                BinaryIo.fwx(BinaryIo.fww, 0, count * 8)
+                Buffer.BlockCopy(BinaryIo.fww, 0, items, 0, count * 8)
+            End If
+            Values = items
+        End If
+
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        SetMinValue(BitConverter.ToInt64(BinaryIo.fww, 0))
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        SetMaxValue(BitConverter.ToInt64(BinaryIo.fww, 0))
+    End Sub
+
+    Friend Overrides Function __nd0dcac8aa12b2caf41f6b242() As String
+        If Me.Format = StringResolver.Lookup(-2108079322) Then
+            Select Case GetBitDepth()
+                Case 16
+                    Return StringResolver.Lookup(-2108078169)
+                Case 32
+                    Return StringResolver.Lookup(-2108078165)
+                Case 0
+                    Return StringResolver.Lookup(-2108079322)
+                Case Else
+                    Throw New Helpers.EngineException()
+            End Select
+        Else
+            Return Me.Format
+        End If
+    End Function
+
+    Friend Function GetElementSize() As Long
+        If GetBitDepth() = 16 Then
+            Return 2
+        Else
+            Return 4
+        End If
+    End Function
+
+    Public Overrides Function ToString() As String
+        Return String.Format(StringResolver.Lookup(-2108078145), prq(), GetScaledTimestamp(), GetMinValue(), GetMaxValue(), prn)
+    End Function
+
+End Class

@@ -1,0 +1,103 @@
+Friend MustInherit Class VersionedGroup
+    Inherits Views.ArchiveFolder
+
+    Private _table As VersionTable
+
+    Public Sub New(ByVal owner As Object)
+        MyBase.New(owner)
+        SetTable(New VersionTable())
+    End Sub
+
+    Private Function GetTable() As VersionTable
+        Return _table
+    End Function
+
+    Private Sub SetTable(ByVal value As VersionTable)
+        _table = value
+    End Sub
+
+    Public Overrides Property ExtraVersions As List(Of Views.FileEntry)
+        Get
+            Return GetTable().ExtraVersions
+        End Get
+        Set(ByVal value As List(Of Views.FileEntry))
+            Throw New InvalidOperationException()
+        End Set
+    End Property
+
+    Friend Overrides Function IsDirty() As Boolean
+        For index As Integer = 0 To GetCount() - 1
+            If GetTable().GetByIndex(index).IsDirty() Then
+                Return True
+            End If
+        Next
+        Return False
+    End Function
+
+    Friend Overrides Sub SetDirty(ByVal value As Boolean)
+        For index As Integer = 0 To GetCount() - 1
+            GetTable().GetByIndex(index).SetDirty(value)
+        Next
+    End Sub
+
+    Friend Overrides Function GetCount() As Integer
+        Return GetTable().GetCount()
+    End Function
+
+    Friend Function Contains2(ByVal key As CacheKey) As Boolean
+        Return GetTable().ContainsKey(key)
+    End Function
+
+    Friend Sub Add2(ByVal key As CacheKey, ByVal entry As Views.FileEntry)
+        GetTable().Add(key, entry)
+    End Sub
+
+    Friend Function GetKey(ByVal index As Integer) As CacheKey
+        Return GetTable().GetKeyAt(index)
+    End Function
+
+    Friend Overrides Function GetItem(ByVal index As Integer) As Views.FileEntry
+        Return GetTable().GetByIndex(index)
+    End Function
+
+    Friend Overrides Function IndexOf(ByVal entry As Views.FileEntry) As Integer
+        Return GetTable().IndexOf(entry)
+    End Function
+
+    Friend Overrides Sub RemoveAt(ByVal index As Integer)
+        GetTable().RemoveAt(index)
+    End Sub
+
+    Friend Overrides Sub Save()
+        MyBase.Save()
+        Dim count As Integer = GetCount()
+        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+        Dim offset As Integer = 0
+        buffer(offset + 0) = CByte(count And 255)
+        buffer(offset + 1) = CByte((count >> 8) And 255)
+        buffer(offset + 2) = CByte((count >> 16) And 255)
+        buffer(offset + 3) = CByte((count >> 24) And 255)
+        BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 4)
+        For index As Integer = 0 To GetCount() - 1
+            Dim key As CacheKey = GetKey(index)
+            WordPairCodec.WriteWordPair(BinaryIo.ScratchBuffer, 0, key)
+            BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 16)
+            GetItem(index).WriteState()
+        Next
+    End Sub
+
+    Friend Overrides Sub Load(ByVal scanner As IScanner)
+        MyBase.Load(scanner)
+        Dim key As CacheKey
+        Dim entry As Views.FileEntry
+        BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 4)
+        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+        For index As Integer = 0 To BitConverter.ToInt32(buffer, 0) - 1
+            BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 16)
+            key = WordPairCodec.ReadWordPair(BinaryIo.ScratchBuffer, 0)
+            entry = scanner.GetItemInfo(Me)
+            entry.Load(scanner)
+            Add2(key, entry)
+        Next
+    End Sub
+End Class

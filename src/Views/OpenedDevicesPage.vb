@@ -1,0 +1,87 @@
+Imports System.Collections.Specialized
+Imports System.Windows
+
+Namespace Views
+Public NotInheritable Class OpenedDevicesPage
+    Inherits DiskSelectionViewModel
+
+    Private _command As RemoteControlBase.Command = RemoteControlBase.Command.OpenedDevices
+
+    Public Sub New()
+        MyBase.New(False)
+        InitializeComponent()
+        SetDataGrid(ItemsGrid)
+        _diskViewSource.Source = PageGroups.OpenedPages
+        AddHandler _diskViewSource.Filter, AddressOf OnFilter
+        ItemsGrid.ItemsSource = _diskViewSource.View
+        _viewHost.GetHeaderTab().Header = StringResolver.Lookup(-2108053470)
+        ' The list is shared through PageGroups, so this handler also sees devices opened or
+        ' closed elsewhere.
+        AddHandler PageGroups.OpenedPages.CollectionChanged, AddressOf OnOpenedPagesChanged
+        _viewHost.GetToolItem1().Visibility = Visibility.Collapsed
+        _viewHost.GetToolItem2().Visibility = Visibility.Collapsed
+        _viewHost.GetToolItem3().Visibility = Visibility.Collapsed
+        _viewHost.GetToolItem4().Visibility = Visibility.Collapsed
+        _viewHost.GetToolItem5().IsEnabled = True
+    End Sub
+
+    Friend Overrides Sub FlushState()
+        Dim count As Integer
+        Dim e As Integer
+        Dim buffer As Byte()
+        Dim offset As Integer
+        count = PageGroups.OpenedPages.Count
+        buffer = BinaryIo.Scratch
+        offset = 0
+        ' The count is stored low byte first in four bytes, which is the layout
+        ' BitConverter.ToInt32 reads back in RestoreItems on little-endian Windows. For example,
+        ' 300 becomes 44, 1, 0, 0.
+        buffer(offset + 0) = CByte(count And 255)
+        buffer(offset + 1) = CByte((count >> 8) And 255)
+        buffer(offset + 2) = CByte((count >> 16) And 255)
+        buffer(offset + 3) = CByte((count >> 24) And 255)
+        BinaryIo.DataStream.Write(BinaryIo.Scratch, 0, 4)
+        ' Device headers follow the count in list order. RestoreItems reads exactly that many
+        ' disks back, so both loops must stay in step.
+        For e = 0 To PageGroups.OpenedPages.Count - 1
+
+            PageGroups.OpenedPages(e).WriteHeader()
+
+        Next
+    End Sub
+
+    Friend Shared Sub RestoreItems()
+        Dim count As Integer
+        Dim e As Integer
+        BinaryIo.ReadBytes(BinaryIo.Scratch, 0, 4)
+        count = BitConverter.ToInt32(BinaryIo.Scratch, 0)
+
+        ' A zero or negative count restores nothing.
+        For e = 0 To count - 1
+            Dim device As StorageDevice2 = StorageDevice2.ReadDisk()
+            PageGroups.TryAddPage(device, device.ViewGroup)
+        Next
+    End Sub
+
+    Friend Overrides ReadOnly Property CurrentCommand As RemoteControlBase.Command
+        Get
+            Return _command
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property GetDisks As IEnumerable(Of StorageDevice2)
+        Get
+            Return PageGroups.OpenedPages
+        End Get
+    End Property
+
+    Private Sub OnOpenedPagesChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
+        Dim args As Object() = New Object(2) {}
+        args(0) = Me
+        args(1) = sender
+        args(2) = e
+        ScriptHost.GetInstance().Invoke(ScriptHost.GetContext(), "p6_88T:VUB", args)
+    End Sub
+
+End Class
+End Namespace

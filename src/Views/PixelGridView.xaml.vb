@@ -1,0 +1,174 @@
+Imports System.Runtime.InteropServices
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Media
+Imports System.Windows.Media.Imaging
+
+Namespace Views
+Partial Public NotInheritable Class PixelGridView
+	Inherits UserControl
+
+#Region "Fields"
+
+	Friend _containerWindow As ExtractWindow
+	Private _primaryModel As GridModel
+	Private _secondaryModel As GridModel
+	Private _group As FileGroup
+	Private _groupIndex As Integer
+	Private _currentModel As GridModel
+	Private _viewState As ViewState = Nothing
+
+	Private Shared _labels As String() = New String() {
+		StringResolver.Lookup(-2108045421),
+		StringResolver.Lookup(-2108045723),
+		StringResolver.Lookup(-2108045717),
+		StringResolver.Lookup(-2108045755),
+		StringResolver.Lookup(-2108045752),
+		StringResolver.Lookup(-2108045741),
+		StringResolver.Lookup(-2108045790),
+		StringResolver.Lookup(-2108045771),
+		StringResolver.Lookup(-2108045761),
+		StringResolver.Lookup(-2108045822),
+		StringResolver.Lookup(-2108045804),
+		StringResolver.Lookup(-2108045793),
+		StringResolver.Lookup(-2108045598)
+	}
+
+#End Region 'Fields
+
+#Region "Constructors"
+
+	Public Sub New()
+		InitializeComponent()
+	End Sub
+
+#End Region 'Constructors
+
+#Region "Methods"
+
+	Public Function GetPrimaryModel() As GridModel
+		Return _primaryModel
+	End Function
+
+	Private Sub ApplyThemeColors()
+		Dim backBrush As SolidColorBrush = TryCast(Me.TryFindResource(StringResolver.Lookup(-2108045620)), SolidColorBrush)
+		Dim foreBrush As SolidColorBrush = TryCast(Me.TryFindResource(StringResolver.Lookup(-2108045663)), SolidColorBrush)
+		If backBrush IsNot Nothing Then
+			InputBox.BackColor = System.Drawing.Color.FromArgb(backBrush.Color.A, backBrush.Color.R, backBrush.Color.G, backBrush.Color.B)
+		End If
+		If foreBrush IsNot Nothing Then
+			InputBox.ForeColor = System.Drawing.Color.FromArgb(foreBrush.Color.A, foreBrush.Color.R, foreBrush.Color.G, foreBrush.Color.B)
+		End If
+	End Sub
+
+	Public Function GetCurrentModel() As GridModel
+		Return _currentModel
+	End Function
+
+	Private Sub DrawMap(selection As ProcessModes.PixelBuffer, index As Integer)
+		Dim bitmap As WriteableBitmap
+		Dim cellIndex As Long
+		Dim colors As Integer()
+		Dim cellColor As Integer
+		Dim file As ProcessModes.EncodedImage = DirectCast(CObj(DirectCast(selection, VersionedGroup).Item(index)), ProcessModes.EncodedImage)
+		file.Check()
+		Dim markIndex, pixelIndex As Integer
+		Dim cellCount As Long
+		Dim currentColor As Integer
+		Dim columns As Long
+		Dim i As Integer
+		Dim firstSector, markSector As Long
+		Dim x As Integer
+		Dim rowStart0, rowStart1 As IntPtr
+		Dim mapHeight As Integer = CInt(DrawCanvas.ActualHeight - 1)
+		Dim mapWidth As Integer = CInt(DrawCanvas.ActualWidth - 1)
+		Dim rows As Long = mapHeight \ 4
+		columns = mapWidth \ 4
+		Dim sectorCount, sectorsPerCell As Long
+		Dim lastSector As Long
+		Dim markState As ProcessModes.BitSymbol
+		Dim column, row, offset0, offset1, offset2 As Integer
+		Dim dpiX, dpiY As Double
+
+		If Not (rows = 0 Or columns = 0) Then
+			cellCount = rows * columns
+			colors = New Integer(CInt(cellCount - 1)) {}
+			sectorCount = SizeFormatter.RoundUp(file.GetLength(), 512L) \ 512L
+			sectorsPerCell = SizeFormatter.RoundUp(sectorCount, cellCount) \ cellCount
+
+			If file.BadBlocks Is Nothing Then
+				For i = 0 To colors.Length - 1
+					colors(i) = If(file.Check() = MediaFileChecker.CheckResult.Good, ThemeColors.BorderColor, ThemeColors.HeaderColor)
+				Next
+			Else
+				currentColor = ThemeColors.BorderColor
+				markIndex = 0
+				For cellIndex = 0 To cellCount - 1
+					firstSector = cellIndex * sectorsPerCell
+					lastSector = firstSector + sectorsPerCell - 1
+					If firstSector >= sectorCount Then
+						colors(CInt(cellIndex)) = ThemeColors.ForegroundColor
+					ElseIf markIndex >= file.BadBlocks.Length Then
+						colors(CInt(cellIndex)) = currentColor
+					Else
+						colors(CInt(cellIndex)) = currentColor
+						Do
+							markSector = CLng(file.BadBlocks(markIndex) >> 1)
+							markState = CType(file.BadBlocks(markIndex) And 1, ProcessModes.BitSymbol)
+							If markSector > lastSector Then
+								Exit Do
+							End If
+							Trace.Assert(markSector >= firstSector)
+							currentColor = If(markState = ProcessModes.BitSymbol.Good, ThemeColors.BorderColor, ThemeColors.HeaderColor)
+							If markSector = firstSector Then
+								colors(CInt(cellIndex)) = currentColor
+							ElseIf colors(CInt(cellIndex)) = ThemeColors.BorderColor Then
+								colors(CInt(cellIndex)) = currentColor
+							End If
+							markIndex += 1
+						Loop While markIndex < file.BadBlocks.Length
+					End If
+				Next
+			End If
+
+			SizeFormatter.GetDpi(dpiX, dpiY)
+			bitmap = New WriteableBitmap(mapWidth, mapHeight, dpiX, dpiY, PixelFormats.Bgr32, Nothing)
+			OutputImage.Source = bitmap
+			bitmap.Lock()
+			For pixelIndex = 0 To CInt(cellCount - 1)
+				column = CInt(pixelIndex Mod columns)
+				row = CInt(pixelIndex \ columns)
+				cellColor = colors(pixelIndex)
+				Dim top As Integer = 4 * row
+				offset0 = (top + 0) * bitmap.BackBufferStride
+				offset1 = (top + 1) * bitmap.BackBufferStride
+				offset2 = (top + 2) * bitmap.BackBufferStride
+				x = 4 * column
+				rowStart0 = IntPtr.Add(bitmap.BackBuffer, offset0 + x * 4)
+				rowStart1 = IntPtr.Add(bitmap.BackBuffer, offset1 + x * 4)
+				Dim rowStart2 As IntPtr = IntPtr.Add(bitmap.BackBuffer, offset2 + x * 4)
+				Marshal.WriteInt32(rowStart0 + 0, cellColor)
+				Marshal.WriteInt32(rowStart0 + 4, cellColor)
+				Marshal.WriteInt32(rowStart0 + 8, cellColor)
+				Marshal.WriteInt32(rowStart1 + 0, cellColor)
+				Marshal.WriteInt32(rowStart1 + 4, cellColor)
+				Marshal.WriteInt32(rowStart1 + 8, cellColor)
+				Marshal.WriteInt32(rowStart2 + 0, cellColor)
+				Marshal.WriteInt32(rowStart2 + 4, cellColor)
+				Marshal.WriteInt32(rowStart2 + 8, cellColor)
+			Next
+			bitmap.AddDirtyRect(New Int32Rect(0, 0, CInt(bitmap.Width), CInt(bitmap.Height)))
+			bitmap.Unlock()
+		End If
+	End Sub
+
+	Private Sub DrawCanvas_SizeChanged(sender As Object, e As SizeChangedEventArgs)
+		If _group IsNot Nothing AndAlso DrawCanvas.ActualHeight <> 0 AndAlso DrawCanvas.ActualWidth <> 0 Then
+			DrawMap(DirectCast(CObj(_group), ProcessModes.PixelBuffer), _groupIndex)
+		End If
+	End Sub
+
+#End Region 'Methods
+
+End Class
+End Namespace

@@ -1,0 +1,19 @@
+Option Strict On
+Option Explicit On
+
+Namespace WpfHexaEditor.Properties
+    
+    <Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute(),  _
+     Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "16.8.1.0")>  _
+    Friend NotInheritable Class Settings
+        Inherits Global.System.Configuration.ApplicationSettingsBase
+        
+        Private Shared defaultInstance As Settings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New Settings()),Settings)
+        
+        Public Shared ReadOnly Property [Default]() As Settings
+            Get
+                Return defaultInstance
+            End Get
+        End Property
+    End Class
+End Namespace
