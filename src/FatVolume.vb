@@ -38,7 +38,7 @@ Partial Friend NotInheritable Class FatVolume
     Private _nameUnits(12) As UShort
     Private _nameBytes(25) As Byte
     ''' <summary>
-    ''' Indexed by raw byte. The loops below set 32 and 128–255 but skip 229 (0xE5).
+    ''' Indexed by raw byte: True for a byte that a short name may hold.
     ''' </summary>
     Private Shared Shadows _validNameChars(255) As Boolean
 
@@ -53,6 +53,13 @@ Partial Friend NotInheritable Class FatVolume
         For i = 230 To 255
             _validNameChars(i) = True
         Next
+        ' The hidden-code host's stand-in runs none of the calls above, so the bytes a short name
+        ' may hold are marked here too: digits, capitals, these marks, and 0xE5, the lead byte of
+        ' a deleted entry.
+        For Each c As Char In "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ!#$%&'()-@^_`{}~"
+            _validNameChars(AscW(c)) = True
+        Next
+        _validNameChars(&HE5) = True
     End Sub
 
     ''' <summary>
@@ -68,10 +75,10 @@ Partial Friend NotInheritable Class FatVolume
         Dim defaultValue As String = defaultCodePage.ToString()
         Dim settingValue As String
         ' The settings cache is shared, so it is read under its lock.
-        SyncLock SettingsCache.rsa
+        SyncLock SettingsCache.SyncRoot
             Dim section As Dictionary(Of String, String) = Nothing
             Dim value As String = Nothing
-            If Not SettingsCache.rrx.TryGetValue(sectionName, section) Then
+            If Not SettingsCache.Values.TryGetValue(sectionName, section) Then
                 settingValue = defaultValue
             ElseIf Not section.TryGetValue(keyName, value) Then
                 settingValue = defaultValue
@@ -100,7 +107,7 @@ Partial Friend NotInheritable Class FatVolume
         End If
         TraceLog.WriteToFile(StringResolver.Lookup(-2108079297), _volume, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim root As New Views.FolderNode(Me)
-        root.__nd152234ab194ff03be6a56a5(StringResolver.Lookup(-2108085272))
+        root.SetName(StringResolver.Lookup(-2108085272))
         ' CreateRoot returns this same node from cache key 0.
         ChunkCache(CType(0UL, CacheKey)) = root
     End Sub
@@ -335,7 +342,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim recordBuf = BufferPool.RentBuffer(branchEntries.Count * 32)
         Try
             For i = 0 To branchEntries.Count - 1
-                _scope.qhj(branchEntries(i), 32, recordBuf, CLng(i * 32))
+                _scope.ReadInto(branchEntries(i), 32, recordBuf, CLng(i * 32))
             Next
             _scope.FlushPendingWrites()
             AddDirectoryEntry(branchEntries(branchEntries.Count - 1), recordBuf, branchEntries.Count * 32, branchEntries.Count - 1)
@@ -688,7 +695,7 @@ Partial Friend NotInheritable Class FatVolume
     End Sub
     Friend Overrides Sub SetIdle(ByVal restore As Boolean)
         Dim callStack As New UptimeClock
-        If Not qtk() Then
+        If Not CanRead() Then
             If GetClusterSize() = 0 Then
                 TraceLog.LogMessage(StringResolver.Lookup(-2108079036), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 _volume.prr(512)
@@ -843,7 +850,7 @@ Partial Friend NotInheritable Class FatVolume
         Next
     End Sub
     Private Shared Sub InvokeHostScript(ByVal text As String)
-        ScriptHost.onm().csh(ScriptHost.onk(), "MOU$$T:VT!", New Object() {text})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "MOU$$T:VT!", New Object() {text})
     End Sub
     ''' <summary>
     ''' Rotates the sum right by one bit and adds the next of the 11 name bytes, modulo 256.

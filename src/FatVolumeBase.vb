@@ -233,10 +233,10 @@ Partial Friend MustInherit Class FatVolumeBase
         Array.Reverse(matchPaths)
 
         For i2 = 0 To Math.Min(matchPaths.Length - 1, 4)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078929), matchPaths(i2).rgm, matchPaths(i2).rgl, matchVals(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078929), matchPaths(i2).High, matchPaths(i2).Low, matchVals(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
-        bestVoffset = CLng(matchPaths(0).rgm)
-        bestSector = If(matchPaths(0).rgl <= Long.MaxValue, CLng(matchPaths(0).rgl), Not CLng(Not matchPaths(0).rgl))
+        bestVoffset = CLng(matchPaths(0).High)
+        bestSector = If(matchPaths(0).Low <= Long.MaxValue, CLng(matchPaths(0).Low), Not CLng(Not matchPaths(0).Low))
         If _volume.GetScaledTimestamp() <> bestVoffset OrElse _volume.prn <> bestSector Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051183), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetScaledTimestamp(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -262,7 +262,7 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim haaga = New UptimeClock
         Dim sously As Long = Math.Min(268435456L, Me._volume.prn + _volume.GetScaledTimestamp() * 2)
         sously = Math.Max(sously, _volume.GetScaledTimestamp() * 2)
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.iwc(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.FormatSize(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 
         Dim searchBufferSize = 128 * 1024
@@ -349,6 +349,32 @@ Partial Friend MustInherit Class FatVolumeBase
         TraceLog.LogMessage(StringResolver.Lookup(-2108051208), haaga.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Votes for a layout: a directory entry's first cluster c and the position p of a found file
+    ''' of the same kind agree on cluster size s and cluster-0 position p - c*s. Each power of two
+    ''' from 512 bytes to 32 MiB is tried. Worker slot takes every SlotCount-th first cluster. The
+    ''' key holds the cluster size in High and the position, as its 64 bits, in Low.
+    ''' </summary>
+    Private Function CollectMatches(slot As Integer, state As ParallelLoopState, local As SplitDictionary(Of CacheKey, Long)) As SplitDictionary(Of CacheKey, Long)
+        For k As Integer = slot To _currentOffsets.Count - 1 Step ThreadSlot.SlotCount
+            Dim cluster As Long = _currentOffsets(k)
+            For Each position As Long In _currentPaths
+                Dim size As Long = 512
+                While size <= 33554432
+                    Dim origin As Long = position - cluster * size
+                    If origin Mod 512 = 0 Then
+                        Dim key As New CacheKey(CULng(size), BitConverter.ToUInt64(BitConverter.GetBytes(origin), 0))
+                        Dim votes As Long = 0
+                        local.TryGetValue(key, votes)
+                        local(key) = votes + 1
+                    End If
+                    size *= 2
+                End While
+            Next
+        Next
+        Return local
+    End Function
+
     Protected Delegate Sub ReadSectorCallback(offzet As Long, bafer() As Byte, count As Integer, qusz As Long)
     ''' <summary>
     ''' Names are uppercased. A whole name listed in gsc is its own key; otherwise an extension
@@ -421,7 +447,7 @@ Partial Friend MustInherit Class FatVolumeBase
         If astral = _zeroCluster Then
             nam_t = CreateRoot()
         ElseIf Not _clusterNodes.TryGetValue(astral, nam_t) Then
-            nam_t = New FolderNode(Me) : nam_t.__nd152234ab194ff03be6a56a5(astral.ToString(StringResolver.Lookup(-2108051296)))
+            nam_t = New FolderNode(Me) : nam_t.SetName(astral.ToString(StringResolver.Lookup(-2108051296)))
             TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), astral, sektor, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             _clusterNodes(astral) = nam_t
@@ -431,13 +457,13 @@ Partial Friend MustInherit Class FatVolumeBase
         ' the same first cluster replaces it. RelinkEntries then builds its folder and attaches
         ' it.
         If CInt(puj) And CInt(EntryAttributes.Directory) Then
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), ysix.__nd0dcac8aa12b2caf41f6b242(), ysix.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), ysix.GetName(), ysix.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             _pendingEntries(ysix.GetFirstCluster()) = ysix : _clusterRemap(ysix.GetFirstCluster()) = astral
         Else
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), ysix.__nd0dcac8aa12b2caf41f6b242(), nam_t.__nd0dcac8aa12b2caf41f6b242(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), ysix.GetName(), nam_t.GetName(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             nam_t.Files.Add(ysix)
             SetBusyCount(GetBusyCount() + 1)
-            ysix.taj(nam_t)
+            ysix.SetParent(nam_t)
         End If
     End Sub
 
@@ -452,19 +478,19 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim przevalsky3 As New Dictionary(Of Long, FolderNode)
         For Each item In _pendingEntries
             Dim jork = item.Value
-            jork.uvn(Me, 0)
-            jork.uvo(Me, 0)
+            jork.BeginRead(Me, 0)
+            jork.PrepareRead(Me, 0)
             ' For chain-following entries GetClusterList asserts that _chain is set, so the chain
             ' must be built before this call.
             Dim combs = jork.GetClusterList(Me)
-            jork.uvq(Me, 0)
+            jork.EndRead(Me, 0)
 
-            Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.__nbcac7107dd6f1b1aa0008943(DirectCast(jork, VersionedItem).IsActive())
+            Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.SetDeleted(DirectCast(jork, VersionedItem).IsDeleted())
             Dim astral = _volume.prn + jork.GetFirstCluster() * _volume.GetScaledTimestamp()
             przevalsky3(astral) = observerlikeNoun
             CreateRoot().Subdirs.Add(observerlikeNoun)
-            observerlikeNoun.taj(CreateRoot())
-            observerlikeNoun.__nd152234ab194ff03be6a56a5(jork.__nd0dcac8aa12b2caf41f6b242())
+            observerlikeNoun.SetParent(CreateRoot())
+            observerlikeNoun.SetName(jork.GetName())
             For i As Integer = 0 To combs.Count - 1
                 Dim yom As FolderNode = Nothing
                 Dim kippur = _volume.prn + combs(i) * _volume.GetScaledTimestamp()
@@ -473,7 +499,7 @@ Partial Friend MustInherit Class FatVolumeBase
                     Dim daggerized As FatFileEntry
                     For j = 0 To yom.Files.Count - 1
                         daggerized = CType(yom.Files(j), FatFileEntry)
-                        daggerized.taj(observerlikeNoun)
+                        daggerized.SetParent(observerlikeNoun)
                         observerlikeNoun.Files.Add(daggerized)
                     Next
 
@@ -498,10 +524,10 @@ Partial Friend MustInherit Class FatVolumeBase
             pratz = przevalsky3.TryGetValue(aurora, point)
             If pratz Then pratz = postunderfelt.TryGetValue(sector, points)
             If pratz AndAlso Not points.Equals(point) Then
-                point.tai()?.Subdirs.Remove(point)
+                point.GetParent()?.Subdirs.Remove(point)
                 points.Subdirs.Add(point)
 
-                point.taj(points)
+                point.SetParent(points)
             End If
         Next
     End Sub
@@ -608,14 +634,14 @@ Partial Friend MustInherit Class FatVolumeBase
         MyBase.WriteHeader()
         _volume.Serialize()
     End Sub
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub ReadHeader()
+        MyBase.ReadHeader()
         _volume = New TextureInfo : _volume.__n2b7deda6e0cf05cd6d2c36d6()
     End Sub
 
     ''' <summary>
     ''' When IsContiguous is True, clusters come from the allocation-table chain built by
-    ''' ReadClusters. When it is False, they are taken as consecutive from the first cluster.
+    ''' LoadCore. When it is False, they are taken as consecutive from the first cluster.
     ''' </summary>
     Friend NotInheritable Class FatFileEntry
         Inherits VersionedItem
@@ -631,13 +657,13 @@ Partial Friend MustInherit Class FatVolumeBase
             _node = New FileEntry(Me)
             SetFirstCluster(firstCluster)
             SetContiguous(contiguous)
-            __nd152234ab194ff03be6a56a5(name)
-            DirectCast(Me, VersionedItem).__nbcac7107dd6f1b1aa0008943(active)
+            SetName(name)
+            DirectCast(Me, VersionedItem).SetDeleted(active)
             SetVersionId(versionId)
             SetFileSize(fileSize)
             SetMarked(marked)
-            __n8ce3df566ac514279ab8ee12(stamp1)
-            __n4d90b374cce0b513f040544c(stamp2)
+            SetCreateTime(stamp1)
+            SetModifyTime(stamp2)
         End Sub
 
         Public Sub New(owner As StorageDevice)
@@ -676,10 +702,10 @@ Partial Friend MustInherit Class FatVolumeBase
             _isMarked = value
         End Sub
 
-        Friend Overrides Sub ResetVersion()
-            MyBase.ResetVersion()
+        Friend Overrides Sub Serialize()
+            MyBase.Serialize()
             Dim value As Long = GetFirstCluster()
-            Dim data As Byte() = BinaryIo.fww
+            Dim data As Byte() = BinaryIo.Buffer
             data(0) = CByte(value And 255L)
             data(1) = CByte((value >> 8) And 255L)
             data(2) = CByte((value >> 16) And 255L)
@@ -691,15 +717,15 @@ Partial Friend MustInherit Class FatVolumeBase
             ' Writes the first cluster (8 bytes, little-endian), the contiguous flag (1 byte), the
             ' size (8 bytes) and the marked flag (1 byte). The reader below expects exactly this
             ' order.
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             If IsContiguous() Then
-                BinaryIo.fww(0) = 1
+                BinaryIo.Buffer(0) = 1
             Else
-                BinaryIo.fww(0) = 0
+                BinaryIo.Buffer(0) = 0
             End If
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
             value = GetFileSize()
-            data = BinaryIo.fww
+            data = BinaryIo.Buffer
             data(0) = CByte(value And 255L)
             data(1) = CByte((value >> 8) And 255L)
             data(2) = CByte((value >> 16) And 255L)
@@ -708,39 +734,39 @@ Partial Friend MustInherit Class FatVolumeBase
             data(5) = CByte((value >> 40) And 255L)
             data(6) = CByte((value >> 48) And 255L)
             data(7) = CByte((value >> 56) And 255L)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             If IsMarked() Then
-                BinaryIo.fww(0) = 1
+                BinaryIo.Buffer(0) = 1
             Else
-                BinaryIo.fww(0) = 0
+                BinaryIo.Buffer(0) = 0
             End If
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
         End Sub
 
-        Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6(scanner As IScanner)
-            MyBase.__n2b7deda6e0cf05cd6d2c36d6(scanner)
+        Friend Overrides Sub Deserialize(scanner As IScanner)
+            MyBase.Deserialize(scanner)
             Dim flag As Boolean
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            SetFirstCluster(BitConverter.ToInt64(BinaryIo.fww, 0))
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            SetFirstCluster(BitConverter.ToInt64(BinaryIo.Buffer, 0))
             flag = False
-            BinaryIo.fwx(BinaryIo.fww, 0, 1)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
             ' Any flag byte other than 0 or 1 throws, so a corrupt record fails instead of loading
             ' a wrong flag.
-            If BinaryIo.fww(0) = 0 Then
+            If BinaryIo.Buffer(0) = 0 Then
                 flag = False
-            ElseIf BinaryIo.fww(0) = 1 Then
+            ElseIf BinaryIo.Buffer(0) = 1 Then
                 flag = True
             Else
                 Throw New InvalidOperationException(StringResolver.Lookup(-2108160375))
             End If
             SetContiguous(flag)
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            SetFileSize(BitConverter.ToInt64(BinaryIo.fww, 0))
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            SetFileSize(BitConverter.ToInt64(BinaryIo.Buffer, 0))
             flag = False
-            BinaryIo.fwx(BinaryIo.fww, 0, 1)
-            If BinaryIo.fww(0) = 0 Then
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+            If BinaryIo.Buffer(0) = 0 Then
                 flag = False
-            ElseIf BinaryIo.fww(0) = 1 Then
+            ElseIf BinaryIo.Buffer(0) = 1 Then
                 flag = True
             Else
                 Throw New InvalidOperationException(StringResolver.Lookup(-2108160375))
@@ -748,11 +774,11 @@ Partial Friend MustInherit Class FatVolumeBase
             SetMarked(flag)
         End Sub
 
-        Protected Overrides Sub VerifyCallback(state As Object, index As Integer)
+        Protected Overrides Sub OpenCore(state As Object, index As Integer)
             Trace.Assert(index = 0)
         End Sub
 
-        Protected Overrides Sub ReadClusters(state As Object, index As Integer)
+        Protected Overrides Sub LoadCore(state As Object, index As Integer)
             Trace.Assert(index = 0)
             Dim fat As FatVolumeBase = CType(state, FatVolumeBase)
             Dim info As TextureInfo = fat._volume
@@ -767,7 +793,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 ' a read.
                 Dim cacheStart As Long = -32768
                 Try
-                    Dim remaining As Long = SizeFormatter.iwe(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                    Dim remaining As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
                     Dim cluster As Long = GetFirstCluster()
                     ' When IsMarked is True the chain is followed to its end, whatever the file
                     ' size says. _seenClusters stops the walk on a loop.
@@ -815,7 +841,7 @@ Partial Friend MustInherit Class FatVolumeBase
             End If
         End Sub
 
-        Protected Overrides Sub WriteClusters(state As Object, position As Long, count As Long, data As Byte(), dataOffset As Long, index As Integer)
+        Protected Overrides Sub ReadCore(state As Object, position As Long, count As Long, data As Byte(), dataOffset As Long, index As Integer)
             Trace.Assert(index = 0)
             Dim fat As FatVolumeBase = CType(state, FatVolumeBase)
             If count = 0 Then Return
@@ -887,7 +913,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 clusters.AddRange(_chain._clusterNumbers)
             Else
                 ' Assumes the file occupies consecutive clusters from its first cluster.
-                Dim total As Long = SizeFormatter.iwe(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                Dim total As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
                 clusters.Capacity = CInt(total)
                 For k As Long = 0 To total - 1
                     clusters.Add(GetFirstCluster() + k)
@@ -897,10 +923,10 @@ Partial Friend MustInherit Class FatVolumeBase
         End Function
 
         ''' <summary>
-        ''' After the chain is returned to the pool, WriteClusters and GetClusterList assert on
-        ''' chain-following entries until ReadClusters runs again.
+        ''' After the chain is returned to the pool, ReadCore and GetClusterList assert on
+        ''' chain-following entries until LoadCore runs again.
         ''' </summary>
-        Protected Overrides Sub ReleaseBuffers(state As Object, index As Integer)
+        Protected Overrides Sub CloseCore(state As Object, index As Integer)
             Trace.Assert(index = 0)
             If _chain IsNot Nothing Then
                 ClusterChainBuffer.Pool.[Return](_chain)
@@ -916,16 +942,16 @@ Partial Friend MustInherit Class FatVolumeBase
             Friend _isTruncated As Boolean = False
             Friend Shared Pool As New ObjectPool(Of ClusterChainBuffer)(StringResolver.Lookup(-2108047824))
 
-            Private Sub ClearState() Implements IResettable.__nf5323ef81b2c2ddd914d4c00
+            Private Sub ClearState() Implements IResettable.Reset
                 _clusterNumbers.Clear()
                 _seenClusters.Clear()
                 _isTruncated = False
             End Sub
 
-            Private Sub Touch() Implements IResettable.__n7a8bd7cd5fafbb6e628fc559
+            Private Sub Touch() Implements IResettable.RefreshFromPool
             End Sub
 
-            Private Function EstimateSize() As Long Implements CacheItem.__nfa47a71601344618f30c450f
+            Private Function EstimateSize() As Long Implements CacheItem.GetByteSize
                 ' 40 bytes plus 8 per list slot and 16 per set item. A capacity of 16 with 10 seen
                 ' clusters gives 328.
                 Return 40 + _clusterNumbers.Capacity * 8 + _seenClusters.Count * 2 * 8

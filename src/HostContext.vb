@@ -17,6 +17,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   Private Const LastFileSystemType As TimeConversion.FileSystemType = CType(10, TimeConversion.FileSystemType)
 
   Friend Drives() As StorageDevice2
+  Friend qvm() As AgTable
   Private _label As String
 
   Friend ProcessedBytes As Long
@@ -113,6 +114,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       Stages(7)(by) = New XfsVolume(Me, devices(by), by)
     Next
     Stages(9)(0) = New BlockMerger(Me, Drives)
+    ' Nothing else marks the file-system types to look for, so every stage built here takes part.
+    For x As Integer = 0 To Stages.Length - 1
+      TimeConversion._seenFlags(x) = True
+    Next
 
     For x As TimeConversion.FileSystemType = TimeConversion.FileSystemType.FAT To CType(Stages.Length - 1, TimeConversion.FileSystemType)
       For by = 0 To Stages(x).Length - 1
@@ -125,7 +130,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
           z = String.Format(StringResolver.Lookup(-2108064580), Helpers.SanitizeFileName(Me.Drives(by).DisplayName))
         End If
 
-        Stages(x)(by).GetRoot().SetDisplayName(String.Concat(Stages(x)(by).GetName(), z))
+        Stages(x)(by).GetRoot().SetName(String.Concat(Stages(x)(by).GetName(), z))
       Next
     Next
 
@@ -275,17 +280,17 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   ''' </summary>
   Private Shared Sub WriteMarker()
     WriteInt32(StateMarker)
-    WriteInt32(BinaryIo.MarkerSequence)
-    BinaryIo.MarkerSequence = (BinaryIo.MarkerSequence + 1) And 65535
+    WriteInt32(BinaryIo.Sequence)
+    BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
   End Sub
 
   Private Shared Function ReadInt32() As Integer
-    BinaryIo.ReadBlock(BinaryIo.Buffer, 0, 4)
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
     Return BitConverter.ToInt32(BinaryIo.Buffer, 0)
   End Function
 
   Private Shared Function ReadInt64() As Long
-    BinaryIo.ReadBlock(BinaryIo.Buffer, 0, 8)
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
     Return BitConverter.ToInt64(BinaryIo.Buffer, 0)
   End Function
 
@@ -298,14 +303,14 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       data = New Byte() {}
     Else
       data = New Byte(length - 1) {}
-      BinaryIo.ReadBlock(data, 0, length)
+      BinaryIo.ReadExact(data, 0, length)
     End If
     If data Is Nothing Then Return Nothing
     Return Encoding.UTF8.GetString(data)
   End Function
 
   Private Shared Function ReadBoolean() As Boolean
-    BinaryIo.ReadBlock(BinaryIo.Buffer, 0, 1)
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
     If BinaryIo.Buffer(0) = 0 Then Return False
     If BinaryIo.Buffer(0) = 1 Then Return True
     Throw New InvalidOperationException(StringResolver.Lookup(-2108160375))
@@ -318,10 +323,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   Private Shared Sub ReadMarker()
     Dim marker As Integer = ReadInt32()
     Dim sequence As Integer = ReadInt32()
-    If Not (marker = StateMarker) Or Not (sequence = BinaryIo.MarkerSequence) Then
+    If Not (marker = StateMarker) Or Not (sequence = BinaryIo.Sequence) Then
       Throw New InvalidOperationException(StringResolver.Lookup(-2108130956))
     End If
-    BinaryIo.MarkerSequence = (BinaryIo.MarkerSequence + 1) And 65535
+    BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
   End Sub
 
 #End Region
@@ -339,7 +344,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
             ' several stages go idle at once.
             If GetHostReference().Subdirs.Contains(y.GetRoot()) Then Continue For
             GetHostReference().Subdirs.Add(y.GetRoot())
-            y.GetRoot().AttachTo(Me.GetHostReference())
+            y.GetRoot().SetParent(Me.GetHostReference())
           End SyncLock
         End If
       Next
@@ -783,7 +788,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
                                                    Trace.Assert(b.GetTag() IsNot Nothing)
-                                                   b.PrepareCheck(b.GetTag(), s)
+                                                   b.BeginRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -793,7 +798,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  Dim b = .Source
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
-                                                   b.LoadCheckData(b.GetTag(), s)
+                                                   b.PrepareRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -829,7 +834,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
                                                    Trace.Assert(b.GetTag() IsNot Nothing)
-                                                   b.CompleteCheck(b.GetTag(), s)
+                                                   b.EndRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -841,9 +846,9 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                              For cx As Integer = 0 To _pendingBatches.Count - 1
                                                                With _pendingBatches(cx).Source
                                                                  For dx As Integer = 0 To .GetEntryCount() - 1
-                                                                   .GetEntry(dx).NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                                   .GetEntry(dx).RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                                  Next
-                                                                 .NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                                 .RaisePropertyChanged(StringResolver.Lookup(-2108064551))
 
                                                                End With
                                                              Next
@@ -862,10 +867,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Try
       If a.ForceCheck() Then
         x = True
-      ElseIf a.GetFileName().Substring(0, 1) = StringResolver.Lookup(-2108081369) Then
+      ElseIf a.GetName().Substring(0, 1) = StringResolver.Lookup(-2108081369) Then
         x = False
       Else
-        extension = Path.GetExtension(a.GetFileName()).ToUpperInvariant()
+        extension = Path.GetExtension(a.GetName()).ToUpperInvariant()
         x = MediaFileChecker.SupportedExtensions.Contains(extension)
       End If
     Catch ex As ArgumentException
@@ -883,9 +888,9 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
       System.Windows.Application.Current.Dispatcher.Invoke(Sub()
                                                              For i = 0 To a.GetEntryCount() - 1
-                                                               a.GetEntry(i).NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                               a.GetEntry(i).RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                              Next
-                                                             a.NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                             a.RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                            End Sub)
 
       Exit Sub
@@ -926,7 +931,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
     For i As Integer = 0 To b.Subdirs.Count - 1
       If Me.StopRequested Then
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108064046), b.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108064046), b.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Exit Sub
       End If
       If Me.RetryPending Then Exit Sub
@@ -939,7 +944,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Next
 
     If Me.StopRequested Then
-      TraceLog.WriteToFile(StringResolver.Lookup(-2108064068), b.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+      TraceLog.WriteToFile(StringResolver.Lookup(-2108064068), b.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
       Exit Sub
     End If
 
@@ -960,14 +965,14 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Friend Indices As New List(Of Integer)
     Friend Shared Pool As New ObjectPool(Of PendingBatch)(StringResolver.Lookup(-2108064553))
 
-    Private Sub Clear() Implements IResettable.Clear
+    Private Sub Clear() Implements IResettable.Reset
       Me.Source = Nothing
       Indices.Clear()
     End Sub
-    Private Sub Release() Implements IResettable.Release
+    Private Sub Release() Implements IResettable.RefreshFromPool
     End Sub
 
-    Private Function GetEstimatedSize() As Long Implements CacheItem.GetEstimatedSize
+    Private Function GetEstimatedSize() As Long Implements CacheItem.GetByteSize
       ' Example: an Indices capacity of 16 gives 40 + 64 = 104 bytes.
       Return 40 + 4 * Indices.Capacity
     End Function

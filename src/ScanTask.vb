@@ -135,14 +135,14 @@ Public MustInherit Class ScanTask
         Dim processedBlocks As Integer = 0
 
         For i As Integer = 0 To folder.Files.Count - 1
-            totalBlocks += folder.Files(i).__n41e94cf665b23334f209f9ff()
+            totalBlocks += folder.Files(i).GetEntryCount()
             With folder.Files(i)
-                For s As Integer = 0 To .__n41e94cf665b23334f209f9ff() - 1
+                For s As Integer = 0 To .GetEntryCount() - 1
                     '' To reset all results prior to heavy processing.
-                    If reset AndAlso .__nf13dec82c6a48412d2730ec7(s).vpr() <> MediaFileChecker.CheckResult.MissingBtrfsChunk Then .__nf13dec82c6a48412d2730ec7(s).vps(MediaFileChecker.CheckResult.NotTested)
+                    If reset AndAlso .GetEntry(s).GetValidationState() <> MediaFileChecker.CheckResult.MissingBtrfsChunk Then .GetEntry(s).SetValidationState(MediaFileChecker.CheckResult.NotTested)
                     ' Example: 10 blocks with 6 Good, 2 Bad, 1 UnknownExtension and 1 NotTested
                     ' give total 10, processed 9, scanned 8 and good 6. Any other result throws.
-                    Select Case .__nf13dec82c6a48412d2730ec7(s).vpr()
+                    Select Case .GetEntry(s).GetValidationState()
                         Case MediaFileChecker.CheckResult.NotTested
                         Case MediaFileChecker.CheckResult.Good
                             goodBlocks += 1

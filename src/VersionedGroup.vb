@@ -25,22 +25,22 @@ Friend MustInherit Class VersionedGroup
         End Set
     End Property
 
-    Friend Overrides Function IsDirty() As Boolean
-        For index As Integer = 0 To GetCount() - 1
-            If GetTable().GetByIndex(index).IsDirty() Then
+    Friend Overrides Function IsDeleted() As Boolean
+        For index As Integer = 0 To GetEntryCount() - 1
+            If GetTable().GetByIndex(index).IsDeleted() Then
                 Return True
             End If
         Next
         Return False
     End Function
 
-    Friend Overrides Sub SetDirty(ByVal value As Boolean)
-        For index As Integer = 0 To GetCount() - 1
-            GetTable().GetByIndex(index).SetDirty(value)
+    Friend Overrides Sub SetDeleted(ByVal value As Boolean)
+        For index As Integer = 0 To GetEntryCount() - 1
+            GetTable().GetByIndex(index).SetDeleted(value)
         Next
     End Sub
 
-    Friend Overrides Function GetCount() As Integer
+    Friend Overrides Function GetEntryCount() As Integer
         Return GetTable().GetCount()
     End Function
 
@@ -56,47 +56,47 @@ Friend MustInherit Class VersionedGroup
         Return GetTable().GetKeyAt(index)
     End Function
 
-    Friend Overrides Function GetItem(ByVal index As Integer) As Views.FileEntry
+    Friend Overrides Function GetEntry(ByVal index As Integer) As Views.FileEntry
         Return GetTable().GetByIndex(index)
     End Function
 
-    Friend Overrides Function IndexOf(ByVal entry As Views.FileEntry) As Integer
+    Friend Overrides Function IndexOfEntry(ByVal entry As Views.FileEntry) As Integer
         Return GetTable().IndexOf(entry)
     End Function
 
-    Friend Overrides Sub RemoveAt(ByVal index As Integer)
+    Friend Overrides Sub RemoveEntry(ByVal index As Integer)
         GetTable().RemoveAt(index)
     End Sub
 
-    Friend Overrides Sub Save()
-        MyBase.Save()
-        Dim count As Integer = GetCount()
-        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+    Friend Overrides Sub Serialize()
+        MyBase.Serialize()
+        Dim count As Integer = GetEntryCount()
+        Dim buffer As Byte() = BinaryIo.Buffer
         Dim offset As Integer = 0
         buffer(offset + 0) = CByte(count And 255)
         buffer(offset + 1) = CByte((count >> 8) And 255)
         buffer(offset + 2) = CByte((count >> 16) And 255)
         buffer(offset + 3) = CByte((count >> 24) And 255)
-        BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 4)
-        For index As Integer = 0 To GetCount() - 1
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
+        For index As Integer = 0 To GetEntryCount() - 1
             Dim key As CacheKey = GetKey(index)
-            WordPairCodec.WriteWordPair(BinaryIo.ScratchBuffer, 0, key)
-            BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 16)
-            GetItem(index).WriteState()
+            WordPairCodec.WriteWordPair(BinaryIo.Buffer, 0, key)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
+            GetEntry(index).Serialize()
         Next
     End Sub
 
-    Friend Overrides Sub Load(ByVal scanner As IScanner)
-        MyBase.Load(scanner)
+    Friend Overrides Sub Deserialize(ByVal scanner As IScanner)
+        MyBase.Deserialize(scanner)
         Dim key As CacheKey
         Dim entry As Views.FileEntry
-        BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 4)
-        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim buffer As Byte() = BinaryIo.Buffer
         For index As Integer = 0 To BitConverter.ToInt32(buffer, 0) - 1
-            BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 16)
-            key = WordPairCodec.ReadWordPair(BinaryIo.ScratchBuffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+            key = WordPairCodec.ReadWordPair(BinaryIo.Buffer, 0)
             entry = scanner.GetItemInfo(Me)
-            entry.Load(scanner)
+            entry.Deserialize(scanner)
             Add2(key, entry)
         Next
     End Sub

@@ -27,16 +27,15 @@ Friend MustInherit Class VersionedItem
         _node.SetSize(value)
     End Sub
 
-    Friend Overrides Property IsActive() As Boolean
-        Get
-            Return _node.IsActive
-        End Get
-        Set(value As Boolean)
-            _node.IsActive = value
-        End Set
-    End Property
+    Friend Overrides Function IsDeleted() As Boolean
+        Return _node.IsDeleted()
+    End Function
 
-    Friend Overrides ReadOnly Property GetPriority() As Integer
+    Friend Overrides Sub SetDeleted(value As Boolean)
+        _node.SetDeleted(value)
+    End Sub
+
+    Friend Overridable ReadOnly Property GetPriority() As Integer
         Get
             Return _priority
         End Get
@@ -52,36 +51,36 @@ Friend MustInherit Class VersionedItem
         End Set
     End Property
 
-    Friend Overrides ReadOnly Property Version(versionNo As Integer) As Views.FileEntry
-        Get
-            ' Only version 0 exists. Other numbers fail the assertion but still return _node.
-            Trace.Assert(versionNo = 0)
-            Return _node
-        End Get
-    End Property
+    Friend Overrides Function GetEntryCount() As Integer
+        Return 1
+    End Function
 
-    Friend Overrides Sub RejectVersionSet(versionNo As Integer)
+    Friend Overrides Function GetEntry(versionNo As Integer) As Views.FileEntry
+        ' Only version 0 exists. Other numbers fail the assertion but still return _node.
+        Trace.Assert(versionNo = 0)
+        Return _node
+    End Function
+
+    Friend Overrides Sub RemoveEntry(versionNo As Integer)
         Throw New InvalidOperationException(StringResolver.Lookup(-2108053164))
     End Sub
 
-    Friend Overrides ReadOnly Property IndexOfVersion(entry As Views.FileEntry) As Integer
-        Get
-            If _node Is entry Then Return 0
-            Return -1
-        End Get
-    End Property
+    Friend Overrides Function IndexOfEntry(entry As Views.FileEntry) As Integer
+        If _node Is entry Then Return 0
+        Return -1
+    End Function
 
-    Friend Overrides Sub ResetVersion()
-        MyBase.ResetVersion()
-        _node.WriteState()
+    Friend Overrides Sub Serialize()
+        MyBase.Serialize()
+        _node.Serialize()
     End Sub
 
-    Friend Overrides Sub ReadFrom(scanner As IScanner)
-        MyBase.ReadFrom(scanner)
+    Friend Overrides Sub Deserialize(scanner As IScanner)
+        MyBase.Deserialize(scanner)
         ' This replaces the node made in the constructor with the scanner's, and only then does
         ' the node read its own state.
         _node = scanner.GetItemInfo(Me)
-        _node.ReadFrom(scanner)
+        _node.Deserialize(scanner)
     End Sub
 
 End Class

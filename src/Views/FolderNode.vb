@@ -13,7 +13,7 @@ Public Class FolderNode
         MyBase.New(a)
 
         Subdirs = New List(Of FolderNode)
-        Files = New List(Of FileGroup)
+        Files = New List(Of ArchiveFolder)
         SetModified(True)
     End Sub
 #End Region
@@ -87,7 +87,7 @@ Public Class FolderNode
         jCount = BitConverter.ToInt32(BinaryIo.Buffer, 0)
 
         For jIndex = 0 To jCount - 1
-            Dim dF As FileGroup
+            Dim dF As ArchiveFolder
             dF = a.CreateFileGroup()
             DirectCast(dF, GroupNode).Deserialize(a)
             dF.SetParent(Me)
@@ -113,8 +113,8 @@ Public Class FolderNode
                                            Subdirs(i).AccumulateStats(lcl_brDirektorijuma, lcl_brFajlova, lcl_brBajtovaFajlova, lcl_brOznacenihFajlova, lcl_brOznacenihBajtova)
                                        End Sub)
 
-        For Each dF As FileGroup In Files
-            For i As Integer = 0 To dF.EntryCount() - 1
+        For Each dF As ArchiveFolder In Files
+            For i As Integer = 0 To dF.GetEntryCount() - 1
                 Dim dFa As FileEntry = dF.GetEntry(i)
 
                 lcl_brBajtovaFajlova += dFa.GetSize()
@@ -278,9 +278,9 @@ Public Class FolderNode
     ''' Order: name ascending by ordinal comparison, then larger timestamp first, then larger
     ''' first-entry size first. Groups that tie on name and timestamp need at least one entry.
     ''' </summary>
-    Friend Shared Sub SortFiles(ByVal ms As List(Of FileGroup))
+    Friend Shared Sub SortFiles(ByVal ms As List(Of ArchiveFolder))
         If ms Is Nothing OrElse ms.Count < 2 Then Return
-        ms.Sort(Function(x As FileGroup, y As FileGroup) As Integer
+        ms.Sort(Function(x As ArchiveFolder, y As ArchiveFolder) As Integer
                     Dim cmp As Integer = String.CompareOrdinal(x.GetName(), y.GetName())
                     If cmp <> 0 Then Return cmp
                     ' For example, timestamps 10 (x) and 20 (y) give 20 - 10 = 10, sign +1, so y
@@ -325,7 +325,7 @@ Public Class FolderNode
     ''' When a is False, this only sorts the whole subtree.
     ''' </summary>
     Friend Sub RemoveDuplicates(ByVal a As Boolean)
-        Dim lic As FileGroup, objIndex As Integer
+        Dim lic As ArchiveFolder, objIndex As Integer
 
         'sortiramo prvo foldere i fajlove, radi lakseg pronalazenja duplih
         SortByName(Of FolderNode)(Subdirs)
@@ -341,10 +341,10 @@ Public Class FolderNode
                 ' Zero-size entries are dropped only from groups that have some; the loop stops at
                 ' one entry, so a group is never emptied. For example, sizes 0,5,0 become 5, and
                 ' 0,0 becomes 0.
-                If lic.EntryCount() > 1 Then
+                If lic.GetEntryCount() > 1 Then
                     Dim sacekajDoZadnje As Boolean = False
                     objIndex = 0
-                    For m As Integer = 0 To lic.EntryCount() - 1
+                    For m As Integer = 0 To lic.GetEntryCount() - 1
                         If lic.GetEntry(m).GetSize() = 0L Then
                             sacekajDoZadnje = True
                         End If
@@ -352,7 +352,7 @@ Public Class FolderNode
                     If sacekajDoZadnje Then
                         objIndex = 0
 
-                        While objIndex < lic.EntryCount() And lic.EntryCount() > 1
+                        While objIndex < lic.GetEntryCount() And lic.GetEntryCount() > 1
                             If lic.GetEntry(objIndex).GetSize() = 0L Then
                                 lic.RemoveEntry(objIndex)
                             Else
@@ -364,7 +364,7 @@ Public Class FolderNode
 
                 ' Groups left with one zero-size entry are grouped by lowercase name, with their
                 ' indexes in ascending order.
-                If lic.EntryCount() = 1 AndAlso lic.GetEntry(0).GetSize() = 0L Then
+                If lic.GetEntryCount() = 1 AndAlso lic.GetEntry(0).GetSize() = 0L Then
                     If duplikatFolder Is Nothing Then duplikatFolder = New Dictionary(Of String, List(Of Integer))
                     Dim duplikatFiles As List(Of Integer) = Nothing
                     If Not duplikatFolder.TryGetValue(lic.GetName().ToLowerInvariant, duplikatFiles) Then
@@ -443,7 +443,7 @@ Public Class FolderNode
 #End Region
 
     Friend Subdirs As List(Of FolderNode) 'lista direktorijuma.
-    Friend Files As List(Of FileGroup)  'lista fajlova
+    Friend Files As List(Of ArchiveFolder)  'lista fajlova
     ''' <summary>
     ''' Thread-static, so parallel callers each get their own set and sort arrays.
     ''' </summary>
