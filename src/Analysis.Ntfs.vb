@@ -88,7 +88,7 @@ Partial Public NotInheritable Class BlockTreeReader
         countBuffer(countPosition + 1) = CByte(countValue >> 8 And &HFF)
         countBuffer(countPosition + 2) = CByte(countValue >> 16 And &HFF)
         countBuffer(countPosition + 3) = CByte(countValue >> 24 And &HFF)
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
         ' Each entry is an 8-byte little-endian offset followed by the header's own serialization.
         ' The count written above must equal the number of entries enumerated here.
@@ -108,7 +108,7 @@ Partial Public NotInheritable Class BlockTreeReader
             buffer(bufferPos + 5) = CByte(localValue >> 40 And &HFFL)
             buffer(bufferPos + 6) = CByte(localValue >> 48 And &HFFL)
             buffer(bufferPos + 7) = CByte(localValue >> 56 And &HFFL)
-            BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             keyvalue.Value.Write()
         Next
@@ -131,7 +131,7 @@ Partial Public NotInheritable Class BlockTreeReader
         target(position + 1) = CByte(value >> 8 And &HFF)
         target(position + 2) = CByte(value >> 16 And &HFF)
         target(position + 3) = CByte(value >> 24 And &HFF)
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
         ' Each name is a 4-byte length followed by its bytes: -1 marks a null name, 0 an empty
         ' one, and otherwise the length is the UTF-8 byte count.
@@ -148,7 +148,7 @@ Partial Public NotInheritable Class BlockTreeReader
                     target(position + 1) = CByte(value >> 8 And &HFF)
                     target(position + 2) = CByte(value >> 16 And &HFF)
                     target(position + 3) = CByte(value >> 24 And &HFF)
-                    BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 ElseIf bytes.Length = 0 Then
                     length = 0
                     value = length
@@ -158,7 +158,7 @@ Partial Public NotInheritable Class BlockTreeReader
                     target(position + 1) = CByte(value >> 8 And &HFF)
                     target(position + 2) = CByte(value >> 16 And &HFF)
                     target(position + 3) = CByte(value >> 24 And &HFF)
-                    BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 Else
                     length = bytes.Length
                     value = length
@@ -168,8 +168,8 @@ Partial Public NotInheritable Class BlockTreeReader
                     target(position + 1) = CByte(value >> 8 And &HFF)
                     target(position + 2) = CByte(value >> 16 And &HFF)
                     target(position + 3) = CByte(value >> 24 And &HFF)
-                    BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
-                    BinaryIo.Stream.Write(bytes, 0, bytes.Length)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
+                    BinaryIo.Output.Write(bytes, 0, bytes.Length)
                 End If
 
             Else
@@ -185,7 +185,7 @@ Partial Public NotInheritable Class BlockTreeReader
                     target(position + 1) = CByte(value >> 8 And &HFF)
                     target(position + 2) = CByte(value >> 16 And &HFF)
                     target(position + 3) = CByte(value >> 24 And &HFF)
-                    BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 ElseIf bytes.Length = 0 Then
                     length = 0
                     value = length
@@ -195,7 +195,7 @@ Partial Public NotInheritable Class BlockTreeReader
                     target(position + 1) = CByte(value >> 8 And &HFF)
                     target(position + 2) = CByte(value >> 16 And &HFF)
                     target(position + 3) = CByte(value >> 24 And &HFF)
-                    BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 Else
                     length = bytes.Length
                     value = length
@@ -205,8 +205,8 @@ Partial Public NotInheritable Class BlockTreeReader
                     target(position + 1) = CByte(value >> 8 And &HFF)
                     target(position + 2) = CByte(value >> 16 And &HFF)
                     target(position + 3) = CByte(value >> 24 And &HFF)
-                    BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
-                    BinaryIo.Stream.Write(bytes, 0, bytes.Length)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
+                    BinaryIo.Output.Write(bytes, 0, bytes.Length)
                 End If
 
             End If
@@ -231,7 +231,7 @@ Partial Public NotInheritable Class BlockTreeReader
             target(position + 1) = CByte(value >> 8 And &HFF)
             target(position + 2) = CByte(value >> 16 And &HFF)
             target(position + 3) = CByte(value >> 24 And &HFF)
-            BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         Else
             l = offsetList.Count
             value = l
@@ -241,7 +241,7 @@ Partial Public NotInheritable Class BlockTreeReader
             target(position + 1) = CByte(value >> 8 And &HFF)
             target(position + 2) = CByte(value >> 16 And &HFF)
             target(position + 3) = CByte(value >> 24 And &HFF)
-            BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             If offsetList.Count > 0 Then
                 ' All offsets are packed into the shared buffer and written in one call, so the
                 ' buffer first grows to count * 8 bytes. For example, 1000 offsets need 8000
@@ -262,7 +262,7 @@ Partial Public NotInheritable Class BlockTreeReader
                     buffer1(bufferPos1 + 6) = CByte(localValue1 >> 48 And &HFFL)
                     buffer1(bufferPos1 + 7) = CByte(localValue1 >> 56 And &HFFL)
                 Next
-                BinaryIo.Stream.Write(BinaryIo.Buffer, 0, offsetList.Count * 8)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, offsetList.Count * 8)
             End If
         End If
 
@@ -274,7 +274,7 @@ Partial Public NotInheritable Class BlockTreeReader
         countBuffer(countPosition + 1) = CByte(countValue >> 8 And &HFF)
         countBuffer(countPosition + 2) = CByte(countValue >> 16 And &HFF)
         countBuffer(countPosition + 3) = CByte(countValue >> 24 And &HFF)
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         ' Attributes use Write, while indexRoots below use WriteHeader; ReadHeader pairs them with
         ' Read and ReadHeader.
         For i1 As Integer = 0 To Me.attributes.Count - 1
@@ -289,7 +289,7 @@ Partial Public NotInheritable Class BlockTreeReader
         countBuffer(countPosition + 1) = CByte(countValue >> 8 And &HFF)
         countBuffer(countPosition + 2) = CByte(countValue >> 16 And &HFF)
         countBuffer(countPosition + 3) = CByte(countValue >> 24 And &HFF)
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         For i2 As Integer = 0 To Me.indexRoots.Count - 1
             Me.indexRoots(i2).WriteHeader()
         Next
@@ -302,7 +302,7 @@ Partial Public NotInheritable Class BlockTreeReader
         countBuffer(countPosition + 1) = CByte(countValue >> 8 And &HFF)
         countBuffer(countPosition + 2) = CByte(countValue >> 16 And &HFF)
         countBuffer(countPosition + 3) = CByte(countValue >> 24 And &HFF)
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         ' Slot 0 is included, so the initial default entry is saved too.
         For i3 As Integer = 0 To Me.trees.Count - 1
             key = Me.trees(i3)
@@ -325,7 +325,7 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim source() As Byte = Nothing
         Dim position As Integer = 0
 
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         position = 0
         source = BinaryIo.Buffer
         ' The loop bound is evaluated once, before the first pass. This matters because the reads
@@ -334,7 +334,7 @@ Partial Public NotInheritable Class BlockTreeReader
         For i5 As Integer = 0 To BitConverter.ToInt32(source, position) - 1
             Dim bufferRecord() As Byte = Nothing
             Dim ser As Integer = 0
-            BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             ser = 0
             bufferRecord = BinaryIo.Buffer
             Dim record As Long = BitConverter.ToInt64(bufferRecord, ser)
@@ -350,7 +350,7 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim bytes() As Byte
         Dim data() As Byte
 
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         position = 0
         source = BinaryIo.Buffer
         count = BitConverter.ToInt32(source, position)
@@ -360,7 +360,7 @@ Partial Public NotInheritable Class BlockTreeReader
             text = Nothing
             data = Nothing
             bufferLength = 0
-            BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             position = 0
             source = BinaryIo.Buffer
             bufferLength = BitConverter.ToInt32(source, position)
@@ -374,7 +374,7 @@ Partial Public NotInheritable Class BlockTreeReader
                 ' Name bytes are read into their own array, so a long name never depends on the
                 ' size of the shared buffer.
                 Dim chunk(bufferLength - 1) As Byte
-                BinaryIo.ReadBytes(chunk, 0, bufferLength)
+                BinaryIo.ReadExact(chunk, 0, bufferLength)
                 data = chunk
             End If
             bytes = data
@@ -393,7 +393,7 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim lengthValue As Integer = 0
         Dim needed As Integer = 0
         offsetList.Clear()
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         position = 0
         source = BinaryIo.Buffer
         lengthValue = BitConverter.ToInt32(source, position)
@@ -405,13 +405,13 @@ Partial Public NotInheritable Class BlockTreeReader
             needed = lengthValue * 8
             If BinaryIo.Buffer.Length < needed Then ReDim Preserve BinaryIo.Buffer(needed - 1)
 
-            BinaryIo.ReadBytes(BinaryIo.Buffer, 0, lengthValue * 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, lengthValue * 8)
             For head1 As Integer = 0 To lengthValue - 1
                 offsetList.Add(BitConverter.ToInt64(BinaryIo.Buffer, head1 * 8))
             Next
         End If
 
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         position = 0
         source = BinaryIo.Buffer
         For i6 As Integer = 0 To BitConverter.ToInt32(source, position) - 1
@@ -420,7 +420,7 @@ Partial Public NotInheritable Class BlockTreeReader
             Me.attributes.Add(attribute)
         Next
 
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         position = 0
         source = BinaryIo.Buffer
         For h1 As Integer = 0 To BitConverter.ToInt32(source, position) - 1
@@ -431,7 +431,7 @@ Partial Public NotInheritable Class BlockTreeReader
 
         ' Clearing drops the initializer's entry, so slot 0 is whatever was saved first.
         Me.trees.Clear()
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         position = 0
         source = BinaryIo.Buffer
         For h2 As Integer = 0 To BitConverter.ToInt32(source, position) - 1

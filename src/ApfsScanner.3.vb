@@ -114,27 +114,27 @@ Partial Friend NotInheritable Class ApfsScanner
         _primaryCache.Save()
         _secondaryCache.Save()
         Dim count As Integer = _buildContexts.Length
-        Dim buffer As Byte() = BinaryIo.Scratch
+        Dim buffer As Byte() = BinaryIo.Buffer
         buffer(0) = CByte(count And 255)
         buffer(1) = CByte((count >> 8) And 255)
         buffer(2) = CByte((count >> 16) And 255)
         buffer(3) = CByte((count >> 24) And 255)
-        BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         For i As Integer = 0 To _buildContexts.Length - 1
             Dim magic As UInteger = &HABCDEF00UI
-            buffer = BinaryIo.Scratch
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(magic And 255UI)
             buffer(1) = CByte((magic >> 8) And 255UI)
             buffer(2) = CByte((magic >> 16) And 255UI)
             buffer(3) = CByte((magic >> 24) And 255UI)
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Dim sequence As Integer = BinaryIo.Sequence
-            buffer = BinaryIo.Scratch
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(sequence And 255)
             buffer(1) = CByte((sequence >> 8) And 255)
             buffer(2) = CByte((sequence >> 16) And 255)
             buffer(3) = CByte((sequence >> 24) And 255)
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
             _buildContexts(i).WriteHeader()
         Next
@@ -144,13 +144,13 @@ Partial Friend NotInheritable Class ApfsScanner
         MyBase.ReadState()
         _primaryCache.Load()
         _secondaryCache.Load()
-        BinaryIo.ReadExact(BinaryIo.Scratch, 0, 4)
-        For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Scratch, 0) - 1
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
             Dim magic As UInteger = &HABCDEF00UI
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 4)
-            Dim storedMagic As UInteger = BitConverter.ToUInt32(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 4)
-            Dim storedSequence As Integer = BitConverter.ToInt32(BinaryIo.Scratch, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            Dim storedMagic As UInteger = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            Dim storedSequence As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
             If Not (storedMagic = magic) Or Not (storedSequence = BinaryIo.Sequence) Then
                 Throw New InvalidOperationException(StringResolver.Lookup(-2108130956))
             End If

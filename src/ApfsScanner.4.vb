@@ -65,35 +65,35 @@ Partial Friend NotInheritable Class ApfsScanner
 
         ' collect root keys from every index
         Dim stringKeys As SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry)) = Nothing
-        If _stringIndex.Groups.TryGetValue(CacheKey.Root, stringKeys) Then
+        If _stringIndex.Groups.TryGetValue(CacheKey.Empty, stringKeys) Then
             For Each key As SortedIndex(Of ULong, InternedString).IndexKey In stringKeys.Keys
                 _rootKeys.Add(key.Owner)
             Next
         End If
 
         Dim fragmentKeys As SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)) = Nothing
-        If _fragmentIndex.Groups.TryGetValue(CacheKey.Root, fragmentKeys) Then
+        If _fragmentIndex.Groups.TryGetValue(CacheKey.Empty, fragmentKeys) Then
             For Each key As SortedIndex(Of FragmentKey, FragmentValue).IndexKey In fragmentKeys.Keys
                 _rootKeys.Add(key.Owner)
             Next
         End If
 
         Dim entryKeys As SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)) = Nothing
-        If _fragmentEntryIndex.Groups.TryGetValue(CacheKey.Root, entryKeys) Then
+        If _fragmentEntryIndex.Groups.TryGetValue(CacheKey.Empty, entryKeys) Then
             For Each key As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey In entryKeys.Keys
                 _rootKeys.Add(key.Owner)
             Next
         End If
 
         Dim recordKeys As SortedDictionary(Of SortedIndex(Of ULong, CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, CacheRecord).IndexEntry)) = Nothing
-        If _recordIndex.Groups.TryGetValue(CacheKey.Root, recordKeys) Then
+        If _recordIndex.Groups.TryGetValue(CacheKey.Empty, recordKeys) Then
             For Each key As SortedIndex(Of ULong, CacheRecord).IndexKey In recordKeys.Keys
                 _rootKeys.Add(key.Owner)
             Next
         End If
 
         Dim referenceKeys As SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry)) = Nothing
-        If _referenceIndex.Groups.TryGetValue(CacheKey.Root, referenceKeys) Then
+        If _referenceIndex.Groups.TryGetValue(CacheKey.Empty, referenceKeys) Then
             For Each key As SortedIndex(Of ULong, EntryReference).IndexKey In referenceKeys.Keys
                 _rootKeys.Add(key.Owner)
             Next
@@ -182,27 +182,27 @@ Partial Friend NotInheritable Class ApfsScanner
 
         ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108087852), -1.0)
         groups.StringGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _stringIndex.ForEachEntry(CacheKey.Root, AddressOf groups.OnString)
+        _stringIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnString)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108087876), groups.Stats, groups.StringGroups.Values)
 
         ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108087936), -1.0)
         groups.FragmentGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _fragmentIndex.ForEachBinding(CacheKey.Root, AddressOf groups.OnFragment)
+        _fragmentIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnFragment)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088216), groups.Stats, groups.FragmentGroups.Values)
 
         ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088194), -1.0)
         groups.EntryGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _fragmentEntryIndex.ForEachBinding(CacheKey.Root, AddressOf groups.OnFragmentEntry)
+        _fragmentEntryIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnFragmentEntry)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088282), groups.Stats, groups.EntryGroups.Values)
 
         ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088277), -1.0)
         groups.RecordGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _recordIndex.ForEachBinding(CacheKey.Root, AddressOf groups.OnRecord)
+        _recordIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnRecord)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088301), groups.Stats, groups.RecordGroups.Values)
 
         ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088095), -1.0)
         groups.ReferenceGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _referenceIndex.ForEachBinding(CacheKey.Root, AddressOf groups.OnReference)
+        _referenceIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnReference)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088119), groups.Stats, groups.ReferenceGroups.Values)
 
         ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088155), -1.0)
@@ -515,11 +515,11 @@ Partial Friend NotInheritable Class ApfsScanner
         state.UnmatchedCount = 0
         state.LinkedCount = 0
         state.UnlinkedCount = 0
-        _stringIndex.ForEachEntry(CacheKey.Root, AddressOf state.OnString)
-        _fragmentIndex.ForEachEntry(CacheKey.Root, AddressOf state.OnFragment)
-        _fragmentEntryIndex.ForEachEntry(CacheKey.Root, AddressOf state.OnFragmentEntry)
-        _recordIndex.ForEachEntry(CacheKey.Root, AddressOf state.OnRecord)
-        _referenceIndex.ForEachEntry(CacheKey.Root, AddressOf state.OnReference)
+        _stringIndex.ForEachEntry(CacheKey.Empty, AddressOf state.OnString)
+        _fragmentIndex.ForEachEntry(CacheKey.Empty, AddressOf state.OnFragment)
+        _fragmentEntryIndex.ForEachEntry(CacheKey.Empty, AddressOf state.OnFragmentEntry)
+        _recordIndex.ForEachEntry(CacheKey.Empty, AddressOf state.OnRecord)
+        _referenceIndex.ForEachEntry(CacheKey.Empty, AddressOf state.OnReference)
         TraceLog.LogMessage(StringResolver.Lookup(-2108087306), stringHits / (0 + stringHits), fragmentHits / (0 + fragmentHits), entryHits / (0 + entryHits), state.MatchedCount / (state.UnmatchedCount + state.MatchedCount), state.LinkedCount / (state.UnlinkedCount + state.LinkedCount), Nothing, Nothing, Nothing, Nothing, Nothing)
 
         ' build each cluster

@@ -451,8 +451,8 @@ Partial Friend NotInheritable Class ApfsScanner
                     Dim groupKey As CacheKey
                     ' There is one node per parent and kind pair. Later records with the same pair
                     ' add items to the existing node.
-                    groupKey.Major = record.ParentId
-                    groupKey.Minor = CULng(record.Kind)
+                    groupKey.High = record.ParentId
+                    groupKey.Low = CULng(record.Kind)
                     Dim group As NodeBase = Nothing
                     If Not groupLookup.TryGetValue(groupKey, group) Then
                         group = New NodeBase(owner, owner.Contexts.Length - 1, currentObject)
@@ -508,8 +508,8 @@ Partial Friend NotInheritable Class ApfsScanner
                     Call data.SetAccessTime(record.AccessTime)
                     Call data.SetModifyTime(record.ModifyTime)
                     Dim itemKey As CacheKey
-                    itemKey.Major = address
-                    itemKey.Minor = record.ComputeKey().Minor
+                    itemKey.High = address
+                    itemKey.Low = record.ComputeKey().Low
                     ' The first item for an address and key wins, and later duplicates are
                     ' ignored.
                     If Not group.HasItem(itemKey) Then

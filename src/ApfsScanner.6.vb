@@ -291,7 +291,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 Else
                     BinaryIo.Buffer(0) = 0
                 End If
-                BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 1)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
                 FileDigest.WriteFields(digest)
             Else
                 hasDigest = False
@@ -300,7 +300,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 Else
                     BinaryIo.Buffer(0) = 0
                 End If
-                BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 1)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
             End If
             count = blockPool.ItemCount()
             target = BinaryIo.Buffer
@@ -312,7 +312,7 @@ Partial Friend NotInheritable Class ApfsScanner
             target(offset + 1) = CByte(value >> 8 And 255)
             target(offset + 2) = CByte(value >> 16 And 255)
             target(offset + 3) = CByte(value >> 24 And 255)
-            BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             blockPool.ForEachItem(Sub(item As Record) item.Write())
         End Sub
 

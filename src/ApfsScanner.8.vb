@@ -217,16 +217,16 @@ Partial Friend NotInheritable Class ApfsScanner
             ' Each long is split into Scratch low byte first and written as 8 bytes. Scratch is
             ' refilled for every field, so each Write has to consume it before the next field
             ' overwrites it.
-            BinaryIo.Scratch(0) = CByte(value And 255L)
-            BinaryIo.Scratch(1) = CByte((value >> 8) And 255L)
-            BinaryIo.Scratch(2) = CByte((value >> 16) And 255L)
-            BinaryIo.Scratch(3) = CByte((value >> 24) And 255L)
-            BinaryIo.Scratch(4) = CByte((value >> 32) And 255L)
-            BinaryIo.Scratch(5) = CByte((value >> 40) And 255L)
-            BinaryIo.Scratch(6) = CByte((value >> 48) And 255L)
-            BinaryIo.Scratch(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
             ' Only the first 8 bytes of Scratch are written, so Scratch must hold at least 8.
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             ' key
             bytes = item.key
@@ -237,103 +237,103 @@ Partial Friend NotInheritable Class ApfsScanner
                 length = -1
                 ' For length -1 the shift keeps the sign bits, and And 255 keeps each CByte
                 ' argument in range, so the prefix is written as 255, 255, 255, 255.
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             ElseIf bytes.Length = 0 Then
                 length = 0
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Else
                 ' Example: a 300-byte array gives the prefix 44, 1, 0, 0, and then its 300 bytes
                 ' follow.
                 length = bytes.Length
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 BinaryIo.Output.Write(bytes, 0, bytes.Length)
             End If
 
             ' revision
             value = item.revision
-            BinaryIo.Scratch(0) = CByte(value And 255L)
-            BinaryIo.Scratch(1) = CByte((value >> 8) And 255L)
-            BinaryIo.Scratch(2) = CByte((value >> 16) And 255L)
-            BinaryIo.Scratch(3) = CByte((value >> 24) And 255L)
-            BinaryIo.Scratch(4) = CByte((value >> 32) And 255L)
-            BinaryIo.Scratch(5) = CByte((value >> 40) And 255L)
-            BinaryIo.Scratch(6) = CByte((value >> 48) And 255L)
-            BinaryIo.Scratch(7) = CByte((value >> 56) And 255L)
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 8)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             ' payload
             bytes = item.payload
             If bytes Is Nothing Then
                 length = -1
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             ElseIf bytes.Length = 0 Then
                 length = 0
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Else
                 length = bytes.Length
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 BinaryIo.Output.Write(bytes, 0, bytes.Length)
             End If
 
             ' counter
             value = item.counter
-            BinaryIo.Scratch(0) = CByte(value And 255L)
-            BinaryIo.Scratch(1) = CByte((value >> 8) And 255L)
-            BinaryIo.Scratch(2) = CByte((value >> 16) And 255L)
-            BinaryIo.Scratch(3) = CByte((value >> 24) And 255L)
-            BinaryIo.Scratch(4) = CByte((value >> 32) And 255L)
-            BinaryIo.Scratch(5) = CByte((value >> 40) And 255L)
-            BinaryIo.Scratch(6) = CByte((value >> 48) And 255L)
-            BinaryIo.Scratch(7) = CByte((value >> 56) And 255L)
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 8)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             ' extra
             bytes = item.extra
             If bytes Is Nothing Then
                 length = -1
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             ElseIf bytes.Length = 0 Then
                 length = 0
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Else
                 length = bytes.Length
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 BinaryIo.Output.Write(bytes, 0, bytes.Length)
             End If
 
@@ -341,25 +341,25 @@ Partial Friend NotInheritable Class ApfsScanner
             bytes = item.header
             If bytes Is Nothing Then
                 length = -1
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             ElseIf bytes.Length = 0 Then
                 length = 0
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Else
                 length = bytes.Length
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 BinaryIo.Output.Write(bytes, 0, bytes.Length)
             End If
 
@@ -367,89 +367,89 @@ Partial Friend NotInheritable Class ApfsScanner
             bytes = item.footer
             If bytes Is Nothing Then
                 length = -1
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             ElseIf bytes.Length = 0 Then
                 length = 0
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Else
                 length = bytes.Length
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 BinaryIo.Output.Write(bytes, 0, bytes.Length)
             End If
 
             ' counter
             value = item.counter
-            BinaryIo.Scratch(0) = CByte(value And 255L)
-            BinaryIo.Scratch(1) = CByte((value >> 8) And 255L)
-            BinaryIo.Scratch(2) = CByte((value >> 16) And 255L)
-            BinaryIo.Scratch(3) = CByte((value >> 24) And 255L)
-            BinaryIo.Scratch(4) = CByte((value >> 32) And 255L)
-            BinaryIo.Scratch(5) = CByte((value >> 40) And 255L)
-            BinaryIo.Scratch(6) = CByte((value >> 48) And 255L)
-            BinaryIo.Scratch(7) = CByte((value >> 56) And 255L)
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 8)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             ' nonce
             bytes = item.nonce
             If bytes Is Nothing Then
                 length = -1
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             ElseIf bytes.Length = 0 Then
                 length = 0
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Else
                 length = bytes.Length
-                BinaryIo.Scratch(0) = CByte(length And 255)
-                BinaryIo.Scratch(1) = CByte((length >> 8) And 255)
-                BinaryIo.Scratch(2) = CByte((length >> 16) And 255)
-                BinaryIo.Scratch(3) = CByte((length >> 24) And 255)
-                BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+                BinaryIo.Buffer(0) = CByte(length And 255)
+                BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+                BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+                BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                 BinaryIo.Output.Write(bytes, 0, bytes.Length)
             End If
 
             ' checksum
             value = item.checksum
-            BinaryIo.Scratch(0) = CByte(value And 255L)
-            BinaryIo.Scratch(1) = CByte((value >> 8) And 255L)
-            BinaryIo.Scratch(2) = CByte((value >> 16) And 255L)
-            BinaryIo.Scratch(3) = CByte((value >> 24) And 255L)
-            BinaryIo.Scratch(4) = CByte((value >> 32) And 255L)
-            BinaryIo.Scratch(5) = CByte((value >> 40) And 255L)
-            BinaryIo.Scratch(6) = CByte((value >> 48) And 255L)
-            BinaryIo.Scratch(7) = CByte((value >> 56) And 255L)
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 8)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             ' flags
             value = item.flags
-            BinaryIo.Scratch(0) = CByte(value And 255L)
-            BinaryIo.Scratch(1) = CByte((value >> 8) And 255L)
-            BinaryIo.Scratch(2) = CByte((value >> 16) And 255L)
-            BinaryIo.Scratch(3) = CByte((value >> 24) And 255L)
-            BinaryIo.Scratch(4) = CByte((value >> 32) And 255L)
-            BinaryIo.Scratch(5) = CByte((value >> 40) And 255L)
-            BinaryIo.Scratch(6) = CByte((value >> 48) And 255L)
-            BinaryIo.Scratch(7) = CByte((value >> 56) And 255L)
-            BinaryIo.Output.Write(BinaryIo.Scratch, 0, 8)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
     End Class
 End Class

@@ -47,35 +47,35 @@ Partial Public NotInheritable Class Archive
             ' name is read back.
             If bytes Is Nothing Then
                 length = -1
-                buffer = BinaryIo.igk
+                buffer = BinaryIo.Buffer
                 buffer(0) = CByte(length And 255)
                 buffer(1) = CByte((length >> 8) And 255)
                 buffer(2) = CByte((length >> 16) And 255)
                 buffer(3) = CByte((length >> 24) And 255)
-                BinaryIo.ifz.Write(BinaryIo.igk, 0, 4)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             ElseIf bytes.Length = 0 Then
                 length = 0
-                buffer = BinaryIo.igk
+                buffer = BinaryIo.Buffer
                 buffer(0) = CByte(length And 255)
                 buffer(1) = CByte((length >> 8) And 255)
                 buffer(2) = CByte((length >> 16) And 255)
                 buffer(3) = CByte((length >> 24) And 255)
-                BinaryIo.ifz.Write(BinaryIo.igk, 0, 4)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Else
                 length = bytes.Length
-                buffer = BinaryIo.igk
+                buffer = BinaryIo.Buffer
                 ' Integers are written lowest byte first. The name "ab" gives 02 00 00 00 and then
                 ' its two bytes, and -1 gives FF FF FF FF.
                 buffer(0) = CByte(length And 255)
                 buffer(1) = CByte((length >> 8) And 255)
                 buffer(2) = CByte((length >> 16) And 255)
                 buffer(3) = CByte((length >> 24) And 255)
-                BinaryIo.ifz.Write(BinaryIo.igk, 0, 4)
-                BinaryIo.ifz.Write(bytes, 0, bytes.Length)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
+                BinaryIo.Output.Write(bytes, 0, bytes.Length)
             End If
             ' Each tick value takes eight bytes, also lowest first.
             Dim value As Long = createdTicks
-            buffer = BinaryIo.igk
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(value And 255L)
             buffer(1) = CByte((value >> 8) And 255L)
             buffer(2) = CByte((value >> 16) And 255L)
@@ -84,9 +84,9 @@ Partial Public NotInheritable Class Archive
             buffer(5) = CByte((value >> 40) And 255L)
             buffer(6) = CByte((value >> 48) And 255L)
             buffer(7) = CByte((value >> 56) And 255L)
-            BinaryIo.ifz.Write(BinaryIo.igk, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             value = updatedTicks
-            buffer = BinaryIo.igk
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(value And 255L)
             buffer(1) = CByte((value >> 8) And 255L)
             buffer(2) = CByte((value >> 16) And 255L)
@@ -95,9 +95,9 @@ Partial Public NotInheritable Class Archive
             buffer(5) = CByte((value >> 40) And 255L)
             buffer(6) = CByte((value >> 48) And 255L)
             buffer(7) = CByte((value >> 56) And 255L)
-            BinaryIo.ifz.Write(BinaryIo.igk, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             value = accessedTicks
-            buffer = BinaryIo.igk
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(value And 255L)
             buffer(1) = CByte((value >> 8) And 255L)
             buffer(2) = CByte((value >> 16) And 255L)
@@ -106,14 +106,14 @@ Partial Public NotInheritable Class Archive
             buffer(5) = CByte((value >> 40) And 255L)
             buffer(6) = CByte((value >> 48) And 255L)
             buffer(7) = CByte((value >> 56) And 255L)
-            BinaryIo.ifz.Write(BinaryIo.igk, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             length = items.Count
-            buffer = BinaryIo.igk
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(length And 255)
             buffer(1) = CByte((length >> 8) And 255)
             buffer(2) = CByte((length >> 16) And 255)
             buffer(3) = CByte((length >> 24) And 255)
-            BinaryIo.ifz.Write(BinaryIo.igk, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             For i = 0 To items.Count - 1
                 items(i).__n20e7b874f4dcf93c1133f5d4()
             Next
@@ -126,8 +126,8 @@ Partial Public NotInheritable Class Archive
 
             ' BitConverter reads in machine byte order, which matches the lowest-first order of
             ' Save on little-endian machines.
-            BinaryIo.ifz.Read(BinaryIo.igk, 0, 4)
-            length = System.BitConverter.ToInt32(BinaryIo.igk, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            length = System.BitConverter.ToInt32(BinaryIo.Buffer, 0)
             ' Any negative length, not only -1, comes back as a null name.
             If length < 0 Then
                 bytes = Nothing
@@ -135,7 +135,7 @@ Partial Public NotInheritable Class Archive
                 bytes = New Byte() {}
             Else
                 data = New Byte(length - 1) {}
-                BinaryIo.ifz.Read(data, 0, length)
+                BinaryIo.ReadExact(data, 0, length)
                 bytes = data
             End If
             If bytes Is Nothing Then
@@ -144,16 +144,16 @@ Partial Public NotInheritable Class Archive
                 text = System.Text.Encoding.UTF8.GetString(bytes)
             End If
             name = text
-            BinaryIo.ifz.Read(BinaryIo.igk, 0, 8)
-            createdTicks = System.BitConverter.ToInt64(BinaryIo.igk, 0)
-            BinaryIo.ifz.Read(BinaryIo.igk, 0, 8)
-            updatedTicks = System.BitConverter.ToInt64(BinaryIo.igk, 0)
-            BinaryIo.ifz.Read(BinaryIo.igk, 0, 8)
-            accessedTicks = System.BitConverter.ToInt64(BinaryIo.igk, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            createdTicks = System.BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            updatedTicks = System.BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            accessedTicks = System.BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
-            BinaryIo.ifz.Read(BinaryIo.igk, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             ' A zero or negative count reads no items.
-            For i = 0 To System.BitConverter.ToInt32(BinaryIo.igk, 0) - 1
+            For i = 0 To System.BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
 
                 Dim entry = New Item()
                 entry.__nff04ef338c50095f49e5e9c1()

@@ -133,7 +133,7 @@ Friend NotInheritable Class AvlMap(Of TValue)
             Return String.Format(StringResolver.Lookup(-2108089510), Key, Value, HasLeft(), HasRight(), GetHeight())
         End Function
 
-        Private Sub IResettable_Clean() Implements IResettable.Clean
+        Private Sub IResettable_Clean() Implements IResettable.Reset
             ' Returns the node to the state of a new leaf. A height of 1 matters because parent
             ' heights are derived from it.
             Key = 0L
@@ -144,11 +144,11 @@ Friend NotInheritable Class AvlMap(Of TValue)
             nodeHeight = 1
         End Sub
 
-        Private Sub IResettable_Initialize() Implements IResettable.Initialize
+        Private Sub IResettable_Initialize() Implements IResettable.RefreshFromPool
 
         End Sub
 
-        Private Function CacheItem_GetSize() As Long Implements CacheItem.GetSize
+        Private Function CacheItem_GetSize() As Long Implements CacheItem.GetByteSize
             ' The same size is reported for every node, whatever TValue holds.
             Return 72L
         End Function

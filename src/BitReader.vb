@@ -172,18 +172,18 @@ Friend NotInheritable Class BitReader
         sourceBytes = Nothing
     End Sub
 
-    Private Sub Dispose() Implements IResettable.Dispose
+    Private Sub Dispose() Implements IResettable.Reset
         sourceBytes = Nothing
     End Sub
 
-    Private Sub KeepAlive() Implements IResettable.KeepAlive
+    Private Sub KeepAlive() Implements IResettable.RefreshFromPool
     End Sub
 
     ''' <summary>
     ''' A fixed estimate of 64 bytes plus the default buffer; the caller's source array is not
     ''' counted.
     ''' </summary>
-    Private Function MemoryUsed() As Long Implements CacheItem.MemoryUsed
+    Private Function MemoryUsed() As Long Implements CacheItem.GetByteSize
         Return 64 + defaultBuffer.Length
     End Function
 End Class

@@ -242,7 +242,7 @@ Partial Public NotInheritable Class BlockMerger
                         ' Example: End2 40960 (unit 10) with units 10 to 12 matching leaves
                         ' FirstTargetSector 12. That is a difference of 8192 bytes before rounding
                         ' up to SecToRead. With no match, the difference is zero or negative.
-                        TooSmallFiles = SizeFormatter.RoundUp((FirstTargetSector << 12) - FirstSourceSector.End2, SecToRead)
+                        TooSmallFiles = SizeFormatter.AlignUp((FirstTargetSector << 12) - FirstSourceSector.End2, SecToRead)
 
                         If TooSmallFiles > 0 Then
                             ' Length grows before the removal loop below, so the extended units

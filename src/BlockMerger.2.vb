@@ -27,17 +27,17 @@ Partial Public NotInheritable Class BlockMerger
                 End If
 
                 If paths(index - 1).Length < 2147483648L Then
-                    message = String.Format(StringResolver.Lookup(-2108092662), SizeFormatter.FormatBytes(paths(index - 1).Length), SizeFormatter.FormatBytes(2147483648L))
+                    message = String.Format(StringResolver.Lookup(-2108092662), SizeFormatter.FormatSize(paths(index - 1).Length), SizeFormatter.FormatSize(2147483648L))
                     Continue For
                 End If
 
                 If paths(index).Length > 134217728L Then
-                    message = String.Format(StringResolver.Lookup(-2108092427), SizeFormatter.FormatBytes(paths(index).Length), SizeFormatter.FormatBytes(134217728L))
+                    message = String.Format(StringResolver.Lookup(-2108092427), SizeFormatter.FormatSize(paths(index).Length), SizeFormatter.FormatSize(134217728L))
                     Continue For
                 End If
 
                 If paths(index + 1).Length < 2147483648L Then
-                    message = String.Format(StringResolver.Lookup(-2108092458), SizeFormatter.FormatBytes(paths(index + 1).Length), SizeFormatter.FormatBytes(2147483648L))
+                    message = String.Format(StringResolver.Lookup(-2108092458), SizeFormatter.FormatSize(paths(index + 1).Length), SizeFormatter.FormatSize(2147483648L))
                     Continue For
                 End If
 

@@ -503,7 +503,7 @@ Partial Public NotInheritable Class BlockMerger
 			End If
 		Next
 
-		TraceLog.LogMessage(StringResolver.Lookup(-2108094522), degraded.Count, SizeFormatter.Format(totalSize))
+		TraceLog.LogMessage(StringResolver.Lookup(-2108094522), degraded.Count, SizeFormatter.FormatSize(totalSize))
 
 		If degraded.Count <> 0 Then
 			' Buffers exist only for the scan and are replaced with empty arrays afterwards.

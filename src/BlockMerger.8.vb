@@ -382,20 +382,20 @@ Partial Public NotInheritable Class BlockMerger
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
         Dim count As Integer = nlt.Count
-        Dim buffer As Byte() = BinaryIo.fww
+        Dim buffer As Byte() = BinaryIo.Buffer
         ' The count is written little-endian, e.g. 300 gives 2C 01 00 00, and is read back with
         ' BitConverter.ToInt32.
         buffer(0) = CByte(count And 255)
         buffer(1) = CByte((count >> 8) And 255)
         buffer(2) = CByte((count >> 16) And 255)
         buffer(3) = CByte((count >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
         ' The layout is one 16-byte Guid followed by that array's serialized geometry, repeated
         ' count times. Loading reads the same order.
         For Each pair In nlt
             Dim arrayId As Guid = pair.Key
-            BinaryIo.fwl.Write(arrayId.ToByteArray(), 0, 16)
+            BinaryIo.Output.Write(arrayId.ToByteArray(), 0, 16)
             pair.Value.Serialize()
         Next
     End Sub
@@ -403,9 +403,9 @@ Partial Public NotInheritable Class BlockMerger
     Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
         MyBase.__n2b7deda6e0cf05cd6d2c36d6()
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        For arrayIndex As Integer = 0 To BitConverter.ToInt32(BinaryIo.fww, 0) - 1
-            BinaryIo.fwx(BinaryIo.fwp, 0, 16)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        For arrayIndex As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+            BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
             Dim arrayId As New Guid(BinaryIo.fwp)
             Dim geometry As New ArrayGeometry(arrayId, Me)
             geometry.Load()

@@ -5,31 +5,31 @@ Partial Public NotInheritable Class BlockMerger
     Partial Friend NotInheritable Class ArrayGeometry
 #Region "Reading"
         Friend Sub Load()
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            Dim marker As UInteger = BitConverter.ToUInt32(BinaryIo.fww, 0)
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            Dim sequence As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            Dim marker As UInteger = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            Dim sequence As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
             ' The marker and the running sequence frame each saved section; a mismatch means the
             ' stream is out of step with the writer.
-            If Not (marker = &HABCDEF00UI) Or Not (sequence = BinaryIo.fwq) Then
+            If Not (marker = &HABCDEF00UI) Or Not (sequence = BinaryIo.Sequence) Then
                 Throw New InvalidOperationException(StringResolver.Lookup(-2108130956))
             End If
             ' The sequence wraps at 16 bits, e.g. 65535 becomes 0.
-            BinaryIo.fwq = (BinaryIo.fwq + 1) And 65535
+            BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
 
             ' The sections below must be read in the same order the writer emitted them, each led
             ' by a 4-byte count; a zero count reads nothing.
-            BinaryIo.fwx(BinaryIo.fwp, 0, 16)
+            BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
             ods = New Guid(BinaryIo.fwp)
             Table = DirectCast(StorageDevice2.ReadDisk(), MergeResult)
             Table.nzv = Me
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.fww, 0) - 1
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                Dim key As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                Dim subKey As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                Dim key As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                Dim subKey As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
                 Dim record As ExtentRecord = ExtentRecord.nso()
                 Dim byKey As SplitDictionary(Of Long, List(Of ExtentRecord)) = Nothing
                 ' Records are grouped by key, then subKey; repeated pairs append to the same list
@@ -46,40 +46,40 @@ Partial Public NotInheritable Class BlockMerger
                 records.Add(record)
             Next
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.fww, 0) - 1
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                Dim key As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
-                BinaryIo.fwx(BinaryIo.fww, 0, 4)
-                Dim entryCount As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                Dim key As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+                Dim entryCount As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
                 Dim entries As New SplitDictionary(Of Long, DirEntry)
                 odw.Add(key, entries)
                 For j As Integer = 0 To entryCount - 1
-                    BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                    Dim entryKey As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
+                    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                    Dim entryKey As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
                     Dim entry As DirEntry = DirEntry.nst()
                     entries.Add(entryKey, entry)
                 Next
             Next
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.fww, 0) - 1
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                Dim key As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
-                BinaryIo.fwx(BinaryIo.fww, 0, 4)
-                Dim rangeCount As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                Dim key As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+                Dim rangeCount As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
                 Dim ranges As New SplitDictionary(Of Long, ExtentRange)
                 odx.Add(key, ranges)
                 For j As Integer = 0 To rangeCount - 1
-                    BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                    Dim rangeKey As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
+                    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                    Dim rangeKey As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
                     Dim range As ExtentRange = ExtentRange.nuq()
                     ranges.Add(rangeKey, range)
                 Next
             Next
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.fww, 0) - 1
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
                 Dim block As Block = Block.nud()
                 ody.Add(block)
             Next
@@ -95,10 +95,10 @@ Partial Public NotInheritable Class BlockMerger
                 Trace.Assert(total = 0)
             End With
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.fww, 0) - 1
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                Dim value As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                Dim value As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
                 ' The partition comes from the value's hash masked by SlotMask, so each value
                 ' always lands in the same partition.
                 Dim partition As Integer = CInt(value.GetHashCode() And CLng(ThreadSlot.SlotMask))
@@ -107,27 +107,27 @@ Partial Public NotInheritable Class BlockMerger
                 End SyncLock
             Next
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            Threshold = BitConverter.ToInt64(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            Threshold = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.fww, 0) - 1
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                Dim first As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                Dim second As Long = BitConverter.ToInt64(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                Dim first As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                Dim second As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
                 oeb.iqm(first, second)
             Next
 
             ' The closing marker must carry the next sequence number after the opening one.
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            marker = BitConverter.ToUInt32(BinaryIo.fww, 0)
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
-            sequence = BitConverter.ToInt32(BinaryIo.fww, 0)
-            If Not (marker = &HABCDEF00UI) Or Not (sequence = BinaryIo.fwq) Then
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            marker = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            sequence = BitConverter.ToInt32(BinaryIo.Buffer, 0)
+            If Not (marker = &HABCDEF00UI) Or Not (sequence = BinaryIo.Sequence) Then
                 Throw New InvalidOperationException(StringResolver.Lookup(-2108130956))
             End If
-            BinaryIo.fwq = (BinaryIo.fwq + 1) And 65535
+            BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
         End Sub
 #End Region
         Friend Sub LogEntry(record As BlockRecord, kind As Integer, value As Long)
@@ -149,7 +149,7 @@ Partial Public NotInheritable Class BlockMerger
             ''' before each record.
             ''' </summary>
             Friend Sub WriteRecord(first As Long, second As Long, record As ExtentRecord)
-                Dim buffer As Byte() = BinaryIo.fww
+                Dim buffer As Byte() = BinaryIo.Buffer
                 buffer(0) = CByte(first And 255L)
                 buffer(1) = CByte((first >> 8) And 255L)
                 buffer(2) = CByte((first >> 16) And 255L)
@@ -158,8 +158,8 @@ Partial Public NotInheritable Class BlockMerger
                 buffer(5) = CByte((first >> 40) And 255L)
                 buffer(6) = CByte((first >> 48) And 255L)
                 buffer(7) = CByte((first >> 56) And 255L)
-                BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
-                buffer = BinaryIo.fww
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+                buffer = BinaryIo.Buffer
                 buffer(0) = CByte(second And 255L)
                 buffer(1) = CByte((second >> 8) And 255L)
                 buffer(2) = CByte((second >> 16) And 255L)
@@ -168,7 +168,7 @@ Partial Public NotInheritable Class BlockMerger
                 buffer(5) = CByte((second >> 40) And 255L)
                 buffer(6) = CByte((second >> 48) And 255L)
                 buffer(7) = CByte((second >> 56) And 255L)
-                BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
                 record.__nca938510837f83c8e6056d6f()
                 ' Counts records written; the constructor carries the count over from a previous
                 ' writer.
@@ -230,12 +230,12 @@ Partial Public NotInheritable Class BlockMerger
             MyBase.Save()
             Dim id As Guid = Position
             ' The Guid follows the base data; the reading override takes it in the same order.
-            BinaryIo.fwl.Write(id.ToByteArray(), 0, 16)
+            BinaryIo.Output.Write(id.ToByteArray(), 0, 16)
         End Sub
 
         Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6(scanner As IScanner)
             MyBase.__n2b7deda6e0cf05cd6d2c36d6(scanner)
-            BinaryIo.fwx(BinaryIo.fwp, 0, 16)
+            BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
             Position = New Guid(BinaryIo.fwp)
         End Sub
 
@@ -407,7 +407,7 @@ Partial Public NotInheritable Class BlockMerger
                                             ' derived from source.Threshold; with fewer than 4
                                             ' bytes left before it, reading resumes at the
                                             ' boundary.
-                                            Dim boundary As Integer = CInt(SizeFormatter.iwe(readPosition, source.Threshold))
+                                            Dim boundary As Integer = CInt(SizeFormatter.AlignUp(readPosition, source.Threshold))
                                             If boundary - readPosition < 4 Then readPosition = boundary
                                             Dim blockLength As Integer = BitConverter.ToInt32(packed, readPosition)
                                             If blockLength < 0 Then Exit While

@@ -282,7 +282,7 @@ Partial Public NotInheritable Class BlockMerger
 	
 	Private Sub MoveNodeBackward(ByVal block As Block, ByVal limit As Long, ByVal blocks As List(Of Block), ByVal extraBlocks As List(Of Block))
 		TraceLog.WriteToFile(StringResolver.Lookup(-2108090525), block, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-		TraceLog.WriteToFile(StringResolver.Lookup(-2108090554), limit, SizeFormatter.Format(limit), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+		TraceLog.WriteToFile(StringResolver.Lookup(-2108090554), limit, SizeFormatter.FormatSize(limit), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 		
 		Dim logicalShift As Long
 		Dim deviceShift As Long
@@ -295,14 +295,14 @@ Partial Public NotInheritable Class BlockMerger
 		For stripeIndex As Integer = 0 To block.Stripes.Length - 1
 			block.Stripes(stripeIndex).Offset -= deviceShift
 		Next
-		TraceLog.WriteToFile(StringResolver.Lookup(-2108090566), logicalShift, SizeFormatter.Format(logicalShift), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+		TraceLog.WriteToFile(StringResolver.Lookup(-2108090566), logicalShift, SizeFormatter.FormatSize(logicalShift), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 		TraceLog.WriteToFile(StringResolver.Lookup(-2108090598), block, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 	End Sub
 	
 	
 	Private Sub MoveNodeForward(ByVal block As Block, ByVal limit As Long, ByVal blocks As List(Of Block), ByVal extraBlocks As List(Of Block))
 		TraceLog.WriteToFile(StringResolver.Lookup(-2108090525), block, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-		TraceLog.WriteToFile(StringResolver.Lookup(-2108090379), limit, SizeFormatter.Format(limit), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+		TraceLog.WriteToFile(StringResolver.Lookup(-2108090379), limit, SizeFormatter.FormatSize(limit), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 		
 		Dim growth As Long
 		ComputeBackwardGap(limit, block, blocks, extraBlocks, growth)
@@ -313,7 +313,7 @@ Partial Public NotInheritable Class BlockMerger
 		End If
 		
 		block.Length += growth
-		TraceLog.WriteToFile(StringResolver.Lookup(-2108090782), growth, SizeFormatter.Format(growth), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+		TraceLog.WriteToFile(StringResolver.Lookup(-2108090782), growth, SizeFormatter.FormatSize(growth), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 		TraceLog.WriteToFile(StringResolver.Lookup(-2108090598), block, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 	End Sub
 	

@@ -178,12 +178,12 @@ Partial Public NotInheritable Class BlockTreeReader
             Next
             Dim bsMftParse As New NodeWriter(Me)
             Dim bsMftOwner As BlockTreeReader = DirectCast(bsMftParse.GetReader(), BlockTreeReader)
-            If bsMftOwner.trees(bsMftOwner.nextId).PartitionOffset = lPartitionOffset AndAlso bsMftOwner.trees(bsMftOwner.nextId).ClusterSize = lClusterSize Then
+            If bsMftOwner.trees(bsMftOwner.nextId).Low = lPartitionOffset AndAlso bsMftOwner.trees(bsMftOwner.nextId).High = lClusterSize Then
                 bsMftParse.TreeIndex = bsMftOwner.nextId
             Else
                 Dim bKnownTree As Boolean = False
                 For iTree As Integer = 0 To bsMftOwner.trees.Count - 1
-                    If bsMftOwner.trees(iTree).PartitionOffset = lPartitionOffset AndAlso bsMftOwner.trees(iTree).ClusterSize = lClusterSize Then
+                    If bsMftOwner.trees(iTree).Low = lPartitionOffset AndAlso bsMftOwner.trees(iTree).High = lClusterSize Then
                         bsMftOwner.nextId = iTree
                         bsMftParse.TreeIndex = iTree
                         bKnownTree = True
@@ -193,7 +193,7 @@ Partial Public NotInheritable Class BlockTreeReader
                 If Not bKnownTree Then
                     bsMftOwner.nextId = bsMftOwner.trees.Count
                     bsMftParse.TreeIndex = bsMftOwner.trees.Count
-                    bsMftOwner.trees.Add(New CacheKey With {.PartitionOffset = lPartitionOffset, .ClusterSize = lClusterSize})
+                    bsMftOwner.trees.Add(New CacheKey With {.Low = lPartitionOffset, .High = lClusterSize})
                 End If
             End If
 
@@ -361,12 +361,12 @@ Partial Public NotInheritable Class BlockTreeReader
                                         alResidentAttrData.Add(bsFileRecord.Length, bsMainNotResidentRecord)
 
                                         Dim bsRecordOwner As BlockTreeReader = DirectCast(bsMainNotResidentRecord.GetReader(), BlockTreeReader)
-                                        If bsRecordOwner.trees(bsRecordOwner.nextId).PartitionOffset = bsContext.PartitionOffset AndAlso bsRecordOwner.trees(bsRecordOwner.nextId).ClusterSize = bsContext.ClusterSize Then
+                                        If bsRecordOwner.trees(bsRecordOwner.nextId).Low = bsContext.PartitionOffset AndAlso bsRecordOwner.trees(bsRecordOwner.nextId).High = bsContext.ClusterSize Then
                                             bsMainNotResidentRecord.TreeIndex = bsRecordOwner.nextId
                                         Else
                                             Dim bKnownTree As Boolean = False
                                             For iTree As Integer = 0 To bsRecordOwner.trees.Count - 1
-                                                If bsRecordOwner.trees(iTree).PartitionOffset = bsContext.PartitionOffset AndAlso bsRecordOwner.trees(iTree).ClusterSize = bsContext.ClusterSize Then
+                                                If bsRecordOwner.trees(iTree).Low = bsContext.PartitionOffset AndAlso bsRecordOwner.trees(iTree).High = bsContext.ClusterSize Then
                                                     bsRecordOwner.nextId = iTree
                                                     bsMainNotResidentRecord.TreeIndex = iTree
                                                     bKnownTree = True
@@ -376,7 +376,7 @@ Partial Public NotInheritable Class BlockTreeReader
                                             If Not bKnownTree Then
                                                 bsRecordOwner.nextId = bsRecordOwner.trees.Count
                                                 bsMainNotResidentRecord.TreeIndex = bsRecordOwner.trees.Count
-                                                bsRecordOwner.trees.Add(New CacheKey With {.PartitionOffset = bsContext.PartitionOffset, .ClusterSize = bsContext.ClusterSize})
+                                                bsRecordOwner.trees.Add(New CacheKey With {.Low = bsContext.PartitionOffset, .High = bsContext.ClusterSize})
                                             End If
                                         End If
                                     End If
@@ -472,12 +472,12 @@ Partial Public NotInheritable Class BlockTreeReader
 
                                                  Dim bsBitmapParse As New NodeWriter(Me)
                                                  Dim bsBitmapOwner As BlockTreeReader = DirectCast(bsBitmapParse.GetReader(), BlockTreeReader)
-                                                 If bsBitmapOwner.trees(bsBitmapOwner.nextId).PartitionOffset = bsContext.PartitionOffset AndAlso bsBitmapOwner.trees(bsBitmapOwner.nextId).ClusterSize = bsContext.ClusterSize Then
+                                                 If bsBitmapOwner.trees(bsBitmapOwner.nextId).Low = bsContext.PartitionOffset AndAlso bsBitmapOwner.trees(bsBitmapOwner.nextId).High = bsContext.ClusterSize Then
                                                      bsBitmapParse.TreeIndex = bsBitmapOwner.nextId
                                                  Else
                                                      Dim bKnownTree As Boolean = False
                                                      For iTree As Integer = 0 To bsBitmapOwner.trees.Count - 1
-                                                         If bsBitmapOwner.trees(iTree).PartitionOffset = bsContext.PartitionOffset AndAlso bsBitmapOwner.trees(iTree).ClusterSize = bsContext.ClusterSize Then
+                                                         If bsBitmapOwner.trees(iTree).Low = bsContext.PartitionOffset AndAlso bsBitmapOwner.trees(iTree).High = bsContext.ClusterSize Then
                                                              bsBitmapOwner.nextId = iTree
                                                              bsBitmapParse.TreeIndex = iTree
                                                              bKnownTree = True
@@ -487,7 +487,7 @@ Partial Public NotInheritable Class BlockTreeReader
                                                      If Not bKnownTree Then
                                                          bsBitmapOwner.nextId = bsBitmapOwner.trees.Count
                                                          bsBitmapParse.TreeIndex = bsBitmapOwner.trees.Count
-                                                         bsBitmapOwner.trees.Add(New CacheKey With {.PartitionOffset = bsContext.PartitionOffset, .ClusterSize = bsContext.ClusterSize})
+                                                         bsBitmapOwner.trees.Add(New CacheKey With {.Low = bsContext.PartitionOffset, .High = bsContext.ClusterSize})
                                                      End If
                                                  End If
                                                  bsBitmapParse.SelectAttribute(8, 0, 0)

@@ -32,7 +32,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
             BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             longValue = ModifiedUtc
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
@@ -43,7 +43,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
             BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             longValue = ChangedUtc
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
@@ -54,7 +54,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
             BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             longValue = AccessedUtc
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
@@ -65,7 +65,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
             BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             longValue = ExpiresUtc
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
@@ -76,7 +76,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
             BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             longValue = BackupUtc
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
@@ -87,7 +87,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(5) = CByte((longValue >> 40) And 255L)
             BinaryIo.Buffer(6) = CByte((longValue >> 48) And 255L)
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             ' Identifier has variable length, so the position of every later field depends on what
             ' EntryList writes here.
@@ -98,58 +98,58 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
             BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             intValue = NameIndex
             BinaryIo.Buffer(0) = CByte(intValue And 255)
             BinaryIo.Buffer(1) = CByte((intValue >> 8) And 255)
             BinaryIo.Buffer(2) = CByte((intValue >> 16) And 255)
             BinaryIo.Buffer(3) = CByte((intValue >> 24) And 255)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             uintValue = Attributes
             BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
             BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             uintValue = Length
             BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
             BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             intValue = PayloadOffset
             BinaryIo.Buffer(0) = CByte(intValue And 255)
             BinaryIo.Buffer(1) = CByte((intValue >> 8) And 255)
             BinaryIo.Buffer(2) = CByte((intValue >> 16) And 255)
             BinaryIo.Buffer(3) = CByte((intValue >> 24) And 255)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             ushortValue = MajorVersion
             BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
             ' A UShort shifted right by 8 is at most 255, so the high byte needs no mask.
             BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 2)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 2)
 
             ushortValue = MinorVersion
             BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
             BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 2)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 2)
 
             ushortValue = NameLength
             BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
             BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 2)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 2)
 
             ' CByte throws OverflowException if Kind holds a value above 255.
             BinaryIo.Buffer(0) = CByte(Kind)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 1)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
 
             BinaryIo.Buffer(0) = SectorCount
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 1)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
 
             ulongValue = GetChecksum()
             BinaryIo.Buffer(0) = CByte(ulongValue And 255UL)
@@ -160,14 +160,14 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(5) = CByte((ulongValue >> 40) And 255UL)
             BinaryIo.Buffer(6) = CByte((ulongValue >> 48) And 255UL)
             BinaryIo.Buffer(7) = CByte((ulongValue >> 56) And 255UL)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             uintValue = CUInt(Flags2)
             BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
             BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             ' Only the index is written here; the entries in Segments are not part of the record.
             uintValue = SegmentIndex
@@ -175,7 +175,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
             BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
-            BinaryIo.OutputStream.Write(BinaryIo.Buffer, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         End Sub
 
         ''' <summary>
@@ -186,48 +186,48 @@ Partial Public NotInheritable Class BlockTreeReader
         Friend Shared Function Read() As BlockHeader
             Dim result As New BlockHeader
 
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             result.CreatedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             result.ModifiedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             result.ChangedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             result.AccessedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             result.ExpiresUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             result.BackupUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
             ' This must sit at the same point as EntryList.Write in Write, or every later field is
             ' read from the wrong offset.
             result.Identifier = EntryList.ReadEntries(Of EntryList.RangeEntry)()
 
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.Revision = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.NameIndex = BitConverter.ToInt32(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.Attributes = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.Length = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.PayloadOffset = BitConverter.ToInt32(BinaryIo.Buffer, 0)
 
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 2)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
             result.MajorVersion = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 2)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
             result.MinorVersion = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 2)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
             result.NameLength = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
 
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 1)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
             ' Any byte is accepted here; nothing checks that it names a defined EntryKind.
             result.Kind = CType(BinaryIo.Buffer(0), EntryKind)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 1)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
             result.SectorCount = BinaryIo.Buffer(0)
 
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 8)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             ' bytes refers to the shared buffer rather than a copy, so the checksum has to be
             ' decoded before the next ReadInto overwrites it.
             Dim bytes() As Byte = BinaryIo.Buffer
@@ -240,10 +240,10 @@ Partial Public NotInheritable Class BlockTreeReader
                 (CULng(bytes(6)) << 48) Or
                 (CULng(bytes(7)) << 56)
 
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             ' Any bit pattern is accepted, including bits that no EntryFlags member defines.
             result.Flags2 = CType(BitConverter.ToUInt32(BinaryIo.Buffer, 0), EntryFlags)
-            BinaryIo.ReadInto(BinaryIo.Buffer, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.SegmentIndex = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
 
             Return result

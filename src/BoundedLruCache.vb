@@ -274,7 +274,7 @@ Friend NotInheritable Class BoundedLruCache
         ' Marks activity so the next UpdateAccessTime records its time.
         Me.clock = True
         ' Example: rgl 5 and rgm 3 XOR to 6; with a mask of 7 that is segment 6.
-        Dim segment As Integer = CInt((index.rgl Xor index.rgm) And ThreadSlot.SlotMask)
+        Dim segment As Integer = CInt((index.Low Xor index.High) And ThreadSlot.SlotMask)
         SyncLock Me.segmentLock(segment)
 
             readData = Nothing
@@ -336,7 +336,7 @@ Friend NotInheritable Class BoundedLruCache
 
         Me.clock = True
 
-        Dim segment As Integer = CInt((index.rgl Xor index.rgm) And ThreadSlot.SlotMask)
+        Dim segment As Integer = CInt((index.Low Xor index.High) And ThreadSlot.SlotMask)
 
         SyncLock Me.segmentLock(segment)
 
@@ -479,15 +479,15 @@ Friend NotInheritable Class BoundedLruCache
         Dim majorHitRate As Double = segmentCacheHitMajor.Sum() / usage
 
         Return String.Format(StringResolver.Lookup(-2108083544),
-                             Me.mDeviceName, usage, totalHit, minorHitRate, majorHitRate, SizeFormatter.iwc(Me.writeCacheUsage.Sum() + Me.readCacheUsage.Sum()),
-                             SizeFormatter.iwc(Me.writeCacheUsage.Sum()), SizeFormatter.iwc(Me.writeSegmentMaxSize.Sum()), SizeFormatter.iwc(Me.readCacheUsage.Sum()), SizeFormatter.iwc(Me.readSegmentMaxSize.Sum()))
+                             Me.mDeviceName, usage, totalHit, minorHitRate, majorHitRate, SizeFormatter.FormatSize(Me.writeCacheUsage.Sum() + Me.readCacheUsage.Sum()),
+                             SizeFormatter.FormatSize(Me.writeCacheUsage.Sum()), SizeFormatter.FormatSize(Me.writeSegmentMaxSize.Sum()), SizeFormatter.FormatSize(Me.readCacheUsage.Sum()), SizeFormatter.FormatSize(Me.readSegmentMaxSize.Sum()))
     End Function
 
-    Private Function GetStatistics() As String Implements ICacheStatistics.GetStatistics
+    Private Function GetStatistics() As String Implements ICacheStatistics.GetStatusText
         Return Me.GetCacheStats()
     End Function
 
-    Private Sub UpdateAccessTime(ByVal time As Long) Implements ICacheStatistics.UpdateAccessTime
+    Private Sub UpdateAccessTime(ByVal time As Long) Implements ICacheStatistics.RecordUsage
         ' Only the first update after cache activity is recorded; later calls keep that time until
         ' TryGet or Put runs again.
         If Me.clock Then
@@ -496,7 +496,7 @@ Friend NotInheritable Class BoundedLruCache
         End If
     End Sub
 
-    Private Function GetAccessTime() As Long Implements ICacheStatistics.GetAccessTime
+    Private Function GetAccessTime() As Long Implements ICacheStatistics.GetLastUsage
         Return Me.diskTime
     End Function
 
@@ -506,7 +506,7 @@ Friend NotInheritable Class BoundedLruCache
 
         Friend _data As Byte()
 
-        Public Function Size() As Long Implements CacheItem.Size
+        Public Function Size() As Long Implements CacheItem.GetByteSize
             ' Each entry is charged 24 bytes of overhead plus its data length. Example: 4096 bytes
             ' count as 4120, and null data counts as 24.
             Return If(_data Is Nothing, 24, 24 + _data.Length)

@@ -217,19 +217,19 @@ Friend NotInheritable Class BufferPool
             MemoryPressureMonitor.RegisterCache(Me)
         End Sub
 
-        Public Function GetTotalBytes() As Long Implements ICacheStatistics.GetTotalBytes
+        Public Function GetTotalBytes() As Long Implements ICacheStatistics.GetCachedBytes
             Return BufferPool._pooledBytes
         End Function
 
-        Public Function TrimTo(ByVal target As Long) As Long Implements ICacheStatistics.TrimTo
+        Public Function TrimTo(ByVal target As Long) As Long Implements ICacheStatistics.ReleaseMemory
             Return BufferPool.TrimPool(target)
         End Function
 
-        Public Function Describe() As String Implements ICacheStatistics.Describe
+        Public Function Describe() As String Implements ICacheStatistics.GetStatusText
             Return BufferPool.Describe()
         End Function
 
-        Public Sub RecordSample(ByVal sample As Long) Implements ICacheStatistics.RecordSample
+        Public Sub RecordSample(ByVal sample As Long) Implements ICacheStatistics.RecordUsage
             ' A new sample is taken only after pool activity; otherwise the older sample is kept.
             If BufferPool._activitySinceSample Then
                 _lastSample = sample
@@ -237,11 +237,11 @@ Friend NotInheritable Class BufferPool
             End If
         End Sub
 
-        Public Function GetLastSample() As Long Implements ICacheStatistics.GetLastSample
+        Public Function GetLastSample() As Long Implements ICacheStatistics.GetLastUsage
             Return _lastSample
         End Function
 
-        Public Sub Clear2() Implements ICacheStatistics.Clear2
+        Public Sub Clear2() Implements ICacheStatistics.Clear
             BufferPool.ClearPool()
         End Sub
     End Class

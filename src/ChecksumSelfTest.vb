@@ -63,7 +63,7 @@ Friend NotInheritable Class ChecksumSelfTest
         Dim actual(partitions - 1) As CacheKey
 
         For index As Integer = 0 To partitions - 1
-            NativeCrypto.Sha256S(buf, CUInt(index * size), CUInt(size), expect(index).rgl, expect(index).rgm)
+            NativeCrypto.Sha256S(buf, CUInt(index * size), CUInt(size), expect(index).Low, expect(index).High)
         Next
 
         NativeCrypto.HashPinned(buf, 0UI, CUInt(size), CUInt(partitions), actual)

@@ -6,10 +6,10 @@ Public Class CountedList(Of T)
         MyBase.Clear()
     End Sub
 
-    Private Sub Release() Implements IResettable.Release
+    Private Sub Release() Implements IResettable.RefreshFromPool
     End Sub
 
-    Private Function GetByteCount() As Long Implements CacheItem.GetByteCount
+    Private Function GetByteCount() As Long Implements CacheItem.GetByteSize
         ' Estimates 8 bytes per slot of capacity plus 24 fixed; for example, a capacity of 10
         ' gives 104 bytes.
         Return Capacity * 8 + 24

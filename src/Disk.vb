@@ -65,7 +65,7 @@ Friend NotInheritable Class MemoryPressureMonitor
 
     Private Shared Sub MonitorLoop()
         TraceLog.WriteToFile("Memory Allocation: LowTH={0}, HighTH={1}, Emergency={2}, Critical={3}",
-                SizeFormatter.iwc(_lowThreshold), SizeFormatter.iwc(_highThreshold), SizeFormatter.iwc(_emergencyLimit), SizeFormatter.iwc(_criticalLimit),
+                SizeFormatter.FormatSize(_lowThreshold), SizeFormatter.FormatSize(_highThreshold), SizeFormatter.FormatSize(_emergencyLimit), SizeFormatter.FormatSize(_criticalLimit),
                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         Do
@@ -75,16 +75,16 @@ Friend NotInheritable Class MemoryPressureMonitor
             Dim i As Integer
             SyncLock _lock
                 For i = 0 To _caches.Count - 1
-                    _caches(i).__nb81a8e630d2a0d533fce7989(_tick)
+                    _caches(i).RecordUsage(_tick)
                     ' A cache whose reported tick lags more than 300 ticks (about 300 seconds of
                     ' one-second loops) is released if it still holds queued bytes.
-                    If _tick - _caches(i).__nead0a235b9059562e6a9a582() > 300 Then
-                        Dim queued As Long = _caches(i).__n696c7472eb2f9a2adc846477()
+                    If _tick - _caches(i).GetLastUsage() > 300 Then
+                        Dim queued As Long = _caches(i).GetCachedBytes()
                         If queued > 0 Then
                             TraceLog.WriteToFile("{0}: QueuedBytes={1}",
-                                    _caches(i).__n7a9951cc6d85a9d2ea2bdd24(), SizeFormatter.iwc(queued),
+                                    _caches(i).GetStatusText(), SizeFormatter.FormatSize(queued),
                                     Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                            _caches(i).__n565560f6b81c0d5cfdc95f12()
+                            _caches(i).Clear()
                             released = True
                         End If
                     End If
@@ -130,14 +130,14 @@ Friend NotInheritable Class MemoryPressureMonitor
                     Dim heapExcess As Long = heapSize - _heapTarget
                     Dim toRelease As Long = Math.Max(0, Math.Max(availableShortfall, heapExcess))
                     Dim clock As New UptimeClock
-                    TraceLog.WriteToFile("backing off at a total: {0}", SizeFormatter.iwc(CLng(SystemInformation.pfw().Info.AvailablePhysicalMemory)),
+                    TraceLog.WriteToFile("backing off at a total: {0}", SizeFormatter.FormatSize(CLng(SystemInformation.pfw().Info.AvailablePhysicalMemory)),
                             Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                     SyncLock _lock
                         Dim totalReleased As Long = 0
                         Dim activeCount As Integer = 0
                         For i = 0 To _caches.Count - 1
-                            If _caches(i).__n696c7472eb2f9a2adc846477() > 0 Then
+                            If _caches(i).GetCachedBytes() > 0 Then
                                 activeCount += 1
                             End If
                         Next
@@ -145,16 +145,16 @@ Friend NotInheritable Class MemoryPressureMonitor
                             For i = 0 To _caches.Count - 1
                                 ' Every cache gets the same share, even those that reported
                                 ' nothing.
-                                Dim releasedBytes As Long = _caches(i).__n027ee2abd6bfa15722dc0656(toRelease \ activeCount)
+                                Dim releasedBytes As Long = _caches(i).ReleaseMemory(toRelease \ activeCount)
                                 totalReleased += releasedBytes
-                                TraceLog.WriteToFile("queue {0} with {1} bytes", SizeFormatter.iwc(releasedBytes), _caches(i).__n7a9951cc6d85a9d2ea2bdd24(),
+                                TraceLog.WriteToFile("queue {0} with {1} bytes", SizeFormatter.FormatSize(releasedBytes), _caches(i).GetStatusText(),
                                         Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                             Next
                         End If
 
                         _lastBackoff = Date.UtcNow
                         CollectGarbage()
-                        TraceLog.WriteToFile("backed off {0} bytes ({1} queued bytes)", SizeFormatter.iwc(toRelease), SizeFormatter.iwc(totalReleased),
+                        TraceLog.WriteToFile("backed off {0} bytes ({1} queued bytes)", SizeFormatter.FormatSize(toRelease), SizeFormatter.FormatSize(totalReleased),
                                 Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     End SyncLock
                 End If
@@ -183,8 +183,8 @@ Friend NotInheritable Class MemoryPressureMonitor
     Friend Shared Sub LogCacheSizes()
         SyncLock _lock
             For i As Integer = 0 To _caches.Count - 1
-                If _caches(i).__n696c7472eb2f9a2adc846477() > 0 Then
-                    TraceLog.WriteToFile("{0}: QueuedBytes={1}", _caches(i).__n7a9951cc6d85a9d2ea2bdd24(), _tick - _caches(i).__nead0a235b9059562e6a9a582(),
+                If _caches(i).GetCachedBytes() > 0 Then
+                    TraceLog.WriteToFile("{0}: QueuedBytes={1}", _caches(i).GetStatusText(), _tick - _caches(i).GetLastUsage(),
                             Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Next

@@ -13,7 +13,7 @@ Friend NotInheritable Class DiskSegment
 
     ''' <summary>
     ''' After the base header, writes the size as 8 bytes, low byte first. For example, 4096
-    ''' (&amp;H1000) is written as 00 10 00 00 00 00 00 00. BinaryIo.fww is the scratch buffer.
+    ''' (&amp;H1000) is written as 00 10 00 00 00 00 00 00. BinaryIo.Buffer is the scratch buffer.
     ''' </summary>
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
@@ -21,7 +21,7 @@ Friend NotInheritable Class DiskSegment
         Dim target As Byte() = Nothing
         Dim index As Integer = 0
         Dim number As Long = 0
-        Dim source As Byte() = BinaryIo.fww
+        Dim source As Byte() = BinaryIo.Buffer
         Dim start As Integer = 0
         number = value
         index = start
@@ -34,7 +34,7 @@ Friend NotInheritable Class DiskSegment
         target(index + 5) = CByte((number >> 40) And &HFFL)
         target(index + 6) = CByte((number >> 48) And &HFFL)
         target(index + 7) = CByte((number >> 56) And &HFFL)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
     ''' <summary>
@@ -46,8 +46,8 @@ Friend NotInheritable Class DiskSegment
         Dim segment As DiskSegment = Me
         Dim target As Byte() = Nothing
         Dim ofs As Integer = 0
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        Dim source As Byte() = BinaryIo.fww
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        Dim source As Byte() = BinaryIo.Buffer
         ofs = 0
         target = source
         segment.segmentSize = BitConverter.ToInt64(target, ofs)
@@ -60,7 +60,7 @@ Friend NotInheritable Class DiskSegment
 
     Public Overrides Property DisplayName() As String
         Get
-            Return String.Format(StringResolver.Lookup(-2108036736), SizeFormatter.iwc(GetSize()))
+            Return String.Format(StringResolver.Lookup(-2108036736), SizeFormatter.FormatSize(GetSize()))
         End Get
         Set(ByVal value As String)
             Throw New NotImplementedException

@@ -13,27 +13,27 @@ Public NotInheritable Class EntryList
         Dim value As Integer
 
         ' A count of -1 marks a missing list, and ReadEntries turns it back into Nothing. The
-        ' count is written little-endian through the shared BinaryIo.fww scratch buffer.
+        ' count is written little-endian through the shared BinaryIo.Buffer scratch buffer.
         If list Is Nothing Then
             ' Write out an empty cache.
             value = -1
-            buffer = BinaryIo.fww
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(value And 255)
             buffer(1) = CByte((value >> 8) And 255)
             buffer(2) = CByte((value >> 16) And 255)
             buffer(3) = CByte((value >> 24) And 255)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             Return
         End If
 
         ' Write out the cache.
         value = list.Count
-        buffer = BinaryIo.fww
+        buffer = BinaryIo.Buffer
         buffer(0) = CByte(value And 255)
         buffer(1) = CByte((value >> 8) And 255)
         buffer(2) = CByte((value >> 16) And 255)
         buffer(3) = CByte((value >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
         Dim lastIndex As Integer = (list.Count - 1)
         Dim index As Integer = 0
@@ -49,8 +49,8 @@ Public NotInheritable Class EntryList
     ''' </summary>
     Friend Shared Function ReadEntries(Of EntryType As {New, RangeEntry})() As EntryList
         ' Read the number of entries.
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        Dim entryCount As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim entryCount As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         If (entryCount < 0) Then
             Return Nothing
         End If
@@ -150,7 +150,7 @@ Public NotInheritable Class EntryList
             Dim value As Long
 
             value = Offset
-            buffer = BinaryIo.fww
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(value And 255L)
             buffer(1) = CByte((value >> 8) And 255L)
             buffer(2) = CByte((value >> 16) And 255L)
@@ -159,10 +159,10 @@ Public NotInheritable Class EntryList
             buffer(5) = CByte((value >> 40) And 255L)
             buffer(6) = CByte((value >> 48) And 255L)
             buffer(7) = CByte((value >> 56) And 255L)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             value = Address
-            buffer = BinaryIo.fww
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(value And 255L)
             buffer(1) = CByte((value >> 8) And 255L)
             buffer(2) = CByte((value >> 16) And 255L)
@@ -171,10 +171,10 @@ Public NotInheritable Class EntryList
             buffer(5) = CByte((value >> 40) And 255L)
             buffer(6) = CByte((value >> 48) And 255L)
             buffer(7) = CByte((value >> 56) And 255L)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             value = GetLength()
-            buffer = BinaryIo.fww
+            buffer = BinaryIo.Buffer
             buffer(0) = CByte(value And 255L)
             buffer(1) = CByte((value >> 8) And 255L)
             buffer(2) = CByte((value >> 16) And 255L)
@@ -183,7 +183,7 @@ Public NotInheritable Class EntryList
             buffer(5) = CByte((value >> 40) And 255L)
             buffer(6) = CByte((value >> 48) And 255L)
             buffer(7) = CByte((value >> 56) And 255L)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         ''' <summary>
@@ -191,12 +191,12 @@ Public NotInheritable Class EntryList
         ''' produces only on little-endian hosts.
         ''' </summary>
         Friend Overridable Sub ReadFrom()
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            Offset = BitConverter.ToInt64(BinaryIo.fww, 0)
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            Address = BitConverter.ToInt64(BinaryIo.fww, 0)
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            SetLength(BitConverter.ToInt64(BinaryIo.fww, 0))
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            Offset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            Address = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            SetLength(BitConverter.ToInt64(BinaryIo.Buffer, 0))
         End Sub
 
         ''' <summary>
@@ -225,16 +225,16 @@ Public NotInheritable Class EntryList
         ''' <summary>
         ''' Returns the entry to the state of a newly constructed one.
         ''' </summary>
-        Private Sub ResetEntry() Implements IResettable.__nf5323ef81b2c2ddd914d4c00
+        Private Sub ResetEntry() Implements IResettable.Reset
             Offset = 0
             Address = 0
             SetLength(0)
         End Sub
 
-        Private Sub ReleaseEntry() Implements IResettable.__n7a8bd7cd5fafbb6e628fc559
+        Private Sub ReleaseEntry() Implements IResettable.RefreshFromPool
         End Sub
 
-        Private Function GetCacheSize() As Long Implements CacheItem.__nfa47a71601344618f30c450f
+        Private Function GetCacheSize() As Long Implements CacheItem.GetByteSize
             Return 48
         End Function
 

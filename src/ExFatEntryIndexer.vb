@@ -278,7 +278,7 @@ Friend NotInheritable Class ExFatEntryIndexer
 
         ' File and stream entries plus one name entry per 15 characters. A 20-character name needs
         ' 2 name entries, so 4 entries or 128 bytes.
-        Dim entryCount As Integer = CInt(2L + SizeFormatter.RoundUp(nameLength, 15L) \ 15L)
+        Dim entryCount As Integer = CInt(2L + SizeFormatter.AlignUp(nameLength, 15L) \ 15L)
         If entryCount * 32 <> length Then
             TraceLog.WriteToFile(StringResolver.Lookup(-2108073021), entryCount * 32, length, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return

@@ -233,10 +233,10 @@ Partial Friend MustInherit Class FatVolumeBase
         Array.Reverse(matchPaths)
 
         For i2 = 0 To Math.Min(matchPaths.Length - 1, 4)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078929), matchPaths(i2).rgm, matchPaths(i2).rgl, matchVals(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078929), matchPaths(i2).High, matchPaths(i2).Low, matchVals(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
-        bestVoffset = CLng(matchPaths(0).rgm)
-        bestSector = If(matchPaths(0).rgl <= Long.MaxValue, CLng(matchPaths(0).rgl), Not CLng(Not matchPaths(0).rgl))
+        bestVoffset = CLng(matchPaths(0).High)
+        bestSector = If(matchPaths(0).Low <= Long.MaxValue, CLng(matchPaths(0).Low), Not CLng(Not matchPaths(0).Low))
         If _volume.GetScaledTimestamp() <> bestVoffset OrElse _volume.prn <> bestSector Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051183), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetScaledTimestamp(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -262,7 +262,7 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim haaga = New UptimeClock
         Dim sously As Long = Math.Min(268435456L, Me._volume.prn + _volume.GetScaledTimestamp() * 2)
         sously = Math.Max(sously, _volume.GetScaledTimestamp() * 2)
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.iwc(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.FormatSize(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 
         Dim searchBufferSize = 128 * 1024
@@ -679,7 +679,7 @@ Partial Friend MustInherit Class FatVolumeBase
         Friend Overrides Sub ResetVersion()
             MyBase.ResetVersion()
             Dim value As Long = GetFirstCluster()
-            Dim data As Byte() = BinaryIo.fww
+            Dim data As Byte() = BinaryIo.Buffer
             data(0) = CByte(value And 255L)
             data(1) = CByte((value >> 8) And 255L)
             data(2) = CByte((value >> 16) And 255L)
@@ -691,15 +691,15 @@ Partial Friend MustInherit Class FatVolumeBase
             ' Writes the first cluster (8 bytes, little-endian), the contiguous flag (1 byte), the
             ' size (8 bytes) and the marked flag (1 byte). The reader below expects exactly this
             ' order.
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             If IsContiguous() Then
-                BinaryIo.fww(0) = 1
+                BinaryIo.Buffer(0) = 1
             Else
-                BinaryIo.fww(0) = 0
+                BinaryIo.Buffer(0) = 0
             End If
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
             value = GetFileSize()
-            data = BinaryIo.fww
+            data = BinaryIo.Buffer
             data(0) = CByte(value And 255L)
             data(1) = CByte((value >> 8) And 255L)
             data(2) = CByte((value >> 16) And 255L)
@@ -708,39 +708,39 @@ Partial Friend MustInherit Class FatVolumeBase
             data(5) = CByte((value >> 40) And 255L)
             data(6) = CByte((value >> 48) And 255L)
             data(7) = CByte((value >> 56) And 255L)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             If IsMarked() Then
-                BinaryIo.fww(0) = 1
+                BinaryIo.Buffer(0) = 1
             Else
-                BinaryIo.fww(0) = 0
+                BinaryIo.Buffer(0) = 0
             End If
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
         End Sub
 
         Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6(scanner As IScanner)
             MyBase.__n2b7deda6e0cf05cd6d2c36d6(scanner)
             Dim flag As Boolean
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            SetFirstCluster(BitConverter.ToInt64(BinaryIo.fww, 0))
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            SetFirstCluster(BitConverter.ToInt64(BinaryIo.Buffer, 0))
             flag = False
-            BinaryIo.fwx(BinaryIo.fww, 0, 1)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
             ' Any flag byte other than 0 or 1 throws, so a corrupt record fails instead of loading
             ' a wrong flag.
-            If BinaryIo.fww(0) = 0 Then
+            If BinaryIo.Buffer(0) = 0 Then
                 flag = False
-            ElseIf BinaryIo.fww(0) = 1 Then
+            ElseIf BinaryIo.Buffer(0) = 1 Then
                 flag = True
             Else
                 Throw New InvalidOperationException(StringResolver.Lookup(-2108160375))
             End If
             SetContiguous(flag)
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            SetFileSize(BitConverter.ToInt64(BinaryIo.fww, 0))
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            SetFileSize(BitConverter.ToInt64(BinaryIo.Buffer, 0))
             flag = False
-            BinaryIo.fwx(BinaryIo.fww, 0, 1)
-            If BinaryIo.fww(0) = 0 Then
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+            If BinaryIo.Buffer(0) = 0 Then
                 flag = False
-            ElseIf BinaryIo.fww(0) = 1 Then
+            ElseIf BinaryIo.Buffer(0) = 1 Then
                 flag = True
             Else
                 Throw New InvalidOperationException(StringResolver.Lookup(-2108160375))
@@ -767,7 +767,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 ' a read.
                 Dim cacheStart As Long = -32768
                 Try
-                    Dim remaining As Long = SizeFormatter.iwe(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                    Dim remaining As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
                     Dim cluster As Long = GetFirstCluster()
                     ' When IsMarked is True the chain is followed to its end, whatever the file
                     ' size says. _seenClusters stops the walk on a loop.
@@ -887,7 +887,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 clusters.AddRange(_chain._clusterNumbers)
             Else
                 ' Assumes the file occupies consecutive clusters from its first cluster.
-                Dim total As Long = SizeFormatter.iwe(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                Dim total As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
                 clusters.Capacity = CInt(total)
                 For k As Long = 0 To total - 1
                     clusters.Add(GetFirstCluster() + k)
@@ -916,16 +916,16 @@ Partial Friend MustInherit Class FatVolumeBase
             Friend _isTruncated As Boolean = False
             Friend Shared Pool As New ObjectPool(Of ClusterChainBuffer)(StringResolver.Lookup(-2108047824))
 
-            Private Sub ClearState() Implements IResettable.__nf5323ef81b2c2ddd914d4c00
+            Private Sub ClearState() Implements IResettable.Reset
                 _clusterNumbers.Clear()
                 _seenClusters.Clear()
                 _isTruncated = False
             End Sub
 
-            Private Sub Touch() Implements IResettable.__n7a8bd7cd5fafbb6e628fc559
+            Private Sub Touch() Implements IResettable.RefreshFromPool
             End Sub
 
-            Private Function EstimateSize() As Long Implements CacheItem.__nfa47a71601344618f30c450f
+            Private Function EstimateSize() As Long Implements CacheItem.GetByteSize
                 ' 40 bytes plus 8 per list slot and 16 per set item. A capacity of 16 with 10 seen
                 ' clusters gives 328.
                 Return 40 + _clusterNumbers.Capacity * 8 + _seenClusters.Count * 2 * 8

@@ -1,8 +1,8 @@
 Friend Module WordPairCodec
 
     ''' <summary>
-    ''' Reads 16 bytes at offset as two little-endian 64-bit words, with bytes 0-7 going to rgl and
-    ''' bytes 8-15 to rgm. For example, bytes 01 02 followed by six zeros give rgl = 513. Requires
+    ''' Reads 16 bytes at offset as two little-endian 64-bit words, with bytes 0-7 going to Low and
+    ''' bytes 8-15 to High. For example, bytes 01 02 followed by six zeros give Low = 513. Requires
     ''' offset + 16 &lt;= data.Length.
     ''' </summary>
     Friend Function ReadWordPair(data As Byte(), offset As Integer) As CacheKey
@@ -11,9 +11,9 @@ Friend Module WordPairCodec
 
         ' Each byte is widened with CULng before shifting. Shifting a Byte by 8 or more would mask
         ' the shift count to 0-7 and leave a Byte.
-        Result.rgl = data(offset + 0) Or CULng(data(offset + 1)) << 8 Or CULng(data(offset + 2)) << 16 Or CULng(data(offset + 3)) << 24 _
+        Result.Low = data(offset + 0) Or CULng(data(offset + 1)) << 8 Or CULng(data(offset + 2)) << 16 Or CULng(data(offset + 3)) << 24 _
                      Or CULng(data(offset + 4)) << 32 Or CULng(data(offset + 5)) << 40 Or CULng(data(offset + 6)) << 48 Or CULng(data(offset + 7)) << 56
-        Result.rgm = data(offset + 8 + 0) Or CULng(data(offset + 8 + 1)) << 8 Or CULng(data(offset + 8 + 2)) << 16 Or CULng(data(offset + 8 + 3)) << 24 _
+        Result.High = data(offset + 8 + 0) Or CULng(data(offset + 8 + 1)) << 8 Or CULng(data(offset + 8 + 2)) << 16 Or CULng(data(offset + 8 + 3)) << 24 _
                      Or CULng(data(offset + 8 + 4)) << 32 Or CULng(data(offset + 8 + 5)) << 40 Or CULng(data(offset + 8 + 6)) << 48 Or CULng(data(offset + 8 + 7)) << 56
 
         Return Result
@@ -26,22 +26,22 @@ Friend Module WordPairCodec
     ''' </summary>
     Friend Sub WriteWordPair(data As Byte(), offset As Integer, value As CacheKey)
 
-        data(offset + 0) = CByte(value.rgl And 255UL)
-        data(offset + 1) = CByte(value.rgl >> 8 And 255UL)
-        data(offset + 2) = CByte(value.rgl >> 16 And 255UL)
-        data(offset + 3) = CByte(value.rgl >> 24 And 255UL)
-        data(offset + 4) = CByte(value.rgl >> 32 And 255UL)
-        data(offset + 5) = CByte(value.rgl >> 40 And 255UL)
-        data(offset + 6) = CByte(value.rgl >> 48 And 255UL)
-        data(offset + 7) = CByte(value.rgl >> 56 And 255UL)
-        data(offset + 8 + 0) = CByte(value.rgm And 255UL)
-        data(offset + 8 + 1) = CByte(value.rgm >> 8 And 255UL)
-        data(offset + 8 + 2) = CByte(value.rgm >> 16 And 255UL)
-        data(offset + 8 + 3) = CByte(value.rgm >> 24 And 255UL)
-        data(offset + 8 + 4) = CByte(value.rgm >> 32 And 255UL)
-        data(offset + 8 + 5) = CByte(value.rgm >> 40 And 255UL)
-        data(offset + 8 + 6) = CByte(value.rgm >> 48 And 255UL)
-        data(offset + 8 + 7) = CByte(value.rgm >> 56 And 255UL)
+        data(offset + 0) = CByte(value.Low And 255UL)
+        data(offset + 1) = CByte(value.Low >> 8 And 255UL)
+        data(offset + 2) = CByte(value.Low >> 16 And 255UL)
+        data(offset + 3) = CByte(value.Low >> 24 And 255UL)
+        data(offset + 4) = CByte(value.Low >> 32 And 255UL)
+        data(offset + 5) = CByte(value.Low >> 40 And 255UL)
+        data(offset + 6) = CByte(value.Low >> 48 And 255UL)
+        data(offset + 7) = CByte(value.Low >> 56 And 255UL)
+        data(offset + 8 + 0) = CByte(value.High And 255UL)
+        data(offset + 8 + 1) = CByte(value.High >> 8 And 255UL)
+        data(offset + 8 + 2) = CByte(value.High >> 16 And 255UL)
+        data(offset + 8 + 3) = CByte(value.High >> 24 And 255UL)
+        data(offset + 8 + 4) = CByte(value.High >> 32 And 255UL)
+        data(offset + 8 + 5) = CByte(value.High >> 40 And 255UL)
+        data(offset + 8 + 6) = CByte(value.High >> 48 And 255UL)
+        data(offset + 8 + 7) = CByte(value.High >> 56 And 255UL)
 
     End Sub
 

@@ -1517,16 +1517,16 @@ Friend Module Helpers
             '-----------------------------------------------------------------------
             valueHolder = low
             offsetIndex = 0
-            ' Every field is staged in BinaryIo.fww before writing. That array must hold at least
+            ' Every field is staged in BinaryIo.Buffer before writing. That array must hold at least
             ' 8 bytes and must not be used elsewhere during a save.
-            buff = BinaryIo.fww
+            buff = BinaryIo.Buffer
 
             buff(offsetIndex + 0) = CType(valueHolder And &HFF, Byte)
             buff(offsetIndex + 1) = CType((valueHolder >> 8) And &HFF, Byte)
             buff(offsetIndex + 2) = CType((valueHolder >> 16) And &HFF, Byte)
             buff(offsetIndex + 3) = CType((valueHolder >> 24) And &HFF, Byte)
 
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             For Each fileKeyValue As System.Collections.Generic.KeyValuePair(Of Int64, Int64) In _entries
 
@@ -1534,7 +1534,7 @@ Friend Module Helpers
                 buff = Nothing
                 offsetIndex = 0
                 longHolder = 0
-                buff = BinaryIo.fww
+                buff = BinaryIo.Buffer
                 offsetIndex = 0
                 longHolder = entryValue
                 buff(offsetIndex + 0) = CType(longHolder And &HFF, Byte)
@@ -1545,13 +1545,13 @@ Friend Module Helpers
                 buff(offsetIndex + 5) = CType((longHolder >> 40) And &HFF, Byte)
                 buff(offsetIndex + 6) = CType((longHolder >> 48) And &HFF, Byte)
                 buff(offsetIndex + 7) = CType((longHolder >> 56) And &HFF, Byte)
-                BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
                 entryValue = fileKeyValue.Value
                 buff = Nothing
                 offsetIndex = 0
                 longHolder = 0
-                buff = BinaryIo.fww
+                buff = BinaryIo.Buffer
                 offsetIndex = 0
                 longHolder = entryValue
                 buff(offsetIndex + 0) = CType(longHolder And &HFF, Byte)
@@ -1562,7 +1562,7 @@ Friend Module Helpers
                 buff(offsetIndex + 5) = CType((longHolder >> 40) And &HFF, Byte)
                 buff(offsetIndex + 6) = CType((longHolder >> 48) And &HFF, Byte)
                 buff(offsetIndex + 7) = CType((longHolder >> 56) And &HFF, Byte)
-                BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             Next
 
@@ -1570,7 +1570,7 @@ Friend Module Helpers
             buff = Nothing
             offsetIndex = 0
             longHolder = 0
-            buff = BinaryIo.fww
+            buff = BinaryIo.Buffer
             offsetIndex = 0
             longHolder = entryValue
             buff(offsetIndex + 0) = CType(longHolder And &HFF, Byte)
@@ -1581,13 +1581,13 @@ Friend Module Helpers
             buff(offsetIndex + 5) = CType((longHolder >> 40) And &HFF, Byte)
             buff(offsetIndex + 6) = CType((longHolder >> 48) And &HFF, Byte)
             buff(offsetIndex + 7) = CType((longHolder >> 56) And &HFF, Byte)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             entryValue = Timestamp
             buff = Nothing
             offsetIndex = 0
             longHolder = 0
-            buff = BinaryIo.fww
+            buff = BinaryIo.Buffer
             offsetIndex = 0
             longHolder = entryValue
             buff(offsetIndex + 0) = CType(longHolder And &HFF, Byte)
@@ -1598,7 +1598,7 @@ Friend Module Helpers
             buff(offsetIndex + 5) = CType((longHolder >> 40) And &HFF, Byte)
             buff(offsetIndex + 6) = CType((longHolder >> 48) And &HFF, Byte)
             buff(offsetIndex + 7) = CType((longHolder >> 56) And &HFF, Byte)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             '-----------------------------------------------------------------------
             ' write the name length and bytes to the stream:
@@ -1615,44 +1615,44 @@ Friend Module Helpers
                     buff = Nothing
                     offsetIndex = 0
                     valueHolder = 0
-                    buff = BinaryIo.fww
+                    buff = BinaryIo.Buffer
                     valueHolder = low
                     offsetIndex = 0
                     buff(offsetIndex + 0) = CType(valueHolder And &HFF, Byte)
                     buff(offsetIndex + 1) = CType((valueHolder >> 8) And &HFF, Byte)
                     buff(offsetIndex + 2) = CType((valueHolder >> 16) And &HFF, Byte)
                     buff(offsetIndex + 3) = CType((valueHolder >> 24) And &HFF, Byte)
-                    BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
                 ElseIf (fsoNameByte.Length = 0) Then
                     low = 0
                     buff = Nothing
                     offsetIndex = 0
                     valueHolder = 0
-                    buff = BinaryIo.fww
+                    buff = BinaryIo.Buffer
                     valueHolder = low
                     offsetIndex = 0
                     buff(offsetIndex + 0) = CType(valueHolder And &HFF, Byte)
                     buff(offsetIndex + 1) = CType((valueHolder >> 8) And &HFF, Byte)
                     buff(offsetIndex + 2) = CType((valueHolder >> 16) And &HFF, Byte)
                     buff(offsetIndex + 3) = CType((valueHolder >> 24) And &HFF, Byte)
-                    BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
                 Else
                     low = fsoNameByte.Length
                     buff = Nothing
                     offsetIndex = 0
                     valueHolder = 0
-                    buff = BinaryIo.fww
+                    buff = BinaryIo.Buffer
                     valueHolder = low
                     offsetIndex = 0
                     buff(offsetIndex + 0) = CType(valueHolder And &HFF, Byte)
                     buff(offsetIndex + 1) = CType((valueHolder >> 8) And &HFF, Byte)
                     buff(offsetIndex + 2) = CType((valueHolder >> 16) And &HFF, Byte)
                     buff(offsetIndex + 3) = CType((valueHolder >> 24) And &HFF, Byte)
-                    BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                     ' Write the name bytes
-                    BinaryIo.fwl.Write(fsoNameByte, 0, fsoNameByte.Length)
+                    BinaryIo.Output.Write(fsoNameByte, 0, fsoNameByte.Length)
                 End If
             Else
 
@@ -1664,44 +1664,44 @@ Friend Module Helpers
                     buff = Nothing
                     offsetIndex = 0
                     valueHolder = 0
-                    buff = BinaryIo.fww
+                    buff = BinaryIo.Buffer
                     valueHolder = low
                     offsetIndex = 0
                     buff(offsetIndex + 0) = CType(valueHolder And &HFF, Byte)
                     buff(offsetIndex + 1) = CType((valueHolder >> 8) And &HFF, Byte)
                     buff(offsetIndex + 2) = CType((valueHolder >> 16) And &HFF, Byte)
                     buff(offsetIndex + 3) = CType((valueHolder >> 24) And &HFF, Byte)
-                    BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
                 ElseIf (fsoNameByte.Length = 0) Then
                     low = 0
                     buff = Nothing
                     offsetIndex = 0
                     valueHolder = 0
-                    buff = BinaryIo.fww
+                    buff = BinaryIo.Buffer
                     valueHolder = low
                     offsetIndex = 0
                     buff(offsetIndex + 0) = CType(valueHolder And &HFF, Byte)
                     buff(offsetIndex + 1) = CType((valueHolder >> 8) And &HFF, Byte)
                     buff(offsetIndex + 2) = CType((valueHolder >> 16) And &HFF, Byte)
                     buff(offsetIndex + 3) = CType((valueHolder >> 24) And &HFF, Byte)
-                    BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
                 Else
                     low = fsoNameByte.Length
                     buff = Nothing
                     offsetIndex = 0
                     valueHolder = 0
-                    buff = BinaryIo.fww
+                    buff = BinaryIo.Buffer
                     valueHolder = low
                     offsetIndex = 0
                     buff(offsetIndex + 0) = CType(valueHolder And &HFF, Byte)
                     buff(offsetIndex + 1) = CType((valueHolder >> 8) And &HFF, Byte)
                     buff(offsetIndex + 2) = CType((valueHolder >> 16) And &HFF, Byte)
                     buff(offsetIndex + 3) = CType((valueHolder >> 24) And &HFF, Byte)
-                    BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+                    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
                     ' Write the name bytes
-                    BinaryIo.fwl.Write(fsoNameByte, 0, fsoNameByte.Length)
+                    BinaryIo.Output.Write(fsoNameByte, 0, fsoNameByte.Length)
                 End If
 
             End If
@@ -1710,7 +1710,7 @@ Friend Module Helpers
             buff = Nothing
             offsetIndex = 0
             longHolder = 0
-            buff = BinaryIo.fww
+            buff = BinaryIo.Buffer
             offsetIndex = 0
             longHolder = entryValue
             buff(offsetIndex + 0) = CType(longHolder And &HFF, Byte)
@@ -1721,7 +1721,7 @@ Friend Module Helpers
             buff(offsetIndex + 5) = CType((longHolder >> 40) And &HFF, Byte)
             buff(offsetIndex + 6) = CType((longHolder >> 48) And &HFF, Byte)
             buff(offsetIndex + 7) = CType((longHolder >> 56) And &HFF, Byte)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         Friend Sub LoadEntries()
@@ -1733,9 +1733,9 @@ Friend Module Helpers
             '----------------------------------------------------------------------
             Dim buffer As Byte() = Nothing
             Dim offset As Int32 = 0
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
 
-            buffer = BinaryIo.fww
+            buffer = BinaryIo.Buffer
             offset = 0
             ' BitConverter reads in machine byte order, while SaveEntries writes the least
             ' significant byte first with shifts. The two agree only on little-endian hardware.
@@ -1752,15 +1752,15 @@ Friend Module Helpers
 
                 buffer2 = Nothing
                 pos2 = 0
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                buffer2 = BinaryIo.fww
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                buffer2 = BinaryIo.Buffer
                 pos2 = 0
                 entryKey = System.BitConverter.ToInt64(buffer2, pos2)
 
                 buffer2 = Nothing
                 pos2 = 0
-                BinaryIo.fwx(BinaryIo.fww, 0, 8)
-                buffer2 = BinaryIo.fww
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                buffer2 = BinaryIo.Buffer
                 pos2 = 0
                 entryValue = System.BitConverter.ToInt64(buffer2, pos2)
 
@@ -1770,15 +1770,15 @@ Friend Module Helpers
 
             buffer2 = Nothing
             pos2 = 0
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            buffer2 = BinaryIo.fww
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            buffer2 = BinaryIo.Buffer
             pos2 = 0
             Checksum = System.BitConverter.ToInt64(buffer2, pos2)
 
             buffer2 = Nothing
             pos2 = 0
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            buffer2 = BinaryIo.fww
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            buffer2 = BinaryIo.Buffer
             pos2 = 0
             Timestamp = System.BitConverter.ToInt64(buffer2, pos2)
 
@@ -1790,10 +1790,10 @@ Friend Module Helpers
             Dim aConvertBuffer As Byte() = Nothing
             Dim convertPos As Int32 = 0
 
-            BinaryIo.fwx(BinaryIo.fww, 0, 4)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
 
             convertPos = 0
-            aConvertBuffer = BinaryIo.fww
+            aConvertBuffer = BinaryIo.Buffer
             len = System.BitConverter.ToInt32(aConvertBuffer, convertPos)
 
             ' Mirrors the length rule in SaveEntries: negative means Nothing, 0 means an empty
@@ -1804,7 +1804,7 @@ Friend Module Helpers
                 buffer3 = (New Byte(0 - 1) {})
             Else
                 Dim bufferRet(len - 1) As Byte
-                BinaryIo.fwx(bufferRet, 0, len)
+                BinaryIo.ReadExact(bufferRet, 0, len)
                 buffer3 = bufferRet
             End If
 
@@ -1816,8 +1816,8 @@ Friend Module Helpers
 
             buffer2 = Nothing
             pos2 = 0
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            buffer2 = BinaryIo.fww
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            buffer2 = BinaryIo.Buffer
             pos2 = 0
             Flags = System.BitConverter.ToInt64(buffer2, pos2)
         End Sub

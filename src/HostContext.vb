@@ -275,17 +275,17 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   ''' </summary>
   Private Shared Sub WriteMarker()
     WriteInt32(StateMarker)
-    WriteInt32(BinaryIo.MarkerSequence)
-    BinaryIo.MarkerSequence = (BinaryIo.MarkerSequence + 1) And 65535
+    WriteInt32(BinaryIo.Sequence)
+    BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
   End Sub
 
   Private Shared Function ReadInt32() As Integer
-    BinaryIo.ReadBlock(BinaryIo.Buffer, 0, 4)
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
     Return BitConverter.ToInt32(BinaryIo.Buffer, 0)
   End Function
 
   Private Shared Function ReadInt64() As Long
-    BinaryIo.ReadBlock(BinaryIo.Buffer, 0, 8)
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
     Return BitConverter.ToInt64(BinaryIo.Buffer, 0)
   End Function
 
@@ -298,14 +298,14 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       data = New Byte() {}
     Else
       data = New Byte(length - 1) {}
-      BinaryIo.ReadBlock(data, 0, length)
+      BinaryIo.ReadExact(data, 0, length)
     End If
     If data Is Nothing Then Return Nothing
     Return Encoding.UTF8.GetString(data)
   End Function
 
   Private Shared Function ReadBoolean() As Boolean
-    BinaryIo.ReadBlock(BinaryIo.Buffer, 0, 1)
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
     If BinaryIo.Buffer(0) = 0 Then Return False
     If BinaryIo.Buffer(0) = 1 Then Return True
     Throw New InvalidOperationException(StringResolver.Lookup(-2108160375))
@@ -318,10 +318,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   Private Shared Sub ReadMarker()
     Dim marker As Integer = ReadInt32()
     Dim sequence As Integer = ReadInt32()
-    If Not (marker = StateMarker) Or Not (sequence = BinaryIo.MarkerSequence) Then
+    If Not (marker = StateMarker) Or Not (sequence = BinaryIo.Sequence) Then
       Throw New InvalidOperationException(StringResolver.Lookup(-2108130956))
     End If
-    BinaryIo.MarkerSequence = (BinaryIo.MarkerSequence + 1) And 65535
+    BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
   End Sub
 
 #End Region
@@ -960,14 +960,14 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Friend Indices As New List(Of Integer)
     Friend Shared Pool As New ObjectPool(Of PendingBatch)(StringResolver.Lookup(-2108064553))
 
-    Private Sub Clear() Implements IResettable.Clear
+    Private Sub Clear() Implements IResettable.Reset
       Me.Source = Nothing
       Indices.Clear()
     End Sub
-    Private Sub Release() Implements IResettable.Release
+    Private Sub Release() Implements IResettable.RefreshFromPool
     End Sub
 
-    Private Function GetEstimatedSize() As Long Implements CacheItem.GetEstimatedSize
+    Private Function GetEstimatedSize() As Long Implements CacheItem.GetByteSize
       ' Example: an Indices capacity of 16 gives 40 + 64 = 104 bytes.
       Return 40 + 4 * Indices.Capacity
     End Function

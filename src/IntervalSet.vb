@@ -871,58 +871,58 @@ Partial Friend NotInheritable Class IntervalSet
         Dim value As Long
         Dim written As Long
 
-        BinaryIo.fww(0) = CByte(magic And &HFFUI)
-        BinaryIo.fww(1) = CByte((magic >> 8) And &HFFUI)
-        BinaryIo.fww(2) = CByte((magic >> 16) And &HFFUI)
-        BinaryIo.fww(3) = CByte((magic >> 24) And &HFFUI)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Buffer(0) = CByte(magic And &HFFUI)
+        BinaryIo.Buffer(1) = CByte((magic >> 8) And &HFFUI)
+        BinaryIo.Buffer(2) = CByte((magic >> 16) And &HFFUI)
+        BinaryIo.Buffer(3) = CByte((magic >> 24) And &HFFUI)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-        sequence = BinaryIo.fwq
-        BinaryIo.fww(0) = CByte(sequence And 255)
-        BinaryIo.fww(1) = CByte((sequence >> 8) And 255)
-        BinaryIo.fww(2) = CByte((sequence >> 16) And 255)
-        BinaryIo.fww(3) = CByte((sequence >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
-        ' Writer and reader each advance BinaryIo.fwq after a record, wrapping 65535 to 0. Records
+        sequence = BinaryIo.Sequence
+        BinaryIo.Buffer(0) = CByte(sequence And 255)
+        BinaryIo.Buffer(1) = CByte((sequence >> 8) And 255)
+        BinaryIo.Buffer(2) = CByte((sequence >> 16) And 255)
+        BinaryIo.Buffer(3) = CByte((sequence >> 24) And 255)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
+        ' Writer and reader each advance BinaryIo.Sequence after a record, wrapping 65535 to 0. Records
         ' must therefore be read back in the same order they were written.
-        BinaryIo.fwq = (BinaryIo.fwq + 1) And 65535
+        BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
 
         value = Me.GetRangeCount()
-        BinaryIo.fww(0) = CByte(value And 255L)
-        BinaryIo.fww(1) = CByte((value >> 8) And 255L)
-        BinaryIo.fww(2) = CByte((value >> 16) And 255L)
-        BinaryIo.fww(3) = CByte((value >> 24) And 255L)
-        BinaryIo.fww(4) = CByte((value >> 32) And 255L)
-        BinaryIo.fww(5) = CByte((value >> 40) And 255L)
-        BinaryIo.fww(6) = CByte((value >> 48) And 255L)
-        BinaryIo.fww(7) = CByte((value >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Buffer(0) = CByte(value And 255L)
+        BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+        BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+        BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+        BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+        BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+        BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+        BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         written = 0
         For Each item As Interval In Me
             written += 1
 
             value = item.Start()
-            BinaryIo.fww(0) = CByte(value And 255L)
-            BinaryIo.fww(1) = CByte((value >> 8) And 255L)
-            BinaryIo.fww(2) = CByte((value >> 16) And 255L)
-            BinaryIo.fww(3) = CByte((value >> 24) And 255L)
-            BinaryIo.fww(4) = CByte((value >> 32) And 255L)
-            BinaryIo.fww(5) = CByte((value >> 40) And 255L)
-            BinaryIo.fww(6) = CByte((value >> 48) And 255L)
-            BinaryIo.fww(7) = CByte((value >> 56) And 255L)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             value = item.Length
-            BinaryIo.fww(0) = CByte(value And 255L)
-            BinaryIo.fww(1) = CByte((value >> 8) And 255L)
-            BinaryIo.fww(2) = CByte((value >> 16) And 255L)
-            BinaryIo.fww(3) = CByte((value >> 24) And 255L)
-            BinaryIo.fww(4) = CByte((value >> 32) And 255L)
-            BinaryIo.fww(5) = CByte((value >> 40) And 255L)
-            BinaryIo.fww(6) = CByte((value >> 48) And 255L)
-            BinaryIo.fww(7) = CByte((value >> 56) And 255L)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Buffer(0) = CByte(value And 255L)
+            BinaryIo.Buffer(1) = CByte((value >> 8) And 255L)
+            BinaryIo.Buffer(2) = CByte((value >> 16) And 255L)
+            BinaryIo.Buffer(3) = CByte((value >> 24) And 255L)
+            BinaryIo.Buffer(4) = CByte((value >> 32) And 255L)
+            BinaryIo.Buffer(5) = CByte((value >> 40) And 255L)
+            BinaryIo.Buffer(6) = CByte((value >> 48) And 255L)
+            BinaryIo.Buffer(7) = CByte((value >> 56) And 255L)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         Next
 
         Trace.Assert(written = Me.GetRangeCount())
@@ -940,25 +940,25 @@ Partial Friend NotInheritable Class IntervalSet
         Dim start As Long
         Dim length As Long
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         ' BitConverter follows machine byte order, so these reads match the shifted little-endian
         ' bytes from Serialize only where BitConverter.IsLittleEndian is true.
-        readMagic = BitConverter.ToUInt32(BinaryIo.fww, 0)
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        readSequence = BitConverter.ToInt32(BinaryIo.fww, 0)
+        readMagic = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        readSequence = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         ' A wrong magic or an out-of-step sequence number is rejected before any run is added.
-        If Not (readMagic = magic) Or Not (readSequence = BinaryIo.fwq) Then
+        If Not (readMagic = magic) Or Not (readSequence = BinaryIo.Sequence) Then
             Throw New InvalidOperationException(StringResolver.Lookup(-2108130956))
         End If
-        BinaryIo.fwq = (BinaryIo.fwq + 1) And 65535
+        BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        count = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        count = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         For i As Long = 0 To count - 1
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            start = BitConverter.ToInt64(BinaryIo.fww, 0)
-            BinaryIo.fwx(BinaryIo.fww, 0, 8)
-            length = BitConverter.ToInt64(BinaryIo.fww, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            start = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            length = BitConverter.ToInt64(BinaryIo.Buffer, 0)
             ' AddRange merges touching runs and skips lengths of zero or less.
             Me.AddRange(start, length)
         Next

@@ -1393,10 +1393,10 @@ Partial Friend NotInheritable Class JpegDecoder
 			ResetState()
 		End Sub
 
-		Private Sub Prepare() Implements IResettable.Prepare
+		Private Sub Prepare() Implements IResettable.RefreshFromPool
 		End Sub
 
-		Private Function EstimatedSize() As Long Implements CacheItem.EstimatedSize
+		Private Function EstimatedSize() As Long Implements CacheItem.GetByteSize
 			Return 184L
 		End Function
 	End Class

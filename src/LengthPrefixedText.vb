@@ -40,24 +40,24 @@ Public NotInheritable Class LengthPrefixedText
         Else
             length = data.Length
         End If
-        Dim header As Byte() = BinaryIo.fww
+        Dim header As Byte() = BinaryIo.Buffer
         ' The length is written low byte first, so 300 becomes the bytes 44, 1, 0, 0.
         header(0) = CByte(length And 255)
         header(1) = CByte((length >> 8) And 255)
         header(2) = CByte((length >> 16) And 255)
         header(3) = CByte((length >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         If data IsNot Nothing AndAlso data.Length > 0 Then
-            BinaryIo.fwl.Write(data, 0, data.Length)
+            BinaryIo.Output.Write(data, 0, data.Length)
         End If
     End Sub
     Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
         MyBase.__n2b7deda6e0cf05cd6d2c36d6()
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         ' BitConverter uses the machine byte order, which matches the low-byte-first header only
         ' on little-endian hosts. A negative length restores null and zero restores an empty
         ' string.
-        Dim length As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        Dim length As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         Dim data As Byte()
         If length < 0 Then
             data = Nothing
@@ -65,7 +65,7 @@ Public NotInheritable Class LengthPrefixedText
             data = New Byte() {}
         Else
             Dim buffer(length - 1) As Byte
-            BinaryIo.fwx(buffer, 0, length)
+            BinaryIo.ReadExact(buffer, 0, length)
             data = buffer
         End If
         If data Is Nothing Then

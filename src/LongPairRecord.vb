@@ -13,7 +13,7 @@ Friend NotInheritable Class LongPairRecord
     Friend Overrides Sub Serialize()
         MyBase.Serialize()
         Dim value As ULong = _firstValue
-        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+        Dim buffer As Byte() = BinaryIo.Buffer
         Dim offset As Integer = 0
         buffer(offset + 0) = CByte(value And 255UL)
         buffer(offset + 1) = CByte((value >> 8) And 255UL)
@@ -23,9 +23,9 @@ Friend NotInheritable Class LongPairRecord
         buffer(offset + 5) = CByte((value >> 40) And 255UL)
         buffer(offset + 6) = CByte((value >> 48) And 255UL)
         buffer(offset + 7) = CByte((value >> 56) And 255UL)
-        BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 8)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         value = _secondValue
-        buffer = BinaryIo.ScratchBuffer
+        buffer = BinaryIo.Buffer
         offset = 0
         buffer(offset + 0) = CByte(value And 255UL)
         buffer(offset + 1) = CByte((value >> 8) And 255UL)
@@ -35,20 +35,20 @@ Friend NotInheritable Class LongPairRecord
         buffer(offset + 5) = CByte((value >> 40) And 255UL)
         buffer(offset + 6) = CByte((value >> 48) And 255UL)
         buffer(offset + 7) = CByte((value >> 56) And 255UL)
-        BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 8)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
     Friend Overrides Sub Load(ByVal scanner As IScanner)
         MyBase.Load(scanner)
         Dim buffer As Byte()
         Dim offset As Integer
-        BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 8)
-        buffer = BinaryIo.ScratchBuffer
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        buffer = BinaryIo.Buffer
         offset = 0
         _firstValue = CULng(buffer(offset + 0)) Or (CULng(buffer(offset + 1)) << 8) Or (CULng(buffer(offset + 2)) << 16) Or (CULng(buffer(offset + 3)) << 24) Or _
                       (CULng(buffer(offset + 4)) << 32) Or (CULng(buffer(offset + 5)) << 40) Or (CULng(buffer(offset + 6)) << 48) Or (CULng(buffer(offset + 7)) << 56)
-        BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 8)
-        buffer = BinaryIo.ScratchBuffer
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        buffer = BinaryIo.Buffer
         offset = 0
         _secondValue = CULng(buffer(offset + 0)) Or (CULng(buffer(offset + 1)) << 8) Or (CULng(buffer(offset + 2)) << 16) Or (CULng(buffer(offset + 3)) << 24) Or _
                        (CULng(buffer(offset + 4)) << 32) Or (CULng(buffer(offset + 5)) << 40) Or (CULng(buffer(offset + 6)) << 48) Or (CULng(buffer(offset + 7)) << 56)

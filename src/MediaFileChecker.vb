@@ -739,7 +739,7 @@ Friend NotInheritable Class MediaFileChecker
                     chunkEnd = position + 8 + chunkSize
                     ' Chunk data is padded to an even length. chunkEnd keeps the unpadded end for
                     ' the final check.
-                    chunkSize = SizeFormatter.RoundUp(chunkSize, 2)
+                    chunkSize = SizeFormatter.AlignUp(chunkSize, 2)
 
                     For i = 0 To 3
                         If Not (acceptAll Or Char.IsLetterOrDigit(fourCC(i)) Or fourCC(i) = "_") Then

@@ -452,13 +452,13 @@ Friend MustInherit Class NativeBuffer3
         Dim index As Integer = PageGroups.PendingPages.IndexOf(Me)
         Trace.Assert(index >= 0)
 
-        Dim scratch As Byte() = BinaryIo.fww
+        Dim scratch As Byte() = BinaryIo.Buffer
         Dim start As Integer = 0
         scratch(start + 0) = CByte(index And 255)
         scratch(start + 1) = CByte((index >> 8) And 255)
         scratch(start + 2) = CByte((index >> 16) And 255)
         scratch(start + 3) = CByte((index >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
     Friend Overrides Sub ResetState()

@@ -114,7 +114,7 @@ Partial Friend NotInheritable Class ObjectPool(Of T As {IResettable, CacheItem, 
                         bytes += _buckets(i).Bytes
                     End SyncLock
                 Next
-                result = String.Format(StringResolver.Lookup(-2108047324), _name, SizeFormatter.FormatBytes(bytes), SizeFormatter.FormatBytes(_byteLimit), count)
+                result = String.Format(StringResolver.Lookup(-2108047324), _name, SizeFormatter.FormatSize(bytes), SizeFormatter.FormatSize(_byteLimit), count)
             Catch ex As Exception
                 result = StringResolver.Lookup(-2108047352)
             End Try
@@ -122,7 +122,7 @@ Partial Friend NotInheritable Class ObjectPool(Of T As {IResettable, CacheItem, 
         Return result
     End Function
 
-    Friend Sub Clear()
+    Friend Sub Clear() Implements ICacheStatistics.Clear
         For i As Integer = 0 To _buckets.Length - 1
             SyncLock _buckets(i).LockObject
                 _buckets(i).Bytes = 0

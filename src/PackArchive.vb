@@ -249,7 +249,7 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
             Try
                 Dim remaining As Long = count
                 Do While remaining > 0
-                    Dim aligned As Long = SizeFormatter.iwf(offset, _chunkSize)
+                    Dim aligned As Long = SizeFormatter.AlignDown(offset, _chunkSize)
                     Dim inChunk = offset - aligned
                     Dim chunk = aligned \ _chunkSize
                     Dim length As Int64 = Math.Min(_chunkSize - inChunk, remaining)
@@ -474,7 +474,7 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
         End Function
         Public Overrides Function ToString() As String
             Return String.Format(StringResolver.Lookup(-2108071236), Id, BlockCount, BlockSize, ItemCount _
-              , SizeFormatter.iwc(CLng(ItemCount) * BlockSize))
+              , SizeFormatter.FormatSize(CLng(ItemCount) * BlockSize))
         End Function
         Friend Sub UpdateChecksum()
             Dim bytes(Marshal.SizeOf(Me)) As Byte
@@ -536,7 +536,7 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
         End Sub
         Public Overrides Function ToString() As String
             Return String.Format(StringResolver.Lookup(-2108071176), Tag, NextOffset _
-              , Length, SizeFormatter.iwc(Length))
+              , Length, SizeFormatter.FormatSize(Length))
         End Function
     End Class
 End Class

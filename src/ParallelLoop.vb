@@ -250,7 +250,7 @@ Partial Friend NotInheritable Class ParallelLoop
 				' Chunk size is the count rounded up to a multiple of the core count, divided by
 				' the core count. For 100 indexes on 8 cores, 104/8 gives 13, so 8 chunks of 13
 				' cover all 100.
-				Me._parallelForRangeSize = CInt(Fix(SizeFormatter.RoundUpToMultiple(Me._parallelForAfterLastIndex - Me._parallelForFirstIndex, Helpers.ProcessorCount) / Helpers.ProcessorCount))
+				Me._parallelForRangeSize = CInt(Fix(SizeFormatter.AlignUp(Me._parallelForAfterLastIndex - Me._parallelForFirstIndex, Helpers.ProcessorCount) / Helpers.ProcessorCount))
 				' The countdown is reset before any worker is woken, so an early Signal cannot be
 				' lost.
 				_tasksCompletedSignal.Reset(Helpers.ProcessorCount)

@@ -44,7 +44,7 @@ Friend NotInheritable Class ParityStripeSet
     Private Sub PrepareBuffers(length As Long)
         If _buffers(0) Is Nothing OrElse _buffers(0).Length < length Then
             For i As Integer = 0 To _buffers.Length - 1
-                Dim buffer(SizeFormatter.iwe(length, &H100000) - 1) As Byte
+                Dim buffer(SizeFormatter.AlignUp(length, &H100000) - 1) As Byte
                 _buffers(i) = buffer
             Next
         End If

@@ -160,7 +160,7 @@ Friend Module ProgressLog
                         cpuLoad = cpuSeconds / secondsSinceSample
                     Catch
                     End Try
-                    statsText = String.Format(StringResolver.Lookup(-2108147458), SizeFormatter.iwc(bytesPerSecond), busyPercent, cpuLoad)
+                    statsText = String.Format(StringResolver.Lookup(-2108147458), SizeFormatter.FormatSize(bytesPerSecond), busyPercent, cpuLoad)
                     _lastSampleTime = Date.Now
                     _lastBytes = StorageDevice2.SumBytesTransferred(_devices)
                     _lastElapsed = StorageDevice2.SumElapsed(_devices)

@@ -263,10 +263,10 @@ Friend NotInheritable Class Raid5Array
             ParityResults.Clear()
         End Sub
 
-        Private Sub Prepare() Implements IResettable.Prepare
+        Private Sub Prepare() Implements IResettable.RefreshFromPool
         End Sub
 
-        Private Function GetEstimatedSize() As Long Implements CacheItem.GetEstimatedSize
+        Private Function GetEstimatedSize() As Long Implements CacheItem.GetByteSize
             Return 64L
         End Function
     End Class

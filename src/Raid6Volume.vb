@@ -31,20 +31,20 @@ Friend NotInheritable Class Raid6Volume
 		' Two one-byte parity order values follow the base header; ReadHeader must read them back
 		' in this same order.
 		Dim val As Byte = CByte(ParityOffset)
-		BinaryIo.fww(0) = val
-		BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+		BinaryIo.Buffer(0) = val
+		BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
 		val = CByte(OtherParityOffset)
-		BinaryIo.fww(0) = val
-		BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+		BinaryIo.Buffer(0) = val
+		BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
 	End Sub
 
 	Friend Overrides Sub ReadHeader()
 		MyBase.ReadHeader()
 		' Order mirrors WriteHeader: ParityOffset first, then OtherParityOffset.
-		BinaryIo.fwx(BinaryIo.fww, 0, 1)
-		ParityOffset = CType(BinaryIo.fww(0), ParityOrder)
-		BinaryIo.fwx(BinaryIo.fww, 0, 1)
-		OtherParityOffset = CType(BinaryIo.fww(0), ParityOrder)
+		BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+		ParityOffset = CType(BinaryIo.Buffer(0), ParityOrder)
+		BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+		OtherParityOffset = CType(BinaryIo.Buffer(0), ParityOrder)
 	End Sub
 
 	Public Overrides Property DisplayModel() As String

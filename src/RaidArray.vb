@@ -60,7 +60,7 @@ Friend MustInherit Class RaidArray
             WriteInt32(0)
         Else
             WriteInt32(blob.Length)
-            BinaryIo.OutStream.Write(blob, 0, blob.Length)
+            BinaryIo.Output.Write(blob, 0, blob.Length)
         End If
 
     End Sub
@@ -75,7 +75,7 @@ Friend MustInherit Class RaidArray
         buf(5) = CByte((value >> 40) And 255L)
         buf(6) = CByte((value >> 48) And 255L)
         buf(7) = CByte((value >> 56) And 255L)
-        BinaryIo.OutStream.Write(BinaryIo.Buffer, 0, 8)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
     Private Shared Sub WriteInt32(ByVal value As Integer)
@@ -84,7 +84,7 @@ Friend MustInherit Class RaidArray
         buf(1) = CByte((value >> 8) And 255)
         buf(2) = CByte((value >> 16) And 255)
         buf(3) = CByte((value >> 24) And 255)
-        BinaryIo.OutStream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
     Friend Overrides Sub Deserialize()
@@ -92,14 +92,14 @@ Friend MustInherit Class RaidArray
         MyBase.Deserialize()
 
         ' Размер
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 8)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
         SetBlockSize(BitConverter.ToInt64(BinaryIo.Buffer, 0))
 
         Dim wb() As Byte = Nothing
         Dim ww As String = Nothing
         Dim cb As Integer = 0
 
-        BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         cb = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         ' Any negative length restores a null name, keeping a missing name distinct from an empty
         ' one.
@@ -109,7 +109,7 @@ Friend MustInherit Class RaidArray
             wb = New Byte(-1) {}
         Else
             Dim wtemp As Byte() = New Byte(cb - 1) {}
-            BinaryIo.ReadBytes(wtemp, 0, cb)
+            BinaryIo.ReadExact(wtemp, 0, cb)
             wb = wtemp
         End If
         ww = If(wb Is Nothing, Nothing, Text.Encoding.UTF8.GetString(wb))

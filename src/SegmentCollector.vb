@@ -35,10 +35,10 @@ Public NotInheritable Class SegmentCollector
         Public Sub ReleaseEntry() Implements IResettable.Reset
         End Sub
 
-        Public Sub ClearEntry() Implements IResettable.Touch
+        Public Sub ClearEntry() Implements IResettable.RefreshFromPool
         End Sub
 
-        Public Function FixedSize() As Long Implements CacheItem.EstimateSize
+        Public Function FixedSize() As Long Implements CacheItem.GetByteSize
             Return 6 * 8
         End Function
     End Class
@@ -124,13 +124,13 @@ Public NotInheritable Class SegmentCollector
         unit_pool.ReturnRange(data_list2)
     End Sub
 
-    Public Sub Touch() Implements IResettable.Touch
+    Public Sub Touch() Implements IResettable.RefreshFromPool
     End Sub
 
     ''' <summary>
     ''' Counts 8 bytes per list slot by Capacity, not Count, plus 64 bytes fixed.
     ''' </summary>
-    Public Function EstimateSize() As Long Implements CacheItem.EstimateSize
+    Public Function EstimateSize() As Long Implements CacheItem.GetByteSize
         Return 8 * 8 + data_list2.Capacity * 8 + data_list1.Capacity * 8
     End Function
 End Class

@@ -25,7 +25,7 @@ Friend NotInheritable Class SparseBitSet
 
 		' shiftBits becomes the bit length of k. For example, k = 4 gives shiftBits 3 and a bucket
 		' span of 8.
-		Dim k As UInteger = CUInt(SizeFormatter.RoundUp(value, 65536L) \ 65536L)
+		Dim k As UInteger = CUInt(SizeFormatter.AlignUp(value, 65536L) \ 65536L)
 
 		Dim g As UInteger = 0
 		Do While CLng(k) > 0

@@ -192,7 +192,7 @@ Friend NotInheritable Class SparseDisk
             i += 1L
         End While
 
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108123003), _grainMap.Count, SizeFormatter.FormatBytes(_grainMap.Count * _currentOffset), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108123003), _grainMap.Count, SizeFormatter.FormatSize(_grainMap.Count * _currentOffset), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
     ''' <summary>
@@ -244,7 +244,7 @@ Friend NotInheritable Class SparseDisk
 
                 Dim sectorLen = Math.Min(remainingLen, _currentOffset - sectorOfs)
 
-                Dim key = SizeFormatter.RoundDown(ofs, _currentOffset)
+                Dim key = SizeFormatter.AlignDown(ofs, _currentOffset)
 
                 Dim sectorLoc As Long
 

@@ -61,34 +61,34 @@ Public MustInherit Class StorageDevice
     ''' </summary>
     Friend Overridable Sub WriteHeader()
         Dim magic As UInteger = &HABCDEF00UI
-        Dim scratch As Byte() = BinaryIo.Scratch
+        Dim scratch As Byte() = BinaryIo.Buffer
         scratch(0) = CByte(magic And 255UI)
         scratch(1) = CByte((magic >> 8) And 255UI)
         scratch(2) = CByte((magic >> 16) And 255UI)
         scratch(3) = CByte((magic >> 24) And 255UI)
-        BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
         Dim sequence As Integer = BinaryIo.Sequence
-        scratch = BinaryIo.Scratch
+        scratch = BinaryIo.Buffer
         scratch(0) = CByte(sequence And 255)
         scratch(1) = CByte((sequence >> 8) And 255)
         scratch(2) = CByte((sequence >> 16) And 255)
         scratch(3) = CByte((sequence >> 24) And 255)
-        BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         ' The sequence wraps at 65536 (65535 becomes 0). Writer and reader each advance it, so
         ' records must be read in the order they were written.
         BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
 
         Dim status As Integer = CInt(GetStatusCode())
-        scratch = BinaryIo.Scratch
+        scratch = BinaryIo.Buffer
         scratch(0) = CByte(status And 255)
         scratch(1) = CByte((status >> 8) And 255)
         scratch(2) = CByte((status >> 16) And 255)
         scratch(3) = CByte((status >> 24) And 255)
-        BinaryIo.Output.Write(BinaryIo.Scratch, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
         Dim busyCount As Long = GetBusyCount()
-        scratch = BinaryIo.Scratch
+        scratch = BinaryIo.Buffer
         scratch(0) = CByte(busyCount And 255L)
         scratch(1) = CByte((busyCount >> 8) And 255L)
         scratch(2) = CByte((busyCount >> 16) And 255L)
@@ -97,7 +97,7 @@ Public MustInherit Class StorageDevice
         scratch(5) = CByte((busyCount >> 40) And 255L)
         scratch(6) = CByte((busyCount >> 48) And 255L)
         scratch(7) = CByte((busyCount >> 56) And 255L)
-        BinaryIo.Output.Write(BinaryIo.Scratch, 0, 8)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         GetRoot().Serialize()
     End Sub
@@ -105,11 +105,11 @@ Public MustInherit Class StorageDevice
     Friend Overridable Sub ReadHeader()
         Dim magic As UInteger = &HABCDEF00UI
 
-        BinaryIo.ReadBytes(BinaryIo.Scratch, 0, 4)
-        Dim header As UInteger = BitConverter.ToUInt32(BinaryIo.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim header As UInteger = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
 
-        BinaryIo.ReadBytes(BinaryIo.Scratch, 0, 4)
-        Dim sequence As Integer = BitConverter.ToInt32(BinaryIo.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim sequence As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
 
         ' A wrong magic or sequence throws before the sequence is advanced.
         If Not (header = magic) Or Not (sequence = BinaryIo.Sequence) Then
@@ -117,14 +117,14 @@ Public MustInherit Class StorageDevice
         End If
         BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
 
-        BinaryIo.ReadBytes(BinaryIo.Scratch, 0, 4)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         ' The status code is checked only through Trace.Assert and never throws here.
-        Trace.Assert(BitConverter.ToInt32(BinaryIo.Scratch, 0) = CInt(GetStatusCode()))
+        Trace.Assert(BitConverter.ToInt32(BinaryIo.Buffer, 0) = CInt(GetStatusCode()))
 
-        BinaryIo.ReadBytes(BinaryIo.Scratch, 0, 8)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
         ' Eight bytes are stored, but the value is narrowed to Integer. A value outside the Int32
         ' range makes CInt throw OverflowException.
-        SetBusyCount(CInt(BitConverter.ToInt64(BinaryIo.Scratch, 0)))
+        SetBusyCount(CInt(BitConverter.ToInt64(BinaryIo.Buffer, 0)))
 
         GetRoot().Deserialize(DirectCast(Me, IScanner))
     End Sub

@@ -400,8 +400,8 @@ Partial Public MustInherit Class StorageDevice2
         If LastGoodOffset >= 0 AndAlso TryReadAt(LastGoodOffset, lastGoodOffsetBytes, lastGoodOffsetBytes.Length, 0, 0) Then Return True
         For dblTries As Integer = 0 To 5
             Dim rndGoodOffset = Helpers.NextRandomLongInRange(0, Me.GetSize())
-            rndGoodOffset = SizeFormatter.iwf(rndGoodOffset, _alignment)
-            rndGoodOffset = SizeFormatter.iwf(rndGoodOffset, 512)
+            rndGoodOffset = SizeFormatter.AlignDown(rndGoodOffset, _alignment)
+            rndGoodOffset = SizeFormatter.AlignDown(rndGoodOffset, 512)
             If TryReadAt(rndGoodOffset, lastGoodOffsetBytes, lastGoodOffsetBytes.Length, 0, 0) Then
                 LastGoodOffset = rndGoodOffset
                 Return True
@@ -521,7 +521,7 @@ Partial Public MustInherit Class StorageDevice2
     ''' <summary>
     ''' Writes a 4-byte little-endian length, −1 for Nothing and 0 for empty, followed by the bytes.
     ''' ReadLengthPrefixed maps these back to Nothing, an empty array, or the data. Both use
-    ''' BinaryIo.fww as scratch.
+    ''' BinaryIo.Buffer as scratch.
     ''' </summary>
     Private Shared Sub WriteLengthPrefixed(data() As Byte)
         Dim length As Integer
@@ -530,23 +530,23 @@ Partial Public MustInherit Class StorageDevice2
         Else
             length = data.Length
         End If
-        BinaryIo.fww(0) = CByte(length And 255)
-        BinaryIo.fww(1) = CByte((length >> 8) And 255)
-        BinaryIo.fww(2) = CByte((length >> 16) And 255)
-        BinaryIo.fww(3) = CByte((length >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Buffer(0) = CByte(length And 255)
+        BinaryIo.Buffer(1) = CByte((length >> 8) And 255)
+        BinaryIo.Buffer(2) = CByte((length >> 16) And 255)
+        BinaryIo.Buffer(3) = CByte((length >> 24) And 255)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         If length > 0 Then
-            BinaryIo.fwl.Write(data, 0, data.Length)
+            BinaryIo.Output.Write(data, 0, data.Length)
         End If
     End Sub
 
     Private Shared Function ReadLengthPrefixed() As Byte()
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        Dim length = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim length = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         If length < 0 Then Return Nothing
         If length = 0 Then Return New Byte() {}
         Dim data(length - 1) As Byte
-        BinaryIo.fwx(data, 0, length)
+        BinaryIo.ReadExact(data, 0, length)
         Return data
     End Function
 
@@ -557,8 +557,8 @@ Partial Public MustInherit Class StorageDevice2
     Friend Overridable Sub WriteHeader()
         '1) kind
         Dim ntype = CByte(GetDiskKind())
-        BinaryIo.fww(0) = ntype
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+        BinaryIo.Buffer(0) = ntype
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
         '2) signature
         WriteLengthPrefixed(Signature)
         '3) viewgroup
@@ -574,8 +574,8 @@ Partial Public MustInherit Class StorageDevice2
     End Sub
 
     Friend Shared Function ReadDisk() As StorageDevice2
-        BinaryIo.fwx(BinaryIo.fww, 0, 1)
-        Dim uType = CType(BinaryIo.fww(0), DiskKind)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+        Dim uType = CType(BinaryIo.Buffer(0), DiskKind)
         Dim storedSignature = ReadLengthPrefixed()
         Dim groupBytes = ReadLengthPrefixed()
         Dim group As String
@@ -590,10 +590,10 @@ Partial Public MustInherit Class StorageDevice2
             Case DiskKind.PhysicalDisk, DiskKind.VmdkKdmv, DiskKind.VmdkCowd, DiskKind.Vhd, DiskKind.Vhdx, DiskKind.RawImage, DiskKind.IndexedImage
                 ' These kinds return an existing entry of PendingPages. They skip the signature
                 ' check and the ViewGroup assignment below.
-                BinaryIo.fwx(BinaryIo.fww, 0, 4)
-                Dim lt = BitConverter.ToInt32(BinaryIo.fww, 0)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+                Dim lt = BitConverter.ToInt32(BinaryIo.Buffer, 0)
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108137952), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                Return PageGroups.PendingPages(BinaryIo.fwo(lt))
+                Return PageGroups.PendingPages(BinaryIo.DeviceMap(lt))
             Case DiskKind.MissingDisk
                 Dim missing = New DiskSegment(1024)
                 missing.LoadID()
@@ -651,7 +651,7 @@ Partial Public MustInherit Class StorageDevice2
 
         ' On a signature mismatch the loaded object is replaced by a DiskSegment(1024) that gets
         ' no LoadID call. The bytes already consumed by LoadID stay consumed.
-        If Not SizeFormatter.iwg(ret.Signature, storedSignature) Then
+        If Not SizeFormatter.ByteArraysEqual(ret.Signature, storedSignature) Then
             TraceLog.WriteToFile(StringResolver.Lookup(-2108137772), uType, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             TraceLog.WriteToFile(StringResolver.Lookup(-2108137800), BitConverter.ToString(storedSignature), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             TraceLog.WriteToFile(StringResolver.Lookup(-2108137845), BitConverter.ToString(ret.Signature), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -694,7 +694,7 @@ Partial Public MustInherit Class StorageDevice2
         Next
         If ReportedDataBlockSize = largestSize Then
             If readStatCallCount > 0 Then
-                TraceLog.WriteToFile(StringResolver.Lookup(-2108141187), Me, SizeFormatter.iwc(ReportedDataBlockSize), readStatSubSizeCallCount / readStatCallCount, readStatSubSizeNotFoundCallCount / readStatCallCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.WriteToFile(StringResolver.Lookup(-2108141187), Me, SizeFormatter.FormatSize(ReportedDataBlockSize), readStatSubSizeCallCount / readStatCallCount, readStatSubSizeNotFoundCallCount / readStatCallCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
             readStatSubSizeCallCount = 0
             readStatSubSizeNotFoundCallCount = 0
@@ -702,9 +702,9 @@ Partial Public MustInherit Class StorageDevice2
             Exit Sub
         End If
         If readStatCallCount > 0 Then
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108141299), Me, SizeFormatter.iwc(ReportedDataBlockSize), SizeFormatter.iwc(largestSize), readStatSubSizeCallCount / readStatCallCount, readStatSubSizeNotFoundCallCount / readStatCallCount, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108141299), Me, SizeFormatter.FormatSize(ReportedDataBlockSize), SizeFormatter.FormatSize(largestSize), readStatSubSizeCallCount / readStatCallCount, readStatSubSizeNotFoundCallCount / readStatCallCount, Nothing, Nothing, Nothing, Nothing, Nothing)
         Else
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108141145), Me, SizeFormatter.iwc(ReportedDataBlockSize), SizeFormatter.iwc(largestSize), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108141145), Me, SizeFormatter.FormatSize(ReportedDataBlockSize), SizeFormatter.FormatSize(largestSize), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End If
 
         readStatSubSizeCallCount = 0
@@ -1042,7 +1042,7 @@ Partial Public MustInherit Class StorageDevice2
 
     Public Property DisplaySize() As String
         Get
-            Return SizeFormatter.iwc(GetSize())
+            Return SizeFormatter.FormatSize(GetSize())
         End Get
         Set(value As String)
             Throw New InvalidOperationException()
@@ -1458,15 +1458,15 @@ Partial Public MustInherit Class StorageDevice2
         Protected Sub New()
         End Sub
 
-        Private Sub IResettable_ResetState() Implements IResettable.ResetState
+        Private Sub IResettable_ResetState() Implements IResettable.Reset
             ResetState()
         End Sub
 
-        Private Sub IResettable_OnRelease() Implements IResettable.OnRelease
+        Private Sub IResettable_OnRelease() Implements IResettable.RefreshFromPool
             OnRelease()
         End Sub
 
-        Private Function CacheItem_GetPoolSize() As Long Implements CacheItem.GetPoolSize
+        Private Function CacheItem_GetPoolSize() As Long Implements CacheItem.GetByteSize
             Return GetPoolSize()
         End Function
     End Class
@@ -1549,7 +1549,7 @@ Partial Public MustInherit Class StorageDevice2
         ''' Dropping the buffer and flag references stops pooled entries from keeping caller buffers
         ''' alive.
         ''' </summary>
-        Private Sub ResetState() Implements IResettable.ResetState
+        Private Sub ResetState() Implements IResettable.Reset
             SlotOffset = 0
             SlotSize = 0
             USlotOffset = 0
@@ -1557,10 +1557,10 @@ Partial Public MustInherit Class StorageDevice2
             writeStack = Nothing
         End Sub
 
-        Private Sub OnRelease() Implements IResettable.OnRelease
+        Private Sub OnRelease() Implements IResettable.RefreshFromPool
         End Sub
 
-        Private Function GetPoolSize() As Long Implements CacheItem.GetPoolSize
+        Private Function GetPoolSize() As Long Implements CacheItem.GetByteSize
             Return 64
         End Function
 
@@ -1653,17 +1653,17 @@ Partial Public MustInherit Class StorageDevice2
             Return StringResolver.Lookup(-2108139390)
         End Function
 
-        Public Sub ResetState() Implements IResettable.ResetState
+        Public Sub ResetState() Implements IResettable.Reset
         End Sub
 
         ''' <summary>
         ''' BoolFlag clears its value in OnRelease, while PooledFlagItem clears in ResetState.
         ''' </summary>
-        Public Sub OnRelease() Implements IResettable.OnRelease
+        Public Sub OnRelease() Implements IResettable.RefreshFromPool
             Value = False
         End Sub
 
-        Public Function GetPoolSize() As Long Implements CacheItem.GetPoolSize
+        Public Function GetPoolSize() As Long Implements CacheItem.GetByteSize
             Return 32
         End Function
 
@@ -1728,7 +1728,7 @@ Partial Public MustInherit Class StorageDevice2
         Friend Sub LogStats()
             Dim hitScore = _reorders * 20.0
             Dim byteScore = (_requestedBytes - _readBytes) * 0.0000095367431640625
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108139475), _owner, SizeFormatter.iwc(_blockSize), CDbl(_requests - _reorders) / CDbl(_requests), CDbl(_readBytes) / CDbl(_requestedBytes), hitScore, byteScore, hitScore + byteScore, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108139475), _owner, SizeFormatter.FormatSize(_blockSize), CDbl(_requests - _reorders) / CDbl(_requests), CDbl(_readBytes) / CDbl(_requestedBytes), hitScore, byteScore, hitScore + byteScore, Nothing, Nothing, Nothing)
         End Sub
 
         ''' <summary>

@@ -118,7 +118,7 @@ Friend NotInheritable Class StringInterner
                 ' 8388608 + 1000 = 8389608.
                 Dim used As Long = CLng((StringInterner.chunks(category).Count - 1) * 8388608L + StringInterner.chunkFill(category))
 
-                sizes(category) = SizeFormatter.iwc(used)
+                sizes(category) = SizeFormatter.FormatSize(used)
 
                 largest = Math.Max(largest, used)
                 smallest = Math.Min(smallest, used)

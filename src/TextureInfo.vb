@@ -60,11 +60,11 @@ Public NotInheritable Class TextureInfo
         MyBase.Serialize()
 
         Dim value As Integer = GetBitDepth()
-        BinaryIo.fww(0) = CByte(value And 255)
-        BinaryIo.fww(1) = CByte((value >> 8) And 255)
-        BinaryIo.fww(2) = CByte((value >> 16) And 255)
-        BinaryIo.fww(3) = CByte((value >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Buffer(0) = CByte(value And 255)
+        BinaryIo.Buffer(1) = CByte((value >> 8) And 255)
+        BinaryIo.Buffer(2) = CByte((value >> 16) And 255)
+        BinaryIo.Buffer(3) = CByte((value >> 24) And 255)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
         Dim text As String = Format
         Dim bytes As Byte()
@@ -80,47 +80,47 @@ Public NotInheritable Class TextureInfo
         Else
             value = bytes.Length
         End If
-        BinaryIo.fww(0) = CByte(value And 255)
-        BinaryIo.fww(1) = CByte((value >> 8) And 255)
-        BinaryIo.fww(2) = CByte((value >> 16) And 255)
-        BinaryIo.fww(3) = CByte((value >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Buffer(0) = CByte(value And 255)
+        BinaryIo.Buffer(1) = CByte((value >> 8) And 255)
+        BinaryIo.Buffer(2) = CByte((value >> 16) And 255)
+        BinaryIo.Buffer(3) = CByte((value >> 24) And 255)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         If bytes IsNot Nothing AndAlso bytes.Length > 0 Then
-            BinaryIo.fwl.Write(bytes, 0, bytes.Length)
+            BinaryIo.Output.Write(bytes, 0, bytes.Length)
         End If
 
         Dim number As Long = Origin
-        BinaryIo.fww(0) = CByte(number And 255L)
-        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
-        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
-        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
-        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
-        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
-        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
-        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Buffer(0) = CByte(number And 255L)
+        BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
+        BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
+        BinaryIo.Buffer(3) = CByte((number >> 24) And 255L)
+        BinaryIo.Buffer(4) = CByte((number >> 32) And 255L)
+        BinaryIo.Buffer(5) = CByte((number >> 40) And 255L)
+        BinaryIo.Buffer(6) = CByte((number >> 48) And 255L)
+        BinaryIo.Buffer(7) = CByte((number >> 56) And 255L)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         number = Extent
-        BinaryIo.fww(0) = CByte(number And 255L)
-        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
-        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
-        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
-        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
-        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
-        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
-        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Buffer(0) = CByte(number And 255L)
+        BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
+        BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
+        BinaryIo.Buffer(3) = CByte((number >> 24) And 255L)
+        BinaryIo.Buffer(4) = CByte((number >> 32) And 255L)
+        BinaryIo.Buffer(5) = CByte((number >> 40) And 255L)
+        BinaryIo.Buffer(6) = CByte((number >> 48) And 255L)
+        BinaryIo.Buffer(7) = CByte((number >> 56) And 255L)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         number = Spacing
-        BinaryIo.fww(0) = CByte(number And 255L)
-        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
-        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
-        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
-        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
-        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
-        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
-        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Buffer(0) = CByte(number And 255L)
+        BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
+        BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
+        BinaryIo.Buffer(3) = CByte((number >> 24) And 255L)
+        BinaryIo.Buffer(4) = CByte((number >> 32) And 255L)
+        BinaryIo.Buffer(5) = CByte((number >> 40) And 255L)
+        BinaryIo.Buffer(6) = CByte((number >> 48) And 255L)
+        BinaryIo.Buffer(7) = CByte((number >> 56) And 255L)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         Dim items As Long() = Values
         If items Is Nothing Then
@@ -128,51 +128,51 @@ Public NotInheritable Class TextureInfo
         Else
             value = items.Length
         End If
-        BinaryIo.fww(0) = CByte(value And 255)
-        BinaryIo.fww(1) = CByte((value >> 8) And 255)
-        BinaryIo.fww(2) = CByte((value >> 16) And 255)
-        BinaryIo.fww(3) = CByte((value >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Buffer(0) = CByte(value And 255)
+        BinaryIo.Buffer(1) = CByte((value >> 8) And 255)
+        BinaryIo.Buffer(2) = CByte((value >> 16) And 255)
+        BinaryIo.Buffer(3) = CByte((value >> 24) And 255)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         If items IsNot Nothing AndAlso items.Length > 0 Then
             Dim byteCount As Integer = items.Length * 8
-            If BinaryIo.fww.Length < byteCount Then
-                ReDim Preserve BinaryIo.fww(byteCount - 1)
+            If BinaryIo.Buffer.Length < byteCount Then
+                ReDim Preserve BinaryIo.Buffer(byteCount - 1)
             End If
-            Buffer.BlockCopy(items, 0, BinaryIo.fww, 0, items.Length * 8)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, items.Length * 8)
+            Buffer.BlockCopy(items, 0, BinaryIo.Buffer, 0, items.Length * 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, items.Length * 8)
         End If
 
         number = GetMinValue()
-        BinaryIo.fww(0) = CByte(number And 255L)
-        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
-        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
-        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
-        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
-        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
-        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
-        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Buffer(0) = CByte(number And 255L)
+        BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
+        BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
+        BinaryIo.Buffer(3) = CByte((number >> 24) And 255L)
+        BinaryIo.Buffer(4) = CByte((number >> 32) And 255L)
+        BinaryIo.Buffer(5) = CByte((number >> 40) And 255L)
+        BinaryIo.Buffer(6) = CByte((number >> 48) And 255L)
+        BinaryIo.Buffer(7) = CByte((number >> 56) And 255L)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         number = GetMaxValue()
-        BinaryIo.fww(0) = CByte(number And 255L)
-        BinaryIo.fww(1) = CByte((number >> 8) And 255L)
-        BinaryIo.fww(2) = CByte((number >> 16) And 255L)
-        BinaryIo.fww(3) = CByte((number >> 24) And 255L)
-        BinaryIo.fww(4) = CByte((number >> 32) And 255L)
-        BinaryIo.fww(5) = CByte((number >> 40) And 255L)
-        BinaryIo.fww(6) = CByte((number >> 48) And 255L)
-        BinaryIo.fww(7) = CByte((number >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Buffer(0) = CByte(number And 255L)
+        BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
+        BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
+        BinaryIo.Buffer(3) = CByte((number >> 24) And 255L)
+        BinaryIo.Buffer(4) = CByte((number >> 32) And 255L)
+        BinaryIo.Buffer(5) = CByte((number >> 40) And 255L)
+        BinaryIo.Buffer(6) = CByte((number >> 48) And 255L)
+        BinaryIo.Buffer(7) = CByte((number >> 56) And 255L)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
     Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
         MyBase.__n2b7deda6e0cf05cd6d2c36d6()
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        SetBitDepth(BitConverter.ToInt32(BinaryIo.fww, 0))
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        SetBitDepth(BitConverter.ToInt32(BinaryIo.Buffer, 0))
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        Dim length As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim length As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         Dim bytes As Byte()
         If length < 0 Then
             bytes = Nothing
@@ -180,7 +180,7 @@ Public NotInheritable Class TextureInfo
             bytes = New Byte() {}
         Else
             Dim data(length - 1) As Byte
-            BinaryIo.fwx(data, 0, length)
+            BinaryIo.ReadExact(data, 0, length)
             bytes = data
         End If
         If bytes Is Nothing Then
@@ -189,34 +189,34 @@ Public NotInheritable Class TextureInfo
             Format = Encoding.UTF8.GetString(bytes)
         End If
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        Origin = BitConverter.ToInt64(BinaryIo.fww, 0)
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        Extent = BitConverter.ToInt64(BinaryIo.fww, 0)
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        Spacing = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        Origin = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        Extent = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        Spacing = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        Dim count As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim count As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         If count < 0 Then
             Values = Nothing
         Else
             Dim items(count - 1) As Long
             If count > 0 Then
                 Dim byteCount As Integer = count * 8
-                If BinaryIo.fww.Length < byteCount Then
-                    ReDim Preserve BinaryIo.fww(byteCount - 1)
+                If BinaryIo.Buffer.Length < byteCount Then
+                    ReDim Preserve BinaryIo.Buffer(byteCount - 1)
                 End If
-                BinaryIo.fwx(BinaryIo.fww, 0, count * 8)
-                Buffer.BlockCopy(BinaryIo.fww, 0, items, 0, count * 8)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, count * 8)
+                Buffer.BlockCopy(BinaryIo.Buffer, 0, items, 0, count * 8)
             End If
             Values = items
         End If
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        SetMinValue(BitConverter.ToInt64(BinaryIo.fww, 0))
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        SetMaxValue(BitConverter.ToInt64(BinaryIo.fww, 0))
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        SetMinValue(BitConverter.ToInt64(BinaryIo.Buffer, 0))
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        SetMaxValue(BitConverter.ToInt64(BinaryIo.Buffer, 0))
     End Sub
 
     Friend Overrides Function __nd0dcac8aa12b2caf41f6b242() As String

@@ -71,17 +71,17 @@ Friend MustInherit Class VersionedGroup
     Friend Overrides Sub Save()
         MyBase.Save()
         Dim count As Integer = GetCount()
-        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+        Dim buffer As Byte() = BinaryIo.Buffer
         Dim offset As Integer = 0
         buffer(offset + 0) = CByte(count And 255)
         buffer(offset + 1) = CByte((count >> 8) And 255)
         buffer(offset + 2) = CByte((count >> 16) And 255)
         buffer(offset + 3) = CByte((count >> 24) And 255)
-        BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         For index As Integer = 0 To GetCount() - 1
             Dim key As CacheKey = GetKey(index)
-            WordPairCodec.WriteWordPair(BinaryIo.ScratchBuffer, 0, key)
-            BinaryIo.Output.Write(BinaryIo.ScratchBuffer, 0, 16)
+            WordPairCodec.WriteWordPair(BinaryIo.Buffer, 0, key)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
             GetItem(index).WriteState()
         Next
     End Sub
@@ -90,11 +90,11 @@ Friend MustInherit Class VersionedGroup
         MyBase.Load(scanner)
         Dim key As CacheKey
         Dim entry As Views.FileEntry
-        BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 4)
-        Dim buffer As Byte() = BinaryIo.ScratchBuffer
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim buffer As Byte() = BinaryIo.Buffer
         For index As Integer = 0 To BitConverter.ToInt32(buffer, 0) - 1
-            BinaryIo.ReadBytes(BinaryIo.ScratchBuffer, 0, 16)
-            key = WordPairCodec.ReadWordPair(BinaryIo.ScratchBuffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+            key = WordPairCodec.ReadWordPair(BinaryIo.Buffer, 0)
             entry = scanner.GetItemInfo(Me)
             entry.Load(scanner)
             Add2(key, entry)

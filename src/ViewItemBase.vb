@@ -93,29 +93,29 @@ Public MustInherit Class ViewItemBase
 
 #Region "Serialization"
     ''' <summary>
-    ''' Writes one byte from position 0 of BinaryIo.fww: 1 if the item is deleted, 0 if not.
+    ''' Writes one byte from position 0 of BinaryIo.Buffer: 1 if the item is deleted, 0 if not.
     ''' </summary>
     Friend Overridable Sub Serialize()
         Dim result As Boolean = Me.IsDeleted()
         If result Then
-            BinaryIo.fww(0) = 1
+            BinaryIo.Buffer(0) = 1
         Else
-            BinaryIo.fww(0) = 0
+            BinaryIo.Buffer(0) = 0
         End If
 
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
     End Sub
 
     Friend Overridable Sub Deserialize(scanner As IScanner)
         Dim value As Boolean
         Dim self As ViewItemBase = Me
         value = False
-        BinaryIo.fwx(BinaryIo.fww, 0, 1)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
         ' The flag is stored as exactly one byte. 0 and 1 are the only accepted values and any
         ' other byte throws, so this must stay in step with the format written by Serialize.
-        If BinaryIo.fww(0) = 0 Then
+        If BinaryIo.Buffer(0) = 0 Then
             value = False
-        ElseIf BinaryIo.fww(0) = 1 Then
+        ElseIf BinaryIo.Buffer(0) = 1 Then
             value = True
         Else
             Throw New InvalidOperationException(

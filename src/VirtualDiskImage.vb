@@ -383,14 +383,14 @@ Friend NotInheritable Class VirtualDiskImage
         Dim position As Int32 = PageGroups.PendingPages.IndexOf(Me)
         Trace.Assert(position >= 0)
         Dim value As Int32 = position
-        Dim bytes As Byte() = BinaryIo.ScratchBuffer
+        Dim bytes As Byte() = BinaryIo.Buffer
         Dim start As Int32 = 0
 
         bytes(start + 0) = CByte(value And 255)
         bytes(start + 1) = CByte((value >> 8) And 255)
         bytes(start + 2) = CByte((value >> 16) And 255)
         bytes(start + 3) = CByte((value >> 24) And 255)
-        BinaryIo.OutputStream.Write(BinaryIo.ScratchBuffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
     Friend Overrides Sub Reset()
         Throw New InvalidOperationException()

@@ -89,36 +89,36 @@ Friend NotInheritable Class XfsVolume
     ''' </summary>
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
-        PutInt64(BinaryIo.Scratch, 0, _blockSize)
-        BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-        PutInt32(BinaryIo.Scratch, 0, _groups.Count)
-        BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 4)
+        PutInt64(BinaryIo.Buffer, 0, _blockSize)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+        PutInt32(BinaryIo.Buffer, 0, _groups.Count)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         Dim key As CacheKey
         For Each item As KeyValuePair(Of CacheKey, AllocationGroup) In _groups
             key = item.Key
-            WordPairCodec.WriteWordPair(BinaryIo.Scratch, 0, key)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 16)
+            WordPairCodec.WriteWordPair(BinaryIo.Buffer, 0, key)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
             item.Value.WriteFields()
         Next
         key = _primaryKey
-        WordPairCodec.WriteWordPair(BinaryIo.Scratch, 0, key)
-        BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 16)
+        WordPairCodec.WriteWordPair(BinaryIo.Buffer, 0, key)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
     End Sub
 
     Friend Overrides Sub ReadHeader()
         MyBase.ReadHeader()
-        BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-        _blockSize = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-        BinaryIo.ReadExact(BinaryIo.Scratch, 0, 4)
-        For index As Integer = 0 To BitConverter.ToInt32(BinaryIo.Scratch, 0) - 1
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 16)
-            Dim key As CacheKey = WordPairCodec.ReadWordPair(BinaryIo.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        _blockSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        For index As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+            Dim key As CacheKey = WordPairCodec.ReadWordPair(BinaryIo.Buffer, 0)
             Dim group As New AllocationGroup(Me)
             group.ReadFields()
             _groups.Add(key, group)
         Next
-        BinaryIo.ReadExact(BinaryIo.Scratch, 0, 16)
-        _primaryKey = WordPairCodec.ReadWordPair(BinaryIo.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+        _primaryKey = WordPairCodec.ReadWordPair(BinaryIo.Buffer, 0)
     End Sub
 
     Friend Overrides Function GetRootContainer() As FolderNode
@@ -1035,14 +1035,14 @@ Friend NotInheritable Class XfsVolume
 
         Friend Overrides Sub Serialize()
             MyBase.Serialize()
-            PutUInt64(BinaryIo.Scratch, 0, _inode)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
+            PutUInt64(BinaryIo.Buffer, 0, _inode)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         Friend Overrides Sub Deserialize(scanner As IScanner)
             MyBase.Deserialize(scanner)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            _inode = GetUInt64(BinaryIo.Scratch, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            _inode = GetUInt64(BinaryIo.Buffer, 0)
         End Sub
 
         Friend Overrides Property Label As String
@@ -1078,18 +1078,18 @@ Friend NotInheritable Class XfsVolume
 
         Friend Overrides Sub ResetVersion()
             MyBase.ResetVersion()
-            PutUInt64(BinaryIo.Scratch, 0, _inode)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, DiskOffset)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
+            PutUInt64(BinaryIo.Buffer, 0, _inode)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, DiskOffset)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         Friend Overrides Sub Deserialize(scanner As IScanner)
             MyBase.Deserialize(scanner)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            _inode = GetUInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            DiskOffset = BitConverter.ToInt64(BinaryIo.Scratch, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            _inode = GetUInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            DiskOffset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         End Sub
 
         Friend Overrides Property Label As String
@@ -1397,34 +1397,34 @@ Friend NotInheritable Class XfsVolume
         ''' </summary>
         Friend Sub WriteFields()
             Trace.Assert(Pending.Count = 0, StringResolver.Lookup(-2108121660))
-            PutInt64(BinaryIo.Scratch, 0, InodeSize)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, BlockSize)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, BaseOffset)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, AgBlocks)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, AgBlockLog)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, ExtentAgShift)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, InodeSize)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, BlockSize)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, BaseOffset)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, AgBlocks)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, AgBlockLog)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, ExtentAgShift)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         Friend Sub ReadFields()
             Trace.Assert(Pending.Count = 0, StringResolver.Lookup(-2108121660))
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            InodeSize = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            BlockSize = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            BaseOffset = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            AgBlocks = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            AgBlockLog = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            ExtentAgShift = BitConverter.ToInt64(BinaryIo.Scratch, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            InodeSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            BlockSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            BaseOffset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            AgBlocks = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            AgBlockLog = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            ExtentAgShift = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         End Sub
 
         Friend Function IsLinked() As Boolean

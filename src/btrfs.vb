@@ -21,12 +21,12 @@ Public NotInheritable Class RecordBase
 
     ''' <summary>
     ''' Field order Stride, Length, IsEnabled must match the read method below. The shared scratch
-    ''' buffer BinaryIo.fww must hold at least 8 bytes.
+    ''' buffer BinaryIo.Buffer must hold at least 8 bytes.
     ''' </summary>
     Friend Overrides Sub WriteFields()
         MyBase.WriteFields()
         Dim value As Long = Me.Stride
-        Dim bytes As Byte() = BinaryIo.fww
+        Dim bytes As Byte() = BinaryIo.Buffer
         ' Little-endian byte order, e.g. Stride 0x0102 is written as 02 01 00 00 00 00 00 00,
         ' which BitConverter.ToInt64 reads back on a little-endian machine.
         bytes(0) = CByte(value And 255L)
@@ -37,10 +37,10 @@ Public NotInheritable Class RecordBase
         bytes(5) = CByte((value >> 40) And 255L)
         bytes(6) = CByte((value >> 48) And 255L)
         bytes(7) = CByte((value >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         value = Me.Length
-        bytes = BinaryIo.fww
+        bytes = BinaryIo.Buffer
         bytes(0) = CByte(value And 255L)
         bytes(1) = CByte((value >> 8) And 255L)
         bytes(2) = CByte((value >> 16) And 255L)
@@ -49,14 +49,14 @@ Public NotInheritable Class RecordBase
         bytes(5) = CByte((value >> 40) And 255L)
         bytes(6) = CByte((value >> 48) And 255L)
         bytes(7) = CByte((value >> 56) And 255L)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
         If Me.IsEnabled Then
-            BinaryIo.fww(0) = 1
+            BinaryIo.Buffer(0) = 1
         Else
-            BinaryIo.fww(0) = 0
+            BinaryIo.Buffer(0) = 0
         End If
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
     End Sub
 
     ''' <summary>
@@ -65,17 +65,17 @@ Public NotInheritable Class RecordBase
     ''' </summary>
     Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
         MyBase.__n2b7deda6e0cf05cd6d2c36d6()
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        Me.Stride = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        Me.Stride = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        Me.Length = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        Me.Length = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
         Dim flag As Boolean = False
-        BinaryIo.fwx(BinaryIo.fww, 0, 1)
-        If BinaryIo.fww(0) = 0 Then
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+        If BinaryIo.Buffer(0) = 0 Then
             flag = False
-        ElseIf BinaryIo.fww(0) = 1 Then
+        ElseIf BinaryIo.Buffer(0) = 1 Then
             flag = True
         Else
             Throw New InvalidOperationException(StringResolver.Lookup(-2108160375))
@@ -128,56 +128,56 @@ Friend NotInheritable Class PageMap
 
         If items Is Nothing Then
             count = -1
-            bytes = BinaryIo.fww
+            bytes = BinaryIo.Buffer
             bytes(0) = CByte(count And 255)
             bytes(1) = CByte((count >> 8) And 255)
             bytes(2) = CByte((count >> 16) And 255)
             bytes(3) = CByte((count >> 24) And 255)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         Else
             count = items.Length
-            bytes = BinaryIo.fww
+            bytes = BinaryIo.Buffer
             bytes(0) = CByte(count And 255)
             bytes(1) = CByte((count >> 8) And 255)
             bytes(2) = CByte((count >> 16) And 255)
             bytes(3) = CByte((count >> 24) And 255)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             If items.Length > 0 Then
                 byteCount = items.Length * 8
                 ' The buffer only grows; ReDim Preserve leaves it at least byteCount long for
                 ' later calls. For example, 100 entries need 800 bytes.
-                If BinaryIo.fww.Length < byteCount Then
-                    ReDim Preserve BinaryIo.fww(byteCount - 1)
+                If BinaryIo.Buffer.Length < byteCount Then
+                    ReDim Preserve BinaryIo.Buffer(byteCount - 1)
                 End If
-                Buffer.BlockCopy(items, 0, BinaryIo.fww, 0, items.Length * 8)
-                BinaryIo.fwl.Write(BinaryIo.fww, 0, items.Length * 8)
+                Buffer.BlockCopy(items, 0, BinaryIo.Buffer, 0, items.Length * 8)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, items.Length * 8)
             End If
         End If
 
         items = values
         If items Is Nothing Then
             count = -1
-            bytes = BinaryIo.fww
+            bytes = BinaryIo.Buffer
             bytes(0) = CByte(count And 255)
             bytes(1) = CByte((count >> 8) And 255)
             bytes(2) = CByte((count >> 16) And 255)
             bytes(3) = CByte((count >> 24) And 255)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         Else
             count = items.Length
-            bytes = BinaryIo.fww
+            bytes = BinaryIo.Buffer
             bytes(0) = CByte(count And 255)
             bytes(1) = CByte((count >> 8) And 255)
             bytes(2) = CByte((count >> 16) And 255)
             bytes(3) = CByte((count >> 24) And 255)
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             If items.Length > 0 Then
                 byteCount = items.Length * 8
-                If BinaryIo.fww.Length < byteCount Then
-                    ReDim Preserve BinaryIo.fww(byteCount - 1)
+                If BinaryIo.Buffer.Length < byteCount Then
+                    ReDim Preserve BinaryIo.Buffer(byteCount - 1)
                 End If
-                Buffer.BlockCopy(items, 0, BinaryIo.fww, 0, items.Length * 8)
-                BinaryIo.fwl.Write(BinaryIo.fww, 0, items.Length * 8)
+                Buffer.BlockCopy(items, 0, BinaryIo.Buffer, 0, items.Length * 8)
+                BinaryIo.Output.Write(BinaryIo.Buffer, 0, items.Length * 8)
             End If
         End If
     End Sub
@@ -194,36 +194,36 @@ Friend NotInheritable Class PageMap
         Dim items As Long()
         Dim byteCount As Integer
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        count = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        count = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         If count < 0 Then
             items = Nothing
         Else
             items = New Long(count - 1) {}
             If count > 0 Then
                 byteCount = count * 8
-                If BinaryIo.fww.Length < byteCount Then
-                    ReDim Preserve BinaryIo.fww(byteCount - 1)
+                If BinaryIo.Buffer.Length < byteCount Then
+                    ReDim Preserve BinaryIo.Buffer(byteCount - 1)
                 End If
-                BinaryIo.fwx(BinaryIo.fww, 0, count * 8)
-                Buffer.BlockCopy(BinaryIo.fww, 0, items, 0, count * 8)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, count * 8)
+                Buffer.BlockCopy(BinaryIo.Buffer, 0, items, 0, count * 8)
             End If
         End If
         keys = items
 
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        count = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        count = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         If count < 0 Then
             items = Nothing
         Else
             items = New Long(count - 1) {}
             If count > 0 Then
                 byteCount = count * 8
-                If BinaryIo.fww.Length < byteCount Then
-                    ReDim Preserve BinaryIo.fww(byteCount - 1)
+                If BinaryIo.Buffer.Length < byteCount Then
+                    ReDim Preserve BinaryIo.Buffer(byteCount - 1)
                 End If
-                BinaryIo.fwx(BinaryIo.fww, 0, count * 8)
-                Buffer.BlockCopy(BinaryIo.fww, 0, items, 0, count * 8)
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, count * 8)
+                Buffer.BlockCopy(BinaryIo.Buffer, 0, items, 0, count * 8)
             End If
         End If
         values = items
@@ -280,7 +280,7 @@ Friend NotInheritable Class PageMap
         Dim length As Long
 
         While count > 0
-            Dim blockStart As Long = SizeFormatter.iwf(offset, GetBlockSize())
+            Dim blockStart As Long = SizeFormatter.AlignDown(offset, GetBlockSize())
             Dim inBlock As Long = offset - blockStart
             ' The step never runs past blockStart + GetBlockSize(), so each step looks up a single
             ' map entry.
@@ -315,7 +315,7 @@ Friend NotInheritable Class PageMap
         Dim blockStart, inBlock As Long
         Try
             While count > 0
-                blockStart = SizeFormatter.iwf(offset, GetBlockSize())
+                blockStart = SizeFormatter.AlignDown(offset, GetBlockSize())
                 inBlock = offset - blockStart
                 length = Math.Min(GetBlockSize() - inBlock, count)
                 Dim mapped As Long

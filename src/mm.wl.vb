@@ -52,7 +52,7 @@ Friend NotInheritable Class RaidScanner
             info.MemberIds.Add(BitConverter.ToUInt32(block, position))
             position += 4
         Next
-        position = CInt(SizeFormatter.iwe(position, 512L))
+        position = CInt(SizeFormatter.AlignUp(position, 512L))
         ' Moves through the block in 512-byte steps until a slot's first 8 bytes are not all ones.
         ' It then reads one 8-byte value per member and stops after that first table.
         Do While position + 8 * memberCount <= length
@@ -159,8 +159,8 @@ Friend NotInheritable Class RaidScanner
         If dataLength > 0L AndAlso dataLength < 67108864L Then
             Dim data(CInt(dataLength - 1L)) As Byte
             device.TryReadCached(dataOffset, data, dataLength, 0, 0)
-            Dim idTableEnd As Long = 512L + SizeFormatter.iwe(4 * AdjustByteOrder(record, record.Right), sectorSize)
-            Dim superblockLength As Integer = CInt(idTableEnd + SizeFormatter.iwe(8 * AdjustByteOrder(record, record.Right), sectorSize))
+            Dim idTableEnd As Long = 512L + SizeFormatter.AlignUp(4 * AdjustByteOrder(record, record.Right), sectorSize)
+            Dim superblockLength As Integer = CInt(idTableEnd + SizeFormatter.AlignUp(8 * AdjustByteOrder(record, record.Right), sectorSize))
             Dim chunkLength As Integer = CInt(CLng(AdjustByteOrder(record, record.Left)) * sectorSize)
             ' Each window must be at least as long as the estimated superblock and one chunk. A
             ' trailing part of data shorter than scanLength is never examined.

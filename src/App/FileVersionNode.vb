@@ -10,7 +10,7 @@ Namespace App
         Private versions As VersionList
         Private addedRefs As Dictionary(Of Integer, Integer)
         Private removedRefs As Dictionary(Of Integer, Integer)
-        Private syncObject As SizeFormatter.SyncRoot
+        Private syncObject As SizeFormatter.LockHandle
 
         Friend MustOverride Function GetCreationTicks() As Long
         Friend MustOverride Sub SetCreationTicks(ByVal value As Long)
@@ -29,7 +29,7 @@ Namespace App
             SetVersions(New VersionList)
             addedRefs = Nothing
             removedRefs = Nothing
-            syncObject = New SizeFormatter.SyncRoot
+            syncObject = New SizeFormatter.LockHandle
             AddHandler GetVersions().CollectionChanged, AddressOf OnVersionsChanged
         End Sub
 

@@ -80,9 +80,9 @@ Partial Public NotInheritable Class MainWindow
 
                     Dim memory_summary As String
                     If DiagnosticLog.Enabled Then
-                        memory_summary = $"{SizeFormatter.Format(bytes_used)} (Max: {SizeFormatter.Format(Me._maxMemory)}, GC: {GC.CollectionCount(0)}, G1: {GC.CollectionCount(1)}, G2: {GC.CollectionCount(2)}, Mem: {AppState.AllocatedMemory()})"
+                        memory_summary = $"{SizeFormatter.FormatSize(bytes_used)} (Max: {SizeFormatter.FormatSize(Me._maxMemory)}, GC: {GC.CollectionCount(0)}, G1: {GC.CollectionCount(1)}, G2: {GC.CollectionCount(2)}, Mem: {AppState.AllocatedMemory()})"
                     Else
-                        memory_summary = $"{SizeFormatter.Format(bytes_used)} (Max: {SizeFormatter.Format(Me._maxMemory)})"
+                        memory_summary = $"{SizeFormatter.FormatSize(bytes_used)} (Max: {SizeFormatter.FormatSize(Me._maxMemory)})"
                     End If
 
                     ' Calculate percent.
@@ -105,7 +105,7 @@ Partial Public NotInheritable Class MainWindow
 
                         ' Rate per wall second and share of time spent reading. 12 MB read and 2 s
                         ' spent reading in a 4 s window show as 3 MB and 50%.
-                        write_summary = $" Read: {SizeFormatter.Format(CLng(bytes_read / elapsed_seconds))} for {seconds_spent_reading / elapsed_seconds:p}"
+                        write_summary = $" Read: {SizeFormatter.FormatSize(CLng(bytes_read / elapsed_seconds))} for {seconds_spent_reading / elapsed_seconds:p}"
                     End If
 
                     Dim tooltip_content As String = cpu_summary & memory_summary & write_summary

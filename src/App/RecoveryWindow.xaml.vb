@@ -14,7 +14,7 @@ Public NotInheritable Class RecoveryWindow
     Inherits fh
     Implements IComponentConnector, IStyleConnector
 
-    Private _progressLock As New SizeFormatter.SyncRoot()
+    Private _progressLock As New SizeFormatter.LockHandle()
     Private _doneCount As Integer = 0
     ''' <summary>
     ''' This must match the 256 iterations in ScanDisks, so the progress value reaches 1000 exactly
@@ -125,7 +125,7 @@ Public NotInheritable Class RecoveryWindow
                             Dim rootEntries As Long = BitConverter.ToUInt16(data, 17)
                             ' Each root entry takes 32 bytes, so 512 entries give 16384 bytes
                             ' before epm is applied.
-                            Dim rootDirSize As Long = SizeFormatter.epm(rootEntries * 32, fat.gur())
+                            Dim rootDirSize As Long = SizeFormatter.AlignUp(rootEntries * 32, fat.gur())
                             fat.esu(fat.gur() * fat.esk)
                             ' Numbers example: gur() = 512, esk = 32, esm = 2, esl = 256,
                             ' rootDirSize = 0 and chn() = 4096 give 512 * (32 + 512) - 8192 =
@@ -169,7 +169,7 @@ Public NotInheritable Class RecoveryWindow
                             fat32.guq(BitConverter.ToUInt16(data, 19))
                             If fat32.gup() = 0 Then fat32.guq(BitConverter.ToUInt32(data, 32))
                             Dim rootEntries As Long = BitConverter.ToUInt16(data, 17)
-                            Dim rootDirSize As Long = SizeFormatter.epm(rootEntries * 32, fat32.gur())
+                            Dim rootDirSize As Long = SizeFormatter.AlignUp(rootEntries * 32, fat32.gur())
                             fat32.esu(fat32.gur() * fat32.esk)
                             fat32.esw(fat32.gur() * (fat32.esk + fat32.esm * fat32.esl) + rootDirSize - 2 * fat32.chn())
                             fat32.chk(BitConverter.ToUInt32(data, 67))
@@ -335,7 +335,7 @@ Public NotInheritable Class RecoveryWindow
                                 fat.guq(BitConverter.ToUInt16(data, 19))
                                 If fat.gup() = 0 Then fat.guq(BitConverter.ToUInt32(data, 32))
                                 Dim rootEntries As Long = BitConverter.ToUInt16(data, 17)
-                                Dim rootDirSize As Long = SizeFormatter.epm(rootEntries * 32, fat.gur())
+                                Dim rootDirSize As Long = SizeFormatter.AlignUp(rootEntries * 32, fat.gur())
                                 fat.esu(fat.gur() * fat.esk)
                                 fat.esw(fat.gur() * (fat.esk + fat.esm * fat.esl) + rootDirSize - 2 * fat.chn())
                                 fat.chk(BitConverter.ToUInt32(data, 39))
@@ -370,7 +370,7 @@ Public NotInheritable Class RecoveryWindow
                                 fat32.guq(BitConverter.ToUInt16(data, 19))
                                 If fat32.gup() = 0 Then fat32.guq(BitConverter.ToUInt32(data, 32))
                                 Dim rootEntries As Long = BitConverter.ToUInt16(data, 17)
-                                Dim rootDirSize As Long = SizeFormatter.epm(rootEntries * 32, fat32.gur())
+                                Dim rootDirSize As Long = SizeFormatter.AlignUp(rootEntries * 32, fat32.gur())
                                 fat32.esu(fat32.gur() * fat32.esk)
                                 fat32.esw(fat32.gur() * (fat32.esk + fat32.esm * fat32.esl) + rootDirSize - 2 * fat32.chn())
                                 fat32.chk(BitConverter.ToUInt32(data, 67))

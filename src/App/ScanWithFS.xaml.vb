@@ -40,7 +40,7 @@ Partial Public NotInheritable Class BackupWindow
         Dim source As ChunkWriter = CType(device, ChunkWriter)
         _session = New CopySession(Me, source, parent)
 
-        GetHeaderLabel.Content = String.Format("", source.DisplayName, SizeFormatter.Format(source.GetSize()))
+        GetHeaderLabel.Content = String.Format("", source.DisplayName, SizeFormatter.FormatSize(source.GetSize()))
         SourceTree.ItemsSource = _session.GetRoot()._subdirectories
 
         _session.ScanThread.Start()
@@ -116,7 +116,7 @@ Partial Public NotInheritable Class BackupWindow
                                             GetSpeedLabel.Content = copiedText
                                             GetTotalProgress.Value = copied * GetTotalProgress.Maximum
                                         End If
-                                        GetBytesLabel.Content = String.Format("", _filesCopied, SizeFormatter.Format(_bytesCopied))
+                                        GetBytesLabel.Content = String.Format("", _filesCopied, SizeFormatter.FormatSize(_bytesCopied))
                                         GetPathLabel.Content = _currentPath.Replace("", "")
                                     End If
                                 End Sub
@@ -179,7 +179,7 @@ Partial Public NotInheritable Class BackupWindow
         Dim version = file.GetVersions().GetItem(versionIndex)
         If Not (version.IsChecked.Equals(True) Or _forceAll) Then Return
 
-        DiagnosticLog.Write("", targetDir, file.GetName(), versionIndex, version.GetSizeBytes(), SizeFormatter.Format(version.GetSizeBytes()))
+        DiagnosticLog.Write("", targetDir, file.GetName(), versionIndex, version.GetSizeBytes(), SizeFormatter.FormatSize(version.GetSizeBytes()))
 
         If TypeOf file Is OrphanFileNode Then
             Dim orphan As OrphanFileNode = CType(file, OrphanFileNode)
@@ -313,10 +313,10 @@ Partial Public NotInheritable Class BackupWindow
                 ' once both totals are above zero.
                 CountSelected(_session.GetRoot())
 
-                DiagnosticLog.Write("", SizeFormatter.Format(_selectedBytes), _totalBytes)
+                DiagnosticLog.Write("", SizeFormatter.FormatSize(_selectedBytes), _totalBytes)
 
                 Application.Current.Dispatcher.Invoke(New Action(Sub()
-                                                                     SummaryLabel.Content = String.Format("", _totalBytes, SizeFormatter.Format(_selectedBytes), _lastPath)
+                                                                     SummaryLabel.Content = String.Format("", _totalBytes, SizeFormatter.FormatSize(_selectedBytes), _lastPath)
                                                                  End Sub))
 
                 _lastPath = AppState.EnsureTrailingSlash(_lastPath)

@@ -179,7 +179,7 @@ Partial Public NotInheritable Class CopyProgressWindow
         Dim item As FileItem = group.igk().dgp(forkIndex)
 
         If item.IsChecked.Equals(True) Or IncludeUnchecked Then
-            WriteLog("hbb.fs_entity.ProcessFile $ {0}", folderPath, group.__nc71a4ddddd33a17097244832(), forkIndex, item.GetSizeBytes(), SizeFormatter.fta(item.GetSizeBytes()))
+            WriteLog("hbb.fs_entity.ProcessFile $ {0}", folderPath, group.__nc71a4ddddd33a17097244832(), forkIndex, item.GetSizeBytes(), SizeFormatter.FormatSize(item.GetSizeBytes()))
             If TypeOf group Is lr.lz Then
                 Dim lzGroup As lr.lz = DirectCast(group, lr.lz)
                 WriteLog("[{1,-35}] Process File // {2}", lzGroup)
@@ -305,14 +305,14 @@ Partial Public NotInheritable Class CopyProgressWindow
 
             CountFiles(Job.ghc())
 
-            WriteLog("Restore FileCount $ {2} || {0} || {1} ", SizeFormatter.fta(TotalBytes), TotalFiles)
+            WriteLog("Restore FileCount $ {2} || {0} || {1} ", SizeFormatter.FormatSize(TotalBytes), TotalFiles)
 
             ' RunCopy runs off the UI thread, so every control update goes through the Dispatcher.
             Application.Current.Dispatcher.Invoke(New Action(
                 Sub()
                     ' Example: 12 files totalling "3 MB" shows "FILEs $ 3 MB (12)". The
                     ' DestinationPath argument is not referenced by the format.
-                    FilesSummaryLabel.Content = String.Format("FILEs $ {1} ({0})", TotalFiles, SizeFormatter.fta(TotalBytes), DestinationPath)
+                    FilesSummaryLabel.Content = String.Format("FILEs $ {1} ({0})", TotalFiles, SizeFormatter.FormatSize(TotalBytes), DestinationPath)
                 End Sub))
 
             DestinationPath = uf.fyg(DestinationPath)
@@ -448,7 +448,7 @@ Partial Public NotInheritable Class CopyProgressWindow
                 FileProgressLabel.Content = fileProgressText
                 FileProgress.Value = fileProgressValue * FileProgress.Maximum
             End If
-            BytesCopiedLabel.Content = String.Format("({0}/{1})", CopiedFiles, SizeFormatter.fta(CopiedBytes))
+            BytesCopiedLabel.Content = String.Format("({0}/{1})", CopiedFiles, SizeFormatter.FormatSize(CopiedBytes))
             ' The fixed folder prefix is removed for display only; CurrentTargetPath itself is
             ' unchanged.
             TargetPathLabel.Content = CurrentTargetPath.Replace("CymeTra\CopyFiles\", "")

@@ -158,16 +158,16 @@ Partial Public NotInheritable Class MainWindow
 
                     If Logger.IsVerbose Then
                         memoryText = String.Format(Global.Resources.GetString(832408910), _
-                        SizeFormatter.Format(privateMemory), _
-                        SizeFormatter.Format(Me.peakMemory), _
+                        SizeFormatter.FormatSize(privateMemory), _
+                        SizeFormatter.FormatSize(Me.peakMemory), _
                         GC.CollectionCount(0), _
                         GC.CollectionCount(1), _
                         GC.CollectionCount(2), _
                         Diagnostics2.GetHandleSummary())
                     Else
                         memoryText = String.Format(Global.Resources.GetString(832409222), _
-                        SizeFormatter.Format(privateMemory), _
-                        SizeFormatter.Format(Me.peakMemory))
+                        SizeFormatter.FormatSize(privateMemory), _
+                        SizeFormatter.FormatSize(Me.peakMemory))
                     End If
 
 
@@ -193,7 +193,7 @@ Partial Public NotInheritable Class MainWindow
 
                         Me.lastWorkBytes = WorkloadMonitor.GetTotalBytes(Workers.Active)
                         workText = String.Format(Global.Resources.GetString(832409310), _
-                        SizeFormatter.Format(CLng(bytesDelta / elapsedSeconds)), _
+                        SizeFormatter.FormatSize(CLng(bytesDelta / elapsedSeconds)), _
                         (workSeconds / elapsedSeconds))
                     End If
 

@@ -146,9 +146,9 @@ Partial Public NotInheritable Class SurfaceScanWindow
         ' blockStart must be the start of the block holding offset, so within stays below
         ' _bytesPerBlock. With 1000 bytes per block and blockStart 1000, offset 1500 length 1200
         ' gives block 1 500 bytes at 500 and block 2 700 bytes at 0.
-        Dim blockStart As Long = SizeFormatter.iwf(offset, _bytesPerBlock)
+        Dim blockStart As Long = SizeFormatter.AlignDown(offset, _bytesPerBlock)
         firstBlock = CInt(blockStart \ _bytesPerBlock)
-        lastBlock = CInt(SizeFormatter.iwe(offset + length, _bytesPerBlock) \ _bytesPerBlock)
+        lastBlock = CInt(SizeFormatter.AlignUp(offset + length, _bytesPerBlock) \ _bytesPerBlock)
         For index = firstBlock To lastBlock - 1
             Dim block = _blocks(index)
             Dim within As Long = offset - blockStart
@@ -168,9 +168,9 @@ Partial Public NotInheritable Class SurfaceScanWindow
         Dim blockStart, count As Long
 
         _slowRanges.AddRange(offset, length)
-        blockStart = SizeFormatter.iwf(offset, _bytesPerBlock)
+        blockStart = SizeFormatter.AlignDown(offset, _bytesPerBlock)
         firstBlock = CInt(blockStart \ _bytesPerBlock)
-        lastBlock = CInt(SizeFormatter.iwe(offset + length, _bytesPerBlock) \ _bytesPerBlock)
+        lastBlock = CInt(SizeFormatter.AlignUp(offset + length, _bytesPerBlock) \ _bytesPerBlock)
         For index = firstBlock To lastBlock - 1
             Dim block = _blocks(index)
             Dim within As Long = offset - blockStart
@@ -190,9 +190,9 @@ Partial Public NotInheritable Class SurfaceScanWindow
 
         _sectorRanges.AddRange(offset, length)
         _slowRanges.RemoveRange(offset, length)
-        blockStart = SizeFormatter.iwf(offset, _bytesPerBlock)
+        blockStart = SizeFormatter.AlignDown(offset, _bytesPerBlock)
         firstBlock = CInt(blockStart \ _bytesPerBlock)
-        lastBlock = CInt(SizeFormatter.iwe(offset + length, _bytesPerBlock) \ _bytesPerBlock)
+        lastBlock = CInt(SizeFormatter.AlignUp(offset + length, _bytesPerBlock) \ _bytesPerBlock)
         For index = firstBlock To lastBlock - 1
             Dim block = _blocks(index)
             Dim within As Long = offset - blockStart
@@ -212,9 +212,9 @@ Partial Public NotInheritable Class SurfaceScanWindow
         _slowRanges.RemoveRange(offset, length)
         _sectorRanges.RemoveRange(offset, length)
 
-        blockStart = SizeFormatter.iwf(offset, _bytesPerBlock)
+        blockStart = SizeFormatter.AlignDown(offset, _bytesPerBlock)
         firstBlock = CInt(blockStart \ _bytesPerBlock)
-        lastBlock = CInt(SizeFormatter.iwe(offset + length, _bytesPerBlock) \ _bytesPerBlock)
+        lastBlock = CInt(SizeFormatter.AlignUp(offset + length, _bytesPerBlock) \ _bytesPerBlock)
         For index = firstBlock To lastBlock - 1
             Dim block = _blocks(index)
             Dim within As Long = offset - blockStart
@@ -265,8 +265,8 @@ Partial Public NotInheritable Class SurfaceScanWindow
         End If
         ' Each block is a 4-pixel cell, and the bitmap is cells * 4 + 2 pixels on each side. 50
         ' columns give 202 pixels.
-        _mapHeight = CInt(SizeFormatter.iwf(CLng(MapCanvas.ActualHeight - 1), 4))
-        _mapWidth = CInt(SizeFormatter.iwf(CLng(MapCanvas.ActualWidth - 1), 4))
+        _mapHeight = CInt(SizeFormatter.AlignDown(CLng(MapCanvas.ActualHeight - 1), 4))
+        _mapWidth = CInt(SizeFormatter.AlignDown(CLng(MapCanvas.ActualWidth - 1), 4))
         _blockRows = _mapHeight \ 4
         _blockColumns = _mapWidth \ 4
         _mapHeight = _blockRows * 4 + 2
@@ -283,10 +283,10 @@ Partial Public NotInheritable Class SurfaceScanWindow
 
         ' Mark methods index _blocks with offset \ _bytesPerBlock, so every offset below GetSize
         ' must give an index below _blockCount.
-        _bytesPerBlock = SizeFormatter.iwe(_source.GetSize(), _blockCount) \ _blockCount
+        _bytesPerBlock = SizeFormatter.AlignUp(_source.GetSize(), _blockCount) \ _blockCount
         Dim dpiX As Double
         Dim dpiY As Double
-        SizeFormatter.iwn(dpiX, dpiY)
+        SizeFormatter.GetDpi(dpiX, dpiY)
         ' Bgr32 uses 4 bytes per pixel, which SectorBlock's byte offsets assume.
         _mapBitmap = New WriteableBitmap(_mapWidth, _mapHeight, dpiX, dpiY, PixelFormats.Bgr32, Nothing)
         MapImage.Source = _mapBitmap
@@ -484,7 +484,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         If _pass = PassKind.Retries AndAlso _retryCount > 0 Then
             If _recoveredLastRetry > 0 Then
                 ' if we have data
-                status &= String.Format(" Retrying bad sector ({0} tries) with data last seen: {1}", _retryCount, SizeFormatter.iwc(_recoveredLastRetry))
+                status &= String.Format(" Retrying bad sector ({0} tries) with data last seen: {1}", _retryCount, SizeFormatter.FormatSize(_recoveredLastRetry))
             Else
                 status &= String.Format(" Retrying bad sector ({0} tries)", _retryCount, _unchangedRetries)
             End If
@@ -511,17 +511,17 @@ Partial Public NotInheritable Class SurfaceScanWindow
         Else
             ShowPassProgress(SlowPassProgress, 0, 1, Nothing)
         End If
-        FastPassTotalLabel.Text = SizeFormatter.iwc(_passTotals(0))
-        SlowPassTotalLabel.Text = SizeFormatter.iwc(_passTotals(1))
-        SectorPassTotalLabel.Text = SizeFormatter.iwc(_passTotals(2))
-        RetryPassTotalLabel.Text = SizeFormatter.iwc(_passTotals(3))
+        FastPassTotalLabel.Text = SizeFormatter.FormatSize(_passTotals(0))
+        SlowPassTotalLabel.Text = SizeFormatter.FormatSize(_passTotals(1))
+        SectorPassTotalLabel.Text = SizeFormatter.FormatSize(_passTotals(2))
+        RetryPassTotalLabel.Text = SizeFormatter.FormatSize(_passTotals(3))
 
         If _finished Then
             _timer.ElapsedMinutes()
             Dim elapsed = _timer.ElapsedText()
             Dim message As String
             If _passTotals(3) > 0 Then
-                message = String.Format("Bad data remaining: {0}, copied: {1}, {2} file ranges", elapsed, SizeFormatter.iwc(_passTotals(3)), _pending(3).GetRangeCount())
+                message = String.Format("Bad data remaining: {0}, copied: {1}, {2} file ranges", elapsed, SizeFormatter.FormatSize(_passTotals(3)), _pending(3).GetRangeCount())
             Else
                 message = String.Format("Bad data remaining: {0}", elapsed)
             End If
@@ -701,7 +701,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         ' The bytes pending for this pass become its total. Failed reads add to the next pass's
         ' total.
         _passTotals(_pass) = _pending(_pass).GetElementCount()
-        TraceLog.LogMessage(StringResolver.Lookup(-2108114652), _pass, _source.DisplayName, SizeFormatter.iwc(_passTotals(_pass)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogMessage(StringResolver.Lookup(-2108114652), _pass, _source.DisplayName, SizeFormatter.FormatSize(_passTotals(_pass)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         ' Every read, good or failed, removes its range from the pending set, so the loop ends
         ' once the pass has covered it.
@@ -840,7 +840,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
             ' Retry rounds run only when a retry limit is set. Each round reads _pending(3) and
             ' collects ranges that fail again in _pending(4).
             While _retryLimit <> RetryLimit.None AndAlso _pending(3).GetElementCount() > 0
-                TraceLog.LogMessage(StringResolver.Lookup(-2108114667), SizeFormatter.iwc(_pending(3).GetElementCount()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.LogMessage(StringResolver.Lookup(-2108114667), SizeFormatter.FormatSize(_pending(3).GetElementCount()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 _passDone(3) = 0
 
                 RunPass()
@@ -855,7 +855,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
                     _unchangedRetries = 0
                 End If
 
-                TraceLog.LogMessage(StringResolver.Lookup(-2108114448), SizeFormatter.iwc(_recoveredLastRetry), _unchangedRetries, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.LogMessage(StringResolver.Lookup(-2108114448), SizeFormatter.FormatSize(_recoveredLastRetry), _unchangedRetries, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 ' After cancellation RunPass reads nothing, so _pending(4) is empty and this
                 ' replaces _pending(3) with an empty set, ending the loop.

@@ -46,7 +46,7 @@ Friend Class FileEntry
   End Sub
   Property DisplaySize As String
     Get
-      Return SizeFormatter.iwc(GetSize())
+      Return SizeFormatter.FormatSize(GetSize())
     End Get
     Set(value As String)
       Throw New InvalidOperationException
@@ -170,7 +170,7 @@ Friend Class FileEntry
 
   ''' <summary>
   ''' Adds 25 bytes after the base record: three 8-byte values, low byte first, then one state byte.
-  ''' The shared BinaryIo.fww buffer is refilled for each field before it is written.
+  ''' The shared BinaryIo.Buffer buffer is refilled for each field before it is written.
   ''' </summary>
   Friend Overrides Sub Serialize()
     MyBase.Serialize()
@@ -179,7 +179,7 @@ Friend Class FileEntry
     Dim buffer As Byte() = Nothing
     Dim offset As Integer = 0
     Dim bits As Long = 0
-    Dim sizeBuffer As Byte() = BinaryIo.fww
+    Dim sizeBuffer As Byte() = BinaryIo.Buffer
     Dim sizeOffset As Integer = 0
     bits = value
     offset = sizeOffset
@@ -193,12 +193,12 @@ Friend Class FileEntry
     buffer(offset + 5) = CByte((bits >> 40) And &HFF)
     buffer(offset + 6) = CByte((bits >> 48) And &HFF)
     buffer(offset + 7) = CByte((bits >> 56) And &HFF)
-    BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     value = GetCreateTime()
     buffer = Nothing
     offset = 0
     bits = 0
-    Dim createBuffer As Byte() = BinaryIo.fww
+    Dim createBuffer As Byte() = BinaryIo.Buffer
     Dim createOffset As Integer = 0
     bits = value
     offset = createOffset
@@ -211,12 +211,12 @@ Friend Class FileEntry
     buffer(offset + 5) = CByte((bits >> 40) And &HFF)
     buffer(offset + 6) = CByte((bits >> 48) And &HFF)
     buffer(offset + 7) = CByte((bits >> 56) And &HFF)
-    BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     value = GetModifyTime()
     buffer = Nothing
     offset = 0
     bits = 0
-    Dim modifyBuffer As Byte() = BinaryIo.fww
+    Dim modifyBuffer As Byte() = BinaryIo.Buffer
     Dim modifyOffset As Integer = 0
     bits = value
     offset = modifyOffset
@@ -229,11 +229,11 @@ Friend Class FileEntry
     buffer(offset + 5) = CByte((bits >> 40) And &HFF)
     buffer(offset + 6) = CByte((bits >> 48) And &HFF)
     buffer(offset + 7) = CByte((bits >> 56) And &HFF)
-    BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     ' CByte throws OverflowException if the enum value is above 255.
     stateByte = CByte(GetValidationState())
-    BinaryIo.fww(0) = stateByte
-    BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
+    BinaryIo.Buffer(0) = stateByte
+    BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
   End Sub
   ''' <summary>
   ''' Reads the fields back in the order Serialize writes them: size, create time, modify time, then
@@ -243,8 +243,8 @@ Friend Class FileEntry
     MyBase.__n2b7deda6e0cf05cd6d2c36d6(scanner)
     Dim buffer As Byte() = Nothing
     Dim offset As Integer = 0
-    BinaryIo.fwx(BinaryIo.fww, 0, 8)
-    Dim sizeBuffer As Byte() = BinaryIo.fww
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+    Dim sizeBuffer As Byte() = BinaryIo.Buffer
     offset = 0
     buffer = sizeBuffer
     ' BitConverter.ToInt64 uses the machine's byte order. This matches the low-byte-first layout
@@ -252,21 +252,21 @@ Friend Class FileEntry
     SetSize(BitConverter.ToInt64(buffer, offset))
     buffer = Nothing
     offset = 0
-    BinaryIo.fwx(BinaryIo.fww, 0, 8)
-    Dim createBuffer As Byte() = BinaryIo.fww
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+    Dim createBuffer As Byte() = BinaryIo.Buffer
     offset = 0
     buffer = createBuffer
     SetCreateTime(BitConverter.ToInt64(buffer, offset))
     buffer = Nothing
     offset = 0
-    BinaryIo.fwx(BinaryIo.fww, 0, 8)
-    Dim modifyBuffer As Byte() = BinaryIo.fww
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+    Dim modifyBuffer As Byte() = BinaryIo.Buffer
     offset = 0
     buffer = modifyBuffer
     SetModifyTime(BitConverter.ToInt64(buffer, offset))
     ' The byte is widened back to the enum. A value with no case in ValidationText makes that
     ' getter throw EngineException.
-    BinaryIo.fwx(BinaryIo.fww, 0, 1) : SetValidationState(BinaryIo.fww(0))
+    BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1) : SetValidationState(BinaryIo.Buffer(0))
   End Sub
 
 End Class

@@ -101,7 +101,7 @@ Partial Public NotInheritable Class HexViewer
         value = 0
       Else
         'ensure the byte offset still exists
-        value = SizeFormatter.iwf(Clamp(value, 0, GetStream().Length - 16), 16)
+        value = SizeFormatter.AlignDown(Clamp(value, 0, GetStream().Length - 16), 16)
         _offset = value
         ' The scroll bar runs from 0 to 1, so its value is the offset as a fraction of the stream
         ' length; ScrollBar_Scroll maps it back.
@@ -586,7 +586,7 @@ Partial Public NotInheritable Class HexViewer
       GetStream().Read(bytes, 0, CInt(SelectionLength))
 
       Dim result = String.Empty
-      Dim position = SizeFormatter.iwf(SelectionStart, 16)
+      Dim position = SizeFormatter.AlignDown(SelectionStart, 16)
       ' remaining counts from position to the selection end: if position is 3 bytes before the
       ' selection start and 5 bytes are selected, it is 8. Each line uses 16 of it, so the last
       ' line is padded.
@@ -717,7 +717,7 @@ Partial Public NotInheritable Class HexViewer
 
   Private Sub ScrollBar_Scroll(sender As Object, e As ScrollEventArgs)
     ' For a length of 1,000,000 and NewValue 0.5 this passes on 500000.
-    Dim newOffset = SizeFormatter.iwf(CLng(GetStream().Length * e.NewValue), 16)
+    Dim newOffset = SizeFormatter.AlignDown(CLng(GetStream().Length * e.NewValue), 16)
     ScrollToOffset(newOffset)
   End Sub
 #End Region
@@ -779,7 +779,7 @@ Partial Public NotInheritable Class HexViewer
         Throw New Exception(StringResolver.Lookup(-2108051625))
       End If
 
-      goToOffset = SizeFormatter.iwf(goToOffset, 16)
+      goToOffset = SizeFormatter.AlignDown(goToOffset, 16)
 
       'check if still within range
       If goToOffset >= GetStream().Length Then

@@ -1291,7 +1291,7 @@ Partial Public NotInheritable Class MainWindow3
             Scores = New Double(31) {}
         End Sub
 
-        Private Sub Prepare() Implements IResettable.Prepare
+        Private Sub Prepare() Implements IResettable.RefreshFromPool
         End Sub
 
         ''' <summary>
@@ -1301,7 +1301,7 @@ Partial Public NotInheritable Class MainWindow3
             Count = 0L
         End Sub
 
-        Private Function GetCacheSize() As Long Implements CacheItem.GetCacheSize
+        Private Function GetCacheSize() As Long Implements CacheItem.GetByteSize
             Return 16792L
         End Function
     End Class

@@ -31,7 +31,7 @@ Public NotInheritable Class OpenedDevicesPage
         Dim buffer As Byte()
         Dim offset As Integer
         count = PageGroups.OpenedPages.Count
-        buffer = BinaryIo.Scratch
+        buffer = BinaryIo.Buffer
         offset = 0
         ' The count is stored low byte first in four bytes, which is the layout
         ' BitConverter.ToInt32 reads back in RestoreItems on little-endian Windows. For example,
@@ -40,7 +40,7 @@ Public NotInheritable Class OpenedDevicesPage
         buffer(offset + 1) = CByte((count >> 8) And 255)
         buffer(offset + 2) = CByte((count >> 16) And 255)
         buffer(offset + 3) = CByte((count >> 24) And 255)
-        BinaryIo.DataStream.Write(BinaryIo.Scratch, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         ' Device headers follow the count in list order. RestoreItems reads exactly that many
         ' disks back, so both loops must stay in step.
         For e = 0 To PageGroups.OpenedPages.Count - 1
@@ -53,8 +53,8 @@ Public NotInheritable Class OpenedDevicesPage
     Friend Shared Sub RestoreItems()
         Dim count As Integer
         Dim e As Integer
-        BinaryIo.ReadBytes(BinaryIo.Scratch, 0, 4)
-        count = BitConverter.ToInt32(BinaryIo.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        count = BitConverter.ToInt32(BinaryIo.Buffer, 0)
 
         ' A zero or negative count restores nothing.
         For e = 0 To count - 1

@@ -10,28 +10,28 @@ Public MustInherit Class PartitionGroup
         Dim nameBytes As Byte() = Nothing
         If partitionName IsNot Nothing Then nameBytes = Text.Encoding.UTF8.GetBytes(partitionName)
         Dim nameLength As Integer = If(nameBytes Is Nothing, -1, nameBytes.Length)
-        Dim buffer As Byte() = BinaryIo.fww
+        Dim buffer As Byte() = BinaryIo.Buffer
         buffer(0) = CByte(nameLength And 255)
         buffer(1) = CByte((nameLength >> 8) And 255)
         buffer(2) = CByte((nameLength >> 16) And 255)
         buffer(3) = CByte((nameLength >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
-        If nameLength > 0 Then BinaryIo.fwl.Write(nameBytes, 0, nameBytes.Length)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
+        If nameLength > 0 Then BinaryIo.Output.Write(nameBytes, 0, nameBytes.Length)
         Dim memberCount As Integer = Members.Count
-        buffer = BinaryIo.fww
+        buffer = BinaryIo.Buffer
         buffer(0) = CByte(memberCount And 255)
         buffer(1) = CByte((memberCount >> 8) And 255)
         buffer(2) = CByte((memberCount >> 16) And 255)
         buffer(3) = CByte((memberCount >> 24) And 255)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         For x1 = 0 To Members.Count - 1
             Members(x1).WriteHeader()
         Next
     End Sub
     Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
         MyBase.__n2b7deda6e0cf05cd6d2c36d6()
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        Dim nameLength As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim nameLength As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         Dim nameBytes As Byte()
         If nameLength < 0 Then
             nameBytes = Nothing
@@ -39,15 +39,15 @@ Public MustInherit Class PartitionGroup
             nameBytes = New Byte(-1) {}
         Else
             nameBytes = New Byte(nameLength - 1) {}
-            BinaryIo.fwx(nameBytes, 0, nameLength)
+            BinaryIo.ReadExact(nameBytes, 0, nameLength)
         End If
         If nameBytes Is Nothing Then
             DisplayPartitionName = Nothing
         Else
             DisplayPartitionName = Text.Encoding.UTF8.GetString(nameBytes)
         End If
-        BinaryIo.fwx(BinaryIo.fww, 0, 4)
-        Dim membercount As Integer = BitConverter.ToInt32(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Dim membercount As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         Members.Clear()
         For i As Integer = 0 To membercount - 1
             Members.Add(StorageDevice2.ReadDisk())

@@ -93,8 +93,8 @@ Partial Public NotInheritable Class PixelGridView
 		If Not (rows = 0 Or columns = 0) Then
 			cellCount = rows * columns
 			colors = New Integer(CInt(cellCount - 1)) {}
-			sectorCount = SizeFormatter.RoundUp(file.GetLength(), 512L) \ 512L
-			sectorsPerCell = SizeFormatter.RoundUp(sectorCount, cellCount) \ cellCount
+			sectorCount = SizeFormatter.AlignUp(file.GetLength(), 512L) \ 512L
+			sectorsPerCell = SizeFormatter.AlignUp(sectorCount, cellCount) \ cellCount
 
 			If file.BadBlocks Is Nothing Then
 				For i = 0 To colors.Length - 1

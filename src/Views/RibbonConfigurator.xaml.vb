@@ -323,7 +323,7 @@ Partial Public NotInheritable Class PartitionManagerView
                 Dim needed As Long = totalSize * 2L \ 100L
                 If needed > required Then
                     required = needed
-                    requiredText = String.Format(ResourceStrings.Lookup(-2108154402), SizeFormatter.Format(needed))
+                    requiredText = String.Format(ResourceStrings.Lookup(-2108154402), SizeFormatter.FormatSize(needed))
                 End If
             End If
         End If
@@ -339,7 +339,7 @@ Partial Public NotInheritable Class PartitionManagerView
             If freeSpace > required Then
                 result = True
             Else
-                result = Dialogs.ShowMessage(ResourceStrings.Lookup(-2108154440) & Environment.NewLine & String.Format(ResourceStrings.Lookup(-2108154775), requiredText, SizeFormatter.Format(freeSpace)) & Environment.NewLine & Environment.NewLine & ResourceStrings.Lookup(-2108154794), ResourceStrings.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.Yes
+                result = Dialogs.ShowMessage(ResourceStrings.Lookup(-2108154440) & Environment.NewLine & String.Format(ResourceStrings.Lookup(-2108154775), requiredText, SizeFormatter.FormatSize(freeSpace)) & Environment.NewLine & Environment.NewLine & ResourceStrings.Lookup(-2108154794), ResourceStrings.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.Yes
             End If
         End If
         Return result
@@ -687,7 +687,7 @@ Partial Public NotInheritable Class PartitionManagerView
             Else
                 sourceText = String.Format(ResourceStrings.Lookup(-2108154350), items.Length)
             End If
-            AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108156954), kindText, sourceText, SizeFormatter.Format(totalSize)), extractPage, True, True)
+            AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108156954), kindText, sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
     End Sub
 
@@ -729,7 +729,7 @@ Partial Public NotInheritable Class PartitionManagerView
             Else
                 sourceText = String.Format(ResourceStrings.Lookup(-2108154350), items.Length)
             End If
-            AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108154142), sourceText, SizeFormatter.Format(totalSize)), extractPage, True, True)
+            AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108154142), sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
     End Sub
 

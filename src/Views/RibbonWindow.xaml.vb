@@ -202,7 +202,7 @@ Partial Public NotInheritable Class RibbonWindow
 				needed = total * 2L \ 100L
 				If needed > required Then
 					required = needed
-					message = String.Format(Strings.Lookup(-489910670), SizeFormatter.Format(needed))
+					message = String.Format(Strings.Lookup(-489910670), SizeFormatter.FormatSize(needed))
 				End If
 			End If
 		End If
@@ -215,11 +215,11 @@ Partial Public NotInheritable Class RibbonWindow
 		If available > required Then
 			Return True
 		End If
-		If MessageBox.Show(Strings.Lookup(-489910612) & Environment.NewLine & String.Format(Strings.Lookup(-489910563), message, SizeFormatter.Format(available)) & Environment.NewLine & Environment.NewLine & Strings.Lookup(-489910534), Strings.Lookup(-489848004), MessageBoxButton.YesNo, MessageBoxImage.Exclamation, MessageBoxResult.No) = MessageBoxResult.Yes Then
-			Logger.LogDebug(Strings.Lookup(-489911024), folder, SizeFormatter.Format(required), SizeFormatter.Format(available), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+		If MessageBox.Show(Strings.Lookup(-489910612) & Environment.NewLine & String.Format(Strings.Lookup(-489910563), message, SizeFormatter.FormatSize(available)) & Environment.NewLine & Environment.NewLine & Strings.Lookup(-489910534), Strings.Lookup(-489848004), MessageBoxButton.YesNo, MessageBoxImage.Exclamation, MessageBoxResult.No) = MessageBoxResult.Yes Then
+			Logger.LogDebug(Strings.Lookup(-489911024), folder, SizeFormatter.FormatSize(required), SizeFormatter.FormatSize(available), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 			Return True
 		End If
-		Logger.LogDebug(Strings.Lookup(-489910930), folder, SizeFormatter.Format(required), SizeFormatter.Format(available), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+		Logger.LogDebug(Strings.Lookup(-489910930), folder, SizeFormatter.FormatSize(required), SizeFormatter.FormatSize(available), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 		Return False
 	End Function
 
@@ -241,7 +241,7 @@ Partial Public NotInheritable Class RibbonWindow
 			Else
 				caption = String.Format(Strings.Lookup(-489910874), items.Length)
 			End If
-			AddTab(Workspace.Tree, String.Format(Strings.Lookup(-489910858), caption, SizeFormatter.Format(total)), selection, True, True, Nothing)
+			AddTab(Workspace.Tree, String.Format(Strings.Lookup(-489910858), caption, SizeFormatter.FormatSize(total)), selection, True, True, Nothing)
 		End If
 	End Sub
 

@@ -61,7 +61,7 @@ Namespace Views
                 Dim index = Integer.Parse(combo.Tag.ToString())
                 Dim value = Long.Parse(item.Tag.ToString())
                 Me.m_contextRibbon._passSizes(index) = value
-                TraceLog.LogPrefixed(StringResolver.Lookup(-2108159307), SizeFormatter.Format(value), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.LogPrefixed(StringResolver.Lookup(-2108159307), SizeFormatter.FormatSize(value), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
         End Sub
 

@@ -159,7 +159,7 @@ Public NotInheritable Class DiskScanWindow
         buffer(1) = CByte((value >> 8) And 255UI)
         buffer(2) = CByte((value >> 16) And 255UI)
         buffer(3) = CByte((value >> 24) And 255UI)
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
     Private Shared Sub WriteInt32(value As Integer)
@@ -168,15 +168,15 @@ Public NotInheritable Class DiskScanWindow
         buffer(1) = CByte((value >> 8) And 255)
         buffer(2) = CByte((value >> 16) And 255)
         buffer(3) = CByte((value >> 24) And 255)
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
     Private Shared Sub WriteFrameHeader()
         WriteUInt32(FrameMagic)
-        WriteInt32(BinaryIo.FrameCounter)
+        WriteInt32(BinaryIo.Sequence)
         ' Wraps at 65536. Reader and writer each advance their own counter, so both must start
         ' from the same value.
-        BinaryIo.FrameCounter = (BinaryIo.FrameCounter + 1) And 65535
+        BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
     End Sub
 
     Private Shared Sub WriteByteArray(bytes As Byte())
@@ -188,7 +188,7 @@ Public NotInheritable Class DiskScanWindow
             WriteInt32(0)
         Else
             WriteInt32(bytes.Length)
-            BinaryIo.Stream.Write(bytes, 0, bytes.Length)
+            BinaryIo.Output.Write(bytes, 0, bytes.Length)
         End If
     End Sub
 
@@ -200,7 +200,7 @@ Public NotInheritable Class DiskScanWindow
         Else
             BinaryIo.Buffer(0) = 0
         End If
-        BinaryIo.Stream.Write(BinaryIo.Buffer, 0, 1)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
     End Sub
 
     Private Shared Sub WriteString(text As String)
@@ -222,10 +222,10 @@ Public NotInheritable Class DiskScanWindow
         Dim frame As Integer = ReadInt32()
         ' Or evaluates both sides, but the frame number has already been consumed either way, so
         ' the stream position is the same whichever check fails.
-        If magic <> FrameMagic Or frame <> BinaryIo.FrameCounter Then
+        If magic <> FrameMagic Or frame <> BinaryIo.Sequence Then
             Throw New InvalidOperationException(StringResolver.Lookup(-2108130956))
         End If
-        BinaryIo.FrameCounter = (BinaryIo.FrameCounter + 1) And 65535
+        BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
     End Sub
 
     Private Shared Function ReadByteArray() As Byte()

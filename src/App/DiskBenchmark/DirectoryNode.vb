@@ -57,7 +57,7 @@ Public Class DirectoryNode : Inherits TreeNode
             Dim checkedSize = 0L
             Dim directoryCount = 1L
             CollectStats(directoryCount, fileCount, totalSize, checkedFileCount, checkedSize)
-            Return New List(Of StatItem) From {New StatItem(ResourceStrings.dyq(726980235), directoryCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726980240), fileCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726979966), SizeFormatter.ebe(totalSize)), New StatItem(ResourceStrings.dyq(726979917), checkedFileCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726979928), SizeFormatter.ebe(checkedSize))}
+            Return New List(Of StatItem) From {New StatItem(ResourceStrings.dyq(726980235), directoryCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726980240), fileCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726979966), SizeFormatter.FormatSize(totalSize)), New StatItem(ResourceStrings.dyq(726979917), checkedFileCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726979928), SizeFormatter.FormatSize(checkedSize))}
         End Get
         Set
             ' Stats is rebuilt on every read, by a full walk of the subtree, and cannot be set.

@@ -664,7 +664,7 @@ Partial Public NotInheritable Class HexEditorControl
 
             'Each line: offset, 16 hex values and the text
             Dim startStr As String = String.Empty
-            off2 = SizeFormatter.ebh(GetStatusSelectStart(), 16)
+            off2 = SizeFormatter.AlignDown(GetStatusSelectStart(), 16)
             Dim fakeLen As Long = GetStatusSelectLength()
 
             While fakeLen > 0
@@ -848,7 +848,7 @@ Partial Public NotInheritable Class HexEditorControl
             Else
                 Throw New Exception("No valid range selected!")
             End If
-            jump = SizeFormatter.ebh(jump, 16)
+            jump = SizeFormatter.AlignDown(jump, 16)
             ' Targets at or past the end are rejected. On any error, Exit Sub leaves the panel
             ' open for another try.
             If jump >= _sourceStream.Length Then
@@ -871,7 +871,7 @@ Partial Public NotInheritable Class HexEditorControl
     Private Sub ScrollBar_Scroll(ByVal sender As Object, ByVal e As System.Windows.Controls.Primitives.ScrollEventArgs)
         ' NewValue lies between 0 and 1 because Maximum is 1, so it is scaled by the stream
         ' length.
-        Dim off As Long = SizeFormatter.ebh(CLng(_sourceStream.Length * e.NewValue), 16)
+        Dim off As Long = SizeFormatter.AlignDown(CLng(_sourceStream.Length * e.NewValue), 16)
         RenderAllOffsets(off)
     End Sub
 
@@ -892,7 +892,7 @@ Partial Public NotInheritable Class HexEditorControl
                 clamped = off
             End If
             ' For example, Length 1000 and off 2000 give clamped 984 before this call.
-            off = SizeFormatter.ebh(clamped, 16)
+            off = SizeFormatter.AlignDown(clamped, 16)
             _offset = off
             ' The scrollbar runs from 0 to 1 as a fraction of the stream length.
             ScrollBar.Value = off / _sourceStream.Length

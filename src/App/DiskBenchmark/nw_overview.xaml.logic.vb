@@ -81,7 +81,7 @@ Namespace App.DiskBenchmark
             ' second when it recovered none.
             If mypass = RecoveryPass.Retries AndAlso mysecondbadcounter > 0 Then
                 If my_delta_reads > 0 Then
-                    oh_time_text &= String.Format(ResourceStrings.dyq(727026134), mysecondbadcounter, SizeFormatter.ebe(my_delta_reads))
+                    oh_time_text &= String.Format(ResourceStrings.dyq(727026134), mysecondbadcounter, SizeFormatter.FormatSize(my_delta_reads))
                 Else
                     oh_time_text &= String.Format(ResourceStrings.dyq(727026062), mysecondbadcounter, myzerofixed)
                 End If
@@ -287,10 +287,10 @@ Namespace App.DiskBenchmark
 
             End If
 
-            BitsRecoveredOfGoodText_fastpass.Text = SizeFormatter.ebe(jobsize(0))
-            BitsRecoveredOfGoodText_slowpass.Text = SizeFormatter.ebe(jobsize(1))
-            BitsRecoveredOfGoodText_sectorpass.Text = SizeFormatter.ebe(jobsize(2))
-            BitsRecoveredOfGoodText_singlepass.Text = SizeFormatter.ebe(jobsize(3))
+            BitsRecoveredOfGoodText_fastpass.Text = SizeFormatter.FormatSize(jobsize(0))
+            BitsRecoveredOfGoodText_slowpass.Text = SizeFormatter.FormatSize(jobsize(1))
+            BitsRecoveredOfGoodText_sectorpass.Text = SizeFormatter.FormatSize(jobsize(2))
+            BitsRecoveredOfGoodText_singlepass.Text = SizeFormatter.FormatSize(jobsize(3))
             ' suppress_timerstring is set only after the worker has finished. From then on, the
             ' warning text shows a summary.
             If suppress_timerstring Then
@@ -317,7 +317,7 @@ Namespace App.DiskBenchmark
                 Dim oh_text As String
 
                 If jobsize(3) > 0 Then
-                    oh_text = String.Format(ResourceStrings.dyq(727025709), my_time_string, SizeFormatter.ebe(jobsize(3)), mysectormarkqueues(3).mff)
+                    oh_text = String.Format(ResourceStrings.dyq(727025709), my_time_string, SizeFormatter.FormatSize(jobsize(3)), mysectormarkqueues(3).mff)
 
                 Else
                     oh_text = String.Format(ResourceStrings.dyq(727025682), my_time_string)
@@ -533,7 +533,7 @@ Namespace App.DiskBenchmark
             ' jobsize holds the amount queued for this pass when it starts. Failures during the
             ' pass add to jobsize(mypass + 1).
             jobsize(mypass) = mysectormarkqueues(mypass).mfe
-            Logger.eln(ResourceStrings.dyq(727027654), mypass, Job_Overview.DisplayName, SizeFormatter.ebe(jobsize(mypass)))
+            Logger.eln(ResourceStrings.dyq(727027654), mypass, Job_Overview.DisplayName, SizeFormatter.FormatSize(jobsize(mypass)))
             offloadtothread.Set()
             Do While Not mysectormarkqueues(mypass).fcy() AndAlso Not BenchmarkEngine.kic AndAlso Not markrally
                 oh_offload()
@@ -643,7 +643,7 @@ Namespace App.DiskBenchmark
             ' then becomes queue 3. Rounds end when nothing is left, when retry_retrymax is zero,
             ' or when myzerofixed reaches retry_retrymax.
             Do While Not retry_retrymax = 0 AndAlso mysectormarkqueues(3).mfe > 0
-                Logger.eln(ResourceStrings.dyq(727027615), SizeFormatter.ebe(mysectormarkqueues(3).mfe))
+                Logger.eln(ResourceStrings.dyq(727027615), SizeFormatter.FormatSize(mysectormarkqueues(3).mfe))
                 BytesWritten(3) = 0
 
 
@@ -659,7 +659,7 @@ Namespace App.DiskBenchmark
                 Else
                     myzerofixed = 0
                 End If
-                Logger.eln(ResourceStrings.dyq(727027324), SizeFormatter.ebe(my_delta_reads), myzerofixed)
+                Logger.eln(ResourceStrings.dyq(727027324), SizeFormatter.FormatSize(my_delta_reads), myzerofixed)
 
                 mysectormarkqueues(3) = mysectormarkqueues(4)
                 jobsize(3) = mysectormarkqueues(4).mfe

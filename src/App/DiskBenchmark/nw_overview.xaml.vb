@@ -129,9 +129,9 @@ Namespace App.DiskBenchmark
             queue_input.fct(byte_position, byte_size)
             queue_output.fct(byte_position, byte_size)
 
-            Dim bytepos_rowstart As Long = SizeFormatter.ebh(byte_position, row_size)
+            Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
-            lastrow = CInt(SizeFormatter.ebg(byte_position + byte_size, row_size) \ row_size)
+            lastrow = CInt(SizeFormatter.AlignUp(byte_position + byte_size, row_size) \ row_size)
 
             For current_row = startrow To (lastrow - 1)
                 Dim current_col As MapSquare = zzz_col(current_row)
@@ -154,9 +154,9 @@ Namespace App.DiskBenchmark
         Private Sub zzz_markmap_input(byte_position As Long, byte_size As Long, ByRef startrow As Integer, ByRef lastrow As Integer)
             queue_input.fcs(byte_position, byte_size)
 
-            Dim bytepos_rowstart As Long = SizeFormatter.ebh(byte_position, row_size)
+            Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
-            lastrow = CInt(SizeFormatter.ebg(byte_position + byte_size, row_size) \ row_size)
+            lastrow = CInt(SizeFormatter.AlignUp(byte_position + byte_size, row_size) \ row_size)
 
             For current_row = startrow To (lastrow - 1)
                 Dim current_col As MapSquare = zzz_col(current_row)
@@ -177,9 +177,9 @@ Namespace App.DiskBenchmark
         Private Sub zzz_markmap_output(byte_position As Long, byte_size As Long, ByRef startrow As Integer, ByRef lastrow As Integer)
             queue_output.fcs(byte_position, byte_size)
             queue_input.fct(byte_position, byte_size)
-            Dim bytepos_rowstart As Long = SizeFormatter.ebh(byte_position, row_size)
+            Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
-            lastrow = CInt(SizeFormatter.ebg(byte_position + byte_size, row_size) \ row_size)
+            lastrow = CInt(SizeFormatter.AlignUp(byte_position + byte_size, row_size) \ row_size)
 
             For current_row = startrow To (lastrow - 1)
                 Dim current_col As MapSquare = zzz_col(current_row)
@@ -197,9 +197,9 @@ Namespace App.DiskBenchmark
             queue_bad.fcs(byte_position, byte_size)
             queue_input.fct(byte_position, byte_size)
             queue_output.fct(byte_position, byte_size)
-            Dim bytepos_rowstart As Long = SizeFormatter.ebh(byte_position, row_size)
+            Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
-            lastrow = CInt(SizeFormatter.ebg(byte_position + byte_size, row_size) \ row_size)
+            lastrow = CInt(SizeFormatter.AlignUp(byte_position + byte_size, row_size) \ row_size)
 
             For current_row = startrow To (lastrow - 1)
                 Dim current_col As MapSquare = zzz_col(current_row)
@@ -265,8 +265,8 @@ Namespace App.DiskBenchmark
             If Job_Overview Is Nothing OrElse Job_Overview.__n7f453eda0c096ec900dd834d() = 0 Then
                 Return
             End If
-            boxwidth = CInt(SizeFormatter.ebh(CLng(if_zajobqueue_canvas.ActualHeight - 1), 4))
-            boxheight = CInt(SizeFormatter.ebh(CLng(if_zajobqueue_canvas.ActualWidth - 1), 4))
+            boxwidth = CInt(SizeFormatter.AlignDown(CLng(if_zajobqueue_canvas.ActualHeight - 1), 4))
+            boxheight = CInt(SizeFormatter.AlignDown(CLng(if_zajobqueue_canvas.ActualWidth - 1), 4))
             byterows = boxwidth \ 4
             bytecols = boxheight \ 4
             boxwidth = byterows * 4 + 2
@@ -282,7 +282,7 @@ Namespace App.DiskBenchmark
             End If
             ' row_size is the number of source bytes each square stands for. The markmap functions
             ' divide by it, so it must be nonzero.
-            row_size = SizeFormatter.ebg(Job_Overview.__n7f453eda0c096ec900dd834d(), bytetotal) \ bytetotal
+            row_size = SizeFormatter.AlignUp(Job_Overview.__n7f453eda0c096ec900dd834d(), bytetotal) \ bytetotal
             Dim dpix As Double
             Dim dpiy As Double
             Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromHwnd(IntPtr.Zero)

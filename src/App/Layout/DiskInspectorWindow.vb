@@ -7,7 +7,7 @@ Partial Public NotInheritable Class DiskInspectorWindow
   Inherits aau
   '
   '--- Thread enclose variables
-  Private _slotLock As New SizeFormatter.ga
+  Private _slotLock As New SizeFormatter.LockHandle
   Private _slotStart As Integer = 0
   ''' <summary>
   ''' The slot count of 256 is also hard-coded in the array bounds, the 0 To 255 loops, the 255

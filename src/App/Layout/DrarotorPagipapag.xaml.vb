@@ -48,7 +48,7 @@ Public Class TestResultItem
 
 	Public Property DisplaySize As String
 		Get
-			Return SizeFormatter.FormatLongInformationSize(GetSizeBytes())
+			Return SizeFormatter.FormatSize(GetSizeBytes())
 		End Get
 		Set(value As String)
 			' Display values are computed, so assigning one always throws.

@@ -64,9 +64,9 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
                     Dim memoryText As String
                     If Logger.Verbose Then
-                        memoryText = $"{SizeFormatter.Format(memory)} (Peak: {SizeFormatter.Format(_peakMemory)}, GC L0:{GC.CollectionCount(0)} L1:{GC.CollectionCount(1)} L2:{GC.CollectionCount(2)}, {AppState.GetThreadInfo()})"
+                        memoryText = $"{SizeFormatter.FormatSize(memory)} (Peak: {SizeFormatter.FormatSize(_peakMemory)}, GC L0:{GC.CollectionCount(0)} L1:{GC.CollectionCount(1)} L2:{GC.CollectionCount(2)}, {AppState.GetThreadInfo()})"
                     Else
-                        memoryText = $"{SizeFormatter.Format(memory)} (Peak: {SizeFormatter.Format(_peakMemory)})"
+                        memoryText = $"{SizeFormatter.FormatSize(memory)} (Peak: {SizeFormatter.FormatSize(_peakMemory)})"
                     End If
                     ' Average cores busy over the interval. For example, 6 s of CPU over 4 s of
                     ' wall time gives "1.5 cores"; below 1 it shows two decimals, such as "0.40
@@ -93,7 +93,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
                         _lastRaidBytes = DiskSource.TotalBytes(RaidPool.Workers)
                         ' Both figures divide by wall seconds: 800 MB and 12 s of worker time over
                         ' 4 s give 200 MB/s in 3.0 Raid threads.
-                        raidText = $", {SizeFormatter.Format(raidBytes / seconds)}/s in {raidSeconds / seconds:0.0} Raid threads"
+                        raidText = $", {SizeFormatter.FormatSize(raidBytes / seconds)}/s in {raidSeconds / seconds:0.0} Raid threads"
 
 
                     End If

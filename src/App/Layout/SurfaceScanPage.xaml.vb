@@ -464,7 +464,7 @@ Namespace App.Layout
             Dim status As String = String.Format(Strings.GetText(1821407689), _currentSector)
             If _currentPass = ScanPass.Retries AndAlso _retryRound > 0 Then
                 If _recoveredInRound > 0 Then
-                    status &= String.Format(Strings.GetText(1821407526), _retryRound, SizeFormatter.FormatBytes(_recoveredInRound))
+                    status &= String.Format(Strings.GetText(1821407526), _retryRound, SizeFormatter.FormatSize(_recoveredInRound))
                 Else
                     status &= String.Format(Strings.GetText(1821407502), _retryRound, _idleRetryRounds)
                 End If
@@ -490,10 +490,10 @@ Namespace App.Layout
             Else
                 PassGaugeSlow.UpdateProgress(0, 1, Nothing)
             End If
-            PassBytesFast.Text = SizeFormatter.FormatBytes(_passTotals(0))
-            PassBytesSlow.Text = SizeFormatter.FormatBytes(_passTotals(1))
-            PassBytesSector.Text = SizeFormatter.FormatBytes(_passTotals(2))
-            PassBytesRetry.Text = SizeFormatter.FormatBytes(_passTotals(3))
+            PassBytesFast.Text = SizeFormatter.FormatSize(_passTotals(0))
+            PassBytesSlow.Text = SizeFormatter.FormatSize(_passTotals(1))
+            PassBytesSector.Text = SizeFormatter.FormatSize(_passTotals(2))
+            PassBytesRetry.Text = SizeFormatter.FormatSize(_passTotals(3))
 
             If _scanFinished Then
                 ' CInt rounds the minutes, e.g. 125.4 minutes gives "2 hours, 5 minutes".
@@ -513,7 +513,7 @@ Namespace App.Layout
                 End If
                 Dim elapsedText As String = String.Format("{0}{1}total time elapsed.", hoursText, minutesText)
                 If _passTotals(3) > 0 Then
-                    summary = String.Format(Strings.GetText(1821408943), elapsedText, SizeFormatter.FormatBytes(_passTotals(3)), _pending(3).Entries)
+                    summary = String.Format(Strings.GetText(1821408943), elapsedText, SizeFormatter.FormatSize(_passTotals(3)), _pending(3).Entries)
                 Else
                     summary = String.Format(Strings.GetText(1821408994), elapsedText)
                 End If
@@ -687,7 +687,7 @@ Namespace App.Layout
             Dim lastFlush As Date = Now
 
             _passTotals(_currentPass) = _pending(_currentPass).Size
-            Logger.Log(Strings.GetText(1821409238), _currentPass, _source.DisplayName, SizeFormatter.FormatBytes(_passTotals(_currentPass)),
+            Logger.Log(Strings.GetText(1821409238), _currentPass, _source.DisplayName, SizeFormatter.FormatSize(_passTotals(_currentPass)),
                        Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' Signalled here so the first WaitOne of this pass returns at once, because no chunk
             ' from this pass is being written yet.
@@ -785,7 +785,7 @@ Namespace App.Layout
 
             _currentPass = ScanPass.Retries
             While _retryPolicy <> RetryLimit.None AndAlso _pending(3).Size > 0
-                Logger.Log(Strings.GetText(1821409041), SizeFormatter.FormatBytes(_pending(3).Size),
+                Logger.Log(Strings.GetText(1821409041), SizeFormatter.FormatSize(_pending(3).Size),
                            Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 ' Progress restarts every round because the retry pass runs again over a shrinking
                 ' set.
@@ -801,7 +801,7 @@ Namespace App.Layout
                 Else
                     _idleRetryRounds = 0
                 End If
-                Logger.Log(Strings.GetText(1821409148), SizeFormatter.FormatBytes(_recoveredInRound), _idleRetryRounds,
+                Logger.Log(Strings.GetText(1821409148), SizeFormatter.FormatSize(_recoveredInRound), _idleRetryRounds,
                            Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 ' What failed in this round becomes the work for the next round, and slot 4 starts
                 ' empty again.
