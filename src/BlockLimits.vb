@@ -12,11 +12,9 @@ Public NotInheritable Class BlockLimits
         _name = StringResolver.Lookup(-2108153843)
     End Sub
 
-    Friend Overrides ReadOnly Property Name As String
-        Get
-            Return _name
-        End Get
-    End Property
+    Friend Overrides Function GetName() As String
+        Return _name
+    End Function
 
     Friend Shared Function GetSmallLimit() As ULong
         Return number_size

@@ -8,9 +8,7 @@ Public NotInheritable Class DefaultNameProvider
         _name = StringResolver.Lookup(-2108116918)
     End Sub
 
-    Friend Overrides ReadOnly Property Name As String
-        Get
-            Return _name
-        End Get
-    End Property
+    Friend Overrides Function GetName() As String
+        Return _name
+    End Function
 End Class

@@ -94,4 +94,28 @@ Partial Public NotInheritable Class FileFilter
         Output = CType(outputValue, OutputKind)
         Invert = invertValue
     End Sub
+
+    ' The values are the indexes of the export ribbon's filter combo boxes.
+    Friend Enum SourceKind
+        Positive = 0
+        Negative = 1
+    End Enum
+
+    Friend Enum TargetKind
+        Root = 0
+        Selected = 1
+    End Enum
+
+    Friend Enum PatternKind
+        Flag = 0
+        Exact = 1
+        RegExSelection = 2
+        AdvancedRegEx = 3
+    End Enum
+
+    Friend Enum OutputKind
+        All = 0
+        First = 1
+        Last = 2
+    End Enum
 End Class

@@ -19,7 +19,7 @@ Public NotInheritable Class LengthPrefixedText
         End If
     End Sub
 
-    Friend Overrides Function __nd0dcac8aa12b2caf41f6b242() As String
+    Friend Overrides Function GetName() As String
         Return _text
     End Function
 

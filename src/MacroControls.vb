@@ -26,7 +26,7 @@ Public NotInheritable Class DefaultNamedItem
         _name = "EnableBrowseMode"
     End Sub
 
-    Friend Overrides Function CommandName() As String
+    Friend Overrides Function GetName() As String
         Return _name
     End Function
 

@@ -176,7 +176,7 @@ Friend NotInheritable Class SmartReader
                 Next
             Next
 
-            If CpuFeatures.IsRestricted Then
+            If CpuFeatures.VendorMatches Then
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108137375), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Return
             End If

@@ -1,7 +1,7 @@
 Imports System.Text
 
 Public NotInheritable Class TextureInfo
-    Inherits KernelRecord
+    Inherits KernelItem
 
     Private bitDepth As Integer
     Friend Format As String = String.Empty
@@ -16,7 +16,7 @@ Public NotInheritable Class TextureInfo
     End Sub
 
     Public Sub New(ptrn As TextureInfo)
-        MyBase.New(CType(ptrn, KernelRecord))
+        MyBase.New(CType(ptrn, KernelItem))
         SetBitDepth(ptrn.GetBitDepth())
         Me.Format = ptrn.Format
         Me.Origin = ptrn.Origin
@@ -219,7 +219,7 @@ Public NotInheritable Class TextureInfo
         SetMaxValue(BitConverter.ToInt64(BinaryIo.fww, 0))
     End Sub
 
-    Friend Overrides Function __nd0dcac8aa12b2caf41f6b242() As String
+    Friend Overrides Function GetName() As String
         If Me.Format = StringResolver.Lookup(-2108079322) Then
             Select Case GetBitDepth()
                 Case 16

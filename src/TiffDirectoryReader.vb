@@ -437,16 +437,16 @@ Partial Friend MustInherit Class TiffDirectoryReader
                 Select Case fieldType
                     Case TagNameLookup.FieldType.Ascii
                         textValue = TagNameLookup.CleanText(Text.Encoding.ASCII.GetString(buffer))
-                    Case TagNameLookup.FieldType.UInt8
+                    Case TagNameLookup.FieldType.Byte
                         textValue = BitConverter.ToString(buffer).Replace("-"c, " "c)
-                    Case TagNameLookup.FieldType.UInt32
+                    Case TagNameLookup.FieldType.Long
                         For item As Integer = 0 To Math.Min(count, 256) - 1
                             textValue += CStr(ReadUInt32(buffer, item * 4))
                             If item <> count - 1 Then textValue += StringResolver.Lookup(-2108072402)
                         Next
                     Case TagNameLookup.FieldType.Rational
                         textValue = CStr(ReadUInt32(buffer, 0)) + StringResolver.Lookup(-2108087127) + CStr(ReadUInt32(buffer, 4))
-                    Case TagNameLookup.FieldType.UInt16
+                    Case TagNameLookup.FieldType.Short
                         For item As Integer = 0 To count - 1
                             textValue += CStr(ReadUInt16(buffer, item * 2))
                             If item <> count - 1 Then textValue += StringResolver.Lookup(-2108072402)
@@ -748,7 +748,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
 
                         Dim fieldType As TagNameLookup.FieldType = CType(typeCode, TagNameLookup.FieldType)
 
-                        If fieldType = TagNameLookup.FieldType.UInt32 Then
+                        If fieldType = TagNameLookup.FieldType.Long Then
                             Dim imageOffset As Long = ReadUInt32(order, buffer, 0)
                             Select Case tag
                                 Case &H111, &H201

@@ -15,7 +15,7 @@ Public NotInheritable Class RecordBase
         Me.IsEnabled = source.IsEnabled
     End Sub
 
-    Friend Overrides Function __nd0dcac8aa12b2caf41f6b242() As String
+    Friend Overrides Function GetName() As String
         Return _kindName
     End Function
 
@@ -23,8 +23,8 @@ Public NotInheritable Class RecordBase
     ''' Field order Stride, Length, IsEnabled must match the read method below. The shared scratch
     ''' buffer BinaryIo.fww must hold at least 8 bytes.
     ''' </summary>
-    Friend Overrides Sub WriteFields()
-        MyBase.WriteFields()
+    Friend Overrides Sub Serialize()
+        MyBase.Serialize()
         Dim value As Long = Me.Stride
         Dim bytes As Byte() = BinaryIo.fww
         ' Little-endian byte order, e.g. Stride 0x0102 is written as 02 01 00 00 00 00 00 00,

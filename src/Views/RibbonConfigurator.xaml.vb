@@ -716,7 +716,7 @@ Partial Public NotInheritable Class PartitionManagerView
             ' The VB bound is the upper index, so the array has items.Length slots, one boot
             ' sector per selected item. CheckPartitionCount has already refused an empty
             ' selection.
-            Dim bootSectors As EntryInfo() = New EntryInfo(items.Length - 1) {}
+            Dim bootSectors As KernelItem() = New KernelItem(items.Length - 1) {}
             Dim totalSize As Long = 0L
             Dim sourceText As String
             For i As Integer = 0 To items.Length - 1

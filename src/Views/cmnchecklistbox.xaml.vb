@@ -564,7 +564,7 @@ Public NotInheritable Class DiskScanWindow
                 ' Only partitions with a detected boot sector get a format name. Others log an
                 ' empty string.
                 If partition._detectedBootSector IsNot Nothing Then
-                    formatDescription = String.Format(StringResolver.Lookup(-2108143537), partition._detectedBootSector.FormatName)
+                    formatDescription = String.Format(StringResolver.Lookup(-2108143537), partition._detectedBootSector.GetName())
                 End If
                 checkText = StringResolver.Lookup(-2108143509)
                 If partition.IsChecked = False Then checkText = StringResolver.Lookup(-2108143519)

@@ -47,7 +47,7 @@ Partial Public NotInheritable Class ExtractWindow
 
 #Region "Initialization"
 
-    Public Sub New(ByVal fss() As Object, ByVal surfaces() As EntryInfo, ByVal smode As ArchiveExtraction.ExtractionKind, ByVal restored As Boolean)
+    Public Sub New(ByVal fss() As Object, ByVal surfaces() As KernelItem, ByVal smode As ArchiveExtraction.ExtractionKind, ByVal restored As Boolean)
         MyBase.New()
 
         Me.InitializeComponent()
@@ -200,7 +200,7 @@ Partial Public NotInheritable Class ExtractWindow
             check_marker()
         Next
 
-        Dim surfaces As EntryInfo() = New EntryInfo(count - 1) {}
+        Dim surfaces As KernelItem() = New KernelItem(count - 1) {}
         Dim page As New ExtractWindow(sources, surfaces, mode, True)
         If mode = ArchiveExtraction.ExtractionKind.None Then
             page.fileset_extraction = New FileSetExtraction(page, sources, surfaces)

@@ -1,0 +1,40 @@
+Imports System.Runtime.InteropServices
+
+''' <summary>
+''' Processor features that pick the native code paths. Windows reports them through
+''' IsProcessorFeaturePresent; where that call is missing, no feature is set.
+''' </summary>
+Friend NotInheritable Class CpuFeatures
+
+    <Flags>
+    Friend Enum CpuFlags
+        None = 0
+        AVX2 = 1
+    End Enum
+
+    Friend Shared ReadOnly icg As CpuFlags
+
+    ''' <summary>
+    ''' Set by TraceLog when the processor name contains the vendor it looks for; SMART logs are
+    ''' then not read.
+    ''' </summary>
+    Friend Shared VendorMatches As Boolean
+
+    <DllImport("kernel32.dll")>
+    Private Shared Function IsProcessorFeaturePresent(feature As Integer) As Boolean
+    End Function
+
+    Shared Sub New()
+        Try
+            ' 40 is PF_AVX2_INSTRUCTIONS_AVAILABLE.
+            If IsProcessorFeaturePresent(40) Then icg = icg Or CpuFlags.AVX2
+        Catch
+        End Try
+    End Sub
+
+    Friend Shared ReadOnly Property Summary As String
+        Get
+            Return icg.ToString()
+        End Get
+    End Property
+End Class

@@ -1,0 +1,59 @@
+''' <summary>
+''' A recognized boot sector or volume header: where the data area starts (prn), the bytes per
+''' sector and the sectors per cluster. GetName names its kind. Serialize writes these fields to
+''' the session stream and __n2b7deda6e0cf05cd6d2c36d6 reads them back in the same order;
+''' subclasses add their own fields after them.
+''' </summary>
+Public MustInherit Class KernelItem
+    Friend prn As Long
+    Private _bytesPerSector As Long
+    Private _sectorsPerCluster As Long
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(source As KernelItem)
+        prn = source.prn
+        _bytesPerSector = source._bytesPerSector
+        _sectorsPerCluster = source._sectorsPerCluster
+    End Sub
+
+    Friend MustOverride Function GetName() As String
+
+    Friend Function prq() As Long
+        Return _bytesPerSector
+    End Function
+
+    Friend Sub prr(value As Long)
+        _bytesPerSector = value
+    End Sub
+
+    Friend Sub SetTimestamp(value As Long)
+        _sectorsPerCluster = value
+    End Sub
+
+    ''' <summary>
+    ''' The cluster size in bytes: sectors per cluster times bytes per sector.
+    ''' </summary>
+    Friend Function GetScaledTimestamp() As Long
+        Return _sectorsPerCluster * _bytesPerSector
+    End Function
+
+    Friend Overridable Sub Serialize()
+        For Each value As Long In New Long() {prn, _bytesPerSector, _sectorsPerCluster}
+            For i As Integer = 0 To 7
+                BinaryIo.fww(i) = CByte((value >> (8 * i)) And 255L)
+            Next
+            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+        Next
+    End Sub
+
+    Friend Overridable Sub __n2b7deda6e0cf05cd6d2c36d6()
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        prn = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        _bytesPerSector = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.fwx(BinaryIo.fww, 0, 8)
+        _sectorsPerCluster = BitConverter.ToInt64(BinaryIo.fww, 0)
+    End Sub
+End Class

@@ -1,0 +1,22 @@
+Public Class CoreTypesBTests
+
+    ' Index 2 of the export ribbon's selection list turns a file mask into anchored, case-blind
+    ' patterns: ? stands for exactly one character.
+    <Fact>
+    Public Sub FileFilterMaskMatchesWholeNameOnly()
+        Dim filter As New FileFilter(0, 0, 2, "b?d_jpg", 0, Long.MaxValue, 0, False)
+        Assert.Single(filter.Patterns)
+        Assert.Matches(filter.Patterns(0), "BAD_JPG")
+        Assert.DoesNotMatch(filter.Patterns(0), "bad_jpgx")
+        Assert.DoesNotMatch(filter.Patterns(0), "bd_jpg")
+        Assert.DoesNotMatch(filter.Patterns(0), "xbad_jpg")
+    End Sub
+
+    ' Only the flag kind (index 0) may go without a pattern.
+    <Fact>
+    Public Sub FileFilterRefusesBlankPatternExceptFlag()
+        Assert.Null(New FileFilter(1, 0, 0, "  ", 0, 10, 1, False).Patterns)
+        Assert.ThrowsAny(Of Exception)(Function() New FileFilter(0, 0, 1, " ", 0, 10, 0, False))
+        Assert.ThrowsAny(Of Exception)(Function() New FileFilter(0, 0, 3, "(", 0, 10, 0, False))
+    End Sub
+End Class
