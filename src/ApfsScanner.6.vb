@@ -191,7 +191,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     file.CloseStream(owner, 0)
                     Dim detected As CountedList(Of LaunchOptions) = Nothing
                     description = Nothing
-                    detected = AgTable.ResultPool.Acquire()
+                    detected = AgTable.ResultPool.Rent()
                     Try
                         AgTable.Detect(buffer, 0, detected)
                         For index As Integer = 0 To detected.Count - 1
@@ -203,7 +203,7 @@ Partial Friend NotInheritable Class ApfsScanner
                         Next
                     Finally
                         ' The result list goes back to the pool even if Detect throws.
-                        AgTable.ResultPool.Release(detected)
+                        AgTable.ResultPool.[Return](detected)
                     End Try
                     If Not String.IsNullOrEmpty(description) Then
                         file.SetDescription(String.Format(StringResolver.Lookup(-2108082492), file.Name, description))

@@ -361,7 +361,7 @@ Partial Public NotInheritable Class BlockMerger
                     If record.Offset = Nothing Then
                         Array.Clear(buffer, bufferOffset, take)
                     ElseIf record.nsl = Nothing Then
-                        Dim request = avg.oeu.nhs()
+                        Dim request = avg.oeu.Rent()
                         request.oex = CodecKind.None
                         ' Uncompressed data sits at Offset plus the in-record position plus nvi;
                         ' the read is issued through the request, which is tracked in result.ofb.

@@ -334,7 +334,7 @@ Partial Public NotInheritable Class BlockMerger
             If dCandidate.HitCount > 0 AndAlso dCandidate.Blocks.Count > 0 Then
                 dKeptRuns.Add(dRuns.Keys(dIndex), dRuns.Values(dIndex))
             Else
-                CandidateRun.Pool.Release(dCandidate)
+                CandidateRun.Pool.[Return](dCandidate)
             End If
         Next
         dPruneWatch.Stop()
@@ -540,7 +540,7 @@ Partial Public NotInheritable Class BlockMerger
         End Try
 
         For Each dCandidate As CandidateRun In dRuns.Values
-            CandidateRun.Pool.Release(dCandidate)
+            CandidateRun.Pool.[Return](dCandidate)
         Next
 
     End Sub

@@ -10,6 +10,20 @@ Partial Friend NotInheritable Class ObjectPool(Of T As {IResettable, CacheItem, 
     Private _lastUsage As Long
     Private _used As Boolean
 
+    ''' <summary>
+    ''' One bucket per thread slot, each allowed 128 KiB of pooled items at first. The pool
+    ''' registers with the memory monitor, which asks it to give memory back.
+    ''' </summary>
+    Friend Sub New(name As String)
+        _name = name
+        _byteLimit = 131072
+        ReDim _buckets(ThreadSlot.SlotCount - 1)
+        For i As Integer = 0 To _buckets.Length - 1
+            _buckets(i) = New Bucket()
+        Next
+        MemoryPressureMonitor.RegisterCache(Me)
+    End Sub
+
     Friend Function Rent() As T
         _used = True
         Dim slot As Bucket

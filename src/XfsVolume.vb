@@ -476,7 +476,7 @@ Friend NotInheritable Class XfsVolume
             ' Only the first extent is needed. When it starts at logical offset 0, its disk
             ' address goes into hash set 7 of this depth's table. That set is shared, so the
             ' partition chosen by the address hash is locked.
-            Dim ranges As EntryList = EntryList.Registry.Acquire()
+            Dim ranges As EntryList = EntryList.Registry.Rent()
             file.CollectExtents(Me, file, ranges, True)
             If ranges.Count > 0 AndAlso ranges(0).Offset = 0L Then
                 Dim table As AgTable = GetHost()._tables(GetDepth())
@@ -487,7 +487,7 @@ Friend NotInheritable Class XfsVolume
                     hashes._partitions(slot).Add(address)
                 End SyncLock
             End If
-            EntryList.Registry.Release(ranges)
+            EntryList.Registry.[Return](ranges)
         End If
     End Sub
 
@@ -1320,7 +1320,7 @@ Friend NotInheritable Class XfsVolume
         ''' Ranges go back to the registry and the level is cleared, so reads after Close fail.
         ''' </summary>
         Protected Overrides Sub CloseCore(owner As Object, index As Integer)
-            EntryList.Registry.Release(BtreeLevels(index).Ranges)
+            EntryList.Registry.[Return](BtreeLevels(index).Ranges)
             BtreeLevels(index) = Nothing
         End Sub
 
@@ -1336,7 +1336,7 @@ Friend NotInheritable Class XfsVolume
             Friend Cursor As EntryList.RangeEntry
 
             Public Sub New()
-                Ranges = EntryList.Registry.Acquire()
+                Ranges = EntryList.Registry.Rent()
                 Cursor = New EntryList.RangeEntry()
             End Sub
 
@@ -1465,7 +1465,7 @@ Friend NotInheritable Class XfsVolume
             buffer = BufferPool.RentBuffer(CInt(largest))
             For index As Integer = 0 To Pending.Count - 1
                 entry = Pending(index)
-                item = TimeConversion.ScanBuffer.Pool.Acquire()
+                item = TimeConversion.ScanBuffer.Pool.Rent()
                 item.Data = buffer
                 item.Offset = entry.Offset
                 item.Length = entry.Length
@@ -1784,7 +1784,7 @@ Friend NotInheritable Class XfsVolume
                         file.Prepare(_volume, 0)
                         file.ReadAt(_volume, 0L, Math.Min(length, 512L), header, 0L, 0)
                         file.Close(_volume, 0)
-                        Dim options As CountedList(Of LaunchOptions) = AgTable.ResultPool.Acquire()
+                        Dim options As CountedList(Of LaunchOptions) = AgTable.ResultPool.Rent()
                         Try
                             AgTable.Detect(header, 0, options)
                             description = Nothing
@@ -1795,7 +1795,7 @@ Friend NotInheritable Class XfsVolume
                                 End If
                             Next
                         Finally
-                            AgTable.ResultPool.Release(options)
+                            AgTable.ResultPool.[Return](options)
                         End Try
                         If String.IsNullOrEmpty(description) Then
                             file.Label = String.Format(StringResolver.Lookup(-2108054490), inode)

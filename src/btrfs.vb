@@ -310,8 +310,8 @@ Friend NotInheritable Class PageMap
     ''' </summary>
     Protected Overrides Function TryReadAt(offset As Long, buffer() As Byte, count As Long, position As Integer, baseIndex As Integer) As Boolean
         Dim length As Long
-        Dim originReads As SegmentCollector = SegmentCollector.SegmentPool.nhs()
-        Dim cowReads As SegmentCollector = SegmentCollector.SegmentPool.nhs()
+        Dim originReads As SegmentCollector = SegmentCollector.SegmentPool.Rent()
+        Dim cowReads As SegmentCollector = SegmentCollector.SegmentPool.Rent()
         Dim blockStart, inBlock As Long
         Try
             While count > 0
@@ -337,8 +337,8 @@ Friend NotInheritable Class PageMap
             ' And rather than AndAlso, so both members are read even when the first fails.
             Return originReads.WriteSegments(Members(0), buffer, baseIndex) And cowReads.WriteSegments(Members(1), buffer, baseIndex)
         Finally
-            SegmentCollector.SegmentPool.nhu(originReads)
-            SegmentCollector.SegmentPool.nhu(cowReads)
+            SegmentCollector.SegmentPool.[Return](originReads)
+            SegmentCollector.SegmentPool.[Return](cowReads)
         End Try
     End Function
 
