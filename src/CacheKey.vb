@@ -58,6 +58,19 @@ Friend Structure CacheKey
         Return (Low Xor (High << 1)).GetHashCode()
     End Function
 
+    ''' <summary>
+    ''' Writes the 16 bytes of WordPairCodec's layout to the session stream; Read takes them back.
+    ''' </summary>
+    Friend Sub Write()
+        WordPairCodec.WriteWordPair(BinaryIo.Buffer, 0, Me)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
+    End Sub
+
+    Friend Shared Function Read() As CacheKey
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+        Return WordPairCodec.ReadWordPair(BinaryIo.Buffer, 0)
+    End Function
+
     Public Overrides Function ToString() As String
         Return High.ToString("X16") & Low.ToString("X16")
     End Function

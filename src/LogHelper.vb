@@ -8,6 +8,6 @@ Friend NotInheritable Class LogHelper
     Friend Shared Sub Log(message As String)
         Dim args As Object() = New Object(0) {}
         args(0) = message
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetContext(), "D4$`YT:VU:", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "D4$`YT:VU:", args)
     End Sub
 End Class
