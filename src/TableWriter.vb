@@ -28,6 +28,16 @@ Partial Public NotInheritable Class TableWriter
         End Sub
     End Class
 
+    ''' <summary>
+    ''' Flags that pick a row's HTML layout.
+    ''' </summary>
+    <Flags>
+    Public Enum RowStyle
+        HeaderLine = 1
+        MergeCells = 2
+        TypeCasting = 4
+    End Enum
+
     Public Enum TableFormat
         CSV = 0
         SpaceDelimited = 1

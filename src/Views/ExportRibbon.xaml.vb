@@ -121,7 +121,7 @@ Partial Public NotInheritable Class ExportRibbon
                                                ' These nine header cells must match the nine cells
                                                ' added per row in CollectRows.
                                                header = New TableWriter.TableRow From {StringResolver.Lookup(-2108156302), StringResolver.Lookup(-2108156345), StringResolver.Lookup(-2108156331), StringResolver.Lookup(-2108156382), StringResolver.Lookup(-2108156366), StringResolver.Lookup(-2108060077), StringResolver.Lookup(-2108156416), StringResolver.Lookup(-2108156394), StringResolver.Lookup(-2108156187)}
-                                               header.Style = TableWriter.RowStyle.Header
+                                               header.Style = TableWriter.RowStyle.HeaderLine
                                                rows.Add(header)
                                                CollectRows(rows, StringResolver.Lookup(-2108087135), root, selectedOnly)
                                                TableWriter.WriteFormat(tableFormat, stream, Nothing, rows, Nothing)
