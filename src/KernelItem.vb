@@ -42,18 +42,18 @@ Public MustInherit Class KernelItem
     Friend Overridable Sub Serialize()
         For Each value As Long In New Long() {prn, _bytesPerSector, _sectorsPerCluster}
             For i As Integer = 0 To 7
-                BinaryIo.fww(i) = CByte((value >> (8 * i)) And 255L)
+                BinaryIo.Buffer(i) = CByte((value >> (8 * i)) And 255L)
             Next
-            BinaryIo.fwl.Write(BinaryIo.fww, 0, 8)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         Next
     End Sub
 
     Friend Overridable Sub __n2b7deda6e0cf05cd6d2c36d6()
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        prn = BitConverter.ToInt64(BinaryIo.fww, 0)
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        _bytesPerSector = BitConverter.ToInt64(BinaryIo.fww, 0)
-        BinaryIo.fwx(BinaryIo.fww, 0, 8)
-        _sectorsPerCluster = BitConverter.ToInt64(BinaryIo.fww, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        prn = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        _bytesPerSector = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        _sectorsPerCluster = BitConverter.ToInt64(BinaryIo.Buffer, 0)
     End Sub
 End Class

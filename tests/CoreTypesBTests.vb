@@ -19,4 +19,23 @@ Public Class CoreTypesBTests
         Assert.ThrowsAny(Of Exception)(Function() New FileFilter(0, 0, 1, " ", 0, 10, 0, False))
         Assert.ThrowsAny(Of Exception)(Function() New FileFilter(0, 0, 3, "(", 0, 10, 0, False))
     End Sub
+
+    ' A boot-sector item saved to the session stream reads back with its data start, cluster
+    ' size and text.
+    <Fact>
+    Public Sub KernelItemReadsBackWhatItWrote()
+        Dim item As New LengthPrefixedText("abc")
+        item.prn = 4096
+        item.prr(512)
+        item.SetTimestamp(8)
+        BinaryIo.Output = New MemoryStream()
+        item.Serialize()
+        BinaryIo.Output.Position = 0
+        Dim copy As New LengthPrefixedText()
+        copy.__n2b7deda6e0cf05cd6d2c36d6()
+        Assert.Equal("[abc]", copy.GetName())
+        Assert.Equal(4096L, copy.prn)
+        Assert.Equal(4096L, copy.GetScaledTimestamp())
+        Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
+    End Sub
 End Class
