@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class ParallelLoop
 		args(4) = options
 		' The script receives, in this order, the instance, the list, the factory, the callback
 		' and the options.
-		ScriptHost.GetEngine().Execute(ScriptHost.GetContext(), "7@T^4T:VTH", args)
+		ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "7@T^4T:VTH", args)
 	End Sub
 
 	#Region "cause parallel for"
@@ -316,11 +316,11 @@ Partial Friend NotInheritable Class ParallelLoop
 	End Sub
 
 	Friend Shared Sub TraceBegin()
-		ScriptHost.GetEngine().Execute(ScriptHost.GetContext(), ".@Z`mT:VTN", Nothing)
+		ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), ".@Z`mT:VTN", Nothing)
 	End Sub
 
 	Friend Shared Sub TraceEnd()
-		ScriptHost.GetEngine().Execute(ScriptHost.GetContext(), "rL94BT:VTJ", Nothing)
+		ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "rL94BT:VTJ", Nothing)
 	End Sub
 
 	#Region "Background Tasks"

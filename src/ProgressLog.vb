@@ -6,25 +6,25 @@ Friend Module ProgressLog
 
     Friend Sub WriteLog(ByVal format As String, ByVal arg0 As Object, ByVal arg1 As Object, ByVal arg2 As Object)
         Dim args As Object() = {format, arg0, arg1, arg2}
-        ScriptHost.onm().csh(ScriptHost.onk(), StringResolver.Lookup(-2108067164), args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), StringResolver.Lookup(-2108067164), args)
     End Sub
 
     Friend Function ReadTag() As String
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "ELE5^T:VV$", Nothing), String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "ELE5^T:VV$", Nothing), String)
     End Function
 
     Friend Function ReadValue() As Double
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "&=JrRT:VV%", Nothing), Double)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "&=JrRT:VV%", Nothing), Double)
     End Function
 
     Friend Sub ReportProgress(ByVal fraction As Double)
         Dim args As Object() = {fraction}
-        ScriptHost.onm().csh(ScriptHost.onk(), StringResolver.Lookup(-2108147650), args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), StringResolver.Lookup(-2108147650), args)
     End Sub
 
     Friend Sub ReportProgress(ByVal done As Long, ByVal total As Long)
         Dim args As Object() = {done, total}
-        ScriptHost.onm().csh(ScriptHost.onk(), StringResolver.Lookup(-2108147681), args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), StringResolver.Lookup(-2108147681), args)
     End Sub
 
     Friend NotInheritable Class ProgressTracker
@@ -176,7 +176,7 @@ Friend Module ProgressLog
 
         Friend Sub Notify()
             Dim args As Object() = {Me}
-            ScriptHost.onm().csh(ScriptHost.onk(), String.Empty, args)
+            ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), String.Empty, args)
         End Sub
 
     End Class
