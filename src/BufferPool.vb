@@ -24,6 +24,29 @@ Friend NotInheritable Class BufferPool
     Private Shared _returns As Long()
     Private Shared _statistics As BufferPoolStatistics
 
+    ''' <summary>
+    ''' Buckets are the powers of two from 512 bytes to 16 MiB. The soft limit starts at 64 MiB.
+    ''' </summary>
+    Shared Sub New()
+        _bucketCount = 16
+        ReDim _bucketSizes(_bucketCount - 1)
+        For bucket As Integer = 0 To _bucketCount - 1
+            _bucketSizes(bucket) = 512L << bucket
+        Next
+        _maxBufferSize = _bucketSizes(_bucketCount - 1)
+        _softLimit = 67108864L
+        ReDim _locks(1023), _buckets(1023), _pooled(1023), _misses(1023), _rejected(1023), _rents(1023), _returns(1023)
+        For stripe As Integer = 0 To 1023
+            _locks(stripe) = New SizeFormatter.LockHandle()
+            _pooled(stripe) = New HashSet(Of Byte())()
+            ReDim _buckets(stripe)(_bucketCount - 1)
+            For bucket As Integer = 0 To _bucketCount - 1
+                _buckets(stripe)(bucket) = New List(Of Byte())()
+            Next
+        Next
+        _statistics = New BufferPoolStatistics()
+    End Sub
+
     Private Shared Function FindBucket(ByVal size As Integer) As Integer
         ' Picks the smallest bucket at least as large as size. This needs _bucketSizes in
         ' ascending order. Sizes above the largest bucket give -1.

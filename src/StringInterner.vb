@@ -20,6 +20,21 @@ Friend NotInheritable Class StringInterner
     Private Shared ReadOnly multiIndexes() As ShardedDictionary(Of ULong, Generic.List(Of Integer))
 
     ''' <summary>
+    ''' Each of the 8 categories starts with one empty chunk. The hash bits above the 3 category
+    ''' bits pick the map partitions.
+    ''' </summary>
+    Shared Sub New()
+        ReDim locks(7), chunkFill(7), chunks(7), entries(7), singleIndexes(7), multiIndexes(7)
+        For category As Integer = 0 To 7
+            locks(category) = New SizeFormatter.LockHandle()
+            chunks(category) = New Generic.List(Of Byte()) From {New Byte(0 To 8388607) {}}
+            entries(category) = New ValueList(Of ULong)()
+            singleIndexes(category) = New ShardedDictionary(Of ULong, Integer)(3)
+            multiIndexes(category) = New ShardedDictionary(Of ULong, Generic.List(Of Integer))(3)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Bit layout: offset in bits 0-31, chunk in 32-43, length in 44-59, category in 60-62. A
     ''' length over 65535 bytes or a chunk number over 4095 does not fit its field.
     ''' </summary>
