@@ -10,6 +10,20 @@ Partial Friend NotInheritable Class ObjectPool(Of T As {IResettable, CacheItem, 
     Private _lastUsage As Long
     Private _used As Boolean
 
+    ''' <summary>
+    ''' One bucket per thread slot, each allowed 128 KiB of pooled items at first. The pool
+    ''' registers with the memory monitor, which asks it to give memory back.
+    ''' </summary>
+    Friend Sub New(name As String)
+        _name = name
+        _byteLimit = 131072
+        ReDim _buckets(ThreadSlot.SlotCount - 1)
+        For i As Integer = 0 To _buckets.Length - 1
+            _buckets(i) = New Bucket()
+        Next
+        MemoryPressureMonitor.RegisterCache(Me)
+    End Sub
+
     Friend Function Rent() As T
         _used = True
         Dim slot As Bucket
@@ -114,7 +128,7 @@ Partial Friend NotInheritable Class ObjectPool(Of T As {IResettable, CacheItem, 
                         bytes += _buckets(i).Bytes
                     End SyncLock
                 Next
-                result = String.Format(StringResolver.Lookup(-2108047324), _name, SizeFormatter.FormatBytes(bytes), SizeFormatter.FormatBytes(_byteLimit), count)
+                result = String.Format(StringResolver.Lookup(-2108047324), _name, SizeFormatter.FormatSize(bytes), SizeFormatter.FormatSize(_byteLimit), count)
             Catch ex As Exception
                 result = StringResolver.Lookup(-2108047352)
             End Try
@@ -122,7 +136,7 @@ Partial Friend NotInheritable Class ObjectPool(Of T As {IResettable, CacheItem, 
         Return result
     End Function
 
-    Friend Sub Clear()
+    Friend Sub Clear() Implements ICacheStatistics.Clear
         For i As Integer = 0 To _buckets.Length - 1
             SyncLock _buckets(i).LockObject
                 _buckets(i).Bytes = 0

@@ -135,7 +135,7 @@ Partial Friend NotInheritable Class ParallelLoop
 		args(4) = options
 		' The script receives, in this order, the instance, the list, the factory, the callback
 		' and the options.
-		ScriptHost.GetEngine().Execute(ScriptHost.GetContext(), "7@T^4T:VTH", args)
+		ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "7@T^4T:VTH", args)
 	End Sub
 
 	#Region "cause parallel for"
@@ -250,7 +250,7 @@ Partial Friend NotInheritable Class ParallelLoop
 				' Chunk size is the count rounded up to a multiple of the core count, divided by
 				' the core count. For 100 indexes on 8 cores, 104/8 gives 13, so 8 chunks of 13
 				' cover all 100.
-				Me._parallelForRangeSize = CInt(Fix(SizeFormatter.RoundUpToMultiple(Me._parallelForAfterLastIndex - Me._parallelForFirstIndex, Helpers.ProcessorCount) / Helpers.ProcessorCount))
+				Me._parallelForRangeSize = CInt(Fix(SizeFormatter.AlignUp(Me._parallelForAfterLastIndex - Me._parallelForFirstIndex, Helpers.ProcessorCount) / Helpers.ProcessorCount))
 				' The countdown is reset before any worker is woken, so an early Signal cannot be
 				' lost.
 				_tasksCompletedSignal.Reset(Helpers.ProcessorCount)
@@ -316,11 +316,11 @@ Partial Friend NotInheritable Class ParallelLoop
 	End Sub
 
 	Friend Shared Sub TraceBegin()
-		ScriptHost.GetEngine().Execute(ScriptHost.GetContext(), ".@Z`mT:VTN", Nothing)
+		ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), ".@Z`mT:VTN", Nothing)
 	End Sub
 
 	Friend Shared Sub TraceEnd()
-		ScriptHost.GetEngine().Execute(ScriptHost.GetContext(), "rL94BT:VTJ", Nothing)
+		ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "rL94BT:VTJ", Nothing)
 	End Sub
 
 	#Region "Background Tasks"

@@ -89,36 +89,36 @@ Friend NotInheritable Class XfsVolume
     ''' </summary>
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
-        PutInt64(BinaryIo.Scratch, 0, _blockSize)
-        BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-        PutInt32(BinaryIo.Scratch, 0, _groups.Count)
-        BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 4)
+        PutInt64(BinaryIo.Buffer, 0, _blockSize)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+        PutInt32(BinaryIo.Buffer, 0, _groups.Count)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
         Dim key As CacheKey
         For Each item As KeyValuePair(Of CacheKey, AllocationGroup) In _groups
             key = item.Key
-            WordPairCodec.WriteWordPair(BinaryIo.Scratch, 0, key)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 16)
+            WordPairCodec.WriteWordPair(BinaryIo.Buffer, 0, key)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
             item.Value.WriteFields()
         Next
         key = _primaryKey
-        WordPairCodec.WriteWordPair(BinaryIo.Scratch, 0, key)
-        BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 16)
+        WordPairCodec.WriteWordPair(BinaryIo.Buffer, 0, key)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
     End Sub
 
     Friend Overrides Sub ReadHeader()
         MyBase.ReadHeader()
-        BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-        _blockSize = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-        BinaryIo.ReadExact(BinaryIo.Scratch, 0, 4)
-        For index As Integer = 0 To BitConverter.ToInt32(BinaryIo.Scratch, 0) - 1
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 16)
-            Dim key As CacheKey = WordPairCodec.ReadWordPair(BinaryIo.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+        _blockSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        For index As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+            Dim key As CacheKey = WordPairCodec.ReadWordPair(BinaryIo.Buffer, 0)
             Dim group As New AllocationGroup(Me)
             group.ReadFields()
             _groups.Add(key, group)
         Next
-        BinaryIo.ReadExact(BinaryIo.Scratch, 0, 16)
-        _primaryKey = WordPairCodec.ReadWordPair(BinaryIo.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+        _primaryKey = WordPairCodec.ReadWordPair(BinaryIo.Buffer, 0)
     End Sub
 
     Friend Overrides Function GetRootContainer() As FolderNode
@@ -476,7 +476,7 @@ Friend NotInheritable Class XfsVolume
             ' Only the first extent is needed. When it starts at logical offset 0, its disk
             ' address goes into hash set 7 of this depth's table. That set is shared, so the
             ' partition chosen by the address hash is locked.
-            Dim ranges As EntryList = EntryList.Registry.Acquire()
+            Dim ranges As EntryList = EntryList.Registry.Rent()
             file.CollectExtents(Me, file, ranges, True)
             If ranges.Count > 0 AndAlso ranges(0).Offset = 0L Then
                 Dim table As AgTable = GetHost()._tables(GetDepth())
@@ -487,7 +487,7 @@ Friend NotInheritable Class XfsVolume
                     hashes._partitions(slot).Add(address)
                 End SyncLock
             End If
-            EntryList.Registry.Release(ranges)
+            EntryList.Registry.[Return](ranges)
         End If
     End Sub
 
@@ -1035,14 +1035,14 @@ Friend NotInheritable Class XfsVolume
 
         Friend Overrides Sub Serialize()
             MyBase.Serialize()
-            PutUInt64(BinaryIo.Scratch, 0, _inode)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
+            PutUInt64(BinaryIo.Buffer, 0, _inode)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         Friend Overrides Sub Deserialize(scanner As IScanner)
             MyBase.Deserialize(scanner)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            _inode = GetUInt64(BinaryIo.Scratch, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            _inode = GetUInt64(BinaryIo.Buffer, 0)
         End Sub
 
         Friend Overrides Property Label As String
@@ -1078,18 +1078,18 @@ Friend NotInheritable Class XfsVolume
 
         Friend Overrides Sub ResetVersion()
             MyBase.ResetVersion()
-            PutUInt64(BinaryIo.Scratch, 0, _inode)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, DiskOffset)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
+            PutUInt64(BinaryIo.Buffer, 0, _inode)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, DiskOffset)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         Friend Overrides Sub Deserialize(scanner As IScanner)
             MyBase.Deserialize(scanner)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            _inode = GetUInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            DiskOffset = BitConverter.ToInt64(BinaryIo.Scratch, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            _inode = GetUInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            DiskOffset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         End Sub
 
         Friend Overrides Property Label As String
@@ -1320,7 +1320,7 @@ Friend NotInheritable Class XfsVolume
         ''' Ranges go back to the registry and the level is cleared, so reads after Close fail.
         ''' </summary>
         Protected Overrides Sub CloseCore(owner As Object, index As Integer)
-            EntryList.Registry.Release(BtreeLevels(index).Ranges)
+            EntryList.Registry.[Return](BtreeLevels(index).Ranges)
             BtreeLevels(index) = Nothing
         End Sub
 
@@ -1336,7 +1336,7 @@ Friend NotInheritable Class XfsVolume
             Friend Cursor As EntryList.RangeEntry
 
             Public Sub New()
-                Ranges = EntryList.Registry.Acquire()
+                Ranges = EntryList.Registry.Rent()
                 Cursor = New EntryList.RangeEntry()
             End Sub
 
@@ -1397,34 +1397,34 @@ Friend NotInheritable Class XfsVolume
         ''' </summary>
         Friend Sub WriteFields()
             Trace.Assert(Pending.Count = 0, StringResolver.Lookup(-2108121660))
-            PutInt64(BinaryIo.Scratch, 0, InodeSize)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, BlockSize)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, BaseOffset)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, AgBlocks)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, AgBlockLog)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
-            PutInt64(BinaryIo.Scratch, 0, ExtentAgShift)
-            BinaryIo.Writer.Write(BinaryIo.Scratch, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, InodeSize)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, BlockSize)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, BaseOffset)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, AgBlocks)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, AgBlockLog)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
+            PutInt64(BinaryIo.Buffer, 0, ExtentAgShift)
+            BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
         End Sub
 
         Friend Sub ReadFields()
             Trace.Assert(Pending.Count = 0, StringResolver.Lookup(-2108121660))
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            InodeSize = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            BlockSize = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            BaseOffset = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            AgBlocks = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            AgBlockLog = BitConverter.ToInt64(BinaryIo.Scratch, 0)
-            BinaryIo.ReadExact(BinaryIo.Scratch, 0, 8)
-            ExtentAgShift = BitConverter.ToInt64(BinaryIo.Scratch, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            InodeSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            BlockSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            BaseOffset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            AgBlocks = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            AgBlockLog = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            ExtentAgShift = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         End Sub
 
         Friend Function IsLinked() As Boolean
@@ -1465,7 +1465,7 @@ Friend NotInheritable Class XfsVolume
             buffer = BufferPool.RentBuffer(CInt(largest))
             For index As Integer = 0 To Pending.Count - 1
                 entry = Pending(index)
-                item = TimeConversion.ScanBuffer.Pool.Acquire()
+                item = TimeConversion.ScanBuffer.Pool.Rent()
                 item.Data = buffer
                 item.Offset = entry.Offset
                 item.Length = entry.Length
@@ -1784,7 +1784,7 @@ Friend NotInheritable Class XfsVolume
                         file.Prepare(_volume, 0)
                         file.ReadAt(_volume, 0L, Math.Min(length, 512L), header, 0L, 0)
                         file.Close(_volume, 0)
-                        Dim options As CountedList(Of LaunchOptions) = AgTable.ResultPool.Acquire()
+                        Dim options As CountedList(Of LaunchOptions) = AgTable.ResultPool.Rent()
                         Try
                             AgTable.Detect(header, 0, options)
                             description = Nothing
@@ -1795,7 +1795,7 @@ Friend NotInheritable Class XfsVolume
                                 End If
                             Next
                         Finally
-                            AgTable.ResultPool.Release(options)
+                            AgTable.ResultPool.[Return](options)
                         End Try
                         If String.IsNullOrEmpty(description) Then
                             file.Label = String.Format(StringResolver.Lookup(-2108054490), inode)

@@ -46,7 +46,7 @@ Friend Class FileEntry
   End Sub
   Property DisplaySize As String
     Get
-      Return SizeFormatter.iwc(GetSize())
+      Return SizeFormatter.FormatSize(GetSize())
     End Get
     Set(value As String)
       Throw New InvalidOperationException
