@@ -448,6 +448,16 @@ Partial Friend NotInheritable Class ParallelLoop
 
 	Friend Delegate Sub ItemAction(context As Object, item As Object, workerIndex As Integer)
 
+	''' <summary>
+	''' How a range is run: on the worker threads, inline with the worker index cycling, or inline
+	''' with worker index 0.
+	''' </summary>
+	Friend Enum LoopOptions
+		Workers = 0
+		InlineCycling = 1
+		Inline = 2
+	End Enum
+
 	Private Enum LoopMode As Integer
 		TaskList = 0
 		ParallelFor = 1
