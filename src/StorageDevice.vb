@@ -1,6 +1,7 @@
 Imports System.Runtime.CompilerServices
 
 Public MustInherit Class StorageDevice
+    Implements IScanner
     Private _busyCount As Integer
     Private _idleHandlers As IdleHandler
     Private _refCount As Integer
@@ -23,9 +24,9 @@ Public MustInherit Class StorageDevice
     Friend MustOverride Function GetStatusCode() As TimeConversion.FileSystemType
     Friend MustOverride Function GetDeviceStatus() As Levels.ChunkMap
 
-    Friend MustOverride Function GetRootContainer() As Views.FolderNode
-    Friend MustOverride Function GetLeafItem() As Views.ArchiveFolder
-    Friend MustOverride Function GetItemInfo(folder As Views.ArchiveFolder) As Views.FileEntry
+    Friend MustOverride Function GetRootContainer() As Views.FolderNode Implements IScanner.CreateFolder
+    Friend MustOverride Function GetLeafItem() As Views.ArchiveFolder Implements IScanner.CreateFileGroup
+    Friend MustOverride Function GetItemInfo(folder As Views.ArchiveFolder) As Views.FileEntry Implements IScanner.GetItemInfo
 
     Friend MustOverride Function GetName() As String
 
