@@ -195,7 +195,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 ' Only bytes 0 to Length - 1 are hashed. After growth Data can be longer than
                 ' Length, and whatever lies past Length is left out. The two halves of the result
                 ' land in Low and High.
-                ChecksumSelfTest.Hash(buffer.Data, 0L, CLng(buffer.Length), hashKey.Low, hashKey.High)
+                ChecksumSelfTest.NativeHash(buffer.Data, 0L, CLng(buffer.Length), hashKey.Low, hashKey.High)
                 result = hashKey
             End If
             Return result

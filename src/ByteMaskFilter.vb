@@ -243,7 +243,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
                 Try
                     bytesReturned = 0UI
 
-                    If NativeMethods3.gyn(Me.Handle, ioctlControlCode, inBuffer, CUInt(inBufferSize), outBuffer, CUInt(outBufferSize), bytesReturned, IntPtr.Zero) Then
+                    If NativeMethods3.DeviceIoControl(Me.Handle, ioctlControlCode, inBuffer, CUInt(inBufferSize), outBuffer, CUInt(outBufferSize), bytesReturned, IntPtr.Zero) Then
                         ' A successful call that returns no entries means the range lies entirely
                         ' in an unallocated hole of the sparse file.
                         If bytesReturned = 0 Then

@@ -606,7 +606,7 @@ Friend Module Helpers
         aux2 = 0
 
         ' A zero return yields 0, so a failed parse cannot be told apart from a parsed zero.
-        If (NativeMethods3.gzo(text, result, aux1, aux2) = 0) Then
+        If (NativeMethods3.GetDiskFreeSpaceEx(text, result, aux1, aux2) = 0) Then
             Return 0
         End If
 
@@ -1175,14 +1175,14 @@ Friend Module Helpers
     ''' <returns>Can be opened (True) Or Not (False)</returns>
     Friend Function CanOpenFile(ByVal FolderName As String) As Boolean
 
-        Dim fileHandle As System.IntPtr = NativeMethods3.gyj(StringResolver.Lookup(-2108049143) + FolderName, &H80000000UI, 3UI, System.IntPtr.Zero, 3UI, 0UI, System.IntPtr.Zero)
+        Dim fileHandle As System.IntPtr = NativeMethods3.CreateFile(StringResolver.Lookup(-2108049143) + FolderName, &H80000000UI, 3UI, System.IntPtr.Zero, 3UI, 0UI, System.IntPtr.Zero)
 
-        ' Only a result different from NativeMethods3.gyh counts as success.
-        If (fileHandle = NativeMethods3.gyh) Then
+        ' Only a result different from NativeMethods3.InvalidHandleValue counts as success.
+        If (fileHandle = NativeMethods3.InvalidHandleValue) Then
             Return False
         End If
 
-        NativeMethods3.gym(fileHandle)
+        NativeMethods3.CloseHandle(fileHandle)
 
         Return True
     End Function

@@ -6,7 +6,7 @@ Friend MustInherit Class NativeBuffer3
     Inherits StorageDevice2
     Implements System.IDisposable
 
-    Protected Handle As IntPtr = NativeMethods3.gyh
+    Protected Handle As IntPtr = NativeMethods3.InvalidHandleValue
     Protected Position As Long
     ''' <summary>
     ''' 4 MiB bounce buffer, pinned for the object's lifetime; ReadChunk never requests more than
@@ -28,7 +28,7 @@ Friend MustInherit Class NativeBuffer3
     Private _disposed As Boolean
 
     Friend Sub New()
-        Request.gzx = NativeMethods3.gyr(IntPtr.Zero, False, False, Nothing)
+        Request.gzx = NativeMethods3.CreateEvent(IntPtr.Zero, False, False, Nothing)
         RequestPtr = Marshal.AllocHGlobal(Marshal.SizeOf(Of NativeMethods3.NativeRequest)(Request))
         ' Points 16 bytes into the unmanaged request copy; ReadChunk writes the 64-bit offset
         ' there directly instead of re-marshalling the whole structure.
@@ -103,17 +103,17 @@ Friend MustInherit Class NativeBuffer3
                 ' unmanaged copy; updating Request.gzw alone would not change it.
                 Marshal.WriteInt64(RequestSizePtr, alignedOffset)
                 bytesRead = 0
-                If Not NativeMethods3.gyv(Handle, target, CInt(length), bytesRead, RequestPtr) Then
+                If Not NativeMethods3.ReadFile(Handle, target, CInt(length), bytesRead, RequestPtr) Then
                     Select Case Marshal.GetLastWin32Error()
                         Case 0
                         ' 997 is ERROR_IO_PENDING, the overlapped read is still in flight; a
-                        ' nonzero gyx result, a failed gyp or a short transfer fails the chunk.
+                        ' nonzero WaitForSingleObject result, a failed GetOverlappedResult or a short transfer fails the chunk.
                         Case 997
-                            If NativeMethods3.gyx(Request.gzx, timeout) <> 0UI Then
-                                NativeMethods3.gyy(Handle)
+                            If NativeMethods3.WaitForSingleObject(Request.gzx, timeout) <> 0UI Then
+                                NativeMethods3.CancelIo(Handle)
                                 Return False
                             End If
-                            If Not NativeMethods3.gyp(Handle, RequestPtr, bytesRead, False) Then
+                            If Not NativeMethods3.GetOverlappedResult(Handle, RequestPtr, bytesRead, False) Then
                                 Return False
                             End If
                             If bytesRead <> length Then
@@ -275,15 +275,15 @@ Friend MustInherit Class NativeBuffer3
         ' offset field ReadChunk wrote directly.
         Marshal.StructureToPtr(Of NativeMethods3.NativeRequest)(Request, RequestPtr, False)
         Dim written As Integer = 0
-        If Not NativeMethods3.gyw(Handle, source, CInt(length), written, RequestPtr) Then
+        If Not NativeMethods3.WriteFile(Handle, source, CInt(length), written, RequestPtr) Then
             Select Case Marshal.GetLastWin32Error()
                 Case 0
                 Case 997
-                    If NativeMethods3.gyx(Request.gzx, timeout) <> 0UI Then
-                        NativeMethods3.gyy(Handle)
+                    If NativeMethods3.WaitForSingleObject(Request.gzx, timeout) <> 0UI Then
+                        NativeMethods3.CancelIo(Handle)
                         Return False
                     End If
-                    If Not NativeMethods3.gyp(Handle, RequestPtr, written, False) Then
+                    If Not NativeMethods3.GetOverlappedResult(Handle, RequestPtr, written, False) Then
                         Return False
                     End If
                     If written <> length Then
@@ -364,7 +364,7 @@ Friend MustInherit Class NativeBuffer3
             End If
 
             Try
-                If NativeMethods3.gyn(device, CUInt(code), inputPtr, CUInt(inputSize), outputPtr, CUInt(outputSize), returned, RequestPtr) Then
+                If NativeMethods3.DeviceIoControl(device, CUInt(code), inputPtr, CUInt(inputSize), outputPtr, CUInt(outputSize), returned, RequestPtr) Then
                     If outputAllocated Then
                         Marshal.PtrToStructure(outputPtr, output)
                     End If
@@ -373,15 +373,15 @@ Friend MustInherit Class NativeBuffer3
                 If Marshal.GetLastWin32Error() <> 997 Then
                     Return False
                 End If
-                ' When gyx returns nonzero, gyy is called on the device and False returned; the
+                ' When WaitForSingleObject returns nonzero, CancelIo is called on the device and False returned; the
                 ' two log lines bracket that call.
-                If NativeMethods3.gyx(Request.gzx, timeout) <> 0UL Then
+                If NativeMethods3.WaitForSingleObject(Request.gzx, timeout) <> 0UL Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108140842), code, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    NativeMethods3.gyy(device)
+                    NativeMethods3.CancelIo(device)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108140870), code, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Return False
                 End If
-                Dim completed As Boolean = NativeMethods3.gyp(device, RequestPtr, returned, False)
+                Dim completed As Boolean = NativeMethods3.GetOverlappedResult(device, RequestPtr, returned, False)
                 If completed And outputAllocated Then
                     Marshal.PtrToStructure(outputPtr, output)
                 End If
@@ -424,13 +424,13 @@ Friend MustInherit Class NativeBuffer3
         ' _disposed keeps a second Dispose from freeing RequestPtr or Pin twice.
         If Not _disposed Then
             Refresh()
-            If Handle <> NativeMethods3.gyh Then
-                NativeMethods3.gym(Handle)
+            If Handle <> NativeMethods3.InvalidHandleValue Then
+                NativeMethods3.CloseHandle(Handle)
             End If
             Marshal.FreeHGlobal(Me.RequestPtr)
             Pin.Free()
             Request.Dispose()
-            Handle = NativeMethods3.gyh
+            Handle = NativeMethods3.InvalidHandleValue
         End If
         _disposed = True
     End Sub

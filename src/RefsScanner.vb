@@ -418,7 +418,7 @@ Partial Friend NotInheritable Class RefsScanner
         TraceLog.WriteToFile(StringResolver.Lookup(-2108152516), parentId, fileSize, allocated, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         streamKey = CacheKey.Empty
         ' Hashes the stream bytes into streamKey; pendingBinds groups versions by that hash.
-        ChecksumSelfTest.Compute(streamData, 0, streamData.Length, streamKey.Low, streamKey.High)
+        ChecksumSelfTest.NativeHash(streamData, 0, streamData.Length, streamKey.Low, streamKey.High)
         isNew = True
         existing = Nothing
         If context.pendingBinds.TryGetValue(streamKey, existing) Then

@@ -45,18 +45,18 @@ Friend MustInherit Class FileBackedDiskBase
     ''' fails the caller gets False and an invalid handle, never the old one.
     ''' </summary>
     Friend Overrides Function ReopenHandle() As Boolean
-        If Handle <> NativeMethods3.gyh Then
-            NativeMethods3.gym(Handle)
-            Handle = NativeMethods3.gyh
+        If Handle <> NativeMethods3.InvalidHandleValue Then
+            NativeMethods3.CloseHandle(Handle)
+            Handle = NativeMethods3.InvalidHandleValue
             TraceLog.WriteToFile(StringResolver.Lookup(-2108068243), _deviceId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End If
 
         Try
-            Dim tempHandle = NativeMethods3.gyj(_deviceId, 2147483648UI, 3UI, IntPtr.Zero, 3UI, 1073741824UI, IntPtr.Zero)
+            Dim tempHandle = NativeMethods3.CreateFile(_deviceId, 2147483648UI, 3UI, IntPtr.Zero, 3UI, 1073741824UI, IntPtr.Zero)
             Dim er = Marshal.GetLastWin32Error()
             ' A non-zero last error counts as failure even when a handle came back.
             If er <> 0 Then Throw New Helpers.DataException(String.Format(StringResolver.Lookup(-2108068311), er))
-            If tempHandle = NativeMethods3.gyh Then Throw New Helpers.DataException(StringResolver.Lookup(-2108068349))
+            If tempHandle = NativeMethods3.InvalidHandleValue Then Throw New Helpers.DataException(StringResolver.Lookup(-2108068349))
             Handle = tempHandle
             Return True
         Catch ex As Exception
