@@ -1,7 +1,6 @@
 Imports System.Security.Cryptography
 
 Friend NotInheritable Class ChecksumSelfTest
-    Inherits StreamingHashBase
 
     Public Sub New()
     End Sub
