@@ -38,6 +38,12 @@ Public Class NativeTests
         Assert.Equal(&H44BC2CF5AD770999UL, NativeCrypto.Xxh64(Abc, 0, 3, 0UL))
     End Sub
 
+    ' BLAKE2b-256("abc") = bddd813c 6342...: its first four bytes, as Btrfs sector tables keep them.
+    <Fact>
+    Public Sub Blake2bChecksumGivesPublishedDigest()
+        Assert.Equal(&H3C81DDBDUI, Checksum64.Compute(Encoding.ASCII.GetBytes("xabc"), 1, 3))
+    End Sub
+
     ' MD5("abc") = 900150983cd24fb0 d6963f7d28e17f72, each half read little-endian, whether written
     ' in one piece or in two.
     <Fact>
