@@ -7,7 +7,7 @@ Friend NotInheritable Class GifScanner
         Dim pos As Long
 
         Using reader As New StripeReader(StringResolver.Lookup(-2108053416), device, folder, index, 8192L, data, start, length, 0L)
-            Dim dataEnd As Long = folder.__nf13dec82c6a48412d2730ec7(index).vpj()
+            Dim dataEnd As Long = folder.GetEntry(index).GetSize()
 
             ' Checks the four bytes of the GIF8 signature; the version letters after them are not
             ' checked.

@@ -52,7 +52,7 @@ Partial Friend NotInheritable Class JpegDecoder
 	Private Shared _coefficientCache As CoefficientCache(Of Short(,)()) = New CoefficientCache(Of Short(,)())(-1)
 
 	Friend Sub New(ByVal mode As DecodeMode, ByVal setting As Integer)
-		_isReady = True
+		HasEscape = True
 		_setting = setting
 		For i As Integer = 0 To 4
 			_planes(i) = _arrayPool.Rent(256)
@@ -478,8 +478,8 @@ Partial Friend NotInheritable Class JpegDecoder
 		For row = 0 To blockHeight - cropY - 1
 			y = mcuY + row
 			If y >= height Then Exit For
-			Dim pixels As Frame.Pixel() = image.GetPixelRow(y)
-			Dim offsets As Integer() = image.GetOffsetRow(y)
+			Dim pixels As Frame.Pixel() = image.Pixels(y)
+			Dim offsets As Integer() = image.Offsets(y)
 
 			Dim chromaRow As Integer = (row \ vFactor) * 8
 			Dim lumaRow As Integer = row * blockWidth
@@ -828,7 +828,7 @@ Partial Friend NotInheritable Class JpegDecoder
 								_position += 2
 								_restartCountdown = _restartInterval
 								_restartMarkerIndex = (_restartMarkerIndex + 1) Mod 8
-								ResetBitReader()
+								Reset()
 								For Each item As Component In _components
 									If item IsNot Nothing Then
 										item._dcPredictor = 0
@@ -995,7 +995,7 @@ Partial Friend NotInheritable Class JpegDecoder
 							_position += 2
 							_restartCountdown = _restartInterval
 							_restartMarkerIndex = (_restartMarkerIndex + 1) Mod 8
-							ResetBitReader()
+							Reset()
 							For Each item As Component In _components
 								If item IsNot Nothing Then
 									item._dcPredictor = 0

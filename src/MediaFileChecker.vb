@@ -65,7 +65,7 @@ Friend NotInheritable Class MediaFileChecker
                 ElseIf folder.GetFileName().Substring(0, 1) = "?" Then
                     isKnown = False
                 Else
-                    fileExtension = Path.GetExtension(folder.GetFileName()).ToUpperInvariant()
+                    fileExtension = Path.GetExtension(folder.GetFileName()).TrimStart("."c).ToUpperInvariant()
                     isKnown = SupportedExtensions.Contains(fileExtension)
                 End If
             Catch ex As ArgumentException
@@ -90,21 +90,21 @@ Friend NotInheritable Class MediaFileChecker
                 result = ExtensionRegistry.CheckFile(folder, device, index, Nothing, True)
             Else
                 Select Case extension
-                    Case "JPG", "JPEG", "JPE", "BMP", "ICO", "PNG"
+                    Case "AVI", "WAV"
                         If HashChecker.ValidateHashedFile(folder, device, index) = CheckResult.Good Then
                             Return CheckResult.Good
                         End If
 
                         result = RiffChecker.ValidateRiff(folder, device, index)
 
-                    Case "TIF", "TIFF"
+                    Case "JPG", "JPEG", "JPE"
                         If HashChecker.ValidateHashedFile(folder, device, index) = CheckResult.Good Then
                             Return CheckResult.Good
                         End If
 
                         result = JpegChecker.CheckJpeg(folder, device, index)
 
-                    Case "HEIC"
+                    Case "GIF"
                         If HashChecker.ValidateHashedFile(folder, device, index) = CheckResult.Good Then
                             Return CheckResult.Good
                         End If
@@ -117,14 +117,14 @@ Friend NotInheritable Class MediaFileChecker
 
                         Return CheckResult.Bad
 
-                    Case "HEIF"
+                    Case "MP3"
                         If HashChecker.ValidateHashedFile(folder, device, index) = CheckResult.Good Then
                             Return CheckResult.Good
                         End If
 
                         result = Mp3Scanner.ScanFrames(folder, device, index)
 
-                    Case "M4V"
+                    Case "PNG"
                         If HashChecker.ValidateHashedFile(folder, device, index) = CheckResult.Good Then
                             Return CheckResult.Good
                         End If
@@ -172,10 +172,10 @@ Friend NotInheritable Class MediaFileChecker
         End SyncLock
     End Function
 
-    Friend Shared SupportedExtensions As HashSet(Of String) = New HashSet(Of String) From {"JPG", "JPEG", "JPE", "BMP", "ICO", "PNG", "TIF", "TIFF", "HEIC", "HEIF", "M4V"}
+    Friend Shared SupportedExtensions As HashSet(Of String) = New HashSet(Of String) From {"AVI", "WAV", "JPG", "JPEG", "JPE", "GIF", "MP3", "PNG"}
 
     Friend Shared Sub LogStatusOne()
-        ScriptHost.GetInstance().Execute(ScriptHost.GetScope(), "ObtainFileSystemSettings", Nothing)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "ObtainFileSystemSettings", Nothing)
     End Sub
 
     ''' <summary>
@@ -323,9 +323,8 @@ Friend NotInheritable Class MediaFileChecker
             End If
 
             ' Example: version 1, layer III, 128 kbit/s at 44100 Hz gives 128000 / 8 * 1152 /
-            ' 44100 = 417.96, which becomes 418 bytes, or 419 with padding. The division is
-            ' floating point, so CLng rounds instead of truncating.
-            Return CLng(bitrate / 8 * samplesPerFrame / sampleRate + paddingSize)
+            ' 44100 = 417.96, which is cut to 417 bytes, or 418 with padding.
+            Return CLng(Math.Floor(bitrate / 8 * samplesPerFrame / sampleRate)) + paddingSize
         End Function
 
         Friend Shared Function ScanFrames(folder As ArchiveFolder, device As StorageDevice, index As Integer) As CheckResult
@@ -382,11 +381,10 @@ Friend NotInheritable Class MediaFileChecker
                         ' This is a fixed 128-byte block.
                         frameSize = 128
                     Else
-                        frameSize = GetFrameSize(buffer, CInt(position)) - 1
+                        frameSize = GetFrameSize(buffer, CInt(position))
                     End If
 
-                    ' This also catches GetFrameSize returning 0, which becomes -1 here, so the
-                    ' scan never stalls or moves backwards.
+                    ' This also catches GetFrameSize returning 0, so the scan never stalls.
                     If frameSize <= 4 Then Return CheckResult.Bad
                     position += frameSize
                 End While
@@ -657,7 +655,7 @@ Friend NotInheritable Class MediaFileChecker
                 ' The codec's validation runs first and the structural walk is only a fallback.
                 ' Either one passing makes the file Good.
                 codec.Decode(buffer, 0, Nothing, length, False, CodecBase.DecodeFlags.Validate)
-                If codec.IsValid() Then
+                If codec.IsDecodable() Then
                     Return CheckResult.Good
                 End If
 

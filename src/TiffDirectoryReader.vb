@@ -194,7 +194,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
 
     Protected MustOverride Sub AdvanceState(ByVal directory As ImageDirectory, ByRef state As ReadState, ByRef codec As CodecBase)
 
-    Friend Overrides Sub CopyTo(ByVal other As CodecBase)
+    Friend Overrides Sub CopyStateTo(ByVal other As CodecBase)
 
         Dim target As TiffDirectoryReader = CType(other, TiffDirectoryReader)
 
@@ -232,7 +232,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
             If target.Next Is Nothing Then
                 target.Next = [Next].Clone()
             Else
-                [Next].CopyTo(target.Next)
+                [Next].CopyStateTo(target.Next)
             End If
         Else
             target.Next = Nothing
@@ -790,7 +790,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
         Return [Next].GetStatus()
     End Function
 
-    Friend Overrides Function TrySeek(ByVal data() As Byte,
+    Friend Overrides Function ContinueDecode(ByVal data() As Byte,
                                       ByVal outputFrame As Frame,
                                       ByVal limit As Long,
                                       ByVal saveSnapshot As Boolean,
@@ -800,16 +800,16 @@ Partial Friend MustInherit Class TiffDirectoryReader
         Trace.Assert([Next] Is Nothing = False)
         If limit < 0 Then limit = Long.MaxValue
 
-        If [Next].TrySeek(data, outputFrame, limit, saveSnapshot, level, flags) = False Then
+        If [Next].ContinueDecode(data, outputFrame, limit, saveSnapshot, level, flags) = False Then
             Return False
         End If
 
         ' Store this decision in the steps
         States.Item(CurrentIndex) = State
 
-        Me.LastPosition = [Next].LastPosition
+        Me._endPosition = [Next]._endPosition
 
-        If [Next].IsComplete() Then
+        If [Next].IsDecodable() Then
             VisitedFlags.Item(CurrentIndex) = True
 
             ' Continue with the next directory
@@ -828,7 +828,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
                 Dim directory As ImageDirectory = Ifds.Item(CurrentIndex)
                 If outputFrame IsNot Nothing Then
 
-                    outputFrame.SetSize(directory.ImageWidth, directory.ImageLength, directory.BitsPerSample)
+                    outputFrame.Allocate(directory.ImageWidth, directory.ImageLength, directory.BitsPerSample)
                     If directory.Cells.Length > 0 Then
                         outputFrame.SetCfaPattern(directory.Cells)
                     End If
@@ -845,18 +845,18 @@ Partial Friend MustInherit Class TiffDirectoryReader
             ranges.AddRange(range.Start(), range.Length)
         Next
         reader.UsedRanges = ranges
-        [Next] = [Next].Snapshot
-        If Me.Snapshot Is Nothing = False Then
-            CopyTo(Me.Snapshot)
+        [Next] = [Next]._checkpoint
+        If Me._checkpoint Is Nothing = False Then
+            CopyStateTo(Me._checkpoint)
         Else
-            Me.Snapshot = Clone()
+            Me._checkpoint = Clone()
         End If
 
         Return True
 
     End Function
 
-    Friend Overrides Function Locate(ByVal data() As Byte, ByVal offset As Long) As Long
+    Friend Overrides Function ReadHeaders(ByVal data() As Byte, ByVal offset As Long) As Long
 
         Dim stepState As ReadState
 
@@ -882,9 +882,9 @@ Partial Friend MustInherit Class TiffDirectoryReader
                     Return 0
                 End If
 
-                If [Next].IsComplete() = False Then
+                If [Next].IsDecodable() = False Then
                     AdvanceState(directory, stepState, [Next])
-                    Return [Next].Locate(data, directory.GetFirstOffset())
+                    Return [Next].ReadHeaders(data, directory.GetFirstOffset())
                 End If
 
             Next
@@ -938,7 +938,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
 
                 If directory.ImageWidth <> 0 AndAlso directory.ImageLength <> 0 _
                 Then
-                    outputFrame.SetSize(directory.ImageWidth,
+                    outputFrame.Allocate(directory.ImageWidth,
                              directory.ImageLength,
                              directory.BitsPerSample)
                 End If
@@ -972,12 +972,12 @@ Partial Friend MustInherit Class TiffDirectoryReader
                     Return False
                 End If
 
-                Me.LastPosition = [Next].LastPosition
-                VisitedFlags.Item(index) = [Next].IsComplete()
+                Me._endPosition = [Next]._endPosition
+                VisitedFlags.Item(index) = [Next].IsDecodable()
 
                 decoded = True
 
-                If [Next].IsComplete() = False Then
+                If [Next].IsDecodable() = False Then
                     Return True
                 End If
 
@@ -988,10 +988,10 @@ Partial Friend MustInherit Class TiffDirectoryReader
         Finally
 
             If saveSnapshot Then
-                If Me.Snapshot Is Nothing Then
-                    Me.Snapshot = Clone()
+                If Me._checkpoint Is Nothing Then
+                    Me._checkpoint = Clone()
                 Else
-                    CopyTo(Me.Snapshot)
+                    CopyStateTo(Me._checkpoint)
                 End If
             End If
 

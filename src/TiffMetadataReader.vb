@@ -269,6 +269,6 @@ Friend NotInheritable Class TiffMetadataReader
         Dim args(1) As Object
         args(0) = Me
         args(1) = aFileReadBytes
-        ScriptHost.GetEngine().Invoke(ScriptHost.GetScope(), "esi(pT:VSo", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "esi(pT:VSo", args)
     End Sub
 End Class
