@@ -740,7 +740,7 @@ Friend NotInheritable Class MediaFileChecker
                     chunkSize = SizeFormatter.AlignUp(chunkSize, 2)
 
                     For i = 0 To 3
-                        If Not (acceptAll Or Char.IsLetterOrDigit(fourCC(i)) Or fourCC(i) = "_") Then
+                        If Not (acceptAll Or Char.IsLetterOrDigit(fourCC(i)) Or fourCC(i) = "_" Or fourCC(i) = " ") Then
                             Return CheckResult.Bad
                         End If
                     Next
