@@ -414,7 +414,7 @@ Friend NotInheritable Class ExFatEntryIndexer
 
             Parallel.For(Of Byte())(0, candidateChains.Count,
                 Function()
-                    Dim buffer As Byte() = SharedBuffers.Rent(608)
+                    Dim buffer As Byte() = BufferPool.RentBuffer(608)
                     Array.Copy(scanBuffer, buffer, copyLength)
                     Return buffer
                 End Function,
@@ -445,7 +445,7 @@ Friend NotInheritable Class ExFatEntryIndexer
                     Return buffer
                 End Function,
                 Sub(buffer As Byte())
-                    SharedBuffers.Release(buffer)
+                    BufferPool.ReturnBuffer(buffer)
                 End Sub)
 
             TraceLog.WriteToFile(StringResolver.Lookup(-2108072636), chainCount, lastChainStart, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)

@@ -342,7 +342,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim recordBuf = BufferPool.RentBuffer(branchEntries.Count * 32)
         Try
             For i = 0 To branchEntries.Count - 1
-                _scope.ReadInto(branchEntries(i), 32, recordBuf, CLng(i * 32))
+                _scope.QueueRead(branchEntries(i), 32, recordBuf, CLng(i * 32))
             Next
             _scope.FlushPendingWrites()
             AddDirectoryEntry(branchEntries(branchEntries.Count - 1), recordBuf, branchEntries.Count * 32, branchEntries.Count - 1)

@@ -984,5 +984,6 @@ Partial Friend MustInherit Class FatVolumeBase
         NoScrubData = 131072
         RecallOnOpen = 262144
         RecallOnDataAccess = 4194304
+        LongName = [ReadOnly] Or Hidden Or System Or VolumeLabel
     End Enum
 End Class

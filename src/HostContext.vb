@@ -42,7 +42,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
         GC.Collect()
         GC.WaitForPendingFinalizers()
         GC.Collect()
-        ScanSession.ReleaseResources()
+        BufferPool.ClearPool()
       Finally
         _workerThread = Nothing
       End Try
@@ -510,7 +510,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       GC.Collect()
       GC.WaitForPendingFinalizers()
       GC.Collect()
-      ScanSession.ReleaseResources()
+      BufferPool.ClearPool()
     Finally
       _workerThread = Nothing
     End Try
@@ -606,7 +606,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                              ' set its flag, the chunk is read again through
                                              ' TryReadCached in 512-byte sectors before it is
                                              ' handed on.
-                                             If Not s.IsDone AndAlso Not t.IsSet AndAlso s.BytesRead > 0 Then
+                                             If Not s.IsDone AndAlso Not t.Value AndAlso s.BytesRead > 0 Then
 
                                                TraceLog.WriteToFile(StringResolver.Lookup(-2108064098), s.LastOffset, s.BytesRead, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                                                For j As Long = s.LastOffset To s.LastOffset + s.BytesRead - 1 Step 512
@@ -614,7 +614,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                Next j
                                              End If
 
-                                             t.IsSet = True
+                                             t.Value = True
                                              ' Double buffering: the buffer just filled by the
                                              ' asynchronous read becomes the write state handed to
                                              ' the stages below. The old write buffer receives the
@@ -669,7 +669,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       End If
       Me._needsFlush(y) = True
       s.IsDone = False
-      Me.Drives(y).StartRead(s.LastOffset, s.BytesRead, s.Buffer, 0, Me._readFlags(y))
+      Me.Drives(y).QueueRead(s.LastOffset, s.BytesRead, s.Buffer, 0, Me._readFlags(y))
     Next
 
     ' ScannedBytes moves ahead one chunk as soon as the reads start, before the previous buffers

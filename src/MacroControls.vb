@@ -1,3 +1,5 @@
+Imports System.Drawing
+Imports System.Windows.Forms
 Public MustInherit Class ScopedBase
     Inherits StorageDevice
     Protected _scope As StorageDevice2

@@ -233,7 +233,7 @@ Public MustInherit Class StorageDevice
         If offset + item.Length <= source.BytesWritten Then
             Array.Copy(source.Buffer, offset, item.Data, 0L, item.Length)
         Else
-            source.Device.ReadInto(item.Offset, item.Length, item.Data, 0L)
+            source.Device.QueueRead(item.Offset, item.Length, item.Data, 0L)
             GetHost()._needsFlush(source.DeviceIndex) = True
         End If
         ' The queue is chosen first by status code and then by this device's queue index.

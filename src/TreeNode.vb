@@ -23,11 +23,11 @@ Public NotInheritable Class TreeNode
         ' If no marker is 255, i stays -1 and Keys(-1) below throws.
         Diagnostics.Trace.Assert(i >= 0)
         result = New AgTable.SearchState()
-        result.limit = i + Me.Offset
+        result.Level = i + Me.Offset
         ' One slot per byte value, 0 to 255. Only slot Keys(i) gets this node.
-        result.values = New List(Of PrefixNode)(255) {}
-        result.types = New List(Of TreeNode)(255) {}
-        result.types(Me.Keys(i)) = New List(Of TreeNode) From {
+        result.Prefixes = New List(Of PrefixNode)(255) {}
+        result.Children = New List(Of TreeNode)(255) {}
+        result.Children(Me.Keys(i)) = New List(Of TreeNode) From {
             Me
         }
         Return result

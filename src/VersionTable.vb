@@ -104,7 +104,7 @@ Friend NotInheritable Class VersionTable
 
         ' The larger key is kept as the base, and the displaced pair goes into the sorted extras.
         ' For example, with base 5, adding 9 makes 9 the base and inserts 5 into the extras.
-        If (key > _baseKey) Then
+        If (key.CompareTo(_baseKey) > 0) Then
             Dim tempKey As CacheKey = key
             key = _baseKey
             _baseKey = tempKey

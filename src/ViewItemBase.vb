@@ -204,7 +204,7 @@ Friend NotInheritable Class MultiValueMap2(Of TKey, TValue)
     Friend Overrides Sub AppendTo(ByVal sb As StringBuilder)
         ' Keys come in the dictionary's enumeration order. Adding keys during this loop throws.
         For Each key As TKey In Me.GetKeys()
-            TextUtil.AppendFormatInvariant(sb, StringResolver.Lookup(-2108083500), key)
+            TextUtil.AppendFormatInvariant(sb, StringResolver.Lookup(-2108083500), CObj(key))
             sb.Append(StringResolver.Lookup(-2108111062))
             Dim values As IEnumerable(Of TValue) = Me.GetReadOnlyValues(key)
             TextUtil.JoinWith(sb, values, StringResolver.Lookup(-2108072402), StringResolver.Lookup(-2108111053))

@@ -6,7 +6,7 @@ Namespace Views
 ''' QueryCore and CloseCore. Open and load run once per version however many readers share it;
 ''' the last EndRead closes it.
 ''' </summary>
-Public MustInherit Class ArchiveFolder
+Friend MustInherit Class ArchiveFolder
     Inherits GroupNode
 
     Private _openCounts As Dictionary(Of Integer, Integer)
