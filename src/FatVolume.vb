@@ -54,9 +54,9 @@ Partial Friend NotInheritable Class FatVolume
             _validNameChars(i) = True
         Next
         ' The hidden-code host's stand-in runs none of the calls above, so the bytes a short name
-        ' may hold are marked here too: digits, capitals, these marks, and 0xE5, the lead byte of
-        ' a deleted entry.
-        For Each c As Char In "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ!#$%&'()-@^_`{}~"
+        ' may hold are marked here too: digits, capitals, these marks, the dot of the "." and ".."
+        ' entries that TryParseShortEntry expects, and 0xE5, the lead byte of a deleted entry.
+        For Each c As Char In "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ!#$%&'()-@^_`{}~."
             _validNameChars(AscW(c)) = True
         Next
         _validNameChars(&HE5) = True

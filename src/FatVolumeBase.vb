@@ -850,13 +850,13 @@ Partial Friend MustInherit Class FatVolumeBase
             ' fill 200 bytes and leave count 100. With a file size of 950, the check below clears
             ' those bytes and reads only 50.
             If position + count > GetVersionId() Then
-                If FillPattern.fxu.Length = 0 Then
+                If FillPattern.Pattern.Length = 0 Then
                     NativeCrypto.Zerofill(data, CInt(dataOffset), CInt(count))
                 Else
                     Dim patternIndex As Integer = 0
                     For k As Long = dataOffset To dataOffset + count - 1
-                        data(CInt(k)) = FillPattern.fxu(patternIndex)
-                        patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                        data(CInt(k)) = FillPattern.Pattern(patternIndex)
+                        patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                     Next
                 End If
                 count = GetVersionId() - position

@@ -153,7 +153,7 @@ Friend MustInherit Class ArchiveFolder
     End Function
 
     Private Shared Sub Fill(ByVal buffer As Byte(), ByVal offset As Long, ByVal count As Long)
-        Dim pattern As Byte() = FillPattern.fxu
+        Dim pattern As Byte() = FillPattern.Pattern
         If pattern Is Nothing OrElse pattern.Length = 0 Then
             Array.Clear(buffer, CInt(offset), CInt(count))
             Return

@@ -14,7 +14,7 @@ Partial Public NotInheritable Class ExtractWindow
     Inherits PageBase
 
     Friend extract_job As New ExtractJob(Me)
-    Private fileset_extraction As FileSetExtraction
+    Private fileset_extraction As HostContext
     Private archive_extraction As ArchiveExtraction
     Private fslist As SourceFile()
     Friend Controls As New ExportRibbon(Me)
@@ -71,7 +71,7 @@ Partial Public NotInheritable Class ExtractWindow
             Me.Controls.GetViewOneButton.Visibility = Visibility.Visible
             Me.Controls.GetFileGroup.Visibility = Visibility.Collapsed
         Else
-            Me.fileset_extraction = New FileSetExtraction(Me, Me.fslist, surfaces)
+            Me.fileset_extraction = New HostContext(Me, Me.fslist, surfaces)
 
             Me.Controls.GetViewZeroButton.Visibility = Visibility.Visible
             Me.Controls.GetViewOneButton.Visibility = Visibility.Collapsed
@@ -101,9 +101,9 @@ Partial Public NotInheritable Class ExtractWindow
             UiHelpers.ResetColumnWidths(Me.EntryList)
         End If
 
-        Me.Host().AddStateChanged(New ExtractionBase.StateChangedHandler(AddressOf progress_restore))
-        Me.Host().AddProgressChanged(New ExtractionBase.ProgressChangedHandler(AddressOf progress_start))
-        Me.Host().AddCompleted(New ExtractionBase.CompletedHandler(AddressOf progress_end1))
+        Me.Host().AddStateChanged(New ScanTask.StateChangedHandler(AddressOf progress_restore))
+        Me.Host().AddProgressChanged(New ScanTask.ProgressChangedHandler(AddressOf progress_start))
+        Me.Host().AddCompleted(New ScanTask.CompletedHandler(AddressOf progress_end1))
         If Not restored Then Me.Host().Initialize()
 
         Me.analysis_timer.Interval = New TimeSpan(0, 0, 1)
@@ -203,7 +203,7 @@ Partial Public NotInheritable Class ExtractWindow
         Dim surfaces As KernelItem() = New KernelItem(count - 1) {}
         Dim page As New ExtractWindow(sources, surfaces, mode, True)
         If mode = ArchiveExtraction.ExtractionKind.None Then
-            page.fileset_extraction = New FileSetExtraction(page, sources, surfaces)
+            page.fileset_extraction = New HostContext(page, sources, surfaces)
             page.fileset_extraction.ReadStateSnapshot()
         Else
             page.archive_extraction = New ArchiveExtraction(page, sources, mode)
@@ -234,8 +234,8 @@ Partial Public NotInheritable Class ExtractWindow
 
 #Region "Page"
 
-    Friend Function Host() As ExtractionBase
-        Dim a As ExtractionBase
+    Friend Function Host() As ScanTask
+        Dim a As ScanTask
         If Not Me.fileset_extraction Is Nothing Then
             a = Me.fileset_extraction
         ElseIf Not Me.archive_extraction Is Nothing Then
@@ -272,9 +272,9 @@ Partial Public NotInheritable Class ExtractWindow
         Me.Host().IsCancelled = True
         Me.Host().StopWorker()
 
-        Me.Host().RemoveStateChanged(New ExtractionBase.StateChangedHandler(AddressOf progress_restore))
-        Me.Host().RemoveProgressChanged(New ExtractionBase.ProgressChangedHandler(AddressOf progress_start))
-        Me.Host().RemoveCompleted(New ExtractionBase.CompletedHandler(AddressOf progress_end1))
+        Me.Host().RemoveStateChanged(New ScanTask.StateChangedHandler(AddressOf progress_restore))
+        Me.Host().RemoveProgressChanged(New ScanTask.ProgressChangedHandler(AddressOf progress_start))
+        Me.Host().RemoveCompleted(New ScanTask.CompletedHandler(AddressOf progress_end1))
 
         Me.analysis_timer.IsEnabled = False
         RemoveHandler Me.analysis_timer.Tick, AddressOf timer_Tick
