@@ -44,6 +44,12 @@ Public Class NativeTests
         Assert.Equal(&H3C81DDBDUI, Checksum64.Compute(Encoding.ASCII.GetBytes("xabc"), 1, 3))
     End Sub
 
+    ' Adler-32("Wikipedia") = 11e60398 (the pack archive's table checksums).
+    <Fact>
+    Public Sub Adler32GivesPublishedChecksum()
+        Assert.Equal(&H11E60398UL, Adler32Checksum.ComputeAdler32(Encoding.ASCII.GetBytes("-Wikipedia"), 1L, 9L))
+    End Sub
+
     ' MD5("abc") = 900150983cd24fb0 d6963f7d28e17f72, each half read little-endian, whether written
     ' in one piece or in two.
     <Fact>
