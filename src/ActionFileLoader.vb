@@ -87,7 +87,7 @@ Public NotInheritable Class ActionFileLoader
                             action.Source = parts(2).Trim().ToUpperInvariant()
                         End If
                         If parts.Length > 3 Then
-                            action.Value = parts(3).Trim().ToUpperInvariant()
+                            action.Summary = parts(3).Trim().ToUpperInvariant()
                         End If
                         If parts.Length > 4 Then
                             action.Detail = parts(4).Trim()
@@ -108,7 +108,7 @@ Public NotInheritable Class ActionFileLoader
                             action.Source = parts(2).Trim()
                         End If
                         If parts.Length > 3 Then
-                            action.Value = parts(3).Trim()
+                            action.Summary = parts(3).Trim()
                         End If
                     End If
                     _actions.Add(action)
@@ -121,9 +121,9 @@ Public NotInheritable Class ActionFileLoader
             If _actions.Count > 0 Then
                 _actionsLoaded = True
             End If
-            DisplayHelpers._currentDevice.View.Refresh()
+            DisplayHelpers._currentDevice.Refresh()
         Catch ex As ValidationException
-            Dialogs.ShowMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
+            Dialogs.CreateMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
             Throw
         End Try
     End Sub
@@ -151,53 +151,102 @@ Public NotInheritable Class ActionFileLoader
         Return results
     End Function
 
-    Friend Shared Sub SendThreeStrings(first As String, second As String, third As String)
+    ''' <summary>
+    ''' The first element of type T named name, ignoring case as the script's arguments are upper
+    ''' case, in the main window or in one of its pages.
+    ''' </summary>
+    Private Shared Function FindNamed(Of T As FrameworkElement)(name As String) As T
+        Dim roots As New List(Of Object) From {DisplayHelpers._currentDevice}
+        For Each entry As TabEntry In DisplayHelpers._currentDevice.PageTabs.Items
+            roots.Add(entry.Content)
+        Next
+        Return roots.SelectMany(Function(root) FindLogicalChildren(Of T)(root)).First(Function(element) String.Equals(element.Name, name, StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    Friend Shared Sub SelectDropdown(first As String, second As String, third As String)
         Dim args As Object() = New Object(2) {}
         args(0) = first
         args(1) = second
         args(2) = third
-        ScriptHost.GetInvoker().InvokeMethod(ScriptHost.GetTarget(), "", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "", args)
     End Sub
 
-    Friend Shared Sub SendString(value As String)
+    Friend Shared Sub ClickButton(name As String)
+        FindNamed(Of Controls.Primitives.ButtonBase)(name).RaiseEvent(New RoutedEventArgs(Controls.Primitives.ButtonBase.ClickEvent))
+    End Sub
+
+    ''' <summary>
+    ''' Selects the combo box item of that name in its combo box.
+    ''' </summary>
+    Friend Shared Sub SelectCombobox(name As String)
+        FindNamed(Of Controls.ComboBoxItem)(name).IsSelected = True
+    End Sub
+
+    Friend Shared Sub SelectDisk(value As Integer)
         Dim args As Object() = New Object(0) {}
         args(0) = value
-        ScriptHost.GetInvoker().InvokeMethod(ScriptHost.GetTarget(), "", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "", args)
     End Sub
 
-    Friend Shared Sub SendNumber(value As Integer)
+    Friend Shared Sub SelectRaid(value As Integer)
         Dim args As Object() = New Object(0) {}
         args(0) = value
-        ScriptHost.GetInvoker().InvokeMethod(ScriptHost.GetTarget(), "", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "", args)
     End Sub
 
-    Friend Shared Sub SendOrdinal(value As Integer)
-        Dim args As Object() = New Object(0) {}
-        args(0) = value
-        ScriptHost.GetInvoker().InvokeMethod(ScriptHost.GetTarget(), "", args)
-    End Sub
-
-    Friend Shared Sub SendNumberPair(first As Integer, second As Integer)
+    Friend Shared Sub SelectDiskPartition(first As Integer, second As Integer)
         Dim args As Object() = New Object(1) {}
         args(0) = first
         args(1) = second
-        ScriptHost.GetInvoker().InvokeMethod(ScriptHost.GetTarget(), "", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "", args)
     End Sub
 
-    Friend Shared Sub SendOrdinalPair(first As Integer, second As Integer)
+    Friend Shared Sub SelectRaidPartition(first As Integer, second As Integer)
         Dim args As Object() = New Object(1) {}
         args(0) = first
         args(1) = second
-        ScriptHost.GetInvoker().InvokeMethod(ScriptHost.GetTarget(), "", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "", args)
     End Sub
 
-    Friend Shared Sub SendSignal()
-        ScriptHost.GetInvoker().InvokeMethod(ScriptHost.GetTarget(), "", Nothing)
+    Friend Shared Sub ClearDiskSelection()
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "", Nothing)
     End Sub
 
-    Friend Shared Function QueryFlag(name As String) As Boolean
-        Dim args As Object() = New Object(0) {}
-        args(0) = name
-        Return DirectCast(ScriptHost.GetInvoker().InvokeFunction(ScriptHost.GetTarget(), "", args), Boolean)
+    Friend Shared Sub ClearRaidSelection()
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "", Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' True once the button of that name is enabled, or disabled, as asked.
+    ''' </summary>
+    Friend Shared Function AwaitButton(name As String, enabled As Boolean) As Boolean
+        Return FindNamed(Of Controls.Primitives.ButtonBase)(name).IsEnabled = enabled
     End Function
+
+    ''' <summary>
+    ''' True once the element of that name is shown.
+    ''' </summary>
+    Friend Shared Function AwaitLabel(name As String) As Boolean
+        Return FindNamed(Of FrameworkElement)(name).IsVisible
+    End Function
+
+    ''' <summary>
+    ''' Drops every setting, so each reads its default.
+    ''' </summary>
+    Friend Shared Sub ResetConfig()
+        SyncLock SettingsCache.SyncRoot
+            SettingsCache.Sections.Clear()
+        End SyncLock
+    End Sub
+
+    Friend Shared Sub SetConfigBool(sectionName As String, key As String, value As Boolean)
+        SyncLock SettingsCache.SyncRoot
+            Dim section As Dictionary(Of String, String) = Nothing
+            If Not SettingsCache.Sections.TryGetValue(sectionName, section) Then
+                section = New Dictionary(Of String, String)()
+                SettingsCache.Sections.Add(sectionName, section)
+            End If
+            section(key) = value.ToString()
+        End SyncLock
+    End Sub
 End Class

@@ -76,7 +76,7 @@ Partial Public NotInheritable Class BlockMerger
 		End SyncLock
 		_trackChecksums = (settingText = StringResolver.Lookup(-2108067366))
 		
-		_diagnostics = Configuration2.IsEnabled(StringResolver.Lookup(-2108091250)) Or ActionFileLoader._loadFailed
+		_diagnostics = Configuration2.IsSet(StringResolver.Lookup(-2108091250)) Or ActionFileLoader._loadFailed
 		Dim rootFolder As New Views.FolderNode(Me)
 		rootFolder.SetName(StringResolver.Lookup(-2108085272))
 		_rootFolder = rootFolder

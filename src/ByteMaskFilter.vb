@@ -26,7 +26,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
     Shared Sub New()
         Dim sectorsOptions As String = String.Empty
 
-        If Configuration2.pwl(StringResolver.Lookup(-2108148371), sectorsOptions) Then
+        If Configuration2.TryGetValue(StringResolver.Lookup(-2108148371), sectorsOptions) Then
             If Not String.IsNullOrWhiteSpace(sectorsOptions) Then
                 ' A value that is not a number makes Parse throw. Inside a shared constructor this
                 ' surfaces as TypeInitializationException on first use of the class.
@@ -35,7 +35,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
             End If
         End If
 
-        If Configuration2.pwl(StringResolver.Lookup(-2108148480), sectorsOptions) Then
+        If Configuration2.TryGetValue(StringResolver.Lookup(-2108148480), sectorsOptions) Then
             If Not String.IsNullOrWhiteSpace(sectorsOptions) Then
                 ' The configured value is a sector count; shifting left by 9 multiplies it by 512
                 ' to give bytes. For example, 1000 becomes 512000, so reads starting at byte

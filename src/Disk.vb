@@ -28,7 +28,7 @@ Friend NotInheritable Class MemoryPressureMonitor
         ' The configured limit only replaces the heap limits; the available-memory thresholds
         ' still come from total RAM. If the value does not parse, the defaults stay. For 12,
         ' critical is 12884901888 and emergency 11596411699.
-        If Configuration2.pwl("Tortanix.Memory.UpperLimitGB", s) Then
+        If Configuration2.TryGetValue("Tortanix.Memory.UpperLimitGB", s) Then
             If Long.TryParse(s, l) Then
                 _criticalLimit = l * 1073741824
                 _emergencyLimit = (l * 1073741824 * 9) \ 10

@@ -68,10 +68,10 @@ Partial Friend NotInheritable Class FatVolume
         Dim defaultValue As String = defaultCodePage.ToString()
         Dim settingValue As String
         ' The settings cache is shared, so it is read under its lock.
-        SyncLock SettingsCache.rsa
+        SyncLock SettingsCache.SyncRoot
             Dim section As Dictionary(Of String, String) = Nothing
             Dim value As String = Nothing
-            If Not SettingsCache.rrx.TryGetValue(sectionName, section) Then
+            If Not SettingsCache.Sections.TryGetValue(sectionName, section) Then
                 settingValue = defaultValue
             ElseIf Not section.TryGetValue(keyName, value) Then
                 settingValue = defaultValue

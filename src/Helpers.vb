@@ -746,21 +746,21 @@ Friend Module Helpers
     Friend Function FormatInt(ByVal aMax As System.Int32) As String
         Dim args(0) As System.Object
         args(0) = aMax
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "%%3NNT:VTA", args), System.String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "%%3NNT:VTA", args), System.String)
     End Function
 
     Friend Function LocateForm(ByVal aMessage As String, ByVal aStart As System.Windows.Forms.Form) As System.Windows.Forms.Form
         Dim args(1) As System.Object
         args(0) = aMessage
         args(1) = aStart
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "9:;38T:VT?", args), System.Windows.Forms.Form)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "9:;38T:VT?", args), System.Windows.Forms.Form)
     End Function
 
     Friend Sub SetFormOwner(ByVal form As System.Windows.Forms.Form, aMain As System.Windows.Forms.Form)
         Dim args(1) As System.Object
         args(0) = form
         args(1) = aMain
-        ScriptHost.onm().csh(ScriptHost.onk(), "I$pCiT:VU%", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "I$pCiT:VU%", args)
     End Sub
 
     Friend Function ParseHexString(ByVal bText As String) As Byte()
@@ -843,13 +843,13 @@ Friend Module Helpers
         Dim args(1) As System.Object
         args(0) = afile
         args(1) = form
-        ScriptHost.onm().csh(ScriptHost.onk(), "*1<4^T:VU'", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "*1<4^T:VU'", args)
     End Sub
 
     Friend Function ResolveString(ByVal text As String) As String
         Dim args(0) As System.Object
         args(0) = text
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "NgZ<&T:VU!", args), System.String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "NgZ<&T:VU!", args), System.String)
     End Function
 
     Friend Function ComputeMean(ByVal list As System.Collections.Generic.List(Of Double)) As Double
@@ -1096,14 +1096,14 @@ Friend Module Helpers
     Friend Sub RefreshComboBox(ByVal obj As System.Windows.Forms.ComboBox)
         Dim args(0) As System.Object
         args(0) = obj
-        ScriptHost.onm().csh(ScriptHost.onk(), "3162%T:VTr", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "3162%T:VTr", args)
     End Sub
 
     Friend Function GetComboEncoding(obj As System.Windows.Forms.ComboBox) As System.Text.Encoding
         Dim args(0) As System.Object
         args(0) = obj
         Dim selectedEncoding As System.Text.Encoding
-        selectedEncoding = DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), ".%$EiT:VU4", args), System.Text.Encoding)
+        selectedEncoding = DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), ".%$EiT:VU4", args), System.Text.Encoding)
         Return selectedEncoding
     End Function
 
@@ -1429,7 +1429,7 @@ Friend Module Helpers
     End Function
 
     Friend Function GetInvokerText() As String
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "m?j</T:VU]", Nothing), System.String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "m?j</T:VU]", Nothing), System.String)
     End Function
 
     <Serializable>
@@ -1826,7 +1826,7 @@ Friend Module Helpers
             Dim args(1) As System.Object
             args(0) = Me
             args(1) = error_
-            ScriptHost.onm().csh(ScriptHost.onk(), "8!o^3T:VUY", args)
+            ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "8!o^3T:VUY", args)
         End Sub
 
         Friend ReadOnly Property ChecksumValue() As Int64

@@ -364,7 +364,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
         Dim settingValue As String = Nothing
         SyncLock SettingsCache.SyncRoot
           Dim section As Dictionary(Of String, String) = Nothing
-          If Not SettingsCache.Values.TryGetValue(sectionName, section) OrElse Not section.TryGetValue(keyName, settingValue) Then
+          If Not SettingsCache.Sections.TryGetValue(sectionName, section) OrElse Not section.TryGetValue(keyName, settingValue) Then
             settingValue = defaultValue
           End If
         End SyncLock

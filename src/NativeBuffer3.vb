@@ -41,7 +41,7 @@ Friend MustInherit Class NativeBuffer3
 
         ' When the setting is present, reads are throttled to that many megabytes per second and
         ' split into 64 KiB chunks instead of 2 MiB.
-        If Configuration2.pwl(StringResolver.Lookup(-2108140821), value) Then
+        If Configuration2.TryGetValue(StringResolver.Lookup(-2108140821), value) Then
             _throttleMegabytes = CInt(value)
             _chunkSize = 65536L
         End If

@@ -60,7 +60,7 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
         SyncLock SettingsCache.SyncRoot
             Dim section As Dictionary(Of String, String) = Nothing
             Dim setting As String = Nothing
-            If (Not SettingsCache.Values.TryGetValue(sectionName, section)) Then
+            If (Not SettingsCache.Sections.TryGetValue(sectionName, section)) Then
                 tempFolder = defaultFolder
             ElseIf (Not section.TryGetValue(keyName, setting)) Then
                 tempFolder = defaultFolder

@@ -47,7 +47,7 @@ Friend NotInheritable Class ProgressRunner
             If Not _workerThread.Join(300) Then
                 _waitWindow = New Views.ThreadWaitWindow(_workerThread, canCancel)
                 _waitWindow.Owner = System.Windows.Application.Current.MainWindow
-                _waitWindow.StatusLabel.Text = _statusText
+                _waitWindow.StatusText.Text = _statusText
                 ' ShowDialog blocks here until the window closes. The window is given the worker
                 ' thread.
                 _waitWindow.ShowDialog()
@@ -68,7 +68,7 @@ Friend NotInheritable Class ProgressRunner
                 Dim dispatcher As System.Windows.Threading.Dispatcher = System.Windows.Application.Current.Dispatcher
                 ' The label is set on the UI dispatcher. Invoke blocks the calling thread until
                 ' the label has been set.
-                dispatcher.Invoke(New Action(Sub() _waitWindow.StatusLabel.Text = _statusText))
+                dispatcher.Invoke(New Action(Sub() _waitWindow.StatusText.Text = _statusText))
             End If
         End If
     End Sub

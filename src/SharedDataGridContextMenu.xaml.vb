@@ -3,6 +3,7 @@ Imports System.Windows
 Public NotInheritable Class TabEntry
 
     Private _isVisible As Boolean
+    Private _isClosed As Boolean
 
     Public Sub New(headerText As String, tabContent As System.Windows.Controls.UserControl, isVisible As Boolean)
         Header = headerText
@@ -32,5 +33,17 @@ Public NotInheritable Class TabEntry
         End Set
     End Property
 #End Region
+
+    ''' <summary>
+    ''' Closing a tab flushes its page's state; the tab counts as closed once that has returned.
+    ''' </summary>
+    Friend Sub BeginClose()
+        DirectCast(Content, RemoteControlBase).FlushState()
+        _isClosed = True
+    End Sub
+
+    Friend Function IsClosed() As Boolean
+        Return _isClosed
+    End Function
 
 End Class

@@ -327,9 +327,9 @@ Partial Public MustInherit Class StorageDevice2
     End Function
 
     Private Shared Function ReadSetting(section As String, key As String, defaultValue As String) As String
-        SyncLock SettingsCache.rsa
+        SyncLock SettingsCache.SyncRoot
             Dim values As Dictionary(Of String, String) = Nothing
-            If Not SettingsCache.rrx.TryGetValue(section, values) Then
+            If Not SettingsCache.Sections.TryGetValue(section, values) Then
                 Return defaultValue
             End If
             Dim value As String = Nothing

@@ -1,16 +1,16 @@
 ''' <summary>
 ''' Each property reads the current theme on every access. Colours are packed Integer values, and
-''' Dark and Light share the header, border and selection values.
+''' Dunkel and Hell share the header, border and selection values.
 ''' </summary>
 Friend NotInheritable Class ThemeColors
     Friend Shared ReadOnly Property PanelColor As Integer
         Get
             Select Case ThemeSwitcher.GetCurrentTheme()
-                Case ThemeKind.Dark
+                Case ThemeKind.Dunkel
                     Return 6316272
-                Case ThemeKind.Light
+                Case ThemeKind.Hell
                     Return 6316128
-                ' Any theme other than Dark or Light throws here, so a new ThemeKind needs a case
+                ' Any theme other than Dunkel or Hell throws here, so a new ThemeKind needs a case
                 ' in every property of this class.
                 Case Else
                     Throw New Helpers.EngineException()
@@ -21,9 +21,9 @@ Friend NotInheritable Class ThemeColors
     Friend Shared ReadOnly Property HeaderColor As Integer
         Get
             Select Case ThemeSwitcher.GetCurrentTheme()
-                Case ThemeKind.Dark
+                Case ThemeKind.Dunkel
                     Return 15539236
-                Case ThemeKind.Light
+                Case ThemeKind.Hell
                     Return 15539236
                 Case Else
                     Throw New Helpers.EngineException()
@@ -34,9 +34,9 @@ Friend NotInheritable Class ThemeColors
     Friend Shared ReadOnly Property BorderColor As Integer
         Get
             Select Case ThemeSwitcher.GetCurrentTheme()
-                Case ThemeKind.Dark
+                Case ThemeKind.Dunkel
                     Return 3203120
-                Case ThemeKind.Light
+                Case ThemeKind.Hell
                     Return 3203120
                 Case Else
                     Throw New Helpers.EngineException()
@@ -47,9 +47,9 @@ Friend NotInheritable Class ThemeColors
     Friend Shared ReadOnly Property SelectionColor As Integer
         Get
             Select Case ThemeSwitcher.GetCurrentTheme()
-                Case ThemeKind.Dark
+                Case ThemeKind.Dunkel
                     Return 16773632
-                Case ThemeKind.Light
+                Case ThemeKind.Hell
                     Return 16773632
                 Case Else
                     Throw New Helpers.EngineException()
@@ -60,9 +60,9 @@ Friend NotInheritable Class ThemeColors
     Friend Shared ReadOnly Property ForegroundColor As Integer
         Get
             Select Case ThemeSwitcher.GetCurrentTheme()
-                Case ThemeKind.Dark
+                Case ThemeKind.Dunkel
                     Return 14540253
-                Case ThemeKind.Light
+                Case ThemeKind.Hell
                     Return 4210752
                 Case Else
                     Throw New Helpers.EngineException()

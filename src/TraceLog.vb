@@ -54,7 +54,7 @@ Module TraceLog
     ''' </summary>
     Sub New()
         Dim logPath As String = String.Empty
-        If Configuration2.TryGetSetting(StringResolver.Lookup(-2108061579), logPath) Then
+        If Configuration2.TryGetValue(StringResolver.Lookup(-2108061579), logPath) Then
             Try
                 Dim stream As FileStream = New FileStream(logPath, FileMode.Create, FileAccess.Write, FileShare.Read)
                 LogWriter = New StreamWriter(stream) With {.AutoFlush = True}
@@ -75,24 +75,24 @@ Module TraceLog
 
         ' Checked after LogSystemInfo, so the startup lines keep the timestamp prefix even when
         ' this setting turns it off.
-        If Configuration2.HasSetting(StringResolver.Lookup(-2108061657)) Then
+        If Configuration2.IsSet(StringResolver.Lookup(-2108061657)) Then
             ShowTimestamp = False
         End If
     End Sub
 
     Friend Sub ReportListView(list As System.Windows.Forms.ListView)
-        ScriptHost.GetHost().Invoke(ScriptHost.GetScope(), "baOreT:VTa", New Object() {list})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "baOreT:VTa", New Object() {list})
     End Sub
 
     Private Sub ReportException(ex As Exception)
-        ScriptHost.GetHost().Invoke(ScriptHost.GetScope(), "%[rfQT:VUI", New Object() {ex})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "%[rfQT:VUI", New Object() {ex})
     End Sub
 
     Private Sub OnThreadException(sender As Object, e As ThreadExceptionEventArgs)
         If Not Helpers.TraceEnabled Then
             ReportException(e.Exception)
             If TypeOf e.Exception Is OutOfMemoryException Then
-                Dialogs.ShowMessage(StringResolver.Lookup(-2108061479), StringResolver.Lookup(-2108061515), System.Windows.MessageBoxImage.Hand)
+                Dialogs.CreateMessage(StringResolver.Lookup(-2108061479), StringResolver.Lookup(-2108061515), System.Windows.MessageBoxImage.Hand)
             End If
         End If
         ' Always reached, even when tracing is enabled. FailFast does not return, so the report
@@ -104,7 +104,7 @@ Module TraceLog
         If Not Helpers.TraceEnabled Then
             ReportException(DirectCast(e.ExceptionObject, Exception))
             If TypeOf e.ExceptionObject Is OutOfMemoryException Then
-                Dialogs.ShowMessage(StringResolver.Lookup(-2108061479), StringResolver.Lookup(-2108061515), System.Windows.MessageBoxImage.Hand)
+                Dialogs.CreateMessage(StringResolver.Lookup(-2108061479), StringResolver.Lookup(-2108061515), System.Windows.MessageBoxImage.Hand)
             End If
         End If
         Environment.FailFast(StringResolver.Lookup(-2108061550), DirectCast(e.ExceptionObject, Exception))
@@ -120,7 +120,7 @@ Module TraceLog
         Trace.Listeners.Insert(0, New ThrowingTraceListener())
     End Sub
 
-    Friend Sub WriteToFile(heading As String, messageObject As Object, Z As Object, AA As Object, AB As Object, AC As Object, AD As Object, AE As Object, AF As Object, AG As Object, AH As Object)
+    Friend Sub WriteToFile(heading As String, Optional messageObject As Object = Nothing, Optional Z As Object = Nothing, Optional AA As Object = Nothing, Optional AB As Object = Nothing, Optional AC As Object = Nothing, Optional AD As Object = Nothing, Optional AE As Object = Nothing, Optional AF As Object = Nothing, Optional AG As Object = Nothing, Optional AH As Object = Nothing)
         ' Returns silently without a log file, and any write error is swallowed, so logging never
         ' throws into the caller. WriteLock serializes writers.
         If Not IsLogging Then Return
@@ -134,15 +134,15 @@ Module TraceLog
     End Sub
 
     Private Sub ReportThreadProc()
-        ScriptHost.GetHost().Invoke(ScriptHost.GetScope(), "W1'-AT:VT%", Nothing)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "W1'-AT:VT%", Nothing)
     End Sub
 
     Friend Sub ReportStop()
-        ScriptHost.GetHost().Invoke(ScriptHost.GetScope(), "rgK7BT:VTH", Nothing)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "rgK7BT:VTH", Nothing)
     End Sub
 
     Private Sub ReportText(text As String)
-        ScriptHost.GetHost().Invoke(ScriptHost.GetScope(), "A=ApRT:VUk", New Object() {text})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "A=ApRT:VUk", New Object() {text})
     End Sub
 
     Friend Sub LogPrefixed(heading As String, messageObject As Object, Z As Object, AA As Object, AB As Object, AC As Object, AD As Object, AE As Object, AF As Object, AG As Object, AH As Object)
@@ -160,7 +160,7 @@ Module TraceLog
         End SyncLock
     End Sub
 
-    Friend Sub LogMessage(heading As String, messageObject As Object, Z As Object, AA As Object, AB As Object, AC As Object, AD As Object, AE As Object, AF As Object, AG As Object, AH As Object)
+    Friend Sub LogMessage(heading As String, Optional messageObject As Object = Nothing, Optional Z As Object = Nothing, Optional AA As Object = Nothing, Optional AB As Object = Nothing, Optional AC As Object = Nothing, Optional AD As Object = Nothing, Optional AE As Object = Nothing, Optional AF As Object = Nothing, Optional AG As Object = Nothing, Optional AH As Object = Nothing)
         ' The file copy is formatted again inside WriteToFile, so its elapsed time and memory
         ' figure can differ slightly from the buffered copy.
         Dim line As String = FormatMessage(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)

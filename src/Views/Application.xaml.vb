@@ -15,9 +15,12 @@ Public NotInheritable Class ShellApp
     Private Sub ShellApp_Startup(sender As Object, e As StartupEventArgs) Handles Me.Startup
         TraceLog.RegisterHandlers()
         ThemeSwitcher.ApplyStoredTheme()
+        ' The main window is opened here, so the start address set in New is not followed.
+        StartupUri = Nothing
+        Call New MainWindow2().Show()
         Dim value As String = String.Empty
         ' When the flag is present the splash screen is skipped. The value read out is not used.
-        If Configuration2.TryGetFlag(StringResolver.Lookup(-2108087690), value) Then
+        If Configuration2.TryGetValue(StringResolver.Lookup(-2108087690), value) Then
             Return
         End If
         _splashScreen = New SplashScreen(StringResolver.Lookup(-2108087687))

@@ -114,12 +114,12 @@ Partial Public NotInheritable Class SurfaceScanWindow
         _worker.Start()
     End Sub
     ''' <summary>
-    ''' When Configuration2.pwn returns True for this key, every write task returns at once and the
+    ''' When Configuration2.IsSet returns True for this key, every write task returns at once and the
     ''' target receives nothing.
     ''' </summary>
     Shared Sub New()
         _skipWrites = False
-        If Configuration2.pwn("XENO_DISABLE_OPTIMISTIC_NTFS") Then
+        If Configuration2.IsSet("XENO_DISABLE_OPTIMISTIC_NTFS") Then
             _skipWrites = True
         End If
     End Sub

@@ -8,7 +8,7 @@ Partial Public NotInheritable Class ThreadWaitWindow
 
 #Region "Fields"
 
-	Private _splashThread As Threading.Thread
+	Private _splashThread As Thread
 	Private _timer As New DispatcherTimer()
 	Private _tickHandler As EventHandler = AddressOf Timer_Tick
 

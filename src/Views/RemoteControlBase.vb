@@ -1,0 +1,11 @@
+''' <summary>
+''' Base of the pages that the main window shows in its tabs. A page may bring a ribbon tab, shown
+''' while its tab is selected, and flushes its state when its tab closes.
+''' </summary>
+Public MustInherit Class RemoteControlBase
+    Inherits System.Windows.Controls.UserControl
+
+    Public MustOverride Function GetRibbonTab() As Views.RibbonPartitionTab
+
+    Friend MustOverride Sub FlushState()
+End Class
