@@ -10,8 +10,20 @@ Public NotInheritable Class ActionFileLoader
     Friend Shared _actionsLoaded As Boolean
     Friend Shared _loadFailed As Boolean = False
 
-    Shared Sub New()
+    ''' <summary>
+    ''' Reads the action script that the settings name, if any, for the main window to run. A line
+    ''' that names no known action is reported and the error passed on.
+    ''' </summary>
+    Friend Shared Sub Load()
         Try
+            If ReadScript() Then DisplayHelpers._currentDevice.Refresh()
+        Catch ex As ValidationException
+            Dialogs.CreateMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
+            Throw
+        End Try
+    End Sub
+
+    Friend Shared Function ReadScript() As Boolean
             Dim action As ReportEntry
             Dim command As String
             Dim parts As String()
@@ -19,7 +31,7 @@ Public NotInheritable Class ActionFileLoader
             Dim line As String
             Dim scriptPath As String = String.Empty
             If Not Configuration2.TryGetValue(StringResolver.Lookup(-2108087690), scriptPath) Then
-                Return
+                Return False
             End If
             Dim scriptFile As New FileInfo(scriptPath)
             _baseFolder = Helpers.ResolveString(scriptFile.DirectoryName)
@@ -121,12 +133,8 @@ Public NotInheritable Class ActionFileLoader
             If _actions.Count > 0 Then
                 _actionsLoaded = True
             End If
-            DisplayHelpers._currentDevice.Refresh()
-        Catch ex As ValidationException
-            Dialogs.CreateMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
-            Throw
-        End Try
-    End Sub
+            Return True
+    End Function
 
     Private Shared Sub CollectLogicalChildren(Of T)(parent As DependencyObject, depth As Integer, results As List(Of T))
         If Not TypeOf parent Is Fluent.QuickAccessToolBar Then

@@ -846,10 +846,12 @@ Friend Module Helpers
         ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "*1<4^T:VU'", args)
     End Sub
 
+    ''' <summary>
+    ''' The folder path with a directory separator at its end, ready for a name to be appended.
+    ''' </summary>
     Friend Function ResolveString(ByVal text As String) As String
-        Dim args(0) As System.Object
-        args(0) = text
-        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "NgZ<&T:VU!", args), System.String)
+        If text.EndsWith(IO.Path.DirectorySeparatorChar) Then Return text
+        Return text & IO.Path.DirectorySeparatorChar
     End Function
 
     Friend Function ComputeMean(ByVal list As System.Collections.Generic.List(Of Double)) As Double

@@ -291,6 +291,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
         ' No splash is shown when ShellApp skipped it.
         CType(System.Windows.Application.Current, ShellApp)._splashScreen?.Close(New TimeSpan(0, 0, 2))
+        ActionFileLoader.Load()
         StartActionQueue()
 
     End Sub
