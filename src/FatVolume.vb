@@ -78,7 +78,7 @@ Partial Friend NotInheritable Class FatVolume
         SyncLock SettingsCache.SyncRoot
             Dim section As Dictionary(Of String, String) = Nothing
             Dim value As String = Nothing
-            If Not SettingsCache.Values.TryGetValue(sectionName, section) Then
+            If Not SettingsCache.Sections.TryGetValue(sectionName, section) Then
                 settingValue = defaultValue
             ElseIf Not section.TryGetValue(keyName, value) Then
                 settingValue = defaultValue
