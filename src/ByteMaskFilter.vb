@@ -56,17 +56,17 @@ Partial Friend NotInheritable Class ByteMaskFilter
         ' would also hit.
         If (_randomBadSectorRate > 0) AndAlso (Helpers.NextRandomLong(_randomBadSectorRate) = 0) Then
             ' Simulate an unreadable block at random
-            If FillPattern.fxu.Length = 0 Then
+            If FillPattern.Pattern.Length = 0 Then
                 ' CInt throws OverflowException if length exceeds Int32.MaxValue.
                 Call NativeCrypto.Zerofill(buffer, bufferOffset, CInt(length))
             Else
                 patternIndex = 0
                 lastIndex = bufferOffset + length - 1
                 For index = bufferOffset To lastIndex
-                    buffer(CInt(index)) = FillPattern.fxu(patternIndex)
+                    buffer(CInt(index)) = FillPattern.Pattern(patternIndex)
                     ' The pattern restarts at index 0 on every read and repeats. A 3-byte pattern
                     ' over 8 bytes writes pattern bytes 0,1,2,0,1,2,0,1.
-                    patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                    patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                 Next
             End If
             ' Returning False without calling the base read marks the block unreadable, and the
@@ -78,14 +78,14 @@ Partial Friend NotInheritable Class ByteMaskFilter
         ' always matches, and a read that spans a boundary without starting on it passes through.
         If (_badSectorInterval > 0) AndAlso (sourceLocation Mod _badSectorInterval = 0) Then
             ' Simulate an unreadable block at every configured interval
-            If FillPattern.fxu.Length = 0 Then
+            If FillPattern.Pattern.Length = 0 Then
                 Call NativeCrypto.Zerofill(buffer, bufferOffset, CInt(length))
             Else
                 patternIndex = 0
                 lastIndex = bufferOffset + length - 1
                 For index = bufferOffset To lastIndex
-                    buffer(CInt(index)) = FillPattern.fxu(patternIndex)
-                    patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                    buffer(CInt(index)) = FillPattern.Pattern(patternIndex)
+                    patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                 Next
             End If
             Return False
@@ -99,63 +99,58 @@ Partial Friend NotInheritable Class ByteMaskFilter
     End Function
 
     Friend Overrides Function IsReady() As Boolean
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "&t>;VT:VTa", args), Boolean)
+        Return Handle <> NativeMethods3.gyh
     End Function
 
     Friend Overrides Sub Refresh()
         Dim args As Object() = New Object(0) {}
         args(0) = Me
-        ScriptHost.onm().csh(ScriptHost.onk(), "qO<n?T:VTa", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "qO<n?T:VTa", args)
     End Sub
 
     Friend Overrides Function GetDetectionKey() As String
         Return String.Format(StringResolver.Lookup(-2108148315), Me._deviceId)
     End Function
 
-    Friend Overrides ReadOnly Property Size As Long
-        Get
-            Dim args As Object() = New Object(0) {}
-            args(0) = Me
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "A""&gQT:VU0", args), Long)
-        End Get
-    End Property
+    Friend Overrides Function GetWindowSize() As Long
+        Return Position
+    End Function
 
-    Friend Overrides ReadOnly Property Mode As StorageDevice2.DiskKind
-        Get
-            Dim args As Object() = New Object(0) {}
-            args(0) = Me
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), ")k*1^T:VV*", args), StorageDevice2.DiskKind)
-        End Get
-    End Property
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
+        Return StorageDevice2.DiskKind.RawImage
+    End Function
 
     Friend Overrides Sub PopulateListView(ByVal plv As System.Windows.Forms.ListView)
         Dim args As Object() = New Object(1) {}
         args(0) = Me
         args(1) = plv
-        ScriptHost.onm().csh(ScriptHost.onk(), "Gab%fT:VVR", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "Gab%fT:VVR", args)
     End Sub
 
     Public Overrides Property DisplayName As String
         Get
-            Dim args As Object() = New Object(0) {}
-            args(0) = Me
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "(7U_ZT:VTd", args), String)
+            Return _deviceId
         End Get
         Set(ByVal value As String)
             Dim args As Object() = New Object(1) {}
             args(0) = Me
             args(1) = value
-            ScriptHost.onm().csh(ScriptHost.onk(), "DOQu\T:VVA", args)
+            ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "DOQu\T:VVA", args)
         End Set
     End Property
 
+    ''' <summary>
+    ''' Opens the image file for reading; any offset can be read.
+    ''' </summary>
     Private Sub AttachImage(ByVal iso As String)
-        Dim args As Object() = New Object(1) {}
-        args(0) = Me
-        args(1) = iso
-        ScriptHost.onm().csh(ScriptHost.onk(), "AX]$ST:VSo", args)
+        _deviceId = iso
+        _alignment = 1L
+        If Not TryAcquireMembers() Then
+            Throw New Helpers.DataException(iso)
+        End If
+        If Not NativeMethods3.GetFileSizeEx(Handle, Position) Then
+            Throw New Helpers.DataException(StringResolver.Lookup(-2108053398) & Marshal.GetLastWin32Error())
+        End If
     End Sub
 
     Private Sub AttachImageAtCluster(ByVal deviceName As String, ByVal cluster As Long)
@@ -163,45 +158,51 @@ Partial Friend NotInheritable Class ByteMaskFilter
         args(0) = Me
         args(1) = deviceName
         args(2) = cluster
-        ScriptHost.onm().csh(ScriptHost.onk(), "4.;S)T:VSa", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "4.;S)T:VSa", args)
     End Sub
 
+    ''' <summary>
+    ''' Creates the image file for writing, replacing any file of that name, at its full size.
+    ''' </summary>
     Private Sub AttachImageWithSize(ByVal deviceName As String, ByVal sizeInBytes As Long)
-        Dim args As Object() = New Object(2) {}
-        args(0) = Me
-        args(1) = deviceName
-        args(2) = sizeInBytes
-        ScriptHost.onm().csh(ScriptHost.onk(), "j-lC'T:VT5", args)
+        _deviceId = deviceName
+        _alignment = 1L
+        ' Win32 values: read and write access, shared read/write, create always, overlapped I/O.
+        Handle = NativeMethods3.gyj(deviceName, &HC0000000UI, 3UI, IntPtr.Zero, 2UI, &H40000000UI, IntPtr.Zero)
+        If Handle = NativeMethods3.gyh Then
+            Throw New Helpers.DataException(StringResolver.Lookup(-2108053061) & Marshal.GetLastWin32Error())
+        End If
+        UpdateSize(sizeInBytes)
     End Sub
 
     Friend Overrides Sub AttachChild(ByVal name As String, ByVal accessMode As StorageDevice2.AccessMode, ByVal accessMode2 As StorageDevice2.AccessMode2, ByVal length As Long, ByVal parentDevice As StorageDevice2)
-        Dim args As Object() = New Object(5) {}
-        args(0) = Me
-        args(1) = name
-        args(2) = accessMode
-        args(3) = accessMode2
-        args(4) = length
-        args(5) = parentDevice
-        ScriptHost.onm().csh(ScriptHost.onk(), "8Xc'7T:VTM", args)
+        If accessMode = StorageDevice2.AccessMode.Write Then
+            AttachImageWithSize(name, length)
+        Else
+            AttachImage(name)
+        End If
     End Sub
 
     Friend Overrides ReadOnly Property IsMounted As Boolean
         Get
             Dim args As Object() = New Object(0) {}
             args(0) = Me
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "/t88rT:VTa", args), Boolean)
+            Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "/t88rT:VTa", args), Boolean)
         End Get
     End Property
 
-    Protected Overrides Function __ned127190ad1a59ee28adad84() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return StringResolver.Lookup(-2108148731)
     End Function
 
-    Friend Overrides Sub __n33fda3e94ddee2f7605ed6dd(ByVal value As Long)
-        Dim args As Object() = New Object(1) {}
-        args(0) = Me
-        args(1) = value
-        ScriptHost.onm().csh(ScriptHost.onk(), "\!i_PT:VTt", args)
+    ''' <summary>
+    ''' Sets the image file's length and the device size to value.
+    ''' </summary>
+    Friend Overrides Sub UpdateSize(ByVal value As Long)
+        Dim newPosition As Long = 0
+        NativeMethods3.SetFilePointerEx(Handle, value, newPosition, 0UI)
+        NativeMethods3.SetEndOfFile(Handle)
+        Position = value
     End Sub
 
     Friend Overrides Function IsFormatDetected() As Boolean
@@ -279,5 +280,14 @@ Partial Friend NotInheritable Class ByteMaskFilter
 
         Return result
     End Function
+
+    ''' <summary>
+    ''' The range that FSCTL_QUERY_ALLOCATED_RANGES asks about: offset and length in bytes.
+    ''' </summary>
+    <StructLayout(LayoutKind.Sequential)>
+    Private Structure IoControlRequest
+        Friend tpi As Long
+        Friend tpj As Long
+    End Structure
 
 End Class

@@ -215,24 +215,6 @@ Friend NotInheritable Class MemoryPressureMonitor
 
 End Class
 
-''' <summary>
-''' Immutable pairing of a native handle with a value; both are fixed at construction.
-''' </summary>
-Friend NotInheritable Class NameValuePair
-
-    Public Sub New(handleName As Views.NativeHandle, handleValue As IntPtr)
-        Name = handleName
-        Value = handleValue
-    End Sub
-
-    ReadOnly Property Name As Views.NativeHandle
-    ReadOnly Property Value As IntPtr
-
-    Public Overrides Function ToString() As String
-        Return $"{Me.GetType().Name}(Name={Name}, Value={Value.ToString})"
-    End Function
-End Class
-
 Friend NotInheritable Class SparseImageStream
     Inherits MappedFileSource
 
@@ -240,11 +222,11 @@ Friend NotInheritable Class SparseImageStream
     Private _diskKind As StorageDevice2.DiskKind = StorageDevice2.DiskKind.VmdkKdmv
     Protected _grainOffsets As Long() = New Long() {}
 
-    Protected Overrides Function __ned127190ad1a59ee28adad84() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return _displayName
     End Function
 
-    Friend Overrides Function __n54613b2f9551004cffe991d7() As StorageDevice2.DiskKind
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return _diskKind
     End Function
 
@@ -328,7 +310,7 @@ Friend NotInheritable Class SparseImageStream
         ReDim tableBytes(CInt(tableCount * 4 - 1))
         ReDim directory(CInt(tableCount - 1))
         ReadBlock(header._gdOffsetSectors * 512, tableBytes, tableBytes.Length, 0, 0)
-        Buffer.BlockCopy(tableBytes, 0, directory, 0, CInt(tableCount * 4))
+        System.Buffer.BlockCopy(tableBytes, 0, directory, 0, CInt(tableCount * 4))
 
         ReDim entryBytes(CInt(_lastOffset * 4 - 1))
         ReDim entries(CInt(_lastOffset - 1))
@@ -359,7 +341,7 @@ Friend NotInheritable Class SparseImageStream
             ReadBlock(chunkStart, entryBytes, Math.Min(chunkLength, entryBytes.Length - writeOffset), CInt(writeOffset), 0)
         End If
 
-        Buffer.BlockCopy(entryBytes, 0, entries, 0, entryBytes.Length)
+        System.Buffer.BlockCopy(entryBytes, 0, entries, 0, entryBytes.Length)
 
         For entryIndex = 0 To CInt(_lastOffset - 1)
             ' Entries 0 and 1 both mean no data is stored for the grain; offset 0 marks it so
@@ -389,13 +371,13 @@ Friend NotInheritable Class SparseImageStream
         ' is empty, so it is never left stale.
         If Not TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Normal) Then
             patternIndex = 0
-            If FillPattern.fxu.Length = 0 Then
+            If FillPattern.Pattern.Length = 0 Then
                 NativeCrypto.Zerofill(buffer, bufferOffset, CInt(count))
             Else
                 patternIndex = 0
                 For index = bufferOffset To bufferOffset + count - 1
-                    buffer(CInt(index)) = FillPattern.fxu(patternIndex)
-                    patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                    buffer(CInt(index)) = FillPattern.Pattern(patternIndex)
+                    patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                 Next
             End If
             Return False
@@ -430,13 +412,13 @@ Friend NotInheritable Class SparseImageStream
                 ' from startOffset, so a False result never leaves partial data.
                 If grain >= _grainOffsets.Length Then
                     patternIndex = 0
-                    If FillPattern.fxu.Length = 0 Then
+                    If FillPattern.Pattern.Length = 0 Then
                         NativeCrypto.Zerofill(buffer, startOffset, CInt(totalCount))
                     Else
                         patternIndex = 0
                         For index = startOffset To startOffset + totalCount - 1
-                            buffer(CInt(index)) = FillPattern.fxu(patternIndex)
-                            patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                            buffer(CInt(index)) = FillPattern.Pattern(patternIndex)
+                            patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                         Next
                     End If
                     Return False
@@ -449,13 +431,13 @@ Friend NotInheritable Class SparseImageStream
 
                     If Not ReadBlock(sourceOffset, buffer, chunk, bufferOffset, timeout) Then
                         patternIndex = 0
-                        If FillPattern.fxu.Length = 0 Then
+                        If FillPattern.Pattern.Length = 0 Then
                             NativeCrypto.Zerofill(buffer, startOffset, CInt(totalCount))
                         Else
                             patternIndex = 0
                             For index = startOffset To startOffset + totalCount - 1
-                                buffer(CInt(index)) = FillPattern.fxu(patternIndex)
-                                patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                                buffer(CInt(index)) = FillPattern.Pattern(patternIndex)
+                                patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                             Next
                         End If
                         Return False

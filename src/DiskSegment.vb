@@ -41,8 +41,8 @@ Friend NotInheritable Class DiskSegment
     ''' Must mirror WriteHeader: the base header, then exactly 8 size bytes. BitConverter.ToInt64
     ''' follows machine byte order, which matches the written order on little-endian machines.
     ''' </summary>
-    Friend Overrides Sub ReadHeader()
-        MyBase.ReadHeader()
+    Friend Overrides Sub LoadID()
+        MyBase.LoadID()
         Dim segment As DiskSegment = Me
         Dim target As Byte() = Nothing
         Dim ofs As Integer = 0
@@ -76,7 +76,7 @@ Friend NotInheritable Class DiskSegment
         End Set
     End Property
 
-    Protected Overrides Function GetTypeName() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return StringResolver.Lookup(-2108037009)
     End Function
 
@@ -137,7 +137,7 @@ Friend NotInheritable Class DiskSegment
         Dim last As Long = 0
         Dim index As Long = 0
         ' An empty pattern means zero-fill.
-        If FillPattern.fxu.Length = 0 Then
+        If FillPattern.Pattern.Length = 0 Then
             NativeCrypto.Zerofill(target, CInt(start), CInt(length))
         Else
             patternIndex = 0
@@ -145,8 +145,8 @@ Friend NotInheritable Class DiskSegment
             ' With a count of 0, last is below first and the loop does not run.
             last = start + length - 1
             For index = first To last
-                target(CInt(index)) = FillPattern.fxu(patternIndex)
-                patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                target(CInt(index)) = FillPattern.Pattern(patternIndex)
+                patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
             Next
         End If
         ' Always False, so the filled bytes are never taken as real data.

@@ -23,7 +23,7 @@ Friend NotInheritable Class MultifileVmdkDisk
             Throw New InvalidOperationException
         End Set
     End Property
-    Protected Overrides Function __ned127190ad1a59ee28adad84() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return _filePath
     End Function
     ''' <summary>
@@ -56,7 +56,7 @@ Friend NotInheritable Class MultifileVmdkDisk
         Next
         Return size
     End Function
-    Friend Overrides Function __n54613b2f9551004cffe991d7() As StorageDevice2.DiskKind
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return _diskStyle
     End Function
     Friend Overrides Function IsDamaged() As Boolean

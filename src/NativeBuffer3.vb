@@ -168,7 +168,7 @@ Friend MustInherit Class NativeBuffer3
 
     ''' <summary>
     ''' On any failure the whole requested range, not just the failed chunk, is overwritten with
-    ''' FillPattern.fxu repeated from its first byte, or zeros when it is empty, and False is
+    ''' FillPattern.Pattern repeated from its first byte, or zeros when it is empty, and False is
     ''' returned.
     ''' </summary>
     Protected Function ReadBlock(ByVal offset As Long, ByVal data() As Byte, ByVal count As Long, ByVal dataOffset As Integer, ByVal timeout As Integer) As Boolean
@@ -191,14 +191,14 @@ Friend MustInherit Class NativeBuffer3
             fillStart = dataOffset
             fillLength = count
             patternIndex = 0
-            If FillPattern.fxu.Length = 0 Then
+            If FillPattern.Pattern.Length = 0 Then
                 NativeCrypto.Zerofill(fillTarget, CInt(fillStart), CInt(fillLength))
             Else
                 patternIndex = 0
                 fillEnd = fillStart + fillLength - 1L
                 For fillIndex = fillStart To fillEnd
-                    fillTarget(CInt(fillIndex)) = FillPattern.fxu(patternIndex)
-                    patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                    fillTarget(CInt(fillIndex)) = FillPattern.Pattern(patternIndex)
+                    patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                 Next
             End If
             Return False
@@ -228,21 +228,21 @@ Friend MustInherit Class NativeBuffer3
             fillStart = startIndex
             fillLength = total
             patternIndex = 0
-            If FillPattern.fxu.Length = 0 Then
+            If FillPattern.Pattern.Length = 0 Then
                 NativeCrypto.Zerofill(fillTarget, CInt(fillStart), CInt(fillLength))
             Else
                 patternIndex = 0
                 fillEnd = fillStart + fillLength - 1L
                 For fillIndex = fillStart To fillEnd
-                    fillTarget(CInt(fillIndex)) = FillPattern.fxu(patternIndex)
-                    patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                    fillTarget(CInt(fillIndex)) = FillPattern.Pattern(patternIndex)
+                    patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                 Next
             End If
-        ElseIf FillPattern.fxs Then
-            ' When FillPattern.fxs is set, bytes of a successful read get one random bit flipped
+        ElseIf FillPattern.InjectErrors Then
+            ' When FillPattern.InjectErrors is set, bytes of a successful read get one random bit flipped
             ' wherever NextRandomLong(fxt) returns 0.
             For index = startIndex To CInt(startIndex + total - 1L)
-                If Helpers.NextRandomLong(CLng(FillPattern.fxt)) = 0L Then
+                If Helpers.NextRandomLong(CLng(FillPattern.ErrorRate)) = 0L Then
                     data(index) = CByte(CLng(data(index)) Xor (1L << CInt(Helpers.NextRandomLong(8L))))
                 End If
             Next
@@ -296,15 +296,24 @@ Friend MustInherit Class NativeBuffer3
         Return True
     End Function
 
+    ''' <summary>
+    ''' Writes count bytes of data at offset through the bounce buffer, 4 MiB at a time. Every
+    ''' chunk is written even after one fails.
+    ''' </summary>
     Friend Overrides Function TryReadRaw(ByVal offset As Long, ByVal data() As Byte, ByVal count As Long, ByVal dataOffset As Integer, ByVal timeout As Integer) As Boolean
-        Dim args As Object() = New Object(5) {}
-        args(0) = Me
-        args(1) = offset
-        args(2) = data
-        args(3) = count
-        args(4) = dataOffset
-        args(5) = timeout
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "`L3-]T:VV4", args), Boolean)
+        If timeout = 0 Then timeout = _timeoutMs
+        Dim ok As Boolean = True
+        SyncLock _readBuffers
+            While count > 0L
+                Dim chunk As Long = Math.Min(count, CLng(Buffer.Length))
+                Array.Copy(data, CLng(dataOffset), Buffer, 0L, chunk)
+                ok = ok And WriteAligned(offset, BufferAddress, chunk, timeout)
+                offset += chunk
+                dataOffset = CInt(dataOffset + chunk)
+                count -= chunk
+            End While
+        End SyncLock
+        Return ok
     End Function
 
     Friend Function CallNative(ByVal code As Integer, ByRef input As Object, ByVal inputSize As Integer, ByRef output As Object, ByVal outputSize As Integer, ByRef returned As Integer, ByVal timeout As Integer) As Boolean
@@ -414,10 +423,14 @@ Friend MustInherit Class NativeBuffer3
         End Try
     End Function
 
+    ''' <summary>
+    ''' Closes the device's handle once its reads or writes are done.
+    ''' </summary>
     Friend Overrides Sub Initialize()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        ScriptHost.onm().csh(ScriptHost.onk(), "f9r%oT:VV9", args)
+        If Handle <> NativeMethods3.gyh Then
+            NativeMethods3.gym(Handle)
+            Handle = NativeMethods3.gyh
+        End If
     End Sub
 
     Protected Overridable Sub DisposeHandles(ByVal disposing As Boolean)
@@ -461,7 +474,7 @@ Friend MustInherit Class NativeBuffer3
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
-    Friend Overrides Sub ResetState()
+    Friend Sub ResetState()
         ' Resetting is not supported for this type; every call throws.
         Throw New System.InvalidOperationException
     End Sub

@@ -45,7 +45,7 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
     Friend Overrides Function GetDetectionKey() As String
         Return String.Format(StringResolver.Lookup(-2108070654), _fileName)
     End Function
-    Protected Overrides Function __ned127190ad1a59ee28adad84() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return StringResolver.Lookup(-2108070640)
     End Function
     Friend Overrides Function IsFormatDetected() As Boolean
@@ -74,7 +74,7 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
     Friend Overrides Function GetWindowSize() As Long
         Return _totalFileSize
     End Function
-    Friend Overrides Function __n54613b2f9551004cffe991d7() As StorageDevice2.DiskKind
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return StorageDevice2.DiskKind.E01
     End Function
 
@@ -178,8 +178,23 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
         Loop
     End Sub
 
+    ''' <summary>
+    ''' Opens the first segment and every following segment that exists beside it.
+    ''' </summary>
     Private Sub OpenImage(path As String)
-        ScriptHost.onm.cjg(ScriptHost.onk, StringResolver.Lookup(-2108070022), Me, path)
+        _mode = AccessMode.Reading
+        _fileName = path
+        _segmentPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(path), System.IO.Path.GetFileNameWithoutExtension(path))
+        Dim index = 0
+        Dim name = path
+        Do
+            OpenSegment(name, index)
+            index += 1
+            name = _segmentPath & SegmentExtension(index)
+        Loop While System.IO.File.Exists(name)
+        ' A stored chunk can be a little larger than its data when deflate does not shrink it.
+        ReDim _storedChunk(CInt(_chunkSize) + 1023)
+        ReDim _inflatedChunk(CInt(_chunkSize) - 1)
     End Sub
     Private Shared Function SegmentExtension(index As Integer) As String
         index += 1
@@ -190,12 +205,42 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
         End If
     End Function
 
+    ''' <summary>
+    ''' Creates segment index, the first at the image's own name, and writes its file header.
+    ''' </summary>
     Private Function CreateSegment(index As Int32) As System.IO.FileStream
-        Return ScriptHost.onm.chd(ScriptHost.onk, StringResolver.Lookup(-2108070001), Me, index)
+        Dim name = If(index = 0, _fileName, _segmentPath & SegmentExtension(index))
+        Dim stream = New System.IO.FileStream(name, System.IO.FileMode.Create, System.IO.FileAccess.ReadWrite)
+        WriteStructure(stream, New IndexHeader With {.Count = CUShort(index + 1)})
+        Return stream
     End Function
 
+    ''' <summary>
+    ''' Starts a new image of size bytes in chunks of 64 sectors: the first segment, then the
+    ''' record that gives the chunk layout. The chunks follow from _sectorsStart.
+    ''' </summary>
     Private Sub CreateImage(path As String, size As Long)
-        ScriptHost.onm.csh(ScriptHost.onk, StringResolver.Lookup(-2108070028), Me, path, CObj(size))
+        _mode = AccessMode.Writing
+        _fileName = path
+        _segmentPath = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(path), System.IO.Path.GetFileNameWithoutExtension(path))
+        _mediaSize = size
+        _outputStream = CreateSegment(0)
+        Dim layout = New ChunkHeader With {.BlockCount = 64, .BlockSize = 512, .ItemCount = CUInt(size \ 512)}
+        layout.UpdateChecksum()
+        Dim layoutSize = Marshal.SizeOf(layout)
+        Dim record = New RecordHeader With {.Tag = StringResolver.Lookup(-2108070911), .Length = layoutSize, .NextOffset = _outputStream.Length + 76 + layoutSize}
+        record.ComputeChecksum()
+        WriteStructure(_outputStream, record)
+        WriteStructure(_outputStream, layout)
+        _sectorsStart = _outputStream.Length
+    End Sub
+
+    Private Shared Sub WriteStructure(target As System.IO.Stream, source As Object)
+        Dim bytes(Marshal.SizeOf(source) - 1) As Byte
+        Dim handle = GCHandle.Alloc(bytes, GCHandleType.Pinned)
+        Marshal.StructureToPtr(source, handle.AddrOfPinnedObject(), False)
+        handle.Free()
+        target.Write(bytes, 0, bytes.Length)
     End Sub
 
     Private Enum AccessMode
@@ -234,13 +279,13 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
     Protected Overrides Function TryReadAt(offset As Int64, buffer() As Byte, count As Int64, bufferOffset As Int32, options As Int32) As Boolean
         SyncLock _readBuffers
             If Not Me.TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Read) Then
-                If FillPattern.fxu.Length = 0 Then
+                If FillPattern.Pattern.Length = 0 Then
                     NativeCrypto.Zerofill(buffer, bufferOffset, CInt(count))
                 Else
                     Dim patternIndex = 0
                     For position As Long = bufferOffset To bufferOffset + count - 1
-                        buffer(CInt(position)) = FillPattern.fxu(patternIndex)
-                        patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                        buffer(CInt(position)) = FillPattern.Pattern(patternIndex)
+                        patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                     Next
                 End If
                 Return False
@@ -363,12 +408,18 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
     Private Sub FlushChunk()
         Dim pending As Int64 = _writePosition - _chunkStart
         If pending = 0 Then : Return : End If
+        ' The first chunk after a table start leaves room for the record header WriteTable puts
+        ' there.
+        If _outputStream.Length = _sectorsStart Then _outputStream.Write(New Byte(75) {}, 0, 76)
         Using compressed As New System.IO.MemoryStream
+            ' The reader skips two header bytes before the deflate data.
+            compressed.WriteByte(&H78)
+            compressed.WriteByte(&H9C)
             Using deflater As New System.IO.Compression.DeflateStream(compressed, System.IO.Compression.CompressionMode.Compress, True)
                 deflater.Write(_chunkBuffer, 0, pending)
             End Using
             Dim data = compressed.GetBuffer()
-            _tableOffsets.Add(_outputStream.Length)
+            _tableOffsets.Add(_outputStream.Length Or &H80000000L)
             _outputStream.Write(data, 0, compressed.Length)
         End Using
         If _tableOffsets.Count = 16375 Or _outputStream.Length > 1500 _
@@ -416,13 +467,15 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
     Friend Overrides Function IsReady() As Boolean
         Return True
     End Function
+    Friend Overrides Sub Refresh()
+    End Sub
     Friend Overrides Sub PopulateListView(listView As System.Windows.Forms.ListView)
-        ScriptHost.onm.cjg(ScriptHost.onk, StringResolver.Lookup(-2108070029), Me, listView)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), StringResolver.Lookup(-2108070029), New Object() {Me, listView})
     End Sub
     Friend Overrides Function IsDamaged() As Boolean
         Return False
     End Function
-    Friend Overrides Function __neca56c7923fdfb61c7d1f1fd() As Boolean
+    Friend Overrides Function ReadRawUnreadableCheckEveryLevel() As Boolean
         Return False
     End Function
     Friend Overrides Function CanDetachWith(names As HashSet(Of String)) As Boolean
@@ -539,9 +592,4 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
               , Length, SizeFormatter.FormatSize(Length))
         End Function
     End Class
-End Class
-Friend NotInheritable Class UnsupportedFormatException : Inherits Check
-    Public Sub New()
-        MyBase.New(ErrorCode.ImageFormatNotSupported)
-    End Sub
 End Class

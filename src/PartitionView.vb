@@ -6,12 +6,12 @@ Friend NotInheritable Class PartitionView
         Me.Members.Add(p)
     End Sub
 
-    Friend Overrides Sub Serialize()
-        MyBase.Serialize()
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
     End Sub
 
-    Friend Overrides Sub Load()
-        MyBase.Load()
+    Friend Overrides Sub LoadID()
+        MyBase.LoadID()
     End Sub
 
 #Region "Feed properties"
@@ -55,7 +55,7 @@ Friend NotInheritable Class PartitionView
         End Set
     End Property
 
-    Protected Overrides Function GetSummary() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return StringResolver.Lookup(-2108073870)
     End Function
 

@@ -68,7 +68,7 @@ Friend NotInheritable Class SparseDisk
     ''' </summary>
     Private _grainMap As ShardedDictionary(Of Long, Long)
 
-    Protected Overrides Function GetTypeName() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return _typeName
     End Function
 
@@ -151,7 +151,7 @@ Friend NotInheritable Class SparseDisk
         Dim gdRaw = New Byte(((dirEntries * 4) - 1)) {}
         Dim grainDir() As UInteger = New UInteger((dirEntries - 1)) {}
         ReadBlock(hdr._grainDirectoryOffset * 512L, gdRaw, gdRaw.Length, 0, 0)
-        Buffer.BlockCopy(gdRaw, 0, grainDir, 0, gdRaw.Length)
+        System.Buffer.BlockCopy(gdRaw, 0, grainDir, 0, gdRaw.Length)
 
         ' One grain table is 4096 entries * 4 bytes = 16384 bytes, and this buffer is reused for
         ' every table.
@@ -166,7 +166,7 @@ Friend NotInheritable Class SparseDisk
             If gtLoc <> 0 Then 'But only deal with those that are represented in the file.
                 Dim readLoc = gtLoc * 512L
                 ReadBlock(readLoc, gtRaw, gtRaw.Length, 0, 0)
-                Buffer.BlockCopy(gtRaw, 0, grainTable, 0, gtRaw.Length)
+                System.Buffer.BlockCopy(gtRaw, 0, grainTable, 0, gtRaw.Length)
 
                 Dim j = 0L
 
@@ -207,13 +207,13 @@ Friend NotInheritable Class SparseDisk
             Dim target As Byte() = buf
             Dim start As Long = bufIndex
             Dim count As Long = len
-            If FillPattern.Bytes.Length = 0 Then
+            If FillPattern.Pattern.Length = 0 Then
                 NativeCrypto.Zerofill(target, CInt(start), CInt(count))
             Else
                 Dim patternIndex As Integer = 0
                 For k As Long = start To start + count - 1L
-                    target(CInt(k)) = FillPattern.Bytes(patternIndex)
-                    patternIndex = (patternIndex + 1) Mod FillPattern.Bytes.Length
+                    target(CInt(k)) = FillPattern.Pattern(patternIndex)
+                    patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                 Next
             End If
             Return False

@@ -1,4 +1,4 @@
-Option Explicit On
+﻿Option Explicit On
 Option Strict On
 
 Imports System.Runtime.InteropServices
@@ -231,13 +231,13 @@ Partial Public MustInherit Class StorageDevice2
     ''' narrowed to Integer.
     ''' </summary>
     Private Shared Sub FillUnreadable(buffer() As Byte, index As Long, length As Long)
-        If FillPattern.fxu.Length = 0 Then
+        If FillPattern.Pattern.Length = 0 Then
             NativeCrypto.Zerofill(buffer, CInt(index), CInt(length))
         Else
             Dim patternIndex = 0
             For position = index To index + length - 1
-                buffer(CInt(position)) = FillPattern.fxu(patternIndex)
-                patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                buffer(CInt(position)) = FillPattern.Pattern(patternIndex)
+                patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
             Next
         End If
     End Sub
@@ -598,6 +598,9 @@ Partial Public MustInherit Class StorageDevice2
                 Dim missing = New DiskSegment(1024)
                 missing.LoadID()
                 ret = missing
+#If RAID_PART Then
+            ' These kinds are rebuilt by the RAID, Btrfs and partition classes, which come into
+            ' the build with their part.
             Case DiskKind.SimplePartition
                 Dim partition = New CombinedPartition
                 partition.LoadID()
@@ -642,6 +645,7 @@ Partial Public MustInherit Class StorageDevice2
                 Dim cached = New PartitionTableWriter
                 cached.LoadID()
                 ret = cached
+#End If
             ' Stored kinds without a case here, LogicalDisk or E01 for example, throw after
             ' logging.
             Case Else
@@ -836,15 +840,20 @@ Partial Public MustInherit Class StorageDevice2
             If h.Code <> StringResolver.Lookup(-2108058760) OrElse h.FirstWordSwapped <> 2 Then Return
             ' For a CombinedPartition the hint goes to Members(0), so the check for Me.RescueInfo
             ' in DisplayRaidCues does not see it.
+#If RAID_PART Then
             If TypeOf Me Is CombinedPartition Then
                 DirectCast(Me, CombinedPartition).Members(0).RescueInfo = StringResolver.Lookup(-2108141355)
             Else
+#End If
                 Me.RescueInfo = StringResolver.Lookup(-2108141355)
+#If RAID_PART Then
             End If
+#End If
         Catch
         End Try
     End Sub
 
+#If RAID_PART Then
     ''' <summary>
     ''' fdd is accepted as stored or byte-reversed. wai must be 0 or 90, wah 0, fdi and wam nonzero,
     ''' and wan from 1 to 255.
@@ -864,7 +873,10 @@ Partial Public MustInherit Class StorageDevice2
         Return True
     End Function
 
+#End If
+
     Private Sub CheckRaidHeaderAt(dataBlock() As Byte, offset As Long)
+#If RAID_PART Then
         Try
             ' The cheap first-byte test avoids marshalling two structures at every scanned offset.
             If dataBlock(CInt(offset)) <> &HFC AndAlso dataBlock(CInt(offset)) <> &HA9 Then Return
@@ -878,6 +890,7 @@ Partial Public MustInherit Class StorageDevice2
             If interl.wgf Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.qjn)
         Catch
         End Try
+#End If
     End Sub
 
     ''' <summary>
@@ -954,7 +967,9 @@ Partial Public MustInherit Class StorageDevice2
                     End If
 
                     Dim s As String = String.Empty
+#If RAID_PART Then
                     If PartitionTableWriter.hwq(Me, s) Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141479), s)
+#End If
                 Catch ex As Exception
                     TraceLog.LogMessage(StringResolver.Lookup(-2108141512), ex.Message, ex.StackTrace, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End Try
@@ -1000,12 +1015,30 @@ Partial Public MustInherit Class StorageDevice2
 
     Friend Overridable ReadOnly Property IsMounted As Boolean
         Get
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "&t55UT:VT]", New Object() {Me}), Boolean)
+            Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "&t55UT:VT]", New Object() {Me}), Boolean)
         End Get
     End Property
 
     Friend Overridable Sub UpdateSize(value As Long)
-        ScriptHost.onm().csh(ScriptHost.onk(), "baY#fT:VU@", New Object() {Me, value})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "baY#fT:VU@", New Object() {Me, value})
+    End Sub
+
+    Friend Overridable Function GetTotalSize() As Long
+        Return GetSize()
+    End Function
+
+    Friend Overridable Sub ReleaseMembers()
+    End Sub
+
+    Friend Overridable Function TryAcquireMembers() As Boolean
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Serves the reads queued on this device.
+    ''' </summary>
+    Friend Overridable Sub Synchronize()
+        FlushPendingWrites()
     End Sub
 
     Friend Overridable Function GetSectorSize() As Long
@@ -1066,7 +1099,7 @@ Partial Public MustInherit Class StorageDevice2
     End Function
 
     Protected Sub ShowInListView(lvi As System.Windows.Forms.ListView, addgroup As Integer, modelAndSize_Text As String, iodevInfo1_Text As String, spare_Text As String)
-        ScriptHost.onm().csh(ScriptHost.onk(), "hOBq#T:VU8", New Object() {Me, lvi, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "hOBq#T:VU8", New Object() {Me, lvi, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
     End Sub
 
     Friend Overridable Sub PopulateListView(lvi As System.Windows.Forms.ListView)
@@ -1082,23 +1115,37 @@ Partial Public MustInherit Class StorageDevice2
     End Function
 
     Friend Sub SetRange(offset As Long, hash As StreamingHashBase)
-        ScriptHost.onm().csh(ScriptHost.onk(), "XIGWFT:VU5", New Object() {Me, offset, hash})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "XIGWFT:VU5", New Object() {Me, offset, hash})
     End Sub
 
+    ''' <summary>
+    ''' Identifies the device across sessions: a hash of its detection key and its first 4 KiB,
+    ''' kept until a write clears it.
+    ''' </summary>
     Public ReadOnly Property Signature() As Byte()
         Get
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "r0s+AT:VU*", New Object() {Me}), Byte())
+            If _signatureCache Is Nothing Then
+                Dim head(4095) As Byte
+                TryReadCached(0, head, head.Length, 0, 0)
+                Dim key = System.Text.Encoding.UTF8.GetBytes(GetDetectionKey())
+                Using hash = System.Security.Cryptography.MD5.Create()
+                    hash.TransformBlock(key, 0, key.Length, Nothing, 0)
+                    hash.TransformFinalBlock(head, 0, head.Length)
+                    _signatureCache = hash.Hash
+                End Using
+            End If
+            Return _signatureCache
         End Get
     End Property
 
     Default Friend ReadOnly Property MatchesSignature(candidate As Byte()) As Boolean
         Get
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "URR[=T:VUP", New Object() {Me, candidate}), Boolean)
+            Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "URR[=T:VUP", New Object() {Me, candidate}), Boolean)
         End Get
     End Property
 
     Friend Function GetDescription() As String
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "*1N@`T:VUE", New Object() {Me}), String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "*1N@`T:VUE", New Object() {Me}), String)
     End Function
 
     Friend Overridable Function GetBusType() As NativeMethods3.BusType
@@ -1132,7 +1179,7 @@ Partial Public MustInherit Class StorageDevice2
     End Property
 
     Protected Shared Function GetBusTypeName(id As Byte) As String
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "fpS7qT:VV;", New Object() {id}), String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "fpS7qT:VV;", New Object() {id}), String)
     End Function
 
     Public Overrides Function ToString() As String
@@ -1274,11 +1321,11 @@ Partial Public MustInherit Class StorageDevice2
     End Sub
 
     Friend Sub NotifyStarted()
-        ScriptHost.onm().csh(ScriptHost.onk(), "E132^T:VTN", New Object() {Me})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "E132^T:VTN", New Object() {Me})
     End Sub
 
     Friend Sub NotifyStopped()
-        ScriptHost.onm().csh(ScriptHost.onk(), "-CU?iT:VTt", New Object() {Me})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "-CU?iT:VTt", New Object() {Me})
     End Sub
 
     Friend Shared Function SumBytesTransferred(devices As IList(Of StorageDevice2)) As Long
@@ -1357,6 +1404,8 @@ Partial Public MustInherit Class StorageDevice2
         End Set
     End Property
 
+#If SMART_PART Then
+    ' The SMART views come into the build with the drive details pages.
     Public Property SmartData As System.Collections.ObjectModel.ObservableCollection(Of SmartAttribute) = New System.Collections.ObjectModel.ObservableCollection(Of SmartAttribute)()
     Public Property NvmeData As System.Collections.ObjectModel.ObservableCollection(Of ExportStatistic) = New System.Collections.ObjectModel.ObservableCollection(Of ExportStatistic)()
     Public Property SmartLog As System.Collections.ObjectModel.ObservableCollection(Of Views.SmartLogEntry) = New System.Collections.ObjectModel.ObservableCollection(Of Views.SmartLogEntry)()
@@ -1404,6 +1453,7 @@ Partial Public MustInherit Class StorageDevice2
             Throw New InvalidOperationException()
         End Set
     End Property
+#End If
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
@@ -1752,6 +1802,30 @@ Partial Public MustInherit Class StorageDevice2
         End Sub
 
     End Class
+
+    ''' <summary>
+    ''' How AttachChild opens a device, and whether an out-of-range read fills the buffer. Opening
+    ''' for reading is 0, the only mode MappedFileSource accepts.
+    ''' </summary>
+    Friend Enum AccessMode
+        None = 0
+        Normal = 0
+        Read = 0
+        Write = 1
+        ReadWriteOnly = 2
+        VmdkExtent = 3
+        devRoot = 4
+    End Enum
+
+    Friend Enum AccessMode2
+        None = 0
+    End Enum
+
+    Friend Enum UnusedAreaRescueProcedure
+        RestartHidden = 0
+        RestartNormal = 1
+        RestartCopyEm = 2
+    End Enum
 
     ''' <summary>
     ''' Values are written to saved data as single bytes, so existing numbers must not change.

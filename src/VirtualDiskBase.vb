@@ -50,7 +50,7 @@ Friend MustInherit Class VirtualDiskBase
         MyBase.WriteHeader()
     End Sub
 
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub LoadID()
         Throw New InvalidOperationException()
     End Sub
 End Class

@@ -71,7 +71,7 @@ Friend NotInheritable Class VirtualDiskImage
             Throw New NotImplementedException()
         End Set
     End Property
-    Protected Overrides Function GetModelName() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return "Indexed"
     End Function
     Friend Overrides Function GetDetectionKey() As String
@@ -392,7 +392,7 @@ Friend NotInheritable Class VirtualDiskImage
         bytes(start + 3) = CByte((value >> 24) And 255)
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
-    Friend Overrides Sub Reset()
+    Friend Sub Reset()
         Throw New InvalidOperationException()
     End Sub
     Friend NotInheritable Class ParallelCopyJob

@@ -44,7 +44,7 @@ Friend MustInherit Class FileBackedDiskBase
     ''' Any open handle is closed first and Handle is left at the invalid value, so if reopening
     ''' fails the caller gets False and an invalid handle, never the old one.
     ''' </summary>
-    Friend Overrides Function ReopenHandle() As Boolean
+    Friend Overrides Function TryAcquireMembers() As Boolean
         If Handle <> NativeMethods3.gyh Then
             NativeMethods3.gym(Handle)
             Handle = NativeMethods3.gyh
@@ -70,20 +70,4 @@ Friend MustInherit Class FileBackedDiskBase
         Return False
     End Function
 
-End Class
-
-Friend NotInheritable Class InvalidOffsetException
-    Inherits Check
-
-    Public Sub New()
-        MyBase.New(ErrorCode.InvalidGlobalOffset)
-    End Sub
-End Class
-
-Friend NotInheritable Class DeviceNotFoundException
-    Inherits Check
-
-    Public Sub New()
-        MyBase.New(ErrorCode.DeviceNotFound)
-    End Sub
 End Class

@@ -28,8 +28,8 @@ Public MustInherit Class PartitionGroup
             Members(x1).WriteHeader()
         Next
     End Sub
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub LoadID()
+        MyBase.LoadID()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         Dim nameLength As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
         Dim nameBytes As Byte()
