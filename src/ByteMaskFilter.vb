@@ -99,7 +99,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
     End Function
 
     Friend Overrides Function IsReady() As Boolean
-        Return Handle <> NativeMethods3.gyh
+        Return Handle <> NativeMethods3.InvalidHandleValue
     End Function
 
     Friend Overrides Sub Refresh()
@@ -168,8 +168,8 @@ Partial Friend NotInheritable Class ByteMaskFilter
         _deviceId = deviceName
         _alignment = 1L
         ' Win32 values: read and write access, shared read/write, create always, overlapped I/O.
-        Handle = NativeMethods3.gyj(deviceName, &HC0000000UI, 3UI, IntPtr.Zero, 2UI, &H40000000UI, IntPtr.Zero)
-        If Handle = NativeMethods3.gyh Then
+        Handle = NativeMethods3.CreateFile(deviceName, &HC0000000UI, 3UI, IntPtr.Zero, 2UI, &H40000000UI, IntPtr.Zero)
+        If Handle = NativeMethods3.InvalidHandleValue Then
             Throw New Helpers.DataException(StringResolver.Lookup(-2108053061) & Marshal.GetLastWin32Error())
         End If
         UpdateSize(sizeInBytes)

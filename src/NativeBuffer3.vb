@@ -427,9 +427,9 @@ Friend MustInherit Class NativeBuffer3
     ''' Closes the device's handle once its reads or writes are done.
     ''' </summary>
     Friend Overrides Sub Initialize()
-        If Handle <> NativeMethods3.gyh Then
-            NativeMethods3.gym(Handle)
-            Handle = NativeMethods3.gyh
+        If Handle <> NativeMethods3.InvalidHandleValue Then
+            NativeMethods3.CloseHandle(Handle)
+            Handle = NativeMethods3.InvalidHandleValue
         End If
     End Sub
 

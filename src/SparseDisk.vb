@@ -171,9 +171,8 @@ Friend NotInheritable Class SparseDisk
                 Dim j = 0L
 
                 While j <= (grainTable.Length - 1)
-                    ' The table entry is scaled by the grain size in bytes to give the file offset
-                    ' of the grain.
-                    Dim grainLoc = CLng(grainTable(CInt(j))) * _currentOffset
+                    ' The table entry is the grain's sector in the file.
+                    Dim grainLoc = CLng(grainTable(CInt(j))) * 512L
 
                     If grainLoc <> 0 Then
                         'For grains that are represented in the file, we add the
