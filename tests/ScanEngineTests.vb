@@ -54,6 +54,7 @@ Public Class ScanEngineTests
         Next
         writer.Add("notes with a name longer than fifteen.txt", Notes, True)
         writer.Add("gone.txt", Encoding.ASCII.GetBytes("deleted"), False)
+        writer.AddSplit("split across clusters.txt", Notes)
 
         Dim host As HostContext = Scan(image)
         Dim files As Dictionary(Of String, ArchiveFolder) = FilesByName(host.Stages(1)(0).GetRoot())
@@ -63,6 +64,7 @@ Public Class ScanEngineTests
         Assert.False(notesFile.IsDeleted())
         Assert.True(files("gone.txt").IsDeleted())
         Assert.Equal(Notes, ReadAll(notesFile))
+        Assert.Equal(Notes, ReadAll(files("split across clusters.txt")))
     End Sub
 
     ''' <summary>
@@ -197,6 +199,8 @@ Public Class ScanEngineTests
     ''' exfatprogs makes an empty volume and has no tool that adds files, so this puts entry sets
     ''' (file, stream extension, names, with their checksum) into the root directory and the data
     ''' into free clusters that follow one another, marked as needing no allocation chain.
+    ''' AddSplit puts the file entry in the root cluster's last slot and the rest of its set at the
+    ''' start of another cluster.
     ''' </summary>
     Private NotInheritable Class ExFatWriter
         Private ReadOnly _image As String
@@ -225,6 +229,25 @@ Public Class ScanEngineTests
         End Function
 
         Friend Sub Add(name As String, data As Byte(), inUse As Boolean)
+            Dim entrySet As Byte() = MakeSet(name, data, inUse)
+            Write(_root + _slot, entrySet)
+            _slot += entrySet.Length
+        End Sub
+
+        Friend Sub AddSplit(name As String, data As Byte())
+            Dim entrySet As Byte() = MakeSet(name, data, True)
+            Dim last As Long = _root + _clusterSize - 32
+            Dim fillers As Byte() = New Byte(15 * 32 - 1) {}
+            For i As Integer = 0 To fillers.Length - 1 Step 32
+                fillers(i) = &HFF
+            Next
+            Write(last - fillers.Length, fillers)
+            Write(last, entrySet.Take(32).ToArray())
+            Write(ClusterPosition(_nextCluster), entrySet.Skip(32).ToArray())
+            _nextCluster += 1
+        End Sub
+
+        Private Function MakeSet(name As String, data As Byte(), inUse As Boolean) As Byte()
             Dim nameEntries As Integer = (name.Length + 14) \ 15
             Dim entrySet As Byte() = New Byte((2 + nameEntries) * 32 - 1) {}
             entrySet(0) = &H85 : entrySet(1) = CByte(1 + nameEntries) : entrySet(4) = &H20
@@ -250,11 +273,10 @@ Public Class ScanEngineTests
                     entrySet(i) = CByte(entrySet(i) And 127)
                 Next
             End If
-            Write(_root + _slot, entrySet)
-            _slot += entrySet.Length
             Write(ClusterPosition(_nextCluster), data)
             _nextCluster += (data.Length + _clusterSize - 1) \ _clusterSize
-        End Sub
+            Return entrySet
+        End Function
 
         Private Function Read(position As Long, count As Integer) As Byte()
             Dim data As Byte() = New Byte(count - 1) {}
