@@ -60,12 +60,12 @@ Friend NotInheritable Class MediaFileChecker
             Dim isKnown As Boolean = False
             Dim fileExtension As String = Nothing
             Try
-                If folder.IsTypeKnown() Then
+                If folder.ForceCheck() Then
                     isKnown = True
-                ElseIf folder.GetFileName().Substring(0, 1) = "?" Then
+                ElseIf folder.GetName().Substring(0, 1) = "?" Then
                     isKnown = False
                 Else
-                    fileExtension = Path.GetExtension(folder.GetFileName()).TrimStart("."c).ToUpperInvariant()
+                    fileExtension = Path.GetExtension(folder.GetName()).TrimStart("."c).ToUpperInvariant()
                     isKnown = SupportedExtensions.Contains(fileExtension)
                 End If
             Catch ex As ArgumentException
