@@ -161,14 +161,14 @@ Public NotInheritable Class ActionFileLoader
 
     ''' <summary>
     ''' The first element of type T named name, ignoring case as the script's arguments are upper
-    ''' case, in the main window or in one of its pages.
+    ''' case, in the main window or in one of its pages; Nothing while there is none.
     ''' </summary>
     Private Shared Function FindNamed(Of T As FrameworkElement)(name As String) As T
         Dim roots As New List(Of Object) From {DisplayHelpers._currentDevice}
         For Each entry As TabEntry In DisplayHelpers._currentDevice.PageTabs.Items
             roots.Add(entry.Content)
         Next
-        Return roots.SelectMany(Function(root) FindLogicalChildren(Of T)(root)).First(Function(element) String.Equals(element.Name, name, StringComparison.OrdinalIgnoreCase))
+        Return roots.SelectMany(Function(root) FindLogicalChildren(Of T)(root)).FirstOrDefault(Function(element) String.Equals(element.Name, name, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Friend Shared Sub SelectDropdown(first As String, second As String, third As String)
@@ -225,17 +225,19 @@ Public NotInheritable Class ActionFileLoader
     End Sub
 
     ''' <summary>
-    ''' True once the button of that name is enabled, or disabled, as asked.
+    ''' True once the button of that name is there and enabled, or disabled, as asked.
     ''' </summary>
     Friend Shared Function AwaitButton(name As String, enabled As Boolean) As Boolean
-        Return FindNamed(Of Controls.Primitives.ButtonBase)(name).IsEnabled = enabled
+        Dim button = FindNamed(Of Controls.Primitives.ButtonBase)(name)
+        Return button IsNot Nothing AndAlso button.IsEnabled = enabled
     End Function
 
     ''' <summary>
-    ''' True once the element of that name is shown.
+    ''' True once the label of that name is there and shown.
     ''' </summary>
     Friend Shared Function AwaitLabel(name As String) As Boolean
-        Return FindNamed(Of FrameworkElement)(name).IsVisible
+        Dim label = FindNamed(Of Controls.Label)(name)
+        Return label IsNot Nothing AndAlso label.IsVisible
     End Function
 
     ''' <summary>
