@@ -1,6 +1,9 @@
 Friend Module AppInfo
+    ''' <summary>
+    ''' The build part of the program's assembly version.
+    ''' </summary>
     Friend Function GetBuildNumber() As Integer
-        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "", Nothing), Integer)
+        Return GetType(AppInfo).Assembly.GetName().Version.Build
     End Function
 
     Friend Function GetBuildDate() As Date
@@ -8,7 +11,7 @@ Friend Module AppInfo
     End Function
 
     Friend Function GetProductName() As String
-        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "", Nothing), String)
+        Return New ApplicationServices.AssemblyInfo(GetType(AppInfo).Assembly).ProductName
     End Function
 
     Friend Function GetCompanyName() As String
@@ -16,6 +19,6 @@ Friend Module AppInfo
     End Function
 
     Friend Function GetTitle() As String
-        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "", Nothing), String)
+        Return New ApplicationServices.AssemblyInfo(GetType(AppInfo).Assembly).Title
     End Function
 End Module
