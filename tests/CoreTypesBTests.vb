@@ -39,3 +39,33 @@ Public Class CoreTypesBTests
         Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
     End Sub
 End Class
+
+Public Class TableWriterTests
+
+    Private Shared Function Row(indent As Integer, ParamArray cells As String()) As TableWriter.TableRow
+        Dim result As New TableWriter.TableRow()
+        result.AddRange(cells)
+        result.Indent = indent
+        Return result
+    End Function
+
+    ' Cells with a comma or quote are quoted with inner quotes doubled, indented rows get leading
+    ' empty cells, empty rows write nothing, and a blank line follows the header rows.
+    <Fact>
+    Public Sub CsvQuotesIndentsAndSeparatesHeader()
+        Dim text = TableWriter.ToFormattedString(TableWriter.TableFormat.CSV,
+            New List(Of TableWriter.TableRow) From {Row(0, "Name", "Size")},
+            New List(Of TableWriter.TableRow) From {Row(0, "a""b,c", "1"), Row(0), Row(1, "x")},
+            Nothing)
+        Assert.Equal("Name,Size" & vbLf & vbLf & """a""""b,c"",1" & vbLf & ",x" & vbLf, text.Replace(vbCrLf, vbLf))
+    End Sub
+
+    ' Data columns are padded to the widest cell plus one space; the last cell is not padded.
+    <Fact>
+    Public Sub SpaceDelimitedAlignsColumns()
+        Dim text = TableWriter.ToFormattedString(TableWriter.TableFormat.SpaceDelimited, Nothing,
+            New List(Of TableWriter.TableRow) From {Row(0, "ab", "1"), Row(0, "abcde", "22")},
+            Nothing)
+        Assert.Equal("ab    1" & vbLf & "abcde 22" & vbLf, text.Replace(vbCrLf, vbLf))
+    End Sub
+End Class
