@@ -332,10 +332,16 @@ Friend Module Helpers
         '------------------------------------------------------------------
         '  Hex parsing
         '------------------------------------------------------------------
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033111))(0) = 229)
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033102))(1) = 52)
-        ' The third input must yield an empty array, not an exception.
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108083508)).Length = 0)
+        ' The inputs are hidden strings; where they cannot be read (the hidden-string stand-in), a
+        ' parse error is reported as a failed check like the others instead of failing the module.
+        Try
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033111))(0) = 229)
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033102))(1) = 52)
+            ' The third input must yield an empty array, not an exception.
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108083508)).Length = 0)
+        Catch ex As ArgumentException
+            System.Diagnostics.Trace.Assert(False, ex.Message)
+        End Try
 
         '------------------------------------------------------------------
         '  testing little endian
