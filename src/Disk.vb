@@ -194,7 +194,7 @@ Friend NotInheritable Class MemoryPressureMonitor
     Friend Shared Sub CheckMinimumMemory()
         ' Below this fixed size a message is shown and the current device is closed.
         If CLng(SystemInformation.pfw().Info.TotalPhysicalMemory) < 8283750400L Then
-            Dialogs.omb(StringResolver.Lookup(-2108033165), StringResolver.Lookup(-2108033240), System.Windows.MessageBoxImage.Hand)
+            Dialogs.CreateMessage(StringResolver.Lookup(-2108033165), StringResolver.Lookup(-2108033240), System.Windows.MessageBoxImage.Hand)
             TraceLog.LogMessage("must have at least 8GB of RAM to operate",
                     Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             DisplayHelpers._currentDevice.utb = True

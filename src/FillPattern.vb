@@ -69,14 +69,61 @@ Friend NotInheritable Class FillPattern
     ''' </summary>
     Friend Shared Function CreateImage(fileName As String, mode As ImageLoadMode, source As StorageDevice2) As StorageDevice2
         Dim image As StorageDevice2
+        Dim size = source.GetSize()
         Select Case mode
-            Case ImageLoadMode.Raw
+            Case ImageLoadMode.Raw, ImageLoadMode.Vhd
                 image = New ByteMaskFilter()
             Case Else
                 Throw New NotSupportedException(mode.ToString())
         End Select
-        image.AttachChild(fileName, StorageDevice2.AccessMode.Write, StorageDevice2.AccessMode2.None, source.GetSize(), source)
+        image.AttachChild(fileName, StorageDevice2.AccessMode.Write, StorageDevice2.AccessMode2.None, size, source)
+        If mode = ImageLoadMode.Vhd Then
+            ' A fixed VHD is the disk's bytes followed by its footer.
+            Dim footer = VhdFooter(size)
+            image.TryReadRaw(size, footer, footer.Length, 0, 0)
+        End If
         Return image
+    End Function
+
+    ''' <summary>
+    ''' The 512-byte footer of a fixed VHD of size bytes; its numbers are big-endian.
+    ''' </summary>
+    Private Shared Function VhdFooter(size As Long) As Byte()
+        Dim footer(511) As Byte
+        Dim put = Sub(offset As Integer, value As Long, count As Integer)
+                      For i = 0 To count - 1
+                          footer(offset + i) = CByte((value >> (8 * (count - 1 - i))) And 255)
+                      Next
+                  End Sub
+        ' The geometry follows the format's table: the largest CHS that fits the sectors.
+        Dim sectors = Math.Min(size \ 512, 65535L * 16 * 255)
+        Dim perTrack, heads, cylinderTimesHeads As Long
+        If sectors >= 65535L * 16 * 63 Then
+            perTrack = 255 : heads = 16
+        Else
+            perTrack = 17
+            heads = Math.Max(4, (sectors \ perTrack + 1023) \ 1024)
+            If sectors \ perTrack >= heads * 1024 OrElse heads > 16 Then perTrack = 31 : heads = 16
+            If sectors \ perTrack >= heads * 1024 Then perTrack = 63 : heads = 16
+        End If
+        cylinderTimesHeads = sectors \ perTrack
+        System.Text.Encoding.ASCII.GetBytes("conectix").CopyTo(footer, 0)
+        put(8, 2, 4)
+        put(12, &H10000, 4)
+        put(16, -1L, 8)
+        put(24, CLng((Date.UtcNow - New Date(2000, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds), 4)
+        System.Text.Encoding.ASCII.GetBytes("ctra").CopyTo(footer, 28)
+        put(32, &H10000, 4)
+        put(36, &H5769326B, 4)
+        put(40, size, 8)
+        put(48, size, 8)
+        put(56, cylinderTimesHeads \ heads, 2)
+        put(58, heads, 1)
+        put(59, perTrack, 1)
+        put(60, 2, 4)
+        Guid.NewGuid().ToByteArray().CopyTo(footer, 68)
+        put(64, Not footer.Sum(Function(b) CLng(b)), 4)
+        Return footer
     End Function
 
 End Class

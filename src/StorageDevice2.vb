@@ -483,11 +483,11 @@ Partial Public MustInherit Class StorageDevice2
     ''' </summary>
     Private Function RunRescueStep3() As Boolean
         Dim dialogResult = False
-        System.Threading.ThreadPool.QueueUserWorkItem(Sub() ScanSession.rho())
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub() BufferPool.ClearPool())
         System.Windows.Application.Current.Dispatcher.Invoke(
             Sub()
                 Dim dialog As New Views.TextInputDialog()
-                dialog.SetText(String.Format(StringResolver.Lookup(-2108138552), Me.DisplayName))
+                dialog.Text = String.Format(StringResolver.Lookup(-2108138552), Me.DisplayName)
                 dialog.Owner = System.Windows.Application.Current.MainWindow
                 dialogResult = dialog.ShowDialog().Equals(True)
             End Sub)

@@ -1,0 +1,187 @@
+Imports System.Diagnostics
+
+' Disk images made here: a raw image of known bytes, VMDK files that qemu-img converts from it, an
+' old sparse image laid out by hand and an evidence image that the program writes itself.
+Public Class DiskImageTests
+    Implements IDisposable
+
+    ' 17 VMDK grains of 64 KiB, and exactly 32 cylinders of 4 heads and 17 sectors for the VHD.
+    Private Const ImageSize As Integer = 17 * 65536
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "disks-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _raw As Byte()
+    Private ReadOnly _rawPath As String
+
+    Public Sub New()
+        Directory.CreateDirectory(_folder)
+        _raw = New Byte(ImageSize - 1) {}
+        For i = 0 To ImageSize - 1
+            _raw(i) = CByte((i * 7 + (i >> 9)) Mod 251)
+        Next
+        ' An empty stretch leaves grains unstored in the sparse images.
+        Array.Clear(_raw, 65536, 131072)
+        _rawPath = Path.Combine(_folder, "disk.img")
+        File.WriteAllBytes(_rawPath, _raw)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        PageGroups.PendingPages.Clear()
+        Directory.Delete(_folder, True)
+    End Sub
+
+    Private Function QemuImg(ParamArray args As String()) As String
+        Dim start As New ProcessStartInfo("qemu-img", String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.UseShellExecute = False}
+        Using proc = Process.Start(start)
+            proc.WaitForExit()
+            Assert.Equal(0, proc.ExitCode)
+        End Using
+        Return args(args.Length - 1)
+    End Function
+
+    ' Old sparse layout: header, grain directory at sector 1, one grain table at sector 2, then the
+    ' grains that hold data, 8 KiB each.
+    Private Function MakeCowd() As String
+        Const GrainBytes As Integer = 8192
+        Dim image As New List(Of Byte)(New Byte(34 * 512 - 1) {})
+        Dim table(4095) As UInteger
+        For grain = 0 To ImageSize \ GrainBytes - 1
+            If _raw.Skip(grain * GrainBytes).Take(GrainBytes).Any(Function(b) b <> 0) Then
+                table(grain) = CUInt(image.Count \ 512)
+                image.AddRange(_raw.Skip(grain * GrainBytes).Take(GrainBytes))
+            End If
+        Next
+        Dim bytes = image.ToArray()
+        Dim fields = New UInteger() {&H44574F43UI, 1, 3, ImageSize \ 512, GrainBytes \ 512, 1, 1}
+        Buffer.BlockCopy(fields, 0, bytes, 0, 28)
+        BitConverter.GetBytes(2UI).CopyTo(bytes, 512)
+        Buffer.BlockCopy(table, 0, bytes, 1024, 16384)
+        Dim name = Path.Combine(_folder, "cowd.vmdk")
+        File.WriteAllBytes(name, bytes)
+        Return name
+    End Function
+
+    ' The program writes the evidence image the way the imaging page does: in order, then Initialize.
+    Private Function MakeEvidence() As String
+        Dim name = Path.Combine(_folder, "disk.e01")
+        Dim image As New PackArchive()
+        image.AttachChild(name, StorageDevice2.AccessMode.Write, StorageDevice2.AccessMode2.None, ImageSize, Nothing)
+        For offset = 0 To ImageSize - 1 Step 100000
+            image.TryReadRaw(offset, _raw, Math.Min(100000, ImageSize - offset), offset, 0)
+        Next
+        image.Initialize()
+        Return name
+    End Function
+
+    Private Sub AssertReadsRaw(device As StorageDevice2)
+        Assert.Equal(CLng(ImageSize), device.GetSize())
+        For Each range In {({0, 512}), ({65436, 200}), ({100000, 4096}), ({700001, 3000}), ({ImageSize - 4096, 4096}), ({1000, 300000})}
+            Dim data(range(1) - 1) As Byte
+            Assert.True(device.TryReadCached(range(0), data, data.Length, 0, 0))
+            Assert.Equal(_raw.Skip(range(0)).Take(range(1)).ToArray(), data)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EachImageKindOpensAndReadsTheRawBytes()
+        Dim files As New Dictionary(Of String, Type) From {
+            {_rawPath, GetType(ByteMaskFilter)},
+            {QemuImg("convert", "-f", "raw", "-O", "vmdk", _rawPath, Path.Combine(_folder, "disk.vmdk")), GetType(SparseImageStream)},
+            {MakeCowd(), GetType(SparseDisk)},
+            {MakeEvidence(), GetType(PackArchive)}}
+        For Each pair In files
+            Dim device = FillPattern.OpenImage(pair.Key)
+            Assert.IsType(pair.Value, device)
+            AssertReadsRaw(device)
+            ' The whole disk is listed as one partition that reads the same bytes.
+            AssertReadsRaw(device.Partitions.Single())
+            device.Initialize()
+        Next
+    End Sub
+
+    ' An extent that cannot be opened fails in MappedFileSource, and the descriptor naming it opens
+    ' to nothing.
+    <Fact>
+    Public Sub VmdkWithMissingExtentFails()
+        Dim descriptor = QemuImg("convert", "-f", "raw", "-O", "vmdk", "-o", "subformat=twoGbMaxExtentSparse", _rawPath, Path.Combine(_folder, "split.vmdk"))
+        For Each extent In Directory.GetFiles(_folder, "split-*.vmdk")
+            File.Delete(extent)
+        Next
+        Dim extentDevice As New SparseImageStream()
+        Assert.Throws(Of Helpers.DataException)(Sub() extentDevice.AttachChild(Path.Combine(_folder, "split-s001.vmdk"), StorageDevice2.AccessMode.Read, StorageDevice2.AccessMode2.None, -1, Nothing))
+        Assert.Null(FillPattern.OpenImage(descriptor))
+    End Sub
+
+    ' Opened devices and a missing-disk placeholder are saved to the session stream and restored
+    ' the way a session load does: the image is reopened by its path and matched by signature.
+    <Fact>
+    Public Sub SavedDevicesRestoreToDevicesReadingTheSameBytes()
+        Dim opened = {FillPattern.OpenImage(_rawPath), FillPattern.OpenImage(MakeCowd())}
+        Dim missing As New DiskSegment(4096)
+        For Each device In opened
+            PageGroups.PendingPages.Add(device)
+        Next
+        BinaryIo.Output = New MemoryStream()
+        Dim signatures = opened.Select(Function(d) d.Signature).ToArray()
+        For Each device In opened
+            device.WriteHeader()
+        Next
+        missing.WriteHeader()
+        PageGroups.PendingPages.Clear()
+        For i = opened.Length - 1 To 0 Step -1
+            Dim reopened = FillPattern.OpenDevice(opened(i)._deviceId)
+            Assert.Equal(signatures(i), reopened.Signature)
+            BinaryIo.DeviceMap(i) = PageGroups.PendingPages.Count
+            PageGroups.PendingPages.Add(reopened)
+            opened(i).Initialize()
+        Next
+        BinaryIo.Output.Position = 0
+        For i = 0 To opened.Length - 1
+            Dim restored = StorageDevice2.ReadDisk()
+            Assert.Equal(opened(i).GetType(), restored.GetType())
+            AssertReadsRaw(restored)
+        Next
+        Dim placeholder = StorageDevice2.ReadDisk()
+        Assert.IsType(Of DiskSegment)(placeholder)
+        Assert.Equal(4096L, placeholder.GetSize())
+        ' A missing disk reads fill bytes and reports the read as failed.
+        Dim data = Enumerable.Repeat(CByte(9), 512).ToArray()
+        Assert.False(placeholder.TryReadCached(0, data, 512, 0, 0))
+        Assert.All(data, Sub(b) Assert.Equal(CByte(0), b))
+    End Sub
+
+    ' With the bad-sector interval set (a start-up setting, here set on the field it fills), a raw
+    ' image fails every read that starts on the interval and fills it; other reads pass.
+    <Fact>
+    Public Sub SimulatedUnreadableSectorsFailTheirReads()
+        Dim interval = GetType(ByteMaskFilter).GetField("_badSectorInterval", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim device = FillPattern.OpenImage(_rawPath)
+        Dim data = Enumerable.Repeat(CByte(9), 300000).ToArray()
+        interval.SetValue(Nothing, 8L * 512)
+        Try
+            Assert.False(device.TryReadCached(4096 * 3, data, data.Length, 0, 0))
+            Assert.All(data, Sub(b) Assert.Equal(CByte(0), b))
+            Assert.True(device.TryReadCached(4096 * 3 + 512, data, data.Length, 0, 0))
+            Assert.Equal(_raw.Skip(4096 * 3 + 512).Take(data.Length).ToArray(), data)
+        Finally
+            interval.SetValue(Nothing, 0L)
+            device.Initialize()
+        End Try
+    End Sub
+
+    ' The raw and VHD images the export menu creates hold the source disk's bytes once the copy
+    ' closes them; qemu-img reads the VHD as the same disk.
+    <Fact>
+    Public Sub ExportedImagesHoldTheSourceBytes()
+        Dim source = FillPattern.OpenImage(MakeCowd())
+        Dim data(ImageSize - 1) As Byte
+        source.TryReadCached(0, data, ImageSize, 0, 0)
+        For Each mode In {FillPattern.ImageLoadMode.Raw, FillPattern.ImageLoadMode.Vhd}
+            Dim target = FillPattern.CreateImage(Path.Combine(_folder, "copy." & mode.ToString()), mode, source)
+            Assert.True(target.TryReadRaw(0, data, ImageSize, 0, 0))
+            target.Initialize()
+        Next
+        source.Initialize()
+        Assert.Equal(_raw, File.ReadAllBytes(Path.Combine(_folder, "copy.Raw")))
+        QemuImg("compare", "-f", "vpc", "-F", "raw", Path.Combine(_folder, "copy.Vhd"), _rawPath)
+    End Sub
+
+End Class
