@@ -148,6 +148,26 @@ Public Class DiskImageTests
         Assert.All(data, Sub(b) Assert.Equal(CByte(0), b))
     End Sub
 
+    ' Queued reads are served in one flush, merged where they lie close, and each flag tells
+    ' whether its bytes were read; a range past the end is filled and reported unread.
+    <Fact>
+    Public Sub QueuedReadsAreServedByTheFlush()
+        Dim device = FillPattern.OpenImage(_rawPath)
+        Dim offsets = {6144L, 0L, ImageSize + 4096L}
+        Dim buffers = offsets.Select(Function(o) Enumerable.Repeat(CByte(9), 4096).ToArray()).ToArray()
+        Dim flags = offsets.Select(Function(o) New StorageDevice2.BoolFlag()).ToArray()
+        For i = 0 To 2
+            device.QueueRead(offsets(i), 4096, buffers(i), 0, flags(i))
+        Next
+        device.Synchronize()
+        Assert.Equal(_raw.Skip(6144).Take(4096).ToArray(), buffers(0))
+        Assert.Equal(_raw.Take(4096).ToArray(), buffers(1))
+        Assert.True(flags(0).Value AndAlso flags(1).Value)
+        Assert.False(flags(2).Value)
+        Assert.All(buffers(2), Sub(b) Assert.Equal(CByte(0), b))
+        device.Initialize()
+    End Sub
+
     ' With the bad-sector interval set (a start-up setting, here set on the field it fills), a raw
     ' image fails every read that starts on the interval and fills it; other reads pass.
     <Fact>
