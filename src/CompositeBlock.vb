@@ -14,12 +14,12 @@ Friend NotInheritable Class CompositeBlock
         kind = StorageDevice2.DiskKind.Raid1
     End Sub
 
-    Friend Overrides Sub Serialize()
-        MyBase.Serialize()
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
     End Sub
 
-    Friend Overrides Sub Prepare()
-        MyBase.Prepare()
+    Friend Overrides Sub Initialize()
+        MyBase.Initialize()
     End Sub
 
     Public Overrides Property DisplayModel As String

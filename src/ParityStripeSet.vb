@@ -35,7 +35,9 @@ Friend NotInheritable Class ParityStripeSet
     Private _readLength As Long
     Private _readFlags As Integer
     Private Sub Setup(devices As List(Of StorageDevice2), size As Long)
-        ScriptHost.tat({Me, devices, size})
+        _members.AddRange(devices)
+        _size = size
+        ReDim _buffers(devices.Count - 1)
     End Sub
     ''' <summary>
     ''' All member buffers are replaced together, so checking the first one stands for the whole
@@ -95,7 +97,7 @@ Friend NotInheritable Class ParityStripeSet
             Throw New InvalidOperationException
         End Set
     End Property
-    Protected Overrides Function __ned127190ad1a59ee28adad84() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return _description
     End Function
     Friend Overrides Function IsFormatDetected() As Boolean
@@ -107,7 +109,7 @@ Friend NotInheritable Class ParityStripeSet
     Friend Overrides Function GetWindowSize() As Long
         Return _windowSize
     End Function
-    Friend Overrides Function __n54613b2f9551004cffe991d7() As StorageDevice2.DiskKind
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return _diskKind
     End Function
     Friend Overrides Function IsDamaged() As Boolean

@@ -16,11 +16,9 @@ Friend NotInheritable Class Raid5Array
         _syncRoot = New SizeFormatter.LockHandle()
     End Sub
 
-    Friend Overrides ReadOnly Property Kind As StorageDevice2.DiskKind
-        Get
-            Return _kind
-        End Get
-    End Property
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
+        Return _kind
+    End Function
 
     Public Overrides Property DisplayModel As String
         Get
@@ -31,26 +29,22 @@ Friend NotInheritable Class Raid5Array
         End Set
     End Property
 
-    Friend Overrides ReadOnly Property GetDetectionKey As String
-        Get
-            Dim template As String = StringResolver.Lookup(-2108147060)
-            Dim args As Object() = New Object() {GetStripeSize(), ParityStart, ParityStep, Nothing}
-            Dim memberKeys As String = StringResolver.Lookup(-2108082850)
-            For i As Integer = 0 To Members.Count - 1
-                memberKeys = memberKeys & Members(i).GetDetectionKey & StringResolver.Lookup(-2108082850)
-            Next
-            args(3) = memberKeys
-            Return String.Format(template, args)
-        End Get
-    End Property
+    Friend Overrides Function GetDetectionKey() As String
+        Dim template As String = StringResolver.Lookup(-2108147060)
+        Dim args As Object() = New Object() {GetBlockSize(), ParityStart, ParityStep, Nothing}
+        Dim memberKeys As String = StringResolver.Lookup(-2108082850)
+        For i As Integer = 0 To Members.Count - 1
+            memberKeys = memberKeys & Members(i).GetDetectionKey & StringResolver.Lookup(-2108082850)
+        Next
+        args(3) = memberKeys
+        Return String.Format(template, args)
+    End Function
 
-    Friend Overrides ReadOnly Property GetSize As Long
-        Get
-            ' One member's worth of capacity holds parity. With four members, the volume size is
-            ' MinimumOrder * 3.
-            Return MinimumOrder * (Members.Count - 1)
-        End Get
-    End Property
+    Friend Overrides Function GetSize() As Long
+        ' One member's worth of capacity holds parity. With four members, the volume size is
+        ' MinimumOrder * 3.
+        Return MinimumOrder * (Members.Count - 1)
+    End Function
 
     ''' <summary>
     ''' Returns False if any block could neither be read nor rebuilt. That block is filled with
@@ -94,11 +88,11 @@ Friend NotInheritable Class Raid5Array
                     Dim parityBuffer As Byte()
                     Dim parityResult As StorageDevice2.BoolFlag
                     While count > 0L
-                        Dim blockIndex As Long = offset >> StripeShift
-                        stripeOffset = offset And StripeMask
+                        Dim blockIndex As Long = offset >> _blockShift
+                        stripeOffset = offset And _blockMask
                         ' A chunk never crosses a stripe boundary. With a stripe size of 65536, a
                         ' stripe offset of 60000 and a count of 10000, the chunk is 5536.
-                        chunk = Math.Min(count, GetStripeSize() - stripeOffset)
+                        chunk = Math.Min(count, GetBlockSize() - stripeOffset)
                         ' With four members, block 7 lies in row 2 at data index 1. The parity
                         ' disk for that row is (ParityStart + ParityStep * 2) Mod 4.
                         stripeRow = blockIndex \ (memberCount - 1L)
@@ -122,7 +116,7 @@ Friend NotInheritable Class Raid5Array
                         End Select
                         ' Each member stores one stripe per row, so the member offset is row *
                         ' stripe size plus the offset inside the stripe.
-                        Dim diskOffset As Long = stripeRow * GetStripeSize() + stripeOffset
+                        Dim diskOffset As Long = stripeRow * GetBlockSize() + stripeOffset
                         newSegment = StripeSegment.SegmentPool.Rent()
                         newSegment.Buffer = buffer
                         newSegment.BufferOffset = bufferOffset

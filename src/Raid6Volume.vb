@@ -20,15 +20,13 @@ Friend NotInheritable Class Raid6Volume
 		Two = 1
 	End Enum
 
-	Friend Overrides ReadOnly Property Model() As StorageDevice2.DiskKind
-		Get
-			Return _model
-		End Get
-	End Property
+	Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
+		Return _model
+	End Function
 
 	Friend Overrides Sub WriteHeader()
 		MyBase.WriteHeader()
-		' Two one-byte parity order values follow the base header; ReadHeader must read them back
+		' Two one-byte parity order values follow the base header; LoadID must read them back
 		' in this same order.
 		Dim val As Byte = CByte(ParityOffset)
 		BinaryIo.fww(0) = val
@@ -38,8 +36,8 @@ Friend NotInheritable Class Raid6Volume
 		BinaryIo.fwl.Write(BinaryIo.fww, 0, 1)
 	End Sub
 
-	Friend Overrides Sub ReadHeader()
-		MyBase.ReadHeader()
+	Friend Overrides Sub LoadID()
+		MyBase.LoadID()
 		' Order mirrors WriteHeader: ParityOffset first, then OtherParityOffset.
 		BinaryIo.fwx(BinaryIo.fww, 0, 1)
 		ParityOffset = CType(BinaryIo.fww(0), ParityOrder)
@@ -64,7 +62,7 @@ Friend NotInheritable Class Raid6Volume
 			memberKeys = memberKeys & Members(memberIndex).GetDetectionKey() & StringResolver.Lookup(-2108082850)
 		Next
 
-		returnString = String.Format(returnString, New Object() {may(), gvp, gvq, memberKeys})
+		returnString = String.Format(returnString, New Object() {GetBlockSize(), ParityStart, ParityStep, memberKeys})
 		Return returnString
 	End Function
 
@@ -101,11 +99,11 @@ Friend NotInheritable Class Raid6Volume
 		total_disks = Me.Members.Count
 
 		Do While Length > 0
-			sector_offset = Start >> mar
-			sector_seek = Start And mas
+			sector_offset = Start >> _blockShift
+			sector_seek = Start And _blockMask
 
 			'Limited by the space available in the disk after the starting sector and the sector count to process
-			calc_len = Math.Min(Length, (may() - sector_seek))
+			calc_len = Math.Min(Length, (GetBlockSize() - sector_seek))
 
 			'Determine the Disk Number to process by dividing the sector by the number of non-parity disks
 			stripe_number = sector_offset \ (total_disks - 2)
@@ -114,9 +112,9 @@ Friend NotInheritable Class Raid6Volume
 			disk_number = sector_offset Mod (total_disks - 2)
 
 			'Determine the stripe location of parity
-			stripe_parity = (gvp + (gvq * stripe_number)) Mod total_disks
+			stripe_parity = (ParityStart + (ParityStep * stripe_number)) Mod total_disks
 
-			Select Case gvr
+			Select Case ParityLayout
 				Case Layouts.ParityMode.Symmetric
 					' Data starts two places after the parity disk and wraps, e.g. parity 4, disk
 					' 1, 6 disks gives (4 + 2 + 1) Mod 6 = 1.
@@ -137,9 +135,9 @@ Friend NotInheritable Class Raid6Volume
 					Throw New Helpers.EngineException
 			End Select
 
-			' Each stripe row takes one unit of may() on every member, so the member offset is row
+			' Each stripe row takes one unit of GetBlockSize() on every member, so the member offset is row
 			' times unit plus the offset inside the unit.
-			Dim member_sector As Long = (stripe_number * may()) + sector_seek
+			Dim member_sector As Long = (stripe_number * GetBlockSize()) + sector_seek
 			'Perform the READ on the proper Member Drive
 			If Me.Members(CInt(stripe_member)).TryReadCached(member_sector, buffer, calc_len, BufferOffset, Priority) = False Then
 				' A failed member read marks the result False, but the loop still reads the

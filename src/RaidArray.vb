@@ -39,10 +39,10 @@ Friend MustInherit Class RaidArray
 
     ''' <summary>
     ''' Layout is base fields, block size as 8 little-endian bytes, then a 32-bit name length (-1
-    ''' for no name, 0 for empty) and the UTF-8 bytes. Deserialize must read in this same order.
+    ''' for no name, 0 for empty) and the UTF-8 bytes. LoadID must read in this same order.
     ''' </summary>
-    Friend Overrides Sub Serialize()
-        MyBase.Serialize()
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
 
         WriteInt64(GetBlockSize())
 
@@ -87,9 +87,9 @@ Friend MustInherit Class RaidArray
         BinaryIo.OutStream.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
-    Friend Overrides Sub Deserialize()
+    Friend Overrides Sub LoadID()
 
-        MyBase.Deserialize()
+        MyBase.LoadID()
 
         ' Размер
         BinaryIo.ReadBytes(BinaryIo.Buffer, 0, 8)
@@ -167,7 +167,7 @@ Friend MustInherit Class RaidArray
         End Set
     End Property
 
-    Protected Overrides Function GetCaption() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return m_sVolumeCaption
     End Function
 
@@ -179,18 +179,26 @@ Friend MustInherit Class RaidArray
         _busType = value
     End Sub
 
-    Friend Overrides Function GetTotalSize() As Long
+    Friend Overrides Function TryReadRaw(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
+        Throw New InvalidOperationException()
+    End Function
+
+    Friend Overrides Sub AttachChild(name As String, mode As StorageDevice2.AccessMode, mode2 As StorageDevice2.AccessMode2, size As Long, parent As StorageDevice2)
+        Throw New InvalidOperationException()
+    End Sub
+
+    Friend Overrides Function GetWindowSize() As Long
         Dim total As Long
         ' No members gives a total of 0.
         For n As Integer = 0 To Me.Members.Count - 1
-            total += Me.Members(n).GetTotalSize()
+            total += Me.Members(n).GetWindowSize()
         Next
         Return total
     End Function
 
-    Friend Overrides Sub ReleaseMembers()
+    Friend Overrides Sub Refresh()
         For n As Integer = 0 To Me.Members.Count - 1
-            Me.Members(n).ReleaseMembers()
+            Me.Members(n).Refresh()
         Next
     End Sub
 
@@ -198,11 +206,11 @@ Friend MustInherit Class RaidArray
     ''' All or nothing: on a failure, the members acquired earlier are released in reverse order,
     ''' and the failing member is not released.
     ''' </summary>
-    Friend Overrides Function TryAcquireMembers() As Boolean
+    Friend Overrides Function IsReady() As Boolean
         For n As Integer = 0 To Me.Members.Count - 1
-            If Not Me.Members(n).TryAcquireMembers() Then
+            If Not Me.Members(n).IsReady() Then
                 For k As Integer = n - 1 To 0 Step -1
-                    Me.Members(k).ReleaseMembers()
+                    Me.Members(k).Refresh()
                 Next
                 Return False
             End If
@@ -210,7 +218,7 @@ Friend MustInherit Class RaidArray
         Return True
     End Function
 
-    Protected Sub RunMembersInParallel()
+    Friend Overrides Sub Initialize()
 
         ' The lock keeps concurrent calls from sharing the per-member events, and each call
         ' returns only after every member has signalled its event.
@@ -242,7 +250,7 @@ Friend MustInherit Class RaidArray
     Private Sub SyncMirror(ByVal [oN] As Object)
         Dim n As Integer = CInt([oN])
         With Me
-            .Members(n).Synchronize()
+            .Members(n).Initialize()
             ._m_AEL_WorkCompleted(n).[Set]()
         End With
     End Sub

@@ -50,33 +50,7 @@ Public NotInheritable Class SectorScanner
                 Marshal.PtrToStructure(Of VolumeHeader)(New IntPtr(address.ToInt64() + offset), volume)
                 pinned.Free()
 
-                Dim valid As Boolean = False
-                Dim signature As UInteger = 0
-                Dim signatureBytes As Byte() = Nothing
-                Dim signatureMatches As Boolean = True
-                If header.Signature <> 2838187772UI Then
-                    signature = header.Signature
-                    signatureBytes = BitConverter.GetBytes(signature)
-                    If BitConverter.ToUInt32(New Byte() {signatureBytes(3), signatureBytes(2), signatureBytes(1), signatureBytes(0)}, 0) <> 2838187772UI Then
-                        signatureMatches = False
-                    End If
-                End If
-
-                If Not signatureMatches Then
-                    valid = False
-                ElseIf header.MajorVersion <> 0 Or (header.MinorVersion <> 90 And header.MinorVersion <> 0) Then
-                    valid = False
-                ElseIf header.CreationTime = 0 Then
-                    valid = False
-                ElseIf header.ChunkSize = 0 Then
-                    valid = False
-                ElseIf header.MemberCount > 255 Then
-                    valid = False
-                ElseIf header.MemberCount = 0 Then
-                    valid = False
-                Else
-                    valid = True
-                End If
+                Dim valid As Boolean = header.IsValid
 
                 If valid Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108034670), source.DisplayName, baseOffset + offset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -167,33 +141,7 @@ Public NotInheritable Class SectorScanner
                     Marshal.PtrToStructure(Of VolumeHeader)(New IntPtr(address.ToInt64() + offset), volume)
                     pinned.Free()
 
-                    Dim valid As Boolean = False
-                    Dim signature As UInteger = 0
-                    Dim signatureBytes As Byte() = Nothing
-                    Dim signatureMatches As Boolean = True
-                    If header.Signature <> 2838187772UI Then
-                        signature = header.Signature
-                        signatureBytes = BitConverter.GetBytes(signature)
-                        If BitConverter.ToUInt32(New Byte() {signatureBytes(3), signatureBytes(2), signatureBytes(1), signatureBytes(0)}, 0) <> 2838187772UI Then
-                            signatureMatches = False
-                        End If
-                    End If
-
-                    If Not signatureMatches Then
-                        valid = False
-                    ElseIf header.MajorVersion <> 0 Or (header.MinorVersion <> 90 And header.MinorVersion <> 0) Then
-                        valid = False
-                    ElseIf header.CreationTime = 0 Then
-                        valid = False
-                    ElseIf header.ChunkSize = 0 Then
-                        valid = False
-                    ElseIf header.MemberCount > 255 Then
-                        valid = False
-                    ElseIf header.MemberCount = 0 Then
-                        valid = False
-                    Else
-                        valid = True
-                    End If
+                    Dim valid As Boolean = header.IsValid
 
                     If valid Then
                         TraceLog.WriteToFile(StringResolver.Lookup(-2108034670), source.DisplayName, baseOffset + offset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -250,8 +198,24 @@ Public NotInheritable Class SectorScanner
         End If
     End Sub
 
+    ''' <summary>
+    ''' Scans every device on its own thread and logs each superblock found.
+    ''' </summary>
     Friend Shared Sub SendToHost(items As List(Of Object))
-        ScriptHost.GetCurrent().Invoke(ScriptHost.GetContext(), StringResolver.Lookup(-2108005296), New Object() {items})
+        Devices.Clear()
+        Threads.Clear()
+        Results.Clear()
+        For i As Integer = 0 To items.Count - 1
+            Devices.Add(DirectCast(items(i), StorageDevice2))
+            Threads.Add(New Threading.Thread(AddressOf ThreadStartHolder.Instance.RunScan))
+            Threads(i).Start(i)
+        Next
+        For Each worker As Threading.Thread In Threads
+            worker.Join()
+        Next
+        For Each result As ScanResult In Results
+            TraceLog.WriteToFile(result.ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Next
     End Sub
 #End Region
 

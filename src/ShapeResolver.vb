@@ -180,7 +180,7 @@ Public MustInherit Class ShapeResolver
                 Else
                     raid = New Raid5Array()
                     raid.SetBlockSize(Me.GetDimension())
-                    raid.Mode = If(symmetric, Layouts.ParityMode.Symmetric, Layouts.ParityMode.Asymmetric)
+                    raid.ParityLayout = If(symmetric, Layouts.ParityMode.Symmetric, Layouts.ParityMode.Asymmetric)
                     Me.AddMembers(order, raid)
                     raid.ParityStart = count - 1
                     raid.ParityStep = count - 1
@@ -215,7 +215,7 @@ Public MustInherit Class ShapeResolver
                 Else
                     raid = New Raid5Array()
                     raid.SetBlockSize(Me.GetDimension())
-                    raid.Mode = Layouts.ParityMode.Asymmetric
+                    raid.ParityLayout = Layouts.ParityMode.Asymmetric
                     raid.ParityStart = 0
                     raid.ParityStep = 1
                     board = Nothing

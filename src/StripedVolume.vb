@@ -23,13 +23,13 @@ Friend NotInheritable Class StripedVolume
         Return _diskKind
     End Function
 
-    Friend Overrides Sub Serialize()
-        MyBase.Serialize()
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
         Throw New NotImplementedException()
     End Sub
 
-    Friend Overrides Sub Deserialize()
-        MyBase.Deserialize()
+    Friend Overrides Sub LoadID()
+        MyBase.LoadID()
         Throw New NotImplementedException()
     End Sub
 

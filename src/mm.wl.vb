@@ -13,10 +13,20 @@ Friend NotInheritable Class RaidScanner
     Private Shared partitionNames As New Dictionary(Of String, String)
     Private Shared records As New List(Of VolumeRecord)
 
+    ''' <summary>
+    ''' Reads the anchor header in the last sector of the device. When its signature matches, the
+    ''' sections it names are scanned relative to the primary header it points to.
+    ''' </summary>
     Private Shared Sub RunWorker(index As Integer)
-        Dim args As Object() = New Object(0) {}
-        args(0) = index
-        ScriptHost.onm().csh(ScriptHost.onk(), "D4-fZT:VUu", args)
+        Dim device As StorageDevice2 = devices(index)
+        Dim sector(511) As Byte
+        If Not device.TryReadCached(device.GetSize() - 512, sector, 512, 0, 0) Then Return
+        Dim anchor As New PackedRecord
+        Dim pinned As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.Alloc(sector, Runtime.InteropServices.GCHandleType.Pinned)
+        Runtime.InteropServices.Marshal.PtrToStructure(pinned.AddrOfPinnedObject(), anchor)
+        pinned.Free()
+        If AdjustByteOrder(anchor, anchor.Signature) <> 3725712913UI Then Return
+        ScanDevice(device, anchor, CLng(AdjustByteOrder(anchor, anchor.PrimaryKey)) * 512L, 512L)
     End Sub
 
     ''' <summary>
@@ -184,10 +194,35 @@ Friend NotInheritable Class RaidScanner
         TraceLog.WriteToFile(StringResolver.Lookup(-2108069357), device.DisplayName, dataOffset, dataLength, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Scans every device on its own thread, then builds and opens one volume per distinct
+    ''' configuration record, named from the name table when it holds one.
+    ''' </summary>
     Friend Shared Sub TraceList(items As List(Of Object))
-        Dim args As Object() = New Object(0) {}
-        args(0) = items
-        ScriptHost.onm().csh(ScriptHost.onk(), "KU\BsT:VVL", args)
+        devices.Clear()
+        workers.Clear()
+        devicesById.Clear()
+        partitionNames.Clear()
+        records.Clear()
+        For i As Integer = 0 To items.Count - 1
+            devices.Add(DirectCast(items(i), StorageDevice2))
+            workers.Add(New Thread(Sub(state As Object) RunWorker(CInt(state))))
+            workers(i).Start(i)
+        Next
+        For Each worker As Thread In workers
+            worker.Join()
+        Next
+        Dim built As New HashSet(Of String)
+        For Each info As VolumeRecord In records
+            If built.Add(info.Summary) Then
+                Dim volume As StorageDevice2 = BuildVolume(info)
+                If volume IsNot Nothing Then
+                    Dim name As String = Nothing
+                    If partitionNames.TryGetValue(info.Label, name) Then volume.DisplayName = name
+                    PageGroups.TryAddPage(volume, volume.ViewGroup)
+                End If
+            End If
+        Next
     End Sub
 
     ''' <summary>
@@ -212,7 +247,7 @@ Friend NotInheritable Class RaidScanner
                 mirrorStripe.SetBlockSize(info.Size)
                 ' Only Order 0 is handled for RAID1E.
                 If info.Order = 0 Then
-                    mirrorStripe.grb = Raid1EVolume.StripeMode.Adjacent
+                    mirrorStripe.Layout = Raid1EVolume.StripeMode.Adjacent
                 Else
                     TraceLog.LogMessage(StringResolver.Lookup(-2108068697), info.Order, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Return Nothing
@@ -236,18 +271,18 @@ Friend NotInheritable Class RaidScanner
         Dim memberCount As Long = array.Members.Count
         Select Case info.Order
             Case 0
-                array.gvp = 0L
-                array.gvq = 1L
-                array.gvr = Layouts.ParityMode.RoundRobin
+                array.ParityStart = 0L
+                array.ParityStep = 1L
+                array.ParityLayout = Layouts.ParityMode.Asymmetric
             Case 2
                 ' With 4 members, both values become 3.
-                array.gvp = memberCount - 1L
-                array.gvq = memberCount - 1L
-                array.gvr = Layouts.ParityMode.RoundRobin
+                array.ParityStart = memberCount - 1L
+                array.ParityStep = memberCount - 1L
+                array.ParityLayout = Layouts.ParityMode.Asymmetric
             Case 3
-                array.gvp = memberCount - 1L
-                array.gvq = memberCount - 1L
-                array.gvr = Layouts.ParityMode.Thorough
+                array.ParityStart = memberCount - 1L
+                array.ParityStep = memberCount - 1L
+                array.ParityLayout = Layouts.ParityMode.Symmetric
             Case Else
                 TraceLog.LogMessage(StringResolver.Lookup(-2108068012), info.Order, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Return Nothing
@@ -263,9 +298,9 @@ Friend NotInheritable Class RaidScanner
         Select Case info.Order
             Case 3
                 ' With 5 members these become 3 and 4. Only Order 3 is accepted.
-                volume.gvp = memberCount - 2L
-                volume.gvq = memberCount - 1L
-                volume.gvr = Layouts.ParityMode.Thorough
+                volume.ParityStart = memberCount - 2L
+                volume.ParityStep = memberCount - 1L
+                volume.ParityLayout = Layouts.ParityMode.Symmetric
             Case Else
                 TraceLog.LogMessage(StringResolver.Lookup(-2108068095), info.Order, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Return Nothing
@@ -288,8 +323,8 @@ Friend NotInheritable Class RaidScanner
             Dim start As Long = info.Lengths(i)
             Dim partition As New CombinedPartition
             partition.Members.Add(member)
-            partition.oqn = start
-            partition.oqo = info.SectorSize
+            partition.Offset = start
+            partition.Length = info.SectorSize
             target.Members.Add(partition)
         Next
     End Sub

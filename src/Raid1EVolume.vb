@@ -1,0 +1,59 @@
+''' <summary>
+''' RAID 1E: every block is stored twice. With the Adjacent layout, copy c (0 or 1) of block b is
+''' chunk 2b + c of the member chunks counted row by row, so it lies on member (2b + c) Mod n in
+''' row (2b + c) \ n. A read falls back to the second copy.
+''' </summary>
+Friend NotInheritable Class Raid1EVolume
+    Inherits RaidArray
+
+    Friend Enum StripeMode As Byte
+        Adjacent = 0
+    End Enum
+
+    Friend Layout As StripeMode
+    Private _displayModel As String = "RAID 1E"
+
+    Public Overrides Property DisplayModel As String
+        Get
+            Return _displayModel
+        End Get
+        Set(value As String)
+            _displayModel = value
+        End Set
+    End Property
+
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
+        Return StorageDevice2.DiskKind.Raid1E
+    End Function
+
+    Friend Overrides Function GetDetectionKey() As String
+        Dim memberKeys As String = String.Empty
+        For i As Integer = 0 To Members.Count - 1
+            memberKeys &= Members(i).GetDetectionKey() & vbNewLine
+        Next
+        Return String.Format("RAID1E {0} {1}" & vbNewLine & "{2}", GetBlockSize(), Layout, memberKeys)
+    End Function
+
+    Friend Overrides Function GetSize() As Long
+        Return (MinimumOrder >> _blockShift) * Members.Count \ 2 << _blockShift
+    End Function
+
+    Protected Overrides Function TryReadAt(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
+        If Not TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Normal) Then Return False
+        Dim result As Boolean = True
+        Dim memberCount As Long = Members.Count
+        Do While count > 0
+            Dim inBlock As Long = offset And _blockMask
+            Dim chunk As Long = Math.Min(count, GetBlockSize() - inBlock)
+            Dim copyIndex As Long = (offset >> _blockShift) * 2
+            If Not Members(CInt(copyIndex Mod memberCount)).TryReadCached((copyIndex \ memberCount << _blockShift) + inBlock, buffer, chunk, bufferOffset, flags) Then
+                copyIndex += 1
+                If Not Members(CInt(copyIndex Mod memberCount)).TryReadCached((copyIndex \ memberCount << _blockShift) + inBlock, buffer, chunk, bufferOffset, flags) Then result = False
+            End If
+            offset += chunk
+            bufferOffset = CInt(bufferOffset + chunk)
+            count -= chunk
+        Loop
+        Return result
+    End Function
+End Class

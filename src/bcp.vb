@@ -1,0 +1,75 @@
+''' <summary>
+''' A thin device: Entries maps its block numbers to block numbers of the pool's data device
+''' Members(0). Blocks without an entry were never written and read as zeros.
+''' </summary>
+Friend NotInheritable Class bcp
+    Inherits RaidArray
+
+    Friend Entries As New Dictionary(Of Long, Long)
+    Friend VirtualSize As Long
+
+    Public Overrides Property DisplayModel As String
+        Get
+            Return "Thin"
+        End Get
+        Set(value As String)
+            Throw New NotSupportedException()
+        End Set
+    End Property
+
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
+        Return StorageDevice2.DiskKind.DmThin
+    End Function
+
+    Friend Overrides Function GetDetectionKey() As String
+        Return String.Format("Thin {0} {1} {2}" & vbNewLine & "{3}", VirtualSize, GetBlockSize(), Entries.Count, Members(0).GetDetectionKey())
+    End Function
+
+    Friend Overrides Function GetSize() As Long
+        Return VirtualSize
+    End Function
+
+    ''' <summary>
+    ''' After the RaidArray fields: the size, the entry count, then each block pair, 8 bytes each.
+    ''' </summary>
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
+        BinaryIo.fwl.Write(BitConverter.GetBytes(VirtualSize), 0, 8)
+        BinaryIo.fwl.Write(BitConverter.GetBytes(Entries.Count), 0, 4)
+        For Each entry As KeyValuePair(Of Long, Long) In Entries
+            BinaryIo.fwl.Write(BitConverter.GetBytes(entry.Key), 0, 8)
+            BinaryIo.fwl.Write(BitConverter.GetBytes(entry.Value), 0, 8)
+        Next
+    End Sub
+
+    Friend Overrides Sub LoadID()
+        MyBase.LoadID()
+        BinaryIo.fwx(BinaryIo.fww, 0, 12)
+        VirtualSize = BitConverter.ToInt64(BinaryIo.fww, 0)
+        Dim count As Integer = BitConverter.ToInt32(BinaryIo.fww, 8)
+        Entries.Clear()
+        For i As Integer = 0 To count - 1
+            BinaryIo.fwx(BinaryIo.fww, 0, 16)
+            Entries.Add(BitConverter.ToInt64(BinaryIo.fww, 0), BitConverter.ToInt64(BinaryIo.fww, 8))
+        Next
+    End Sub
+
+    Protected Overrides Function TryReadAt(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
+        If Not TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Normal) Then Return False
+        Dim result As Boolean = True
+        Do While count > 0
+            Dim inBlock As Long = offset And _blockMask
+            Dim chunk As Long = Math.Min(count, GetBlockSize() - inBlock)
+            Dim mapped As Long
+            If Entries.TryGetValue(offset >> _blockShift, mapped) Then
+                If Not Members(0).TryReadCached((mapped << _blockShift) + inBlock, buffer, chunk, bufferOffset, flags) Then result = False
+            Else
+                Array.Clear(buffer, bufferOffset, CInt(chunk))
+            End If
+            offset += chunk
+            bufferOffset = CInt(bufferOffset + chunk)
+            count -= chunk
+        Loop
+        Return result
+    End Function
+End Class
