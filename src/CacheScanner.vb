@@ -275,17 +275,92 @@ Public NotInheritable Class CacheScanner
         Return text
     End Function
 
+    ''' <summary>
+    ''' Scans every device on its own thread, then builds and opens one device per volume record.
+    ''' Every disk of a group holds the same records, so one copy of each is kept, by its id.
+    ''' </summary>
     Friend Shared Sub SendLog(ByVal entries As List(Of Object))
-        Dim args As Object() = New Object(0) {}
-        args(0) = entries
-        ScriptHost.GetEngine().RunProcedure(ScriptHost.GetContext(), "\<r\OT:VTA", args)
+        _devices.Clear()
+        _threads.Clear()
+        _entries.Clear()
+        _results.Clear()
+        For i As Integer = 0 To entries.Count - 1
+            _devices.Add(DirectCast(entries(i), StorageDevice2))
+            _threads.Add(New Thread(Sub(state As Object) ScanDevice(CInt(state))))
+            _threads(i).Start(i)
+        Next
+        For Each worker As Thread In _threads
+            worker.Join()
+        Next
+        Dim items As New Dictionary(Of ULong, EntryBase)
+        For Each item As EntryBase In _results
+            items(item.Hash) = item
+        Next
+        For Each item As EntryBase In items.Values
+            If TypeOf item Is ErrorInfo Then
+                Dim device As StorageDevice2 = ResolveDevice(DirectCast(item, ErrorInfo), items)
+                If device IsNot Nothing Then PageGroups.TryAddPage(device, device.ViewGroup)
+            End If
+        Next
     End Sub
 
+    ''' <summary>
+    ''' Each component of the volume joins its partitions, ordered by column and then by volume
+    ''' offset: kind 1 as a stripe set, kind 3 as RAID 5, any other as a span. Two or more
+    ''' components are copies of one another. A partition on a disk that was not found becomes a
+    ''' DiskSegment of its size.
+    ''' </summary>
     Private Shared Function ResolveDevice(ByVal info As ErrorInfo, ByVal items As Dictionary(Of ULong, EntryBase)) As StorageDevice2
-        Dim args As Object() = New Object(1) {}
-        args(0) = info
-        args(1) = items
-        Return CType(ScriptHost.GetEngine().RunFunction(ScriptHost.GetContext(), "", args), StorageDevice2)
+        Dim copies As New List(Of StorageDevice2)
+        For Each item As EntryBase In items.Values
+            Dim component As ChunkHeader = TryCast(item, ChunkHeader)
+            If component Is Nothing OrElse component.Version <> info.Hash Then Continue For
+            Dim parts As New List(Of RankedItem)
+            For Each other As EntryBase In items.Values
+                If TypeOf other Is RankedItem AndAlso other.Version = component.Hash Then parts.Add(DirectCast(other, RankedItem))
+            Next
+            parts.Sort()
+            Dim volume As RaidArray
+            If component.Kind = 1 Then
+                volume = New Raid0Volume()
+            ElseIf component.Kind = 3 Then
+                Dim raid As New Raid5Array()
+                raid.ParityStart = parts.Count - 1
+                raid.ParityStep = parts.Count - 1
+                raid.ParityLayout = Layouts.ParityMode.Asymmetric
+                volume = raid
+            Else
+                volume = New aqu()
+            End If
+            If component.Kind = 1 OrElse component.Kind = 3 Then volume.SetBlockSize(CLng(component.Offset) * 512)
+            For Each part As RankedItem In parts
+                Dim disk As EntryBase = Nothing
+                Dim entry As CacheEntry = Nothing
+                Dim partition As New CombinedPartition()
+                If items.TryGetValue(part.Size, disk) AndAlso TypeOf disk Is LabeledItem AndAlso _entries.TryGetValue(DirectCast(disk, LabeledItem)._label, entry) Then
+                    partition.Members.Add(entry._source)
+                    partition.Offset = entry.ByteOffset + CLng(part.Hits) * 512
+                Else
+                    partition.Members.Add(New DiskSegment(CLng(part.Evictions) * 512))
+                End If
+                partition.Length = CLng(part.Evictions) * 512
+                volume.Members.Add(partition)
+            Next
+            If volume.Members.Count = 1 AndAlso TypeOf volume Is aqu Then
+                copies.Add(volume.Members(0))
+            ElseIf volume.Members.Count > 0 Then
+                copies.Add(volume)
+            End If
+        Next
+        If copies.Count = 0 Then Return Nothing
+        Dim result As StorageDevice2 = copies(0)
+        If copies.Count > 1 Then
+            Dim mirror As New CompositeBlock()
+            mirror.Members.AddRange(copies)
+            result = mirror
+        End If
+        result.DisplayName = info.Label
+        Return result
     End Function
 
     Private NotInheritable Class CacheEntry

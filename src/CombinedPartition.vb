@@ -27,18 +27,18 @@ Friend NotInheritable Class CombinedPartition
 
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
-        BitConverter.GetBytes(Offset).CopyTo(BinaryIo.fww, 0)
-        BitConverter.GetBytes(Length).CopyTo(BinaryIo.fww, 8)
-        BinaryIo.fww(16) = CByte(Origin)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 17)
+        BitConverter.GetBytes(Offset).CopyTo(BinaryIo.Buffer, 0)
+        BitConverter.GetBytes(Length).CopyTo(BinaryIo.Buffer, 8)
+        BinaryIo.Buffer(16) = CByte(Origin)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 17)
     End Sub
 
     Friend Overrides Sub LoadID()
         MyBase.LoadID()
-        BinaryIo.fwx(BinaryIo.fww, 0, 17)
-        Offset = BitConverter.ToInt64(BinaryIo.fww, 0)
-        Length = BitConverter.ToInt64(BinaryIo.fww, 8)
-        Origin = CType(BinaryIo.fww(16), PartitionOrigin)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 17)
+        Offset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        Length = BitConverter.ToInt64(BinaryIo.Buffer, 8)
+        Origin = CType(BinaryIo.Buffer(16), PartitionOrigin)
     End Sub
 
     Public Overrides Property DisplayPartitionName As String

@@ -22,17 +22,17 @@ Friend MustInherit Class Layouts
     ''' </summary>
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
-        BitConverter.GetBytes(ParityStart).CopyTo(BinaryIo.fww, 0)
-        BitConverter.GetBytes(ParityStep).CopyTo(BinaryIo.fww, 8)
-        BinaryIo.fww(16) = CByte(ParityLayout)
-        BinaryIo.fwl.Write(BinaryIo.fww, 0, 17)
+        BitConverter.GetBytes(ParityStart).CopyTo(BinaryIo.Buffer, 0)
+        BitConverter.GetBytes(ParityStep).CopyTo(BinaryIo.Buffer, 8)
+        BinaryIo.Buffer(16) = CByte(ParityLayout)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 17)
     End Sub
 
     Friend Overrides Sub LoadID()
         MyBase.LoadID()
-        BinaryIo.fwx(BinaryIo.fww, 0, 17)
-        ParityStart = BitConverter.ToInt64(BinaryIo.fww, 0)
-        ParityStep = BitConverter.ToInt64(BinaryIo.fww, 8)
-        ParityLayout = CType(BinaryIo.fww(16), ParityMode)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 17)
+        ParityStart = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        ParityStep = BitConverter.ToInt64(BinaryIo.Buffer, 8)
+        ParityLayout = CType(BinaryIo.Buffer(16), ParityMode)
     End Sub
 End Class

@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-Partial Public NotInheritable Class ParallelDiskScanner
+Partial Public NotInheritable Class BootSectorWriter
     ''' <summary>
     ''' Shared across calls. Position i in Devices and position i in Threads belong to the same
     ''' device.
@@ -10,7 +10,7 @@ Partial Public NotInheritable Class ParallelDiskScanner
 
     ''' <summary>
     ''' Must run before PrepareDevices. Devices(index) is read from index 0, so entries left from an
-    ''' earlier RunAll would be scanned in place of the new ones.
+    ''' earlier Scan would be scanned in place of the new ones.
     ''' </summary>
     Private Shared Sub Reset()
         Devices.Clear()
@@ -117,7 +117,7 @@ Partial Public NotInheritable Class ParallelDiskScanner
     ''' Clears the previous state, then scans the devices one after another on the calling thread,
     ''' in list order.
     ''' </summary>
-    Friend Shared Sub RunAll(ByVal items As List(Of Object))
+    Friend Shared Sub Scan(ByVal items As List(Of Object))
         Reset()
         PrepareDevices(items)
         For index = 0 To items.Count - 1
@@ -384,5 +384,31 @@ Partial Public NotInheritable Class ParallelDiskScanner
         ''' Disabled
         ''' </summary>
         INTEL_F_DISABLED = &H80UI
+    End Enum
+
+    ' Field types of the records above, each one stored value wide.
+    <Flags>
+    Private Enum ExtraBlock As UInteger
+        None = 0
+    End Enum
+
+    Private Enum SlotType As Byte
+        None = 0
+    End Enum
+
+    Private Enum ChannelType As Byte
+        None = 0
+    End Enum
+
+    Private Enum StatusCode As UInteger
+        None = 0
+    End Enum
+
+    Private Enum BusKind As Byte
+        None = 0
+    End Enum
+
+    Private Enum ModeKind As Byte
+        None = 0
     End Enum
 End Class

@@ -34,23 +34,23 @@ Friend NotInheritable Class bcp
     ''' </summary>
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
-        BinaryIo.fwl.Write(BitConverter.GetBytes(VirtualSize), 0, 8)
-        BinaryIo.fwl.Write(BitConverter.GetBytes(Entries.Count), 0, 4)
+        BinaryIo.Output.Write(BitConverter.GetBytes(VirtualSize), 0, 8)
+        BinaryIo.Output.Write(BitConverter.GetBytes(Entries.Count), 0, 4)
         For Each entry As KeyValuePair(Of Long, Long) In Entries
-            BinaryIo.fwl.Write(BitConverter.GetBytes(entry.Key), 0, 8)
-            BinaryIo.fwl.Write(BitConverter.GetBytes(entry.Value), 0, 8)
+            BinaryIo.Output.Write(BitConverter.GetBytes(entry.Key), 0, 8)
+            BinaryIo.Output.Write(BitConverter.GetBytes(entry.Value), 0, 8)
         Next
     End Sub
 
     Friend Overrides Sub LoadID()
         MyBase.LoadID()
-        BinaryIo.fwx(BinaryIo.fww, 0, 12)
-        VirtualSize = BitConverter.ToInt64(BinaryIo.fww, 0)
-        Dim count As Integer = BitConverter.ToInt32(BinaryIo.fww, 8)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 12)
+        VirtualSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        Dim count As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 8)
         Entries.Clear()
         For i As Integer = 0 To count - 1
-            BinaryIo.fwx(BinaryIo.fww, 0, 16)
-            Entries.Add(BitConverter.ToInt64(BinaryIo.fww, 0), BitConverter.ToInt64(BinaryIo.fww, 8))
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+            Entries.Add(BitConverter.ToInt64(BinaryIo.Buffer, 0), BitConverter.ToInt64(BinaryIo.Buffer, 8))
         Next
     End Sub
 
