@@ -70,15 +70,15 @@ Friend NotInheritable Class CompositeBlock
         ' The buffer is pre-filled first, so when every member fails it holds the fill bytes
         ' rather than earlier contents. The pattern restarts at bufferOffset. With a 3-byte
         ' pattern, bytes go p0 p1 p2 p0 p1 ...
-        If FillPattern.fxu.Length = 0 Then
+        If FillPattern.Pattern.Length = 0 Then
             NativeCrypto.Zerofill(buffer, bufferOffset, CInt(length))
         Else
             patternIndex = 0
             Dim lastIndex As Long = bufferOffset + length - 1L
 
             For index As Long = bufferOffset To lastIndex
-                buffer(CInt(index)) = FillPattern.fxu(patternIndex)
-                patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                buffer(CInt(index)) = FillPattern.Pattern(patternIndex)
+                patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
             Next
         End If
 

@@ -188,17 +188,31 @@ Friend MustInherit Class RaidArray
     End Sub
 
     Friend Overrides Function GetWindowSize() As Long
+        Return GetSize()
+    End Function
+
+    Friend Overrides Function IsReady() As Boolean
+        Return True
+    End Function
+
+    Friend Overrides Sub Initialize()
+    End Sub
+
+    Friend Overrides Sub Refresh()
+    End Sub
+
+    Friend Overrides Function GetTotalSize() As Long
         Dim total As Long
         ' No members gives a total of 0.
         For n As Integer = 0 To Me.Members.Count - 1
-            total += Me.Members(n).GetWindowSize()
+            total += Me.Members(n).GetTotalSize()
         Next
         Return total
     End Function
 
-    Friend Overrides Sub Refresh()
+    Friend Overrides Sub ReleaseMembers()
         For n As Integer = 0 To Me.Members.Count - 1
-            Me.Members(n).Refresh()
+            Me.Members(n).ReleaseMembers()
         Next
     End Sub
 
@@ -206,11 +220,11 @@ Friend MustInherit Class RaidArray
     ''' All or nothing: on a failure, the members acquired earlier are released in reverse order,
     ''' and the failing member is not released.
     ''' </summary>
-    Friend Overrides Function IsReady() As Boolean
+    Friend Overrides Function TryAcquireMembers() As Boolean
         For n As Integer = 0 To Me.Members.Count - 1
-            If Not Me.Members(n).IsReady() Then
+            If Not Me.Members(n).TryAcquireMembers() Then
                 For k As Integer = n - 1 To 0 Step -1
-                    Me.Members(k).Refresh()
+                    Me.Members(k).ReleaseMembers()
                 Next
                 Return False
             End If
@@ -218,7 +232,7 @@ Friend MustInherit Class RaidArray
         Return True
     End Function
 
-    Friend Overrides Sub Initialize()
+    Protected Sub RunMembersInParallel()
 
         ' The lock keeps concurrent calls from sharing the per-member events, and each call
         ' returns only after every member has signalled its event.
@@ -250,7 +264,7 @@ Friend MustInherit Class RaidArray
     Private Sub SyncMirror(ByVal [oN] As Object)
         Dim n As Integer = CInt([oN])
         With Me
-            .Members(n).Initialize()
+            .Members(n).Synchronize()
             ._m_AEL_WorkCompleted(n).[Set]()
         End With
     End Sub
