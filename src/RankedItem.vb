@@ -14,7 +14,7 @@ Friend NotInheritable Class RankedItem
 
     Public Overrides Function ToString() As String
 
-        Return String.Format(StringResolver.Decode2(-2108058993), Hash, Version, Size, Hits, Sequence, Evictions, Priority)
+        Return String.Format(StringResolver.Lookup(-2108058993), Hash, Version, Size, Hits, Sequence, Evictions, Priority)
 
     End Function
 
