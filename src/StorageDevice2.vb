@@ -853,30 +853,7 @@ Partial Public MustInherit Class StorageDevice2
         End Try
     End Sub
 
-#If RAID_PART Then
-    ''' <summary>
-    ''' fdd is accepted as stored or byte-reversed. wai must be 0 or 90, wah 0, fdi and wam nonzero,
-    ''' and wan from 1 to 255.
-    ''' </summary>
-    Private Shared Function IsValidFileEntryHeader(h As FileEntryHeader) As Boolean
-        If h.fdd <> 2838187772UI Then
-            Dim raw = BitConverter.GetBytes(h.fdd)
-            If BitConverter.ToUInt32(New Byte() {raw(3), raw(2), raw(1), raw(0)}, 0) <> 2838187772UI Then
-                Return False
-            End If
-        End If
-        If h.wah <> 0 Or (Not (h.wai = 90) And h.wai <> 0) Then Return False
-        If h.fdi = 0 Then Return False
-        If h.wam = 0 Then Return False
-        If h.wan > 255 Then Return False
-        If h.wan = 0 Then Return False
-        Return True
-    End Function
-
-#End If
-
     Private Sub CheckRaidHeaderAt(dataBlock() As Byte, offset As Long)
-#If RAID_PART Then
         Try
             ' The cheap first-byte test avoids marshalling two structures at every scanned offset.
             If dataBlock(CInt(offset)) <> &HFC AndAlso dataBlock(CInt(offset)) <> &HA9 Then Return
@@ -884,13 +861,12 @@ Partial Public MustInherit Class StorageDevice2
             Dim interl As New VolumeHeader
             ReadStructure(dataBlock, offset, candidate)
             ReadStructure(dataBlock, offset, interl)
-            Dim ok1 = IsValidFileEntryHeader(candidate)
-            If ok1 Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), candidate.wak)
+            Dim ok1 = candidate.IsValid
+            If ok1 Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), candidate.Label)
             ' When both layouts match, the VolumeHeader text wins because it is set last.
-            If interl.wgf Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.qjn)
+            If interl.IsValid Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.Label)
         Catch
         End Try
-#End If
     End Sub
 
     ''' <summary>
