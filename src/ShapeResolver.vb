@@ -346,7 +346,7 @@ Public MustInherit Class ShapeResolver
         ' returns. It selects the tab whose content equals _partitionPage and leaves the selection
         ' unchanged if none does.
         If PageGroups.TryAddPage(result, StringResolver.Lookup(-2108149186)) Then
-            Me.Dispatcher.BeginInvoke(New UiAction(Sub()
+            Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                        Dim mainWindow As Views.MainWindow2 = DisplayHelpers._currentDevice
                                                        Dim page As RemoteControlBase = DisplayHelpers._currentDevice._partitionPage
                                                        Dim index As Integer = -1
@@ -364,7 +364,7 @@ Public MustInherit Class ShapeResolver
                                                        End If
                                                    End Sub), New Object() {})
         Else
-            Dialogs.ShowMessage(StringResolver.Lookup(-2108149218), StringResolver.Lookup(-2108149043), System.Windows.MessageBoxImage.Exclamation)
+            Dialogs.CreateMessage(StringResolver.Lookup(-2108149218), StringResolver.Lookup(-2108149043), System.Windows.MessageBoxImage.Exclamation)
         End If
     End Sub
 
