@@ -10,8 +10,20 @@ Public NotInheritable Class ActionFileLoader
     Friend Shared _actionsLoaded As Boolean
     Friend Shared _loadFailed As Boolean = False
 
-    Shared Sub New()
+    ''' <summary>
+    ''' Reads the action script that the settings name, if any, for the main window to run. A line
+    ''' that names no known action is reported and the error passed on.
+    ''' </summary>
+    Friend Shared Sub Load()
         Try
+            If ReadScript() Then DisplayHelpers._currentDevice.Refresh()
+        Catch ex As ValidationException
+            Dialogs.CreateMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
+            Throw
+        End Try
+    End Sub
+
+    Friend Shared Function ReadScript() As Boolean
             Dim action As ReportEntry
             Dim command As String
             Dim parts As String()
@@ -19,7 +31,7 @@ Public NotInheritable Class ActionFileLoader
             Dim line As String
             Dim scriptPath As String = String.Empty
             If Not Configuration2.TryGetValue(StringResolver.Lookup(-2108087690), scriptPath) Then
-                Return
+                Return False
             End If
             Dim scriptFile As New FileInfo(scriptPath)
             _baseFolder = Helpers.ResolveString(scriptFile.DirectoryName)
@@ -121,12 +133,8 @@ Public NotInheritable Class ActionFileLoader
             If _actions.Count > 0 Then
                 _actionsLoaded = True
             End If
-            DisplayHelpers._currentDevice.Refresh()
-        Catch ex As ValidationException
-            Dialogs.CreateMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
-            Throw
-        End Try
-    End Sub
+            Return True
+    End Function
 
     Private Shared Sub CollectLogicalChildren(Of T)(parent As DependencyObject, depth As Integer, results As List(Of T))
         If Not TypeOf parent Is Fluent.QuickAccessToolBar Then
@@ -153,14 +161,14 @@ Public NotInheritable Class ActionFileLoader
 
     ''' <summary>
     ''' The first element of type T named name, ignoring case as the script's arguments are upper
-    ''' case, in the main window or in one of its pages.
+    ''' case, in the main window or in one of its pages; Nothing while there is none.
     ''' </summary>
     Private Shared Function FindNamed(Of T As FrameworkElement)(name As String) As T
         Dim roots As New List(Of Object) From {DisplayHelpers._currentDevice}
         For Each entry As TabEntry In DisplayHelpers._currentDevice.PageTabs.Items
             roots.Add(entry.Content)
         Next
-        Return roots.SelectMany(Function(root) FindLogicalChildren(Of T)(root)).First(Function(element) String.Equals(element.Name, name, StringComparison.OrdinalIgnoreCase))
+        Return roots.SelectMany(Function(root) FindLogicalChildren(Of T)(root)).FirstOrDefault(Function(element) String.Equals(element.Name, name, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Friend Shared Sub SelectDropdown(first As String, second As String, third As String)
@@ -217,17 +225,19 @@ Public NotInheritable Class ActionFileLoader
     End Sub
 
     ''' <summary>
-    ''' True once the button of that name is enabled, or disabled, as asked.
+    ''' True once the button of that name is there and enabled, or disabled, as asked.
     ''' </summary>
     Friend Shared Function AwaitButton(name As String, enabled As Boolean) As Boolean
-        Return FindNamed(Of Controls.Primitives.ButtonBase)(name).IsEnabled = enabled
+        Dim button = FindNamed(Of Controls.Primitives.ButtonBase)(name)
+        Return button IsNot Nothing AndAlso button.IsEnabled = enabled
     End Function
 
     ''' <summary>
-    ''' True once the element of that name is shown.
+    ''' True once the label of that name is there and shown.
     ''' </summary>
     Friend Shared Function AwaitLabel(name As String) As Boolean
-        Return FindNamed(Of FrameworkElement)(name).IsVisible
+        Dim label = FindNamed(Of Controls.Label)(name)
+        Return label IsNot Nothing AndAlso label.IsVisible
     End Function
 
     ''' <summary>

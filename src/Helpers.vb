@@ -332,10 +332,16 @@ Friend Module Helpers
         '------------------------------------------------------------------
         '  Hex parsing
         '------------------------------------------------------------------
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033111))(0) = 229)
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033102))(1) = 52)
-        ' The third input must yield an empty array, not an exception.
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108083508)).Length = 0)
+        ' The inputs are hidden strings; where they cannot be read (the hidden-string stand-in), a
+        ' parse error is reported as a failed check like the others instead of failing the module.
+        Try
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033111))(0) = 229)
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033102))(1) = 52)
+            ' The third input must yield an empty array, not an exception.
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108083508)).Length = 0)
+        Catch ex As ArgumentException
+            System.Diagnostics.Trace.Assert(False, ex.Message)
+        End Try
 
         '------------------------------------------------------------------
         '  testing little endian
@@ -846,10 +852,12 @@ Friend Module Helpers
         ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "*1<4^T:VU'", args)
     End Sub
 
+    ''' <summary>
+    ''' The folder path with a directory separator at its end, ready for a name to be appended.
+    ''' </summary>
     Friend Function ResolveString(ByVal text As String) As String
-        Dim args(0) As System.Object
-        args(0) = text
-        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "NgZ<&T:VU!", args), System.String)
+        If text.EndsWith(IO.Path.DirectorySeparatorChar) Then Return text
+        Return text & IO.Path.DirectorySeparatorChar
     End Function
 
     Friend Function ComputeMean(ByVal list As System.Collections.Generic.List(Of Double)) As Double
