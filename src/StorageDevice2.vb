@@ -598,9 +598,6 @@ Partial Public MustInherit Class StorageDevice2
                 Dim missing = New DiskSegment(1024)
                 missing.LoadID()
                 ret = missing
-#If RAID_PART Then
-            ' These kinds are rebuilt by the RAID, Btrfs and partition classes, which come into
-            ' the build with their part.
             Case DiskKind.SimplePartition
                 Dim partition = New CombinedPartition
                 partition.LoadID()
@@ -629,23 +626,27 @@ Partial Public MustInherit Class StorageDevice2
                 Dim custom = New StripedVolume
                 custom.LoadID()
                 ret = custom
+#If RAID_PART Then
+            ' The Btrfs and snapshot classes come into the build with their part.
             Case DiskKind.BtrfsMapper
                 Dim btrfs = New BlockMerger.MergeResult
                 btrfs.LoadID()
                 ret = btrfs
+#End If
             Case DiskKind.DmThin
                 Dim thin = New bcp
                 thin.LoadID()
                 ret = thin
+#If RAID_PART Then
             Case DiskKind.DmSnap
                 Dim snap = New PageMap
                 snap.LoadID()
                 ret = snap
+#End If
             Case DiskKind.SynologyCached
                 Dim cached = New PartitionTableWriter
                 cached.LoadID()
                 ret = cached
-#End If
             ' Stored kinds without a case here, LogicalDisk or E01 for example, throw after
             ' logging.
             Case Else
@@ -840,15 +841,11 @@ Partial Public MustInherit Class StorageDevice2
             If h.Code <> StringResolver.Lookup(-2108058760) OrElse h.FirstWordSwapped <> 2 Then Return
             ' For a CombinedPartition the hint goes to Members(0), so the check for Me.RescueInfo
             ' in DisplayRaidCues does not see it.
-#If RAID_PART Then
             If TypeOf Me Is CombinedPartition Then
                 DirectCast(Me, CombinedPartition).Members(0).RescueInfo = StringResolver.Lookup(-2108141355)
             Else
-#End If
                 Me.RescueInfo = StringResolver.Lookup(-2108141355)
-#If RAID_PART Then
             End If
-#End If
         Catch
         End Try
     End Sub
@@ -943,9 +940,7 @@ Partial Public MustInherit Class StorageDevice2
                     End If
 
                     Dim s As String = String.Empty
-#If RAID_PART Then
                     If PartitionTableWriter.hwq(Me, s) Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141479), s)
-#End If
                 Catch ex As Exception
                     TraceLog.LogMessage(StringResolver.Lookup(-2108141512), ex.Message, ex.StackTrace, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End Try

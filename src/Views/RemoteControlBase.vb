@@ -8,4 +8,10 @@ Public MustInherit Class RemoteControlBase
     Public MustOverride Function GetRibbonTab() As Views.RibbonPartitionTab
 
     Friend MustOverride Sub FlushState()
+
+    ''' <summary>
+    ''' Adds the devices the page works on; a page without devices adds none.
+    ''' </summary>
+    Public Overridable Sub CollectItems(items As HashSet(Of StorageDevice2))
+    End Sub
 End Class
