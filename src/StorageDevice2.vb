@@ -598,9 +598,6 @@ Partial Public MustInherit Class StorageDevice2
                 Dim missing = New DiskSegment(1024)
                 missing.LoadID()
                 ret = missing
-#If RAID_PART Then
-            ' These kinds are rebuilt by the RAID, Btrfs and partition classes, which come into
-            ' the build with their part.
             Case DiskKind.SimplePartition
                 Dim partition = New CombinedPartition
                 partition.LoadID()
@@ -629,23 +626,27 @@ Partial Public MustInherit Class StorageDevice2
                 Dim custom = New StripedVolume
                 custom.LoadID()
                 ret = custom
+#If RAID_PART Then
+            ' The Btrfs and snapshot classes come into the build with their part.
             Case DiskKind.BtrfsMapper
                 Dim btrfs = New BlockMerger.MergeResult
                 btrfs.LoadID()
                 ret = btrfs
+#End If
             Case DiskKind.DmThin
                 Dim thin = New bcp
                 thin.LoadID()
                 ret = thin
+#If RAID_PART Then
             Case DiskKind.DmSnap
                 Dim snap = New PageMap
                 snap.LoadID()
                 ret = snap
+#End If
             Case DiskKind.SynologyCached
                 Dim cached = New PartitionTableWriter
                 cached.LoadID()
                 ret = cached
-#End If
             ' Stored kinds without a case here, LogicalDisk or E01 for example, throw after
             ' logging.
             Case Else
@@ -840,43 +841,16 @@ Partial Public MustInherit Class StorageDevice2
             If h.Code <> StringResolver.Lookup(-2108058760) OrElse h.FirstWordSwapped <> 2 Then Return
             ' For a CombinedPartition the hint goes to Members(0), so the check for Me.RescueInfo
             ' in DisplayRaidCues does not see it.
-#If RAID_PART Then
             If TypeOf Me Is CombinedPartition Then
                 DirectCast(Me, CombinedPartition).Members(0).RescueInfo = StringResolver.Lookup(-2108141355)
             Else
-#End If
                 Me.RescueInfo = StringResolver.Lookup(-2108141355)
-#If RAID_PART Then
             End If
-#End If
         Catch
         End Try
     End Sub
 
-#If RAID_PART Then
-    ''' <summary>
-    ''' fdd is accepted as stored or byte-reversed. wai must be 0 or 90, wah 0, fdi and wam nonzero,
-    ''' and wan from 1 to 255.
-    ''' </summary>
-    Private Shared Function IsValidFileEntryHeader(h As FileEntryHeader) As Boolean
-        If h.fdd <> 2838187772UI Then
-            Dim raw = BitConverter.GetBytes(h.fdd)
-            If BitConverter.ToUInt32(New Byte() {raw(3), raw(2), raw(1), raw(0)}, 0) <> 2838187772UI Then
-                Return False
-            End If
-        End If
-        If h.wah <> 0 Or (Not (h.wai = 90) And h.wai <> 0) Then Return False
-        If h.fdi = 0 Then Return False
-        If h.wam = 0 Then Return False
-        If h.wan > 255 Then Return False
-        If h.wan = 0 Then Return False
-        Return True
-    End Function
-
-#End If
-
     Private Sub CheckRaidHeaderAt(dataBlock() As Byte, offset As Long)
-#If RAID_PART Then
         Try
             ' The cheap first-byte test avoids marshalling two structures at every scanned offset.
             If dataBlock(CInt(offset)) <> &HFC AndAlso dataBlock(CInt(offset)) <> &HA9 Then Return
@@ -884,13 +858,12 @@ Partial Public MustInherit Class StorageDevice2
             Dim interl As New VolumeHeader
             ReadStructure(dataBlock, offset, candidate)
             ReadStructure(dataBlock, offset, interl)
-            Dim ok1 = IsValidFileEntryHeader(candidate)
-            If ok1 Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), candidate.wak)
+            Dim ok1 = candidate.IsValid
+            If ok1 Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), candidate.Label)
             ' When both layouts match, the VolumeHeader text wins because it is set last.
-            If interl.wgf Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.qjn)
+            If interl.IsValid Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.Label)
         Catch
         End Try
-#End If
     End Sub
 
     ''' <summary>
@@ -967,9 +940,7 @@ Partial Public MustInherit Class StorageDevice2
                     End If
 
                     Dim s As String = String.Empty
-#If RAID_PART Then
                     If PartitionTableWriter.hwq(Me, s) Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141479), s)
-#End If
                 Catch ex As Exception
                     TraceLog.LogMessage(StringResolver.Lookup(-2108141512), ex.Message, ex.StackTrace, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End Try
