@@ -349,6 +349,32 @@ Partial Friend MustInherit Class FatVolumeBase
         TraceLog.LogMessage(StringResolver.Lookup(-2108051208), haaga.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Votes for a layout: a directory entry's first cluster c and the position p of a found file
+    ''' of the same kind agree on cluster size s and cluster-0 position p - c*s. Each power of two
+    ''' from 512 bytes to 32 MiB is tried. Worker slot takes every SlotCount-th first cluster. The
+    ''' key holds the cluster size in High and the position, as its 64 bits, in Low.
+    ''' </summary>
+    Private Function CollectMatches(slot As Integer, state As ParallelLoopState, local As SplitDictionary(Of CacheKey, Long)) As SplitDictionary(Of CacheKey, Long)
+        For k As Integer = slot To _currentOffsets.Count - 1 Step ThreadSlot.SlotCount
+            Dim cluster As Long = _currentOffsets(k)
+            For Each position As Long In _currentPaths
+                Dim size As Long = 512
+                While size <= 33554432
+                    Dim origin As Long = position - cluster * size
+                    If origin Mod 512 = 0 Then
+                        Dim key As New CacheKey(CULng(size), BitConverter.ToUInt64(BitConverter.GetBytes(origin), 0))
+                        Dim votes As Long = 0
+                        local.TryGetValue(key, votes)
+                        local(key) = votes + 1
+                    End If
+                    size *= 2
+                End While
+            Next
+        Next
+        Return local
+    End Function
+
     Protected Delegate Sub ReadSectorCallback(offzet As Long, bafer() As Byte, count As Integer, qusz As Long)
     ''' <summary>
     ''' Names are uppercased. A whole name listed in gsc is its own key; otherwise an extension
@@ -421,7 +447,7 @@ Partial Friend MustInherit Class FatVolumeBase
         If astral = _zeroCluster Then
             nam_t = CreateRoot()
         ElseIf Not _clusterNodes.TryGetValue(astral, nam_t) Then
-            nam_t = New FolderNode(Me) : nam_t.__nd152234ab194ff03be6a56a5(astral.ToString(StringResolver.Lookup(-2108051296)))
+            nam_t = New FolderNode(Me) : nam_t.SetName(astral.ToString(StringResolver.Lookup(-2108051296)))
             TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), astral, sektor, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             _clusterNodes(astral) = nam_t
@@ -431,13 +457,13 @@ Partial Friend MustInherit Class FatVolumeBase
         ' the same first cluster replaces it. RelinkEntries then builds its folder and attaches
         ' it.
         If CInt(puj) And CInt(EntryAttributes.Directory) Then
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), ysix.__nd0dcac8aa12b2caf41f6b242(), ysix.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), ysix.GetName(), ysix.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             _pendingEntries(ysix.GetFirstCluster()) = ysix : _clusterRemap(ysix.GetFirstCluster()) = astral
         Else
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), ysix.__nd0dcac8aa12b2caf41f6b242(), nam_t.__nd0dcac8aa12b2caf41f6b242(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), ysix.GetName(), nam_t.GetName(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             nam_t.Files.Add(ysix)
             SetBusyCount(GetBusyCount() + 1)
-            ysix.taj(nam_t)
+            ysix.SetParent(nam_t)
         End If
     End Sub
 
@@ -452,19 +478,19 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim przevalsky3 As New Dictionary(Of Long, FolderNode)
         For Each item In _pendingEntries
             Dim jork = item.Value
-            jork.uvn(Me, 0)
-            jork.uvo(Me, 0)
+            jork.BeginRead(Me, 0)
+            jork.PrepareRead(Me, 0)
             ' For chain-following entries GetClusterList asserts that _chain is set, so the chain
             ' must be built before this call.
             Dim combs = jork.GetClusterList(Me)
-            jork.uvq(Me, 0)
+            jork.EndRead(Me, 0)
 
-            Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.__nbcac7107dd6f1b1aa0008943(DirectCast(jork, VersionedItem).IsActive())
+            Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.SetDeleted(DirectCast(jork, VersionedItem).IsDeleted())
             Dim astral = _volume.prn + jork.GetFirstCluster() * _volume.GetScaledTimestamp()
             przevalsky3(astral) = observerlikeNoun
             CreateRoot().Subdirs.Add(observerlikeNoun)
-            observerlikeNoun.taj(CreateRoot())
-            observerlikeNoun.__nd152234ab194ff03be6a56a5(jork.__nd0dcac8aa12b2caf41f6b242())
+            observerlikeNoun.SetParent(CreateRoot())
+            observerlikeNoun.SetName(jork.GetName())
             For i As Integer = 0 To combs.Count - 1
                 Dim yom As FolderNode = Nothing
                 Dim kippur = _volume.prn + combs(i) * _volume.GetScaledTimestamp()
@@ -473,7 +499,7 @@ Partial Friend MustInherit Class FatVolumeBase
                     Dim daggerized As FatFileEntry
                     For j = 0 To yom.Files.Count - 1
                         daggerized = CType(yom.Files(j), FatFileEntry)
-                        daggerized.taj(observerlikeNoun)
+                        daggerized.SetParent(observerlikeNoun)
                         observerlikeNoun.Files.Add(daggerized)
                     Next
 
@@ -498,10 +524,10 @@ Partial Friend MustInherit Class FatVolumeBase
             pratz = przevalsky3.TryGetValue(aurora, point)
             If pratz Then pratz = postunderfelt.TryGetValue(sector, points)
             If pratz AndAlso Not points.Equals(point) Then
-                point.tai()?.Subdirs.Remove(point)
+                point.GetParent()?.Subdirs.Remove(point)
                 points.Subdirs.Add(point)
 
-                point.taj(points)
+                point.SetParent(points)
             End If
         Next
     End Sub
@@ -608,14 +634,14 @@ Partial Friend MustInherit Class FatVolumeBase
         MyBase.WriteHeader()
         _volume.Serialize()
     End Sub
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub ReadHeader()
+        MyBase.ReadHeader()
         _volume = New TextureInfo : _volume.__n2b7deda6e0cf05cd6d2c36d6()
     End Sub
 
     ''' <summary>
     ''' When IsContiguous is True, clusters come from the allocation-table chain built by
-    ''' ReadClusters. When it is False, they are taken as consecutive from the first cluster.
+    ''' LoadCore. When it is False, they are taken as consecutive from the first cluster.
     ''' </summary>
     Friend NotInheritable Class FatFileEntry
         Inherits VersionedItem
@@ -631,13 +657,13 @@ Partial Friend MustInherit Class FatVolumeBase
             _node = New FileEntry(Me)
             SetFirstCluster(firstCluster)
             SetContiguous(contiguous)
-            __nd152234ab194ff03be6a56a5(name)
-            DirectCast(Me, VersionedItem).__nbcac7107dd6f1b1aa0008943(active)
+            SetName(name)
+            DirectCast(Me, VersionedItem).SetDeleted(active)
             SetVersionId(versionId)
             SetFileSize(fileSize)
             SetMarked(marked)
-            __n8ce3df566ac514279ab8ee12(stamp1)
-            __n4d90b374cce0b513f040544c(stamp2)
+            SetCreateTime(stamp1)
+            SetModifyTime(stamp2)
         End Sub
 
         Public Sub New(owner As StorageDevice)
@@ -676,8 +702,8 @@ Partial Friend MustInherit Class FatVolumeBase
             _isMarked = value
         End Sub
 
-        Friend Overrides Sub ResetVersion()
-            MyBase.ResetVersion()
+        Friend Overrides Sub Serialize()
+            MyBase.Serialize()
             Dim value As Long = GetFirstCluster()
             Dim data As Byte() = BinaryIo.Buffer
             data(0) = CByte(value And 255L)
@@ -717,8 +743,8 @@ Partial Friend MustInherit Class FatVolumeBase
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
         End Sub
 
-        Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6(scanner As IScanner)
-            MyBase.__n2b7deda6e0cf05cd6d2c36d6(scanner)
+        Friend Overrides Sub Deserialize(scanner As IScanner)
+            MyBase.Deserialize(scanner)
             Dim flag As Boolean
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             SetFirstCluster(BitConverter.ToInt64(BinaryIo.Buffer, 0))
@@ -748,11 +774,11 @@ Partial Friend MustInherit Class FatVolumeBase
             SetMarked(flag)
         End Sub
 
-        Protected Overrides Sub VerifyCallback(state As Object, index As Integer)
+        Protected Overrides Sub OpenCore(state As Object, index As Integer)
             Trace.Assert(index = 0)
         End Sub
 
-        Protected Overrides Sub ReadClusters(state As Object, index As Integer)
+        Protected Overrides Sub LoadCore(state As Object, index As Integer)
             Trace.Assert(index = 0)
             Dim fat As FatVolumeBase = CType(state, FatVolumeBase)
             Dim info As TextureInfo = fat._volume
@@ -815,7 +841,7 @@ Partial Friend MustInherit Class FatVolumeBase
             End If
         End Sub
 
-        Protected Overrides Sub WriteClusters(state As Object, position As Long, count As Long, data As Byte(), dataOffset As Long, index As Integer)
+        Protected Overrides Sub ReadCore(state As Object, position As Long, count As Long, data As Byte(), dataOffset As Long, index As Integer)
             Trace.Assert(index = 0)
             Dim fat As FatVolumeBase = CType(state, FatVolumeBase)
             If count = 0 Then Return
@@ -824,13 +850,13 @@ Partial Friend MustInherit Class FatVolumeBase
             ' fill 200 bytes and leave count 100. With a file size of 950, the check below clears
             ' those bytes and reads only 50.
             If position + count > GetVersionId() Then
-                If FillPattern.fxu.Length = 0 Then
+                If FillPattern.Pattern.Length = 0 Then
                     NativeCrypto.Zerofill(data, CInt(dataOffset), CInt(count))
                 Else
                     Dim patternIndex As Integer = 0
                     For k As Long = dataOffset To dataOffset + count - 1
-                        data(CInt(k)) = FillPattern.fxu(patternIndex)
-                        patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                        data(CInt(k)) = FillPattern.Pattern(patternIndex)
+                        patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
                     Next
                 End If
                 count = GetVersionId() - position
@@ -897,10 +923,10 @@ Partial Friend MustInherit Class FatVolumeBase
         End Function
 
         ''' <summary>
-        ''' After the chain is returned to the pool, WriteClusters and GetClusterList assert on
-        ''' chain-following entries until ReadClusters runs again.
+        ''' After the chain is returned to the pool, ReadCore and GetClusterList assert on
+        ''' chain-following entries until LoadCore runs again.
         ''' </summary>
-        Protected Overrides Sub ReleaseBuffers(state As Object, index As Integer)
+        Protected Overrides Sub CloseCore(state As Object, index As Integer)
             Trace.Assert(index = 0)
             If _chain IsNot Nothing Then
                 ClusterChainBuffer.Pool.[Return](_chain)
@@ -958,5 +984,6 @@ Partial Friend MustInherit Class FatVolumeBase
         NoScrubData = 131072
         RecallOnOpen = 262144
         RecallOnDataAccess = 4194304
+        LongName = [ReadOnly] Or Hidden Or System Or VolumeLabel
     End Enum
 End Class
