@@ -187,14 +187,14 @@ Public Class DiskImageTests
         End Try
     End Sub
 
-    ' The raw and VHD images the export menu creates hold the source disk's bytes once the copy
-    ' closes them; qemu-img reads the VHD as the same disk.
+    ' The raw, VHD and VHDX images the export menu creates hold the source disk's bytes once the
+    ' copy closes them; qemu-img reads the VHD and the VHDX as the same disk.
     <Fact>
     Public Sub ExportedImagesHoldTheSourceBytes()
         Dim source = FillPattern.OpenImage(MakeCowd())
         Dim data(ImageSize - 1) As Byte
         source.TryReadCached(0, data, ImageSize, 0, 0)
-        For Each mode In {FillPattern.ImageLoadMode.Raw, FillPattern.ImageLoadMode.Vhd}
+        For Each mode In {FillPattern.ImageLoadMode.Raw, FillPattern.ImageLoadMode.Vhd, FillPattern.ImageLoadMode.Vhdx}
             Dim target = FillPattern.CreateImage(Path.Combine(_folder, "copy." & mode.ToString()), mode, source)
             Assert.True(target.TryReadRaw(0, data, ImageSize, 0, 0))
             target.Initialize()
@@ -202,6 +202,7 @@ Public Class DiskImageTests
         source.Initialize()
         Assert.Equal(_raw, File.ReadAllBytes(Path.Combine(_folder, "copy.Raw")))
         QemuImg("compare", "-f", "vpc", "-F", "raw", Path.Combine(_folder, "copy.Vhd"), _rawPath)
+        QemuImg("compare", "-f", "vhdx", "-F", "raw", Path.Combine(_folder, "copy.Vhdx"), _rawPath)
     End Sub
 
 End Class
