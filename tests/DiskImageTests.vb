@@ -120,6 +120,7 @@ Public Class DiskImageTests
             PageGroups.PendingPages.Add(device)
         Next
         BinaryIo.Output = New MemoryStream()
+        BinaryIo.DeviceMap.Clear()
         Dim signatures = opened.Select(Function(d) d.Signature).ToArray()
         For Each device In opened
             device.WriteHeader()
