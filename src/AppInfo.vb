@@ -1,21 +1,24 @@
 Friend Module AppInfo
+    ''' <summary>
+    ''' The build part of the program's assembly version.
+    ''' </summary>
     Friend Function GetBuildNumber() As Integer
-        Return DirectCast(ScriptHost.GetEngine().Evaluate(ScriptHost.GetScope(), "", Nothing), Integer)
+        Return GetType(AppInfo).Assembly.GetName().Version.Build
     End Function
 
     Friend Function GetBuildDate() As Date
-        Return DirectCast(ScriptHost.GetEngine().Evaluate(ScriptHost.GetScope(), "", Nothing), Date)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "", Nothing), Date)
     End Function
 
     Friend Function GetProductName() As String
-        Return DirectCast(ScriptHost.GetEngine().Evaluate(ScriptHost.GetScope(), "", Nothing), String)
+        Return New ApplicationServices.AssemblyInfo(GetType(AppInfo).Assembly).ProductName
     End Function
 
     Friend Function GetCompanyName() As String
-        Return DirectCast(ScriptHost.GetEngine().Evaluate(ScriptHost.GetScope(), "", Nothing), String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "", Nothing), String)
     End Function
 
     Friend Function GetTitle() As String
-        Return DirectCast(ScriptHost.GetEngine().Evaluate(ScriptHost.GetScope(), "", Nothing), String)
+        Return New ApplicationServices.AssemblyInfo(GetType(AppInfo).Assembly).Title
     End Function
 End Module

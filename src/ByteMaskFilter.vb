@@ -26,7 +26,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
     Shared Sub New()
         Dim sectorsOptions As String = String.Empty
 
-        If Configuration2.pwl(StringResolver.Lookup(-2108148371), sectorsOptions) Then
+        If Configuration2.TryGetValue(StringResolver.Lookup(-2108148371), sectorsOptions) Then
             If Not String.IsNullOrWhiteSpace(sectorsOptions) Then
                 ' A value that is not a number makes Parse throw. Inside a shared constructor this
                 ' surfaces as TypeInitializationException on first use of the class.
@@ -35,7 +35,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
             End If
         End If
 
-        If Configuration2.pwl(StringResolver.Lookup(-2108148480), sectorsOptions) Then
+        If Configuration2.TryGetValue(StringResolver.Lookup(-2108148480), sectorsOptions) Then
             If Not String.IsNullOrWhiteSpace(sectorsOptions) Then
                 ' The configured value is a sector count; shifting left by 9 multiplies it by 512
                 ' to give bytes. For example, 1000 becomes 512000, so reads starting at byte
@@ -243,7 +243,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
                 Try
                     bytesReturned = 0UI
 
-                    If NativeMethods3.gyn(Me.Handle, ioctlControlCode, inBuffer, CUInt(inBufferSize), outBuffer, CUInt(outBufferSize), bytesReturned, IntPtr.Zero) Then
+                    If NativeMethods3.DeviceIoControl(Me.Handle, ioctlControlCode, inBuffer, CUInt(inBufferSize), outBuffer, CUInt(outBufferSize), bytesReturned, IntPtr.Zero) Then
                         ' A successful call that returns no entries means the range lies entirely
                         ' in an unallocated hole of the sparse file.
                         If bytesReturned = 0 Then

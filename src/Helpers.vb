@@ -332,10 +332,16 @@ Friend Module Helpers
         '------------------------------------------------------------------
         '  Hex parsing
         '------------------------------------------------------------------
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033111))(0) = 229)
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033102))(1) = 52)
-        ' The third input must yield an empty array, not an exception.
-        System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108083508)).Length = 0)
+        ' The inputs are hidden strings; where they cannot be read (the hidden-string stand-in), a
+        ' parse error is reported as a failed check like the others instead of failing the module.
+        Try
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033111))(0) = 229)
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108033102))(1) = 52)
+            ' The third input must yield an empty array, not an exception.
+            System.Diagnostics.Trace.Assert(ParseHexString(StringResolver.Lookup(-2108083508)).Length = 0)
+        Catch ex As ArgumentException
+            System.Diagnostics.Trace.Assert(False, ex.Message)
+        End Try
 
         '------------------------------------------------------------------
         '  testing little endian
@@ -606,7 +612,7 @@ Friend Module Helpers
         aux2 = 0
 
         ' A zero return yields 0, so a failed parse cannot be told apart from a parsed zero.
-        If (NativeMethods3.gzo(text, result, aux1, aux2) = 0) Then
+        If (NativeMethods3.GetDiskFreeSpaceEx(text, result, aux1, aux2) = 0) Then
             Return 0
         End If
 
@@ -746,21 +752,21 @@ Friend Module Helpers
     Friend Function FormatInt(ByVal aMax As System.Int32) As String
         Dim args(0) As System.Object
         args(0) = aMax
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "%%3NNT:VTA", args), System.String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "%%3NNT:VTA", args), System.String)
     End Function
 
     Friend Function LocateForm(ByVal aMessage As String, ByVal aStart As System.Windows.Forms.Form) As System.Windows.Forms.Form
         Dim args(1) As System.Object
         args(0) = aMessage
         args(1) = aStart
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "9:;38T:VT?", args), System.Windows.Forms.Form)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "9:;38T:VT?", args), System.Windows.Forms.Form)
     End Function
 
     Friend Sub SetFormOwner(ByVal form As System.Windows.Forms.Form, aMain As System.Windows.Forms.Form)
         Dim args(1) As System.Object
         args(0) = form
         args(1) = aMain
-        ScriptHost.onm().csh(ScriptHost.onk(), "I$pCiT:VU%", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "I$pCiT:VU%", args)
     End Sub
 
     Friend Function ParseHexString(ByVal bText As String) As Byte()
@@ -843,13 +849,15 @@ Friend Module Helpers
         Dim args(1) As System.Object
         args(0) = afile
         args(1) = form
-        ScriptHost.onm().csh(ScriptHost.onk(), "*1<4^T:VU'", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "*1<4^T:VU'", args)
     End Sub
 
+    ''' <summary>
+    ''' The folder path with a directory separator at its end, ready for a name to be appended.
+    ''' </summary>
     Friend Function ResolveString(ByVal text As String) As String
-        Dim args(0) As System.Object
-        args(0) = text
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "NgZ<&T:VU!", args), System.String)
+        If text.EndsWith(IO.Path.DirectorySeparatorChar) Then Return text
+        Return text & IO.Path.DirectorySeparatorChar
     End Function
 
     Friend Function ComputeMean(ByVal list As System.Collections.Generic.List(Of Double)) As Double
@@ -1096,14 +1104,14 @@ Friend Module Helpers
     Friend Sub RefreshComboBox(ByVal obj As System.Windows.Forms.ComboBox)
         Dim args(0) As System.Object
         args(0) = obj
-        ScriptHost.onm().csh(ScriptHost.onk(), "3162%T:VTr", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "3162%T:VTr", args)
     End Sub
 
     Friend Function GetComboEncoding(obj As System.Windows.Forms.ComboBox) As System.Text.Encoding
         Dim args(0) As System.Object
         args(0) = obj
         Dim selectedEncoding As System.Text.Encoding
-        selectedEncoding = DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), ".%$EiT:VU4", args), System.Text.Encoding)
+        selectedEncoding = DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), ".%$EiT:VU4", args), System.Text.Encoding)
         Return selectedEncoding
     End Function
 
@@ -1175,14 +1183,14 @@ Friend Module Helpers
     ''' <returns>Can be opened (True) Or Not (False)</returns>
     Friend Function CanOpenFile(ByVal FolderName As String) As Boolean
 
-        Dim fileHandle As System.IntPtr = NativeMethods3.gyj(StringResolver.Lookup(-2108049143) + FolderName, &H80000000UI, 3UI, System.IntPtr.Zero, 3UI, 0UI, System.IntPtr.Zero)
+        Dim fileHandle As System.IntPtr = NativeMethods3.CreateFile(StringResolver.Lookup(-2108049143) + FolderName, &H80000000UI, 3UI, System.IntPtr.Zero, 3UI, 0UI, System.IntPtr.Zero)
 
-        ' Only a result different from NativeMethods3.gyh counts as success.
-        If (fileHandle = NativeMethods3.gyh) Then
+        ' Only a result different from NativeMethods3.InvalidHandleValue counts as success.
+        If (fileHandle = NativeMethods3.InvalidHandleValue) Then
             Return False
         End If
 
-        NativeMethods3.gym(fileHandle)
+        NativeMethods3.CloseHandle(fileHandle)
 
         Return True
     End Function
@@ -1429,7 +1437,7 @@ Friend Module Helpers
     End Function
 
     Friend Function GetInvokerText() As String
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "m?j</T:VU]", Nothing), System.String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "m?j</T:VU]", Nothing), System.String)
     End Function
 
     <Serializable>
@@ -1826,7 +1834,7 @@ Friend Module Helpers
             Dim args(1) As System.Object
             args(0) = Me
             args(1) = error_
-            ScriptHost.onm().csh(ScriptHost.onk(), "8!o^3T:VUY", args)
+            ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "8!o^3T:VUY", args)
         End Sub
 
         Friend ReadOnly Property ChecksumValue() As Int64
