@@ -1,4 +1,4 @@
-Option Explicit On
+﻿Option Explicit On
 Option Strict On
 
 Imports System.Runtime.InteropServices
@@ -231,13 +231,13 @@ Partial Public MustInherit Class StorageDevice2
     ''' narrowed to Integer.
     ''' </summary>
     Private Shared Sub FillUnreadable(buffer() As Byte, index As Long, length As Long)
-        If FillPattern.fxu.Length = 0 Then
+        If FillPattern.Pattern.Length = 0 Then
             NativeCrypto.Zerofill(buffer, CInt(index), CInt(length))
         Else
             Dim patternIndex = 0
             For position = index To index + length - 1
-                buffer(CInt(position)) = FillPattern.fxu(patternIndex)
-                patternIndex = (patternIndex + 1) Mod FillPattern.fxu.Length
+                buffer(CInt(position)) = FillPattern.Pattern(patternIndex)
+                patternIndex = (patternIndex + 1) Mod FillPattern.Pattern.Length
             Next
         End If
     End Sub
@@ -483,11 +483,11 @@ Partial Public MustInherit Class StorageDevice2
     ''' </summary>
     Private Function RunRescueStep3() As Boolean
         Dim dialogResult = False
-        System.Threading.ThreadPool.QueueUserWorkItem(Sub() ScanSession.rho())
+        System.Threading.ThreadPool.QueueUserWorkItem(Sub() BufferPool.ClearPool())
         System.Windows.Application.Current.Dispatcher.Invoke(
             Sub()
                 Dim dialog As New Views.TextInputDialog()
-                dialog.SetText(String.Format(StringResolver.Lookup(-2108138552), Me.DisplayName))
+                dialog.Text = String.Format(StringResolver.Lookup(-2108138552), Me.DisplayName)
                 dialog.Owner = System.Windows.Application.Current.MainWindow
                 dialogResult = dialog.ShowDialog().Equals(True)
             End Sub)
@@ -626,18 +626,23 @@ Partial Public MustInherit Class StorageDevice2
                 Dim custom = New StripedVolume
                 custom.LoadID()
                 ret = custom
+#If RAID_PART Then
+            ' The Btrfs and snapshot classes come into the build with their part.
             Case DiskKind.BtrfsMapper
                 Dim btrfs = New BlockMerger.MergeResult
                 btrfs.LoadID()
                 ret = btrfs
+#End If
             Case DiskKind.DmThin
                 Dim thin = New bcp
                 thin.LoadID()
                 ret = thin
+#If RAID_PART Then
             Case DiskKind.DmSnap
                 Dim snap = New PageMap
                 snap.LoadID()
                 ret = snap
+#End If
             Case DiskKind.SynologyCached
                 Dim cached = New PartitionTableWriter
                 cached.LoadID()
@@ -845,25 +850,6 @@ Partial Public MustInherit Class StorageDevice2
         End Try
     End Sub
 
-    ''' <summary>
-    ''' fdd is accepted as stored or byte-reversed. wai must be 0 or 90, wah 0, fdi and wam nonzero,
-    ''' and wan from 1 to 255.
-    ''' </summary>
-    Private Shared Function IsValidFileEntryHeader(h As FileEntryHeader) As Boolean
-        If h.fdd <> 2838187772UI Then
-            Dim raw = BitConverter.GetBytes(h.fdd)
-            If BitConverter.ToUInt32(New Byte() {raw(3), raw(2), raw(1), raw(0)}, 0) <> 2838187772UI Then
-                Return False
-            End If
-        End If
-        If h.wah <> 0 Or (Not (h.wai = 90) And h.wai <> 0) Then Return False
-        If h.fdi = 0 Then Return False
-        If h.wam = 0 Then Return False
-        If h.wan > 255 Then Return False
-        If h.wan = 0 Then Return False
-        Return True
-    End Function
-
     Private Sub CheckRaidHeaderAt(dataBlock() As Byte, offset As Long)
         Try
             ' The cheap first-byte test avoids marshalling two structures at every scanned offset.
@@ -872,10 +858,10 @@ Partial Public MustInherit Class StorageDevice2
             Dim interl As New VolumeHeader
             ReadStructure(dataBlock, offset, candidate)
             ReadStructure(dataBlock, offset, interl)
-            Dim ok1 = IsValidFileEntryHeader(candidate)
-            If ok1 Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), candidate.wak)
+            Dim ok1 = candidate.IsValid
+            If ok1 Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), candidate.Label)
             ' When both layouts match, the VolumeHeader text wins because it is set last.
-            If interl.wgf Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.qjn)
+            If interl.IsValid Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.Label)
         Catch
         End Try
     End Sub
@@ -1000,12 +986,30 @@ Partial Public MustInherit Class StorageDevice2
 
     Friend Overridable ReadOnly Property IsMounted As Boolean
         Get
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "&t55UT:VT]", New Object() {Me}), Boolean)
+            Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "&t55UT:VT]", New Object() {Me}), Boolean)
         End Get
     End Property
 
     Friend Overridable Sub UpdateSize(value As Long)
-        ScriptHost.onm().csh(ScriptHost.onk(), "baY#fT:VU@", New Object() {Me, value})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "baY#fT:VU@", New Object() {Me, value})
+    End Sub
+
+    Friend Overridable Function GetTotalSize() As Long
+        Return GetSize()
+    End Function
+
+    Friend Overridable Sub ReleaseMembers()
+    End Sub
+
+    Friend Overridable Function TryAcquireMembers() As Boolean
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Serves the reads queued on this device.
+    ''' </summary>
+    Friend Overridable Sub Synchronize()
+        FlushPendingWrites()
     End Sub
 
     Friend Overridable Function GetSectorSize() As Long
@@ -1066,7 +1070,7 @@ Partial Public MustInherit Class StorageDevice2
     End Function
 
     Protected Sub ShowInListView(lvi As System.Windows.Forms.ListView, addgroup As Integer, modelAndSize_Text As String, iodevInfo1_Text As String, spare_Text As String)
-        ScriptHost.onm().csh(ScriptHost.onk(), "hOBq#T:VU8", New Object() {Me, lvi, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "hOBq#T:VU8", New Object() {Me, lvi, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
     End Sub
 
     Friend Overridable Sub PopulateListView(lvi As System.Windows.Forms.ListView)
@@ -1082,23 +1086,37 @@ Partial Public MustInherit Class StorageDevice2
     End Function
 
     Friend Sub SetRange(offset As Long, hash As StreamingHashBase)
-        ScriptHost.onm().csh(ScriptHost.onk(), "XIGWFT:VU5", New Object() {Me, offset, hash})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "XIGWFT:VU5", New Object() {Me, offset, hash})
     End Sub
 
+    ''' <summary>
+    ''' Identifies the device across sessions: a hash of its detection key and its first 4 KiB,
+    ''' kept until a write clears it.
+    ''' </summary>
     Public ReadOnly Property Signature() As Byte()
         Get
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "r0s+AT:VU*", New Object() {Me}), Byte())
+            If _signatureCache Is Nothing Then
+                Dim head(4095) As Byte
+                TryReadCached(0, head, head.Length, 0, 0)
+                Dim key = System.Text.Encoding.UTF8.GetBytes(GetDetectionKey())
+                Using hash = System.Security.Cryptography.MD5.Create()
+                    hash.TransformBlock(key, 0, key.Length, Nothing, 0)
+                    hash.TransformFinalBlock(head, 0, head.Length)
+                    _signatureCache = hash.Hash
+                End Using
+            End If
+            Return _signatureCache
         End Get
     End Property
 
     Default Friend ReadOnly Property MatchesSignature(candidate As Byte()) As Boolean
         Get
-            Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "URR[=T:VUP", New Object() {Me, candidate}), Boolean)
+            Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "URR[=T:VUP", New Object() {Me, candidate}), Boolean)
         End Get
     End Property
 
     Friend Function GetDescription() As String
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "*1N@`T:VUE", New Object() {Me}), String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "*1N@`T:VUE", New Object() {Me}), String)
     End Function
 
     Friend Overridable Function GetBusType() As NativeMethods3.BusType
@@ -1132,7 +1150,7 @@ Partial Public MustInherit Class StorageDevice2
     End Property
 
     Protected Shared Function GetBusTypeName(id As Byte) As String
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "fpS7qT:VV;", New Object() {id}), String)
+        Return DirectCast(ScriptHost.GetDispatcher().cgf(ScriptHost.GetResourceStream(), "fpS7qT:VV;", New Object() {id}), String)
     End Function
 
     Public Overrides Function ToString() As String
@@ -1274,11 +1292,11 @@ Partial Public MustInherit Class StorageDevice2
     End Sub
 
     Friend Sub NotifyStarted()
-        ScriptHost.onm().csh(ScriptHost.onk(), "E132^T:VTN", New Object() {Me})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "E132^T:VTN", New Object() {Me})
     End Sub
 
     Friend Sub NotifyStopped()
-        ScriptHost.onm().csh(ScriptHost.onk(), "-CU?iT:VTt", New Object() {Me})
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "-CU?iT:VTt", New Object() {Me})
     End Sub
 
     Friend Shared Function SumBytesTransferred(devices As IList(Of StorageDevice2)) As Long
@@ -1357,6 +1375,8 @@ Partial Public MustInherit Class StorageDevice2
         End Set
     End Property
 
+#If SMART_PART Then
+    ' The SMART views come into the build with the drive details pages.
     Public Property SmartData As System.Collections.ObjectModel.ObservableCollection(Of SmartAttribute) = New System.Collections.ObjectModel.ObservableCollection(Of SmartAttribute)()
     Public Property NvmeData As System.Collections.ObjectModel.ObservableCollection(Of ExportStatistic) = New System.Collections.ObjectModel.ObservableCollection(Of ExportStatistic)()
     Public Property SmartLog As System.Collections.ObjectModel.ObservableCollection(Of Views.SmartLogEntry) = New System.Collections.ObjectModel.ObservableCollection(Of Views.SmartLogEntry)()
@@ -1404,6 +1424,7 @@ Partial Public MustInherit Class StorageDevice2
             Throw New InvalidOperationException()
         End Set
     End Property
+#End If
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
@@ -1752,6 +1773,30 @@ Partial Public MustInherit Class StorageDevice2
         End Sub
 
     End Class
+
+    ''' <summary>
+    ''' How AttachChild opens a device, and whether an out-of-range read fills the buffer. Opening
+    ''' for reading is 0, the only mode MappedFileSource accepts.
+    ''' </summary>
+    Friend Enum AccessMode
+        None = 0
+        Normal = 0
+        Read = 0
+        Write = 1
+        ReadWriteOnly = 2
+        VmdkExtent = 3
+        devRoot = 4
+    End Enum
+
+    Friend Enum AccessMode2
+        None = 0
+    End Enum
+
+    Friend Enum UnusedAreaRescueProcedure
+        RestartHidden = 0
+        RestartNormal = 1
+        RestartCopyEm = 2
+    End Enum
 
     ''' <summary>
     ''' Values are written to saved data as single bytes, so existing numbers must not change.
