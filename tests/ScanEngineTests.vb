@@ -114,6 +114,14 @@ Public Class ScanEngineTests
         Assert.Equal(saved.Length, saved.Position)
         Assert.Equal(Describe(host.GetHostReference()), Describe(reopened.GetHostReference()))
         Assert.Equal(Notes, ReadAll(FilesByName(reopened.Stages(0)(0).GetRoot())("Meeting notes.txt")))
+
+        ' A damaged save is refused rather than read as another tree.
+        Dim damaged As Byte() = saved.ToArray()
+        damaged(damaged.Length - 1) = CByte(damaged(damaged.Length - 1) Xor 1)
+        BinaryIo.Output = New MemoryStream(damaged)
+        BinaryIo.Sequence = 0
+        Dim broken As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
+        Assert.Throws(Of InvalidOperationException)(Sub() broken.ReadStateSnapshot())
     End Sub
 
     Private Shared Function Scan(image As String) As HostContext
