@@ -173,8 +173,6 @@ Friend NotInheritable Class AgTable
         ReadyEvent.Set()
     End Sub
 
-    Friend Overrides Sub SetIdle(idle As Boolean)
-    End Sub
 
     ''' <summary>
     ''' Looks at the start of every 512-byte sector of the chunk.
@@ -204,10 +202,21 @@ Friend NotInheritable Class AgTable
     End Sub
 
     ''' <summary>
-    ''' Runs after every file-system stage, so their claims are complete. A found file runs to the
-    ''' next signature on the drive, to its kind's size limit, or to the drive end.
+    ''' Runs after every file-system stage, so their claims are complete.
     ''' </summary>
     Friend Overrides Sub ReportStatus(status As TimeConversion.ScanStatus)
+        SetIdle(True)
+        LogStatus(status)
+    End Sub
+
+    ''' <summary>
+    ''' Shows the files found so far, each in a folder of its kind, in place of those shown before. A
+    ''' found file runs to the next signature on the drive, to its kind's size limit, or to the
+    ''' drive end.
+    ''' </summary>
+    Friend Overrides Sub SetIdle(idle As Boolean)
+        _root.Subdirs.Clear()
+        SetBusyCount(0)
         Dim positions As New List(Of Long)(_hits.Keys)
         Dim folders As New Dictionary(Of LaunchOptions, FolderNode)
         For i As Integer = 0 To positions.Count - 1
@@ -231,7 +240,6 @@ Friend NotInheritable Class AgTable
             folder.Files.Add(file)
             SetBusyCount(GetBusyCount() + 1)
         Next
-        LogStatus(status)
     End Sub
 
     Private Function IsClaimed(position As Long) As Boolean
