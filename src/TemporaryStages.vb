@@ -1,8 +1,8 @@
 ' TEMPORARY. HostContext builds one stage per file-system type; the stages below have issues of
 ' their own that have not landed yet. Until each lands, its class stands here under its own name
 ' and finds nothing, so that the scan engine builds and runs. Each stage's issue deletes its class
-' from this file (the page's issue deletes ExtractWindow, the NTFS issue ByteBuffer2, the media
-' issue MediaFileChecker); the file goes once it is empty.
+' from this file (the page's issue deletes ExtractWindow, the NTFS issue ByteBuffer2); the file
+' goes once it is empty.
 
 Friend MustInherit Class TemporaryStage
     Inherits ScopedBase
@@ -145,28 +145,3 @@ Namespace Views
         End Function
     End Class
 End Namespace
-
-''' <summary>
-''' The media check (MediaFileChecker.vb, its own issue) is not in the build yet. Until it is, this
-''' stands in with the members the scan uses, and checks no file.
-''' </summary>
-Friend NotInheritable Class MediaFileChecker
-    Friend Enum CheckResult As Byte
-        NotTested = 0
-        UnknownExtension
-        Good
-        Bad
-        MissingBtrfsChunk
-    End Enum
-
-    Friend Shared ReadOnly TypeLabels As String() = New String(4) {}
-    Friend Shared ReadOnly HighlightColors As System.Windows.Media.Color() = New System.Windows.Media.Color(4) {}
-    Friend Shared ReadOnly SupportedExtensions As New HashSet(Of String)
-
-    Friend Shared Function CheckItem(folder As Views.ArchiveFolder, device As StorageDevice, index As Integer) As CheckResult
-        Return CheckResult.UnknownExtension
-    End Function
-
-    Friend Shared Sub LogStatusOne()
-    End Sub
-End Class
