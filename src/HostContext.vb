@@ -870,7 +870,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       ElseIf a.GetName().Substring(0, 1) = StringResolver.Lookup(-2108081369) Then
         x = False
       Else
-        extension = Path.GetExtension(a.GetName()).ToUpperInvariant()
+        extension = Path.GetExtension(a.GetName()).TrimStart("."c).ToUpperInvariant()
         x = MediaFileChecker.SupportedExtensions.Contains(extension)
       End If
     Catch ex As ArgumentException
