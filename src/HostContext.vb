@@ -17,6 +17,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   Private Const LastFileSystemType As TimeConversion.FileSystemType = CType(10, TimeConversion.FileSystemType)
 
   Friend Drives() As StorageDevice2
+  Friend qvm() As AgTable
   Private _label As String
 
   Friend ProcessedBytes As Long
@@ -113,6 +114,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       Stages(7)(by) = New XfsVolume(Me, devices(by), by)
     Next
     Stages(9)(0) = New BlockMerger(Me, Drives)
+    ' Nothing else marks the file-system types to look for, so every stage built here takes part.
+    For x As Integer = 0 To Stages.Length - 1
+      TimeConversion._seenFlags(x) = True
+    Next
 
     For x As TimeConversion.FileSystemType = TimeConversion.FileSystemType.FAT To CType(Stages.Length - 1, TimeConversion.FileSystemType)
       For by = 0 To Stages(x).Length - 1
@@ -125,7 +130,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
           z = String.Format(StringResolver.Lookup(-2108064580), Helpers.SanitizeFileName(Me.Drives(by).DisplayName))
         End If
 
-        Stages(x)(by).GetRoot().SetDisplayName(String.Concat(Stages(x)(by).GetName(), z))
+        Stages(x)(by).GetRoot().SetName(String.Concat(Stages(x)(by).GetName(), z))
       Next
     Next
 
@@ -339,7 +344,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
             ' several stages go idle at once.
             If GetHostReference().Subdirs.Contains(y.GetRoot()) Then Continue For
             GetHostReference().Subdirs.Add(y.GetRoot())
-            y.GetRoot().AttachTo(Me.GetHostReference())
+            y.GetRoot().SetParent(Me.GetHostReference())
           End SyncLock
         End If
       Next
@@ -783,7 +788,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
                                                    Trace.Assert(b.GetTag() IsNot Nothing)
-                                                   b.PrepareCheck(b.GetTag(), s)
+                                                   b.BeginRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -793,7 +798,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  Dim b = .Source
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
-                                                   b.LoadCheckData(b.GetTag(), s)
+                                                   b.PrepareRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -829,7 +834,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
                                                    Trace.Assert(b.GetTag() IsNot Nothing)
-                                                   b.CompleteCheck(b.GetTag(), s)
+                                                   b.EndRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -841,9 +846,9 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                              For cx As Integer = 0 To _pendingBatches.Count - 1
                                                                With _pendingBatches(cx).Source
                                                                  For dx As Integer = 0 To .GetEntryCount() - 1
-                                                                   .GetEntry(dx).NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                                   .GetEntry(dx).RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                                  Next
-                                                                 .NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                                 .RaisePropertyChanged(StringResolver.Lookup(-2108064551))
 
                                                                End With
                                                              Next
@@ -862,10 +867,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Try
       If a.ForceCheck() Then
         x = True
-      ElseIf a.GetFileName().Substring(0, 1) = StringResolver.Lookup(-2108081369) Then
+      ElseIf a.GetName().Substring(0, 1) = StringResolver.Lookup(-2108081369) Then
         x = False
       Else
-        extension = Path.GetExtension(a.GetFileName()).ToUpperInvariant()
+        extension = Path.GetExtension(a.GetName()).ToUpperInvariant()
         x = MediaFileChecker.SupportedExtensions.Contains(extension)
       End If
     Catch ex As ArgumentException
@@ -883,9 +888,9 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
       System.Windows.Application.Current.Dispatcher.Invoke(Sub()
                                                              For i = 0 To a.GetEntryCount() - 1
-                                                               a.GetEntry(i).NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                               a.GetEntry(i).RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                              Next
-                                                             a.NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                             a.RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                            End Sub)
 
       Exit Sub
@@ -926,7 +931,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
     For i As Integer = 0 To b.Subdirs.Count - 1
       If Me.StopRequested Then
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108064046), b.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108064046), b.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Exit Sub
       End If
       If Me.RetryPending Then Exit Sub
@@ -939,7 +944,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Next
 
     If Me.StopRequested Then
-      TraceLog.WriteToFile(StringResolver.Lookup(-2108064068), b.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+      TraceLog.WriteToFile(StringResolver.Lookup(-2108064068), b.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
       Exit Sub
     End If
 

@@ -329,4 +329,14 @@ Public MustInherit Class StorageDevice
 
     Private Delegate Sub TreeVisitor(folder As Views.FolderNode, item As Views.ArchiveFolder, device As StorageDevice, state As Object)
     Public Delegate Sub IdleHandler()
+
+    ''' <summary>
+    ''' A stage's own verdict on a found version, which the media check takes as it is.
+    ''' </summary>
+    Friend Enum ItemStatus
+        Unknown
+        Good
+        Bad
+        MissingBtrfsChunk
+    End Enum
 End Class
