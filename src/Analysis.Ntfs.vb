@@ -13,7 +13,7 @@ Partial Public NotInheritable Class BlockTreeReader
     ''' Starts with one default entry, so a new scanner saves a tree count of 1.
     ''' </summary>
     Private trees As New List(Of CacheKey) From {Nothing}
-    Private rootContext As Views.FolderNode = New Views.FolderNode(Me) With {.Caption = StringResolver.Lookup(-2108085272)}
+    Private rootContext As Views.FolderNode = New Views.FolderNode(Me) With {.Label = StringResolver.Lookup(-2108085272)}
     Private mode As Levels.ChunkMap = Levels.ChunkMap.Files
     Private label As String = StringResolver.Lookup(-2108049343)
     Private isReadOnly As Boolean = False
@@ -29,8 +29,8 @@ Partial Public NotInheritable Class BlockTreeReader
     Private sizeMap As New MultiValueMap(Of ULong, Long)
     Private offsetMap As New SplitDictionary(Of Long, ULong)
 
-    Public Sub New(host As HostContext, device As StorageDevice2, blockSize As Integer, buffer As ByteBuffer2)
-        MyBase.New(host, device, blockSize)
+    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer, buffer As ByteBuffer2)
+        MyBase.New(host, device, index)
         ' Keys are device offsets, and WriteHeader saves each one as 8 bytes.
         Me.recordStore = New SparseTable(Of BlockHeader)(512L, device.GetSize())
         ' Without a template buffer, Defaults starts with capacity 512; otherwise it is
@@ -70,7 +70,7 @@ Partial Public NotInheritable Class BlockTreeReader
     ''' </summary>
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
-        Me.Defaults.WriteHeader()
+        Me.Defaults.Serialize()
         Me.recordCache.Serialize()
 
         Dim key As CacheKey
@@ -319,7 +319,7 @@ Partial Public NotInheritable Class BlockTreeReader
         ' Defaults is replaced, not read into, so any template passed to the constructor is
         ' discarded.
         Me.Defaults = New ByteBuffer2
-        Me.Defaults.ReadHeader()
+        Me.Defaults.__n2b7deda6e0cf05cd6d2c36d6()
         Me.recordCache.Deserialize()
 
         Dim source() As Byte = Nothing

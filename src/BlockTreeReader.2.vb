@@ -12,7 +12,7 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim bFirstRecord() As Byte
         lReadLength = 65536
         ReDim bFirstRecord(lReadLength - 1)
-        _scope.Read(iInMftOffset, bFirstRecord, lReadLength, 0, 0)
+        _scope.TryReadCached(iInMftOffset, bFirstRecord, lReadLength, 0, 0)
         Dim bsFirstRecord As BlockHeader = ParseRecord(bFirstRecord, lReadLength, iInMftOffset, iFoundHeadMftOffset)
         If bsFirstRecord Is Nothing Then
             TraceLog.WriteToFile(StringResolver.Lookup(-2108037249))
@@ -20,7 +20,7 @@ Partial Public NotInheritable Class BlockTreeReader
         End If
 
         DecodeRuns(bFirstRecord, bsFirstRecord.MinorVersion, alColDiskSectors, bsFirstRecord.MajorVersion)
-        _scope.Read(iInMftOffset + iFoundHeadMftOffset, bFirstRecord, lReadLength, 0, 0)
+        _scope.TryReadCached(iInMftOffset + iFoundHeadMftOffset, bFirstRecord, lReadLength, 0, 0)
         Dim lRecordSpacing As Long
         Dim bsMirrorMftRecord As BlockHeader = ParseRecord(bFirstRecord, lReadLength, iInMftOffset + iFoundHeadMftOffset, lRecordSpacing)
         If bsMirrorMftRecord Is Nothing Then
@@ -33,7 +33,7 @@ Partial Public NotInheritable Class BlockTreeReader
         End If
         DecodeRuns(bFirstRecord, bsMirrorMftRecord.MinorVersion, alColMirrorDiskSector, bsMirrorMftRecord.MajorVersion)
 
-        _scope.Read(iInMftOffset + 2 * iFoundHeadMftOffset, bFirstRecord, lReadLength, 0, 0)
+        _scope.TryReadCached(iInMftOffset + 2 * iFoundHeadMftOffset, bFirstRecord, lReadLength, 0, 0)
         Dim bsVolumeRecord As BlockHeader = ParseRecord(bFirstRecord, lReadLength, iInMftOffset + 2 * iFoundHeadMftOffset, lRecordSpacing)
         If bsVolumeRecord Is Nothing Then
             TraceLog.WriteToFile(StringResolver.Lookup(-2108037167))
@@ -95,14 +95,14 @@ Partial Public NotInheritable Class BlockTreeReader
 
         Dim bBufferVolumeRecord(3) As Byte
         Dim bBufferVolumeRecordMirr(3) As Byte
-        _scope.Read(iVolumecheck_Point, bBufferVolumeRecord, 4, 0, 0)
-        _scope.Read(iVolumecheck_PointMir, bBufferVolumeRecordMirr, 4, 0, 0)
+        _scope.TryReadCached(iVolumecheck_Point, bBufferVolumeRecord, 4, 0, 0)
+        _scope.TryReadCached(iVolumecheck_PointMir, bBufferVolumeRecordMirr, 4, 0, 0)
 
         Dim bImage As BlockHeader = Nothing
         Dim bImageMir As BlockHeader = Nothing
 
-        Dim bVolumeMirr As Boolean = recordStore.TryGetRecord(iMftcheck_Point, bImage) AndAlso recordStore.TryGetRecord(iMirrcheck_Point, bImageMir) AndAlso bImage.Attributes = 0 AndAlso bImage.Length = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.Attributes = 0 AndAlso bImageMir.Length = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
-        Dim bVolume As Boolean = recordStore.TryGetRecord(iMftcheck_PointMir, bImage) AndAlso recordStore.TryGetRecord(iMirrcheck_PointMir, bImageMir) AndAlso bImage.Attributes = 0 AndAlso bImage.Length = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.Attributes = 0 AndAlso bImageMir.Length = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
+        Dim bVolumeMirr As Boolean = recordStore.TryGetValue2(iMftcheck_Point, bImage) AndAlso recordStore.TryGetValue2(iMirrcheck_Point, bImageMir) AndAlso bImage.Attributes = 0 AndAlso bImage.Length = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.Attributes = 0 AndAlso bImageMir.Length = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
+        Dim bVolume As Boolean = recordStore.TryGetValue2(iMftcheck_PointMir, bImage) AndAlso recordStore.TryGetValue2(iMirrcheck_PointMir, bImageMir) AndAlso bImage.Attributes = 0 AndAlso bImage.Length = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.Attributes = 0 AndAlso bImageMir.Length = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
 
         If bVolumeMirr And bVolume Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108041102))
@@ -129,8 +129,8 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim MirrorSectorOffset As Long = lPartitionOffset + lClusterSize * iMirrorHeadMftOffset
 
         'Read from both the MFT Record and MFTMIRROR Record
-        _scope.Read(MftSectorOffset, barry, lRecordSize, 0, 0) 'Mft True Record
-        _scope.Read(MirrorSectorOffset, barry2, lRecordSize, 0, 0) 'Mftmirror True Record
+        _scope.TryReadCached(MftSectorOffset, barry, lRecordSize, 0, 0) 'Mft True Record
+        _scope.TryReadCached(MirrorSectorOffset, barry2, lRecordSize, 0, 0) 'Mftmirror True Record
         If NativeCrypto.Compare(barry, barry2, New IntPtr(lRecordSize)) <> 0 Then 'Records differ
             TraceLog.LogMessage(StringResolver.Lookup(-2108041070))
         End If
@@ -149,7 +149,7 @@ Partial Public NotInheritable Class BlockTreeReader
                 If bsVolumeBoot.CurrentSegment() IsNot Nothing Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108040219), bsVolumeBoot.CurrentSegmentOffset())
                     ReDim bData(bsVolumeBoot.CurrentSegmentOffset() - 1)
-                    NodeWriter.ReadData(Me, 0, bsVolumeBoot.CurrentSegmentOffset(), bData, 0, bsVolumeBoot.CurrentSegment(), New EntryList.RangeEntry(), 0, lClusterSize, lPartitionOffset)
+                    Views.ArchiveFolder.CopyRanges(bsVolumeBoot.CurrentSegment(), _scope, lClusterSize, lPartitionOffset, 0, bsVolumeBoot.CurrentSegmentOffset(), bData, 0, New EntryList.RangeEntry(), Nothing)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108083500), TraceLog.HexDump(bData))
                 End If
                 Dim iPosition As Integer = 0
@@ -177,7 +177,7 @@ Partial Public NotInheritable Class BlockTreeReader
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108040254), iDiffDataOffset(i))
             Next
             Dim bsMftParse As New NodeWriter(Me)
-            Dim bsMftOwner As BlockTreeReader = DirectCast(bsMftParse.GetReader(), BlockTreeReader)
+            Dim bsMftOwner As BlockTreeReader = DirectCast(bsMftParse.GetTag(), BlockTreeReader)
             If bsMftOwner.trees(bsMftOwner.nextId).Low = lPartitionOffset AndAlso bsMftOwner.trees(bsMftOwner.nextId).High = lClusterSize Then
                 bsMftParse.TreeIndex = bsMftOwner.nextId
             Else
@@ -202,16 +202,16 @@ Partial Public NotInheritable Class BlockTreeReader
             End If
 
             If bsVolumeBoot.BackupUtc > 0 Then
-                bsMftParse.SetBackupUtc(bsVolumeBoot.BackupUtc)
+                bsMftParse.SetVersionId(bsVolumeBoot.BackupUtc)
             End If
 
             For iIndexDiffOffset As Integer = 1 To iDiffDataOffset.Count - 1
-                bsMftParse.ResetPosition(Me, 0)
-                bsMftParse.ResetCache(Me, 0)
+                bsMftParse.BeginRead(Me, 0)
+                bsMftParse.PrepareRead(Me, 0)
                 Dim lPrevMetadataFileRecordOffset As Long = bsMftParse.FindRecordOffset(lRecordSize * iDiffDataOffset(iIndexDiffOffset))
                 Dim ptrBufferMetadataFile(lRecordSize - 1) As Byte
-                bsMftParse.ReadRange(Me, lRecordSize * iDiffDataOffset(iIndexDiffOffset), lRecordSize, ptrBufferMetadataFile, 0, 0)
-                bsMftParse.Flush(Me, 0)
+                bsMftParse.ReadData(Me, lRecordSize * iDiffDataOffset(iIndexDiffOffset), lRecordSize, ptrBufferMetadataFile, 0, 0)
+                bsMftParse.EndRead(Me, 0)
                 If lPrevMetadataFileRecordOffset < 0 Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108040281), iDiffDataOffset(iIndexDiffOffset))
                     Continue For
@@ -230,13 +230,13 @@ Partial Public NotInheritable Class BlockTreeReader
                     Continue For
                 End If
                 bsMftParse.AddRecord(bsMetadataFileRecord.Attributes, bsMetadataFileRecord.IsArchive(), lPrevMetadataFileRecordOffset, lRecordSize, bsMetadataFileRecord.MinorVersion, bsMetadataFileRecord.NameLength)
-                If bsMetadataFileRecord.BackupUtc > bsMftParse.GetBackupUtc() Then
-                    bsMftParse.SetBackupUtc(bsMetadataFileRecord.BackupUtc)
+                If bsMetadataFileRecord.BackupUtc > bsMftParse.GetVersionId() Then
+                    bsMftParse.SetVersionId(bsMetadataFileRecord.BackupUtc)
                 End If
             Next
 
-            bsMftParse.ResetPosition(Me, 0)
-            bsMftParse.ResetCache(Me, 0)
+            bsMftParse.BeginRead(Me, 0)
+            bsMftParse.PrepareRead(Me, 0)
             Dim bsContext As New AttributeRecord With {.PartitionOffset = lPartitionOffset, .ClusterSize = lClusterSize, .RecordSize = lRecordSize, .Key = sVolumeKey}
             For iIndexAttrData As Integer = 0 To bsMftParse.DataMap.Ranges.Count - 1
                 Dim bsTDiskToAttrData As EntryList.RangeEntry = bsMftParse.DataMap.Ranges(iIndexAttrData)
@@ -247,14 +247,14 @@ Partial Public NotInheritable Class BlockTreeReader
                 bsContext.Extents.Add(bsExtent)
                 bsContext.Extents.Sort()
                 For Each iRecordId As UInteger In bsExtent.RecordIds
-                    bsContext.RecordIds.Include(iRecordId)
+                    bsContext.RecordIds.Add(iRecordId)
                 Next
                 For Each iParentId As UInteger In bsExtent.ParentIds
                     bsContext.ParentIds.Add(iParentId)
                 Next
-                bsContext.RecordRanges.AddSpan(bsExtent.FirstRecord, bsExtent.RecordCount)
+                bsContext.RecordRanges.AddRange(bsExtent.FirstRecord, bsExtent.RecordCount)
             Next
-            bsMftParse.Flush(Me, 0)
+            bsMftParse.EndRead(Me, 0)
             attributes.Add(bsContext)
         End If
     End Sub
@@ -294,7 +294,7 @@ Partial Public NotInheritable Class BlockTreeReader
                         iiFirstRecordToRead = nDiskOffset
                         bsFileRecord = Nothing
                         Try
-                            If recordStore.TryGetRecord(iiFirstRecordToRead, bsFileRecord) Then
+                            If recordStore.TryGetValue2(iiFirstRecordToRead, bsFileRecord) Then
                                 If bsFileRecord.Attributes <> lAttrDiskOffset Then
                                     TraceLog.WriteToFile(StringResolver.Lookup(-2108040526), iiFirstRecordToRead, lAttrDiskOffset, bsFileRecord.Attributes)
                                     Continue For
@@ -345,7 +345,7 @@ Partial Public NotInheritable Class BlockTreeReader
                                 If bsFileRecord.Attributes = 35 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039796) Then
                                     Continue For
                                 End If
-                                Dim bsResidentAttrData As GroupNode = Nothing
+                                Dim bsResidentAttrData As Views.GroupNode = Nothing
                                 Dim bsMainResidentAttrData As Views.FolderNode = Nothing
                                 Dim bsMainNotResidentRecord As NodeWriter = Nothing
 
@@ -360,7 +360,7 @@ Partial Public NotInheritable Class BlockTreeReader
                                         bsMainNotResidentRecord = New NodeWriter(Me)
                                         alResidentAttrData.Add(bsFileRecord.Length, bsMainNotResidentRecord)
 
-                                        Dim bsRecordOwner As BlockTreeReader = DirectCast(bsMainNotResidentRecord.GetReader(), BlockTreeReader)
+                                        Dim bsRecordOwner As BlockTreeReader = DirectCast(bsMainNotResidentRecord.GetTag(), BlockTreeReader)
                                         If bsRecordOwner.trees(bsRecordOwner.nextId).Low = bsContext.PartitionOffset AndAlso bsRecordOwner.trees(bsRecordOwner.nextId).High = bsContext.ClusterSize Then
                                             bsMainNotResidentRecord.TreeIndex = bsRecordOwner.nextId
                                         Else
@@ -381,7 +381,7 @@ Partial Public NotInheritable Class BlockTreeReader
                                         End If
                                     End If
                                     If bsFileRecord.BackupUtc > 0 Then
-                                        bsMainNotResidentRecord.SetBackupUtc(bsFileRecord.BackupUtc)
+                                        bsMainNotResidentRecord.SetVersionId(bsFileRecord.BackupUtc)
                                     End If
                                     If bsFileRecord.IsHidden() Then
                                         bsMainNotResidentRecord.AddRecord(bsFileRecord.Attributes, bsFileRecord.IsArchive(), iiFirstRecordToRead, bsContext.RecordSize, bsFileRecord.MinorVersion, bsFileRecord.NameLength)
@@ -394,16 +394,16 @@ Partial Public NotInheritable Class BlockTreeReader
                                         End If
                                     End If
                                     If bsFileRecord.IsEncrypted() Then
-                                        bsMainNotResidentRecord.SetCreated(bsFileRecord.CreatedUtc)
-                                        bsMainNotResidentRecord.SetModified(bsFileRecord.ModifiedUtc)
+                                        bsMainNotResidentRecord.SetCreateTime(bsFileRecord.CreatedUtc)
+                                        bsMainNotResidentRecord.SetModifyTime(bsFileRecord.ModifiedUtc)
                                     End If
                                     bsResidentAttrData = bsMainNotResidentRecord
                                 End If
                                 If bsFileRecord.NameIndex >= 0 Then
-                                    bsResidentAttrData.SetNameIndex(bsFileRecord.NameIndex)
+                                    bsResidentAttrData.SetName(bsFileRecord.GetName())
                                     TraceLog.WriteToFile(StringResolver.Lookup(-2108040073), bsFileRecord.Attributes, bsFileRecord.GetName())
                                 End If
-                                bsResidentAttrData.SetDirty(bsFileRecord.IsDirty())
+                                bsResidentAttrData.SetDeleted(bsFileRecord.IsDirty())
                                 If bsFileRecord.Revision > 0 Then
                                     Dim bsDirectory As Views.FolderNode = Nothing
                                     If alNotResidentAttrData.TryGetValue(bsFileRecord.Revision, bsDirectory) = False Then
@@ -452,7 +452,7 @@ Partial Public NotInheritable Class BlockTreeReader
             If alResidentAttrData.Count > 0 Then
                 Dim bIsEntry As Boolean = False
                 For Each bsFilePair As KeyValuePair(Of Long, NodeWriter) In alResidentAttrData
-                    If bsFilePair.Value.GetBackupUtc() > 0 Then
+                    If bsFilePair.Value.GetVersionId() > 0 Then
                         bIsEntry = True
                         Exit For
                     End If
@@ -465,13 +465,13 @@ Partial Public NotInheritable Class BlockTreeReader
                                      Sub(lStreamId As Long)
                                          Dim zbStream As NodeWriter = Nothing
                                          If alResidentAttrData.TryGetValue(lStreamId, zbStream) Then
-                                             If zbStream.GetBackupUtc() = 0 Then
+                                             If zbStream.GetVersionId() = 0 Then
                                                  Dim bsContextBitmap As New AttributeRecord With {.PartitionOffset = bsContext.PartitionOffset, .ClusterSize = bsContext.ClusterSize, .RecordSize = bsContext.RecordSize, .Key = bsContext.Key}
-                                                 zbStream.SetCreated(bsContext.PartitionOffset)
-                                                 zbStream.SetModified(bsContext.ClusterSize)
+                                                 zbStream.SetCreateTime(bsContext.PartitionOffset)
+                                                 zbStream.SetModifyTime(bsContext.ClusterSize)
 
                                                  Dim bsBitmapParse As New NodeWriter(Me)
-                                                 Dim bsBitmapOwner As BlockTreeReader = DirectCast(bsBitmapParse.GetReader(), BlockTreeReader)
+                                                 Dim bsBitmapOwner As BlockTreeReader = DirectCast(bsBitmapParse.GetTag(), BlockTreeReader)
                                                  If bsBitmapOwner.trees(bsBitmapOwner.nextId).Low = bsContext.PartitionOffset AndAlso bsBitmapOwner.trees(bsBitmapOwner.nextId).High = bsContext.ClusterSize Then
                                                      bsBitmapParse.TreeIndex = bsBitmapOwner.nextId
                                                  Else
@@ -501,12 +501,12 @@ Partial Public NotInheritable Class BlockTreeReader
                                                      bsContextBitmap.Extents.Add(bsExtent)
                                                      bsContextBitmap.Extents.Sort()
                                                      For Each iRecordId As UInteger In bsExtent.RecordIds
-                                                         bsContextBitmap.RecordIds.Include(iRecordId)
+                                                         bsContextBitmap.RecordIds.Add(iRecordId)
                                                      Next
                                                      For Each iParentId As UInteger In bsExtent.ParentIds
                                                          bsContextBitmap.ParentIds.Add(iParentId)
                                                      Next
-                                                     bsContextBitmap.RecordRanges.AddSpan(bsExtent.FirstRecord, bsExtent.RecordCount)
+                                                     bsContextBitmap.RecordRanges.AddRange(bsExtent.FirstRecord, bsExtent.RecordCount)
                                                  Next
                                                  bsBitmapParse.Release(0)
                                              End If
@@ -523,14 +523,14 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim lastExtent As Extent
         Dim iCount As Integer
         Dim bsRecord As BlockHeader = Nothing
-        If recordStore.TryGetRecord(lAddress, bsRecord) Then
+        If recordStore.TryGetValue2(lAddress, bsRecord) Then
             bsRecord.PayloadOffset += 1
             If extents.Count = 0 Then
                 extents.Add(New Extent(lAddress, lSectorCount, lRecordSize, lRecordSize))
                 Exit Sub
             End If
             lastExtent = extents(extents.Count - 1)
-            If lRecordSize = lastExtent.RecordSize AndAlso lastExtent.GetEndAddress() = lAddress AndAlso lSectorCount = lastExtent.SectorCount Then
+            If lRecordSize = lastExtent.RecordSize AndAlso lastExtent.GetEndAddress() = lAddress AndAlso lSectorCount = lastExtent.FirstRecord Then
                 lastExtent.SetLength(lastExtent.GetLength() + lRecordSize)
             Else
                 iCount = extents.Count

@@ -58,6 +58,24 @@ Friend NotInheritable Class MultiValueMap(Of T0, T1)
     End Function
 
     ''' <summary>
+    ''' Relates a to b. A second counterpart moves the element from the single dictionary to a set.
+    ''' </summary>
+    Friend Sub Add(ByVal a As T0, ByVal b As T1)
+        Dim values As HashSet(Of T1) = Nothing
+        Dim first As T1 = Nothing
+        If _multiValues.TryGetValue(a, values) Then
+            values.Add(b)
+        ElseIf _singleValues.TryGetValue(a, first) Then
+            If Not Equals(first, b) Then
+                _singleValues.Remove(a)
+                _multiValues.Add(a, New HashSet(Of T1) From {first, b})
+            End If
+        Else
+            _singleValues.Add(a, b)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' A dictionary containing the relationships of elements that have exactly one counterpart.
     ''' </summary>
     Private _singleValues As SplitDictionary(Of T0, T1)
