@@ -62,16 +62,6 @@ Friend MustInherit Class TemporaryStage
     End Sub
 End Class
 
-Friend NotInheritable Class BlockTreeReader
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer, bootSector As ByteBuffer2)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.NTFS)
-    End Sub
-End Class
-
-Friend NotInheritable Class ByteBuffer2
-End Class
-
 Friend NotInheritable Class RefsScanner
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
