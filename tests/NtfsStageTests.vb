@@ -6,7 +6,8 @@ Imports Views
 ''' The NTFS stage (BlockTreeReader) in HostContext's scan, on an image made here with mkntfs and
 ''' ntfscp. ntfs-3g's tools make no folders and delete nothing without a mount, so the files sit in
 ''' the root folder, and the image is then changed record by record as NTFS leaves it: one record
-''' is marked not in use (a deleted file) and one gets a wrong record number (a damaged record).
+''' is marked not in use (a deleted file), one gets a wrong record number and one a torn sector
+''' (damaged records).
 ''' The stage tells the $MFT record by a hidden string, which the stand-in gives as its id; the
 ''' record's name is set to that text, as the real table's name stands in a real volume.
 ''' </summary>
@@ -29,6 +30,7 @@ Public Class NtfsStageTests
         Assert.False(files("big.bin").IsDeleted())
         Assert.Equal(Data(4, 20000), ReadAll(files("gone.txt")))
         Assert.False(files.ContainsKey("damaged.txt"))
+        Assert.False(files.ContainsKey("torn.txt"))
         Assert.True(files("big.bin").GetTimestamp() > New Date(2020, 1, 1).Ticks)
     End Sub
 
@@ -63,8 +65,8 @@ Public Class NtfsStageTests
             stream.SetLength(16 * 1048576)
         End Using
         Run("mkntfs", "-F -f -q " & image)
-        Dim names As String() = {"a.bin", "b.bin", "c.bin", "small.txt", "gone.txt", "damaged.txt"}
-        Dim contents As Byte()() = {Data(1, 65536), Data(2, 65536), Data(1, 65536), Small, Data(4, 20000), Data(5, 3000)}
+        Dim names As String() = {"a.bin", "b.bin", "c.bin", "small.txt", "gone.txt", "damaged.txt", "torn.txt"}
+        Dim contents As Byte()() = {Data(1, 65536), Data(2, 65536), Data(1, 65536), Small, Data(4, 20000), Data(5, 3000), Small}
         For i As Integer = 0 To names.Length - 1
             Copy(folder, image, names(i), contents(i))
         Next
@@ -85,6 +87,11 @@ Public Class NtfsStageTests
             Dim mft As Long = BitConverter.ToInt64(boot, 48) * clusterSize
             ChangeRecord(stream, mft + 68 * 1024, Sub(record) record(22) = CByte(record(22) And &HFE))
             ChangeRecord(stream, mft + 69 * 1024, Sub(record) record(44) = 99)
+            ' A torn write: the second sector no longer ends with the update sequence number.
+            stream.Position = mft + 70 * 1024 + 1022
+            Dim tail As Integer = stream.ReadByte()
+            stream.Position -= 1
+            stream.WriteByte(CByte(tail Xor 255))
         End Using
         Return image
     End Function
