@@ -367,8 +367,8 @@ Partial Public NotInheritable Class BlockTreeReader
         End Sub
 
         Friend Sub AddSegment(entries As EntryList, entryOffset As Long)
-            ' Taken before Add, so SegmentIndex points at the segment just appended; the first
-            ' call gives 0.
+            ' Taken before Add, so SegmentIndex points at the segment just appended; after the empty
+            ' slot 0, the first call gives 1.
             SegmentIndex = CUInt(Segments.Count)
             Segments.Add(New SegmentLink(entries, entryOffset))
         End Sub
