@@ -69,3 +69,15 @@ Public Class TableWriterTests
         Assert.Equal("ab    1" & vbLf & "abcde 22" & vbLf, text.Replace(vbCrLf, vbLf))
     End Sub
 End Class
+
+Public Class TimeConversionTests
+
+    ' XFS keeps seconds and nanoseconds big-endian; read as a little-endian word they come back as
+    ' local time from 1970.
+    <Fact>
+    Public Sub ConvertToTicksReadsBigEndianSecondsAndNanoseconds()
+        Dim word As ULong = BitConverter.ToUInt64(New Byte() {0, 0, 0, 60, 0, 0, 3, 232}, 0)
+        Dim expected As Date = New DateTime(1970, 1, 1).Add(DateTimeOffset.Now.Offset).AddSeconds(60).AddTicks(10)
+        Assert.Equal(expected.Ticks, TimeConversion.ConvertToTicks(word))
+    End Sub
+End Class
