@@ -39,10 +39,10 @@ Friend MustInherit Class RaidArray
 
     ''' <summary>
     ''' Layout is base fields, block size as 8 little-endian bytes, then a 32-bit name length (-1
-    ''' for no name, 0 for empty) and the UTF-8 bytes. Deserialize must read in this same order.
+    ''' for no name, 0 for empty) and the UTF-8 bytes. LoadID must read in this same order.
     ''' </summary>
-    Friend Overrides Sub Serialize()
-        MyBase.Serialize()
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
 
         WriteInt64(GetBlockSize())
 
@@ -87,9 +87,9 @@ Friend MustInherit Class RaidArray
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
-    Friend Overrides Sub Deserialize()
+    Friend Overrides Sub LoadID()
 
-        MyBase.Deserialize()
+        MyBase.LoadID()
 
         ' Размер
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
@@ -167,7 +167,7 @@ Friend MustInherit Class RaidArray
         End Set
     End Property
 
-    Protected Overrides Function GetCaption() As String
+    Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
         Return m_sVolumeCaption
     End Function
 
@@ -177,6 +177,28 @@ Friend MustInherit Class RaidArray
 
     Friend Overrides Sub SetBusType(ByVal value As NativeMethods3.BusType)
         _busType = value
+    End Sub
+
+    Friend Overrides Function TryReadRaw(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
+        Throw New InvalidOperationException()
+    End Function
+
+    Friend Overrides Sub AttachChild(name As String, mode As StorageDevice2.AccessMode, mode2 As StorageDevice2.AccessMode2, size As Long, parent As StorageDevice2)
+        Throw New InvalidOperationException()
+    End Sub
+
+    Friend Overrides Function GetWindowSize() As Long
+        Return GetSize()
+    End Function
+
+    Friend Overrides Function IsReady() As Boolean
+        Return True
+    End Function
+
+    Friend Overrides Sub Initialize()
+    End Sub
+
+    Friend Overrides Sub Refresh()
     End Sub
 
     Friend Overrides Function GetTotalSize() As Long

@@ -120,6 +120,7 @@ Public Class DiskImageTests
             PageGroups.PendingPages.Add(device)
         Next
         BinaryIo.Output = New MemoryStream()
+        BinaryIo.DeviceMap.Clear()
         Dim signatures = opened.Select(Function(d) d.Signature).ToArray()
         For Each device In opened
             device.WriteHeader()
@@ -148,6 +149,26 @@ Public Class DiskImageTests
         Assert.All(data, Sub(b) Assert.Equal(CByte(0), b))
     End Sub
 
+    ' Queued reads are served in one flush, merged where they lie close, and each flag tells
+    ' whether its bytes were read; a range past the end is filled and reported unread.
+    <Fact>
+    Public Sub QueuedReadsAreServedByTheFlush()
+        Dim device = FillPattern.OpenImage(_rawPath)
+        Dim offsets = {6144L, 0L, ImageSize + 4096L}
+        Dim buffers = offsets.Select(Function(o) Enumerable.Repeat(CByte(9), 4096).ToArray()).ToArray()
+        Dim flags = offsets.Select(Function(o) New StorageDevice2.BoolFlag()).ToArray()
+        For i = 0 To 2
+            device.QueueRead(offsets(i), 4096, buffers(i), 0, flags(i))
+        Next
+        device.Synchronize()
+        Assert.Equal(_raw.Skip(6144).Take(4096).ToArray(), buffers(0))
+        Assert.Equal(_raw.Take(4096).ToArray(), buffers(1))
+        Assert.True(flags(0).Value AndAlso flags(1).Value)
+        Assert.False(flags(2).Value)
+        Assert.All(buffers(2), Sub(b) Assert.Equal(CByte(0), b))
+        device.Initialize()
+    End Sub
+
     ' With the bad-sector interval set (a start-up setting, here set on the field it fills), a raw
     ' image fails every read that starts on the interval and fills it; other reads pass.
     <Fact>
@@ -167,14 +188,14 @@ Public Class DiskImageTests
         End Try
     End Sub
 
-    ' The raw and VHD images the export menu creates hold the source disk's bytes once the copy
-    ' closes them; qemu-img reads the VHD as the same disk.
+    ' The raw, VHD and VHDX images the export menu creates hold the source disk's bytes once the
+    ' copy closes them; qemu-img reads the VHD and the VHDX as the same disk.
     <Fact>
     Public Sub ExportedImagesHoldTheSourceBytes()
         Dim source = FillPattern.OpenImage(MakeCowd())
         Dim data(ImageSize - 1) As Byte
         source.TryReadCached(0, data, ImageSize, 0, 0)
-        For Each mode In {FillPattern.ImageLoadMode.Raw, FillPattern.ImageLoadMode.Vhd}
+        For Each mode In {FillPattern.ImageLoadMode.Raw, FillPattern.ImageLoadMode.Vhd, FillPattern.ImageLoadMode.Vhdx}
             Dim target = FillPattern.CreateImage(Path.Combine(_folder, "copy." & mode.ToString()), mode, source)
             Assert.True(target.TryReadRaw(0, data, ImageSize, 0, 0))
             target.Initialize()
@@ -182,6 +203,7 @@ Public Class DiskImageTests
         source.Initialize()
         Assert.Equal(_raw, File.ReadAllBytes(Path.Combine(_folder, "copy.Raw")))
         QemuImg("compare", "-f", "vpc", "-F", "raw", Path.Combine(_folder, "copy.Vhd"), _rawPath)
+        QemuImg("compare", "-f", "vhdx", "-F", "raw", Path.Combine(_folder, "copy.Vhdx"), _rawPath)
     End Sub
 
 End Class
