@@ -14,7 +14,8 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim usaOffset As Integer = BitConverter.ToUInt16(data, 4)
         Dim usaCount As Integer = BitConverter.ToUInt16(data, 6)
         recordSize = BitConverter.ToUInt32(data, 28)
-        If usaCount < 2 OrElse recordSize <> (usaCount - 1) * 512L OrElse recordSize > length OrElse usaOffset + usaCount * 2 > recordSize Then Return Nothing
+        ' Offsets in the record are kept as UShort, so a record ends below 64 KiB.
+        If usaCount < 2 OrElse recordSize <> (usaCount - 1) * 512L OrElse recordSize > Math.Min(length, 65024L) OrElse usaOffset + usaCount * 2 > recordSize Then Return Nothing
         For i As Integer = 1 To usaCount - 1
             Dim tail As Integer = i * 512 - 2
             If data(tail) <> data(usaOffset) OrElse data(tail + 1) <> data(usaOffset + 1) Then Return Nothing
@@ -35,9 +36,9 @@ Partial Public NotInheritable Class BlockTreeReader
         While position + 24 <= recordSize
             Dim type As UInteger = BitConverter.ToUInt32(data, position)
             Dim attributeLength As Integer = BitConverter.ToInt32(data, position + 4)
-            If type = &HFFFFFFFFUI OrElse attributeLength < 24 OrElse position + attributeLength > recordSize Then Exit While
             Dim nonResident As Boolean = data(position + 8) <> 0
             Dim value As Integer = position + BitConverter.ToUInt16(data, position + 20)
+            If type = &HFFFFFFFFUI OrElse attributeLength < If(nonResident, 64, 24) OrElse position + attributeLength > recordSize OrElse (Not nonResident AndAlso value > position + attributeLength) Then Exit While
             Select Case type
                 Case &H10UI
                     If Not nonResident AndAlso value + 32 <= recordSize Then
@@ -56,7 +57,7 @@ Partial Public NotInheritable Class BlockTreeReader
                     End If
                 Case &H30UI
                     ' A DOS name (namespace 2) gives way to any other name of the record.
-                    If Not nonResident AndAlso value + 66 + data(value + 64) * 2 <= recordSize AndAlso (header.NameIndex = -1 OrElse header.Kind = EntryKind.Dos) Then
+                    If Not nonResident AndAlso value + 66 <= recordSize AndAlso value + 66 + data(value + 64) * 2 <= recordSize AndAlso (header.NameIndex = -1 OrElse header.Kind = EntryKind.Dos) Then
                         header.Revision = BitConverter.ToUInt32(data, value)
                         header.Kind = CType(data(value + 65), EntryKind)
                         header.SetName(Text.Encoding.Unicode.GetString(data, value + 66, data(value + 64) * 2))
@@ -70,7 +71,7 @@ Partial Public NotInheritable Class BlockTreeReader
                                 header.BackupUtc = BitConverter.ToInt64(data, position + 48)
                                 header.ExpiresUtc = BitConverter.ToInt64(data, position + 24)
                             End If
-                            header.MinorVersion = CUShort(position + BitConverter.ToUInt16(data, position + 32))
+                            header.MinorVersion = CUShort(Math.Min(position + BitConverter.ToUInt16(data, position + 32), position + attributeLength))
                             header.MajorVersion = CUShort(position + attributeLength)
                         Else
                             header.MinorVersion = CUShort(value)
