@@ -29,16 +29,17 @@ Friend NotInheritable Class CombinedPartition
         MyBase.WriteHeader()
         BitConverter.GetBytes(Offset).CopyTo(BinaryIo.Buffer, 0)
         BitConverter.GetBytes(Length).CopyTo(BinaryIo.Buffer, 8)
-        BinaryIo.Buffer(16) = CByte(Origin)
-        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 17)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
+        BinaryIo.Output.WriteByte(CByte(Origin))
     End Sub
 
     Friend Overrides Sub LoadID()
         MyBase.LoadID()
-        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 17)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
         Offset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         Length = BitConverter.ToInt64(BinaryIo.Buffer, 8)
-        Origin = CType(BinaryIo.Buffer(16), PartitionOrigin)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+        Origin = CType(BinaryIo.Buffer(0), PartitionOrigin)
     End Sub
 
     Public Overrides Property DisplayPartitionName As String

@@ -24,15 +24,16 @@ Friend MustInherit Class Layouts
         MyBase.WriteHeader()
         BitConverter.GetBytes(ParityStart).CopyTo(BinaryIo.Buffer, 0)
         BitConverter.GetBytes(ParityStep).CopyTo(BinaryIo.Buffer, 8)
-        BinaryIo.Buffer(16) = CByte(ParityLayout)
-        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 17)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 16)
+        BinaryIo.Output.WriteByte(CByte(ParityLayout))
     End Sub
 
     Friend Overrides Sub LoadID()
         MyBase.LoadID()
-        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 17)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
         ParityStart = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         ParityStep = BitConverter.ToInt64(BinaryIo.Buffer, 8)
-        ParityLayout = CType(BinaryIo.Buffer(16), ParityMode)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+        ParityLayout = CType(BinaryIo.Buffer(0), ParityMode)
     End Sub
 End Class

@@ -101,6 +101,44 @@ Public Class RaidTests
         Next
     End Sub
 
+    ' RAID 6 with P and Q rotating back one member a row and data starting after Q, as the
+    ' scanner sets it up for rotating parity N with data continuation.
+    <Fact>
+    Public Sub Raid6ReadsBackOriginal()
+        Dim data As Byte() = KnownBytes(16 * Stripe)
+        Dim files As List(Of StorageDevice2) = Open(Cut(data, {{0, 1, -1, -1}, {3, -1, -1, 2}, {-1, -1, 4, 5}, {-1, 6, 7, -1}}, 0))
+        Dim volume As New Raid6Volume()
+        volume.SetBlockSize(Stripe)
+        volume.ParityLayout = Layouts.ParityMode.Symmetric
+        volume.ParityStart = 2
+        volume.ParityStep = 3
+        volume.Members.AddRange(files)
+        AssertReadsBack(data, volume)
+    End Sub
+
+    ' A RAID set saved with the session comes back with its layout and members.
+    <Fact>
+    Public Sub Raid5SurvivesSaveAndLoad()
+        Dim saved As New Raid5Array()
+        saved.SetBlockSize(Stripe)
+        saved.ParityLayout = Layouts.ParityMode.Symmetric
+        saved.ParityStart = 2
+        saved.ParityStep = 1
+        For i As Integer = 1 To 3
+            saved.Members.Add(New DiskSegment(i * 65536L))
+        Next
+        Dim loaded As Raid5Array
+        BinaryIo.Output = New MemoryStream()
+        saved.WriteHeader()
+        BinaryIo.Output.Position = 0
+        loaded = Assert.IsType(Of Raid5Array)(StorageDevice2.ReadDisk())
+        Assert.Equal(CLng(Stripe), loaded.GetBlockSize())
+        Assert.Equal(Layouts.ParityMode.Symmetric, loaded.ParityLayout)
+        Assert.Equal(2L, loaded.ParityStart)
+        Assert.Equal(1L, loaded.ParityStep)
+        Assert.Equal(saved.Members.Select(Function(m) m.GetSize()), loaded.Members.Select(Function(m) m.GetSize()))
+    End Sub
+
     ' Member images carrying DDF-style metadata as RaidScanner reads it (big-endian): the anchor
     ' header in the last sector, and after the data the primary header followed by the member's
     ' own record, the name table and the configuration record.
