@@ -52,7 +52,7 @@ Friend NotInheritable Class FillPattern
             Return Nothing
         End Try
         ' The whole disk is listed as one partition, so it can be picked like one.
-        device.Partitions.Add(New PartitionView(device))
+        device.Partitions.Add(New CombinedPartition(device, 0))
         Return device
     End Function
 
