@@ -116,6 +116,23 @@ Public Class RaidTests
         AssertReadsBack(data, volume)
     End Sub
 
+    ' RAID 1E, adjacent copies: the member chunks counted row by row hold block 0, block 0,
+    ' block 1, block 1, ... With member 0 missing, the blocks whose first copy it held are read
+    ' from their second copy.
+    <Fact>
+    Public Sub Raid1EReadsSecondCopyOfMissingMember()
+        Dim data As Byte() = KnownBytes(6 * Stripe)
+        Dim members As Byte()() = {New Byte(4 * Stripe - 1) {}, New Byte(4 * Stripe - 1) {}, New Byte(4 * Stripe - 1) {}}
+        For chunk As Integer = 0 To 11
+            Array.Copy(data, (chunk \ 2) * Stripe, members(chunk Mod 3), (chunk \ 3) * Stripe, Stripe)
+        Next
+        Dim files As List(Of StorageDevice2) = Open(members)
+        Dim volume As New Raid1EVolume()
+        volume.SetBlockSize(Stripe)
+        volume.Members.AddRange({New DiskSegment(files(0).GetSize()), files(1), files(2)})
+        AssertReadsBack(data, volume)
+    End Sub
+
     ' A RAID set saved with the session comes back with its layout and members.
     <Fact>
     Public Sub Raid5SurvivesSaveAndLoad()
