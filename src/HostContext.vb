@@ -17,6 +17,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   Private Const LastFileSystemType As TimeConversion.FileSystemType = CType(10, TimeConversion.FileSystemType)
 
   Friend Drives() As StorageDevice2
+  Friend qvm() As AgTable
   Private _label As String
 
   Friend ProcessedBytes As Long
@@ -41,7 +42,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
         GC.Collect()
         GC.WaitForPendingFinalizers()
         GC.Collect()
-        ScanSession.ReleaseResources()
+        BufferPool.ClearPool()
       Finally
         _workerThread = Nothing
       End Try
@@ -113,6 +114,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       Stages(7)(by) = New XfsVolume(Me, devices(by), by)
     Next
     Stages(9)(0) = New BlockMerger(Me, Drives)
+    ' Nothing else marks the file-system types to look for, so every stage built here takes part.
+    For x As Integer = 0 To Stages.Length - 1
+      TimeConversion._seenFlags(x) = True
+    Next
 
     For x As TimeConversion.FileSystemType = TimeConversion.FileSystemType.FAT To CType(Stages.Length - 1, TimeConversion.FileSystemType)
       For by = 0 To Stages(x).Length - 1
@@ -125,7 +130,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
           z = String.Format(StringResolver.Lookup(-2108064580), Helpers.SanitizeFileName(Me.Drives(by).DisplayName))
         End If
 
-        Stages(x)(by).GetRoot().SetDisplayName(String.Concat(Stages(x)(by).GetName(), z))
+        Stages(x)(by).GetRoot().SetName(String.Concat(Stages(x)(by).GetName(), z))
       Next
     Next
 
@@ -339,7 +344,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
             ' several stages go idle at once.
             If GetHostReference().Subdirs.Contains(y.GetRoot()) Then Continue For
             GetHostReference().Subdirs.Add(y.GetRoot())
-            y.GetRoot().AttachTo(Me.GetHostReference())
+            y.GetRoot().SetParent(Me.GetHostReference())
           End SyncLock
         End If
       Next
@@ -505,7 +510,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       GC.Collect()
       GC.WaitForPendingFinalizers()
       GC.Collect()
-      ScanSession.ReleaseResources()
+      BufferPool.ClearPool()
     Finally
       _workerThread = Nothing
     End Try
@@ -601,7 +606,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                              ' set its flag, the chunk is read again through
                                              ' TryReadCached in 512-byte sectors before it is
                                              ' handed on.
-                                             If Not s.IsDone AndAlso Not t.IsSet AndAlso s.BytesRead > 0 Then
+                                             If Not s.IsDone AndAlso Not t.Value AndAlso s.BytesRead > 0 Then
 
                                                TraceLog.WriteToFile(StringResolver.Lookup(-2108064098), s.LastOffset, s.BytesRead, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                                                For j As Long = s.LastOffset To s.LastOffset + s.BytesRead - 1 Step 512
@@ -609,7 +614,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                Next j
                                              End If
 
-                                             t.IsSet = True
+                                             t.Value = True
                                              ' Double buffering: the buffer just filled by the
                                              ' asynchronous read becomes the write state handed to
                                              ' the stages below. The old write buffer receives the
@@ -664,7 +669,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       End If
       Me._needsFlush(y) = True
       s.IsDone = False
-      Me.Drives(y).StartRead(s.LastOffset, s.BytesRead, s.Buffer, 0, Me._readFlags(y))
+      Me.Drives(y).QueueRead(s.LastOffset, s.BytesRead, s.Buffer, 0, Me._readFlags(y))
     Next
 
     ' ScannedBytes moves ahead one chunk as soon as the reads start, before the previous buffers
@@ -783,7 +788,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
                                                    Trace.Assert(b.GetTag() IsNot Nothing)
-                                                   b.PrepareCheck(b.GetTag(), s)
+                                                   b.BeginRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -793,7 +798,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  Dim b = .Source
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
-                                                   b.LoadCheckData(b.GetTag(), s)
+                                                   b.PrepareRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -829,7 +834,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                  For cx As Integer = 0 To .Indices.Count - 1
                                                    Dim s As Integer = .Indices(cx)
                                                    Trace.Assert(b.GetTag() IsNot Nothing)
-                                                   b.CompleteCheck(b.GetTag(), s)
+                                                   b.EndRead(b.GetTag(), s)
                                                  Next
                                                End With
                                              End Sub)
@@ -841,9 +846,9 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
                                                              For cx As Integer = 0 To _pendingBatches.Count - 1
                                                                With _pendingBatches(cx).Source
                                                                  For dx As Integer = 0 To .GetEntryCount() - 1
-                                                                   .GetEntry(dx).NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                                   .GetEntry(dx).RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                                  Next
-                                                                 .NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                                 .RaisePropertyChanged(StringResolver.Lookup(-2108064551))
 
                                                                End With
                                                              Next
@@ -862,10 +867,10 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Try
       If a.ForceCheck() Then
         x = True
-      ElseIf a.GetFileName().Substring(0, 1) = StringResolver.Lookup(-2108081369) Then
+      ElseIf a.GetName().Substring(0, 1) = StringResolver.Lookup(-2108081369) Then
         x = False
       Else
-        extension = Path.GetExtension(a.GetFileName()).ToUpperInvariant()
+        extension = Path.GetExtension(a.GetName()).ToUpperInvariant()
         x = MediaFileChecker.SupportedExtensions.Contains(extension)
       End If
     Catch ex As ArgumentException
@@ -883,9 +888,9 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
       System.Windows.Application.Current.Dispatcher.Invoke(Sub()
                                                              For i = 0 To a.GetEntryCount() - 1
-                                                               a.GetEntry(i).NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                               a.GetEntry(i).RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                              Next
-                                                             a.NotifyPropertyChanged(StringResolver.Lookup(-2108064551))
+                                                             a.RaisePropertyChanged(StringResolver.Lookup(-2108064551))
                                                            End Sub)
 
       Exit Sub
@@ -926,7 +931,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
     For i As Integer = 0 To b.Subdirs.Count - 1
       If Me.StopRequested Then
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108064046), b.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108064046), b.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Exit Sub
       End If
       If Me.RetryPending Then Exit Sub
@@ -939,7 +944,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     Next
 
     If Me.StopRequested Then
-      TraceLog.WriteToFile(StringResolver.Lookup(-2108064068), b.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+      TraceLog.WriteToFile(StringResolver.Lookup(-2108064068), b.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
       Exit Sub
     End If
 

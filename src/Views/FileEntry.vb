@@ -10,14 +10,14 @@ Friend Class FileEntry
   ''' <summary>
   ''' We need a connection to our Parent in-order to show selection state
   ''' </summary>
-  Friend _group As FileGroup
+  Friend _group As ArchiveFolder
   Dim _size As Long
   Dim _createTime As Long
   Dim _modifyTime As Long
   Protected _checkedState As Boolean?
   Dim _validationState As MediaFileChecker.CheckResult
 
-  Sub New(parent As FileGroup)
+  Sub New(parent As ArchiveFolder)
     SetValidationState(MediaFileChecker.CheckResult.NotTested)
     _group = parent
     ' A new entry starts with the parent group's current check state.
@@ -239,8 +239,8 @@ Friend Class FileEntry
   ''' Reads the fields back in the order Serialize writes them: size, create time, modify time, then
   ''' the state byte. Changing either method alone misreads every later field.
   ''' </summary>
-  Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6(scanner As IScanner)
-    MyBase.__n2b7deda6e0cf05cd6d2c36d6(scanner)
+  Friend Overrides Sub Deserialize(scanner As IScanner)
+    MyBase.Deserialize(scanner)
     Dim buffer As Byte() = Nothing
     Dim offset As Integer = 0
     BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
