@@ -18,17 +18,17 @@ Public Class NtfsStageTests
     <Fact>
     Public Sub NtfsScanListsFilesReadsThemAndFindsTheDeletedOne()
         Dim image As String = MakeImage()
-        Dim host As HostContext = Scan(image)
+        Dim host As HostContext = ScanEngineTests.Scan(image)
         Dim volume As FolderNode = host.Stages(2)(0).GetRoot().Subdirs.Single()
         Dim files As Dictionary(Of String, ArchiveFolder) = volume.Files.ToDictionary(Function(file) file.GetName())
 
-        Assert.Equal(Data(3, 200000), ReadAll(files("big.bin")))
-        Assert.Equal(Data(2, 65536), ReadAll(files("b.bin")))
-        Assert.Equal(Small, ReadAll(files("small.txt")))
+        Assert.Equal(Data(3, 200000), ScanEngineTests.ReadAll(files("big.bin")))
+        Assert.Equal(Data(2, 65536), ScanEngineTests.ReadAll(files("b.bin")))
+        Assert.Equal(Small, ScanEngineTests.ReadAll(files("small.txt")))
         Assert.Equal(0L, files("a.bin").GetEntry(0).GetSize())
         Assert.True(files("gone.txt").IsDeleted())
         Assert.False(files("big.bin").IsDeleted())
-        Assert.Equal(Data(4, 20000), ReadAll(files("gone.txt")))
+        Assert.Equal(Data(4, 20000), ScanEngineTests.ReadAll(files("gone.txt")))
         Assert.False(files.ContainsKey("damaged.txt"))
         Assert.False(files.ContainsKey("torn.txt"))
         Assert.True(files("big.bin").GetTimestamp() > New Date(2020, 1, 1).Ticks)
@@ -37,7 +37,7 @@ Public Class NtfsStageTests
     <Fact>
     Public Sub SavedNtfsScanReopensAndReads()
         Dim image As String = MakeImage()
-        Dim host As HostContext = Scan(image)
+        Dim host As HostContext = ScanEngineTests.Scan(image)
         Dim saved As New MemoryStream()
         BinaryIo.Output = saved
         BinaryIo.Sequence = 0
@@ -49,8 +49,8 @@ Public Class NtfsStageTests
 
         Assert.Equal(saved.Length, saved.Position)
         Dim files As List(Of ArchiveFolder) = reopened.Stages(2)(0).GetRoot().Subdirs.Single().Files
-        Assert.Equal(Data(3, 200000), ReadAll(files.Single(Function(file) file.GetName() = "big.bin")))
-        Assert.Equal(Small, ReadAll(files.Single(Function(file) file.GetName() = "small.txt")))
+        Assert.Equal(Data(3, 200000), ScanEngineTests.ReadAll(files.Single(Function(file) file.GetName() = "big.bin")))
+        Assert.Equal(Small, ScanEngineTests.ReadAll(files.Single(Function(file) file.GetName() = "small.txt")))
     End Sub
 
     ''' <summary>
@@ -64,17 +64,17 @@ Public Class NtfsStageTests
         Using stream As New FileStream(image, FileMode.Create)
             stream.SetLength(16 * 1048576)
         End Using
-        Run("mkntfs", "-F -f -q " & image)
+        ScanEngineTests.Run("mkntfs", "-F -f -q " & image)
         Dim names As String() = {"a.bin", "b.bin", "c.bin", "small.txt", "gone.txt", "damaged.txt", "torn.txt"}
         Dim contents As Byte()() = {Data(1, 65536), Data(2, 65536), Data(1, 65536), Small, Data(4, 20000), Data(5, 3000), Small}
         For i As Integer = 0 To names.Length - 1
             Copy(folder, image, names(i), contents(i))
         Next
-        Dim free As String = Run("ntfsinfo", "-m " & image)
+        Dim free As String = ScanEngineTests.Run("ntfsinfo", "-m " & image)
         Dim clusters As Long = Long.Parse(free.Substring(free.IndexOf("Free Clusters:") + 14).Trim().Split(" "c)(0))
         Copy(folder, image, "filler.bin", New Byte(CInt((clusters - 30) * 4096) - 1) {})
-        Run("ntfstruncate", image & " 64 0")
-        Run("ntfstruncate", image & " 66 0")
+        ScanEngineTests.Run("ntfstruncate", image & " 64 0")
+        ScanEngineTests.Run("ntfstruncate", image & " 66 0")
         Copy(folder, image, "big.bin", Data(3, 200000))
 
         Using stream As New FileStream(image, FileMode.Open)
@@ -143,26 +143,6 @@ Public Class NtfsStageTests
         BitConverter.GetBytes(used + grow).CopyTo(record, 24)
     End Sub
 
-    Private Shared Function Scan(image As String) As HostContext
-        Dim host As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
-        host.ScanPass(False)
-        For Each kind As StorageDevice() In host.Stages
-            For Each stage As StorageDevice In kind
-                stage.ReportStatus(TimeConversion.ScanStatus.ScanDone)
-            Next
-        Next
-        Return host
-    End Function
-
-    Private Shared Function ReadAll(file As ArchiveFolder) As Byte()
-        Dim data As Byte() = New Byte(CInt(file.GetEntry(0).GetSize()) - 1) {}
-        file.BeginRead(file.GetTag(), 0)
-        file.PrepareRead(file.GetTag(), 0)
-        file.ReadData(file.GetTag(), 0, data.Length, data, 0, 0)
-        file.EndRead(file.GetTag(), 0)
-        Return data
-    End Function
-
     Private Shared Function Data(seed As Integer, length As Integer) As Byte()
         Dim bytes As Byte() = New Byte(length - 1) {}
         Dim random As New Random(seed)
@@ -173,17 +153,6 @@ Public Class NtfsStageTests
     Private Shared Sub Copy(folder As String, image As String, name As String, data As Byte())
         Dim source As String = Path.Combine(folder, name)
         File.WriteAllBytes(source, data)
-        Run("ntfscp", String.Format("-q {0} {1} /{2}", image, source, name))
+        ScanEngineTests.Run("ntfscp", String.Format("-q {0} {1} /{2}", image, source, name))
     End Sub
-
-    Private Shared Function Run(tool As String, arguments As String) As String
-        Dim info As New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        Using process As Process = Process.Start(info)
-            Dim output As String = process.StandardOutput.ReadToEnd()
-            Dim errors As String = process.StandardError.ReadToEnd()
-            process.WaitForExit()
-            Assert.True(process.ExitCode = 0, tool & ": " & errors & output)
-            Return output
-        End Using
-    End Function
 End Class

@@ -124,7 +124,7 @@ Public Class ScanEngineTests
         Assert.Throws(Of InvalidOperationException)(Sub() broken.ReadStateSnapshot())
     End Sub
 
-    Private Shared Function Scan(image As String) As HostContext
+    Friend Shared Function Scan(image As String) As HostContext
         Dim host As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
         host.ScanPass(False)
         ' RunScan's stage loop, without the progress shown on the page: RAW (10) reports last.
@@ -160,7 +160,7 @@ Public Class ScanEngineTests
         Return text.Append(")").ToString()
     End Function
 
-    Private Shared Function ReadAll(file As ArchiveFolder) As Byte()
+    Friend Shared Function ReadAll(file As ArchiveFolder) As Byte()
         Dim data As Byte() = New Byte(CInt(file.GetEntry(0).GetSize()) - 1) {}
         file.BeginRead(file.GetTag(), 0)
         file.PrepareRead(file.GetTag(), 0)
@@ -193,15 +193,17 @@ Public Class ScanEngineTests
         Run("mcopy", String.Format("-i {0} {1} ""::/{2}""", image, source, name))
     End Sub
 
-    Private Shared Sub Run(tool As String, arguments As String)
+    Friend Shared Function Run(tool As String, arguments As String) As String
         Dim info As New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("MTOOLS_SKIP_CHECK") = "1"
         Using process As Process = Process.Start(info)
-            Dim errors As String = process.StandardError.ReadToEnd() & process.StandardOutput.ReadToEnd()
+            Dim output As String = process.StandardOutput.ReadToEnd()
+            Dim errors As String = process.StandardError.ReadToEnd()
             process.WaitForExit()
-            Assert.True(process.ExitCode = 0, tool & ": " & errors)
+            Assert.True(process.ExitCode = 0, tool & ": " & errors & output)
+            Return output
         End Using
-    End Sub
+    End Function
 
     ''' <summary>
     ''' exfatprogs makes an empty volume and has no tool that adds files, so this puts entry sets
