@@ -42,7 +42,7 @@ Public MustInherit Class DiskSelectionViewModel
     '*****************************************************************************
     '*****PART 1: DATA GRID MANAGEMENT
     '*****************************************************************************
-    Public Overrides Function __n3ee7befe48ae418606c7f295() As Views.RibbonPartitionTab
+    Public Overrides Function GetRibbonTab() As Views.RibbonPartitionTab
         Return Me._viewHost
     End Function
 
@@ -77,10 +77,11 @@ Public MustInherit Class DiskSelectionViewModel
         End If
     End Sub
 
+    ''' <summary>
+    ''' A check mark changed: the ribbon's buttons follow the new selection.
+    ''' </summary>
     Friend Sub NotifyChanged()
-        Dim args(0) As Object
-        args(0) = Me
-        ScriptHost.onm().csh(ScriptHost.onk(), "", args)
+        Me.OnRefresh()
     End Sub
 
     Friend Overridable Sub OnRefresh()
@@ -131,17 +132,22 @@ Public MustInherit Class DiskSelectionViewModel
 
     End Sub
 
+    ''' <summary>
+    ''' The one checked disk; OnRefresh asks only when exactly one disk and no partition is checked.
+    ''' </summary>
     Friend Function ResolveDisk() As StorageDevice2
-        Dim args(0) As Object
-        args(0) = Me
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "m[9K1T:VS^", args), StorageDevice2)
+        Return DirectCast(Me._checkedDisks(0), StorageDevice2)
     End Function
 
+    ''' <summary>
+    ''' The checked disks, then the checked partitions.
+    ''' </summary>
     Friend Function ResolveSelection() As List(Of Object)
-        Dim args(0) As Object
-        args(0) = Me
-        Return DirectCast(ScriptHost.onm().cgf(ScriptHost.onk(), "adJQaT:VSZ", args), List(Of Object))
+        Dim selection As New List(Of Object)(Me._checkedDisks)
+        selection.AddRange(Me._checkedPartitions)
+        Return selection
     End Function
+
 
     Public Function GetPartitionRows() As ObservableCollection(Of SortableEntry)
         Return Me._partitionRows

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 Imports Views
 
 Friend NotInheritable Class SmartReader
-    Private Delegate Sub FieldDecoder(ByVal data As Byte(), ByVal node As InfoNode)
+    Private Delegate Sub FieldDecoder(ByVal data As Byte(), ByVal node As Views.SmartLogEntry)
     Private Delegate Function ValueFormatter(ByVal value As UInt64) As String
     Private Shared Formatters As Dictionary(Of Int32, ValueFormatter)
     Private Shared Definitions As List(Of AttributeDefinition)
@@ -74,7 +74,7 @@ Friend NotInheritable Class SmartReader
     ''' devices and callers.
     ''' </summary>
     <MethodImpl(MethodImplOptions.Synchronized)>
-    Friend Shared Sub ReadSmartData(ByVal device As NativeBuffer3, ByVal attributes As ObservableCollection(Of SmartAttribute), ByVal logs As ObservableCollection(Of InfoNode))
+    Friend Shared Sub ReadSmartData(ByVal device As NativeBuffer3, ByVal attributes As ObservableCollection(Of SmartAttribute), ByVal logs As ObservableCollection(Of Views.SmartLogEntry))
         ' Each early Return leaves whatever was added before it. If the threshold read fails, the
         ' attributes are kept with threshold 0.
         attributes.Clear()
@@ -249,12 +249,12 @@ Friend NotInheritable Class SmartReader
                                 ' becomes a placeholder node and the remaining logs are still
                                 ' read.
                                 Try
-                                    Dim item = New InfoNode(definition.AttributeName, String.Empty)
+                                    Dim item = New Views.SmartLogEntry(definition.AttributeName, String.Empty)
                                     definition.Decoder.Invoke(logData, item)
                                     logs.Add(item)
                                 Catch exception As Exception
                                     TraceLog.LogMessage(StringResolver.Lookup(-2108136906), definition.AttributeId, exception.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                                    Dim errorItem = New InfoNode(definition.AttributeName, String.Empty)
+                                    Dim errorItem = New Views.SmartLogEntry(definition.AttributeName, String.Empty)
                                     errorItem.AddChild(StringResolver.Lookup(-2108136726), String.Empty)
                                     logs.Add(errorItem)
                                 End Try
@@ -572,7 +572,7 @@ Friend NotInheritable Class SmartReader
     ''' Byte 1 selects the starting slot and byte 0 is a version, which is only traced when it is
     ''' not 1. A count of 0 adds no children at all.
     ''' </summary>
-    Private Shared Sub DecodeErrorLog(ByVal a As Byte(), ByVal e As InfoNode)
+    Private Shared Sub DecodeErrorLog(ByVal a As Byte(), ByVal e As Views.SmartLogEntry)
         If a(0) <> 1 Then
             TraceLog.WriteToFile(StringResolver.Lookup(-2108135634), a(0), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End If
@@ -639,7 +639,7 @@ Friend NotInheritable Class SmartReader
     ''' <summary>
     ''' Each layout page is decoded only when its sector was read and is not all zero.
     ''' </summary>
-    Private Shared Sub DecodeStatistics(ByVal a As Byte(), ByVal e As InfoNode)
+    Private Shared Sub DecodeStatistics(ByVal a As Byte(), ByVal e As Views.SmartLogEntry)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108135859), TraceLog.HexDump(a), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         For Each layout In SmartReader.Layouts
@@ -700,7 +700,7 @@ Friend NotInheritable Class SmartReader
                     text += StringResolver.Lookup(-2108135926)
                 End If
 
-                pageNode.Children.Add(New InfoNode(field.Label, text))
+                pageNode.Children.Add(New Views.SmartLogEntry(field.Label, text))
             Next
         Next
     End Sub
@@ -709,7 +709,7 @@ Friend NotInheritable Class SmartReader
     ''' A first word other than 1 returns with no children, unlike an index of 0, which adds an
     ''' explicit node.
     ''' </summary>
-    Private Shared Sub DecodeSelfTestLog(ByVal a As Byte(), ByVal e As InfoNode)
+    Private Shared Sub DecodeSelfTestLog(ByVal a As Byte(), ByVal e As Views.SmartLogEntry)
         If BitConverter.ToUInt16(a, 0) <> 1US Then
             Return
         End If

@@ -1380,10 +1380,8 @@ Partial Public MustInherit Class StorageDevice2
         End Set
     End Property
 
-#If SMART_PART Then
-    ' The SMART views come into the build with the drive details pages.
     Public Property SmartData As System.Collections.ObjectModel.ObservableCollection(Of SmartAttribute) = New System.Collections.ObjectModel.ObservableCollection(Of SmartAttribute)()
-    Public Property NvmeData As System.Collections.ObjectModel.ObservableCollection(Of ExportStatistic) = New System.Collections.ObjectModel.ObservableCollection(Of ExportStatistic)()
+    Public Property NvmeData As System.Collections.ObjectModel.ObservableCollection(Of Views.ExportStatistic) = New System.Collections.ObjectModel.ObservableCollection(Of Views.ExportStatistic)()
     Public Property SmartLog As System.Collections.ObjectModel.ObservableCollection(Of Views.SmartLogEntry) = New System.Collections.ObjectModel.ObservableCollection(Of Views.SmartLogEntry)()
 
     Public Property SmartFailureColor As System.Windows.Media.Brush
@@ -1429,7 +1427,6 @@ Partial Public MustInherit Class StorageDevice2
             Throw New InvalidOperationException()
         End Set
     End Property
-#End If
 
     Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 

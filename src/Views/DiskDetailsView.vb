@@ -12,41 +12,39 @@ Public NotInheritable Class DiskDetailsView
     ' This call is required by the designer.
     InitializeComponent()
 
-    ' Kept in icc so Reload can rebuild from the same device.
-    icc = device
+    ' Kept in _device so Reload can rebuild from the same device.
+    _device = device
 
     ' Add any initialization after the InitializeComponent() call.
-    NameBlock.Text = icc.DisplayName
-    SerialBlock.Text = icc.Serial
+    NameBlock.Text = _device.DisplayName
+    SerialBlock.Text = _device.Serial
 
     ' Built before NvmeList and the tree are bound to these collections.
-    DetailsBuilder.ese(icc, icc.NvmeData, icc.SmartLog)
-    NvmeList.ItemsSource = icc.NvmeData
+    DetailsBuilder.ReadNvmeLog(_device, _device.NvmeData, _device.SmartLog)
+    NvmeList.ItemsSource = _device.NvmeData
 
-    GetTreeView.ItemsSource = icc.SmartLog
+    GetTreeView.ItemsSource = _device.SmartLog
 
     DisplayHelpers.ResetColumnWidths(NvmeList)
 
   End Sub
-  Friend Overrides ReadOnly Property GetTitle As String
-    Get
-      Return _title
-    End Get
-  End Property
+  Friend Overrides Function GetLabel() As String
+    Return _title
+  End Function
 
-  Overrides Sub OnReset()
+  Public Overrides Sub Reset()
   End Sub
-  Overrides Function CanSelect() As Boolean
+  Public Overrides Function TryStart() As Boolean
     Return True
   End Function
-  Overrides Function TryValidate(ByRef message As String) As Boolean
+  Public Overrides Function TryGetKey(ByRef message As String) As Boolean
     Return True
   End Function
   ''' <summary>
   ''' Rebuilds into the same collections. The ItemsSource bindings are not reassigned here.
   ''' </summary>
   Friend Overrides Sub Reload()
-    DetailsBuilder.ese(icc, icc.NvmeData, icc.SmartLog)
+    DetailsBuilder.ReadNvmeLog(_device, _device.NvmeData, _device.SmartLog)
     DisplayHelpers.ResetColumnWidths(NvmeList)
   End Sub
   Friend Overrides ReadOnly Property GetItemsList() As System.Windows.Controls.ListView

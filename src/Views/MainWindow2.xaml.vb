@@ -282,6 +282,13 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
         Title = AppInfo.GetTitle()
 
+        ' The opened devices go first, so the disk list lands before them and they stay last.
+        _partitionPage = New OpenedDevicesPage
+        AddEntry(CStr(_partitionPage.GetRibbonTab().Header), _partitionPage, False, False)
+        _diskPage = New DiskScanWindow
+        AddEntry(_diskPage.GetLabel(), _diskPage, False, True)
+
+
         AddHandler _performanceTimer.Tick,
                 New EventHandler(
                 Sub(xs As Object, xw As EventArgs)

@@ -17,16 +17,31 @@ Namespace Views
             detailPage.ApplyChanges()
         End Sub
 
-        Private Sub CollectRows(ByVal node As PropertyNode, ByVal level As Integer, ByVal rows As List(Of TableWriter.TableRow))
+        Private Sub CollectRows(ByVal node As SmartLogEntry, ByVal level As Integer, ByVal rows As List(Of TableWriter.TableRow))
             Dim row As New TableWriter.TableRow() From {node.Name, node.Value}
             row.Indent = level
             rows.Add(row)
-            For Each child As PropertyNode In node.Children
+            For Each child As SmartLogEntry In node.Children
                 CollectRows(child, level + 1, rows)
             Next
         End Sub
 
-        Private Sub OnEditToggleClicked(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        ''' <summary>
+        ''' Copies the page's log tree to the clipboard as a table; the menu item's position picks
+        ''' the format (CSV, space-delimited, tab-delimited, HTML, then again from CSV).
+        ''' </summary>
+        Private Sub OnExtraMenuClicked(ByVal sender As Object, ByVal e As RoutedEventArgs)
+            Dim item As Fluent.MenuItem = CType(sender, Fluent.MenuItem)
+            Dim index As Integer = CType(item.Parent, System.Windows.Controls.ItemsControl).Items.IndexOf(item)
+            Dim rows As New List(Of TableWriter.TableRow)
+            For Each node As SmartLogEntry In detailPage.GetTreeView.Items
+                CollectRows(node, 0, rows)
+            Next
+            Clipboard.SetText(TableWriter.ToFormattedString(CType(index Mod 4, TableWriter.TableFormat), New List(Of TableWriter.TableRow), rows, New List(Of TableWriter.TableRow)))
+        End Sub
+
+        Private Sub OnEditToggleClicked(
+ByVal sender As Object, ByVal e As RoutedEventArgs)
             EditToggle.IsChecked = True
             ViewToggle.IsChecked = False
             detailPage.GetViewPanel().Visibility = Visibility.Collapsed

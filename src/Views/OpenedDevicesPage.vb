@@ -26,62 +26,32 @@ Public NotInheritable Class OpenedDevicesPage
     End Sub
 
     Friend Overrides Sub FlushState()
-        Dim count As Integer
-        Dim e As Integer
-        Dim buffer As Byte()
-        Dim offset As Integer
-        count = PageGroups.OpenedPages.Count
-        buffer = BinaryIo.Buffer
-        offset = 0
-        ' The count is stored low byte first in four bytes, which is the layout
-        ' BitConverter.ToInt32 reads back in RestoreItems on little-endian Windows. For example,
-        ' 300 becomes 44, 1, 0, 0.
-        buffer(offset + 0) = CByte(count And 255)
-        buffer(offset + 1) = CByte((count >> 8) And 255)
-        buffer(offset + 2) = CByte((count >> 16) And 255)
-        buffer(offset + 3) = CByte((count >> 24) And 255)
-        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
-        ' Device headers follow the count in list order. RestoreItems reads exactly that many
-        ' disks back, so both loops must stay in step.
-        For e = 0 To PageGroups.OpenedPages.Count - 1
-
-            PageGroups.OpenedPages(e).WriteHeader()
-
-        Next
+        PageGroups.SaveItems()
     End Sub
 
-    Friend Shared Sub RestoreItems()
-        Dim count As Integer
-        Dim e As Integer
-        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
-        count = BitConverter.ToInt32(BinaryIo.Buffer, 0)
+    Friend Overrides Function GetCommand() As RemoteControlBase.Command
+        Return _command
+    End Function
 
-        ' A zero or negative count restores nothing.
-        For e = 0 To count - 1
-            Dim device As StorageDevice2 = StorageDevice2.ReadDisk()
-            PageGroups.TryAddPage(device, device.ViewGroup)
-        Next
-    End Sub
+    Public Overrides Function GetDisks() As IEnumerable(Of StorageDevice2)
+        Return PageGroups.OpenedPages
+    End Function
 
-    Friend Overrides ReadOnly Property CurrentCommand As RemoteControlBase.Command
-        Get
-            Return _command
-        End Get
-    End Property
 
-    Public Overrides ReadOnly Property GetDisks As IEnumerable(Of StorageDevice2)
-        Get
-            Return PageGroups.OpenedPages
-        End Get
-    End Property
-
+    ''' <summary>
+    ''' A newly opened device gets its filtered partition view, as the disk list's devices do, and
+    ''' the filter buttons are rebuilt for the changed list.
+    ''' </summary>
     Private Sub OnOpenedPagesChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
-        Dim args As Object() = New Object(2) {}
-        args(0) = Me
-        args(1) = sender
-        args(2) = e
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetContext(), "p6_88T:VUB", args)
+        If e.NewItems IsNot Nothing Then
+            For Each device As StorageDevice2 In e.NewItems
+                device.PartitionsView = New System.Windows.Data.CollectionViewSource With {.Source = device.Partitions}
+                AddHandler device.PartitionsView.Filter, AddressOf OnFilter
+            Next
+        End If
+        ReloadDisks()
     End Sub
+
 
 End Class
 End Namespace

@@ -9,7 +9,7 @@ Partial Public NotInheritable Class PartitionManagerView
 
     ''' <summary>
     ''' Set once in the constructor. The handlers below treat it as a DiskSelectionViewModel, an
-    ''' ImageSelectionViewModel or a DiskScanWindow, depending on which runtime type it has.
+    ''' OpenedDevicesPage or a DiskScanWindow, depending on which runtime type it has.
     ''' </summary>
     Private Ribbon As DiskSelectionViewModel
 
@@ -35,19 +35,19 @@ Partial Public NotInheritable Class PartitionManagerView
 
     ''' <summary>
     ''' Returns the position of the tab whose page Equals the given page, or -1 if there is none.
-    ''' Every tab item must be a PageListItem whose Content is a PageBase, or the casts throw
+    ''' Every tab item must be a TabEntry whose Content is a RemoteControlBase, or the casts throw
     ''' InvalidCastException.
     ''' </summary>
-    Private Shared Function FindPageIndex(ByVal owner As MainWindow2, ByVal page As PageBase) As Integer
+    Private Shared Function FindPageIndex(ByVal owner As MainWindow2, ByVal page As RemoteControlBase) As Integer
         For i As Integer = 0 To owner.PageTabs.Items.Count - 1
-            If CType(CType(owner.PageTabs.Items(i), PageListItem).Content, PageBase).Equals(page) Then
+            If CType(CType(owner.PageTabs.Items(i), TabEntry).Content, RemoteControlBase).Equals(page) Then
                 Return i
             End If
         Next
         Return -1
     End Function
 
-    Private Shared Sub SelectPage(ByVal owner As MainWindow2, ByVal page As PageBase)
+    Private Shared Sub SelectPage(ByVal owner As MainWindow2, ByVal page As RemoteControlBase)
         Dim index As Integer = FindPageIndex(owner, page)
         If index >= 0 Then
             owner.PageTabs.SelectedIndex = index
@@ -56,20 +56,20 @@ Partial Public NotInheritable Class PartitionManagerView
 
     ''' <summary>
     ''' Inserts a new tab and registers the page with the ribbon first. "after" may be Nothing, a
-    ''' PageBase or a PageListItem; any other type throws InvalidOperationException. RaiseRefresh
+    ''' RemoteControlBase or a TabEntry; any other type throws InvalidOperationException. RaiseRefresh
     ''' runs only on the paths that do not throw.
     ''' </summary>
-    Private Shared Sub AddPage(ByVal owner As MainWindow2, ByVal title As String, ByVal page As PageBase, ByVal closable As Boolean, ByVal selectIt As Boolean, Optional ByVal after As Object = Nothing)
+    Private Shared Sub AddPage(ByVal owner As MainWindow2, ByVal title As String, ByVal page As RemoteControlBase, ByVal closable As Boolean, ByVal selectIt As Boolean, Optional ByVal after As Object = Nothing)
         ' The busy state is set only when three or more tabs already exist.
         If owner.PageTabs.Items.Count >= 3 Then
             owner.SetBusy(True)
         End If
 
         Dim index As Integer
-        If after Is Nothing OrElse TypeOf after Is PageBase Then
-            Dim afterPage As PageBase = CType(after, PageBase)
+        If after Is Nothing OrElse TypeOf after Is RemoteControlBase Then
+            Dim afterPage As RemoteControlBase = CType(after, RemoteControlBase)
             owner.AddPageToRibbon(page)
-            Dim item As New PageListItem(title, page, closable)
+            Dim item As New TabEntry(title, page, closable)
             ' With no anchor, the tab goes before the last two tabs so they stay at the end. For
             ' example, with 5 tabs it is inserted at 3. With 2 or fewer tabs it is appended.
             index = owner.PageTabs.Items.Count
@@ -91,12 +91,12 @@ Partial Public NotInheritable Class PartitionManagerView
             If selectIt Then
                 owner.PageTabs.SelectedIndex = index
             End If
-        ElseIf TypeOf after Is PageListItem Then
-            Dim afterItem As PageListItem = CType(after, PageListItem)
+        ElseIf TypeOf after Is TabEntry Then
+            Dim afterItem As TabEntry = CType(after, TabEntry)
             owner.AddPageToRibbon(page)
-            Dim item As New PageListItem(title, page, closable)
+            Dim item As New TabEntry(title, page, closable)
             index = owner.PageTabs.Items.Count
-            ' A PageListItem anchor puts the new tab right after that item. If the item is not in
+            ' A TabEntry anchor puts the new tab right after that item. If the item is not in
             ' the list, the tab goes before the last two.
             If afterItem IsNot Nothing Then
                 index = owner.PageTabs.Items.IndexOf(afterItem)
@@ -118,14 +118,14 @@ Partial Public NotInheritable Class PartitionManagerView
     End Sub
 
     ''' <summary>
-    ''' Reads one value under SaveLocations.SyncRoot. A missing section or key returns defaultValue
+    ''' Reads one value under SettingsCache.SyncRoot. A missing section or key returns defaultValue
     ''' and adds nothing to the store.
     ''' </summary>
     Private Shared Function ReadSetting(ByVal section As String, ByVal key As String, ByVal defaultValue As String) As String
         Dim result As String
-        SyncLock SaveLocations.SyncRoot
+        SyncLock SettingsCache.SyncRoot
             Dim values As Dictionary(Of String, String) = Nothing
-            If Not SaveLocations.Sections.TryGetValue(section, values) Then
+            If Not SettingsCache.Sections.TryGetValue(section, values) Then
                 result = defaultValue
             Else
                 Dim value As String = Nothing
@@ -144,8 +144,8 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' text reads as false, and a missing entry falls back to the string for defaultValue.
     ''' </summary>
     Private Shared Function ReadFlag(ByVal section As String, ByVal key As String, ByVal defaultValue As Boolean) As Boolean
-        Dim text As String = ReadSetting(section, key, If(defaultValue, ResourceStrings.Lookup(-2108067366), ResourceStrings.Lookup(-2108067374)))
-        Return text = ResourceStrings.Lookup(-2108067366)
+        Dim text As String = ReadSetting(section, key, If(defaultValue, StringResolver.Lookup(-2108067366), StringResolver.Lookup(-2108067374)))
+        Return text = StringResolver.Lookup(-2108067366)
     End Function
 
     ''' <summary>
@@ -153,104 +153,80 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' lock as ReadSetting.
     ''' </summary>
     Private Shared Sub WriteSetting(ByVal section As String, ByVal key As String, ByVal value As String)
-        SyncLock SaveLocations.SyncRoot
+        SyncLock SettingsCache.SyncRoot
             Dim values As Dictionary(Of String, String) = Nothing
-            If Not SaveLocations.Sections.TryGetValue(section, values) Then
+            If Not SettingsCache.Sections.TryGetValue(section, values) Then
                 values = New Dictionary(Of String, String)()
-                SaveLocations.Sections.Add(section, values)
+                SettingsCache.Sections.Add(section, values)
             End If
             values(key) = value
         End SyncLock
     End Sub
 
     Private Sub btnRestoreFile_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108155646), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is ImageSelectionViewModel)
-        Dim source As SourceFile = Nothing
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108155646), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
+        Dim source As StorageDevice2 = Nothing
         Dim fileName As String = String.Empty
         ' source and fileName are read only after ShowFileSaver returns True. When CreatePartition
         ' returns Nothing, no page is opened.
-        If ShowFileSaver(ResourceStrings.Lookup(-2108155417), ResourceStrings.Lookup(-2108155456), ResourceStrings.Lookup(-2108155464), source, fileName) Then
-            Dim image As SourceFile = CreatePartition(fileName, FillPattern.ImageLoadMode.Raw, source)
+        If ShowFileSaver(StringResolver.Lookup(-2108155417), StringResolver.Lookup(-2108155456), StringResolver.Lookup(-2108155464), source, fileName) Then
+            Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Raw, source)
             If image IsNot Nothing Then
-                AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
+#If IMAGING_PART Then
+                AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
+#End If
             End If
         End If
     End Sub
 
     Private Sub btnRestoreDirectory_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108155491), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is ImageSelectionViewModel)
-        Dim source As SourceFile = Nothing
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108155491), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
+        Dim source As StorageDevice2 = Nothing
         Dim fileName As String = String.Empty
-        If ShowFileSaver(ResourceStrings.Lookup(-2108155790), ResourceStrings.Lookup(-2108155821), ResourceStrings.Lookup(-2108155893), source, fileName) Then
+        If ShowFileSaver(StringResolver.Lookup(-2108155790), StringResolver.Lookup(-2108155821), StringResolver.Lookup(-2108155893), source, fileName) Then
             ' Sources larger than 2 TiB (2,199,023,255,552 bytes) are refused before a Vhd image
             ' is created.
             If source.GetSize() > 2199023255552L Then
-                Dialogs.ShowMessage(ResourceStrings.Lookup(-2108155874), ResourceStrings.Lookup(-2108086407), MessageBoxImage.Hand)
+                Dialogs.CreateMessage(StringResolver.Lookup(-2108155874), StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
                 Return
             End If
-            Dim image As SourceFile = CreatePartition(fileName, FillPattern.ImageLoadMode.Vhd, source)
+            Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Vhd, source)
             If image IsNot Nothing Then
-                AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
+#If IMAGING_PART Then
+                AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
+#End If
             End If
         End If
     End Sub
 
     Private Sub btnRestoreImage_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108155705), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Dim source As SourceFile = Nothing
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108155705), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Dim source As StorageDevice2 = Nothing
         Dim fileName As String = String.Empty
-        If ShowFileSaver(ResourceStrings.Lookup(-2108155739), ResourceStrings.Lookup(-2108155769), ResourceStrings.Lookup(-2108155014), source, fileName) Then
-            Dim image As SourceFile = CreatePartition(fileName, FillPattern.ImageLoadMode.Vhdx, source)
+        If ShowFileSaver(StringResolver.Lookup(-2108155739), StringResolver.Lookup(-2108155769), StringResolver.Lookup(-2108155014), source, fileName) Then
+            Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Vhdx, source)
             If image IsNot Nothing Then
                 ' Passing the selected tab puts the new page right after it. If no tab is
                 ' selected, the default position is used.
-                AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True, UiHelpers._currentDevice.PageTabs.SelectedItem)
+#If IMAGING_PART Then
+                AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True, DisplayHelpers._currentDevice.PageTabs.SelectedItem)
+#End If
             End If
         End If
     End Sub
 
-    ''' <summary>
-    ''' Only ByteMaskFilter sources up to 512 MiB (536,870,912 bytes) are inspected. Larger ones and
-    ''' other types return False without any read.
-    ''' </summary>
-    Private Shared Function CanAddFile(ByVal source As SourceFile) As Boolean
-        Dim result As Boolean
-        If Not TypeOf source Is ByteMaskFilter Then
-            result = False
-        ElseIf source.GetSize() > 536870912L Then
-            result = False
-        Else
-            ' New Byte(10) gives 11 elements, because the bound is the upper index. The result of
-            ' TryReadCached is not checked. The array starts zeroed, so a byte that stays unread
-            ' counts as 0 and fails the first test.
-            Dim header As Byte() = New Byte(10) {}
-            source.TryReadCached(0L, header, header.Length, 0, 0)
-            ' True only if the first three bytes are 255, 216 and 255, in that order.
-            If header(0) <> 255 Then
-                result = False
-            ElseIf header(1) <> 216 Then
-                result = False
-            ElseIf header(2) <> 255 Then
-                result = False
-            Else
-                result = True
-            End If
-        End If
-        Return result
-    End Function
-
     Private Sub btnAddFiles_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108155058), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Dim source As SourceFile
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108155058), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Dim source As StorageDevice2
         Dim dialog As Microsoft.Win32.OpenFileDialog
         Dim fileNames As String()
         Dim filter As String = String.Empty
         If Debugger.IsAttached Then
-            filter += ResourceStrings.Lookup(-2108155045)
+            filter += StringResolver.Lookup(-2108155045)
         Else
-            filter += ResourceStrings.Lookup(-2108155008)
+            filter += StringResolver.Lookup(-2108155008)
         End If
 
         ' Without a config path the user picks files. A config path containing either marker is
@@ -259,48 +235,36 @@ Partial Public NotInheritable Class PartitionManagerView
         If ActionFileLoader._configPath Is Nothing Then
             dialog = New Microsoft.Win32.OpenFileDialog()
             dialog.Filter = filter
-            dialog.Title = ResourceStrings.Lookup(-2108155391)
+            dialog.Title = StringResolver.Lookup(-2108155391)
             dialog.Multiselect = True
-            dialog.InitialDirectory = ReadSetting(ResourceStrings.Lookup(-2108030998), ResourceStrings.Lookup(-2108155361), String.Empty)
+            dialog.InitialDirectory = ReadSetting(StringResolver.Lookup(-2108030998), StringResolver.Lookup(-2108155361), String.Empty)
             ' A cancelled dialog returns here, before ReloadDisks, so nothing changes.
-            If Not FileDialogs.ShowDialogSafely(dialog) Then
-                Logger.LogMessage(ResourceStrings.Lookup(-2108155153), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            If Not FileDialogHelper.ShowDialogSafely(dialog) Then
+                TraceLog.LogMessage(StringResolver.Lookup(-2108155153), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Return
             End If
             fileNames = dialog.FileNames
             ' The folder of the first chosen file becomes the starting folder next time.
-            WriteSetting(ResourceStrings.Lookup(-2108030998), ResourceStrings.Lookup(-2108155361), Path.GetDirectoryName(fileNames(0)))
-        ElseIf ActionFileLoader._configPath.Contains(ResourceStrings.Lookup(-2108084139)) Or ActionFileLoader._configPath.Contains(ResourceStrings.Lookup(-2108089227)) Then
+            WriteSetting(StringResolver.Lookup(-2108030998), StringResolver.Lookup(-2108155361), Path.GetDirectoryName(fileNames(0)))
+        ElseIf ActionFileLoader._configPath.Contains(StringResolver.Lookup(-2108084139)) Or ActionFileLoader._configPath.Contains(StringResolver.Lookup(-2108089227)) Then
             fileNames = Directory.GetFiles(Path.GetDirectoryName(ActionFileLoader._configPath), Path.GetFileName(ActionFileLoader._configPath))
         Else
             fileNames = New String() {ActionFileLoader._configPath}
         End If
 
-        For i As Integer = 0 To fileNames.Length - 1
-            source = FillPattern.OpenImage(fileNames(i))
-            ' Files that FillPattern.OpenImage cannot open are skipped without a message. Files
-            ' for which CanAddFile returns True are reported and not added.
-            If source IsNot Nothing Then
-                If CanAddFile(source) Then
-                    Dialogs.ShowMessage(ResourceStrings.Lookup(-2108155198) & Environment.NewLine & Environment.NewLine & String.Format(ResourceStrings.Lookup(-2108154580), fileNames(i)), ResourceStrings.Lookup(-2108086407), MessageBoxImage.Exclamation)
-                Else
-                    Tracer.WriteEvent(source)
-                    ' The view must exist before the Filter handler below is attached to it.
-                    source.PartitionsView = New CollectionViewSource() With {.Source = source.Partitions}
-                    PageGroups.PendingPages.Add(source)
-                    Logger.LogMessage(ResourceStrings.Lookup(-2108154613), source.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    For j As Integer = 0 To source.Partitions.Count - 1
-                        Logger.LogMessage(ResourceStrings.Lookup(-2108154389), source.Partitions(j).DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    Next
-                    AddHandler source.PartitionsView.Filter, AddressOf Ribbon.OnFilter
-                End If
-            End If
+        Dim refused As New List(Of String)
+        For Each source In PageGroups.AddImageFiles(fileNames, refused)
+            AddHandler source.PartitionsView.Filter, AddressOf Ribbon.OnFilter
+        Next
+        ' Files for which CanAddFile returns True are reported and not added.
+        For Each fileName As String In refused
+            Dialogs.CreateMessage(StringResolver.Lookup(-2108155198) & Environment.NewLine & Environment.NewLine & String.Format(StringResolver.Lookup(-2108154580), fileName), StringResolver.Lookup(-2108086407), MessageBoxImage.Exclamation)
         Next
 
         ' Runs even when no file was added.
         Ribbon.ReloadDisks()
-        Logger.WriteToFile(ResourceStrings.Lookup(-2108090343), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        SelectPage(UiHelpers._currentDevice, UiHelpers._currentDevice._diskPage)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108090343), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        SelectPage(DisplayHelpers._currentDevice, DisplayHelpers._currentDevice._diskPage)
     End Sub
 
     ''' <summary>
@@ -310,20 +274,20 @@ Partial Public NotInheritable Class PartitionManagerView
     Private Function CheckAvailableDiskSpace(ByVal items As List(Of Object)) As Boolean
         Dim totalSize As Long = 0L
         For i As Integer = 0 To items.Count - 1
-            totalSize += CType(items(i), SourceFile).GetSize()
+            totalSize += CType(items(i), StorageDevice2).GetSize()
         Next
 
         Dim required As Long = 0L
         Dim requiredText As String = String.Empty
-        If ReadFlag(ResourceStrings.Lookup(-2108154418), ResourceStrings.Lookup(-2108090962), True) Then
-            If ReadFlag(ResourceStrings.Lookup(-2108090962), ResourceStrings.Lookup(-2108091223), False) Then
+        If ReadFlag(StringResolver.Lookup(-2108154418), StringResolver.Lookup(-2108090962), True) Then
+            If ReadFlag(StringResolver.Lookup(-2108090962), StringResolver.Lookup(-2108091223), False) Then
                 ' Required space is 2% of the total selected size, using integer division. For
                 ' example, a 500,000,000,000-byte selection needs 10,000,000,000 bytes.
                 ' Multiplying before dividing keeps small totals from rounding to 0 early.
                 Dim needed As Long = totalSize * 2L \ 100L
                 If needed > required Then
                     required = needed
-                    requiredText = String.Format(ResourceStrings.Lookup(-2108154402), SizeFormatter.FormatSize(needed))
+                    requiredText = String.Format(StringResolver.Lookup(-2108154402), SizeFormatter.FormatSize(needed))
                 End If
             End If
         End If
@@ -333,13 +297,13 @@ Partial Public NotInheritable Class PartitionManagerView
         If required = 0L Then
             result = True
         Else
-            Dim tempFolder As String = ReadSetting(ResourceStrings.Lookup(-2108064611), ResourceStrings.Lookup(-2108067929), Path.GetTempPath())
+            Dim tempFolder As String = ReadSetting(StringResolver.Lookup(-2108064611), StringResolver.Lookup(-2108067929), Path.GetTempPath())
             Dim drive As New DriveInfo(tempFolder)
             Dim freeSpace As Long = drive.AvailableFreeSpace
             If freeSpace > required Then
                 result = True
             Else
-                result = Dialogs.ShowMessage(ResourceStrings.Lookup(-2108154440) & Environment.NewLine & String.Format(ResourceStrings.Lookup(-2108154775), requiredText, SizeFormatter.FormatSize(freeSpace)) & Environment.NewLine & Environment.NewLine & ResourceStrings.Lookup(-2108154794), ResourceStrings.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.Yes
+                result = Dialogs.CreateMessage(StringResolver.Lookup(-2108154440) & Environment.NewLine & String.Format(StringResolver.Lookup(-2108154775), requiredText, SizeFormatter.FormatSize(freeSpace)) & Environment.NewLine & Environment.NewLine & StringResolver.Lookup(-2108154794), StringResolver.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.Yes
             End If
         End If
         Return result
@@ -353,29 +317,29 @@ Partial Public NotInheritable Class PartitionManagerView
     Private Function CheckPartitionCount() As Boolean
         Dim selection As List(Of Object) = Ribbon.ResolveSelection()
         If selection.Count = 0 Then
-            Dialogs.ShowMessage(ResourceStrings.Lookup(-2108154820), ResourceStrings.Lookup(-2108086407), MessageBoxImage.Hand)
+            Dialogs.CreateMessage(StringResolver.Lookup(-2108154820), StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
             Return False
         End If
 
-        For Each item As SourceFile In selection
+        For Each item As StorageDevice2 In selection
             If selection.Contains(item) Then
-                For Each partition As SourceFile In item.Partitions
+                For Each partition As StorageDevice2 In item.Partitions
                     If selection.Contains(partition) Then
-                        Dialogs.ShowMessage(ResourceStrings.Lookup(-2108154854) & Environment.NewLine & ResourceStrings.Lookup(-2108154712), ResourceStrings.Lookup(-2108086407), MessageBoxImage.Hand)
+                        Dialogs.CreateMessage(StringResolver.Lookup(-2108154854) & Environment.NewLine & StringResolver.Lookup(-2108154712), StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
                         Return False
                     End If
                 Next
             End If
         Next
 
-        For Each image As SourceFile In PageGroups.PendingPages
+        For Each image As StorageDevice2 In PageGroups.PendingPages
             Dim count As Integer = 0
-            For Each partition As SourceFile In image.Partitions
+            For Each partition As StorageDevice2 In image.Partitions
                 If selection.Contains(partition) Then
                     count += 1
                 End If
             Next
-            If count > 1 AndAlso Dialogs.ShowMessage(ResourceStrings.Lookup(-2108154732) & Environment.NewLine & ResourceStrings.Lookup(-2108154030) & Environment.NewLine & ResourceStrings.Lookup(-2108154064) & Environment.NewLine & ResourceStrings.Lookup(-2108154082) & Environment.NewLine & Environment.NewLine & ResourceStrings.Lookup(-2108154794), ResourceStrings.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.No Then
+            If count > 1 AndAlso Dialogs.CreateMessage(StringResolver.Lookup(-2108154732) & Environment.NewLine & StringResolver.Lookup(-2108154030) & Environment.NewLine & StringResolver.Lookup(-2108154064) & Environment.NewLine & StringResolver.Lookup(-2108154082) & Environment.NewLine & Environment.NewLine & StringResolver.Lookup(-2108154794), StringResolver.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.No Then
                 Return False
             End If
         Next
@@ -392,7 +356,7 @@ Partial Public NotInheritable Class PartitionManagerView
             Return False
         End If
         For i As Integer = 0 To selection.Count - 1
-            If CType(selection(i), SourceFile).HasUnreadablePartition() Then
+            If CType(selection(i), StorageDevice2).HasUnreadablePartition() Then
                 Return True
             End If
         Next
@@ -410,7 +374,7 @@ Partial Public NotInheritable Class PartitionManagerView
 
         Select Case mode
             Case ActionKind.Image
-                If CanRemoveFile() AndAlso Dialogs.ShowMessage(ResourceStrings.Lookup(-2108153904) & Environment.NewLine & ResourceStrings.Lookup(-2108153963) & Environment.NewLine & ResourceStrings.Lookup(-2108154248) & Environment.NewLine & Environment.NewLine & ResourceStrings.Lookup(-2108154794), ResourceStrings.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.No Then
+                If CanRemoveFile() AndAlso Dialogs.CreateMessage(StringResolver.Lookup(-2108153904) & Environment.NewLine & StringResolver.Lookup(-2108153963) & Environment.NewLine & StringResolver.Lookup(-2108154248) & Environment.NewLine & Environment.NewLine & StringResolver.Lookup(-2108154794), StringResolver.Lookup(-2108083458), MessageBoxImage.Exclamation, MessageBoxButton.YesNo, MessageBoxResult.No) = MessageBoxResult.No Then
                     Return False
                 Else
                     Return True
@@ -420,21 +384,23 @@ Partial Public NotInheritable Class PartitionManagerView
             Case ActionKind.Analyze
                 Return True
             Case Else
-                Throw New Utilities.InvalidStateException()
+                Throw New Helpers.EngineException()
         End Select
     End Function
 
     Private Sub btnRemoveFiles_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108154172), Ribbon._checkedDisks.Count, Ribbon._checkedPartitions.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is ImageSelectionViewModel)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108154172), Ribbon._checkedDisks.Count, Ribbon._checkedPartitions.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
         If CheckCanDeleteMode(ActionKind.Analyze) Then
-            AddPage(UiHelpers._currentDevice, ResourceStrings.Lookup(-2108154203), New MainWindow3(Ribbon.ResolveSelection()), True, True)
+#If LAYOUT_PART Then
+            AddPage(DisplayHelpers._currentDevice, StringResolver.Lookup(-2108154203), New MainWindow3(Ribbon.ResolveSelection()), True, True)
+#End If
         End If
     End Sub
 
     Private Sub btnResetSelection_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108154191), Ribbon._checkedDisks.Count, Ribbon._checkedPartitions.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is ImageSelectionViewModel)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108154191), Ribbon._checkedDisks.Count, Ribbon._checkedPartitions.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
         ' Whether the analysis found anything is judged by the count of opened pages before and
         ' after RunAnalysis. The comparison assumes the work has run by the time RunAnalysis
         ' returns.
@@ -444,31 +410,31 @@ Partial Public NotInheritable Class PartitionManagerView
             RunAnalysis()
             openedAfter = PageGroups.OpenedPages.Count
             If openedBefore = openedAfter Then
-                Logger.LogMessage(ResourceStrings.Lookup(-2108154217), openedAfter, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                Dialogs.ShowMessage(ResourceStrings.Lookup(-2108157659), String.Empty, MessageBoxImage.Asterisk)
+                TraceLog.LogMessage(StringResolver.Lookup(-2108154217), openedAfter, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                Dialogs.CreateMessage(StringResolver.Lookup(-2108157659), String.Empty, MessageBoxImage.Asterisk)
                 Return
             End If
-            Logger.LogMessage(ResourceStrings.Lookup(-2108157686), openedAfter - openedBefore, openedAfter, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108157686), openedAfter - openedBefore, openedAfter, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             ' Page selection is deferred to the dispatcher queue, so it runs after this handler
             ' has finished.
-            Dispatcher.BeginInvoke(New UiAction(
+            Dispatcher.BeginInvoke(New Action(
                 Sub()
-                    SelectPage(UiHelpers._currentDevice, UiHelpers._currentDevice._partitionPage)
+                    SelectPage(DisplayHelpers._currentDevice, DisplayHelpers._currentDevice._partitionPage)
                 End Sub), New Object() {})
 
             ' Check marks are cleared on opened and pending images and their partitions only when
             ' new pages were opened. If nothing was found, the selection is kept.
-            For Each image As SourceFile In PageGroups.OpenedPages
+            For Each image As StorageDevice2 In PageGroups.OpenedPages
                 image.IsChecked = False
-                For Each partition As SourceFile In image.Partitions
+                For Each partition As StorageDevice2 In image.Partitions
                     partition.IsChecked = False
                 Next
             Next
 
-            For Each image As SourceFile In PageGroups.PendingPages
+            For Each image As StorageDevice2 In PageGroups.PendingPages
                 image.IsChecked = False
-                For Each partition As SourceFile In image.Partitions
+                For Each partition As StorageDevice2 In image.Partitions
                     partition.IsChecked = False
                 Next
             Next
@@ -481,28 +447,30 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' queued, and handed in as the argument.
     ''' </summary>
     Private Sub RunAnalysis()
-        BackgroundWork.RunWithProgress(New BackgroundWork.WorkItem(
+#If RAID_PART Then
+        ProgressRunner.RunWithProgress(New ProgressRunner.WorkCallback(
             Sub(a As Object)
                 Dim items As List(Of Object) = CType(a, List(Of Object))
-                BackgroundWork.UpdateStatus(ResourceStrings.Lookup(-2108151985))
+                ProgressRunner.UpdateStatus(StringResolver.Lookup(-2108151985))
                 RaidScanner.TraceList(items)
-                If BackgroundWork._isFinished Then Return
-                BackgroundWork.UpdateStatus(ResourceStrings.Lookup(-2108152018))
+                If ProgressRunner._isFinished Then Return
+                ProgressRunner.UpdateStatus(StringResolver.Lookup(-2108152018))
                 CacheScanner.SendLog(items)
-                If BackgroundWork._isFinished Then Return
-                BackgroundWork.UpdateStatus(ResourceStrings.Lookup(-2108152051))
+                If ProgressRunner._isFinished Then Return
+                ProgressRunner.UpdateStatus(StringResolver.Lookup(-2108152051))
                 SectorScanner.SendToHost(items)
-                If BackgroundWork._isFinished Then Return
-                BackgroundWork.UpdateStatus(ResourceStrings.Lookup(-2108151837))
+                If ProgressRunner._isFinished Then Return
+                ProgressRunner.UpdateStatus(StringResolver.Lookup(-2108151837))
                 BootSectorWriter.Scan(items)
-                If BackgroundWork._isFinished Then Return
-                BackgroundWork.UpdateStatus(ResourceStrings.Lookup(-2108151869))
+                If ProgressRunner._isFinished Then Return
+                ProgressRunner.UpdateStatus(StringResolver.Lookup(-2108151869))
                 PartitionTableWriter.Scan(items)
-                If BackgroundWork._isFinished Then Return
-                BackgroundWork.UpdateStatus(ResourceStrings.Lookup(-2108151891))
+                If ProgressRunner._isFinished Then Return
+                ProgressRunner.UpdateStatus(StringResolver.Lookup(-2108151891))
                 ImageFinalizer.Scan(items)
-                If BackgroundWork._isFinished Then Return
+                If ProgressRunner._isFinished Then Return
             End Sub), Ribbon.ResolveSelection(), True, Nothing)
+#End If
     End Sub
 
     Private Sub Ribbon_MergeFinished(sender As Object, e As EventArgs)
@@ -515,13 +483,15 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' </summary>
     Private Sub btnMultiOpen_Click(sender As Object, e As RoutedEventArgs)
         Dim selection As List(Of Object) = Ribbon.ResolveSelection()
-        Dim sources As New List(Of SourceFile)()
+        Dim sources As New List(Of StorageDevice2)()
         For i As Integer = 0 To selection.Count - 1
-            sources.Add(CType(selection(i), SourceFile))
+            sources.Add(CType(selection(i), StorageDevice2))
         Next
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108157841), sources.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108157841), sources.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         For i As Integer = 0 To sources.Count - 1
-            AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108157875), sources(i).DisplayName), New MainPageView(sources(i)), True, i = 0)
+#If HEX_PART Then
+            AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108157875), sources(i).DisplayName), New MainPageView(sources(i)), True, i = 0)
+#End If
         Next
     End Sub
 
@@ -532,33 +502,34 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' at most once per disk. CULng throws OverflowException if either value is negative.
     ''' </summary>
     Private Sub btnConflictViewer_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108157859), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Dim sources As New List(Of SourceFile)()
-        For Each item As SourceFile In Ribbon._checkedDisks
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108157859), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+#If RAID_PART Then
+        Dim sources As New List(Of StorageDevice2)()
+        For Each item As StorageDevice2 In Ribbon._checkedDisks
             sources.Add(item)
         Next
 
-        For Each source As SourceFile In sources
+        For Each source As StorageDevice2 In sources
             Dim known As New HashSet(Of CacheKey)()
             ' Partitions added later in this pass have ranges that are already in "known", so they
             ' cannot be added twice.
             For i As Integer = 0 To source.Partitions.Count - 1
                 If TypeOf source.Partitions(i) Is CombinedPartition Then
                     Dim combined As CombinedPartition = CType(source.Partitions(i), CombinedPartition)
-                    known.Add(New CacheKey(CULng(combined.FirstSector), CULng(combined.SectorCount)))
+                    known.Add(New CacheKey(CULng(combined.Offset), CULng(combined.Length)))
                 End If
             Next
 
-            For Each other As SourceFile In sources
+            For Each other As StorageDevice2 In sources
                 For j As Integer = 0 To other.Partitions.Count - 1
                     If TypeOf other.Partitions(j) Is CombinedPartition Then
                         Dim otherCombined As CombinedPartition = CType(other.Partitions(j), CombinedPartition)
-                        Dim key As CacheKey = New CacheKey(CULng(otherCombined.FirstSector), CULng(otherCombined.SectorCount))
+                        Dim key As CacheKey = New CacheKey(CULng(otherCombined.Offset), CULng(otherCombined.Length))
                         If known.Add(key) Then
                             Dim stolen As New CombinedPartition()
                             stolen.Origin = CombinedPartition.PartitionOrigin.Stolen
-                            stolen.FirstSector = otherCombined.FirstSector
-                            stolen.SectorCount = otherCombined.SectorCount
+                            stolen.Offset = otherCombined.Offset
+                            stolen.Length = otherCombined.Length
                             stolen.Members.Add(source)
                             PartitionIndex.Register(stolen)
                             source.Partitions.Add(stolen)
@@ -567,27 +538,30 @@ Partial Public NotInheritable Class PartitionManagerView
                 Next
             Next
         Next
+#End If
     End Sub
 
     Private Sub btnLostCluster_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108157897), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is ImageSelectionViewModel)
-        AddPage(UiHelpers._currentDevice, ResourceStrings.Lookup(-2108157939), New SectorLayoutPage(Ribbon.ResolveSelection()), True, True)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108157897), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
+#If LAYOUT_PART Then
+        AddPage(DisplayHelpers._currentDevice, StringResolver.Lookup(-2108157939), New SectorLayoutPage(Ribbon.ResolveSelection()), True, True)
+#End If
     End Sub
 
     Private Sub btnSettings_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108157728), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108157728), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         AccessChecks.Configure()
     End Sub
 
     Private Sub hylAbout_RequestNavigate(sender As Object, e As Navigation.RequestNavigateEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108157710), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Utilities.SetFormCaption(String.Format(ResourceStrings.Lookup(-2108157740), AccessChecks.GetVersion()), Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108157710), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Helpers.SetFormCaption(String.Format(StringResolver.Lookup(-2108157740), AccessChecks.GetVersion()), Nothing)
     End Sub
 
     Private Sub hylUpdate_RequestNavigate(sender As Object, e As Navigation.RequestNavigateEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108157801), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Utilities.SetFormCaption(ResourceStrings.Lookup(-2108056971), Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108157801), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Helpers.SetFormCaption(StringResolver.Lookup(-2108056971), Nothing)
     End Sub
 
     Private Sub btnCancelOperation_Click(sender As Object, e As RoutedEventArgs)
@@ -595,7 +569,7 @@ Partial Public NotInheritable Class PartitionManagerView
         If TypeOf Ribbon Is DiskScanWindow Then
             ' Targets are collected on the UI thread before the worker starts, and the worker
             ' receives them as its thread argument.
-            Dim WorkingFolder As HashSet(Of SourceFile) = CollectTargets()
+            Dim WorkingFolder As HashSet(Of StorageDevice2) = CollectTargets()
 
             Dim CMainRibbon As DiskScanWindow = CType(Ribbon, DiskScanWindow)
             CMainRibbon._workerThread = New Thread(AddressOf CMainRibbon.ScanDisks)
@@ -609,7 +583,7 @@ Partial Public NotInheritable Class PartitionManagerView
             Dim X As ProgressView.ProgressUpdater = New ProgressView.ProgressUpdater With {
                 ._owner = ViewModel
             }
-            If Not Utilities.TraceEnabled Then
+            If Not Helpers.TraceEnabled Then
                 X._percent = 0
                 ' Progress is in tenths of a percent, clamped to 0..1000. C = 0, or B >= C, counts
                 ' as complete (1000). For example, B = 1 and C = 4 gives 250, and the status shows
@@ -622,9 +596,9 @@ Partial Public NotInheritable Class PartitionManagerView
                     X._percent = (If(z > Highest, Highest, If(z < Lowest, Lowest, z)))
                 End If
 
-                X._status = String.Format(ResourceStrings.Lookup(-2108146690), X._percent \ 10)
+                X._status = String.Format(StringResolver.Lookup(-2108146690), X._percent \ 10)
                 If Not String.IsNullOrWhiteSpace(Nothing) Then
-                    X._status += ResourceStrings.Lookup(-2108060379) + Nothing
+                    X._status += StringResolver.Lookup(-2108060379) + Nothing
                 End If
 
                 ' Invoke runs Apply on the UI thread and waits for it, so the first progress value
@@ -641,77 +615,86 @@ Partial Public NotInheritable Class PartitionManagerView
 
     ''' <summary>
     ''' The HashSet removes sources that are reached both through an opened image and through a tab
-    ''' page. Every tab item must be a PageListItem with PageBase content.
+    ''' page. Every tab item must be a TabEntry with RemoteControlBase content.
     ''' </summary>
-    Friend Shared Function CollectTargets() As HashSet(Of SourceFile)
-        Dim targets As New HashSet(Of SourceFile)()
+    Friend Shared Function CollectTargets() As HashSet(Of StorageDevice2)
+        Dim targets As New HashSet(Of StorageDevice2)()
         For i As Integer = 0 To PageGroups.OpenedPages.Count - 1
             PageGroups.OpenedPages(i).CollectOwners(targets)
         Next
-        For j As Integer = 0 To UiHelpers._currentDevice.PageTabs.Items.Count - 1
-            CType(CType(UiHelpers._currentDevice.PageTabs.Items(j), PageListItem).Content, PageBase).CollectItems(targets)
+        For j As Integer = 0 To DisplayHelpers._currentDevice.PageTabs.Items.Count - 1
+            CType(CType(DisplayHelpers._currentDevice.PageTabs.Items(j), TabEntry).Content, RemoteControlBase).CollectItems(targets)
         Next
         Return targets
     End Function
 
+#If EXTRACT_PART Then
     Private Sub StartExtraction(ByVal kind As ArchiveExtraction.ExtractionKind)
         ' The memory check comes before any selection check or dialog about the selection.
         If Not MemoryPressureMonitor.HasEnoughMemory() Then
-            Dialogs.ShowMessage(ResourceStrings.Lookup(-2108157080), ResourceStrings.Lookup(-2108157093), MessageBoxImage.Hand)
-            Logger.LogMessage(ResourceStrings.Lookup(-2108157093), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Dialogs.CreateMessage(StringResolver.Lookup(-2108157080), StringResolver.Lookup(-2108157093), MessageBoxImage.Hand)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108157093), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return
         End If
 
         If CheckCanDeleteMode(ActionKind.Extract) Then
-            DiskScanWindow.LogDiskTree(TypeOf Ribbon Is ImageSelectionViewModel)
+            DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
             Dim items As Object() = Ribbon.ResolveSelection().ToArray()
             Dim totalSize As Long = 0L
             Dim kindText, sourceText As String
             For i As Integer = 0 To items.Length - 1
-                totalSize += CType(items(i), SourceFile).GetSize()
+                totalSize += CType(items(i), StorageDevice2).GetSize()
             Next
             Dim extractPage As New ExtractWindow(items, Nothing, kind, False)
             Select Case kind
                 Case ArchiveExtraction.ExtractionKind.Open
-                    kindText = ResourceStrings.Lookup(-2108157123)
+                    kindText = StringResolver.Lookup(-2108157123)
                 Case ArchiveExtraction.ExtractionKind.Normal
-                    kindText = ResourceStrings.Lookup(-2108157184)
+                    kindText = StringResolver.Lookup(-2108157184)
                 Case ArchiveExtraction.ExtractionKind.Mixed
-                    kindText = ResourceStrings.Lookup(-2108157166)
+                    kindText = StringResolver.Lookup(-2108157166)
                 Case Else
-                    Throw New Utilities.InvalidStateException()
+                    Throw New Helpers.EngineException()
             End Select
             ' The title uses the display name for a single item and the count format for several.
             If items.Length = 1 Then
-                sourceText = CType(items(0), SourceFile).DisplayName
+                sourceText = CType(items(0), StorageDevice2).DisplayName
             Else
-                sourceText = String.Format(ResourceStrings.Lookup(-2108154350), items.Length)
+                sourceText = String.Format(StringResolver.Lookup(-2108154350), items.Length)
             End If
-            AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108156954), kindText, sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
+            AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108156954), kindText, sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
     End Sub
+#End If
 
     Private Sub OpenImageButton_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108156929), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108156929), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Open)
+#End If
     End Sub
 
     Private Sub SaveImageButton_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108156975), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108156975), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Normal)
+#End If
     End Sub
 
     Private Sub DeleteImageButton_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108157003), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108157003), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Mixed)
+#End If
     End Sub
 
     Private Sub AddImageButton_Click(sender As Object, e As RoutedEventArgs)
-        Logger.LogPrefixed(ResourceStrings.Lookup(-2108154368), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogPrefixed(StringResolver.Lookup(-2108154368), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' The space check runs first, so its warning appears before the Image-mode confirmation.
         ' Because of AndAlso, the confirmation is skipped if the space check fails.
+#If EXTRACT_PART Then
         If CheckAvailableDiskSpace(Ribbon.ResolveSelection()) AndAlso CheckCanDeleteMode(ActionKind.Image) Then
-            DiskScanWindow.LogDiskTree(TypeOf Ribbon Is ImageSelectionViewModel)
+            DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
             Dim items As Object() = Ribbon.ResolveSelection().ToArray()
             ' The VB bound is the upper index, so the array has items.Length slots, one boot
             ' sector per selected item. CheckPartitionCount has already refused an empty
@@ -720,25 +703,26 @@ Partial Public NotInheritable Class PartitionManagerView
             Dim totalSize As Long = 0L
             Dim sourceText As String
             For i As Integer = 0 To items.Length - 1
-                bootSectors(i) = CType(items(i), SourceFile)._detectedBootSector
-                totalSize += CType(items(i), SourceFile).GetSize()
+                bootSectors(i) = CType(items(i), StorageDevice2)._detectedBootSector
+                totalSize += CType(items(i), StorageDevice2).GetSize()
             Next
             Dim extractPage As New ExtractWindow(items, bootSectors, ArchiveExtraction.ExtractionKind.None, False)
             If items.Length = 1 Then
-                sourceText = CType(items(0), SourceFile).DisplayName
+                sourceText = CType(items(0), StorageDevice2).DisplayName
             Else
-                sourceText = String.Format(ResourceStrings.Lookup(-2108154350), items.Length)
+                sourceText = String.Format(StringResolver.Lookup(-2108154350), items.Length)
             End If
-            AddPage(UiHelpers._currentDevice, String.Format(ResourceStrings.Lookup(-2108154142), sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
+            AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108154142), sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
+#End If
     End Sub
 
     Private Sub PartitionsButton_Click(sender As Object, e As RoutedEventArgs)
         Dim selection As List(Of Object) = Ribbon.ResolveSelection()
-        Logger.LogPrefixed(String.Format(ResourceStrings.Lookup(-2108157559), selection.Count), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogPrefixed(String.Format(StringResolver.Lookup(-2108157559), selection.Count), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim dialog As New PageListWindow()
         For i As Integer = 0 To selection.Count - 1
-            dialog.Items.Add(CType(selection(i), SourceFile))
+            dialog.Items.Add(CType(selection(i), StorageDevice2))
         Next
         ' The assert fires on an empty selection, but the dialog is still shown afterwards.
         Trace.Assert(dialog.Items.Count > 0)
@@ -748,6 +732,126 @@ Partial Public NotInheritable Class PartitionManagerView
         If dialog.ShowDialog().Equals(True) Then
             Ribbon.ReloadDisks()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' What the checked selection is about to be used for; CheckCanDeleteMode asks per kind.
+    ''' </summary>
+    Private Enum ActionKind
+        Image
+        Extract
+        Analyze
+    End Enum
+
+    Friend Function GetDeleteImageButton() As Fluent.Button
+        Return DeleteImageButton
+    End Function
+
+    Friend Function GetPartitionDropDown() As Fluent.DropDownButton
+        Return PartitionDropDown
+    End Function
+
+    Friend Function GetSecondaryDropDown() As Fluent.DropDownButton
+        Return SecondaryDropDown
+    End Function
+
+    Friend Function GetPartitionDropDownGrid() As System.Windows.Controls.Grid
+        Return PartitionDropDownGrid
+    End Function
+
+    Friend Function GetSecondaryDropDownGrid() As System.Windows.Controls.Grid
+        Return SecondaryDropDownGrid
+    End Function
+
+    Friend Function GetHeaderTab() As RibbonPartitionTab
+        Return Me
+    End Function
+
+    ''' <summary>
+    ''' The tools that the opened-devices page hides (scanning the drive slots, adding image files,
+    ''' the SMART and NVMe details of a physical drive), and the one it enables at once: creating
+    ''' an image, which the disk list enables when its scan ends.
+    ''' </summary>
+    Friend Function GetToolItem1() As Fluent.Button
+        Return StartButton
+    End Function
+
+    Friend Function GetToolItem2() As Fluent.Button
+        Return OpenFilesButton
+    End Function
+
+    Friend Function GetToolItem3() As Fluent.Button
+        Return InfoButton
+    End Function
+
+    Friend Function GetToolItem4() As Fluent.Button
+        Return DetailsButton
+    End Function
+
+    Friend Function GetToolItem5() As Fluent.Button
+        Return AddImageButton
+    End Function
+
+    ''' <summary>
+    ''' The one checked disk or partition is the source; the user names the image file to write.
+    ''' </summary>
+    Private Function ShowFileSaver(ByVal title As String, ByVal filter As String, ByVal extension As String, ByRef source As StorageDevice2, ByRef fileName As String) As Boolean
+        Dim selection As List(Of Object) = Ribbon.ResolveSelection()
+        If selection.Count <> 1 Then
+            Dialogs.CreateMessage(StringResolver.Lookup(-2108154820), StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
+            Return False
+        End If
+        Dim dialog As New Microsoft.Win32.SaveFileDialog() With {.Title = title, .Filter = filter, .DefaultExt = extension}
+        If Not FileDialogHelper.ShowDialogSafely(dialog) Then Return False
+        source = CType(selection(0), StorageDevice2)
+        fileName = dialog.FileName
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The SMART button: the checked drive's SMART attributes and logs.
+    ''' </summary>
+    Private Sub btnBackupFile_Click(sender As Object, e As RoutedEventArgs)
+        Dim drive As StorageDevice2 = Ribbon.ResolveDisk()
+        AddPage(DisplayHelpers._currentDevice, drive.DisplayName, New DriveDetailsPage(drive), True, True)
+    End Sub
+
+    ''' <summary>
+    ''' The NVMe button: the checked drive's NVMe health log.
+    ''' </summary>
+    Private Sub btnBackupDirectory_Click(sender As Object, e As RoutedEventArgs)
+        Dim drive As StorageDevice2 = Ribbon.ResolveDisk()
+        AddPage(DisplayHelpers._currentDevice, drive.DisplayName, New DiskDetailsView(drive), True, True)
+    End Sub
+
+    ''' <summary>
+    ''' Export: saves the disk list and the opened devices to a file, in the session stream's layout.
+    ''' </summary>
+    Private Sub miActiveDeploy_Click(sender As Object, e As RoutedEventArgs)
+        Dim dialog As New Microsoft.Win32.SaveFileDialog()
+        If Not FileDialogHelper.ShowDialogSafely(dialog) Then Return
+        Using stream As New FileStream(dialog.FileName, FileMode.Create)
+            BinaryIo.Output = stream
+            BinaryIo.Sequence = 0
+            PageGroups.SaveDiskList()
+            PageGroups.SaveItems()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Import: restores a saved disk list and the opened devices it lists.
+    ''' </summary>
+    Private Sub btnAltDeploy_Changed(sender As Object, e As RoutedEventArgs)
+        Dim dialog As New Microsoft.Win32.OpenFileDialog()
+        If Not FileDialogHelper.ShowDialogSafely(dialog) Then Return
+        Using stream As New FileStream(dialog.FileName, FileMode.Open, FileAccess.Read)
+            BinaryIo.Output = stream
+            BinaryIo.Sequence = 0
+            BinaryIo.DeviceMap.Clear()
+            PageGroups.LoadDiskList()
+            PageGroups.RestoreItems()
+        End Using
+        Ribbon.ReloadDisks()
     End Sub
 End Class
 End Namespace

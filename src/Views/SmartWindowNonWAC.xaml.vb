@@ -24,46 +24,38 @@ Namespace Views
             DisplayHelpers.ResetColumnWidths(Me.lvData)
         End Sub
 
-        Friend Overrides ReadOnly Property GetStatusHeader As String
-            Get
-                Return _statusHeader
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property ContextTab As RibbonPartitionTab
-            Get
-                Return _contextTab
-            End Get
-        End Property
+        Friend Overrides Function GetLabel() As String
+            Return _statusHeader
+        End Function
 
         ''' <summary>
         ''' This page runs no scan: cancelling does nothing and it always reports stopped.
         ''' </summary>
-        Public Overrides Sub CancelScan()
+        Public Overrides Sub Reset()
         End Sub
 
-        Public Overrides Function IsStopped() As Boolean
+        Public Overrides Function TryStart() As Boolean
             Return True
         End Function
 
-        Public Overrides Function TryGetReport(ByRef report As String) As Boolean
+        Public Overrides Function TryGetKey(ByRef report As String) As Boolean
             ' Always succeeds and leaves report unchanged.
             Return True
         End Function
 
-        Friend Overrides Sub RefreshView()
+        Friend Overrides Sub Reload()
             ' Re-reads into the objects already bound, so the item sources are not reassigned.
             SmartReader.ReadSmartData(CType(CObj(Me._device), NativeBuffer3), Me._device.SmartData, Me._device.SmartLog)
             DisplayHelpers.ResetColumnWidths(Me.lvData)
         End Sub
 
-        Friend Overrides ReadOnly Property DataList As ListView
+        Friend Overrides ReadOnly Property GetItemsList As ListView
             Get
                 Return Me.lvData
             End Get
         End Property
 
-        Friend Overrides ReadOnly Property LogTree As TreeView
+        Friend Overrides ReadOnly Property GetTreeView As TreeView
             Get
                 Return Me.tvView
             End Get

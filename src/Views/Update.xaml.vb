@@ -15,7 +15,8 @@ Namespace Views
         Private Sub btnUnlock_Click(sender As Object, e As RoutedEventArgs)
             ' Unlocking is handed to the script host, which receives this dialog, the button and
             ' the event args.
-            ScriptHost.GetInstance().Run(ScriptHost.GetTarget(), StringResolver.Lookup(-2108161243), New Object() {Me, sender, e})
+            ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), StringResolver.Lookup(-2108161243), New Object() {Me, sender, e})
+
         End Sub
 
         Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs)

@@ -24,7 +24,26 @@ Public NotInheritable Class ProgressView
 
   End Sub
 
+  ''' <summary>
+  ''' Shows done of total, in tenths of a percent clamped to 0..1000; done >= total, or a total of
+  ''' 0, counts as complete. status, when given, follows the percentage.
+  ''' </summary>
+  Friend Sub SetProgress(ByVal done As Long, ByVal total As Long, ByVal status As String)
+    Dim updater As New ProgressUpdater With {._owner = Me}
+    If done >= total Or total = 0 Then
+      updater._percent = 1000
+    Else
+      updater._percent = Math.Max(0, Math.Min(1000, CInt(CDbl(done) / total * 1000)))
+    End If
+    updater._status = String.Format(StringResolver.Lookup(-2108146690), updater._percent \ 10)
+    If Not String.IsNullOrWhiteSpace(status) Then
+      updater._status += StringResolver.Lookup(-2108060379) + status
+    End If
+    Dispatcher.Invoke(New Action(AddressOf updater.Apply))
+  End Sub
+
   Friend NotInheritable Class ProgressUpdater
+
     Public _percent As Integer
     Public _status As String
     Public _owner As ProgressView
