@@ -25,14 +25,12 @@ Namespace Views
         ''' </summary>
         Private Sub OnAddClicked(sender As Object, e As System.Windows.RoutedEventArgs)
             If Not Long.TryParse(ValueBox.Text, currentPosition) Then Return
-#If RAID_PART Then
             For Each item As StorageDevice2 In Items
                 Dim partition As New CombinedPartition(item, currentPosition)
                 partition.DisplayPartitionName = NameBox.Text
                 item.Partitions.Add(partition)
             Next
             DialogResult = True
-#End If
         End Sub
 
         Private Sub OnRemoveClicked(sender As Object, e As System.Windows.RoutedEventArgs)

@@ -447,7 +447,6 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' queued, and handed in as the argument.
     ''' </summary>
     Private Sub RunAnalysis()
-#If RAID_PART Then
         ProgressRunner.RunWithProgress(New ProgressRunner.WorkCallback(
             Sub(a As Object)
                 Dim items As List(Of Object) = CType(a, List(Of Object))
@@ -470,7 +469,6 @@ Partial Public NotInheritable Class PartitionManagerView
                 ImageFinalizer.Scan(items)
                 If ProgressRunner._isFinished Then Return
             End Sub), Ribbon.ResolveSelection(), True, Nothing)
-#End If
     End Sub
 
     Private Sub Ribbon_MergeFinished(sender As Object, e As EventArgs)
@@ -503,7 +501,6 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' </summary>
     Private Sub btnConflictViewer_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157859), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If RAID_PART Then
         Dim sources As New List(Of StorageDevice2)()
         For Each item As StorageDevice2 In Ribbon._checkedDisks
             sources.Add(item)
@@ -531,14 +528,15 @@ Partial Public NotInheritable Class PartitionManagerView
                             stolen.Offset = otherCombined.Offset
                             stolen.Length = otherCombined.Length
                             stolen.Members.Add(source)
+#If BOOT_DETECTION Then
                             PartitionIndex.Register(stolen)
+#End If
                             source.Partitions.Add(stolen)
                         End If
                     End If
                 Next
             Next
         Next
-#End If
     End Sub
 
     Private Sub btnLostCluster_Click(sender As Object, e As RoutedEventArgs)
