@@ -285,8 +285,12 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
         ' The opened devices go first, so the disk list lands before them and they stay last.
         _partitionPage = New OpenedDevicesPage
         AddEntry(CStr(_partitionPage.GetRibbonTab().Header), _partitionPage, False, False)
-        _diskPage = New DiskScanWindow
+        Dim diskPage As New DiskScanWindow
+        _diskPage = diskPage
         AddEntry(_diskPage.GetLabel(), _diskPage, False, True)
+        ' The page's first scan of the drive slots starts with the window.
+        diskPage._workerThread.Start(New HashSet(Of StorageDevice2))
+
 
 
         AddHandler _performanceTimer.Tick,
