@@ -9,6 +9,5 @@ Public NotInheritable Class Tracer
         Dim args As Object() = New Object(0) {}
         args(0) = device
         ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "&t55UT:VV.", args)
-
     End Sub
 End Class
