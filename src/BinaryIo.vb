@@ -29,6 +29,13 @@ Friend NotInheritable Class BinaryIo
     Friend Shared ReadOnly DeviceMap As New Dictionary(Of Integer, Integer)
 
     ''' <summary>
+    ''' The indices that saved devices refer to: every position in PageGroups.PendingPages.
+    ''' </summary>
+    Friend Shared Function GetDeviceIndices() As List(Of Integer)
+        Return Enumerable.Range(0, PageGroups.PendingPages.Count).ToList()
+    End Function
+
+    ''' <summary>
     ''' Reads count bytes, or throws EndOfStreamException when the stream ends first.
     ''' </summary>
     Friend Shared Sub ReadExact(data As Byte(), offset As Integer, count As Integer)

@@ -8,6 +8,6 @@ Public NotInheritable Class Tracer
     Friend Shared Sub WriteEvent(device As StorageDevice2)
         Dim args As Object() = New Object(0) {}
         args(0) = device
-        ScriptHost.GetRuntime().InvokeMember(ScriptHost.GetInstance(), "&t55UT:VV.", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "&t55UT:VV.", args)
     End Sub
 End Class
