@@ -139,10 +139,10 @@ Partial Friend NotInheritable Class ApfsScanner
                             Dim nameItem As SortedIndex(Of ULong, InternedString).IndexEntry = Nothing
                             nameGroupKey.Offset = buffer.Offset
                             nameGroupKey.Version = transactionId
-                            SyncLock _fileNames._syncRoot
-                                If Not _fileNames._groups.TryGetValue(ownerKey, nameGroups) Then
+                            SyncLock _fileNames.SyncRoot
+                                If Not _fileNames.Groups.TryGetValue(ownerKey, nameGroups) Then
                                     nameGroups = New SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry))()
-                                    _fileNames._groups.Add(ownerKey, nameGroups)
+                                    _fileNames.Groups.Add(ownerKey, nameGroups)
                                 End If
                                 nameItems = Nothing
                                 If Not nameGroups.TryGetValue(nameGroupKey, nameItems) Then
@@ -220,10 +220,10 @@ Partial Friend NotInheritable Class ApfsScanner
                                     Dim inodeItem As SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry = Nothing
                                     inodeGroupKey.Offset = buffer.Offset
                                     inodeGroupKey.Version = transactionId
-                                    SyncLock _inodes._syncRoot
-                                        If Not _inodes._groups.TryGetValue(ownerKey, inodeGroups) Then
+                                    SyncLock _inodes.SyncRoot
+                                        If Not _inodes.Groups.TryGetValue(ownerKey, inodeGroups) Then
                                             inodeGroups = New SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry))()
-                                            _inodes._groups.Add(ownerKey, inodeGroups)
+                                            _inodes.Groups.Add(ownerKey, inodeGroups)
                                         End If
                                         inodeItems = Nothing
                                         If Not inodeGroups.TryGetValue(inodeGroupKey, inodeItems) Then
@@ -252,10 +252,10 @@ Partial Friend NotInheritable Class ApfsScanner
                             Dim extentItem As SortedIndex(Of FragmentKey, FragmentValue).IndexEntry = Nothing
                             extentGroupKey.Offset = buffer.Offset
                             extentGroupKey.Version = transactionId
-                            SyncLock _extents._syncRoot
-                                If Not _extents._groups.TryGetValue(ownerKey, extentGroups) Then
+                            SyncLock _extents.SyncRoot
+                                If Not _extents.Groups.TryGetValue(ownerKey, extentGroups) Then
                                     extentGroups = New SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry))()
-                                    _extents._groups.Add(ownerKey, extentGroups)
+                                    _extents.Groups.Add(ownerKey, extentGroups)
                                 End If
                                 extentItems = Nothing
                                 If Not extentGroups.TryGetValue(extentGroupKey, extentItems) Then

@@ -18,10 +18,10 @@ Partial Friend NotInheritable Class ApfsScanner
                     offset = offsets.ValueRange.Offset + 4
                     record.StreamId = CULng(data(offset)) Or (CULng(data(offset + 1)) << 8) Or (CULng(data(offset + 2)) << 16) Or (CULng(data(offset + 3)) << 24) Or (CULng(data(offset + 4)) << 32) Or (CULng(data(offset + 5)) << 40) Or (CULng(data(offset + 6)) << 48) Or (CULng(data(offset + 7)) << 56)
                     Dim index As SortedIndex(Of ULong, AnalysisBase.CacheRecord) = RecordIndex
-                    Dim recordKey As CacheKey = index.KeyCache.GetKey(record)
+                    Dim recordKey As CacheKey = index._resolver.Register(record)
                     Dim indexKey As SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexKey
-                    indexKey.Position = position
-                    indexKey.ParentId = parentId
+                    indexKey.Offset = position
+                    indexKey.Version = parentId
                     Dim groups As SortedDictionary(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry)) = Nothing
                     SyncLock index.SyncRoot
                         If Not index.Groups.TryGetValue(key, groups) Then
@@ -34,8 +34,8 @@ Partial Friend NotInheritable Class ApfsScanner
                             groups.Add(indexKey, entries)
                         End If
                         Dim entry As SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry
-                        entry.Id = objectId
-                        entry.Key = recordKey
+                        entry.Key = objectId
+                        entry.Value = recordKey
                         entries.Add(entry)
                     End SyncLock
                     Return
@@ -63,10 +63,10 @@ Partial Friend NotInheritable Class ApfsScanner
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108084998), streamId, header, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Dim reference As New EntryReference(streamId, CULng(header.Size), header.AllocatedSize)
                 Dim index As SortedIndex(Of ULong, EntryReference) = _referenceIndex
-                Dim referenceKey As CacheKey = index.KeyCache.GetKey(reference)
+                Dim referenceKey As CacheKey = index._resolver.Register(reference)
                 Dim indexKey As SortedIndex(Of ULong, EntryReference).IndexKey
-                indexKey.Position = position
-                indexKey.ParentId = parentId
+                indexKey.Offset = position
+                indexKey.Version = parentId
                 Dim groups As SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry)) = Nothing
                 SyncLock index.SyncRoot
                     If Not index.Groups.TryGetValue(key, groups) Then
@@ -79,8 +79,8 @@ Partial Friend NotInheritable Class ApfsScanner
                         groups.Add(indexKey, entries)
                     End If
                     Dim entry As SortedIndex(Of ULong, EntryReference).IndexEntry
-                    entry.Id = recordId
-                    entry.Key = referenceKey
+                    entry.Key = recordId
+                    entry.Value = referenceKey
                     entries.Add(entry)
                 End SyncLock
             End If

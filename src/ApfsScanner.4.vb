@@ -67,35 +67,35 @@ Partial Friend NotInheritable Class ApfsScanner
         Dim stringKeys As SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry)) = Nothing
         If _stringIndex.Groups.TryGetValue(CacheKey.Empty, stringKeys) Then
             For Each key As SortedIndex(Of ULong, InternedString).IndexKey In stringKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim fragmentKeys As SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)) = Nothing
         If _fragmentIndex.Groups.TryGetValue(CacheKey.Empty, fragmentKeys) Then
             For Each key As SortedIndex(Of FragmentKey, FragmentValue).IndexKey In fragmentKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim entryKeys As SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)) = Nothing
         If _fragmentEntryIndex.Groups.TryGetValue(CacheKey.Empty, entryKeys) Then
             For Each key As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey In entryKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim recordKeys As SortedDictionary(Of SortedIndex(Of ULong, CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, CacheRecord).IndexEntry)) = Nothing
         If _recordIndex.Groups.TryGetValue(CacheKey.Empty, recordKeys) Then
             For Each key As SortedIndex(Of ULong, CacheRecord).IndexKey In recordKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim referenceKeys As SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry)) = Nothing
         If _referenceIndex.Groups.TryGetValue(CacheKey.Empty, referenceKeys) Then
             For Each key As SortedIndex(Of ULong, EntryReference).IndexKey In referenceKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
@@ -122,10 +122,10 @@ Partial Friend NotInheritable Class ApfsScanner
                     ' 130 picks 90 (distance 10 against 30). On equal distances the strict < keeps
                     ' the lower key.
                     If candidates.TryGetValue(node.Position, exactKey) Then
-                        cell = _cellIndex._resolver.Resolve(exactKey)
+                        cell = _cellIndex._resolver.GetItem(exactKey)
                         found = True
                     ElseIf candidates.Count = 1 Then
-                        cell = _cellIndex._resolver.Resolve(candidates.Values(0))
+                        cell = _cellIndex._resolver.GetItem(candidates.Values(0))
                         found = True
                     Else
                         Dim bestDistance As Long = Long.MaxValue
@@ -137,7 +137,7 @@ Partial Friend NotInheritable Class ApfsScanner
                                 bestKey = candidates.Values(k)
                             End If
                         Next
-                        cell = _cellIndex._resolver.Resolve(bestKey)
+                        cell = _cellIndex._resolver.GetItem(bestKey)
                         found = True
                     End If
                 End If

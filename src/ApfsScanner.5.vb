@@ -123,7 +123,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     For i = 0 To pendingRanges.Count - 1
                         Dim delta As Sample = pendingRanges(i)
                         Dim chunk As New Record(delta.LogicalBlock, delta.PhysicalBlock, delta.BlockCount, delta.Flags)
-                        Dim physicalLocation As CacheKey = blockPool.RegisterItem(chunk)
+                        Dim physicalLocation As CacheKey = blockPool.Register(chunk)
                         ' If two pieces of the same ObjectId land in the same slot, the later one
                         ' in the list wins.
                         denseAssembly(delta.ObjectId)(deltaIndex(chunk.LogicalBlock)) = physicalLocation

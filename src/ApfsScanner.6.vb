@@ -344,7 +344,7 @@ Partial Friend NotInheritable Class ApfsScanner
             last = BitConverter.ToInt32(source, start) - 1
             For i = 0 To last
                 item = Record.Read()
-                context.blockPool.RegisterItem(item)
+                context.blockPool.Register(item)
             Next
         End Sub
 

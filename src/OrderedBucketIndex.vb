@@ -39,7 +39,7 @@ Friend NotInheritable Class OrderedBucketIndex(Of TKey As IEquatable(Of TKey), T
     End Sub
 
     ''' <summary>
-    ''' Groups neighbouring positions that share the same CacheKey instance (reference equality)
+    ''' Groups neighbouring positions that share an equal CacheKey
     ''' into one run; numeric gaps do not split a run. Example: 5→A, 6→A, 9→A, 10→B gives runs 5-9
     ''' for A and 10-10 for B. Every bucket must be non-empty, because Keys(0) is read without a
     ''' check.
@@ -52,7 +52,7 @@ Friend NotInheritable Class OrderedBucketIndex(Of TKey As IEquatable(Of TKey), T
             Dim runStart As ULong = entries.Keys(0)
             Dim runKey As CacheKey = entries.Values(0)
             While position < entries.Count
-                If entries.Values(position) Is runKey Then
+                If entries.Values(position) = runKey Then
                     runEnd = entries.Keys(position)
                 Else
                     visitor(bucket.Key, runStart, runEnd, _resolver.GetItem(runKey), runKey)
