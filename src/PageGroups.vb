@@ -128,7 +128,7 @@ Friend NotInheritable Class PageGroups
     ''' the same order.
     ''' </summary>
     Friend Shared Sub SaveDiskList()
-        Dim indices As List(Of Integer) = Enumerable.Range(0, PageGroups.PendingPages.Count).ToList()
+        Dim indices As List(Of Integer) = BinaryIo.GetDeviceIndices()
 
         For i As Integer = 0 To indices.Count - 1
             TraceLog.WriteToFile(StringResolver.Lookup(-2108139737), i, indices(i), PageGroups.PendingPages(indices(i)).DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
