@@ -18,6 +18,8 @@ Public NotInheritable Class OpenedDevicesPage
         ' The list is shared through PageGroups, so this handler also sees devices opened or
         ' closed elsewhere.
         AddHandler PageGroups.OpenedPages.CollectionChanged, AddressOf OnOpenedPagesChanged
+        ' The Analyze chain opens the devices it finds from its worker thread.
+        System.Windows.Data.BindingOperations.EnableCollectionSynchronization(PageGroups.OpenedPages, PageGroups.OpenedPages)
         _viewHost.GetToolItem1().Visibility = Visibility.Collapsed
         _viewHost.GetToolItem2().Visibility = Visibility.Collapsed
         _viewHost.GetToolItem3().Visibility = Visibility.Collapsed
@@ -40,17 +42,21 @@ Public NotInheritable Class OpenedDevicesPage
 
     ''' <summary>
     ''' A newly opened device gets its filtered partition view, as the disk list's devices do, and
-    ''' the filter buttons are rebuilt for the changed list.
+    ''' the filter buttons are rebuilt for the changed list, on the UI thread.
     ''' </summary>
     Private Sub OnOpenedPagesChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
-        If e.NewItems IsNot Nothing Then
-            For Each device As StorageDevice2 In e.NewItems
-                device.PartitionsView = New System.Windows.Data.CollectionViewSource With {.Source = device.Partitions}
-                AddHandler device.PartitionsView.Filter, AddressOf OnFilter
-            Next
-        End If
-        ReloadDisks()
+        Dispatcher.BeginInvoke(New Action(
+            Sub()
+                If e.NewItems IsNot Nothing Then
+                    For Each device As StorageDevice2 In e.NewItems
+                        device.PartitionsView = New System.Windows.Data.CollectionViewSource With {.Source = device.Partitions}
+                        AddHandler device.PartitionsView.Filter, AddressOf OnFilter
+                    Next
+                End If
+                ReloadDisks()
+            End Sub))
     End Sub
+
 
 
 End Class
