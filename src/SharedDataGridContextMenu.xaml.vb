@@ -35,10 +35,11 @@ Public NotInheritable Class TabEntry
 #End Region
 
     ''' <summary>
-    ''' Closing a tab flushes its page's state; the tab counts as closed once that has returned.
+    ''' Closing a tab flushes its page's state into the session stream, where one is open; the tab
+    ''' counts as closed once that has returned.
     ''' </summary>
     Friend Sub BeginClose()
-        DirectCast(Content, RemoteControlBase).FlushState()
+        If BinaryIo.Output IsNot Nothing Then DirectCast(Content, RemoteControlBase).FlushState()
         _isClosed = True
     End Sub
 
