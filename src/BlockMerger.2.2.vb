@@ -183,43 +183,43 @@ Partial Public NotInheritable Class BlockMerger
                                         ' A header counts as empty when all lengths are zero, or
                                         ' when any slot with a positive length carries 0 or one of
                                         ' the listed hash values.
-                                        If header.LengthA = 0 AndAlso header.LengthB = 0 AndAlso header.LengthC = 0 Then
+                                        If header.Gen4 = 0 AndAlso header.Gen8 = 0 AndAlso header.Gen32 = 0 Then
                                             headerEmpty = True
-                                        ElseIf header.LengthA > 0 AndAlso (header.HashA = 0UI OrElse header.HashA = 2566472073UI OrElse header.HashA = 633470483UI) Then
+                                        ElseIf header.Gen4 > 0 AndAlso (header.Sum4 = 0UI OrElse header.Sum4 = 2566472073UI OrElse header.Sum4 = 633470483UI) Then
                                             headerEmpty = True
-                                        ElseIf header.LengthB > 0 AndAlso (header.HashB = 0UI OrElse header.HashB = 853064667UI OrElse header.HashB = 1115828767UI) Then
+                                        ElseIf header.Gen8 > 0 AndAlso (header.Sum8 = 0UI OrElse header.Sum8 = 853064667UI OrElse header.Sum8 = 1115828767UI) Then
                                             headerEmpty = True
-                                        ElseIf header.LengthC > 0 AndAlso (header.HashC = 0UI OrElse header.HashC = 2464050792UI OrElse header.HashC = 2496799518UI OrElse header.HashC = 2997649325UI OrElse header.HashC = 3280894708UI) Then
+                                        ElseIf header.Gen32 > 0 AndAlso (header.Sum32 = 0UI OrElse header.Sum32 = 2464050792UI OrElse header.Sum32 = 2496799518UI OrElse header.Sum32 = 2997649325UI OrElse header.Sum32 = 3280894708UI) Then
                                             headerEmpty = True
                                         End If
 
                                         ' A checksum counts as empty if any of its four hashes is
-                                        ' 0 or a listed value. HashD shares slot C's list.
+                                        ' 0 or a listed value. Sha256 shares the 32-byte slot with Hash64.
                                         Dim checksumEmpty As Boolean =
-                                            checksum.HashA = 0UI OrElse checksum.HashA = 2566472073UI OrElse checksum.HashA = 633470483UI OrElse
-                                            checksum.HashB = 0UI OrElse checksum.HashB = 853064667UI OrElse checksum.HashB = 1115828767UI OrElse
-                                            checksum.HashC = 0UI OrElse checksum.HashC = 2464050792UI OrElse checksum.HashC = 2496799518UI OrElse
-                                            checksum.HashD = 0UI OrElse checksum.HashD = 2997649325UI OrElse checksum.HashD = 3280894708UI
+                                            checksum.Crc32c = 0UI OrElse checksum.Crc32c = 2566472073UI OrElse checksum.Crc32c = 633470483UI OrElse
+                                            checksum.XxHash = 0UI OrElse checksum.XxHash = 853064667UI OrElse checksum.XxHash = 1115828767UI OrElse
+                                            checksum.Hash64 = 0UI OrElse checksum.Hash64 = 2464050792UI OrElse checksum.Hash64 = 2496799518UI OrElse
+                                            checksum.Sha256 = 0UI OrElse checksum.Sha256 = 2997649325UI OrElse checksum.Sha256 = 3280894708UI
 
                                         ' Both empty counts as a match, and only one empty as a
                                         ' mismatch. Otherwise any slot with a positive length
                                         ' whose hash equals the checksum's matches, and slot C is
-                                        ' also checked against HashD.
+                                        ' also checked against Sha256.
                                         If headerEmpty AndAlso checksumEmpty Then
                                             AllDone = True
                                         ElseIf headerEmpty OrElse checksumEmpty Then
                                             AllDone = False
                                         Else
-                                            If ((header.LengthA > 0) AndAlso (header.HashA = checksum.HashA)) Then
+                                            If ((header.Gen4 > 0) AndAlso (header.Sum4 = checksum.Crc32c)) Then
                                                 AllDone = True
                                             End If
-                                            If ((header.LengthB > 0) AndAlso (header.HashB = checksum.HashB)) Then
+                                            If ((header.Gen8 > 0) AndAlso (header.Sum8 = checksum.XxHash)) Then
                                                 AllDone = True
                                             End If
-                                            If ((header.LengthC > 0) AndAlso (header.HashC = checksum.HashC)) Then
+                                            If ((header.Gen32 > 0) AndAlso (header.Sum32 = checksum.Hash64)) Then
                                                 AllDone = True
                                             End If
-                                            If ((header.LengthC > 0) AndAlso (header.HashC = checksum.HashD)) Then
+                                            If ((header.Gen32 > 0) AndAlso (header.Sum32 = checksum.Sha256)) Then
                                                 AllDone = True
                                             End If
                                         End If

@@ -164,7 +164,7 @@ Partial Public NotInheritable Class BlockMerger
                 If pages(index).End2 < pages(index + 1).Begin2 Then gaps = True
             Next
             If overlaps Then
-                kind = ChunkKind.Duplicate
+                kind = ChunkKind.Overlapping
             ElseIf gaps Then
                 kind = ChunkKind.Sparse
             Else
@@ -172,7 +172,7 @@ Partial Public NotInheritable Class BlockMerger
             End If
 
             Select Case kind
-                Case ChunkKind.Duplicate
+                Case ChunkKind.Overlapping
 
                     Dim paths As New List(Of T)(pages.Count)
                     Dim last As T = DirectCast(pages(0).Clone(), T)
@@ -455,7 +455,7 @@ Partial Public NotInheritable Class BlockMerger
     Private Sub VerifyStripe(request As TimeConversion.PinnedScanBuffer, count As Long)
         CalibrateScrub(request, count)
         Dim sample As Integer
-        Dim sectors As DiskIo.DiskSector()
+        Dim sectors As ChecksumRecord()
         Dim failed As Boolean
         Dim records As ChecksumRecord()
         Dim geometry As ArrayGeometry

@@ -207,7 +207,7 @@ Partial Public NotInheritable Class BlockMerger
                 For recordCounter = 0 To tbList.Count - 1
                     Dim treeBlock As ExtentRecord = tbList(recordCounter)
                     ' Only Sparse records with a nonzero Offset are counted.
-                    If treeBlock.Type2 = BlockFlag.Sparse AndAlso treeBlock.Offset <> 0 Then
+                    If treeBlock.Type2 = BlockFlag.Regular AndAlso treeBlock.Offset <> 0 Then
                         ' Shifting by 12 turns bytes into 4096-byte units and drops any partial
                         ' unit: 20480 becomes 5, and 4095 becomes 0.
                         Dim offset As Int64 = treeBlock.Offset >> 12

@@ -169,13 +169,13 @@ Partial Public NotInheritable Class BlockMerger
 						With HeaderBuffer(CInt(index))
 							' Headers with no lengths, or with a listed checksum value, are not
 							' counted at all.
-							If .PrimaryLength = 0 AndAlso .SecondaryLength = 0 AndAlso .TertiaryLength = 0 Then
+							If .Gen4 = 0 AndAlso .Gen8 = 0 AndAlso .Gen32 = 0 Then
 								skip = True
-							ElseIf .PrimaryLength > 0 AndAlso (.PrimaryChecksum = 0UI OrElse .PrimaryChecksum = 2566472073UI OrElse .PrimaryChecksum = 633470483UI) Then
+							ElseIf .Gen4 > 0 AndAlso (.Sum4 = 0UI OrElse .Sum4 = 2566472073UI OrElse .Sum4 = 633470483UI) Then
 								skip = True
-							ElseIf .SecondaryLength > 0 AndAlso (.SecondaryChecksum = 0UI OrElse .SecondaryChecksum = 853064667UI OrElse .SecondaryChecksum = 1115828767UI) Then
+							ElseIf .Gen8 > 0 AndAlso (.Sum8 = 0UI OrElse .Sum8 = 853064667UI OrElse .Sum8 = 1115828767UI) Then
 								skip = True
-							ElseIf .TertiaryLength > 0 AndAlso (.TertiaryChecksum = 0UI OrElse .TertiaryChecksum = 2464050792UI OrElse .TertiaryChecksum = 2496799518UI OrElse .TertiaryChecksum = 2997649325UI OrElse .TertiaryChecksum = 3280894708UI) Then
+							ElseIf .Gen32 > 0 AndAlso (.Sum32 = 0UI OrElse .Sum32 = 2464050792UI OrElse .Sum32 = 2496799518UI OrElse .Sum32 = 2997649325UI OrElse .Sum32 = 3280894708UI) Then
 								skip = True
 							Else
 								skip = False
@@ -199,10 +199,10 @@ Partial Public NotInheritable Class BlockMerger
 								ChecksumTables(tableIndex).ReadRecord(StripeAddresses(stripeIndex) >> 9, record)
 								Dim invalid As Boolean
 								With record
-									If .PrimaryChecksum = 0UI OrElse .PrimaryChecksum = 2566472073UI OrElse .PrimaryChecksum = 633470483UI OrElse
-									   .SecondaryChecksum = 0UI OrElse .SecondaryChecksum = 853064667UI OrElse .SecondaryChecksum = 1115828767UI OrElse
-									   .TertiaryChecksum = 0UI OrElse .TertiaryChecksum = 2464050792UI OrElse .TertiaryChecksum = 2496799518UI OrElse
-									   .AlternateChecksum = 0UI OrElse .AlternateChecksum = 2997649325UI OrElse .AlternateChecksum = 3280894708UI Then
+									If .Crc32c = 0UI OrElse .Crc32c = 2566472073UI OrElse .Crc32c = 633470483UI OrElse
+									   .XxHash = 0UI OrElse .XxHash = 853064667UI OrElse .XxHash = 1115828767UI OrElse
+									   .Hash64 = 0UI OrElse .Hash64 = 2464050792UI OrElse .Hash64 = 2496799518UI OrElse
+									   .Sha256 = 0UI OrElse .Sha256 = 2997649325UI OrElse .Sha256 = 3280894708UI Then
 										invalid = True
 									Else
 										invalid = False
@@ -210,15 +210,15 @@ Partial Public NotInheritable Class BlockMerger
 								End With
 
 								If Not invalid Then
-									If header.PrimaryLength > 0 AndAlso record.PrimaryChecksum = header.PrimaryChecksum Then
+									If header.Gen4 > 0 AndAlso record.Crc32c = header.Sum4 Then
 										found = True
-									ElseIf header.SecondaryLength > 0 AndAlso record.SecondaryChecksum = header.SecondaryChecksum Then
+									ElseIf header.Gen8 > 0 AndAlso record.XxHash = header.Sum8 Then
 										found = True
-									ElseIf header.TertiaryLength > 0 Then
-										If record.TertiaryChecksum = header.TertiaryChecksum Then
+									ElseIf header.Gen32 > 0 Then
+										If record.Hash64 = header.Sum32 Then
 											found = True
 										End If
-										If record.AlternateChecksum = header.TertiaryChecksum Then
+										If record.Sha256 = header.Sum32 Then
 											found = True
 										End If
 									End If

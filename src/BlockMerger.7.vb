@@ -234,7 +234,7 @@ Partial Public NotInheritable Class BlockMerger
                             If overlaps Then
                                 kind = ChunkKind.Overlapping
                             ElseIf hasGaps Then
-                                kind = ChunkKind.Gapped
+                                kind = ChunkKind.Sparse
                             Else
                                 kind = ChunkKind.Contiguous
                             End If
@@ -264,7 +264,7 @@ Partial Public NotInheritable Class BlockMerger
                         ' A tail gap pads the list out to the mapping's weight. With weight 32 and
                         ' a last run ending at 20, a gap starts at 20 with length 12.
                         If lastEnd < l0.Weight() Then
-                            gap = New ExtentRecord(0L, BlockFlag.Logical)
+                            gap = New ExtentRecord(0L, BlockFlag.Regular)
                             gap.Start2 = lastEnd
                             gap.Length = l0.Weight() - lastEnd
                             gap.IsGap = True
@@ -304,7 +304,7 @@ Partial Public NotInheritable Class BlockMerger
                             If overlaps Then
                                 kind = ChunkKind.Overlapping
                             ElseIf hasGaps Then
-                                kind = ChunkKind.Gapped
+                                kind = ChunkKind.Sparse
                             Else
                                 kind = ChunkKind.Contiguous
                             End If
@@ -329,7 +329,7 @@ Partial Public NotInheritable Class BlockMerger
                             lastEnd = runs(runs.Count - 1).End2
                         End If
                         If lastEnd < l1.Weight() Then
-                            gap = New ExtentRecord(0L, BlockFlag.Logical)
+                            gap = New ExtentRecord(0L, BlockFlag.Regular)
                             gap.Start2 = lastEnd
                             gap.Length = l1.Weight() - lastEnd
                             gap.IsGap = True
@@ -388,7 +388,7 @@ Partial Public NotInheritable Class BlockMerger
             For Each kv2 In kv.Value
                 For Each temp In kv2.Value
 
-                    If temp.Type2 = BlockFlag.Logical Then
+                    If temp.Type2 = BlockFlag.Regular Then
                         For i = 0 To IncrementSequence.Length - 1
                             If (temp.Mask And incrementCounters(i)) = 0 Then
                                 counters(i) += 1
@@ -470,7 +470,7 @@ Partial Public NotInheritable Class BlockMerger
                             ' starts at offset 0 of the mapping.
                             If atc.Start2 = 0 Then
 
-                                If atc.Type2 = BlockFlag.Physical AndAlso atc.Origin >= 0 Then
+                                If atc.Type2 = BlockFlag.Inline AndAlso atc.Origin >= 0 Then
                                     Dim device As Integer = atc.Origin
                                     Dim offset As Long = atc.Offset
 
@@ -498,7 +498,7 @@ Partial Public NotInheritable Class BlockMerger
                                         End SyncLock
                                     End If
 
-                                ElseIf atc.Type2 = BlockFlag.Logical Then
+                                ElseIf atc.Type2 = BlockFlag.Regular Then
                                     ' The device and offset lists are reused for each mapping and
                                     ' filled in parallel by Dispatch.
                                     devices.Clear()

@@ -84,7 +84,7 @@ Partial Public NotInheritable Class BlockMerger
                 ' and Weight 10000 add a gap of 1808 at 8192. An empty list gets one gap covering
                 ' the whole weight.
                 If lastEnd < mapping.Weight() Then
-                    Dim gap As New ExtentRecord(0L, BlockFlag.Data)
+                    Dim gap As New ExtentRecord(0L, BlockFlag.Regular)
                     gap.Start2 = lastEnd
                     gap.Length = mapping.Weight() - lastEnd
                     gap.IsGap = True
@@ -96,7 +96,7 @@ Partial Public NotInheritable Class BlockMerger
                     Dim record As ExtentRecord = records(recordIndex)
                     ' Only data records with a nonzero Offset are probed against the table. Other
                     ' records never clear allPresent.
-                    If record.Type2 = BlockFlag.Data AndAlso record.Offset <> 0 Then
+                    If record.Type2 = BlockFlag.Regular AndAlso record.Offset <> 0 Then
                         ' One probe per 4096-byte block from Offset through Offset+Mask-1, e.g.
                         ' Offset 8192 and Mask 12288 probe 8192, 12288 and 16384. A Mask of zero
                         ' or less probes nothing, so the record counts as present.

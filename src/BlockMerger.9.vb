@@ -278,8 +278,8 @@ Partial Public NotInheritable Class BlockMerger
             Dim hashes As ULong()
             ' Only the low 32 bits of the 64-bit xxHash are kept.
             Sectors(index).XxHash = CUInt(NativeCrypto.Xxh64(Data, CInt(offset), 4096, 0UL) And 4294967295UL)
-            Sectors(index).Crc = NativeCrc.Crc32cAppend(0UI, Data, CInt(offset), 4096)
-            Sectors(index).Checksum = Checksum64.Compute(Data, CInt(offset), 4096)
+            Sectors(index).Crc32c = NativeCrc.Crc32cAppend(0UI, Data, CInt(offset), 4096)
+            Sectors(index).Hash64 = Checksum64.Compute(Data, CInt(offset), 4096)
             ' Every eighth index runs the 8-way SHA-256 and fills Sha for itself and the seven
             ' indexes after it. Sectors therefore needs index + 7 in range, and Digests(index)
             ' needs at least eight entries.
@@ -287,7 +287,7 @@ Partial Public NotInheritable Class BlockMerger
                 hashes = Digests(index)
                 Sha256Native.Hash8Way(Data, CInt(offset), hashes)
                 For i As Integer = 0 To 7
-                    Sectors(index + i).Sha = CUInt(hashes(i) And 4294967295UL)
+                    Sectors(index + i).Sha256 = CUInt(hashes(i) And 4294967295UL)
                 Next
             End If
         End Sub

@@ -4,18 +4,11 @@
 ''' </summary>
 Friend NotInheritable Class DiskIo
 
-    Friend Structure DiskSector
-        Friend Crc32c As UInteger
-        Friend XxHash As UInteger
-        Friend Sha256 As UInteger
-        Friend Hash64 As UInteger
-    End Structure
-
     ''' <summary>
     ''' Fills the first <paramref name="count"/> sectors from <paramref name="buffer"/>; False when
     ''' a native hash routine cannot be used.
     ''' </summary>
-    Friend Shared Function ComputeSectorHashes(buffer As Byte(), sectors As DiskSector(), count As Integer) As Boolean
+    Friend Shared Function ComputeSectorHashes(buffer As Byte(), sectors As BlockMerger.ChecksumRecord(), count As Integer) As Boolean
         Try
             Parallel.For(0, count \ 8, Sub(group As Integer)
                                            Dim digests As ULong() = New ULong(7) {}
@@ -40,7 +33,7 @@ Friend NotInheritable Class DiskIo
     ''' Loads the native routines once, so that a timed call measures hashing only.
     ''' </summary>
     Friend Shared Sub Warmup()
-        ComputeSectorHashes(New Byte(8191) {}, New DiskSector(7) {}, 8)
+        ComputeSectorHashes(New Byte(8191) {}, New BlockMerger.ChecksumRecord(7) {}, 8)
     End Sub
 
 End Class

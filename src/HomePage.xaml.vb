@@ -67,38 +67,38 @@ Partial Public NotInheritable Class BlockMerger
                     'Skip empty headers and headers with known filler values
                     Dim dSkip As Boolean = False
                     ' A header with all three Ids zero is empty.
-                    If dHeader.Id1 = 0 AndAlso dHeader.Id2 = 0 AndAlso dHeader.Id3 = 0 Then
+                    If dHeader.Gen4 = 0 AndAlso dHeader.Gen8 = 0 AndAlso dHeader.Gen32 = 0 Then
                         dSkip = True
                     Else
                         ' A Ref is checked only when its Id is set. A filler match in any slot
                         ' drops the whole header, all three slots included.
-                        If dHeader.Id1 > 0 Then
-                            If dHeader.Ref1 = 0UI OrElse dHeader.Ref1 = 2566472073UI OrElse dHeader.Ref1 = 633470483UI Then dSkip = True
+                        If dHeader.Gen4 > 0 Then
+                            If dHeader.Sum4 = 0UI OrElse dHeader.Sum4 = 2566472073UI OrElse dHeader.Sum4 = 633470483UI Then dSkip = True
                         End If
-                        If Not dSkip AndAlso dHeader.Id2 > 0 Then
-                            If dHeader.Ref2 = 0UI OrElse dHeader.Ref2 = 853064667UI OrElse dHeader.Ref2 = 1115828767UI Then dSkip = True
+                        If Not dSkip AndAlso dHeader.Gen8 > 0 Then
+                            If dHeader.Sum8 = 0UI OrElse dHeader.Sum8 = 853064667UI OrElse dHeader.Sum8 = 1115828767UI Then dSkip = True
                         End If
-                        If Not dSkip AndAlso dHeader.Id3 > 0 Then
-                            If dHeader.Ref3 = 0UI OrElse dHeader.Ref3 = 2464050792UI OrElse dHeader.Ref3 = 2496799518UI OrElse dHeader.Ref3 = 2997649325UI OrElse dHeader.Ref3 = 3280894708UI Then dSkip = True
+                        If Not dSkip AndAlso dHeader.Gen32 > 0 Then
+                            If dHeader.Sum32 = 0UI OrElse dHeader.Sum32 = 2464050792UI OrElse dHeader.Sum32 = 2496799518UI OrElse dHeader.Sum32 = 2997649325UI OrElse dHeader.Sum32 = 3280894708UI Then dSkip = True
                         End If
                     End If
 
                     If Not dSkip Then
                         ' Only refs with the low four bits clear are kept, so 48 is kept and 50 is
                         ' not.
-                        If dHeader.Id1 <> 0 AndAlso (dHeader.Ref1 And 15UL) = 0 Then
+                        If dHeader.Gen4 <> 0 AndAlso (dHeader.Sum4 And 15UL) = 0 Then
                             dScan.Positions1(dScan.Count1) = dPosition
-                            dScan.Refs1(dScan.Count1) = dHeader.Ref1
+                            dScan.Refs1(dScan.Count1) = dHeader.Sum4
                             dScan.Count1 += 1
                         End If
-                        If dHeader.Id2 <> 0 AndAlso (dHeader.Ref2 And 15UL) = 0 Then
+                        If dHeader.Gen8 <> 0 AndAlso (dHeader.Sum8 And 15UL) = 0 Then
                             dScan.Positions2(dScan.Count2) = dPosition
-                            dScan.Refs2(dScan.Count2) = dHeader.Ref2
+                            dScan.Refs2(dScan.Count2) = dHeader.Sum8
                             dScan.Count2 += 1
                         End If
-                        If dHeader.Id3 <> 0 AndAlso (dHeader.Ref3 And 15UL) = 0 Then
+                        If dHeader.Gen32 <> 0 AndAlso (dHeader.Sum32 And 15UL) = 0 Then
                             dScan.Positions3(dScan.Count3) = dPosition
-                            dScan.Refs3(dScan.Count3) = dHeader.Ref3
+                            dScan.Refs3(dScan.Count3) = dHeader.Sum32
                             dScan.Count3 += 1
                         End If
                     End If
