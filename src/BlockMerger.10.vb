@@ -35,7 +35,7 @@ Partial Public NotInheritable Class BlockMerger
             ' Always exactly 16 bytes of the identifier, with no length prefix.
             BinaryIo.Output.Write(Id.ToByteArray(), 0, 16)
 
-            Table.Save()
+            Table.WriteHeader()
 
             ' Each table is preceded by its entry count, and the entries that follow must match it
             ' exactly.
@@ -53,14 +53,14 @@ Partial Public NotInheritable Class BlockMerger
             Index.Visit(New ChunkIndex.SequenceEntry(AddressOf writer.WriteRecord))
             Trace.Assert(Index.Count = writer.RecordCount)
 
-            value = Directories.Count
+            value = DirTables.Count
             BinaryIo.Buffer(0) = CByte(value And 255)
             BinaryIo.Buffer(1) = CByte((value >> 8) And 255)
             BinaryIo.Buffer(2) = CByte((value >> 16) And 255)
             BinaryIo.Buffer(3) = CByte((value >> 24) And 255)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-            For Each dirGroup As KeyValuePair(Of Long, SplitDictionary(Of Long, DirEntry)) In Directories
+            For Each dirGroup As KeyValuePair(Of Long, SplitDictionary(Of Long, DirEntry)) In DirTables
                 longValue = dirGroup.Key
                 ' A negative key is written in two's complement, so -1 becomes eight FF bytes. The
                 ' And 255L mask keeps each byte in range despite the arithmetic shift.
@@ -98,14 +98,14 @@ Partial Public NotInheritable Class BlockMerger
                 Next
             Next
 
-            value = Extents.Count
+            value = InodeTables.Count
             BinaryIo.Buffer(0) = CByte(value And 255)
             BinaryIo.Buffer(1) = CByte((value >> 8) And 255)
             BinaryIo.Buffer(2) = CByte((value >> 16) And 255)
             BinaryIo.Buffer(3) = CByte((value >> 24) And 255)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-            For Each extentGroup As KeyValuePair(Of Long, SplitDictionary(Of Long, ExtentRange)) In Extents
+            For Each extentGroup As KeyValuePair(Of Long, SplitDictionary(Of Long, ExtentRange)) In InodeTables
                 longValue = extentGroup.Key
                 BinaryIo.Buffer(0) = CByte(longValue And 255L)
                 BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
@@ -148,7 +148,7 @@ Partial Public NotInheritable Class BlockMerger
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
             For Each item As Block In Blocks
-                item.Save()
+                item.Serialize()
             Next
 
             ' Each partition is locked only while it is counted, so the total is not a snapshot
@@ -195,14 +195,14 @@ Partial Public NotInheritable Class BlockMerger
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
             ' Each relocation takes 16 bytes: the 8-byte key and then the 8-byte value.
-            value = Relocations.GetCount()
+            value = AllocatedSpace.GetIntervalCount()
             BinaryIo.Buffer(0) = CByte(value And 255)
             BinaryIo.Buffer(1) = CByte((value >> 8) And 255)
             BinaryIo.Buffer(2) = CByte((value >> 16) And 255)
             BinaryIo.Buffer(3) = CByte((value >> 24) And 255)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-            For Each pair As KeyValuePair(Of Long, Long) In Relocations
+            For Each pair As KeyValuePair(Of Long, Long) In AllocatedSpace
                 longValue = pair.Key
                 BinaryIo.Buffer(0) = CByte(longValue And 255L)
                 BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)

@@ -91,9 +91,9 @@ Partial Public NotInheritable Class BlockMerger
                     ' After sorting, only the last candidate is extended in this pass.
                     FirstSourceSector = CandidateSourceList(CandidateSourceList.Count - 1)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108093340), FirstSourceSector, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    For cnnt = 0 To FirstSourceSector.Refs.Length - 1
+                    For cnnt = 0 To FirstSourceSector.Stripes.Length - 1
 
-                        TraceLog.WriteToFile(StringResolver.Lookup(-2108093372), cnnt, FirstSourceSector.Refs(cnnt), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        TraceLog.WriteToFile(StringResolver.Lookup(-2108093372), cnnt, FirstSourceSector.Stripes(cnnt), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Next
                     ComputeStripeGeometry(FirstSourceSector, stripeFirst, SecToRead, stripeLast, True)
 
@@ -146,7 +146,7 @@ Partial Public NotInheritable Class BlockMerger
                                     resind.Clear()
                                     s8d.Clear()
 
-                                    FirstSourceSector.MapOffset(this << 12, Nothing, resind, s8d)
+                                    FirstSourceSector.Resolve(this << 12, Nothing, resind, s8d)
                                     Trace.Assert(resind.Count = s8d.Count)
 
 
@@ -173,9 +173,9 @@ Partial Public NotInheritable Class BlockMerger
                                     If lastSourceIndex >= 0 Then
                                         ' physOffset is a byte offset, so shifting by 9 gives a
                                         ' 512-byte sector number.
-                                        Devices(lastSourceIndex).Read(physOffset >> 9, checksum)
+                                        _checksumRecords(lastSourceIndex).ReadElement(physOffset >> 9, checksum)
 
-                                        pVolumeSession.HeaderMap.Read(this, header)
+                                        pVolumeSession.HeaderStore.ReadElement(this, header)
 
                                         AllDone = False
 
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class BlockMerger
 
             ' The fraction is remaining units over the starting total, so it falls from 1 toward
             ' 0.
-            ReportProgress(StringResolver.Lookup(-2108090962), String.Format(StringResolver.Lookup(-2108092956), pStart + 1, pStop), usedBlocks.GetTotalLength() / totto)
+            RecordMetric(StringResolver.Lookup(-2108090962), String.Format(StringResolver.Lookup(-2108092956), pStart + 1, pStop), usedBlocks.GetTotalLength() / totto)
 
         Loop While CandidateSourceList.Count <> 0
 

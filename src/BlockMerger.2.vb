@@ -200,7 +200,7 @@ Partial Public NotInheritable Class BlockMerger
                             temp.Add(paths(index))
                         Next
                         If temp.Count > 0 Then batches.Batches.Add(temp)
-                        Parallel.For(0, batches.Batches.Count, AddressOf batches.CloneBatch)
+                        Parallel.For(0, batches.Batches.Count, AddressOf batches.MergePart)
                         paths.Clear()
                         For index = 0 To batches.Batches.Count - 1
                             paths.AddRange(batches.Batches(index))
@@ -314,45 +314,35 @@ Partial Public NotInheritable Class BlockMerger
         End If
     End Sub
 
-    Protected Overrides ReadOnly Property GetRootHandle As FolderNode
-        Get
-            Return rootNode
-        End Get
-    End Property
+    Protected Overrides Function CreateRoot() As FolderNode
+        Return _rootFolder
+    End Function
 
-    Friend Overrides ReadOnly Property GetChunkMap As Levels.ChunkMap
-        Get
-            Return chunkMap
-        End Get
-    End Property
+    Friend Overrides Function GetDeviceStatus() As Levels.ChunkMap
+        Return _chunkMapLevel
+    End Function
 
-    Friend Overrides ReadOnly Property GetSourceInfo As TimeConversion.FileSystemType
-        Get
-            Return sourceInfo
-        End Get
-    End Property
+    Friend Overrides Function GetStatusCode() As TimeConversion.FileSystemType
+        Return _fileSystemType
+    End Function
 
-    Friend Overrides ReadOnly Property GetDisplayName As String
-        Get
-            Return displayName
-        End Get
-    End Property
+    Friend Overrides Function GetName() As String
+        Return _sectionName
+    End Function
 
-    Friend Overrides ReadOnly Property IsSupported As Boolean
-        Get
-            Return supported
-        End Get
-    End Property
+    Friend Overrides Function CanWrite() As Boolean
+        Return _started
+    End Function
 
-    Friend Overrides Function CreateReader() As FolderNode
+    Friend Overrides Function GetRootContainer() As FolderNode
         Return New ReadCursor(Me)
     End Function
 
-    Friend Overrides Function CreateWriter() As ArchiveFolder
+    Friend Overrides Function GetLeafItem() As ArchiveFolder
         Return New DeviceEntry(Me)
     End Function
 
-    Friend Overrides Function WrapCursor(folder As ArchiveFolder) As FileEntry
+    Friend Overrides Function GetItemInfo(folder As ArchiveFolder) As FileEntry
         Return New ChunkMapping(folder)
     End Function
 
@@ -364,92 +354,97 @@ Partial Public NotInheritable Class BlockMerger
         Dim context As ParallelScrubContext = Nothing
         context = New ParallelScrubContext(context)
         Dim device As Integer = request.DeviceIndex
-        context.Buffer = request.Buffer
-        context.Sectors = deviceStates(device).Sectors
-        context.Flags = deviceStates(device).Flags
-        Parallel.For(0, CInt(count), AddressOf context.ScrubSector)
+        context.Data = request.Buffer
+        context.Sectors = _occupancy(device).Sectors
+        context.Digests = _occupancy(device).Pages
+        Parallel.For(0, CInt(count), AddressOf context.HashSector)
     End Sub
 
     ''' <summary>
     ''' Scans one buffer of 262144 sectors (128 MiB at 512 bytes) for signature hits, then queues a
     ''' 64 KiB read at each hit.
     ''' </summary>
-    Friend Overrides Sub ProcessRequest(request As TimeConversion.PinnedScanBuffer)
+    Friend Overrides Sub Submit(request As TimeConversion.PinnedScanBuffer)
         Dim work As ScrubWorkContext = Nothing
         work = New ScrubWorkContext(work)
         work.Owner = Me
-        work.Request = request
+        work.Stripe = request
         work.SectorCount = 262144L
         Dim index As Long
-        Dim device As Integer = work.Request.DeviceIndex
-        work.LeafHits = deviceStates(device).LeafHits
-        work.SuperblockHits = deviceStates(device).SuperblockHits
-        work.Done = deviceStates(device).Done
+        Dim device As Integer = work.Stripe.DeviceIndex
+        work.LeafFlags = _occupancy(device).LeafFlags
+        work.SuperblockFlags = _occupancy(device).SuperblockFlags
+        work.Done = _occupancy(device).Done
         ' Done belongs to the device state and is reused for each request, so it is reset before
         ' both passes are queued.
         work.Done.Reset()
-        ThreadPool.QueueUserWorkItem(AddressOf work.RunFirstPass)
-        ThreadPool.QueueUserWorkItem(AddressOf work.RunSecondPass)
+        ThreadPool.QueueUserWorkItem(AddressOf work.RunVerify)
+        ThreadPool.QueueUserWorkItem(AddressOf work.RunScan)
         work.Done.Wait()
-        ' One sector can queue both a superblock read and a leaf read. The offset is index * 512
+        ' One sector can queue both a _extentTree read and a leaf read. The offset is index * 512
         ' within this request.
         For index = 0L To work.SectorCount - 1L
-            If work.SuperblockHits(CInt(index)) Then
-                QueueIo(work.Request, TimeConversion.SignatureKind.BtrfsSuperblock, index * 512L, 65536L, Nothing)
+            If work.SuperblockFlags(CInt(index)) Then
+                QueueIo(work.Stripe, TimeConversion.SignatureKind.BtrfsSuperblock, index * 512L, 65536L, Nothing)
             End If
-            If work.LeafHits(CInt(index)) Then
-                QueueIo(work.Request, TimeConversion.SignatureKind.BtrfsLeafNode, index * 512L, 65536L, Nothing)
+            If work.LeafFlags(CInt(index)) Then
+                QueueIo(work.Stripe, TimeConversion.SignatureKind.BtrfsLeafNode, index * 512L, 65536L, Nothing)
             End If
         Next
-        SyncLock syncRoot
-            For Each pair In geometries
+        SyncLock _lockHandle
+            For Each pair In _geometries
                 Dim geometry As ArrayGeometry = pair.Value
                 ' A geometry is thinned once it reaches one million items. This runs under
-                ' syncRoot so that Items is replaced as a whole.
-                If geometry.Items.Count >= 1000000 Then
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108092118), geometry.Items.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    Dim owners As New Dictionary(Of Long, Integer)
-                    For item = 0 To geometry.Items.Count - 1
-                        Dim hits As Integer = 0
-                        Dim owner As Long = geometry.Items(item).Owner
-                        owners.TryGetValue(owner, hits)
-                        owners(owner) = hits + 1
-                    Next
-                    Dim keys As Long() = owners.Keys.ToArray()
-                    Dim totals As Integer() = owners.Values.ToArray()
-                    ' Owners are ordered by item count, smallest first. An owner is kept while it
-                    ' has fewer than 100 items and the running total stays under 500000. Once the
-                    ' total would be reached, every larger owner is dropped too. Example: counts
-                    ' 3, 50, 99 and 120 keep the first three (152 items) and drop the owner with
-                    ' 120.
-                    Array.Sort(totals, keys)
-                    Dim dropped As New HashSet(Of Long)
-                    Dim kept As Integer = 0
-                    For position = 0 To totals.Length - 1
-                        Dim total As Integer = totals(position)
-                        If kept + total < 500000 AndAlso total < 100 Then
-                            kept += total
-                        Else
-                            dropped.Add(keys(position))
-                        End If
-                    Next
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108091935), kept, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    Dim halve As Boolean = kept > 500000
-                    Dim picker As New Random()
-                    Dim filtered As New List(Of ExtentItem)(1100000)
-                    For item = 0 To geometry.Items.Count - 1
-                        Dim owner As Long = geometry.Items(item).Owner
-                        If Not dropped.Contains(owner) Then
-                            If Not halve OrElse picker.Next(2) <> 0 Then
-                                filtered.Add(geometry.Items(item))
-                            End If
-                        End If
-                    Next
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108091940), filtered.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    geometry.Items = filtered
-                End If
+                ' _lockHandle so that Items is replaced as a whole.
+                If geometry.ExtentItems.Count >= 1000000 Then ThinExtentItems(geometry)
             Next
         End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Thins the extent items found on the disks when they grow too many.
+    ''' </summary>
+    Private Shared Sub ThinExtentItems(geometry As ArrayGeometry)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108092118), geometry.ExtentItems.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Dim owners As New Dictionary(Of Long, Integer)
+        For item = 0 To geometry.ExtentItems.Count - 1
+            Dim hits As Integer = 0
+            Dim owner As Long = geometry.ExtentItems(item).Start
+            owners.TryGetValue(owner, hits)
+            owners(owner) = hits + 1
+        Next
+        Dim keys As Long() = owners.Keys.ToArray()
+        Dim totals As Integer() = owners.Values.ToArray()
+        ' Owners are ordered by item count, smallest first. An owner is kept while it
+        ' has fewer than 100 items and the running total stays under 500000. Once the
+        ' total would be reached, every larger owner is dropped too. Example: counts
+        ' 3, 50, 99 and 120 keep the first three (152 items) and drop the owner with
+        ' 120.
+        Array.Sort(totals, keys)
+        Dim dropped As New HashSet(Of Long)
+        Dim kept As Integer = 0
+        For position = 0 To totals.Length - 1
+            Dim total As Integer = totals(position)
+            If kept + total < 500000 AndAlso total < 100 Then
+                kept += total
+            Else
+                dropped.Add(keys(position))
+            End If
+        Next
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108091935), kept, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Dim halve As Boolean = kept > 500000
+        Dim picker As New Random()
+        Dim filtered As New List(Of ExtentItem)(1100000)
+        For item = 0 To geometry.ExtentItems.Count - 1
+            Dim owner As Long = geometry.ExtentItems(item).Start
+            If Not dropped.Contains(owner) Then
+                If Not halve OrElse picker.Next(2) <> 0 Then
+                    filtered.Add(geometry.ExtentItems(item))
+                End If
+            End If
+        Next
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108091940), filtered.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        geometry.ExtentItems = filtered
     End Sub
 
     Private Sub VerifyStripe(request As TimeConversion.PinnedScanBuffer, count As Long)
@@ -462,9 +457,9 @@ Partial Public NotInheritable Class BlockMerger
         Dim offset As Long
         Dim record As BlockRecord = Nothing
         Dim device As Integer = request.DeviceIndex
-        records = deviceStates(device).Checksums
-        sectors = deviceStates(device).Sectors
-        If currentMode = ScanMode.Native Then
+        records = _occupancy(device).Checksums
+        sectors = _occupancy(device).Sectors
+        If _scanMode = ScanMode.Native Then
             Dim attempts As Integer = 0
             Dim watch As New Stopwatch()
             watch.Start()
@@ -489,7 +484,7 @@ Partial Public NotInheritable Class BlockMerger
                         TraceLog.WriteToFile(StringResolver.Lookup(-2108096147), sample, sectors(sample).Hash64, Checksum64.Compute(request.Buffer, sample * 512, 4096), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         TraceLog.WriteToFile(StringResolver.Lookup(-2108096222), sample, sectors(sample).Sha256, CUInt(Sha256Native.SHA256LoLe(request.Buffer, CUInt(sample * 512), CUInt(4096)) And 4294967295UL), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         TraceLog.WriteToFile(StringResolver.Lookup(-2108096025), sample, sectors(sample).XxHash, CUInt(NativeCrypto.Xxh64(request.Buffer, sample * 512, 4096, 0UL) And 4294967295UL), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                        currentMode = ScanMode.Managed
+                        _scanMode = ScanMode.Managed
                     End If
                 End If
             Loop While failed And attempts <= 3
@@ -498,36 +493,36 @@ Partial Public NotInheritable Class BlockMerger
             watch.Stop()
             TraceLog.WriteToFile(StringResolver.Lookup(-2108096092), watch.ElapsedMilliseconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             If failed Then
-                currentMode = ScanMode.Managed
+                _scanMode = ScanMode.Managed
                 TraceLog.LogMessage(StringResolver.Lookup(-2108096079), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
         End If
-        If currentMode = ScanMode.Managed Then
+        If _scanMode = ScanMode.Managed Then
             RunParallelScrub(request, count)
         End If
         ' Each of the four checksums is looked up separately, so one sector can log up to four
         ' entries. The logged position is the absolute byte offset LastOffset + position * 512.
-        For Each pair In geometries
+        For Each pair In _geometries
             geometry = pair.Value
             SyncLock geometry.SyncRoot
                 For position As Long = 0L To count - 1L
                     offset = position << 9
-                    If geometry.ByChecksum.TryGetValue(sectors(CInt(position)).XxHash, record) Then
+                    If geometry.Checksums.TryGetValue(sectors(CInt(position)).XxHash, record) Then
                         geometry.LogEntry(record, request.DeviceIndex, request.LastOffset + offset)
                     End If
-                    If geometry.ByChecksum.TryGetValue(sectors(CInt(position)).Hash64, record) Then
+                    If geometry.Checksums.TryGetValue(sectors(CInt(position)).Hash64, record) Then
                         geometry.LogEntry(record, request.DeviceIndex, request.LastOffset + offset)
                     End If
-                    If geometry.ByChecksum.TryGetValue(sectors(CInt(position)).Sha256, record) Then
+                    If geometry.Checksums.TryGetValue(sectors(CInt(position)).Sha256, record) Then
                         geometry.LogEntry(record, request.DeviceIndex, request.LastOffset + offset)
                     End If
-                    If geometry.ByChecksum.TryGetValue(sectors(CInt(position)).Crc32c, record) Then
+                    If geometry.Checksums.TryGetValue(sectors(CInt(position)).Crc32c, record) Then
                         geometry.LogEntry(record, request.DeviceIndex, request.LastOffset + offset)
                     End If
                 Next
             End SyncLock
         Next
-        If keepChecksums Then
+        If _trackChecksums Then
             For position As Long = 0L To count - 1L
                 Dim crc As UInteger = sectors(CInt(position)).Crc32c
                 ' Two listed values per checksum are stored as 0 instead of their own value.
@@ -557,7 +552,7 @@ Partial Public NotInheritable Class BlockMerger
             Next
             ' Storage starts at sector LastOffset \ 512, so any remainder below 512 bytes is
             ' dropped.
-            devices(request.DeviceIndex).StoreChecksums(request.LastOffset \ 512L, records, count)
+            _checksumRecords(request.DeviceIndex).WriteRange(request.LastOffset \ 512L, records, count)
         End If
     End Sub
 
@@ -567,17 +562,17 @@ Partial Public NotInheritable Class BlockMerger
     ''' </summary>
     <MethodImpl(MethodImplOptions.Synchronized)>
     Private Sub CalibrateScrub(request As TimeConversion.PinnedScanBuffer, count As Long)
-        If currentMode = ScanMode.Undetermined Then
+        If _scanMode = ScanMode.Undetermined Then
             Try
                 Dim device As Integer = request.DeviceIndex
                 DiskIo.Warmup()
                 Dim nativeWatch As New Stopwatch()
                 ' The first native call only checks that native hashing works. The timing covers
                 ' the second call.
-                Dim nativeOk As Boolean = DiskIo.ComputeSectorHashes(request.Buffer, deviceStates(device).Sectors, 262144)
+                Dim nativeOk As Boolean = DiskIo.ComputeSectorHashes(request.Buffer, _occupancy(device).Sectors, 262144)
                 If nativeOk Then
                     nativeWatch.Start()
-                    nativeOk = DiskIo.ComputeSectorHashes(request.Buffer, deviceStates(device).Sectors, 262144)
+                    nativeOk = DiskIo.ComputeSectorHashes(request.Buffer, _occupancy(device).Sectors, 262144)
                     nativeWatch.Stop()
                 End If
                 Dim managedWatch As New Stopwatch()
@@ -588,13 +583,13 @@ Partial Public NotInheritable Class BlockMerger
                 ' Native is chosen only when it succeeded and was strictly faster. Ties, failures
                 ' and any exception lead to Managed.
                 If nativeOk AndAlso nativeWatch.ElapsedMilliseconds < managedWatch.ElapsedMilliseconds Then
-                    currentMode = ScanMode.Native
+                    _scanMode = ScanMode.Native
                 Else
-                    currentMode = ScanMode.Managed
+                    _scanMode = ScanMode.Managed
                 End If
             Catch ex As Exception
                 TraceLog.LogMessage(StringResolver.Lookup(-2108096468), ex.Message, ex.StackTrace, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                currentMode = ScanMode.Managed
+                _scanMode = ScanMode.Managed
             End Try
         End If
     End Sub
@@ -602,9 +597,9 @@ Partial Public NotInheritable Class BlockMerger
     Private Sub ValidateSuperblock(scan As TimeConversion.ScanBuffer)
         Dim data As Byte() = scan.Data
         Dim valid As Boolean
-        ' header is the same object as superblock, so its fields are overwritten from data before
+        ' header is the same object as _extentTree, so its fields are overwritten from data before
         ' any check, whether or not they pass.
-        Dim header As ExtentTree = superblock
+        Dim header As ExtentTree = _extentTree
         Dim handle As GCHandle
         ' data must hold at least one full header. The array stays pinned only for the copy.
         Trace.Assert(data.Length >= Marshal.SizeOf(header))
@@ -634,7 +629,7 @@ Partial Public NotInheritable Class BlockMerger
             valid = True
         End If
         If valid Then
-            superblock.Commit()
+            GetGeometry(_extentTree.FsId)
         End If
     End Sub
 

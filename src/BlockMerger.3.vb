@@ -10,17 +10,17 @@ Partial Public NotInheritable Class BlockMerger
     ''' </summary>
     Private Sub ReadDirIndex(ByVal geometry As ArrayGeometry, ByVal buffer As Byte(), ByVal header As ItemHeader)
         ' make sure the record is large enough
-        If (header.DataSize >= Marshal.SizeOf(Of DirIndexHeader)(_dirHeader)) Then
+        If (header.DataSize >= Marshal.SizeOf(Of DirIndexHeader)(_dirIndexHeader)) Then
             Dim handle As GCHandle
-            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of DirIndexHeader)(_dirHeader))
+            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of DirIndexHeader)(_dirIndexHeader))
             handle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
-            Marshal.PtrToStructure(Of DirIndexHeader)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _dirHeader)
+            Marshal.PtrToStructure(Of DirIndexHeader)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _dirIndexHeader)
             handle.Free()
-            If (_dirHeader.IsValid() AndAlso _dirHeader.NameLength <> 0 AndAlso
-                header.DataSize = Marshal.SizeOf(Of DirIndexHeader)(_dirHeader) + _dirHeader.NameLength) Then
-                Dim nameOffset As Integer = header.DataOffset + Marshal.SizeOf(Of DirIndexHeader)(_dirHeader)
-                Dim path As String = Helpers.SanitizeFileName(Encoding.UTF8.GetString(buffer, nameOffset, _dirHeader.NameLength))
-                Dim childId As Long = _dirHeader.ChildId
+            If (_dirIndexHeader.IsValid() AndAlso _dirIndexHeader.NameLength <> 0 AndAlso
+                header.DataSize = Marshal.SizeOf(Of DirIndexHeader)(_dirIndexHeader) + _dirIndexHeader.NameLength) Then
+                Dim nameOffset As Integer = header.DataOffset + Marshal.SizeOf(Of DirIndexHeader)(_dirIndexHeader)
+                Dim path As String = Helpers.SanitizeFileName(Encoding.UTF8.GetString(buffer, nameOffset, _dirIndexHeader.NameLength))
+                Dim childId As Long = _dirIndexHeader.ChildId
                 Dim parentId As Long = header.ObjectId
                 Dim entry As New DirEntry(_runTable.Generation, path, parentId)
                 Dim kind As UpdateKind = UpdateKind.Normal
@@ -48,16 +48,16 @@ Partial Public NotInheritable Class BlockMerger
     ''' </summary>
     Private Sub ReadInodeItem(ByVal geometry As ArrayGeometry, ByVal buffer As Byte(), ByVal header As ItemHeader)
         Dim existing As ExtentRange = Nothing
-        If (header.DataSize = Marshal.SizeOf(Of BlockLayout)(_inodeLayout)) Then
+        If (header.DataSize = Marshal.SizeOf(Of BlockLayout)(_blockLayout)) Then
             Dim handle As GCHandle
-            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of BlockLayout)(_inodeLayout))
+            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of BlockLayout)(_blockLayout))
             handle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
-            Marshal.PtrToStructure(Of BlockLayout)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _inodeLayout)
+            Marshal.PtrToStructure(Of BlockLayout)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _blockLayout)
             handle.Free()
-            If (_inodeLayout.IsValid()) Then
+            If (_blockLayout.IsValid()) Then
                 Dim inode As Long = header.ObjectId
-                If (_inodeLayout.Mode And TimeConversion.UnixFileMode.S_IFREG) <> 0 Then
-                    Dim range As New ExtentRange(inode, _runTable.Generation, _inodeLayout.Size, _inodeLayout.ModifiedTime.Seconds, _inodeLayout.ChangedTime.Seconds)
+                If (_blockLayout.Mode And TimeConversion.UnixFileMode.S_IFREG) <> 0 Then
+                    Dim range As New ExtentRange(inode, _runTable.Generation, _blockLayout.Size, _blockLayout.ModifiedTime.Seconds, _blockLayout.ChangedTime.Seconds)
                     Dim kind As UpdateKind = UpdateKind.Normal
                     Dim table As SplitDictionary(Of Long, ExtentRange) = Nothing
                     Dim found As Boolean
@@ -94,7 +94,7 @@ Partial Public NotInheritable Class BlockMerger
                     If added Then
                         SetFileCount(GetFileCount() + 1)
                     End If
-                ElseIf (_inodeLayout.Mode And TimeConversion.UnixFileMode.S_IFDIR) <> 0 Then
+                ElseIf (_blockLayout.Mode And TimeConversion.UnixFileMode.S_IFDIR) <> 0 Then
                     SetDirCount(GetDirCount() + 1)
                 End If
             End If
@@ -106,18 +106,18 @@ Partial Public NotInheritable Class BlockMerger
     ''' </summary>
     Private Sub ReadExtentItem(ByVal deviceIndex As Long, ByVal position As Long, ByVal geometry As ArrayGeometry, ByVal buffer As Byte(), ByVal header As ItemHeader)
         ' make sure the record is large enough
-        If header.DataSize >= Marshal.SizeOf(Of ExtentItemHeader)(_extentHeader) Then
+        If header.DataSize >= Marshal.SizeOf(Of ExtentItemHeader)(_extentItemHeader) Then
             Dim handle As GCHandle
-            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of ExtentItemHeader)(_extentHeader))
+            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of ExtentItemHeader)(_extentItemHeader))
             handle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
-            Marshal.PtrToStructure(Of ExtentItemHeader)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _extentHeader)
+            Marshal.PtrToStructure(Of ExtentItemHeader)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _extentItemHeader)
             handle.Free()
-            If (_extentHeader.IsValid()) Then
+            If (_extentItemHeader.IsValid()) Then
                 Dim inode As Long = header.ObjectId
-                Dim record As New ExtentRecord(header.Generation, _extentHeader.Kind)
-                record.Start2 = header.KeyOffset
+                Dim record As New ExtentRecord(header.Generation, _extentItemHeader.Kind)
+                record.Begin2 = header.KeyOffset
                 Dim dataStart As Integer = header.DataOffset + Marshal.SizeOf(Of ExtentItemHeader)()
-                Dim kind As BlockFlag = _extentHeader.Kind
+                Dim kind As BlockFlag = _extentItemHeader.Kind
                 ' determine the extent kind
                 If kind <> BlockFlag.Inline Then
                     If kind <> BlockFlag.Regular Then
@@ -125,16 +125,16 @@ Partial Public NotInheritable Class BlockMerger
                     End If
                     record.Offset = BitConverter.ToInt64(buffer, dataStart + 0)
                     record.Mask = BitConverter.ToInt64(buffer, dataStart + 8)
-                    record.ExtentOffset = BitConverter.ToInt64(buffer, dataStart + 16)
+                    record.Physical = BitConverter.ToInt64(buffer, dataStart + 16)
                     record.Length = BitConverter.ToInt64(buffer, dataStart + 24)
                 Else
                     ' data is held in buffer
                     record.Offset = position + dataStart
                     record.Origin = CShort(deviceIndex)
                     record.Mask = header.DataSize - Marshal.SizeOf(Of ExtentItemHeader)()
-                    record.Length = CLng(_extentHeader.DecodedSize)
+                    record.Length = CLng(_extentItemHeader.DecodedSize)
                 End If
-                record.Codec = CType(_extentHeader.Compression, CodecKind)
+                record.Codec = CType(_extentItemHeader.Compression, CodecKind)
                 ' track entry
                 Dim extentMap As SplitDictionary(Of Long, List(Of ExtentRecord)) = Nothing
                 If Not geometry.Index.Map.TryGetValue(_runTable.TreeId, extentMap) Then
@@ -147,7 +147,7 @@ Partial Public NotInheritable Class BlockMerger
                     extentMap.Add(inode, records)
                 End If
                 records.Add(record)
-                _extentLists.Add(records)
+                _extentRecordSets.Add(records)
             End If
         End If
     End Sub
@@ -157,54 +157,54 @@ Partial Public NotInheritable Class BlockMerger
     ''' </summary>
     Private Sub ReadChunkItem(ByVal deviceIndex As Integer, ByVal position As Long, ByVal geometry As ArrayGeometry, ByVal buffer As Byte(), ByVal header As ItemHeader)
         ' make sure the record is large enough
-        If header.DataSize >= Marshal.SizeOf(Of ChunkItemHeader)(_chunkHeader) Then
+        If header.DataSize >= Marshal.SizeOf(Of ChunkItemHeader)(_chunkItemHeader) Then
             Dim handle As GCHandle
-            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of ChunkItemHeader)(_chunkHeader))
+            Trace.Assert(buffer.Length >= CLng(header.DataOffset) + Marshal.SizeOf(Of ChunkItemHeader)(_chunkItemHeader))
             handle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
-            Marshal.PtrToStructure(Of ChunkItemHeader)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _chunkHeader)
+            Marshal.PtrToStructure(Of ChunkItemHeader)(New IntPtr(handle.AddrOfPinnedObject().ToInt64() + header.DataOffset), _chunkItemHeader)
             handle.Free()
-            If _chunkHeader.IsValid() AndAlso _chunkHeader.IsValid() Then
+            If _chunkItemHeader.IsValid() AndAlso _chunkItemHeader.IsValid() Then
                 Dim chunk As New Block(_runTable.Generation, Block.ChunkOwnerKind.Filesystem)
-                chunk.LogicalStart = header.KeyOffset
-                chunk.Length = CLng(_chunkHeader.Length)
-                If (_chunkHeader.TypeFlags And 8UL) <> 0 Then
+                chunk.Begin2 = header.KeyOffset
+                chunk.Length = CLng(_chunkItemHeader.Length)
+                If (_chunkItemHeader.TypeFlags And 8UL) <> 0 Then
                     chunk.Raid = RaidLevel.RAID0
-                ElseIf (_chunkHeader.TypeFlags And 16UL) <> 0 Then
+                ElseIf (_chunkItemHeader.TypeFlags And 16UL) <> 0 Then
                     chunk.Raid = RaidLevel.RAID1
-                ElseIf (_chunkHeader.TypeFlags And 32UL) <> 0 Then
+                ElseIf (_chunkItemHeader.TypeFlags And 32UL) <> 0 Then
                     chunk.Raid = RaidLevel.Dup
-                ElseIf (_chunkHeader.TypeFlags And 64UL) <> 0 Then
+                ElseIf (_chunkItemHeader.TypeFlags And 64UL) <> 0 Then
                     chunk.Raid = RaidLevel.RAID10
-                ElseIf (_chunkHeader.TypeFlags And 128UL) <> 0 Then
+                ElseIf (_chunkItemHeader.TypeFlags And 128UL) <> 0 Then
                     chunk.Raid = RaidLevel.RAID5
-                ElseIf (_chunkHeader.TypeFlags And 256UL) <> 0 Then
+                ElseIf (_chunkItemHeader.TypeFlags And 256UL) <> 0 Then
                     chunk.Raid = RaidLevel.RAID6
-                ElseIf (_chunkHeader.TypeFlags And 512UL) <> 0 Then
+                ElseIf (_chunkItemHeader.TypeFlags And 512UL) <> 0 Then
                     chunk.Raid = RaidLevel.RAID1C3
-                ElseIf (_chunkHeader.TypeFlags And 1024UL) <> 0 Then
+                ElseIf (_chunkItemHeader.TypeFlags And 1024UL) <> 0 Then
                     chunk.Raid = RaidLevel.RAID1C4
                 Else
                     chunk.Raid = RaidLevel.Simple
                 End If
-                chunk.StripeLength = CLng(_chunkHeader.StripeLength)
-                chunk.SubStripes = _chunkHeader.SubStripes
-                chunk.Stripes = New ChunkRef(_chunkHeader.StripeCount - 1) {}
+                chunk.StripeLength = CLng(_chunkItemHeader.StripeLength)
+                chunk.SubStripes = _chunkItemHeader.SubStripes
+                chunk.Stripes = New ChunkRef(_chunkItemHeader.StripeCount - 1) {}
                 Dim stripeBase As Integer = header.DataOffset + Marshal.SizeOf(Of ChunkItemHeader)()
-                For i As Integer = 0 To _chunkHeader.StripeCount - 1
+                For i As Integer = 0 To _chunkItemHeader.StripeCount - 1
                     ' extract stripe data
                     Dim stripeOffset As Integer = stripeBase + Marshal.SizeOf(Of MoveStats)() * i
                     If stripeOffset + Marshal.SizeOf(Of MoveStats)() > 65536L OrElse CLng(stripeOffset) + Marshal.SizeOf(Of MoveStats)() > buffer.Length Then
                         Return
                     End If
                     Dim stripeHandle As GCHandle
-                    Trace.Assert(buffer.Length >= CLng(stripeOffset) + Marshal.SizeOf(Of MoveStats)(_stripe))
+                    Trace.Assert(buffer.Length >= CLng(stripeOffset) + Marshal.SizeOf(Of MoveStats)(_moveStats))
                     stripeHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
-                    Marshal.PtrToStructure(Of MoveStats)(New IntPtr(stripeHandle.AddrOfPinnedObject().ToInt64() + stripeOffset), _stripe)
+                    Marshal.PtrToStructure(Of MoveStats)(New IntPtr(stripeHandle.AddrOfPinnedObject().ToInt64() + stripeOffset), _moveStats)
                     stripeHandle.Free()
-                    If Not _stripe.IsValid() Then
+                    If Not _moveStats.IsValid() Then
                         Return
                     End If
-                    chunk.Stripes(i) = New ChunkRef(_stripe.DeviceId, CLng(_stripe.Offset))
+                    chunk.Stripes(i) = New ChunkRef(_moveStats.DeviceId, CLng(_moveStats.Offset))
                 Next
                 ' add to collection
                 geometry.Blocks.Add(chunk)
@@ -235,7 +235,7 @@ Partial Public NotInheritable Class BlockMerger
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108096490), header.ObjectId, header.KeyType, header.KeyOffset, header.DataSize, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Return
             End If
-            SyncLock geometry.ChecksumLock
+            SyncLock geometry.SyncRoot
                 If header.DataSize >= 4 Then
                     Dim checksum As UInteger = BitConverter.ToUInt32(buffer, header.DataOffset)
                     Dim blockPosition As Long = header.KeyOffset
@@ -265,7 +265,7 @@ Partial Public NotInheritable Class BlockMerger
                     End If
                 End If
             End SyncLock
-            If _collectChecksums Then
+            If _trackChecksums Then
                 Dim count As Long = header.DataSize \ 4
                 If _blockHeaders.Length < count Then
                     _blockHeaders = New BlockHeader(CInt(count - 1L)) {}
@@ -273,7 +273,7 @@ Partial Public NotInheritable Class BlockMerger
                 Dim startBlock As Long = header.KeyOffset \ 4096L
                 Dim generation As Long = _runTable.Generation
                 Dim changed As Boolean = False
-                geometry.HeaderStore.Load(startBlock, _blockHeaders, count)
+                geometry.HeaderStore.ReadRange(startBlock, _blockHeaders, count)
                 For i As Long = 0 To header.DataSize \ 4 - 1
                     If _blockHeaders(CInt(i)).Gen4 < generation Then
                         _blockHeaders(CInt(i)).Sum4 = BitConverter.ToUInt32(buffer, CInt(header.DataOffset + i * 4L))
@@ -300,9 +300,9 @@ Partial Public NotInheritable Class BlockMerger
                     Next
                 End If
                 If changed Then
-                    geometry.HeaderStore.Save(startBlock, _blockHeaders, count)
-                    If _trackChanges Then
-                        geometry.DirtyMap.MarkRange(startBlock, count)
+                    geometry.HeaderStore.WriteRange(startBlock, _blockHeaders, count)
+                    If _trackChecksums Then
+                        geometry.AllocatedSpace.AddInterval(startBlock, count)
                     End If
                 End If
             End If
@@ -358,20 +358,9 @@ Partial Public NotInheritable Class BlockMerger
         handle.Free()
         geometry = Nothing
         If _geometries.TryGetValue(_runTable.FsId, geometry) Then
-            Dim fsId As Guid = _runTable.FsId
-            SyncLock _geometries
-                Dim found As ArrayGeometry = Nothing
-                If _geometries.TryGetValue(fsId, found) Then
-                    geometry = found
-                Else
-                    found = New ArrayGeometry(fsId, Me)
-                    _geometries.TryAdd(fsId, found)
-                    geometry = found
-                End If
-            End SyncLock
             Dim byteNr As Long = _runTable.ByteNr
             If deviceIndex >= 0 Then
-                Dim seen As PartitionedHashSet(Of Long) = geometry.SeenBlocks
+                Dim seen As PartitionedHashSet(Of Long) = geometry.Visited
                 Dim slot As Integer = CInt(byteNr.GetHashCode() And ThreadSlot.SlotMask)
                 SyncLock seen._partitions(slot)
                     seen._partitions(slot).Add(byteNr)
@@ -389,11 +378,25 @@ Partial Public NotInheritable Class BlockMerger
     End Function
 
     ''' <summary>
+    ''' The file system with this fsid, added when first seen.
+    ''' </summary>
+    Private Function GetGeometry(fsId As Guid) As ArrayGeometry
+        SyncLock _geometries
+            Dim found As ArrayGeometry = Nothing
+            If Not _geometries.TryGetValue(fsId, found) Then
+                found = New ArrayGeometry(fsId, Me)
+                _geometries.TryAdd(fsId, found)
+            End If
+            Return found
+        End SyncLock
+    End Function
+
+    ''' <summary>
     ''' Collects the item headers of a leaf node and dispatches each item to its reader
     ''' </summary>
     Private Sub ParseItems(ByVal deviceIndex As Integer, ByVal position As Long, ByVal buffer As Byte())
         If RegisterSuperblock(deviceIndex, position, buffer) Then
-            _items.Clear()
+            _itemHeaders.Clear()
             For i As Integer = 0 To _runTable.ItemCount - 1
                 Dim itemPos As Integer = 101 + 25 * i
                 If CLng(itemPos) + 25L > buffer.Length Then
@@ -419,23 +422,12 @@ Partial Public NotInheritable Class BlockMerger
                 If item.DataOffset <= 0 Or item.DataOffset > 65536L OrElse item.DataSize < 0 Or item.DataSize > 65536L OrElse item.DataOffset + item.DataSize > 65536L OrElse CLng(item.DataOffset) + item.DataSize > buffer.Length Then
                     Return
                 End If
-                _items.Add(item)
+                _itemHeaders.Add(item)
             Next
-            If _items.Count <> 0 Then
-                Dim fsId As Guid = _runTable.FsId
-                Dim geometry As ArrayGeometry
-                SyncLock _geometries
-                    Dim found As ArrayGeometry = Nothing
-                    If _geometries.TryGetValue(fsId, found) Then
-                        geometry = found
-                    Else
-                        found = New ArrayGeometry(fsId, Me)
-                        _geometries.TryAdd(fsId, found)
-                        geometry = found
-                    End If
-                End SyncLock
-                For i As Integer = 0 To _items.Count - 1
-                    Dim item As ItemHeader = _items(i)
+            If _itemHeaders.Count <> 0 Then
+                Dim geometry As ArrayGeometry = GetGeometry(_runTable.FsId)
+                For i As Integer = 0 To _itemHeaders.Count - 1
+                    Dim item As ItemHeader = _itemHeaders(i)
                     Select Case item.KeyType
                         Case ItemKeyType.BTRFS_DIR_ITEM_KEY
                             ReadDirIndex(geometry, buffer, item)

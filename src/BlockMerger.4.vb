@@ -2,11 +2,11 @@ Partial Public NotInheritable Class BlockMerger
     Inherits Base
     Implements IScanner
 
-    Friend Overrides Sub ProcessPendingExtents()
+    Friend Overrides Sub Reset()
         ' With no scanned blocks, completion is still signalled before returning, so anything
         ' waiting on the event is released.
-        If Me.ParentFileSystem.Chunks(9)(0).Count = 0 Then
-            m_recoveryCompletedEvent.Set()
+        If GetHost()._nextQueues(9)(0).Count = 0 Then
+            ReadyEvent.Set()
             Return
         End If
 
@@ -15,17 +15,17 @@ Partial Public NotInheritable Class BlockMerger
 
         Dim spType As TimeConversion.SignatureKind
 
-        ' The whole check-and-parse pass runs under m_scanLock, so two calls cannot fill
-        ' m_dataNodesCurrentlyInRecovery at the same time.
-        SyncLock m_scanLock
+        ' The whole check-and-parse pass runs under _lockHandle, so two calls cannot fill
+        ' _levelFlags at the same time.
+        SyncLock _lockHandle
             ' Repair mode is only ever set to True here. One tree with pending blocks is enough,
             ' so the scan stops at the first match.
-            If Not m_inRepairMode Then
-                For Each vp As KeyValuePair(Of Guid, ArrayGeometry) In m_treesUnderRecovery
-                    SyncLock vp.Value.m_lockObject
-                        If vp.Value.m_pendingBlocks.Count > 0 Then
+            If Not _started Then
+                For Each vp As KeyValuePair(Of Guid, ArrayGeometry) In _geometries
+                    SyncLock vp.Value.SyncRoot
+                        If vp.Value.Blocks.Count > 0 Then
                             TraceLog.LogMessage(StringResolver.Lookup(-2108096322), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                            m_inRepairMode = True
+                            _started = True
                             Exit For
                         End If
                     End SyncLock
@@ -35,23 +35,18 @@ Partial Public NotInheritable Class BlockMerger
 
             ' The result array only grows, never shrinks. Slots at or past the current count can
             ' hold stale values, but only indices below the count are read.
-            If m_dataNodesCurrentlyInRecovery.Length < Me.ParentFileSystem.Chunks(9)(0).Count Then
-                ReDim m_dataNodesCurrentlyInRecovery(Me.ParentFileSystem.Chunks(9)(0).Count - 1)
+            If _levelFlags.Length < GetHost()._nextQueues(9)(0).Count Then
+                ReDim _levelFlags(GetHost()._nextQueues(9)(0).Count - 1)
             End If
 
             ' Each iteration writes only its own slot, so the checksum checks need no locking. The
             ' results are complete once Parallel.For returns.
-            System.Threading.Tasks.Parallel.For(0, Me.ParentFileSystem.Chunks(9)(0).Count,
-                    Sub(i1 As Integer)
-                        Dim ref0 As TimeConversion.ScanBuffer
-                        ref0 = Me.ParentFileSystem.Chunks(9)(0)(i1)
-                        m_dataNodesCurrentlyInRecovery(i1) = VerifyBlockChecksum(ref0.Data)
-                    End Sub)
+            System.Threading.Tasks.Parallel.For(0, GetHost()._nextQueues(9)(0).Count, AddressOf VerifyBufferAt)
 
-            For i = 0 To Me.ParentFileSystem.Chunks(9)(0).Count - 1
+            For i = 0 To GetHost()._nextQueues(9)(0).Count - 1
                 ' Only blocks whose checksum verified are parsed.
-                If m_dataNodesCurrentlyInRecovery(i) Then
-                    spRef = Me.ParentFileSystem.Chunks(9)(0)(i)
+                If _levelFlags(i) Then
+                    spRef = GetHost()._nextQueues(9)(0)(i)
                     Try
                         spType = spRef.Kind
                         Select Case (spType)
@@ -76,7 +71,7 @@ Partial Public NotInheritable Class BlockMerger
                 End If
             Next
 
-            If m_checkedInTreeBlocksToSort.Count > 0 Then
+            If _extentRecordSets.Count > 0 Then
                 Dim startDelegate As Action(Of List(Of ExtentRecord)) =
                     Sub(a As List(Of ExtentRecord))
                         a.Sort()
@@ -84,33 +79,33 @@ Partial Public NotInheritable Class BlockMerger
                     End Sub
                 ' Each list is sorted and merged on its own. Clearing afterwards stops the next
                 ' call from redoing the same lists.
-                Parallel.ForEach(m_checkedInTreeBlocksToSort, startDelegate)
-                m_checkedInTreeBlocksToSort.Clear()
+                Parallel.ForEach(_extentRecordSets, startDelegate)
+                _extentRecordSets.Clear()
             End If
         End SyncLock
 
-        m_vpsToRemove.Clear()
+        _deviceIds.Clear()
 
         ' A tree is dropped only when all four of its work collections are empty. Keys are
         ' gathered first and removed in a second pass.
-        For Each vp As KeyValuePair(Of Guid, ArrayGeometry) In m_treesUnderRecovery
+        For Each vp As KeyValuePair(Of Guid, ArrayGeometry) In _geometries
             Dim removeVp As Boolean = False
             With vp.Value
 
-                If .m_dataExtentQueue.Count > 0 Then
+                If .DirTables.Count > 0 Then
                     removeVp = False
                 ElseIf .Index.Count > 0 Then
                     removeVp = False
-                ElseIf .m_cfsTree.Count > 0 Then
+                ElseIf .InodeTables.Count > 0 Then
                     removeVp = False
-                ElseIf .m_changesToCommit.Count > 0 Then
+                ElseIf .Blocks.Count > 0 Then
                     removeVp = False
                 Else
                     removeVp = True
                 End If
 
                 If removeVp Then
-                    m_vpsToRemove.Add(vp.Key)
+                    _deviceIds.Add(vp.Key)
                 End If
 
             End With
@@ -119,18 +114,18 @@ Partial Public NotInheritable Class BlockMerger
         Dim dummyFsTree As ArrayGeometry = Nothing
 
         Dim removeCounter As Integer
-        For removeCounter = 0 To m_vpsToRemove.Count - 1
+        For removeCounter = 0 To _deviceIds.Count - 1
             ' The removed value is not used.
-            m_treesUnderRecovery.TryRemove(m_vpsToRemove(removeCounter), dummyFsTree)
+            _geometries.TryRemove(_deviceIds(removeCounter), dummyFsTree)
 
         Next
 
-        m_recoveryCompletedEvent.Set()
+        ReadyEvent.Set()
         Return
     End Sub
 
-    Friend Overrides Sub OnScanRequested(status As TimeConversion.ScanStatus)
-        RunScan(True)
+    Friend Overrides Sub ReportStatus(status As TimeConversion.ScanStatus)
+        SetIdle(True)
     End Sub
 
     Private Sub LogExtentRanges(blockArrayTitle As String, blockArray As List(Of Block))
@@ -142,7 +137,7 @@ Partial Public NotInheritable Class BlockMerger
         For arrayCounter = 0 To blockArray.Count - 1
             Dim currentTreeBlock As Block = blockArray(arrayCounter)
             TraceLog.WriteToFile(StringResolver.Lookup(-2108095688), String.Empty, currentTreeBlock, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            If (currentTreeBlock.TreeExtents Is Nothing OrElse currentTreeBlock.TreeExtents.Length = 0) Then
+            If (currentTreeBlock.Stripes Is Nothing OrElse currentTreeBlock.Stripes.Length = 0) Then
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108095731), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Continue For
             Else
@@ -151,10 +146,10 @@ Partial Public NotInheritable Class BlockMerger
                 Dim lastLength As Int64
                 ComputeStripeGeometry(currentTreeBlock, lastLogicalAddress, currentLogicalAddress, lastLength, False)
                 Dim teCount As Integer
-                For teCount = 0 To currentTreeBlock.TreeExtents.Length - 1
+                For teCount = 0 To currentTreeBlock.Stripes.Length - 1
                     ' Each extent is logged as a range from lastLength to lastLength plus the
                     ' extent length.
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108095714), currentTreeBlock.TreeExtents(teCount), lastLength, currentTreeBlock.TreeExtents(teCount).Length + lastLength, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    TraceLog.WriteToFile(StringResolver.Lookup(-2108095714), currentTreeBlock.Stripes(teCount), lastLength, currentTreeBlock.Stripes(teCount).Offset + lastLength, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 Next
             End If
@@ -178,9 +173,9 @@ Partial Public NotInheritable Class BlockMerger
 
             If mergedBlocks.Count > 0 AndAlso StripesMatch(mergedBlocks(mergedBlocks.Count - 1), tb) Then
                 ' Block is a class, so this widens the Block object that is also held by the
-                ' caller's list. For example, FileOffset 4096 and tb.EndOffset 12288 give Length
+                ' caller's list. For example, FileOffset 4096 and tb.End2 12288 give Length
                 ' 8192.
-                mergedBlocks(mergedBlocks.Count - 1).Length = tb.EndOffset - mergedBlocks(mergedBlocks.Count - 1).FileOffset
+                mergedBlocks(mergedBlocks.Count - 1).Length = tb.End2 - mergedBlocks(mergedBlocks.Count - 1).Begin2
                 Trace.Assert(mergedBlocks(mergedBlocks.Count - 1).Length > 0)
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108095600), mergedBlocks(mergedBlocks.Count - 1), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
@@ -215,8 +210,8 @@ Partial Public NotInheritable Class BlockMerger
                         ' When FileOffset is 0, ExtentOffset is added to the start and Length
                         ' replaces Mask. For example, Offset 8192 and ExtentOffset 4096 give 2 + 1
                         ' = 3.
-                        If treeBlock.FileOffset = 0 Then
-                            offset += treeBlock.ExtentOffset >> 12
+                        If treeBlock.Begin2 = 0 Then
+                            offset += treeBlock.Physical >> 12
                             limit = treeBlock.Length >> 12
                         End If
                         currentTree.AddInterval(offset, limit)
@@ -229,7 +224,7 @@ Partial Public NotInheritable Class BlockMerger
         ' Normalize runs once, after every interval has been added.
         currentTree.Normalize()
 
-        TraceLog.LogMessage(StringResolver.Lookup(-2108095934), currentTree.GetIntervalCount(), tree.m_fscTree.GetIntervalCount(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogMessage(StringResolver.Lookup(-2108095934), currentTree.GetIntervalCount(), tree.AllocatedSpace.GetIntervalCount(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         Return currentTree
     End Function

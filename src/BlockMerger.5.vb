@@ -18,56 +18,7 @@ Partial Public NotInheritable Class BlockMerger
         Dim vs5 = pVolumeSession
 
         Dim TEST_DEFRAG_BREAK As Boolean = True
-        If TEST_DEFRAG_BREAK OrElse vs5.ExtentItems.Count >= 1000000 Then
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108092118), vs5.ExtentItems.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-
-            ' Counts extent items per ClusterKey. TryGetValue leaves cnt at 0 for a key not seen
-            ' yet.
-            Dim dictHC As New Dictionary(Of Long, Integer)
-            For i = 0 To vs5.ExtentItems.Count - 1
-                Dim cnt As Integer = 0
-                Dim ch = vs5.ExtentItems(i).ClusterKey
-                dictHC.TryGetValue(ch, cnt)
-                dictHC.Item(ch) = cnt + 1
-            Next
-            Dim hiClust = dictHC.Keys.ToArray()
-            Dim cnta = dictHC.Values.ToArray()
-            ' Sorts the counts ascending and moves the keys with them, so the smallest clusters
-            ' are budgeted first.
-            Array.Sort(cnta, hiClust)
-            Dim keep2 As New HashSet(Of Long)
-            Dim tot As Integer = 0
-            ' Clusters under 100 items are taken while the running total stays below 500000. All
-            ' other clusters go into keep2, and their items are dropped below. Because the counts
-            ' ascend, once one cluster fails every later one fails too. Example: counts 3, 5 and
-            ' 120 give tot 8 and drop the 120-item cluster.
-            For i = 0 To cnta.Length - 1
-                Dim cnti = cnta(i)
-                If tot + cnti < 500000 AndAlso cnti < 100 Then
-                    tot = tot + cnti
-                Else
-                    keep2.Add(hiClust(i))
-                End If
-            Next
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108091935), tot, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-
-            Dim TooMany As Boolean = tot > 500000
-
-
-            Dim rnd = New Random
-            Dim reducedList As New List(Of ExtentItem)(1100000)
-            For i = 0 To vs5.ExtentItems.Count - 1
-                Dim clust = vs5.ExtentItems(i).ClusterKey
-                If keep2.Contains(clust) = False Then
-                    If (TooMany = False OrElse rnd.Next(2) <> 0) Then
-                        reducedList.Add(vs5.ExtentItems(i))
-                    End If
-                End If
-            Next
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108091940), reducedList.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-
-            vs5.ExtentItems = reducedList
-        End If
+        If TEST_DEFRAG_BREAK OrElse vs5.ExtentItems.Count >= 1000000 Then ThinExtentItems(vs5)
 
 
         ' Sorting first keeps each per-cluster list in runClusters in sorted order.
@@ -76,9 +27,9 @@ Partial Public NotInheritable Class BlockMerger
         For i = 0 To vs5.ExtentItems.Count - 1
             Dim cl = vs5.ExtentItems(i)
             Dim cil As List(Of ExtentItem) = Nothing
-            If runClusters.TryGetValue(cl.ClusterKey, cil) = False Then
+            If runClusters.TryGetValue(cl.Start, cil) = False Then
                 cil = New List(Of ExtentItem)
-                runClusters.Add(cl.ClusterKey, cil)
+                runClusters.Add(cl.Start, cil)
             End If
             cil.Add(cl)
         Next
@@ -96,7 +47,7 @@ Partial Public NotInheritable Class BlockMerger
         usedBlocks = IntervalSet2.Intersect(vs5.AllocatedSpace, BuildExtentSummary(vs5))
 
 
-        If ImprovedtDefragAlgo = True Then
+        If _strictMode = True Then
             RemoveDamagedChunks(vs5, buf, usedBlocks)
         End If
 
@@ -108,16 +59,16 @@ Partial Public NotInheritable Class BlockMerger
 
         For Each Current In buf
 
-            If Current.Refs IsNot Nothing Then
-                Dim tis = Current.Refs
+            If Current.Stripes IsNot Nothing Then
+                Dim tis = Current.Stripes
                 For this = 0 To tis.Length - 1
                     Dim f = tis(this)
                     ' A reference whose Id has no entry in ClusterMap gets Slot -1.
-                    If ClusterMap.TryGetValue(f.Id, f.Slot) Then
-                        TraceLog.WriteToFile(StringResolver.Lookup(-2108095981), f.Id, f.Slot, Current, f, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    If ClusterMap.TryGetValue(f.DeviceId, f.DeviceIndex) Then
+                        TraceLog.WriteToFile(StringResolver.Lookup(-2108095981), f.DeviceId, f.DeviceIndex, Current, f, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Else
-                        TraceLog.WriteToFile(StringResolver.Lookup(-2108095802), f.Id, Current, f, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                        f.Slot = -1
+                        TraceLog.WriteToFile(StringResolver.Lookup(-2108095802), f.DeviceId, Current, f, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        f.DeviceIndex = -1
                     End If
                 Next
             End If
@@ -128,10 +79,10 @@ Partial Public NotInheritable Class BlockMerger
 
         LogExtentRanges(StringResolver.Lookup(-2108095840), buf)
 
-        If ImprovedtDefragAlgo Then
+        If _strictMode Then
             ' With ClearSourceList set, Defragment2 starts from an empty buf and the removal loop
             ' does nothing.
-            If ClearSourceList Then
+            If DefaultOptions.ClearSourceList Then
                 buf.Clear()
             End If
 
@@ -201,7 +152,7 @@ Partial Public NotInheritable Class BlockMerger
             For Each c In BufferList
                 If c.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
                 Else
-                    Dim fs = c.Level
+                    Dim fs = c.Raid
                     Dim dif = c.Length
                     Dim tot As Long = 0
                     SizeBuf.TryGetValue(fs, tot)
@@ -224,7 +175,7 @@ Partial Public NotInheritable Class BlockMerger
                 'Create New List
                 Dim ndl As New List(Of Block)(BufferList.Count)
                 For Each r In BufferList
-                    If r.Level = sizea(0) Or r.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
+                    If r.Raid = sizea(0) Or r.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
                         ndl.Add(r)
                     End If
                 Next

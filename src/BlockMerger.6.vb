@@ -11,21 +11,21 @@ Partial Public NotInheritable Class BlockMerger
 
 		Dim table As FrequencyTable(Of DeviceExtent)
 		Dim closure As New ScanClosure(Nothing)
-		closure.Geometry = geometry
+		closure.Tree = geometry
 		closure.Blocks = blocks
 
 		' Sorted before the parallel pass starts, so every PrepareBlock call sees the finished
 		' array.
-		closure.SortedOffsets = closure.Geometry.KnownAddresses.ToArray
-		Array.Sort(closure.SortedOffsets)
+		closure.SuperblockOffsets = closure.Tree.Visited.ToArray
+		Array.Sort(closure.SuperblockOffsets)
 
 
-		Parallel.For(0, closure.Blocks.Count, AddressOf closure.PrepareBlock)
+		Parallel.For(0, closure.Blocks.Count, AddressOf closure.CollectExtents)
 
 
 		Dim tables() As FrequencyTable(Of DeviceExtent)
-		' One vote table per entry of Disks. Every item's DeviceNumber must index into Disks.
-		ReDim tables(Disks.Length - 1)
+		' One vote table per entry of Devices. Every item's DeviceNumber must index into Devices.
+		ReDim tables(Devices.Length - 1)
 		For index = 0 To tables.Length - 1
 			tables(index) = New FrequencyTable(Of DeviceExtent)
 		Next
@@ -37,11 +37,11 @@ Partial Public NotInheritable Class BlockMerger
 		For chunkIndex = 0 To closure.Blocks.Count - 1
 			Dim chunk = closure.Blocks(chunkIndex)
 
-			If chunk.Devices Is Nothing Then Continue For
-			If chunk.Offsets.Count = 0 Then Continue For
+			If chunk.Stripes Is Nothing Then Continue For
+			If chunk.ExtentStarts.Count = 0 Then Continue For
 
-			For offsetIndex = 0 To chunk.Offsets.Count - 1
-				Dim key = chunk.Offsets(offsetIndex)
+			For offsetIndex = 0 To chunk.ExtentStarts.Count - 1
+				Dim key = chunk.ExtentStarts(offsetIndex)
 
 				' Every offset of a chunk must be a key in extents, or this lookup throws.
 				Dim items = extents(key)
@@ -89,9 +89,9 @@ Partial Public NotInheritable Class BlockMerger
 			Dim candidate As StorageDevice2
 			' A nonzero start wraps the disk so the device appears at offset 0.
 			If table.FirstKey.Offset = 0 Then
-				candidate = Disks(diskIndex)
+				candidate = Devices(diskIndex)
 			Else
-				candidate = New CombinedPartition(Disks(diskIndex), table.FirstKey.Offset)
+				candidate = New CombinedPartition(Devices(diskIndex), table.FirstKey.Offset)
 			End If
 
 			If Not eligibleCounts.ContainsKey(deviceId) Then
@@ -115,7 +115,7 @@ Partial Public NotInheritable Class BlockMerger
 
 		' Starts with all raw disks, so their indexes stay unchanged. Wrapped partitions are
 		' appended after them. Devices that got no votes get no index.
-		targetDisks = New List(Of StorageDevice2)(Disks)
+		targetDisks = New List(Of StorageDevice2)(Devices)
 
 		' Assign index to each disk that will be written
 		For Each entry In eligibleDisks
@@ -124,9 +124,9 @@ Partial Public NotInheritable Class BlockMerger
 			End If
 			diskIndexes.Add(entry.Key, targetDisks.IndexOf(entry.Value))
 		Next
-		closure.DiskIndexes = diskIndexes
+		closure.DeviceNumbers = diskIndexes
 
-		Parallel.For(0, closure.Blocks.Count, AddressOf closure.AssignDisks)
+		Parallel.For(0, closure.Blocks.Count, AddressOf closure.ResolveDevices)
 
 	End Sub
 
@@ -145,8 +145,8 @@ Partial Public NotInheritable Class BlockMerger
 
 			TraceLog.WriteToFile(StringResolver.Lookup(-2108090705), chunk)
 			' Works in 4096-byte blocks; lastBlock is included, hence the +1 below.
-			Dim firstBlock As Long = chunk.Start >> 12
-			Dim lastBlock As Long = chunk.EndOffset >> 12
+			Dim firstBlock As Long = chunk.Begin2 >> 12
+			Dim lastBlock As Long = chunk.End2 >> 12
 
 			For Each range In ranges
 				Dim rangeStart As Long = range.Key
@@ -162,11 +162,11 @@ Partial Public NotInheritable Class BlockMerger
 				While remaining > 0
 					' At most 1048576 headers per read.
 					Dim batch As Long = Math.Min(remaining, 1048576L)
-					geometry.Headers.ReadHeaders(position, HeaderBuffer, batch)
+					geometry.HeaderStore.ReadRange(position, _headerCache, batch)
 					Dim baseAddress = position << 12
 					For index As Long = 0 To batch - 1   ' For each block in sequence
 						Dim skip As Boolean
-						With HeaderBuffer(CInt(index))
+						With _headerCache(CInt(index))
 							' Headers with no lengths, or with a listed checksum value, are not
 							' counted at all.
 							If .Gen4 = 0 AndAlso .Gen8 = 0 AndAlso .Gen32 = 0 Then
@@ -184,19 +184,19 @@ Partial Public NotInheritable Class BlockMerger
 						If skip Then
 							Continue For
 						End If
-						header = HeaderBuffer(CInt(index))
+						header = _headerCache(CInt(index))
 						checkedBlocks += 1
 						Dim address As Long = baseAddress + (index << 12)
 						found = False
 						' Collect all relevant stripes that contain block
-						StripeAddresses.Clear()
-						chunk.Resolve(address, Nothing, Nothing, StripeAddresses)
+						_pendingOffsets.Clear()
+						chunk.Resolve(address, Nothing, Nothing, _pendingOffsets)
 
-						For tableIndex = 0 To ChecksumTables.Length - 1
-							For stripeIndex = 0 To StripeAddresses.Count - 1   ' Check every stripe
+						For tableIndex = 0 To _checksumRecords.Length - 1
+							For stripeIndex = 0 To _pendingOffsets.Count - 1   ' Check every stripe
 								' Records are indexed in 512-byte units. A block matches if any
 								' table agrees for any stripe that holds it.
-								ChecksumTables(tableIndex).ReadRecord(StripeAddresses(stripeIndex) >> 9, record)
+								_checksumRecords(tableIndex).ReadElement(_pendingOffsets(stripeIndex) >> 9, record)
 								Dim invalid As Boolean
 								With record
 									If .Crc32c = 0UI OrElse .Crc32c = 2566472073UI OrElse .Crc32c = 633470483UI OrElse
@@ -276,9 +276,9 @@ Partial Public NotInheritable Class BlockMerger
 	Private Shared Sub ComputeStripeGeometry(chunk As Block, ByRef stripeUnit As Long, ByRef stripeSize As Long,
 	                                         ByRef totalSize As Long, warn As Boolean)
 
-		Dim deviceCount = CLng(chunk.Devices.Length)
+		Dim deviceCount = CLng(chunk.Stripes.Length)
 
-		Select Case chunk.Profile
+		Select Case chunk.Raid
 			Case RaidLevel.Simple, RaidLevel.RAID1, RaidLevel.Dup, RaidLevel.RAID1C3, RaidLevel.RAID1C4
 				stripeUnit = 65536
 				stripeSize = 65536
@@ -324,122 +324,19 @@ Partial Public NotInheritable Class BlockMerger
 		Parallel.For(0L, sectorCount,
 		             Sub(sector As Long)
 			             ' Runs in parallel over 512-byte sectors. Each iteration reads the shared
-			             ' ReadBuffer and writes only its own SectorFlags slot, so no lock is
+			             ' _scratch and writes only its own _validMask slot, so no lock is
 			             ' taken.
-			             Dim level As Integer, itemCount As Integer
-			             Dim offset = sector << 9
-
-			             SectorFlags(CInt(sector)) = False
-			             Dim buffer As Byte() = ReadBuffer
-			             Dim position As Integer = CInt(offset)
-
-			             ' A sector is plausible only if byte 100 is zero and byte 63 is at most
-			             ' 3. The Int64 at 48 must exceed 65536 and be a multiple of 512. The
-			             ' count at 96 must be 1 to 2621, the Int64s at 80 and 88 must be nonzero,
-			             ' and at most two of the five 16-bit words at 32 and at 64 may be zero.
-			             Dim plausible As Boolean = False
-			             Dim zeroCount As Integer = 0
-			             level = buffer(position + 100)
-			             If level <> 0 Then
-				             plausible = False
-			             ElseIf buffer(position + 63) > 3 Then
-				             plausible = False
-			             Else
-				             Dim address = BitConverter.ToInt64(buffer, position + 48)
-				             If address <= 65536 Then
-					             plausible = False
-				             ElseIf (address And 511) <> 0 Then
-					             plausible = False
-				             Else
-					             itemCount = BitConverter.ToInt32(buffer, position + 96)
-					             If itemCount <= 0 Then
-						             plausible = False
-					             ElseIf itemCount > 2621 Then
-						             plausible = False
-					             ElseIf BitConverter.ToInt64(buffer, position + 80) = 0 Then
-						             plausible = False
-					             ElseIf BitConverter.ToInt64(buffer, position + 88) = 0 Then
-						             plausible = False
-					             Else
-						             zeroCount = 0
-						             If BitConverter.ToUInt16(buffer, position + 32 + 0) = 0 Then zeroCount += 1
-						             If BitConverter.ToUInt16(buffer, position + 32 + 2) = 0 Then zeroCount += 1
-						             If BitConverter.ToUInt16(buffer, position + 32 + 4) = 0 Then zeroCount += 1
-						             If BitConverter.ToUInt16(buffer, position + 32 + 6) = 0 Then zeroCount += 1
-						             If BitConverter.ToUInt16(buffer, position + 32 + 8) = 0 Then zeroCount += 1
-
-						             If zeroCount > 2 Then
-							             plausible = False
-						             Else
-							             zeroCount = 0
-							             If BitConverter.ToUInt16(buffer, position + 64 + 0) = 0 Then zeroCount += 1
-							             If BitConverter.ToUInt16(buffer, position + 64 + 2) = 0 Then zeroCount += 1
-							             If BitConverter.ToUInt16(buffer, position + 64 + 4) = 0 Then zeroCount += 1
-							             If BitConverter.ToUInt16(buffer, position + 64 + 6) = 0 Then zeroCount += 1
-							             If BitConverter.ToUInt16(buffer, position + 64 + 8) = 0 Then zeroCount += 1
-							             If zeroCount > 2 Then
-								             plausible = False
-							             Else
-								             plausible = True
-							             End If
-						             End If
-					             End If
-				             End If
-			             End If
-
-			             If plausible AndAlso level = 0 Then
-				             Dim itemsSize As Integer = 25 * itemCount
-				             Dim allItemsInBounds As Boolean = True
-
-				             ' Entries are 25 bytes from offset 101. Only entries ending inside
-				             ' this sector are checked: items 0 to 15, since item 16 would end at
-				             ' byte 526.
-				             For item As Integer = 0 To itemCount - 1
-					             Dim keyOffset As Integer = 101 + 25 * item
-					             If keyOffset + 8 + 17 >= 512 Then Exit For
-
-					             Dim itemDataOffset = BitConverter.ToInt32(buffer, position + keyOffset + 17 + 0)
-					             Dim itemDataSize = BitConverter.ToInt32(buffer, position + keyOffset + 17 + 4)
-
-					             ' Each entry's data must lie after the entry table and end within
-					             ' 65536 bytes. Both values are capped at 65536, so their sum
-					             ' cannot overflow.
-					             If itemDataOffset < itemsSize Then
-						             allItemsInBounds = False
-						             Exit For
-					             End If
-
-					             If itemDataOffset > &H10000 Then
-						             allItemsInBounds = False
-						             Exit For
-					             End If
-
-					             If itemDataSize > &H10000 Then
-						             allItemsInBounds = False
-						             Exit For
-					             End If
-
-					             If itemDataOffset + itemDataSize > &H10000 Then
-						             allItemsInBounds = False
-						             Exit For
-					             End If
-				             Next
-
-				             If allItemsInBounds Then
-					             SectorFlags(CInt(sector)) = True
-				             End If
-			             End If
-
+			             _validMask(CInt(sector)) = IsLeafSector(_scratch, CInt(sector << 9))
 		             End Sub)
 
-		' Sequential pass: only flagged sectors not already in KnownAddresses are parsed. The set
+		' Sequential pass: only flagged sectors not already in Visited are parsed. The set
 		' is locked per hash slot.
 		For index = 0 To sectorCount - 1
-			If SectorFlags(CInt(index)) Then
+			If _validMask(CInt(index)) Then
 				relative = index << 9
 				Dim address = baseOffset + relative
 
-				Dim known = geometry.KnownAddresses
+				Dim known = geometry.Visited
 				Dim slot = CInt(address.GetHashCode() And CLng(ThreadSlot.SlotMask))
 				Dim found As Boolean
 				SyncLock known._partitions(slot)
@@ -449,33 +346,33 @@ Partial Public NotInheritable Class BlockMerger
 				If Not found Then
 					' Cleared first because near the end of the 16 MiB buffer the copy is shorter
 					' than 65536 bytes, and the tail must not hold the previous sector's data.
-					Array.Clear(ItemBuffer, 0, ItemBuffer.Length)
-					Array.Copy(ReadBuffer, relative, ItemBuffer, 0L, Math.Min(65536L, 16777216L - relative))
-					ParseItems(-1, address, ItemBuffer)
+					Array.Clear(_pageBuffer, 0, _pageBuffer.Length)
+					Array.Copy(_scratch, relative, _pageBuffer, 0L, Math.Min(65536L, 16777216L - relative))
+					ParseItems(-1, address, _pageBuffer)
 				End If
 			End If
 		Next
 
-		If PendingRanges.Count > 0 Then
+		If _extentRecordSets.Count > 0 Then
 
 			' Ranges queued by ParseItems are merged once per window, then cleared so the next
 			' window starts empty.
-			Parallel.ForEach(PendingRanges, Sub(pending As List(Of ExtentRecord)) MergeRanges(pending))
+			Parallel.ForEach(_extentRecordSets, Sub(pending As List(Of ExtentRecord)) MergeRanges(pending))
 
-			PendingRanges.Clear()
+			_extentRecordSets.Clear()
 		End If
 	End Sub
 
 	Private Sub ScanChunk(geometry As ArrayGeometry, chunk As Block)
 
-		Dim position As Long = chunk.Start
+		Dim position As Long = chunk.Begin2
 		Dim remaining As Long = chunk.Length
 		Dim size As Long
 		Do While remaining > 0
-			' 16 MiB windows match the sizes of ReadBuffer and of SectorFlags (32768 sectors). The
+			' 16 MiB windows match the sizes of _scratch and of _validMask (32768 sectors). The
 			' last window may be shorter.
 			size = Math.Min(16777216L, remaining)
-			geometry.Table.TryReadCached(position, ReadBuffer, size, 0, 0)
+			geometry.Table.TryReadCached(position, _scratch, size, 0, 0)
 			ScanStripeBlocks(geometry, position, size)
 			position += size
 			remaining -= size
@@ -491,10 +388,10 @@ Partial Public NotInheritable Class BlockMerger
 		For Each chunk In blocks
 			' Only active RAID5/RAID6 chunks with at least one device lacking a disk (DiskIndex <
 			' 0) are scanned.
-			If chunk.IsActive AndAlso (chunk.Profile = RaidLevel.RAID5 Or chunk.Profile = RaidLevel.RAID6) Then
+			If chunk.IsActive AndAlso (chunk.Raid = RaidLevel.RAID5 Or chunk.Raid = RaidLevel.RAID6) Then
 				missing = False
-				For deviceIndex = 0 To chunk.Devices.Length - 1
-					If chunk.Devices(deviceIndex).DiskIndex < 0 Then missing = True
+				For deviceIndex = 0 To chunk.Stripes.Length - 1
+					If chunk.Stripes(deviceIndex).DeviceIndex < 0 Then missing = True
 				Next
 				If missing Then
 					degraded.Add(chunk)
@@ -507,15 +404,15 @@ Partial Public NotInheritable Class BlockMerger
 
 		If degraded.Count <> 0 Then
 			' Buffers exist only for the scan and are replaced with empty arrays afterwards.
-			ReadBuffer = New Byte(16 * 1024 * 1024 - 1) {}
+			_scratch = New Byte(16 * 1024 * 1024 - 1) {}
 
-			SectorFlags = New Boolean(32768 - 1) {}
+			_validMask = New Boolean(32768 - 1) {}
 			For Each chunk In degraded
 				ScanChunk(geometry, chunk)
 			Next
-			ReadBuffer = New Byte() {}
+			_scratch = New Byte() {}
 
-			SectorFlags = New Boolean() {}
+			_validMask = New Boolean() {}
 		End If
 	End Sub
 

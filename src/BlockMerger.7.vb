@@ -26,13 +26,13 @@ Partial Public NotInheritable Class BlockMerger
         ' Collects the Ids that have an entry whose first item carries weight. A zero-weight entry
         ' is dropped only when such a weighted entry shares its Id.
         For i = 0 To lay.Files.Count - 1
-            If lay.Files(i).GetItem(0).Weight() > 0 Then
-                compressedsize.Add(lay.Files(i).Id())
+            If lay.Files(i).GetEntry(0).GetSize() > 0 Then
+                compressedsize.Add(lay.Files(i).GetName().GetHashCode())
             End If
         Next
 
         For i = 0 To lay.Files.Count - 1
-            If lay.Files(i).GetItem(0).Weight() = 0 AndAlso compressedsize.Contains(lay.Files(i).Id()) Then
+            If lay.Files(i).GetEntry(0).GetSize() = 0 AndAlso compressedsize.Contains(lay.Files(i).GetName().GetHashCode()) Then
                 removeindices.Add(i)
             End If
         Next
@@ -58,7 +58,7 @@ Partial Public NotInheritable Class BlockMerger
         Dim lcns = New Integer(count - 1) {}
 
         For i = 0 To count - 1
-            sparsetailindices(i) = lay.Files(i).Id()
+            sparsetailindices(i) = lay.Files(i).GetName().GetHashCode()
             lcns(i) = i
         Next
         ' Sorting the Ids with the index array as items puts equal Ids next to each other. lcns
@@ -75,30 +75,30 @@ Partial Public NotInheritable Class BlockMerger
                 lcn1 = DirectCast(lay.Files(lcns(i + 0)), DeviceEntry)
                 lcn2 = DirectCast(lay.Files(lcns(i + 1)), DeviceEntry)
 
-                ns = lcn1.GetCount() + lcn2.GetCount()
+                ns = lcn1.GetEntryCount() + lcn2.GetEntryCount()
 
                 l1sparse = 0
 
-                For k = 0 To lcn1.GetCount() - 1
-                    If DirectCast(lcn1.GetItem(k), ChunkMapping).Weight() = 0 Then
+                For k = 0 To lcn1.GetEntryCount() - 1
+                    If DirectCast(lcn1.GetEntry(k), ChunkMapping).GetSize() = 0 Then
                         l1sparse += 1
                     End If
                     lcn1.GetKey(k)
                 Next
 
-                For k = 0 To lcn2.GetCount() - 1
-                    If DirectCast(lcn2.GetItem(k), ChunkMapping).Weight() = 0 Then
+                For k = 0 To lcn2.GetEntryCount() - 1
+                    If DirectCast(lcn2.GetEntry(k), ChunkMapping).GetSize() = 0 Then
                         l1sparse += 1
                     End If
                     lcn2.GetKey(k)
                 Next
 
-                For k = 0 To lcn1.GetCount() - 1
-                    mapping = DirectCast(lcn1.GetItem(k), ChunkMapping)
+                For k = 0 To lcn1.GetEntryCount() - 1
+                    mapping = DirectCast(lcn1.GetEntry(k), ChunkMapping)
                     ' When some but not all mappings of the pair have zero weight, zero-weight
                     ' mappings of lcn1 are not carried over. When none or all have zero weight,
                     ' every mapping moves to lcn2.
-                    If l1sparse <= 0 OrElse l1sparse >= ns OrElse mapping.Weight() <> 0 Then
+                    If l1sparse <= 0 OrElse l1sparse >= ns OrElse mapping.GetSize() <> 0 Then
                         key = lcn1.GetKey(k)
                         ' The 128-bit key (High, Low) is stepped down by one until lcn2 has no
                         ' entry under it, so a colliding mapping is kept under a neighbouring key
@@ -129,17 +129,17 @@ Partial Public NotInheritable Class BlockMerger
                 ' zero-weight.
                 If l1sparse > 0 AndAlso l1sparse < ns Then
                     Dim n As Integer = 0
-                    Do While n < lcn2.GetCount()
-                        If lcn2.GetItem(n).Weight() = 0 Then
-                            lcn2.RemoveAt(n)
+                    Do While n < lcn2.GetEntryCount()
+                        If lcn2.GetEntry(n).GetSize() = 0 Then
+                            lcn2.RemoveEntry(n)
                         Else
                             n += 1
                         End If
                     Loop
                 End If
 
-                For k = 0 To lcn2.GetCount() - 1
-                    lcn0 = DirectCast(lcn2.GetItem(k), ChunkMapping)
+                For k = 0 To lcn2.GetEntryCount() - 1
+                    lcn0 = DirectCast(lcn2.GetEntry(k), ChunkMapping)
                     lcn2.GetKey(k)
                 Next
                 ' The earlier entry of the pair is queued for removal, and the later one keeps the
@@ -166,14 +166,14 @@ Partial Public NotInheritable Class BlockMerger
 
 
     Private Sub MergeEquivalentNodes(lcn As DeviceEntry)
-        If lcn.GetCount() >= 2 Then
+        If lcn.GetEntryCount() >= 2 Then
             Dim k As Integer = 0
-            Do While k < lcn.GetCount() - 1
-                Dim l0 As ChunkMapping = DirectCast(lcn.GetItem(k), ChunkMapping)
+            Do While k < lcn.GetEntryCount() - 1
+                Dim l0 As ChunkMapping = DirectCast(lcn.GetEntry(k), ChunkMapping)
                 Dim j As Integer = k + 1
 
-                Do While j < lcn.GetCount()
-                    Dim l1 As ChunkMapping = DirectCast(lcn.GetItem(j), ChunkMapping)
+                Do While j < lcn.GetEntryCount()
+                    Dim l1 As ChunkMapping = DirectCast(lcn.GetEntry(j), ChunkMapping)
 
                     Dim equals As Boolean = False
                     Dim c1 As List(Of ExtentRecord) = Nothing
@@ -181,7 +181,7 @@ Partial Public NotInheritable Class BlockMerger
 
                     ' Mappings with different weights can never match, so the extent lists are not
                     ' built for them.
-                    If l0.Weight() <> l1.Weight() Then
+                    If l0.GetSize() <> l1.GetSize() Then
                         equals = False
                     Else
                         Dim geometry As ArrayGeometry
@@ -197,7 +197,7 @@ Partial Public NotInheritable Class BlockMerger
                         Dim kind As ChunkKind
                         Dim gap As ExtentRecord
 
-                        geometry = DirectCast(l0.Group.Tag(), BlockMerger).Geometries(DirectCast(l0.Group, DeviceEntry).Position)
+                        geometry = DirectCast(l0.Group.GetTag(), BlockMerger)._geometries(DirectCast(l0.Group, DeviceEntry).Position)
                         If Not geometry.Index.Map.TryGetValue(l0.Key2, subMap) Then
                             source = ChunkIndex.NoItems
                         Else
@@ -250,7 +250,7 @@ Partial Public NotInheritable Class BlockMerger
                                     ' [15,20) become [0,10), a slice for [10,15), then [15,20).
                                     For n = 0 To runs.Count - 1
                                         If runs(n).Begin2 > pos Then
-                                            filled.Add(DirectCast(runs(0).Slice(pos, runs(n).Begin2 - pos), ExtentRecord))
+                                            filled.Add(DirectCast(runs(0).CreateGap(pos, runs(n).Begin2 - pos), ExtentRecord))
                                         End If
                                         filled.Add(runs(n))
                                         pos = runs(n).End2
@@ -263,16 +263,16 @@ Partial Public NotInheritable Class BlockMerger
                         End If
                         ' A tail gap pads the list out to the mapping's weight. With weight 32 and
                         ' a last run ending at 20, a gap starts at 20 with length 12.
-                        If lastEnd < l0.Weight() Then
+                        If lastEnd < l0.GetSize() Then
                             gap = New ExtentRecord(0L, BlockFlag.Regular)
-                            gap.Start2 = lastEnd
-                            gap.Length = l0.Weight() - lastEnd
+                            gap.Begin2 = lastEnd
+                            gap.Length = l0.GetSize() - lastEnd
                             gap.IsGap = True
                             runs.Add(gap)
                         End If
                         c1 = runs
 
-                        geometry = DirectCast(l1.Group.Tag(), BlockMerger).Geometries(DirectCast(l1.Group, DeviceEntry).Position)
+                        geometry = DirectCast(l1.Group.GetTag(), BlockMerger)._geometries(DirectCast(l1.Group, DeviceEntry).Position)
                         subMap = Nothing
                         If Not geometry.Index.Map.TryGetValue(l1.Key2, subMap) Then
                             source = ChunkIndex.NoItems
@@ -317,7 +317,7 @@ Partial Public NotInheritable Class BlockMerger
                                     pos = 0
                                     For n = 0 To runs.Count - 1
                                         If runs(n).Begin2 > pos Then
-                                            filled.Add(DirectCast(runs(0).Slice(pos, runs(n).Begin2 - pos), ExtentRecord))
+                                            filled.Add(DirectCast(runs(0).CreateGap(pos, runs(n).Begin2 - pos), ExtentRecord))
                                         End If
                                         filled.Add(runs(n))
                                         pos = runs(n).End2
@@ -328,10 +328,10 @@ Partial Public NotInheritable Class BlockMerger
                         If runs.Count > 0 Then
                             lastEnd = runs(runs.Count - 1).End2
                         End If
-                        If lastEnd < l1.Weight() Then
+                        If lastEnd < l1.GetSize() Then
                             gap = New ExtentRecord(0L, BlockFlag.Regular)
-                            gap.Start2 = lastEnd
-                            gap.Length = l1.Weight() - lastEnd
+                            gap.Begin2 = lastEnd
+                            gap.Length = l1.GetSize() - lastEnd
                             gap.IsGap = True
                             runs.Add(gap)
                         End If
@@ -355,7 +355,7 @@ Partial Public NotInheritable Class BlockMerger
                     ' When l1 matches l0, it is removed and j stays put, because the next item has
                     ' shifted into slot j. The earliest of any equal group is kept.
                     If equals Then
-                        lcn.RemoveAt(j)
+                        lcn.RemoveEntry(j)
                     Else
                         j += 1
                     End If
@@ -369,16 +369,16 @@ Partial Public NotInheritable Class BlockMerger
 
 
     Private Sub SelectCutoff(lcn As ArrayGeometry)
-        Dim incrementCounters = New Long(IncrementSequence.Length - 1) {}
+        Dim incrementCounters = New Long(SectorSizes.Length - 1) {}
 
-        For i = 0 To IncrementSequence.Length - 1
-            ' When IncrementSequence(i) is a power of two, step minus one is a mask, and a zero
+        For i = 0 To SectorSizes.Length - 1
+            ' When SectorSizes(i) is a power of two, step minus one is a mask, and a zero
             ' AND means the value is a multiple of the step. For a step of 8 the mask is 7, so 24
             ' passes and 20 fails.
-            incrementCounters(i) = IncrementSequence(i) - 1
+            incrementCounters(i) = SectorSizes(i) - 1
         Next
 
-        Dim counters = New Long(IncrementSequence.Length - 1) {}
+        Dim counters = New Long(SectorSizes.Length - 1) {}
         Dim totalPatterns As Long = 0
 
         For Each kv In lcn.Index.Map
@@ -389,7 +389,7 @@ Partial Public NotInheritable Class BlockMerger
                 For Each temp In kv2.Value
 
                     If temp.Type2 = BlockFlag.Regular Then
-                        For i = 0 To IncrementSequence.Length - 1
+                        For i = 0 To SectorSizes.Length - 1
                             If (temp.Mask And incrementCounters(i)) = 0 Then
                                 counters(i) += 1
                             End If
@@ -417,10 +417,10 @@ Partial Public NotInheritable Class BlockMerger
             Exit Sub
         End If
         Dim StartChk = -1
-        For i = 1 To IncrementSequence.Length - 1
+        For i = 1 To SectorSizes.Length - 1
             ' With Long operands, VB "/" divides as Double, so this is a fraction between 0 and 1
             ' and not an integer quotient.
-            TraceLog.LogMessage(StringResolver.Lookup(-2108094933), IncrementSequence(i), counters(i) / totalPatterns, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108094933), SectorSizes(i), counters(i) / totalPatterns, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             ' The cutoff is the step just before the first one that fewer than 80% of records
             ' meet. For example, ratios of 0.95 at index 1 and 0.6 at index 2 give StartChk 1.
@@ -439,7 +439,7 @@ Partial Public NotInheritable Class BlockMerger
             Exit Sub
         End If
 
-        lcn.Threshold = IncrementSequence(StartChk)
+        lcn.Threshold = SectorSizes(StartChk)
 
     End Sub
 
@@ -447,19 +447,19 @@ Partial Public NotInheritable Class BlockMerger
 
         ' Parallel.ForEach returns only after every child subtree has finished, so children are
         ' recorded before this node's own items.
-        Parallel.ForEach(Of Views.FolderNode)(lw.Children, Sub(child) ProcessTreeInParallel(DirectCast(child, ReadCursor)))
+        Parallel.ForEach(Of Views.FolderNode)(lw.Subdirs, Sub(child) ProcessTreeInParallel(DirectCast(child, ReadCursor)))
 
-        If lw.Items.Count > 0 Then
+        If lw.Files.Count > 0 Then
             Dim devices As New List(Of Integer)
             Dim offsets As New List(Of Long)
 
-            For lcni = 0 To lw.Items.Count - 1
-                Dim entry As DeviceEntry = DirectCast(lw.Items(lcni), DeviceEntry)
+            For lcni = 0 To lw.Files.Count - 1
+                Dim entry As DeviceEntry = DirectCast(lw.Files(lcni), DeviceEntry)
                 Dim chunks As SplitDictionary(Of Long, List(Of ExtentRecord)) = Nothing
-                Dim geometry As ArrayGeometry = DirectCast(entry.Tag(), BlockMerger).Geometries(entry.Position)
+                Dim geometry As ArrayGeometry = DirectCast(entry.GetTag(), BlockMerger)._geometries(entry.Position)
 
-                For i = 0 To entry.GetCount() - 1
-                    Dim mapping As ChunkMapping = DirectCast(entry.GetItem(i), ChunkMapping)
+                For i = 0 To entry.GetEntryCount() - 1
+                    Dim mapping As ChunkMapping = DirectCast(entry.GetEntry(i), ChunkMapping)
 
                     If geometry.Index.Map.TryGetValue(mapping.Key2, chunks) Then
                         Dim attched As List(Of ExtentRecord) = Nothing
@@ -468,7 +468,7 @@ Partial Public NotInheritable Class BlockMerger
                             Dim atc As ExtentRecord = attched(0)
                             ' Only the first extent record of a mapping is used, and only when it
                             ' starts at offset 0 of the mapping.
-                            If atc.Start2 = 0 Then
+                            If atc.Begin2 = 0 Then
 
                                 If atc.Type2 = BlockFlag.Inline AndAlso atc.Origin >= 0 Then
                                     Dim device As Integer = atc.Origin
@@ -478,16 +478,16 @@ Partial Public NotInheritable Class BlockMerger
                                     ' partitions in the table groups. They are mapped to the first
                                     ' member device, and the partition's base offset is added.
                                     If device >= Me.Devices.Length Then
-                                        Dim combined As CombinedPartition = DirectCast(geometry.Table.Groups(device), CombinedPartition)
+                                        Dim combined As CombinedPartition = DirectCast(geometry.Table.Members(device), CombinedPartition)
                                         device = Array.IndexOf(Me.Devices, combined.Members(0))
-                                        offset += combined.BaseOffset
+                                        offset += combined.Offset
                                     End If
 
                                     ' Only 512-byte aligned physical offsets are recorded; 4096
                                     ' passes and 4100 does not.
                                     If (offset And 511L) = 0 Then
-                                        Dim table As AgTable = GetState().Tables(device)
-                                        Dim hashSet As PartitionedHashSet(Of Long) = table.Sets(FileSystemType.Btrfs)
+                                        Dim table As AgTable = GetHost().qvm(device)
+                                        Dim hashSet As PartitionedHashSet(Of Long) = table.grl(CInt(TimeConversion.FileSystemType.BTRFS))
                                         ' Locking only the hash slot's partition lets threads
                                         ' adding different offsets proceed without waiting on each
                                         ' other.
@@ -508,9 +508,9 @@ Partial Public NotInheritable Class BlockMerger
                                     ' recorded.
                                     Try
                                         Dim table As MergeResult = geometry.Table
-                                        Dim logical As Long = atc.Offset + atc.Delta
+                                        Dim logical As Long = atc.Offset + atc.Physical
 
-                                        If logical >= 0 AndAlso logical < table.Count2() Then
+                                        If logical >= 0 AndAlso logical < table.GetSize() Then
                                             Dim block As Block
 
                                             If table.Chunks.Length = 0 Then
@@ -539,8 +539,8 @@ Partial Public NotInheritable Class BlockMerger
                                             End If
 
                                             Trace.Assert(block IsNot Nothing, StringResolver.Lookup(-2108088597))
-                                            If block.Handlers IsNot Nothing AndAlso block.Handlers.Length <> 0 Then
-                                                block.Dispatch(logical, Nothing, devices, offsets)
+                                            If block.Stripes IsNot Nothing AndAlso block.Stripes.Length <> 0 Then
+                                                block.Resolve(logical, Nothing, devices, offsets)
                                             End If
                                         End If
 
@@ -549,16 +549,16 @@ Partial Public NotInheritable Class BlockMerger
                                             Dim offset As Long = offsets(j)
 
                                             If device >= Me.Devices.Length Then
-                                                Dim combined As CombinedPartition = DirectCast(geometry.Table.Groups(device), CombinedPartition)
+                                                Dim combined As CombinedPartition = DirectCast(geometry.Table.Members(device), CombinedPartition)
                                                 device = Array.IndexOf(Me.Devices, combined.Members(0))
-                                                offset += combined.BaseOffset
+                                                offset += combined.Offset
                                             End If
 
                                             ' Array.IndexOf gives -1 when the first member is not
                                             ' among Me.Devices, and such offsets are skipped.
                                             If device >= 0 Then
-                                                Dim agTable As AgTable = GetState().Tables(device)
-                                                Dim hashSet As PartitionedHashSet(Of Long) = agTable.Sets(FileSystemType.Btrfs)
+                                                Dim agTable As AgTable = GetHost().qvm(device)
+                                                Dim hashSet As PartitionedHashSet(Of Long) = agTable.grl(CInt(TimeConversion.FileSystemType.BTRFS))
                                                 Dim slot As Integer = CInt(offset.GetHashCode() And ThreadSlot.SlotMask)
                                                 Dim setLock As Object = hashSet._partitions(slot)
                                                 SyncLock setLock

@@ -6,18 +6,18 @@ Partial Public NotInheritable Class BlockMerger
     Implements IScanner
 
     Private Sub ValidateChunkCoverage(ByVal folder As FolderNode)
-        ' Subfolders are checked in parallel before this folder's files, so nmx and nmy must only
+        ' Subfolders are checked in parallel before this folder's files, so _bytesProcessed and _bytesTotal must only
         ' be changed through Interlocked.
         Parallel.ForEach(folder.Subdirs, Sub(subfolder) ValidateChunkCoverage(subfolder))
 
         For fileIndex As Integer = 0 To folder.Files.Count - 1
             Dim entry As DeviceEntry = DirectCast(folder.Files(fileIndex), DeviceEntry)
 
-            For itemIndex As Integer = 0 To DirectCast(entry, VersionedGroup).GetCount() - 1
-                Interlocked.Increment(nmy)
-                Dim entryGeometry As ArrayGeometry = CType(entry.tag(), BlockMerger).nlt(entry.Position)
-                Dim mapping As ChunkMapping = DirectCast(DirectCast(entry, VersionedGroup).__nf13dec82c6a48412d2730ec7(itemIndex), ChunkMapping)
-                Dim groupGeometry As ArrayGeometry = CType(mapping.Group.tag(), BlockMerger).nlt(DirectCast(mapping.Group, DeviceEntry).Position)
+            For itemIndex As Integer = 0 To entry.GetEntryCount() - 1
+                Interlocked.Increment(_bytesTotal)
+                Dim entryGeometry As ArrayGeometry = CType(entry.GetTag(), BlockMerger)._geometries(entry.Position)
+                Dim mapping As ChunkMapping = DirectCast(entry.GetEntry(itemIndex), ChunkMapping)
+                Dim groupGeometry As ArrayGeometry = CType(mapping.Group.GetTag(), BlockMerger)._geometries(DirectCast(mapping.Group, DeviceEntry).Position)
 
                 Dim records As New List(Of ExtentRecord)(groupGeometry.Index.Lookup(mapping.Key2, mapping.SubKey))
                 If records.Count <> 0 Then
@@ -64,7 +64,7 @@ Partial Public NotInheritable Class BlockMerger
                                     ' records(0) that covers [position, Begin2). For example,
                                     ' spans [0,4096) and [8192,12288) get a filler at 4096 with
                                     ' length 4096.
-                                    filled.Add(DirectCast(DirectCast(records(0), Span).__n5695565bc15a70ccc9bf1429(position, DirectCast(records(i), Span).Begin2 - position), ExtentRecord))
+                                    filled.Add(DirectCast(DirectCast(records(0), Span).CreateGap(position, DirectCast(records(i), Span).Begin2 - position), ExtentRecord))
                                 End If
                                 filled.Add(records(i))
                                 position = DirectCast(records(i), Span).End2
@@ -80,13 +80,13 @@ Partial Public NotInheritable Class BlockMerger
                     lastEnd = records(records.Count - 1).End2
                 End If
 
-                ' A trailing hole up to mapping.Weight() is appended as a gap, e.g. lastEnd 8192
+                ' A trailing hole up to mapping.GetSize() is appended as a gap, e.g. lastEnd 8192
                 ' and Weight 10000 add a gap of 1808 at 8192. An empty list gets one gap covering
                 ' the whole weight.
-                If lastEnd < mapping.Weight() Then
+                If lastEnd < mapping.GetSize() Then
                     Dim gap As New ExtentRecord(0L, BlockFlag.Regular)
-                    gap.Start2 = lastEnd
-                    gap.Length = mapping.Weight() - lastEnd
+                    gap.Begin2 = lastEnd
+                    gap.Length = mapping.GetSize() - lastEnd
                     gap.IsGap = True
                     records.Add(gap)
                 End If
@@ -101,7 +101,7 @@ Partial Public NotInheritable Class BlockMerger
                         ' Offset 8192 and Mask 12288 probe 8192, 12288 and 16384. A Mask of zero
                         ' or less probes nothing, so the record counts as present.
                         For address As Long = record.Offset To record.Offset + record.Mask - 1 Step 4096
-                            If Not entryGeometry.Table.nzu.qyr(address) Then
+                            If Not entryGeometry.Table.IsMapped(address) Then
                                 allPresent = False
                                 Exit For
                             End If
@@ -111,14 +111,14 @@ Partial Public NotInheritable Class BlockMerger
                 Next
 
                 If Not allPresent Then
-                    ' Only item 0 increments nmx, so nmx counts entries whose first item is
-                    ' missing, while nmy counts every item checked.
+                    ' Only item 0 increments _bytesProcessed, so _bytesProcessed counts entries whose first item is
+                    ' missing, while _bytesTotal counts every item checked.
                     If itemIndex = 0 Then
-                        Interlocked.Increment(nmx)
+                        Interlocked.Increment(_bytesProcessed)
                     End If
-                    DirectCast(entry, VersionedGroup).__nf13dec82c6a48412d2730ec7(itemIndex).vps(MediaFileChecker.CheckResult.MissingBtrfsChunk)
+                    entry.GetEntry(itemIndex).SetValidationState(MediaFileChecker.CheckResult.MissingBtrfsChunk)
                 Else
-                    DirectCast(entry, VersionedGroup).__nf13dec82c6a48412d2730ec7(itemIndex).vps(MediaFileChecker.CheckResult.NotTested)
+                    entry.GetEntry(itemIndex).SetValidationState(MediaFileChecker.CheckResult.NotTested)
                 End If
             Next
         Next
@@ -130,11 +130,11 @@ Partial Public NotInheritable Class BlockMerger
     ''' </summary>
     Private Function CollectObjectIds(ByVal geometry As ArrayGeometry) As Dictionary(Of Long, PartitionedHashSet(Of Long))
         Dim result As New Dictionary(Of Long, PartitionedHashSet(Of Long))
-        For Each treePair In geometry.odx
+        For Each treePair In geometry.InodeTables
             Dim ids As New PartitionedHashSet(Of Long)
             result.Add(treePair.Key, ids)
             For Each itemPair In treePair.Value
-                ids.oqf(itemPair.Key)
+                ids._partitions(CInt(itemPair.Key.GetHashCode() And ThreadSlot.SlotMask)).Add(itemPair.Key)
             Next
         Next
 
@@ -146,58 +146,58 @@ Partial Public NotInheritable Class BlockMerger
                 result.Add(treeId, ids)
             End If
             For Each itemPair In treePair.Value
-                ids.oqf(itemPair.Key)
+                ids._partitions(CInt(itemPair.Key.GetHashCode() And ThreadSlot.SlotMask)).Add(itemPair.Key)
             Next
         Next
         Return result
     End Function
 
     Private Sub AnalyzeArray(ByVal arrayIndex As Integer, ByVal arrayCount As Integer, ByVal arrayId As Guid, ByVal geometry As ArrayGeometry)
-        Dim context As New VerifyContext(Nothing) With {.nps = Me, .npo = arrayId, .npn = geometry}
+        Dim context As New VerifyContext(Nothing) With {.Owner = Me, .Target = arrayId, .Source = geometry}
 
         ' An array with no recovered data of any kind adds no node to the root.
-        If context.npn.odw.Count = 0 AndAlso
-                context.npn.Index.Count = 0 AndAlso
-                context.npn.odx.Count = 0 AndAlso
-                context.npn.ody.Count = 0 Then
+        If context.Source.DirTables.Count = 0 AndAlso
+                context.Source.Index.Count = 0 AndAlso
+                context.Source.InodeTables.Count = 0 AndAlso
+                context.Source.Blocks.Count = 0 Then
             Return
         End If
 
-        SelectCutoff(context.npn)
+        SelectCutoff(context.Source)
         Dim arrayNode As New ReadCursor(Me, 0)
         ' The name uses Subdirs.Count before the Add, so array nodes are numbered from 0 in the
         ' order they are added.
-        arrayNode.__nd152234ab194ff03be6a56a5(String.Format(StringResolver.Lookup(-2108094785), GetRootHandle().Subdirs.Count))
-        GetRootHandle().Subdirs.Add(arrayNode)
-        arrayNode.taj(GetRootHandle())
+        arrayNode.SetName(String.Format(StringResolver.Lookup(-2108094785), GetRoot().Subdirs.Count))
+        GetRoot().Subdirs.Add(arrayNode)
+        arrayNode.SetParent(GetRoot())
         Dim blocks As New List(Of Block)
         ' Records must be merged before parity chunks are repaired from the same block list.
-        MergeRecords(arrayIndex, arrayCount, context.npn, blocks)
-        RepairParityChunks(context.npn, blocks)
+        MergeRecords(arrayIndex, arrayCount, context.Source, blocks)
+        RepairParityChunks(context.Source, blocks)
 
-        Dim objectIds = CollectObjectIds(context.npn)
+        Dim objectIds = CollectObjectIds(context.Source)
 
         Dim nodes As New Dictionary(Of Long, Dictionary(Of Long, ReadCursor))
-        context.npp = New Dictionary(Of Long, ReadCursor)
-        context.npq = New Dictionary(Of Long, ReadCursor)
+        context.Results = New Dictionary(Of Long, ReadCursor)
+        context.Mirrors = New Dictionary(Of Long, ReadCursor)
 
-        For Each treePair In context.npn.odw
+        For Each treePair In context.Source.DirTables
             Dim treeId As Long = treePair.Key
             If nodes.ContainsKey(treeId) = False Then
                 nodes.Add(treeId, New Dictionary(Of Long, ReadCursor))
 
                 Dim treeNode As New ReadCursor(Me, treeId)
-                treeNode.__nd152234ab194ff03be6a56a5(String.Format(StringResolver.Lookup(-2108090999), treeId))
+                treeNode.SetName(String.Format(StringResolver.Lookup(-2108090999), treeId))
 
                 Dim orphanNode As New ReadCursor(Me, treeId)
-                orphanNode.__nd152234ab194ff03be6a56a5(StringResolver.Lookup(-2108082290))
+                orphanNode.SetName(StringResolver.Lookup(-2108082290))
 
-                context.npp.Add(treeId, treeNode)
-                context.npq.Add(treeId, orphanNode)
-                context.npp(treeId).Children.Add(orphanNode)
-                orphanNode.taj(treeNode)
-                arrayNode.Children.Add(treeNode)
-                treeNode.taj(arrayNode)
+                context.Results.Add(treeId, treeNode)
+                context.Mirrors.Add(treeId, orphanNode)
+                context.Results(treeId).Subdirs.Add(orphanNode)
+                orphanNode.SetParent(treeNode)
+                arrayNode.Subdirs.Add(treeNode)
+                treeNode.SetParent(arrayNode)
             End If
 
             Dim treeNodes As Dictionary(Of Long, ReadCursor) = nodes(treeId)
@@ -218,11 +218,11 @@ Partial Public NotInheritable Class BlockMerger
                     treeNodes.Add(item.nsq, parentNode)
 
                     Dim parentEntry As DirEntry = Nothing
-                    If context.npn.odw.TryGetValue(treeId, Nothing) AndAlso
-                            context.npn.odw(treeId).TryGetValue(item.nsq, parentEntry) Then
-                        parentNode.tal(parentEntry.nsr)
+                    If context.Source.DirTables.TryGetValue(treeId, Nothing) AndAlso
+                            context.Source.DirTables(treeId).TryGetValue(item.nsq, parentEntry) Then
+                        parentNode.SetName(parentEntry.nsr)
                     Else
-                        parentNode.__nd152234ab194ff03be6a56a5(String.Format(StringResolver.Lookup(-2108090999), item.nsq))
+                        parentNode.SetName(String.Format(StringResolver.Lookup(-2108090999), item.nsq))
                     End If
                 End If
             Next
@@ -234,54 +234,54 @@ Partial Public NotInheritable Class BlockMerger
             If nodes.ContainsKey(treeId) = False Then
                 nodes.Add(treeId, New Dictionary(Of Long, ReadCursor))
                 Dim treeNode As New ReadCursor(Me, treeId)
-                treeNode.__nd152234ab194ff03be6a56a5(String.Format(StringResolver.Lookup(-2108090999), treeId))
+                treeNode.SetName(String.Format(StringResolver.Lookup(-2108090999), treeId))
 
                 Dim orphanNode As New ReadCursor(Me, treeId)
-                orphanNode.__nd152234ab194ff03be6a56a5(StringResolver.Lookup(-2108082290))
+                orphanNode.SetName(StringResolver.Lookup(-2108082290))
 
-                context.npp.Add(treeId, treeNode)
-                context.npq.Add(treeId, orphanNode)
-                context.npp(treeId).Children.Add(orphanNode)
-                orphanNode.taj(treeNode)
-                arrayNode.Children.Add(treeNode)
-                treeNode.taj(arrayNode)
+                context.Results.Add(treeId, treeNode)
+                context.Mirrors.Add(treeId, orphanNode)
+                context.Results(treeId).Subdirs.Add(orphanNode)
+                orphanNode.SetParent(treeNode)
+                arrayNode.Subdirs.Add(treeNode)
+                treeNode.SetParent(arrayNode)
             End If
         Next
 
         ' These are 128 shared lock handles that the parallel tasks use.
-        context.npr = New SizeFormatter.LockHandle(127) {}
+        context.Options = New SizeFormatter.LockHandle(127) {}
         For lockIndex As Integer = 0 To 127
-            context.npr(lockIndex) = New SizeFormatter.LockHandle
+            context.Options(lockIndex) = New SizeFormatter.LockHandle
         Next
 
-        context.npl = 0
-        context.npm = 0
+        context.Progress = 0
+        context.Stats = 0
         ' npm is the total object count across all trees, and npl starts from zero.
         For Each pair In objectIds
-            context.npm += pair.Value.nga
+            context.Stats += pair.Value.Count()
         Next
 
         Dim task As StripeTask = Nothing
         For Each pair In objectIds
             task = New StripeTask(task)
-            task.nqc = context
-            task.npz = pair.Key
-            Trace.Assert(nodes.ContainsKey(task.npz), StringResolver.Lookup(-2108094834))
-            task.nqb = nodes(task.npz)
+            task.Context = context
+            task.TreeId = pair.Key
+            Trace.Assert(nodes.ContainsKey(task.TreeId), StringResolver.Lookup(-2108094834))
+            task.Nodes = nodes(task.TreeId)
 
-            task.nqa = Nothing
+            task.Names = Nothing
             ' Missing per-tree tables are replaced by empty ones, so nqd always gets non-null
             ' dictionaries.
-            If task.nqc.npn.odw.TryGetValue(task.npz, task.nqa) = False Then
-                task.nqa = New SplitDictionary(Of Long, DirEntry)
+            If task.Context.Source.DirTables.TryGetValue(task.TreeId, task.Names) = False Then
+                task.Names = New SplitDictionary(Of Long, DirEntry)
             End If
 
-            task.npy = Nothing
-            If task.nqc.npn.odx.TryGetValue(task.npz, task.npy) = False Then
-                task.npy = New SplitDictionary(Of Long, ExtentRange)
+            task.Inodes = Nothing
+            If task.Context.Source.InodeTables.TryGetValue(task.TreeId, task.Inodes) = False Then
+                task.Inodes = New SplitDictionary(Of Long, ExtentRange)
             End If
 
-            Parallel.ForEach(pair.Value, AddressOf task.nqd)
+            Parallel.ForEach(pair.Value, AddressOf task.AddObject)
         Next
 
         RecordMetric(StringResolver.Lookup(-2108090962), StringResolver.Lookup(-2108094831), -1)
@@ -307,12 +307,12 @@ Partial Public NotInheritable Class BlockMerger
                 Dim nodeId As Long = nodePair.Key
 
                 Dim entry As DirEntry = Nothing
-                If context.npn.odw.TryGetValue(treeId, Nothing) AndAlso
-                        context.npn.odw(treeId).TryGetValue(nodeId, entry) Then
+                If context.Source.DirTables.TryGetValue(treeId, Nothing) AndAlso
+                        context.Source.DirTables(treeId).TryGetValue(nodeId, entry) Then
                     ' A node whose parent is itself, or whose parent has no node in this tree,
                     ' falls through to the tree's orphan node.
                     If entry.nsq = 256 Then
-                        parentNode = context.npp(treeId)
+                        parentNode = context.Results(treeId)
                     ElseIf entry.nsq <> nodeId AndAlso
                         nodes(treeId).ContainsKey(entry.nsq) Then
                         parentNode = nodes(treeId)(entry.nsq)
@@ -320,13 +320,13 @@ Partial Public NotInheritable Class BlockMerger
                 End If
 
                 If parentNode Is Nothing Then
-                    parentNode = context.npq(treeId)
+                    parentNode = context.Mirrors(treeId)
                 End If
 
                 ' Linking runs only after every placeholder exists, so the order of nodePair does
                 ' not affect where a node lands.
-                parentNode.Children.Add(nodePair.Value)
-                nodePair.Value.taj(parentNode)
+                parentNode.Subdirs.Add(nodePair.Value)
+                nodePair.Value.SetParent(parentNode)
             Next
         Next
 
@@ -336,52 +336,49 @@ Partial Public NotInheritable Class BlockMerger
             Parallel.ForEach(treePair.Value, Sub(item) ReduceDuplicateNodes(item.Value))
         Next
 
-        Parallel.ForEach(context.npp, AddressOf context.npt)
+        Parallel.ForEach(context.Results, AddressOf context.ReducePair)
 
         RecordMetric(StringResolver.Lookup(-2108090962), StringResolver.Lookup(-2108065462), -1)
-        Parallel.ForEach(context.npp, Sub(pair) ProcessTreeInParallel(pair.Value))
+        Parallel.ForEach(context.Results, Sub(pair) ProcessTreeInParallel(pair.Value))
     End Sub
 
     Friend Overrides Sub SetIdle(ByVal value As Boolean)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108065503), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        TraceLog.LogMessage(StringResolver.Lookup(-2108065535), nlt.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogMessage(StringResolver.Lookup(-2108065535), _geometries.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-        ' The root is cleared, so every call rebuilds all arrays from nlt.
-        GetRootHandle().Files.Clear()
-        GetRootHandle().Subdirs.Clear()
+        ' The root is cleared, so every call rebuilds all arrays from _geometries.
+        GetRoot().Files.Clear()
+        GetRoot().Subdirs.Clear()
         Dim arrayIndex As Integer = 0
-        For Each pair In nlt
+        For Each pair In _geometries
             TraceLog.LogMessage(StringResolver.Lookup(-2108065306), pair.Value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' The index is incremented before the call, so arrays are numbered from 1 to
-            ' nlt.Count.
+            ' _geometries.Count.
             arrayIndex += 1
-            AnalyzeArray(arrayIndex, nlt.Count, pair.Key, pair.Value)
+            AnalyzeArray(arrayIndex, _geometries.Count, pair.Key, pair.Value)
         Next
 
         ' The tree must be flattened and the counters reset before coverage is checked.
         FlattenTree()
-        nmx = 0
-        nmy = 0
-        ValidateChunkCoverage(GetRootHandle())
+        _bytesProcessed = 0
+        _bytesTotal = 0
+        ValidateChunkCoverage(GetRoot())
 
-        If nlv = False Then
+        If _diagnostics = False Then
             ' Under 1000 missing entries the result is only logged. From 1000 up, the results
             ' panel is also shown, synchronously on the UI thread.
-            If nmx < 1000 Then
-                TraceLog.LogMessage(StringResolver.Lookup(-2108065285), nmx, nmy, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            If _bytesProcessed < 1000 Then
+                TraceLog.LogMessage(StringResolver.Lookup(-2108065285), _bytesProcessed, _bytesTotal, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
-                TraceLog.LogMessage(StringResolver.Lookup(-2108065393), nmx, nmy, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                System.Windows.Application.Current.Dispatcher.Invoke(Sub()
-                                                                         Dim window As ExtractWindow = GetHost().hmn
-                                                                         window.GetResultsPanel().Visibility = System.Windows.Visibility.Visible
-                                                                     End Sub)
+                TraceLog.LogMessage(StringResolver.Lookup(-2108065393), _bytesProcessed, _bytesTotal, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                ShowResultsPanel()
             End If
         End If
     End Sub
 
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
-        Dim count As Integer = nlt.Count
+        Dim count As Integer = _geometries.Count
         Dim buffer As Byte() = BinaryIo.Buffer
         ' The count is written little-endian, e.g. 300 gives 2C 01 00 00, and is read back with
         ' BitConverter.ToInt32.
@@ -393,15 +390,15 @@ Partial Public NotInheritable Class BlockMerger
 
         ' The layout is one 16-byte Guid followed by that array's serialized geometry, repeated
         ' count times. Loading reads the same order.
-        For Each pair In nlt
+        For Each pair In _geometries
             Dim arrayId As Guid = pair.Key
             BinaryIo.Output.Write(arrayId.ToByteArray(), 0, 16)
             pair.Value.Serialize()
         Next
     End Sub
 
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub ReadHeader()
+        MyBase.ReadHeader()
 
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         For arrayIndex As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
@@ -411,12 +408,12 @@ Partial Public NotInheritable Class BlockMerger
             geometry.Load()
 
             ' TryAdd keeps the first geometry when an array id appears twice.
-            nlt.TryAdd(arrayId, geometry)
+            _geometries.TryAdd(arrayId, geometry)
         Next
     End Sub
 
     Private Sub VerifyBufferAt(ByVal index As Integer)
-        Dim buffer As TimeConversion.ScanBuffer = GetHost().qvy(9)(0)(index)
-        nms(index) = VerifyBlockChecksum(buffer.Data)
+        Dim buffer As TimeConversion.ScanBuffer = GetHost()._nextQueues(9)(0)(index)
+        _levelFlags(index) = VerifyBlockChecksum(buffer.Data)
     End Sub
 End Class

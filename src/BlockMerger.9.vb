@@ -2,16 +2,13 @@ Partial Public NotInheritable Class BlockMerger
     Inherits Base
     Implements IScanner
 
-    Private Sub ValidateNodeSector(index As Long)
+    ''' <summary>
+    ''' Whether the 512-byte sector at start of buffer can begin a leaf: a plausible node header and
+    ''' item table.
+    ''' </summary>
+    Private Shared Function IsLeafSector(buffer As Byte(), start As Integer) As Boolean
         Dim level As Integer
         Dim itemCount As Integer
-        ' Turns a sector index into a byte offset: index << 9 is index * 512, so sector 3 starts
-        ' at byte 1536. CInt throws OverflowException once the offset passes Int32.MaxValue.
-        Dim offset As Long = index << 9
-        ' Set first so that every early rejection leaves the sector marked invalid.
-        NodeValid(CInt(index)) = False
-        Dim buffer As Byte() = NodeBuffer
-        Dim start As Integer = CInt(offset)
         Dim headerOk As Boolean = False
         Dim bytenr As Long = 0L
         Dim zeroCount As Integer = 0
@@ -97,57 +94,25 @@ Partial Public NotInheritable Class BlockMerger
                     Exit For
                 End If
             Next
-            If itemsOk Then
-                NodeValid(CInt(index)) = True
-            End If
+            Return itemsOk
         End If
-    End Sub
-
-    Private Sub ProcessTreeNode(node As Views.FolderNode)
-        ' DirectCast throws InvalidCastException if the node is not a ReadCursor.
-        ProcessTreeInParallel(DirectCast(node, ReadCursor))
-    End Sub
-
-    Private Sub ScanNode(node As Views.FolderNode)
-        ScanFolder(node)
-    End Sub
-
-    Private Sub ReduceDuplicatePair(pair As KeyValuePair(Of Long, ReadCursor))
-        ReduceDuplicateNodes(pair.Value)
-    End Sub
-
-    Private Sub ProcessTreePair(pair As KeyValuePair(Of Long, ReadCursor))
-        ProcessTreeInParallel(pair.Value)
-    End Sub
+        Return False
+    End Function
 
     Private Sub ShowResultsPanel()
         ' WPF elements belong to their dispatcher thread, so this must run on the UI thread.
-        Dim view As Views.ExtractWindow = GetViewModel().Window
-        view.GetResultsPanel().Visibility = System.Windows.Visibility.Visible
+        System.Windows.Application.Current.Dispatcher.Invoke(Sub() GetHost().Descriptor.GetResultsPanel().Visibility = System.Windows.Visibility.Visible)
     End Sub
-
-    Partial Friend NotInheritable Class Entry
-        Public Sub New(other As Entry)
-            ' A Nothing source leaves every field at its default.
-            If other IsNot Nothing Then
-                Input2 = other.Input2
-            End If
-        End Sub
-
-        Friend Sub Worker(index As Integer)
-            Owner.MergeEquivalentNodes(DirectCast(Input2.Items(index), DeviceEntry))
-        End Sub
-    End Class
 
     Partial Friend NotInheritable Class ChunkedList(Of T As Span)
         Public Sub New(other As ChunkedList(Of T))
             If other IsNot Nothing Then
-                Parts = other.Parts
+                Batches = other.Batches
             End If
         End Sub
 
         Friend Sub MergePart(index As Integer)
-            MergeRanges(Of T)(Parts(index))
+            MergeRanges(Of T)(Batches(index))
         End Sub
     End Class
 
@@ -166,12 +131,12 @@ Partial Public NotInheritable Class BlockMerger
             Dim current As Block = Blocks(index)
             Dim extentStart As Long
             Dim blockEnd As Long
-            Dim key As New ExtentItem(current.Start2, 0, 0L)
+            Dim key As New ExtentItem(current.Begin2, 0, 0L)
             ' Cleared first so that a repeated call does not add the same extent starts twice.
             current.ExtentStarts.Clear()
-            ' Tree.Extents must be sorted by start. On a miss, BinarySearch returns the complement
+            ' Tree.ExtentItems must be sorted by start. On a miss, BinarySearch returns the complement
             ' of the insertion point, and Not turns it back into an index.
-            pos = Tree.Extents.BinarySearch(key)
+            pos = Tree.ExtentItems.BinarySearch(key)
             If pos < 0 Then
                 pos = Not pos
             End If
@@ -180,18 +145,18 @@ Partial Public NotInheritable Class BlockMerger
             End If
             ' BinarySearch may land on any of several equal starts, so this steps back over
             ' extents that begin at the block's own start.
-            Do While pos > 1 AndAlso Tree.Extents(pos - 1).Start = current.Start2
+            Do While pos > 1 AndAlso Tree.ExtentItems(pos - 1).Start = current.Begin2
                 pos -= 1
             Loop
-            blockEnd = current.Start2 + current.Length
+            blockEnd = current.Begin2 + current.Length
             ' Collects the extents that start in [Start2, Start2 + Length). With Start2 4096 and
             ' Length 8192, that is starts 4096 to 12287.
-            Do While pos < Tree.Extents.Count
-                extentStart = Tree.Extents(pos).Start
+            Do While pos < Tree.ExtentItems.Count
+                extentStart = Tree.ExtentItems(pos).Start
                 If extentStart >= blockEnd Then
                     Exit Do
                 End If
-                If extentStart >= current.Start2 Then
+                If extentStart >= current.Begin2 Then
                     current.ExtentStarts.Add(extentStart)
                 End If
                 pos += 1
@@ -199,7 +164,7 @@ Partial Public NotInheritable Class BlockMerger
             ' SuperblockOffsets must be sorted ascending for Array.BinarySearch. An exact hit
             ' marks the block. Otherwise the two offsets at and after the insertion point are
             ' tested with Contains.
-            pos = Array.BinarySearch(Of Long)(SuperblockOffsets, current.Start2)
+            pos = Array.BinarySearch(Of Long)(SuperblockOffsets, current.Begin2)
             If pos >= 0 Then
                 current.HasSuperblock = True
             Else
@@ -222,13 +187,13 @@ Partial Public NotInheritable Class BlockMerger
         Friend Sub ResolveDevices(index As Integer)
             Dim current As Block = Blocks(index)
             current.ExtentStarts.Clear()
-            If current.ChunkRefs IsNot Nothing Then
-                For i As Integer = 0 To current.ChunkRefs.Length - 1
-                    Dim chunk As ChunkRef = current.ChunkRefs(i)
+            If current.Stripes IsNot Nothing Then
+                For i As Integer = 0 To current.Stripes.Length - 1
+                    Dim chunk As ChunkRef = current.Stripes(i)
                     ' Empty device ids are left unchanged. An id missing from DeviceNumbers gets
                     ' -1 and a trace entry.
-                    If Not chunk.DeviceId.Equals(Guid.Empty) AndAlso Not DeviceNumbers.TryGetValue(chunk.DeviceId, chunk.DeviceNumber) Then
-                        chunk.DeviceNumber = -1
+                    If Not chunk.DeviceId.Equals(Guid.Empty) AndAlso Not DeviceNumbers.TryGetValue(chunk.DeviceId, chunk.DeviceIndex) Then
+                        chunk.DeviceIndex = -1
                         TraceLog.WriteToFile(StringResolver.Lookup(-2108090932), chunk.DeviceId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     End If
                 Next
@@ -256,8 +221,8 @@ Partial Public NotInheritable Class BlockMerger
             ' reduction is dropped from the node's children.
             Owner.ReduceDuplicateNodes(node)
             Owner.ReduceDuplicateNodes(mirror)
-            If mirror.Items.Count = 0 AndAlso mirror.Children.Count = 0 Then
-                node.Children.Remove(mirror)
+            If mirror.Files.Count = 0 AndAlso mirror.Subdirs.Count = 0 Then
+                node.Subdirs.Remove(mirror)
             End If
         End Sub
     End Class
@@ -296,10 +261,7 @@ Partial Public NotInheritable Class BlockMerger
     Partial Friend NotInheritable Class StripeTask
         Public Sub New(other As StripeTask)
             If other IsNot Nothing Then
-                Device = other.Device
-                Stripe = other.Stripe
-                First = other.First
-                Last = other.Last
+                Context = other.Context
             End If
         End Sub
     End Class
@@ -321,7 +283,7 @@ Partial Public NotInheritable Class BlockMerger
 
         Friend Sub Verify()
             ' Done is signalled whether or not either verification option is on.
-            If Owner.VerifyChecksums Or Owner.VerifyParity Then
+            If Owner._trackChecksums Or Owner._strictMode Then
                 Owner.VerifyStripe(Stripe, SectorCount)
             End If
             Done.Signal()
@@ -341,10 +303,7 @@ Partial Public NotInheritable Class BlockMerger
         End Sub
 
         Friend Sub ScanSector(index As Long)
-            Dim level As Integer
-            Dim itemCount As Integer
             Dim offset As Long = index << 9
-            Dim position As Long = Stripe.Position + offset
             Dim buffer As Byte() = Stripe.Buffer
             Dim hasMagic As Boolean = False
             ' Eight fixed bytes at offsets 64 to 71 mark a superblock sector.
@@ -371,98 +330,14 @@ Partial Public NotInheritable Class BlockMerger
             ' arrays do not overlap.
             SuperblockFlags(CInt(index)) = hasMagic
 
-            Dim start As Integer = CInt(offset)
-            Dim headerOk As Boolean = False
-            Dim bytenr As Long = 0L
-            Dim zeroCount As Integer = 0
-            ' These are the same header and item rules as in ValidateNodeSector, so a change to
-            ' one belongs in the other.
-            level = buffer(start + 100)
-            If level <> 0 Then
-                headerOk = False
-            ElseIf buffer(start + 63) > 3 Then
-                headerOk = False
-            Else
-                bytenr = System.BitConverter.ToInt64(buffer, start + 48)
-                If bytenr <= 65536L Then
-                    headerOk = False
-                ElseIf (bytenr And 511L) <> 0L Then
-                    headerOk = False
-                Else
-                    itemCount = System.BitConverter.ToInt32(buffer, start + 96)
-                    If itemCount <= 0 Then
-                        headerOk = False
-                    ElseIf itemCount > 2621 Then
-                        headerOk = False
-                    ElseIf System.BitConverter.ToInt64(buffer, start + 80) = 0L Then
-                        headerOk = False
-                    ElseIf System.BitConverter.ToInt64(buffer, start + 88) = 0L Then
-                        headerOk = False
-                    Else
-                        zeroCount = 0
-                        If System.BitConverter.ToUInt16(buffer, start + 32 + 0) = 0 Then zeroCount += 1
-                        If System.BitConverter.ToUInt16(buffer, start + 32 + 2) = 0 Then zeroCount += 1
-                        If System.BitConverter.ToUInt16(buffer, start + 32 + 4) = 0 Then zeroCount += 1
-                        If System.BitConverter.ToUInt16(buffer, start + 32 + 6) = 0 Then zeroCount += 1
-                        If System.BitConverter.ToUInt16(buffer, start + 32 + 8) = 0 Then zeroCount += 1
-                        If zeroCount > 2 Then
-                            headerOk = False
-                        Else
-                            zeroCount = 0
-                            If System.BitConverter.ToUInt16(buffer, start + 64 + 0) = 0 Then zeroCount += 1
-                            If System.BitConverter.ToUInt16(buffer, start + 64 + 2) = 0 Then zeroCount += 1
-                            If System.BitConverter.ToUInt16(buffer, start + 64 + 4) = 0 Then zeroCount += 1
-                            If System.BitConverter.ToUInt16(buffer, start + 64 + 6) = 0 Then zeroCount += 1
-                            If System.BitConverter.ToUInt16(buffer, start + 64 + 8) = 0 Then zeroCount += 1
-                            If zeroCount > 2 Then
-                                headerOk = False
-                            Else
-                                headerOk = True
-                            End If
-                        End If
-                    End If
-                End If
-            End If
-
-            Dim isLeaf As Boolean
-            If headerOk AndAlso level = 0 Then
-                Dim itemsOk As Boolean = True
-                Dim minDataOffset As Integer = 25 * itemCount
-                For item As Integer = 0 To itemCount - 1
-                    Dim itemOffset As Integer = 101 + 25 * item
-                    If itemOffset + 8 + 17 >= 512 Then
-                        Exit For
-                    End If
-                    Dim keyType As Byte = buffer(start + itemOffset + 8)
-                    Dim dataOffset As Integer = System.BitConverter.ToInt32(buffer, start + itemOffset + 17 + 0)
-                    Dim dataSize As Integer = System.BitConverter.ToInt32(buffer, start + itemOffset + 17 + 4)
-                    If dataOffset < minDataOffset Then
-                        itemsOk = False
-                        Exit For
-                    ElseIf dataOffset > 65536L Then
-                        itemsOk = False
-                        Exit For
-                    ElseIf dataSize > 65536L Then
-                        itemsOk = False
-                        Exit For
-                    ElseIf dataOffset + dataSize > 65536L Then
-                        itemsOk = False
-                        Exit For
-                    End If
-                Next
-                isLeaf = itemsOk
-            Else
-                isLeaf = False
-            End If
-            LeafFlags(CInt(index)) = isLeaf
+            LeafFlags(CInt(index)) = IsLeafSector(buffer, CInt(offset))
         End Sub
     End Class
 
     Partial Friend NotInheritable Class BlockChunkWorker
         Public Sub New(other As BlockChunkWorker)
             If other IsNot Nothing Then
-                Blocks = other.Blocks
-                Chunks = other.Chunks
+                Batch = other.Batch
             End If
         End Sub
     End Class

@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' The Btrfs on-disk records the stage copies out of found blocks, and its enums.
 ''' </summary>
-Partial Class BlockMerger
+Partial Public NotInheritable Class BlockMerger
 
     Friend Enum RaidLevel
         Simple

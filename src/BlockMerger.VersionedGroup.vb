@@ -20,9 +20,9 @@ Partial Public NotInheritable Class BlockMerger
             ' The sections below must be read in the same order the writer emitted them, each led
             ' by a 4-byte count; a zero count reads nothing.
             BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
-            ods = New Guid(BinaryIo.fwp)
+            Id = New Guid(BinaryIo.fwp)
             Table = DirectCast(StorageDevice2.ReadDisk(), MergeResult)
-            Table.nzv = Me
+            Table.Geometry = Me
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
@@ -30,7 +30,7 @@ Partial Public NotInheritable Class BlockMerger
                 Dim key As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
                 BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
                 Dim subKey As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-                Dim record As ExtentRecord = ExtentRecord.nso()
+                Dim record As ExtentRecord = ExtentRecord.Deserialize()
                 Dim byKey As SplitDictionary(Of Long, List(Of ExtentRecord)) = Nothing
                 ' Records are grouped by key, then subKey; repeated pairs append to the same list
                 ' in file order.
@@ -53,11 +53,11 @@ Partial Public NotInheritable Class BlockMerger
                 BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
                 Dim entryCount As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
                 Dim entries As New SplitDictionary(Of Long, DirEntry)
-                odw.Add(key, entries)
+                DirTables.Add(key, entries)
                 For j As Integer = 0 To entryCount - 1
                     BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
                     Dim entryKey As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-                    Dim entry As DirEntry = DirEntry.nst()
+                    Dim entry As DirEntry = DirEntry.Deserialize()
                     entries.Add(entryKey, entry)
                 Next
             Next
@@ -69,29 +69,29 @@ Partial Public NotInheritable Class BlockMerger
                 BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
                 Dim rangeCount As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
                 Dim ranges As New SplitDictionary(Of Long, ExtentRange)
-                odx.Add(key, ranges)
+                InodeTables.Add(key, ranges)
                 For j As Integer = 0 To rangeCount - 1
                     BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
                     Dim rangeKey As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-                    Dim range As ExtentRange = ExtentRange.nuq()
+                    Dim range As ExtentRange = ExtentRange.Deserialize()
                     ranges.Add(rangeKey, range)
                 Next
             Next
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
-                Dim block As Block = Block.nud()
-                ody.Add(block)
+                Dim block As Block = Block.Deserialize()
+                Blocks.Add(block)
             Next
 
-            With odz
+            With Visited
                 Dim total As Integer = 0
                 For i As Integer = 0 To ThreadSlot.SlotCount - 1
                     SyncLock ._partitions(i)
                         total += ._partitions(i).Count
                     End SyncLock
                 Next
-                ' odz must be empty here, since the loop below only adds to it.
+                ' Visited must be empty here, since the loop below only adds to it.
                 Trace.Assert(total = 0)
             End With
 
@@ -102,8 +102,8 @@ Partial Public NotInheritable Class BlockMerger
                 ' The partition comes from the value's hash masked by SlotMask, so each value
                 ' always lands in the same partition.
                 Dim partition As Integer = CInt(value.GetHashCode() And CLng(ThreadSlot.SlotMask))
-                SyncLock odz._partitions(partition)
-                    odz._partitions(partition).Add(value)
+                SyncLock Visited._partitions(partition)
+                    Visited._partitions(partition).Add(value)
                 End SyncLock
             Next
 
@@ -116,7 +116,7 @@ Partial Public NotInheritable Class BlockMerger
                 Dim first As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
                 BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
                 Dim second As Long = BitConverter.ToInt64(BinaryIo.Buffer, 0)
-                oeb.iqm(first, second)
+                AllocatedSpace.AddInterval(first, second)
             Next
 
             ' The closing marker must carry the next sequence number after the opening one.
@@ -132,16 +132,16 @@ Partial Public NotInheritable Class BlockMerger
 #End Region
         Friend Sub LogEntry(record As BlockRecord, kind As Integer, value As Long)
             ' Only records with nzn set are logged; the lock covers concurrent callers.
-            If record.nzn <> Nothing Then
-                SyncLock oef
-                    oef.Add(New ExtentItem(record.nzn, kind, value))
+            If record.Position <> Nothing Then
+                SyncLock ExtentItems
+                    ExtentItems.Add(New ExtentItem(record.Position, kind, value))
                 End SyncLock
             End If
         End Sub
 
         Partial Friend NotInheritable Class ReplayWriter
             Public Sub New(previous As ReplayWriter)
-                If previous IsNot Nothing Then oej = previous.oej
+                If previous IsNot Nothing Then RecordCount = previous.RecordCount
             End Sub
 
             ''' <summary>
@@ -169,10 +169,10 @@ Partial Public NotInheritable Class BlockMerger
                 buffer(6) = CByte((second >> 48) And 255L)
                 buffer(7) = CByte((second >> 56) And 255L)
                 BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
-                record.__nca938510837f83c8e6056d6f()
+                record.Serialize()
                 ' Counts records written; the constructor carries the count over from a previous
                 ' writer.
-                oej += 1
+                RecordCount += 1
             End Sub
         End Class
     End Class
@@ -226,35 +226,35 @@ Partial Public NotInheritable Class BlockMerger
             Position = id
         End Sub
 
-        Friend Overrides Sub Save()
-            MyBase.Save()
+        Friend Overrides Sub Serialize()
+            MyBase.Serialize()
             Dim id As Guid = Position
             ' The Guid follows the base data; the reading override takes it in the same order.
             BinaryIo.Output.Write(id.ToByteArray(), 0, 16)
         End Sub
 
-        Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6(scanner As IScanner)
-            MyBase.__n2b7deda6e0cf05cd6d2c36d6(scanner)
+        Friend Overrides Sub Deserialize(scanner As IScanner)
+            MyBase.Deserialize(scanner)
             BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
             Position = New Guid(BinaryIo.fwp)
         End Sub
 
-        Friend Overrides Function __nfebad3fb0330cfdef9d6f161() As Boolean
+        Friend Overrides Function ForceCheck() As Boolean
             Return True
         End Function
 
-        Protected Overrides Sub PrepareIndex(owner As Object, slot As Integer)
+        Protected Overrides Sub OpenCore(owner As Object, slot As Integer)
             Dim entry As New avf, mapping As ChunkMapping = Nothing
             If oeq Is Nothing Then oeq = New Dictionary(Of Integer, avf)
             ' Dictionary.Add throws if this slot has already been prepared.
             oeq.Add(slot, entry)
-            mapping = DirectCast(Me.__nf13dec82c6a48412d2730ec7(slot), ChunkMapping)
+            mapping = DirectCast(GetEntry(slot), ChunkMapping)
             With DirectCast(owner, BlockMerger)
-                entry.oer = .nlt(Position)
-                entry.oet = mapping.Weight()
+                entry.oer = ._geometries(Position)
+                entry.oet = mapping.GetSize()
             End With
 
-            Dim geometry As ArrayGeometry = DirectCast(mapping.Group.tag(), BlockMerger).nlt(DirectCast(mapping.Group, DeviceEntry).Position)
+            Dim geometry As ArrayGeometry = DirectCast(mapping.Group.GetTag(), BlockMerger)._geometries(DirectCast(mapping.Group, DeviceEntry).Position)
             Dim byKey As SplitDictionary(Of Long, List(Of ExtentRecord)) = Nothing
             Dim found As List(Of ExtentRecord) = Nothing
             Dim source As List(Of ExtentRecord)
@@ -294,7 +294,7 @@ Partial Public NotInheritable Class BlockMerger
                         ' Fillers come from records(0) and cover cursor up to the next Begin2.
                         ' Example: records [4,10) and [12,20) gain fillers [0,4) and [10,12).
                         If DirectCast(records(i), Span).Begin2 > cursor Then
-                            filled.Add(DirectCast(DirectCast(records(0), Span).__n5695565bc15a70ccc9bf1429(cursor, DirectCast(records(i), Span).Begin2 - cursor), ExtentRecord))
+                            filled.Add(DirectCast(DirectCast(records(0), Span).CreateGap(cursor, DirectCast(records(i), Span).Begin2 - cursor), ExtentRecord))
                         End If
                         filled.Add(records(i))
                         cursor = DirectCast(records(i), Span).End2
@@ -305,32 +305,40 @@ Partial Public NotInheritable Class BlockMerger
 
             Dim endPosition As Long = 0
             If records.Count > 0 Then
-                endPosition = records(records.Count - 1).web
+                endPosition = records(records.Count - 1).End2
             End If
             ' Pads to the mapping weight with a trailing gap. Example: last record ends at 20 and
             ' weight is 32, giving a gap at 20 of length 12. An empty list becomes a single gap
             ' covering the whole weight.
-            If endPosition < mapping.Weight() Then
+            If endPosition < mapping.GetSize() Then
                 Dim gap As New ExtentRecord(0L, CType(1, BlockFlag))
-                gap.Start2 = endPosition
-                gap.Length = mapping.Weight() - endPosition
+                gap.Begin2 = endPosition
+                gap.Length = mapping.GetSize() - endPosition
                 gap.IsGap = True
                 records.Add(gap)
             End If
             entry.oes = records
         End Sub
 
-        Protected Overrides Sub Release(owner As Object, slot As Integer)
+        Protected Overrides Sub LoadCore(owner As Object, slot As Integer)
         End Sub
 
-        Friend Overrides Function __naed38b16c574c30684384465(owner As Object, start As Long, length As Long, buffer As Byte(), bufferOffset As Long, slot As Integer) As Views.ArchiveFolder.SelectionState
-            Dim result As avh = avh.ofa.nhs
-            Dim geometry As ArrayGeometry = DirectCast(owner, BlockMerger).nlt(Position)
+        Protected Overrides Sub CloseCore(owner As Object, slot As Integer)
+            oeq.Remove(slot)
+        End Sub
+
+        Protected Overrides Sub ReadCore(owner As Object, start As Long, length As Long, buffer As Byte(), bufferOffset As Long, slot As Integer)
+            QueryCore(owner, start, length, buffer, bufferOffset, slot)
+        End Sub
+
+        Friend Overrides Function QueryCore(owner As Object, start As Long, length As Long, buffer As Byte(), bufferOffset As Long, slot As Integer) As Views.ArchiveFolder.SelectionState
+            Dim result As avh = New avh()
+            Dim geometry As ArrayGeometry = DirectCast(owner, BlockMerger)._geometries(Position)
             Dim entry As avf = oeq(slot)
             ' Reads starting past the mapped size, or with no records, return all zeros.
             If (start > entry.oet OrElse entry.oes.Count = 0) Then
                 Array.Clear(buffer, bufferOffset, length)
-                Return result
+                Return Complete(result)
             ElseIf (start + length) > entry.oet Then
                 Dim available = entry.oet - start
                 Array.Clear(buffer, bufferOffset + available, length - available)
@@ -339,42 +347,43 @@ Partial Public NotInheritable Class BlockMerger
 
             While length > 0
                 Dim record As ExtentRecord = Nothing
-                result.ofc.Start2 = start
+                result.ofc.Begin2 = start
                 Dim index = entry.oes.BinarySearch(result.ofc, nls)
                 ' A negative result is the bitwise complement of the insertion point, so this
                 ' yields the last record starting at or before start.
                 If index < 0 Then index = (index Xor -1) - 1
                 Dim candidate = entry.oes(index)
-                If start >= candidate.Start2 AndAlso start < candidate.web Then record = candidate
+                If start >= candidate.Begin2 AndAlso start < candidate.End2 Then record = candidate
                 If record Is Nothing Then
                     ' With no covering record, zeros are written up to the end of the last record,
                     ' capped at length.
-                    Dim skip = Math.Min(entry.oes(entry.oes.Count - 1).web - start, length)
+                    Dim skip = Math.Min(entry.oes(entry.oes.Count - 1).End2 - start, length)
                     Array.Clear(buffer, bufferOffset, skip)
                     length -= skip
                     start += skip
                     bufferOffset += skip
                 Else
-                    Dim inner = start - record.Start2
+                    Dim inner = start - record.Begin2
                     Dim take = Math.Min(length, record.Length - inner)
                     ' Offset zero marks a hole and reads as zeros.
                     If record.Offset = Nothing Then
                         Array.Clear(buffer, bufferOffset, take)
-                    ElseIf record.nsl = Nothing Then
-                        Dim request = avg.oeu.Rent()
+                    ElseIf record.Codec = Nothing Then
+                        Dim request = New avg()
                         request.oex = CodecKind.None
                         ' Uncompressed data sits at Offset plus the in-record position plus nvi;
                         ' the read is issued through the request, which is tracked in result.ofb.
-                        Dim diskOffset = record.Offset + inner + record.nvi
+                        Dim diskOffset = record.Offset + inner + record.Physical
                         ' Records with no Type2 and a nonnegative Origin read from the device at
                         ' that Origin; all others read from Table.
                         If record.Type2 = Nothing AndAlso record.Origin >= 0 Then
-                            request.oew = geometry.odt.iac(record.Origin)
+                            request.oew = geometry.Owner.Devices(record.Origin)
                         Else
                             request.oew = geometry.Table
                         End If
                         request.oev = request.oew.RentItem()
-                        request.oew.__naed38b16c574c30684384465(request.oev, diskOffset, take, buffer, bufferOffset)
+                        request.Length = take
+                        request.oew.WriteOutputHandle(request.oev, diskOffset, take, buffer, bufferOffset)
                         result.ofb.Add(request)
                     Else
                         Dim packed(record.Mask - 1) As Byte
@@ -382,11 +391,11 @@ Partial Public NotInheritable Class BlockMerger
                         ' reaching past it is zero-filled instead of copied.
                         Dim unpacked(131071) As Byte
                         If record.Type2 = Nothing Then
-                            geometry.odt.iac(record.Origin).TryReadCached(record.Offset, packed, record.Mask, Nothing, Nothing)
+                            geometry.Owner.Devices(record.Origin).TryReadCached(record.Offset, packed, record.Mask, Nothing, Nothing)
                         Else
                             geometry.Table.TryReadCached(record.Offset, packed, record.Mask, Nothing, Nothing)
                         End If
-                        Select Case record.nsl
+                        Select Case record.Codec
                             Case CodecKind.LZO
                                 Dim source As ArrayGeometry = entry.oer
                                 Dim packedLength As Integer = CInt(record.Mask)
@@ -424,8 +433,8 @@ Partial Public NotInheritable Class BlockMerger
                                 Catch ex As OverflowException
                                 Catch ex As ArgumentException
                                 End Try
-                                If record.nvi + inner >= 0 AndAlso record.nvi + inner + take <= unpacked.Length Then
-                                    Array.Copy(unpacked, record.nvi + inner, buffer, bufferOffset, take)
+                                If record.Physical + inner >= 0 AndAlso record.Physical + inner + take <= unpacked.Length Then
+                                    Array.Copy(unpacked, record.Physical + inner, buffer, bufferOffset, take)
                                 Else
                                     Array.Clear(buffer, bufferOffset, take)
                                 End If
@@ -441,8 +450,8 @@ Partial Public NotInheritable Class BlockMerger
                                                 ' When the inflated data is too short, the caller's
                                                 ' bytes in this range are left unchanged rather than
                                                 ' zeroed.
-                                                If output.Length >= record.nvi + inner + take Then
-                                                    Array.Copy(output.GetBuffer(), record.nvi + inner, buffer, bufferOffset, take)
+                                                If output.Length >= record.Physical + inner + take Then
+                                                    Array.Copy(output.GetBuffer(), record.Physical + inner, buffer, bufferOffset, take)
                                                 End If
                                             Catch ex As IO.InvalidDataException
                                             End Try
@@ -451,8 +460,8 @@ Partial Public NotInheritable Class BlockMerger
                                 End Using
                             Case CodecKind.Zstd
                                 kq.fes(packed, unpacked, Nothing, Nothing, record.Mask, 131072, True)
-                                If record.nvi + inner >= 0 AndAlso record.nvi + inner + take <= unpacked.Length Then
-                                    Array.Copy(unpacked, record.nvi + inner, buffer, bufferOffset, take)
+                                If record.Physical + inner >= 0 AndAlso record.Physical + inner + take <= unpacked.Length Then
+                                    Array.Copy(unpacked, record.Physical + inner, buffer, bufferOffset, take)
                                 Else
                                     Array.Clear(buffer, bufferOffset, take)
                                 End If
@@ -467,7 +476,7 @@ Partial Public NotInheritable Class BlockMerger
                 End If
             End While
             entry = Nothing
-            Return result
+            Return Complete(result)
         End Function
     End Class
 End Class

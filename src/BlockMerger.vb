@@ -144,14 +144,14 @@ Partial Public NotInheritable Class BlockMerger
 			' The block being moved is left out so its own extent never blocks it.
 			If Not blocks(index).Equals(block) Then
 				blocks(index).AddTo(deviceRanges)
-				usedRanges.AddInterval(blocks(index).Start, blocks(index).Length)
+				usedRanges.AddInterval(blocks(index).Begin2, blocks(index).Length)
 			End If
 		Next
 		If extraBlocks IsNot Nothing Then
 			For index As Integer = 0 To extraBlocks.Count - 1
 				If Not extraBlocks(index).Equals(block) Then
 					extraBlocks(index).AddTo(deviceRanges)
-					usedRanges.AddInterval(extraBlocks(index).Start, extraBlocks(index).Length)
+					usedRanges.AddInterval(extraBlocks(index).Begin2, extraBlocks(index).Length)
 				End If
 			Next
 		End If
@@ -194,15 +194,15 @@ Partial Public NotInheritable Class BlockMerger
 		Next
 		
 		' Room below the block's start is capped by limit and by the start itself.
-		Dim logicalGap As Long = Math.Min(limit, block.Start)
+		Dim logicalGap As Long = Math.Min(limit, block.Begin2)
 		For Each range As KeyValuePair(Of Long, Long) In usedRanges
 			Dim rangeStart As Long = range.Key
 			Dim rangeEnd As Long = range.Key + range.Value
-			If rangeStart <= block.Start Then
-				If rangeEnd >= block.Start Then
+			If rangeStart <= block.Begin2 Then
+				If rangeEnd >= block.Begin2 Then
 					logicalGap = 0L
 				Else
-					logicalGap = Math.Min(logicalGap, block.Start - rangeEnd)
+					logicalGap = Math.Min(logicalGap, block.Begin2 - rangeEnd)
 				End If
 			End If
 		Next
@@ -256,14 +256,14 @@ Partial Public NotInheritable Class BlockMerger
 		Next
 		
 		' Capping at Long.MaxValue - End keeps End + growth from overflowing.
-		Dim logicalGap As Long = Math.Min(limit, Long.MaxValue - block.End)
+		Dim logicalGap As Long = Math.Min(limit, Long.MaxValue - block.End2)
 		For Each range As KeyValuePair(Of Long, Long) In usedRanges
 			Dim rangeStart As Long = range.Key
-			If range.Key + range.Value >= block.End Then
-				If rangeStart <= block.End Then
+			If range.Key + range.Value >= block.End2 Then
+				If rangeStart <= block.End2 Then
 					logicalGap = 0L
 				Else
-					logicalGap = Math.Min(logicalGap, rangeStart - block.End)
+					logicalGap = Math.Min(logicalGap, rangeStart - block.End2)
 				End If
 			End If
 		Next
@@ -289,7 +289,7 @@ Partial Public NotInheritable Class BlockMerger
 		ComputeForwardGap(limit, block, blocks, extraBlocks, logicalShift, deviceShift)
 		
 		' Start moves down and Length grows by the same amount, so End stays fixed.
-		block.Start -= logicalShift
+		block.Begin2 -= logicalShift
 		block.Length += logicalShift
 		
 		For stripeIndex As Integer = 0 To block.Stripes.Length - 1
@@ -334,8 +334,8 @@ Partial Public NotInheritable Class BlockMerger
 		Next
 		
 		' The outermost blocks grow outward first. Filesystem-kind blocks are never moved.
-		If first.Kind <> Block.ChunkOwnerKind.Filesystem Then MoveNodeBackward(first, Long.MaxValue, blocks, Nothing)
-		If last.Kind <> Block.ChunkOwnerKind.Filesystem Then MoveNodeForward(last, Long.MaxValue, blocks, Nothing)
+		If first.OwnerKind <> Block.ChunkOwnerKind.Filesystem Then MoveNodeBackward(first, Long.MaxValue, blocks, Nothing)
+		If last.OwnerKind <> Block.ChunkOwnerKind.Filesystem Then MoveNodeForward(last, Long.MaxValue, blocks, Nothing)
 		
 		Dim currentDeviceUnit As Long
 		Dim currentLogicalUnit As Long
@@ -365,7 +365,7 @@ Partial Public NotInheritable Class BlockMerger
 				changed = False
 				
 				ComputeBackwardGap(Long.MaxValue, current, blocks, Nothing, growth)
-				If current.Kind <> Block.ChunkOwnerKind.Filesystem And growth > 0L Then
+				If current.OwnerKind <> Block.ChunkOwnerKind.Filesystem And growth > 0L Then
 					' Gaps are whole multiples of the unit, so any positive gap holds at least
 					' one.
 					Trace.Assert(growth >= currentLogicalUnit)
@@ -374,9 +374,9 @@ Partial Public NotInheritable Class BlockMerger
 				End If
 				
 				ComputeForwardGap(Long.MaxValue, following, blocks, Nothing, logicalShift, deviceShift)
-				If following.Kind <> Block.ChunkOwnerKind.Filesystem And logicalShift > 0L Then
+				If following.OwnerKind <> Block.ChunkOwnerKind.Filesystem And logicalShift > 0L Then
 					Trace.Assert(logicalShift >= nextLogicalUnit)
-					following.Start -= nextLogicalUnit
+					following.Begin2 -= nextLogicalUnit
 					following.Length += nextLogicalUnit
 					For stripeIndex As Integer = 0 To following.Stripes.Length - 1
 						following.Stripes(stripeIndex).Offset -= nextDeviceUnit

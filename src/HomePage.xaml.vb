@@ -24,7 +24,7 @@ Partial Public NotInheritable Class BlockMerger
         Dim dGroups1 As New Dictionary(Of UInteger, CountedList(Of Long))
         Dim dGroups2 As New Dictionary(Of UInteger, CountedList(Of Long))
         Dim dGroups3 As New Dictionary(Of UInteger, CountedList(Of Long))
-        Dim dDiskCount As Long = GetPool().Disks.Length
+        Dim dDiskCount As Long = Devices.Length
         Dim dRuns As New SortedList(Of Long, CandidateRun)
 
         'Scan the block headers and collect the positions of usable ones
@@ -228,7 +228,7 @@ Partial Public NotInheritable Class BlockMerger
             Dim dRunStart As Long = SizeFormatter.AlignDown(dSortedPositions(dIndex), 16L)
             If dRunStart <> dLastRunStart Then
                 dRun = CandidateRun.Pool.Rent()
-                dRun.Start = dRunStart
+                dRun.Position = dRunStart
                 dRuns.Add(dRunStart, dRun)
                 dLastRunStart = dRunStart
             End If
@@ -255,17 +255,17 @@ Partial Public NotInheritable Class BlockMerger
         dChecksumWatch.Start()
         Dim dBatch As DiskChunkBatch = Nothing
         Dim dWorker As BlockChunkWorker = Nothing
-        For dDiskIndex As Integer = 0 To ChecksumStores.Length - 1
+        For dDiskIndex As Integer = 0 To _checksumRecords.Length - 1
             dBatch = New DiskChunkBatch(dBatch)
             dBatch.Context = dContext
             dBatch.Records = New ChecksumRecord(102399) {}
-            Dim dLastRecord As Long = ChecksumStores(dDiskIndex).GetCount()
+            Dim dLastRecord As Long = (_checksumRecords(dDiskIndex).GetHighestIndex() + 1)
             ' Records are read in chunks of 102400; BaseIndex gives the record number of element 0
             ' in the chunk.
             For dRecordIndex As Long = 0 To dLastRecord Step 102400
                 dWorker = New BlockChunkWorker(dWorker)
                 dWorker.Batch = dBatch
-                ChecksumStores(dDiskIndex).ReadRange(dRecordIndex, dWorker.Batch.Records, 102400L)
+                _checksumRecords(dDiskIndex).ReadRange(dRecordIndex, dWorker.Batch.Records, 102400L)
                 dWorker.DiskIndex = dDiskIndex
                 dWorker.BaseIndex = dRecordIndex
                 ' Parallel.For returns only after every record is processed, so the shared Records
@@ -279,13 +279,13 @@ Partial Public NotInheritable Class BlockMerger
         ' The group lists go back to the pool once matching is done, and the dictionaries are
         ' cleared so no released list stays reachable through them.
         For Each dList As CountedList(Of Long) In dGroups1.Values
-            BufferPool2.Release(dList)
+            _listPool.Return(dList)
         Next
         For Each dList As CountedList(Of Long) In dGroups2.Values
-            BufferPool2.Release(dList)
+            _listPool.Return(dList)
         Next
         For Each dList As CountedList(Of Long) In dGroups3.Values
-            BufferPool2.Release(dList)
+            _listPool.Return(dList)
         Next
         dGroups1.Clear()
         dGroups2.Clear()
@@ -331,7 +331,7 @@ Partial Public NotInheritable Class BlockMerger
         Dim dKeptRuns As New SortedList(Of Long, CandidateRun)(dRuns.Count - dPrune.PrunedCount)
         For dIndex As Integer = 0 To dRuns.Count - 1
             Dim dCandidate As CandidateRun = dRuns.Values(dIndex)
-            If dCandidate.HitCount > 0 AndAlso dCandidate.Blocks.Count > 0 Then
+            If dCandidate.HitCount > 0 AndAlso dCandidate.Locations.Count > 0 Then
                 dKeptRuns.Add(dRuns.Keys(dIndex), dRuns.Values(dIndex))
             Else
                 CandidateRun.Pool.[Return](dCandidate)
@@ -342,7 +342,7 @@ Partial Public NotInheritable Class BlockMerger
         dRuns = dKeptRuns
 
         'Build every layout that fits the number of disks
-        Dim dDiskTotal As Integer = iGeometry.Config.Disks.Length
+        Dim dDiskTotal As Integer = Devices.Length
         Dim dPlans As New List(Of CandidatePlan)
         ' Plans are a single disk, striped layouts of 2 to n columns, and parity layouts of 3 to
         ' n+1 and 4 to n+4 columns, each tried at every rotation. For 3 disks this gives 1 + 5 +
@@ -378,7 +378,7 @@ Partial Public NotInheritable Class BlockMerger
                 ' The same plan objects are reused on every pass, so the score and run count must
                 ' be reset before PlanLayout runs from the current index.
                 For dPlanIndex As Integer = 0 To dPlanArray.Length - 1
-                    dPlanArray(dPlanIndex).RunsUsed = 0
+                    dPlanArray(dPlanIndex).MatchCount = 0
                     dPlanArray(dPlanIndex).Score = 0
                 Next
                 For dPlanIndex As Integer = 0 To dPlanArray.Length - 1
@@ -393,7 +393,7 @@ Partial Public NotInheritable Class BlockMerger
                     ' The comparison is strict, so on a tie the plan earliest in the list wins.
                     If dPlanArray(dPlanIndex).Score > dBestScore Then
                         dBestScore = dPlanArray(dPlanIndex).Score
-                        dBestRuns = dPlanArray(dPlanIndex).RunsUsed
+                        dBestRuns = dPlanArray(dPlanIndex).MatchCount
                         dBestPlan = dPlanIndex
                     End If
                 Next
@@ -406,29 +406,29 @@ Partial Public NotInheritable Class BlockMerger
                     Dim dPlan As CandidatePlan = dPlanArray(dBestPlan)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108093661), dPlan)
                     Dim dBlock As New Block(0L, Block.ChunkOwnerKind.Reconstruction)
-                    dBlock.Columns = New ChunkRef(dPlan.DiskMap.Length - 1) {}
-                    For dColumn As Integer = 0 To dPlan.DiskMap.Length - 1
-                        Dim dDisk As Integer = CInt(dPlan.DiskMap(dColumn))
-                        Dim dDiskOffset As Long = dPlan.DiskOffsets(dColumn)
+                    dBlock.Stripes = New ChunkRef(dPlan.DeviceMap.Length - 1) {}
+                    For dColumn As Integer = 0 To dPlan.DeviceMap.Length - 1
+                        Dim dDisk As Integer = CInt(dPlan.DeviceMap(dColumn))
+                        Dim dDiskOffset As Long = dPlan.OffsetMap(dColumn)
                         If dDisk < 0 Then
-                            dBlock.Columns(dColumn) = New ChunkRef(-1, 0L)
+                            dBlock.Stripes(dColumn) = New ChunkRef(-1, 0L)
                         Else
                             ' The plan offset is multiplied by 512; an offset of 3 becomes 1536.
-                            dBlock.Columns(dColumn) = New ChunkRef(dDisk, dDiskOffset << 9)
+                            dBlock.Stripes(dColumn) = New ChunkRef(dDisk, dDiskOffset << 9)
                         End If
                     Next
 
                     Select Case dPlan.ParityCount
                         Case 0
-                            If dPlan.Columns = 1L Then
-                                dBlock.Level = RaidLevel.Simple
+                            If dPlan.Width = 1L Then
+                                dBlock.Raid = RaidLevel.Simple
                             Else
-                                dBlock.Level = RaidLevel.RAID0
+                                dBlock.Raid = RaidLevel.RAID0
                             End If
                         Case 1
-                            dBlock.Level = RaidLevel.RAID5
+                            dBlock.Raid = RaidLevel.RAID5
                         Case 2
-                            dBlock.Level = RaidLevel.RAID6
+                            dBlock.Raid = RaidLevel.RAID6
                         Case Else
                             Throw New Helpers.EngineException()
                     End Select
@@ -438,8 +438,8 @@ Partial Public NotInheritable Class BlockMerger
                     Dim dUnitSize As Long = 0
                     ComputeStripeGeometry(dBlock, dDiskStride, dStripeSize, dUnitSize, False)
                     ' Run numbers are multiplied by 4096; run 5 starts at 20480.
-                    dBlock.StartOffset = dPlan.FirstRun << 12
-                    dBlock.Length = (dPlan.LastRun - dPlan.FirstRun) << 12
+                    dBlock.Begin2 = dPlan.BasePosition << 12
+                    dBlock.Length = (dPlan.EndPosition - dPlan.BasePosition) << 12
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108093688), dBlock)
                     ' The length is cut to whole stripes; 500000 with a 196608 stripe becomes
                     ' 393216.
@@ -451,13 +451,13 @@ Partial Public NotInheritable Class BlockMerger
                         'Check the new block against the blocks already known
                         Dim dOccupied As New IntervalSet2
                         For Each dExisting As Block In iExistingBlocks
-                            dOccupied.AddInterval(dExisting.StartOffset, dExisting.Length)
+                            dOccupied.AddInterval(dExisting.Begin2, dExisting.Length)
                         Next
                         For Each dExisting As Block In iNewBlocks
-                            dOccupied.AddInterval(dExisting.StartOffset, dExisting.Length)
+                            dOccupied.AddInterval(dExisting.Begin2, dExisting.Length)
                         Next
-                        Dim dBlockStart As Long = dBlock.StartOffset
-                        Dim dBlockEnd As Long = dBlock.EndOffset
+                        Dim dBlockStart As Long = dBlock.Begin2
+                        Dim dBlockEnd As Long = dBlock.End2
                         Dim dHeadOverlap As Long = 0
                         Dim dTailOverlap As Long = 0
                         Dim dFullyCovered As Boolean = False
@@ -502,10 +502,10 @@ Partial Public NotInheritable Class BlockMerger
                             ' exact. Each column moves forward by the skipped stripes times the
                             ' disk stride so it still lines up with the new StartOffset.
                             Dim dSkippedStripes As Long = dHeadOverlap \ dStripeSize
-                            dBlock.StartOffset += dHeadOverlap
+                            dBlock.Begin2 += dHeadOverlap
                             dBlock.Length -= dHeadOverlap
-                            For dColumn As Integer = 0 To dBlock.Columns.Length - 1
-                                dBlock.Columns(dColumn).Offset += dSkippedStripes * dDiskStride
+                            For dColumn As Integer = 0 To dBlock.Stripes.Length - 1
+                                dBlock.Stripes(dColumn).Offset += dSkippedStripes * dDiskStride
                             Next
                             dBlock.Length -= dTailOverlap
                             If dBlock.Length > 0 Then
@@ -525,14 +525,14 @@ Partial Public NotInheritable Class BlockMerger
                 Trace.Assert(dRunIndex > dFirstRunIndex)
                 ' Runs are marked covered whether they were used by a plan or skipped.
                 For dCoveredIndex As Integer = dFirstRunIndex To dRunIndex - 1
-                    dCovered.AddRange(dRunList(dCoveredIndex).Start, 16L)
+                    dCovered.AddRange(dRunList(dCoveredIndex).Position, 16L)
                 Next
             End While
         Finally
             ' The remaining-run tally is logged even if the layout loop throws.
             Dim dRemainingRuns As New List(Of CandidateRun)(dRunList.Count)
             For Each dCandidate As CandidateRun In dRunList
-                If Not dCovered.Contains(dCandidate.Start) Then
+                If Not dCovered.Contains(dCandidate.Position) Then
                     dRemainingRuns.Add(dCandidate)
                 End If
             Next

@@ -626,13 +626,10 @@ Partial Public MustInherit Class StorageDevice2
                 Dim custom = New StripedVolume
                 custom.LoadID()
                 ret = custom
-#If RAID_PART Then
-            ' The Btrfs and snapshot classes come into the build with their part.
             Case DiskKind.BtrfsMapper
                 Dim btrfs = New BlockMerger.MergeResult
                 btrfs.LoadID()
                 ret = btrfs
-#End If
             Case DiskKind.DmThin
                 Dim thin = New bcp
                 thin.LoadID()

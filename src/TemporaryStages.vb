@@ -104,20 +104,6 @@ Friend NotInheritable Class XfsVolume
     End Sub
 End Class
 
-''' <summary>
-''' Stage 9 is one instance over all drives, so it reads every drive's chunks (CanRead).
-''' </summary>
-Friend NotInheritable Class BlockMerger
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, drives As StorageDevice2())
-        MyBase.New(host, drives(0), 0, TimeConversion.FileSystemType.BTRFS)
-    End Sub
-
-    Friend Overrides Function CanRead() As Boolean
-        Return True
-    End Function
-End Class
-
 Namespace Views
     ''' <summary>
     ''' The recovery page (Views/mainPage.xaml.vb) that owns a scan; the members the scan calls.
@@ -131,6 +117,10 @@ Namespace Views
         End Function
 
         Friend Function GetDetailLabel() As System.Windows.Controls.Label
+            Return Nothing
+        End Function
+
+        Friend Function GetResultsPanel() As System.Windows.Controls.Control
             Return Nothing
         End Function
     End Class
