@@ -57,7 +57,7 @@ Partial Public NotInheritable Class BlockMerger
             If (_blockLayout.IsValid()) Then
                 Dim inode As Long = header.ObjectId
                 If (_blockLayout.Mode And TimeConversion.UnixFileMode.S_IFREG) <> 0 Then
-                    Dim range As New ExtentRange(inode, _runTable.Generation, _blockLayout.Size, _blockLayout.ModifiedTime.Seconds, _blockLayout.ChangedTime.Seconds)
+                    Dim range As New ExtentRange(inode, _runTable.Generation, _blockLayout.Size, _blockLayout.ModifiedTime.Ticks, _blockLayout.ChangedTime.Ticks)
                     Dim kind As UpdateKind = UpdateKind.Normal
                     Dim table As SplitDictionary(Of Long, ExtentRange) = Nothing
                     Dim found As Boolean

@@ -157,6 +157,13 @@ Partial Public NotInheritable Class BlockMerger
     Friend Structure UnixTime
         Friend Seconds As Long
         Friend Nanoseconds As UInteger
+
+        ''' <summary>The time in .NET ticks, to 100 ns.</summary>
+        Friend ReadOnly Property Ticks As Long
+            Get
+                Return New DateTime(1970, 1, 1).Ticks + Seconds * TimeSpan.TicksPerSecond + Nanoseconds \ 100
+            End Get
+        End Property
     End Structure
 
     ''' <summary>An inode item (160 bytes).</summary>

@@ -372,7 +372,7 @@ Partial Public NotInheritable Class BlockMerger
         End Function
     End Class
 
-    ''' <summary>The inode of a regular file: its size and times (Unix seconds).</summary>
+    ''' <summary>The inode of a regular file: its size and times (ticks).</summary>
     Friend NotInheritable Class ExtentRange
         Friend Inode As Long
         Friend Generation As Long
@@ -718,8 +718,8 @@ Partial Public NotInheritable Class BlockMerger
             mapping.SubKey = objectId
             If hasInode Then
                 mapping.SetSize(inode.Size)
-                mapping.SetModifyTime(New DateTime(1970, 1, 1).AddSeconds(inode.ModifiedTime).Ticks)
-                mapping.SetCreateTime(New DateTime(1970, 1, 1).AddSeconds(inode.ChangedTime).Ticks)
+                mapping.SetModifyTime(inode.ModifiedTime)
+                mapping.SetCreateTime(inode.ChangedTime)
             ElseIf records.Count > 0 Then
                 mapping.SetSize(records(records.Count - 1).End2)
             End If

@@ -1,18 +1,15 @@
 Imports Views
 
 ''' <summary>
-''' The Btrfs stage (BlockMerger) in HostContext's scan, on images made here with mkfs.btrfs
-''' --rootdir, which fills a volume from a folder without mounting it.
+''' The Btrfs stage (BlockMerger) in HostContext's scan, on images made here: one device that
+''' mkfs.btrfs --rootdir fills from a folder, and a raid1 set filled through a loop mount.
 ''' </summary>
 Public Class BtrfsStageTests
 
     <Fact>
     Public Sub BtrfsScanListsFoldersAndFilesAndReadsThem()
-        Dim folder As String = ScanEngineTests.NewFolder()
-        Dim content As Dictionary(Of String, Byte()) = FillFolder(Path.Combine(folder, "root"))
-        Dim image As String = Path.Combine(folder, "btrfs.img")
-        MakeImage(image, 128)
-        ScanEngineTests.Run("mkfs.btrfs", "-q -r " & Path.Combine(folder, "root") & " " & image)
+        Dim content As Dictionary(Of String, Byte()) = Nothing
+        Dim image As String = MakeFilledImage(content)
 
         Dim host As HostContext = ScanEngineTests.Scan(image)
         Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(9)(0).GetRoot())
@@ -22,11 +19,101 @@ Public Class BtrfsStageTests
         Assert.Equal("docs", files("notes.txt").GetParent().GetName())
     End Sub
 
+    <Fact>
+    Public Sub BtrfsLeafWithAFailingChecksumIsPassedOver()
+        Dim content As Dictionary(Of String, Byte()) = Nothing
+        Dim image As String = MakeFilledImage(content)
+        ' The names in the first copy of the leaf (metadata is kept twice) are changed, so that
+        ' copy no longer matches its checksum; the second copy is left whole.
+        Dim bytes As Byte() = File.ReadAllBytes(image)
+        Dim name As Byte() = Text.Encoding.ASCII.GetBytes("notes.txt")
+        Dim first As Integer = IndexOf(bytes, name, 0)
+        Dim leaf As Integer = first - first Mod 16384
+        Dim at As Integer = first
+        While at >= 0 AndAlso at < leaf + 16384
+            bytes(at + 6) = AscW("T"c)
+            at = IndexOf(bytes, name, at + 1)
+        End While
+        File.WriteAllBytes(image, bytes)
+
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(9)(0).GetRoot())
+        Assert.False(files.ContainsKey("notes.Txt"))
+        Assert.Equal(content("notes.txt"), ScanEngineTests.ReadAll(files("notes.txt")))
+    End Sub
+
+    Private Shared Function IndexOf(bytes As Byte(), pattern As Byte(), start As Integer) As Integer
+        For index As Integer = start To bytes.Length - pattern.Length
+            If bytes(index) = pattern(0) AndAlso bytes.Skip(index).Take(pattern.Length).SequenceEqual(pattern) Then Return index
+        Next
+        Return -1
+    End Function
+
+    <Fact>
+    Public Sub BtrfsRaid1SetReadsCompressedFilesAlsoWithAMemberMissing()
+        Dim folder As String = ScanEngineTests.NewFolder()
+        Dim images As String() = {Path.Combine(folder, "a.img"), Path.Combine(folder, "b.img")}
+        Dim content As Dictionary(Of String, Byte()) = MakeRaid1(folder, images)
+
+        For Each drives As String() In New String()() {images, New String() {images(0)}, New String() {images(1)}}
+            Dim host As New HostContext(Nothing, drives.Select(Function(image) FillPattern.OpenImage(image)).ToArray(), New KernelItem(drives.Length - 1) {})
+            host.ScanPass(False)
+            host.Stages(9)(0).ReportStatus(TimeConversion.ScanStatus.ScanDone)
+            Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(9)(0).GetRoot())
+            For Each pair In content
+                Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A two-device raid1 set (data and metadata) filled through a loop mount, as --rootdir takes
+    ''' one device only: a file per codec (LZO, zlib, zstd) and one that does not compress.
+    ''' </summary>
+    Private Shared Function MakeRaid1(folder As String, images As String()) As Dictionary(Of String, Byte())
+        Dim content As New Dictionary(Of String, Byte())
+        For Each image As String In images
+            MakeImage(image, 160)
+        Next
+        ScanEngineTests.Run("mkfs.btrfs", "-q -d raid1 -m raid1 " & String.Join(" ", images))
+        Dim loops As String() = images.Select(Function(image) ScanEngineTests.Run("losetup", "-f --show " & image).Trim()).ToArray()
+        Dim mount As String = Path.Combine(folder, "mnt")
+        Directory.CreateDirectory(mount)
+        Try
+            ScanEngineTests.Run("mount", "-o device=" & loops(1) & " " & loops(0) & " " & mount)
+            Try
+                For Each codec As String In {"lzo", "zlib", "zstd"}
+                    ' A folder's compression property passes to the files made in it.
+                    Directory.CreateDirectory(Path.Combine(mount, codec))
+                    ScanEngineTests.Run("btrfs", "property set " & Path.Combine(mount, codec) & " compression " & codec)
+                    content(codec & ".txt") = Text.Encoding.ASCII.GetBytes(String.Concat(Enumerable.Range(0, 20000).Select(Function(row) String.Format("row {0} of {1}" & vbLf, row, codec))))
+                    File.WriteAllBytes(Path.Combine(mount, codec, codec & ".txt"), content(codec & ".txt"))
+                Next
+                content("random.bin") = ScanEngineTests.Jpeg(9, 500000)
+                File.WriteAllBytes(Path.Combine(mount, "random.bin"), content("random.bin"))
+            Finally
+                ScanEngineTests.Run("umount", mount)
+            End Try
+        Finally
+            ScanEngineTests.Run("losetup", "-d " & String.Join(" ", loops))
+        End Try
+        Return content
+    End Function
+
     Private Shared Sub MakeImage(image As String, megabytes As Integer)
         Using stream As New FileStream(image, FileMode.Create)
             stream.SetLength(megabytes * 1048576L)
         End Using
     End Sub
+
+    ''' <summary>A single-device image that mkfs.btrfs fills from a folder made by FillFolder.</summary>
+    Private Shared Function MakeFilledImage(ByRef content As Dictionary(Of String, Byte())) As String
+        Dim folder As String = ScanEngineTests.NewFolder()
+        content = FillFolder(Path.Combine(folder, "root"))
+        Dim image As String = Path.Combine(folder, "btrfs.img")
+        MakeImage(image, 128)
+        ScanEngineTests.Run("mkfs.btrfs", "-q -r " & Path.Combine(folder, "root") & " " & image)
+        Return image
+    End Function
 
     ''' <summary>A small file kept inline in its leaf, a large one in extents, in folders.</summary>
     Private Shared Function FillFolder(root As String) As Dictionary(Of String, Byte())
