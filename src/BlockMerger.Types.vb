@@ -1067,7 +1067,7 @@ Partial Public NotInheritable Class BlockMerger
         End Function
 
         Friend Overrides Function GetDetectionKey() As String
-            Return DisplayName
+            Return String.Format("Btrfs {0}" & vbNewLine & "{1}", GetSize(), String.Join(vbNewLine, Members.Select(Function(member) member.GetDetectionKey())))
         End Function
 
         Friend Overrides Function GetSize() As Long

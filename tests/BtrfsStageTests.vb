@@ -49,6 +49,36 @@ Public Class BtrfsStageTests
     End Function
 
     <Fact>
+    Public Sub SavedBtrfsScanReopensAndReads()
+        Dim content As Dictionary(Of String, Byte()) = Nothing
+        Dim image As String = MakeFilledImage(content)
+        ' The saved volume names its drive by the drive's place in the opened-devices list.
+        Dim drive As StorageDevice2 = FillPattern.OpenImage(image)
+        PageGroups.PendingPages.Clear()
+        PageGroups.PendingPages.Add(drive)
+        BinaryIo.DeviceMap.Clear()
+        BinaryIo.DeviceMap(0) = 0
+        Dim host As New HostContext(Nothing, {drive}, {Nothing})
+        host.ScanPass(False)
+        host.Stages(9)(0).ReportStatus(TimeConversion.ScanStatus.ScanDone)
+        Dim saved As New MemoryStream()
+        BinaryIo.Output = saved
+        BinaryIo.Sequence = 0
+        host.WriteStateSnapshot()
+        saved.Position = 0
+        BinaryIo.Sequence = 0
+        Dim reopened As New HostContext(Nothing, {drive}, {Nothing})
+        reopened.ReadStateSnapshot()
+        PageGroups.PendingPages.Clear()
+
+        Assert.Equal(saved.Length, saved.Position)
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(reopened.Stages(9)(0).GetRoot())
+        For Each pair In content
+            Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub BtrfsRaid1SetReadsCompressedFilesAlsoWithAMemberMissing()
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim images As String() = {Path.Combine(folder, "a.img"), Path.Combine(folder, "b.img")}
