@@ -100,12 +100,12 @@ Partial Public NotInheritable Class SurfaceScanWindow
 
         UiTimer_Tick(Nothing, Nothing)
         _uiTimer.Start()
-        DisplayHelpers.SelectItemByTag(_options.__ncd5602ce965b519bafd0088c, _passSizes(0))
-        DisplayHelpers.SelectItemByTag(_options.__nf0f2c4d7fdec6c54dffde4c4, _passSizes(1))
-        DisplayHelpers.SelectItemByTag(_options.__n10272edd752bf1996c2b9ab0, _passTimeouts(0))
-        DisplayHelpers.SelectItemByTag(_options.__nec0534337d5df9e26fb6601c, _passTimeouts(1))
-        DisplayHelpers.SelectItemByTag(_options.__n8b1f9bc81ec787f14b0c3c79, _passTimeouts(2))
-        CType(_options.__n8eb50286ab0362c490fc21d0, ToggleButton).IsChecked = _throttleEnabled
+        DisplayHelpers.SelectItemByTag(_options.Combo_VT, _passSizes(0))
+        DisplayHelpers.SelectItemByTag(_options.Combo_VT_BALANCE, _passSizes(1))
+        DisplayHelpers.SelectItemByTag(_options.Combo_VT_SPEED, _passTimeouts(0))
+        DisplayHelpers.SelectItemByTag(_options.Combo_PC, _passTimeouts(1))
+        DisplayHelpers.SelectItemByTag(_options.Combo_PC_BALANCE, _passTimeouts(2))
+        CType(_options.btnTogglePower, ToggleButton).IsChecked = _throttleEnabled
         BottomCanvas.Width = 64
         BottomImage.Width = 62
         RefreshMap()
@@ -341,7 +341,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         ' At most one draw is queued, and none sooner than 100 ms after the last draw or resize.
         If _activityOperation Is Nothing OrElse _activityOperation.Status = DispatcherOperationStatus.Completed Then
             If _activityWatch.ElapsedMilliseconds > 100 Then
-                _activityOperation = Application.Current.Dispatcher.BeginInvoke(New UiAction(Sub() DrawActivity()))
+                _activityOperation = Application.Current.Dispatcher.BeginInvoke(New Action(Sub() DrawActivity()))
                 _activityWatch.Restart()
             End If
         End If
@@ -437,13 +437,13 @@ Partial Public NotInheritable Class SurfaceScanWindow
         bitmap.AddDirtyRect(_activityRect)
         bitmap.Unlock()
     End Sub
-    Friend Overrides Function __n132d74fad9f2daac0ec8444f() As RemoteControlBase.Command
+    Friend Overrides Function GetCommand() As RemoteControlBase.Command
         Return _command
     End Function
     Friend Overrides Function GetLabel() As String
         Return _label
     End Function
-    Public Overrides Function __n3ee7befe48ae418606c7f295() As RibbonPartitionTab
+    Public Overrides Function GetRibbonTab() As RibbonPartitionTab
         Return _options
     End Function
 
@@ -456,7 +456,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         End If
         _cancelRequested = True
         ThemeSwitcher.RemoveThemeChanged(New ThemeSwitcher.ThemeChangedHandler(AddressOf OnThemeChanged))
-        _options.ugq()
+        _options.unReload()
     End Sub
 
     Public Overrides Function TryStart() As Boolean
@@ -532,8 +532,8 @@ Partial Public NotInheritable Class SurfaceScanWindow
                 If Not _cancelRequested AndAlso Not Helpers.TraceEnabled Then
                     ScanSession.rhn()
                     Application.Current.Dispatcher.Invoke(New Action(Sub()
-                                                                         CType(_options.__n8eb50286ab0362c490fc21d0, UIElement).IsEnabled = False
-                                                                         CType(_options.__n50596e682f26f157fbc88858, UIElement).IsEnabled = False
+                                                                         CType(_options.btnTogglePower, UIElement).IsEnabled = False
+                                                                         CType(_options.btnPower, UIElement).IsEnabled = False
                                                                          _uiTimer.IsEnabled = False
                                                                      End Sub))
                     Return
@@ -591,12 +591,12 @@ Partial Public NotInheritable Class SurfaceScanWindow
     Friend Function SetThrottleEnabled(ByVal enabled As Boolean) As Boolean
         If enabled = False Then
             Trace.Assert(_fillPattern.Length = 512)
-            If CType(_options.__nb185073269c2187ee3e1260c, ToggleButton).IsChecked Then
+            If CType(_options.rbPowerBantuanDisabledAll, ToggleButton).IsChecked Then
                 Array.Clear(_fillPattern, 0, 512)
-            ElseIf CType(_options.__n9572c5d39701ccabca49f8ab, ToggleButton).IsChecked Then
-                Dim pattern = CType(_options.__na829a8de2ac1314ec33d063d, TextBox).Text
+            ElseIf CType(_options.rbPowerStep, ToggleButton).IsChecked Then
+                Dim pattern = CType(_options.txtFreq_T2, TextBox).Text
                 If pattern.Length = 0 Then
-                    Dialogs.omb("The requested pattern isn't valid", StringResolver.Lookup(-2108086407), MessageBoxImage.Error)
+                    Dialogs.CreateMessage("The requested pattern isn't valid", StringResolver.Lookup(-2108086407), MessageBoxImage.Error)
                     Return False
                 End If
                 ' ASCII encoding turns characters outside ASCII into '?'. The text repeats across
@@ -607,18 +607,18 @@ Partial Public NotInheritable Class SurfaceScanWindow
                     _fillPattern(i) = bytes(j)
                     j = (j + 1) Mod bytes.Length
                 Next
-            ElseIf CType(_options.__nbfa9a12cb06d726380520cd0, ToggleButton).IsChecked Then
-                Dim pattern = CType(_options.__n70ddfe1b835b7300e809bff5, TextBox).Text.Trim
+            ElseIf CType(_options.rbPowerOn, ToggleButton).IsChecked Then
+                Dim pattern = CType(_options.txtFreq_T3, TextBox).Text.Trim
                 ' Exactly two hex digits, parsed through the &H prefix. "E5" gives 229.
                 If pattern.Length <> 2 Then
-                    Dialogs.omb("The requested pattern isn't valid", StringResolver.Lookup(-2108086407), MessageBoxImage.Error)
+                    Dialogs.CreateMessage("The requested pattern isn't valid", StringResolver.Lookup(-2108086407), MessageBoxImage.Error)
                     Return False
                 End If
                 Dim byteVal As Byte
                 Try
                     byteVal = CByte("&H" & pattern)
                 Catch
-                    Dialogs.omb("The requested pattern isn't valid", StringResolver.Lookup(-2108086407), MessageBoxImage.Error)
+                    Dialogs.CreateMessage("The requested pattern isn't valid", StringResolver.Lookup(-2108086407), MessageBoxImage.Error)
                     Return False
                 End Try
                 For i = 0 To 511
@@ -634,12 +634,12 @@ Partial Public NotInheritable Class SurfaceScanWindow
         ' so the estimate counts only running time.
         If _throttleEnabled Then
             _timer.Stop()
-            _options.__nc1b6dacf60ba5017cfc8023c.Text = CObj("Optimistic Mode Enabled")
-            CType(_options.__n5d4ec80a9c8657b1edd7ce8d, UIElement).IsEnabled = True
+            _options.sPowerStep.Text = CObj("Optimistic Mode Enabled")
+            CType(_options.gbFrekuensi, UIElement).IsEnabled = True
         Else
             _timer.Start()
-            _options.__nc1b6dacf60ba5017cfc8023c.Text = CObj("Optimistic Mode Disabled")
-            CType(_options.__n5d4ec80a9c8657b1edd7ce8d, UIElement).IsEnabled = False
+            _options.sPowerStep.Text = CObj("Optimistic Mode Disabled")
+            CType(_options.gbFrekuensi, UIElement).IsEnabled = False
         End If
         Return True
     End Function
@@ -876,11 +876,11 @@ Partial Public NotInheritable Class SurfaceScanWindow
             TraceLog.LogMessage(StringResolver.Lookup(-2108114541), _source.DisplayName, _timer.ElapsedMinutes(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             Me.Dispatcher.Invoke(New Action(Sub()
-                                                CType(_options.__naa8b5354ae464331555354dd, UIElement).IsEnabled = False
-                                                _options.__n66645c0dd4c2ff55cf8feca4.DisableReason = StringResolver.Lookup(-2108114718)
-                                                _options.__nc1b6dacf60ba5017cfc8023c.DisableReason = StringResolver.Lookup(-2108114721)
-                                                CType(_options.__n3c48277024305943f7666b07, UIElement).IsEnabled = False
-                                                CType(_options.__n5d4ec80a9c8657b1edd7ce8d, UIElement).IsEnabled = False
+                                                CType(_options.gbVirtualCCF, UIElement).IsEnabled = False
+                                                _options.sPump.DisableReason = StringResolver.Lookup(-2108114718)
+                                                _options.sPowerStep.DisableReason = StringResolver.Lookup(-2108114721)
+                                                CType(_options.gbVolume, UIElement).IsEnabled = False
+                                                CType(_options.gbFrekuensi, UIElement).IsEnabled = False
                                             End Sub))
 
         Catch ex As Exception
@@ -966,6 +966,25 @@ Partial Public NotInheritable Class SurfaceScanWindow
         SectorPass = 2
         Retries = 3
         Bad = 4
+    End Enum
+
+    ''' <summary>
+    ''' What a read gave, ranked: the activity strip shows the highest since its last draw.
+    ''' </summary>
+    Friend Enum ResultKind As Integer
+        Empty = 0
+        Data = 1
+        Failed = 2
+    End Enum
+
+    ''' <summary>
+    ''' Retry rounds in the order of the ribbon's list: none, stop after one round that recovers
+    ''' nothing, or retry until everything reads.
+    ''' </summary>
+    Friend Enum RetryLimit As Integer
+        None = 0
+        Once = 1
+        Unlimited = 2
     End Enum
 
 End Class

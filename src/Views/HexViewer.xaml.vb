@@ -14,6 +14,20 @@ Partial Public NotInheritable Class HexViewer
   Friend Delegate Sub SelectionStateChangedHandler()
   Friend Delegate Sub ViewModeChangedHandler()
 
+  'how byte offsets are shown
+  Friend Enum ViewMode
+    FILE_HEX
+    FILE_DECIMAL
+    SECTOR_OFFSET
+  End Enum
+
+  'the column a selection covers
+  Friend Enum SelectionArea
+    Hex
+    Ascii
+    Both
+  End Enum
+
   'Some brushes for the separator lines and the selection
   Private Shared _lineBrush As New SolidColorBrush(Colors.DarkBlue)
   Private Shared _selectionBrush As New SolidColorBrush(Colors.Wheat)
@@ -81,6 +95,48 @@ Partial Public NotInheritable Class HexViewer
       End Try
     End If
   End Sub
+
+#Region "Accessors"
+  Friend Sub AddSelectionStateChangedHandler(handler As SelectionStateChangedHandler)
+    AddHandler SelectionStateChanged, handler
+  End Sub
+
+  Friend Sub RemoveSelectionStateChangedHandler(handler As SelectionStateChangedHandler)
+    RemoveHandler SelectionStateChanged, handler
+  End Sub
+
+  Friend Sub AddViewModeChangedHandler(handler As ViewModeChangedHandler)
+    AddHandler ViewModeChanged, handler
+  End Sub
+
+  Friend Sub RemoveViewModeChangedHandler(handler As ViewModeChangedHandler)
+    RemoveHandler ViewModeChanged, handler
+  End Sub
+
+  Friend Function GetCanvas() As System.Windows.Controls.Canvas
+    Return Canvas
+  End Function
+
+  Friend Function GetScrollBar() As System.Windows.Controls.Primitives.ScrollBar
+    Return ScrollBar
+  End Function
+
+  Friend Function GetGotoPanel() As Border
+    Return GotoPanel
+  End Function
+
+  Friend Function GetHexInput() As TextBox
+    Return HexInput
+  End Function
+
+  Friend Function GetDecimalInput() As TextBox
+    Return DecimalInput
+  End Function
+
+  Friend Function GetSectorInput() As TextBox
+    Return SectorInput
+  End Function
+#End Region
 
 #Region "Stream"
   'the underlying Stream object
@@ -787,7 +843,7 @@ Partial Public NotInheritable Class HexViewer
       End If
 
     Catch ex As Exception
-      Dialogs.omb(String.Format(StringResolver.Lookup(-2108083500), ex.Message), StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
+      Dialogs.CreateMessage(String.Format(StringResolver.Lookup(-2108083500), ex.Message), StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
       Return
     End Try
 
@@ -856,7 +912,7 @@ Partial Public NotInheritable Class HexViewer
         Throw New Helpers.EngineException()
       End If
     Catch ex As Exception
-      Dialogs.omb(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
+      Dialogs.CreateMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
       ' Returning False after the message keeps the search from starting.
       Return False
     End Try
@@ -1089,7 +1145,7 @@ Partial Public NotInheritable Class HexViewer
       'jump to the found byte
       ScrollToOffset(_foundOffset)
     Else
-      Dialogs.omb(StringResolver.Lookup(-2108051854), StringResolver.Lookup(-2108051895), MessageBoxImage.Asterisk)
+      Dialogs.CreateMessage(StringResolver.Lookup(-2108051854), StringResolver.Lookup(-2108051895), MessageBoxImage.Asterisk)
     End If
 
     'close the panel

@@ -27,7 +27,13 @@ Partial Public NotInheritable Class MainPageView
 
     End Sub
 
-    Friend Overrides Function __n132d74fad9f2daac0ec8444f() As Command
+    Friend Function GetHexViewer() As HexViewer
+
+        Return Me.GetRecoveryController
+
+    End Function
+
+    Friend Overrides Function GetCommand() As Command
 
         Return Me._command
 
@@ -39,7 +45,7 @@ Partial Public NotInheritable Class MainPageView
 
     End Function
 
-    Public Overrides Function __n3ee7befe48ae418606c7f295() As RibbonPartitionTab
+    Public Overrides Function GetRibbonTab() As RibbonPartitionTab
 
         Return Me._pageBindings
 

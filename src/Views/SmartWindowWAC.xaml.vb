@@ -106,7 +106,7 @@ Namespace Views
         Private Sub btnPower_Click(sender As Object, e As RoutedEventArgs)
             Dim message = StringResolver.Lookup(-2108158600) + Environment.NewLine + StringResolver.Lookup(-2108158675)
             ' The dialog defaults to No, so only an explicit Yes requests cancellation.
-            Dim result = Dialogs.ShowMessage(message, StringResolver.Lookup(-2108158691), MessageBoxImage.Question, MessageBoxButton.YesNo, MessageBoxResult.No)
+            Dim result = Dialogs.CreateMessage(message, StringResolver.Lookup(-2108158691), MessageBoxImage.Question, MessageBoxButton.YesNo, MessageBoxResult.No)
             If result = MessageBoxResult.Yes Then
                 TraceLog.LogPrefixed(StringResolver.Lookup(-2108158488), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Me.m_contextRibbon._cancelRequested = True

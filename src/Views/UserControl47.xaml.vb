@@ -15,6 +15,34 @@ Public NotInheritable Class ProgressView
       SetValue(HideWhenDoneProperty, value)
     End Set
   End Property
+  ''' <summary>
+  ''' The caption shown beside the bar.
+  ''' </summary>
+  Public Shared ReadOnly LabelProperty As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("Label", GetType(String),
+      GetType(ProgressView), New System.Windows.FrameworkPropertyMetadata(String.Empty))
+  Public Property Label As String
+    Get
+      Return CStr(GetValue(LabelProperty))
+    End Get
+    Set(ByVal value As String)
+      SetValue(LabelProperty, value)
+    End Set
+  End Property
+
+  ''' <summary>
+  ''' The tooltip shown while the view is disabled.
+  ''' </summary>
+  Public Shared ReadOnly DisableReasonProperty As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("DisableReason", GetType(String),
+      GetType(ProgressView), New System.Windows.FrameworkPropertyMetadata(String.Empty))
+  Public Property DisableReason As String
+    Get
+      Return CStr(GetValue(DisableReasonProperty))
+    End Get
+    Set(ByVal value As String)
+      SetValue(DisableReasonProperty, value)
+    End Set
+  End Property
+
   Sub New()
 
     ' This call is required by the designer.

@@ -46,15 +46,15 @@ Namespace Views
 
             Select Case pg.GetHexViewer().GetViewMode()
 
-                Case HexViewer.ViewMode.Text
+                Case HexViewer.ViewMode.FILE_DECIMAL
 
                     ModeOneToggle.IsChecked = True
 
-                Case HexViewer.ViewMode.Hex
+                Case HexViewer.ViewMode.FILE_HEX
 
                     ModeZeroToggle.IsChecked = True
 
-                Case HexViewer.ViewMode.Mixed
+                Case HexViewer.ViewMode.SECTOR_OFFSET
 
                     ModeTwoToggle.IsChecked = True
 
@@ -81,19 +81,19 @@ Namespace Views
 
         Private Sub ModeZeroToggle_Click(sender As Object, e As RoutedEventArgs)
 
-            pg.GetHexViewer().SetViewMode(HexViewer.ViewMode.Hex)
+            pg.GetHexViewer().SetViewMode(HexViewer.ViewMode.FILE_HEX)
 
         End Sub
 
         Private Sub ModeOneToggle_Click(sender As Object, e As RoutedEventArgs)
 
-            pg.GetHexViewer().SetViewMode(HexViewer.ViewMode.Text)
+            pg.GetHexViewer().SetViewMode(HexViewer.ViewMode.FILE_DECIMAL)
 
         End Sub
 
         Private Sub ModeTwoToggle_Click(sender As Object, e As RoutedEventArgs)
 
-            pg.GetHexViewer().SetViewMode(HexViewer.ViewMode.Mixed)
+            pg.GetHexViewer().SetViewMode(HexViewer.ViewMode.SECTOR_OFFSET)
 
         End Sub
 
