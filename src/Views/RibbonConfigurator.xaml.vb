@@ -173,9 +173,7 @@ Partial Public NotInheritable Class PartitionManagerView
         If ShowFileSaver(StringResolver.Lookup(-2108155417), StringResolver.Lookup(-2108155456), StringResolver.Lookup(-2108155464), source, fileName) Then
             Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Raw, source)
             If image IsNot Nothing Then
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
-#End If
             End If
         End If
     End Sub
@@ -194,9 +192,7 @@ Partial Public NotInheritable Class PartitionManagerView
             End If
             Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Vhd, source)
             If image IsNot Nothing Then
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
-#End If
             End If
         End If
     End Sub
@@ -210,9 +206,7 @@ Partial Public NotInheritable Class PartitionManagerView
             If image IsNot Nothing Then
                 ' Passing the selected tab puts the new page right after it. If no tab is
                 ' selected, the default position is used.
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True, DisplayHelpers._currentDevice.PageTabs.SelectedItem)
-#End If
             End If
         End If
     End Sub
@@ -487,9 +481,7 @@ Partial Public NotInheritable Class PartitionManagerView
         Next
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157841), sources.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         For i As Integer = 0 To sources.Count - 1
-#If HEX_PART Then
             AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108157875), sources(i).DisplayName), New MainPageView(sources(i)), True, i = 0)
-#End If
         Next
     End Sub
 
