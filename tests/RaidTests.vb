@@ -1,12 +1,12 @@
 Public Class RaidTests
 
-    Private Const Stripe As Integer = 4096
+    Friend Const Stripe As Integer = 4096
 
     ' Left-symmetric RAID 5 over three members, one cycle of three stripe rows: the cell is the
     ' data block of the cycle that the member holds in that row, -1 its parity block.
     Private Shared ReadOnly LeftSymmetric As Integer(,) = {{0, 1, -1}, {3, -1, 2}, {-1, 4, 5}}
 
-    Private Shared Function KnownBytes(size As Integer) As Byte()
+    Friend Shared Function KnownBytes(size As Integer) As Byte()
         Dim data(size - 1) As Byte
         Call New Random(12).NextBytes(data)
         Return data
@@ -14,7 +14,7 @@ Public Class RaidTests
 
     ' Cuts members from data by a layout grid that repeats every grid row count; each member is
     ' given extra zero sectors after its data.
-    Private Shared Function Cut(data As Byte(), grid As Integer(,), extraSectors As Integer) As Byte()()
+    Friend Shared Function Cut(data As Byte(), grid As Integer(,), extraSectors As Integer) As Byte()()
         Dim rowsPerCycle As Integer = grid.GetLength(0)
         Dim memberCount As Integer = grid.GetLength(1)
         Dim blocksPerCycle As Integer = 0
@@ -49,7 +49,7 @@ Public Class RaidTests
     End Function
 
     ' Writes each member to an image file and opens it as the program opens images.
-    Private Shared Function Open(members As Byte()()) As List(Of StorageDevice2)
+    Friend Shared Function Open(members As Byte()()) As List(Of StorageDevice2)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "raidtests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Dim devices As New List(Of StorageDevice2)
@@ -61,7 +61,7 @@ Public Class RaidTests
         Return devices
     End Function
 
-    Private Shared Sub AssertReadsBack(expected As Byte(), volume As StorageDevice2)
+    Friend Shared Sub AssertReadsBack(expected As Byte(), volume As StorageDevice2)
         Assert.Equal(CLng(expected.Length), volume.GetSize())
         Dim actual(expected.Length - 1) As Byte
         ' An odd piece first, so reads that cross stripe boundaries are taken too.

@@ -128,7 +128,7 @@ Partial Public NotInheritable Class MainRibbonView
             Dim categoryIndex As Integer = CategoryCombo.SelectedIndex
             ' Nothing happens when the combo already matches the board's category, so a selection
             ' that changes nothing triggers no rebuild.
-            Dim currentCategory As Integer = CInt(_mainWindow.GetBoard().uhy())
+            Dim currentCategory As Integer = CInt(_mainWindow.GetShape().GetSpare())
             If categoryIndex <> currentCategory Then
                 TraceLog.LogPrefixed(StringResolver.Lookup(-2108158085), categoryIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 _updatingChoices = True
@@ -153,7 +153,7 @@ Partial Public NotInheritable Class MainRibbonView
 
     Private Sub OnChoiceComboSelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         ' Ignored during a rebuild, and ignored when the board already has this choice.
-        If _mainWindow IsNot Nothing AndAlso Not _updatingChoices AndAlso ChoiceCombo.SelectedIndex <> _mainWindow.GetBoard().uia() Then
+        If _mainWindow IsNot Nothing AndAlso Not _updatingChoices AndAlso ChoiceCombo.SelectedIndex <> _mainWindow.GetShape().GetExtra() Then
             TraceLog.LogPrefixed(StringResolver.Lookup(-2108158114), ChoiceCombo.SelectedIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' The indices are read when the dispatcher runs the call, not when the event fires.
             ProgressRunner.RunWithProgress(Sub(state) System.Windows.Application.Current.Dispatcher.Invoke(Sub() _mainWindow.ToggleCell(CategoryCombo.SelectedIndex, ChoiceCombo.SelectedIndex)), Nothing, False, StringResolver.Lookup(-2108158966))
@@ -163,7 +163,7 @@ Partial Public NotInheritable Class MainRibbonView
     Private Sub OnActionButtonClick(sender As System.Object, e As System.Windows.RoutedEventArgs)
         If _mainWindow IsNot Nothing Then
             TraceLog.LogPrefixed(StringResolver.Lookup(-2108158158), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _mainWindow.rxq()
+            _mainWindow.ShowResult()
         End If
     End Sub
 
@@ -181,6 +181,88 @@ Partial Public NotInheritable Class MainRibbonView
             _mainWindow.ApplyPermutation()
         End If
     End Sub
+#End Region
+
+#Region "Controls"
+    Friend Function GetPrimaryCombo() As Fluent.ComboBox
+        Return PrimaryCombo
+    End Function
+
+    Friend Function GetSecondaryCombo() As Fluent.ComboBox
+        Return SecondaryCombo
+    End Function
+
+    Friend Function GetFirstButton() As Fluent.Button
+        Return FirstButton
+    End Function
+
+    Friend Function GetStopButton() As Fluent.Button
+        Return SecondButton
+    End Function
+
+    Friend Function GetSecondaryGroup() As Fluent.RibbonGroupBox
+        Return SecondaryGroup
+    End Function
+
+    Friend Function GetHalveTip() As Fluent.ScreenTip
+        Return HalveTip
+    End Function
+
+    Friend Function GetDoubleTip() As Fluent.ScreenTip
+        Return DoubleTip
+    End Function
+
+    Friend Function GetToolsGroup() As Fluent.RibbonGroupBox
+        Return TogglesGroup
+    End Function
+
+    Friend Function GetFirstToggle() As Fluent.ToggleButton
+        Return FirstToggle
+    End Function
+
+    Friend Function GetSecondToggle() As Fluent.ToggleButton
+        Return SecondToggle
+    End Function
+
+    Friend Function GetThirdToggle() As Fluent.ToggleButton
+        Return ThirdToggle
+    End Function
+
+    Friend Function GetDisplayGroup() As Fluent.RibbonGroupBox
+        Return DisplayGroup
+    End Function
+
+    Friend Function GetDivisorCombo() As Fluent.ComboBox
+        Return DivisorCombo
+    End Function
+
+    Friend Function GetValueText() As System.Windows.Controls.TextBlock
+        Return ValueText
+    End Function
+
+    Friend Function GetValueGroup() As Fluent.RibbonGroupBox
+        Return ValueGroup
+    End Function
+
+    Friend Function GetOptionsGroup() As Fluent.RibbonGroupBox
+        Return OptionsGroup
+    End Function
+
+    Friend Function GetApplyButton() As Fluent.Button
+        Return ResetButton
+    End Function
+
+    Friend Function GetApplyTip() As Fluent.ScreenTip
+        Return ResetTip
+    End Function
+
+    Friend Function GetActionsGroup() As Fluent.RibbonGroupBox
+        Return ActionsGroup
+    End Function
+
+    Friend Function GetActionTip() As Fluent.ScreenTip
+        Return ActionTip
+    End Function
 #End Region
 End Class
 End Namespace

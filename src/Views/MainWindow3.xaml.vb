@@ -46,6 +46,14 @@ Partial Public NotInheritable Class MainWindow3
     ''' Tried from largest to smallest, so the largest period whose peaks all pass is chosen. Period
     ''' 1 has no neighbours to test, so it always passes if the combo offers it.
     ''' </summary>
+    ''' <summary>
+    ''' The order of the search-mode combo's items.
+    ''' </summary>
+    Friend Enum SearchMode
+        Random
+        Sequential
+    End Enum
+
     Private Shared ReadOnly CandidatePeriods As Integer() = {2048, 1024, 512, 256, 128, 64, 32, 16, 8, 4, 2, 1}
 
     Public Sub New(devices As List(Of Object))
@@ -889,15 +897,21 @@ Partial Public NotInheritable Class MainWindow3
 
             RefreshProfiles()
         Catch ex As ValidationException
-            Dialogs.ShowMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
+            Dialogs.CreateMessage(ex.Message, StringResolver.Lookup(-2108086407), MessageBoxImage.Hand)
             Return
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Builds the layout from the scores and lists the disks in their current column order.
+    ''' </summary>
     Private Sub ShowLayoutView()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetScope(), "n!TT2T:VT)", args)
+        Dim names As New List(Of String)
+        BuildLayout()
+        For column As Integer = 0 To ItemIndices.Count - 1
+            names.Add(If(ItemIndices(column) >= 0, GetItem(column).DisplayName, StringResolver.Lookup(-2108114162)))
+        Next column
+        ResultList.ItemsSource = names
     End Sub
 
     Private Sub OnProgressTick(sender As Object, e As EventArgs)
@@ -1214,33 +1228,45 @@ Partial Public NotInheritable Class MainWindow3
     End Sub
 
     Friend Sub ShowStartMessage()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetScope(), "R[]_4T:VTd", args)
+        ShowView(0)
     End Sub
 
     Friend Sub ShowCompleteMessage()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetScope(), "kaS!-T:VT^", args)
+        ShowView(1)
     End Sub
 
     Friend Sub ShowErrorMessage()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetScope(), "#+M$JT:VT_", args)
+        ShowView(2)
     End Sub
 
     Friend Sub ShowCancelMessage()
-        Dim args As Object() = New Object(0) {}
-        args(0) = Me
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetScope(), ">aq.KT:VT`", args)
+        ShowView(3)
     End Sub
 
     Friend Sub ShowHelpMessage()
         Dim args As Object() = New Object(0) {}
         args(0) = Me
-        ScriptHost.GetInstance().Invoke(ScriptHost.GetScope(), "5F@k+T:VUD", args)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "5F@k+T:VUD", args)
+    End Sub
+
+    ''' <summary>
+    ''' View 0 shows the search's progress, 1 the mean profile, 2 the profile of each disk and 3 the
+    ''' layout board; the toggle of the view shown is checked. Outside the layout view the actions
+    ''' stay off, and in it the slice length cannot change.
+    ''' </summary>
+    Private Sub ShowView(view As Integer)
+        TopPanel.Visibility = If(view = 0, Visibility.Visible, Visibility.Collapsed)
+        MiddlePanel.Visibility = If(view = 1 OrElse view = 2, Visibility.Visible, Visibility.Collapsed)
+        Chart.Visibility = If(view = 1, Visibility.Visible, Visibility.Collapsed)
+        BottomPanel.Visibility = If(view = 2, Visibility.Visible, Visibility.Collapsed)
+        DetailPanel.Visibility = If(view = 3, Visibility.Visible, Visibility.Collapsed)
+        _ribbon.GetFirstToggle().IsChecked = view = 1
+        _ribbon.GetSecondToggle().IsChecked = view = 2
+        _ribbon.GetThirdToggle().IsChecked = view = 3
+        _ribbon.GetSecondaryGroup().IsEnabled = view <> 3
+        _ribbon.GetActionsGroup().IsEnabled = False
+        RedrawCharts()
+        UpdateTips()
     End Sub
 
     Private Sub ResultList_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
@@ -1256,6 +1282,18 @@ Partial Public NotInheritable Class MainWindow3
 
     Partial Friend NotInheritable Class SeriesView
         Inherits Series
+
+        ''' <summary>
+        ''' One sample per sector of the 4 MiB block read at offset and of the 16 KiB after it.
+        ''' </summary>
+        Friend Sub New(offset As Long, channelCount As Integer)
+            SampleLength = offset
+            Channels = New Single(channelCount - 1)() {}
+            For index As Integer = 0 To channelCount - 1
+                Channels(index) = New Single(8223) {}
+            Next index
+            ZeroChannel = New Single(8223) {}
+        End Sub
 
         Friend Function Remap(order As List(Of Integer)) As Series
             Dim result As New Series()

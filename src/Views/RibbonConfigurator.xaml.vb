@@ -392,9 +392,7 @@ Partial Public NotInheritable Class PartitionManagerView
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108154172), Ribbon._checkedDisks.Count, Ribbon._checkedPartitions.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
         If CheckCanDeleteMode(ActionKind.Analyze) Then
-#If LAYOUT_PART Then
             AddPage(DisplayHelpers._currentDevice, StringResolver.Lookup(-2108154203), New MainWindow3(Ribbon.ResolveSelection()), True, True)
-#End If
         End If
     End Sub
 
@@ -542,9 +540,7 @@ Partial Public NotInheritable Class PartitionManagerView
     Private Sub btnLostCluster_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157897), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
-#If LAYOUT_PART Then
         AddPage(DisplayHelpers._currentDevice, StringResolver.Lookup(-2108157939), New SectorLayoutPage(Ribbon.ResolveSelection()), True, True)
-#End If
     End Sub
 
     Private Sub btnSettings_Click(sender As Object, e As RoutedEventArgs)

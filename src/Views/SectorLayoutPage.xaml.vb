@@ -2,7 +2,21 @@ Imports System.Windows.Controls
 Namespace Views
 Partial Public NotInheritable Class SectorLayoutPage
     Inherits ShapeResolver
-    Private ribbonTab As New SectorLayoutTab(Me)
+    ''' <summary>
+    ''' The items of the ribbon's parity-start and parity-shift combos, in order.
+    ''' </summary>
+    Friend Enum LayoutDirection
+        FromStart
+        FromEnd
+        BeforeStart
+    End Enum
+    Friend Enum ShiftDirection
+        Forward
+        Backward
+        DoubleForward
+        DoubleBackward
+    End Enum
+    Private ribbonTab As New SectorLayoutRibbonTab(Me)
     Private pageCommand As RemoteControlBase.Command = RemoteControlBase.Command.ShowLayout
     Private pageLabel As String = StringResolver.Lookup(-2108113268)
     Public Sub New(ByVal image_files As List(Of Object))
@@ -164,6 +178,16 @@ Partial Public NotInheritable Class SectorLayoutPage
             Next
             .Redraw()
         End With
+    End Sub
+    ''' <summary>
+    ''' Lists the disks in column order; a missing-disk column has no device to name.
+    ''' </summary>
+    Friend Sub RefreshLayoutList()
+        Dim names As New List(Of String)
+        For column As Integer = 0 To ItemIndices.Count - 1
+            names.Add(If(ItemIndices(column) >= 0, GetItem(column).DisplayName, StringResolver.Lookup(-2108114162)))
+        Next
+        LayoutList.ItemsSource = names
     End Sub
     Friend Overrides Sub FlushState()
     End Sub

@@ -134,5 +134,52 @@ Partial Public NotInheritable Class SectorLayoutRibbonTab
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108161673), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
+    Friend Function GetFilterFieldCombo() As Fluent.ComboBox
+        Return FilterFieldCombo
+    End Function
+
+    Friend Function GetFilterOperatorCombo() As Fluent.ComboBox
+        Return FilterOperatorCombo
+    End Function
+
+    Friend Function GetFilterValueCombo() As Fluent.ComboBox
+        Return FilterValueCombo
+    End Function
+
+    Friend Function GetSortFieldCombo() As Fluent.ComboBox
+        Return SortFieldCombo
+    End Function
+
+    Friend Function GetSortTextBox() As Fluent.TextBox
+        Return SortTextBox
+    End Function
+
+    Friend Function GetSortOrderCombo() As Fluent.ComboBox
+        Return SortOrderCombo
+    End Function
+
+    Friend Function GetRefreshButton() As Fluent.Button
+        Return RefreshButton
+    End Function
+
+    Friend Function GetExportButton() As Fluent.Button
+        Return ExportButton
+    End Function
+
+    Friend Function GetNewButton() As Fluent.Button
+        Return NewButton
+    End Function
+
+    Friend Function GetOpenButton() As Fluent.Button
+        Return OpenButton
+    End Function
+
+    Friend Function GetNewScreenTip() As Fluent.ScreenTip
+        Return NewScreenTip
+    End Function
+
+    Friend Function GetOpenScreenTip() As Fluent.ScreenTip
+        Return OpenScreenTip
+    End Function
 End Class
 End Namespace
