@@ -43,10 +43,6 @@ Partial Public NotInheritable Class MainWindow3
     Private _progressTimer As New DispatcherTimer
 
     ''' <summary>
-    ''' Tried from largest to smallest, so the largest period whose peaks all pass is chosen. Period
-    ''' 1 has no neighbours to test, so it always passes if the combo offers it.
-    ''' </summary>
-    ''' <summary>
     ''' The order of the search-mode combo's items.
     ''' </summary>
     Friend Enum SearchMode
@@ -54,6 +50,10 @@ Partial Public NotInheritable Class MainWindow3
         Sequential
     End Enum
 
+    ''' <summary>
+    ''' Tried from largest to smallest, so the largest period whose peaks all pass is chosen. Period
+    ''' 1 has no neighbours to test, so it always passes if the combo offers it.
+    ''' </summary>
     Private Shared ReadOnly CandidatePeriods As Integer() = {2048, 1024, 512, 256, 128, 64, 32, 16, 8, 4, 2, 1}
 
     Public Sub New(devices As List(Of Object))
