@@ -8,8 +8,12 @@ Friend Module FileIo
 	Private accessRights() As UInteger = Nothing
 	Friend Initialized As Boolean = False
 
+	''' <summary>
+	''' The desired access for each FileAccess value: Read, Write, ReadWrite.
+	''' </summary>
 	Friend Sub Initialize()
-		ScriptHost.GetInstance().Invoke(ScriptHost.GetContext(), ",b(3hT:VTR", Nothing)
+		accessRights = New UInteger() {0UI, &H80000000UI, &H40000000UI, &HC0000000UI}
+		Initialized = True
 	End Sub
 
 	''' <summary>

@@ -18,6 +18,10 @@ Public MustInherit Class ScanTask
     Friend Worker As Thread
     Friend StopRequested As Boolean
     Friend RetryPending As Boolean
+    ''' <summary>
+    ''' Set while the page's results panel is shown; FinishAppend clears it when the panel is hidden.
+    ''' </summary>
+    Friend AppendMode As Boolean
 
     Public Event StateChanged As StateChangedHandler
     Public Event ProgressChanged As ProgressChangedHandler
@@ -100,6 +104,10 @@ Public MustInherit Class ScanTask
             Worker = New Thread(New ThreadStart(AddressOf RunWorker))
             Worker.Start()
         End If
+    End Sub
+
+    Friend Sub FinishAppend()
+        AppendMode = False
     End Sub
 
     Friend Sub StopWorker()

@@ -128,24 +128,6 @@ Friend NotInheritable Class BlockMerger
     End Function
 End Class
 
-Namespace Views
-    ''' <summary>
-    ''' The recovery page (Views/mainPage.xaml.vb) that owns a scan; the members the scan calls.
-    ''' </summary>
-    Public NotInheritable Class ExtractWindow
-        Friend Sub ReportFileProgress(name As String, detail As String, fraction As Double)
-        End Sub
-
-        Friend Function GetDetailProgress() As System.Windows.Controls.ProgressBar
-            Return Nothing
-        End Function
-
-        Friend Function GetDetailLabel() As System.Windows.Controls.Label
-            Return Nothing
-        End Function
-    End Class
-End Namespace
-
 ''' <summary>
 ''' The media check (MediaFileChecker.vb, its own issue) is not in the build yet. Until it is, this
 ''' stands in with the members the scan uses, and checks no file.

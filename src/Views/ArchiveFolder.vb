@@ -52,6 +52,13 @@ Friend MustInherit Class ArchiveFolder
     End Function
 
     ''' <summary>
+    ''' The licence level that saving or copying this file needs: the level of the stage that found it.
+    ''' </summary>
+    Friend Function GetAccessLevel() As AccessChecks.AccessLevel
+        Return CType(CType(GetTag(), StorageDevice).GetDeviceStatus(), AccessChecks.AccessLevel)
+    End Function
+
+    ''' <summary>
     ''' The extension without its dot, or an empty string.
     ''' </summary>
     Friend Function GetExtension() As String

@@ -20,7 +20,7 @@ Partial Public NotInheritable Class ExportRibbon
     Friend Sub CollectRows(rows As List(Of TableWriter.TableRow), path As String, folder As FolderNode, includeAll As Boolean)
         ' The path grows by one folder name per level, so each row carries the full path of its
         ' folder.
-        path = Helpers.ResolveString(path) & folder.DisplayName
+        path = Helpers.ResolveString(path) & folder.GetName()
         ' Once the run is finished or cancelled, recursion stops. The caller still writes whatever
         ' rows were gathered so far.
         If ProgressRunner._isFinished Then : Exit Sub : End If
@@ -37,8 +37,8 @@ Partial Public NotInheritable Class ExportRibbon
         For i As Integer = 0 To folder.Files.Count - 1
             If ProgressRunner._isFinished Then : Exit For : End If
             archive = folder.Files(i)
-            Dim name As String = archive.DisplayName
-            For j As Integer = 0 To archive.GetCount() - 1
+            Dim name As String = archive.GetName()
+            For j As Integer = 0 To archive.GetEntryCount() - 1
                 entry = archive.GetEntry(j)
                 ' Net effect: a row is added when includeAll is set or the entry is checked. If
                 ' the state is Nothing it also passes, because GetValueOrDefault gives False and
@@ -102,7 +102,7 @@ Partial Public NotInheritable Class ExportRibbon
                                            Dim secondCount As Long = 0, fourthCount As Long = 0, thirdCount As Long = 0, fifthCount As Long = 0
                                            clock = New UptimeClock
                                            Try
-                                               root = Presenter.Host().GetRootNode()
+                                               root = Presenter.Host().GetHostReference()
                                                ' Create truncates an existing file. FileShare.Read
                                                ' lets other programs read the file while it is
                                                ' being written.
@@ -128,7 +128,7 @@ Partial Public NotInheritable Class ExportRibbon
                                                stream.Close()
                                            Catch ex As Exception
                                                TraceLog.LogMessage(StringResolver.Lookup(-2108156170), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                                               Dialogs.ShowMessage(StringResolver.Lookup(-2108156205) & Environment.NewLine & StringResolver.Lookup(-2108156287) & Environment.NewLine & ex.Message, StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
+                                               Dialogs.CreateMessage(StringResolver.Lookup(-2108156205) & Environment.NewLine & StringResolver.Lookup(-2108156287) & Environment.NewLine & ex.Message, StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
                                            End Try
                                            ' The elapsed time is logged whether or not the export
                                            ' failed.
@@ -162,22 +162,22 @@ Partial Public NotInheritable Class ExportRibbon
 
     Private Sub ViewZeroButton_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159743), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.Job.NotifyScopeChanged(ExtractWindow.ExtractJob.ExtractScope.Abs)
+        Presenter.extract_job.NotifyScopeChanged(ExtractWindow.ExtractJob.ExtractScope.All)
     End Sub
 
     Private Sub ViewTwoButton_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159716), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.Job.NotifyScopeChanged(ExtractWindow.ExtractJob.ExtractScope.Uns)
+        Presenter.extract_job.NotifyScopeChanged(ExtractWindow.ExtractJob.ExtractScope.CheckedOnly)
     End Sub
 
     Private Sub ViewOneButton_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159505), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.Job.NotifyScopeChanged(ExtractWindow.ExtractJob.ExtractScope.Unf)
+        Presenter.extract_job.NotifyScopeChanged(ExtractWindow.ExtractJob.ExtractScope.FirstOnly)
     End Sub
 
     Private Sub ViewThreeButton_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159547), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        With Presenter.Job
+        With Presenter.extract_job
             .Cancelled = True
         End With
     End Sub
@@ -197,25 +197,25 @@ Partial Public NotInheritable Class ExportRibbon
 
     Private Sub ModeSecondToggle_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159569), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.GridView.SetCurrentModel(PixelGridView.GridModel.MarkAll)
+        Presenter.ViewModeSelector.SetCurrentModel(PixelGridView.GridModel.MarkAll)
         ResetModeToggles(ModeSecondToggle)
     End Sub
 
     Private Sub ModeThirdToggle_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159610), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.GridView.SetCurrentModel(PixelGridView.GridModel.MarkNotUsed)
+        Presenter.ViewModeSelector.SetCurrentModel(PixelGridView.GridModel.MarkNotUsed)
         ResetModeToggles(ModeThirdToggle)
     End Sub
 
     Private Sub ModeFourthToggle_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159586), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.GridView.SetCurrentModel(PixelGridView.GridModel.MarkJustUsed)
+        Presenter.ViewModeSelector.SetCurrentModel(PixelGridView.GridModel.MarkJustUsed)
         ResetModeToggles(ModeFourthToggle)
     End Sub
 
     Private Sub ModeFifthToggle_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159884), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.GridView.SetCurrentModel(PixelGridView.GridModel.MarkFiltered)
+        Presenter.ViewModeSelector.SetCurrentModel(PixelGridView.GridModel.MarkFiltered)
         ResetModeToggles(ModeFifthToggle)
     End Sub
 
@@ -265,21 +265,21 @@ Partial Public NotInheritable Class ExportRibbon
                         Diagnostics.Trace.Assert(ViewItemBase.Counter = 0)
                         ' A single-entry archive always takes this branch, whatever the output
                         ' kind.
-                        If (archive.GetCount() = 1) Or (.Output = FileFilter.OutputKind.All) Then
-                            For j As Integer = 0 To archive.GetCount() - 1
+                        If (archive.GetEntryCount() = 1) Or (.Output = FileFilter.OutputKind.All) Then
+                            For j As Integer = 0 To archive.GetEntryCount() - 1
                                 entry = archive.GetEntry(j)
                                 ' Both size bounds are inclusive. For example, MinSize 1024 and
                                 ' MaxSize 1024 mark only entries of exactly 1024 bytes.
-                                If (entry.GetSize() >= .MinSize AndAlso entry.GetSize() <= .MaxSize) Then entry.ApplyChecked(mark)
+                                If (entry.GetSize() >= .MinSize AndAlso entry.GetSize() <= .MaxSize) Then entry.IsChecked = mark
                             Next
                         Else
                             Select Case .Output 'which to mark
                                 Case FileFilter.OutputKind.First
                                     firstEntry = archive.GetEntry(0)
-                                    If firstEntry.GetSize() >= .MinSize AndAlso firstEntry.GetSize() <= .MaxSize Then firstEntry.ApplyChecked(mark)
+                                    If firstEntry.GetSize() >= .MinSize AndAlso firstEntry.GetSize() <= .MaxSize Then firstEntry.IsChecked = mark
                                 Case FileFilter.OutputKind.Last
-                                    lastEntry = archive.GetEntry(archive.GetCount() - 1)
-                                    If lastEntry.GetSize() >= .MinSize AndAlso lastEntry.GetSize() <= .MaxSize Then lastEntry.ApplyChecked(mark)
+                                    lastEntry = archive.GetEntry(archive.GetEntryCount() - 1)
+                                    If lastEntry.GetSize() >= .MinSize AndAlso lastEntry.GetSize() <= .MaxSize Then lastEntry.IsChecked = mark
                                 ' Any other output kind throws, so new kinds must be handled here.
                                 Case Else : Throw New Helpers.EngineException()
                             End Select
@@ -330,14 +330,14 @@ Partial Public NotInheritable Class ExportRibbon
             End If
         Catch exc As Exception
             FormatDropDown.IsDropDownOpen = False
-            Dialogs.ShowMessage(String.Format("I cannot make the filter because{0}{1}{0}The action is skipped.{0}You should mark/unmark by changing original mark/unmark conditions of the all items.", Environment.NewLine, exc.Message), StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
+            Dialogs.CreateMessage(String.Format("I cannot make the filter because{0}{1}{0}The action is skipped.{0}You should mark/unmark by changing original mark/unmark conditions of the all items.", Environment.NewLine, exc.Message), StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
             TraceLog.LogPrefixed(StringResolver.Lookup(-2108159132), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Exit Sub
         End Try
         ' Equal bounds are allowed and select one exact size.
         If (high < low) Then
             FormatDropDown.IsDropDownOpen = False
-            Dialogs.ShowMessage("The 'first' size is bigger than the 'last' size.", StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
+            Dialogs.CreateMessage("The 'first' size is bigger than the 'last' size.", StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
             TraceLog.LogPrefixed(StringResolver.Lookup(-2108159227), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Exit Sub
         End If
@@ -350,7 +350,7 @@ Partial Public NotInheritable Class ExportRibbon
             End With
         Catch exc As Exception
             FormatDropDown.IsDropDownOpen = False
-            Dialogs.ShowMessage(String.Format("I cannot make the filter because{0}{1}{0}The action is skipped.{0}You should mark/unmark by changing original mark/unmark conditions of the all items.", Environment.NewLine, exc.Message), StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
+            Dialogs.CreateMessage(String.Format("I cannot make the filter because{0}{1}{0}The action is skipped.{0}You should mark/unmark by changing original mark/unmark conditions of the all items.", Environment.NewLine, exc.Message), StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
             TraceLog.LogPrefixed(StringResolver.Lookup(-2108159015), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Exit Sub
         End Try
@@ -360,14 +360,14 @@ Partial Public NotInheritable Class ExportRibbon
         If GroupByCombo.SelectedIndex = 1 Then
             If Presenter.FolderTree.SelectedItem Is Nothing Then
                 FormatDropDown.IsDropDownOpen = False
-                Dialogs.ShowMessage("The machine is not selected.", StringResolver.Lookup(-2108086407), Windows.MessageBoxImage.Error)
+                Dialogs.CreateMessage("The machine is not selected.", StringResolver.Lookup(-2108086407), Windows.MessageBoxImage.Error)
                 TraceLog.LogPrefixed(StringResolver.Lookup(-2108159363), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Exit Sub
             Else
                 request.RootNode = DirectCast(Presenter.FolderTree.SelectedItem, FolderNode)
             End If
         Else
-            request.RootNode = Presenter.Host().GetRootNode()
+            request.RootNode = Presenter.Host().GetHostReference()
         End If
         ' The dropdown is closed before the run starts. The request object carries both the root
         ' and the filter as the runner's single argument.
@@ -375,9 +375,9 @@ Partial Public NotInheritable Class ExportRibbon
         With Presenter
             ' The list is rebuilt from the selected archive's stats so it shows the marks after
             ' the run.
-            .StatsList.Items.Clear()
+            .SelectionList.Items.Clear()
             If .SelectedArchive IsNot Nothing Then
-                For Each stat As ExportStatistic In .SelectedArchive.Stats : .StatsList.Items.Add(stat) : Next
+                For Each stat As ExportStatistic In .SelectedArchive.Stats : .SelectionList.Items.Add(stat) : Next
             End If
         End With
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159400), clock.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -403,7 +403,7 @@ Partial Public NotInheritable Class ExportRibbon
 
     Private Sub ModeFirstToggle_Click(ByVal sender As Object, ByVal e As Windows.RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108159535), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Presenter.GridView.SetCurrentModel(PixelGridView.GridModel.MarkNone)
+        Presenter.ViewModeSelector.SetCurrentModel(PixelGridView.GridModel.MarkNone)
         ResetModeToggles(ModeFirstToggle)
     End Sub
 

@@ -16,6 +16,10 @@ Friend Class FileEntry
   Dim _modifyTime As Long
   Protected _checkedState As Boolean?
   Dim _validationState As MediaFileChecker.CheckResult
+  ''' <summary>
+  ''' The version's unreadable and readable runs that the preview's map shows (see PixelGridView.BitSymbol); Nothing when none were recorded.
+  ''' </summary>
+  Friend BadBlocks As Long()
 
   Sub New(parent As ArchiveFolder)
     SetValidationState(MediaFileChecker.CheckResult.NotTested)

@@ -13,10 +13,9 @@ Partial Public NotInheritable Class PixelGridView
 	Friend _containerWindow As ExtractWindow
 	Private _primaryModel As GridModel
 	Private _secondaryModel As GridModel
-	Private _group As FileGroup
+	Private _group As ArchiveFolder
 	Private _groupIndex As Integer
 	Private _currentModel As GridModel
-	Private _viewState As ViewState = Nothing
 
 	Private Shared _labels As String() = New String() {
 		StringResolver.Lookup(-2108045421),
@@ -65,13 +64,12 @@ Partial Public NotInheritable Class PixelGridView
 		Return _currentModel
 	End Function
 
-	Private Sub DrawMap(selection As ProcessModes.PixelBuffer, index As Integer)
+	Private Sub DrawMap(selection As ArchiveFolder, index As Integer)
 		Dim bitmap As WriteableBitmap
 		Dim cellIndex As Long
 		Dim colors As Integer()
 		Dim cellColor As Integer
-		Dim file As ProcessModes.EncodedImage = DirectCast(CObj(DirectCast(selection, VersionedGroup).Item(index)), ProcessModes.EncodedImage)
-		file.Check()
+		Dim file As FileEntry = selection.GetEntry(index)
 		Dim markIndex, pixelIndex As Integer
 		Dim cellCount As Long
 		Dim currentColor As Integer
@@ -86,19 +84,19 @@ Partial Public NotInheritable Class PixelGridView
 		columns = mapWidth \ 4
 		Dim sectorCount, sectorsPerCell As Long
 		Dim lastSector As Long
-		Dim markState As ProcessModes.BitSymbol
+		Dim markState As BitSymbol
 		Dim column, row, offset0, offset1, offset2 As Integer
 		Dim dpiX, dpiY As Double
 
 		If Not (rows = 0 Or columns = 0) Then
 			cellCount = rows * columns
 			colors = New Integer(CInt(cellCount - 1)) {}
-			sectorCount = SizeFormatter.AlignUp(file.GetLength(), 512L) \ 512L
+			sectorCount = SizeFormatter.AlignUp(file.GetSize(), 512L) \ 512L
 			sectorsPerCell = SizeFormatter.AlignUp(sectorCount, cellCount) \ cellCount
 
 			If file.BadBlocks Is Nothing Then
 				For i = 0 To colors.Length - 1
-					colors(i) = If(file.Check() = MediaFileChecker.CheckResult.Good, ThemeColors.BorderColor, ThemeColors.HeaderColor)
+					colors(i) = If(file.GetValidationState() = MediaFileChecker.CheckResult.Good, ThemeColors.BorderColor, ThemeColors.HeaderColor)
 				Next
 			Else
 				currentColor = ThemeColors.BorderColor
@@ -114,12 +112,12 @@ Partial Public NotInheritable Class PixelGridView
 						colors(CInt(cellIndex)) = currentColor
 						Do
 							markSector = CLng(file.BadBlocks(markIndex) >> 1)
-							markState = CType(file.BadBlocks(markIndex) And 1, ProcessModes.BitSymbol)
+							markState = CType(file.BadBlocks(markIndex) And 1, BitSymbol)
 							If markSector > lastSector Then
 								Exit Do
 							End If
 							Trace.Assert(markSector >= firstSector)
-							currentColor = If(markState = ProcessModes.BitSymbol.Good, ThemeColors.BorderColor, ThemeColors.HeaderColor)
+							currentColor = If(markState = BitSymbol.Good, ThemeColors.BorderColor, ThemeColors.HeaderColor)
 							If markSector = firstSector Then
 								colors(CInt(cellIndex)) = currentColor
 							ElseIf colors(CInt(cellIndex)) = ThemeColors.BorderColor Then
@@ -164,11 +162,56 @@ Partial Public NotInheritable Class PixelGridView
 
 	Private Sub DrawCanvas_SizeChanged(sender As Object, e As SizeChangedEventArgs)
 		If _group IsNot Nothing AndAlso DrawCanvas.ActualHeight <> 0 AndAlso DrawCanvas.ActualWidth <> 0 Then
-			DrawMap(DirectCast(CObj(_group), ProcessModes.PixelBuffer), _groupIndex)
+			DrawMap(_group, _groupIndex)
 		End If
 	End Sub
 
+	''' <summary>
+	''' The marking mode a ribbon toggle picked; the map is drawn again.
+	''' </summary>
+	Public Sub SetCurrentModel(model As GridModel)
+		_primaryModel = model
+		DrawCanvas_SizeChanged(Nothing, Nothing)
+	End Sub
+
+	''' <summary>
+	''' Shows a version's map; every marking mode can be picked for it.
+	''' </summary>
+	Friend Sub NotifyImageChanged(group As ArchiveFolder, index As Integer)
+		_group = group
+		_groupIndex = index
+		_currentModel = GridModel.MarkNone Or GridModel.MarkAll Or GridModel.MarkNotUsed Or GridModel.MarkJustUsed
+		DrawCanvas_SizeChanged(Nothing, Nothing)
+	End Sub
+
+	''' <summary>
+	''' Clears the map until the next version is shown.
+	''' </summary>
+	Public Sub OnRefreshRequested()
+		_group = Nothing
+		_currentModel = GridModel.None
+		OutputImage.Source = Nothing
+	End Sub
+
 #End Region 'Methods
+
+	<Flags>
+	Public Enum GridModel
+		None = 0
+		MarkNone = 1
+		MarkAll = 2
+		MarkNotUsed = 4
+		MarkJustUsed = 8
+		MarkFiltered = 16
+	End Enum
+
+	''' <summary>
+	''' The state a bad-block mark starts: bit 0 of each BadBlocks value, the sector in the bits above.
+	''' </summary>
+	Friend Enum BitSymbol
+		Good = 0
+		Bad = 1
+	End Enum
 
 End Class
 End Namespace

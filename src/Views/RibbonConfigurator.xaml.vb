@@ -628,7 +628,6 @@ Partial Public NotInheritable Class PartitionManagerView
         Return targets
     End Function
 
-#If EXTRACT_PART Then
     Private Sub StartExtraction(ByVal kind As ArchiveExtraction.ExtractionKind)
         ' The memory check comes before any selection check or dialog about the selection.
         If Not MemoryPressureMonitor.HasEnoughMemory() Then
@@ -665,34 +664,26 @@ Partial Public NotInheritable Class PartitionManagerView
             AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108156954), kindText, sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
     End Sub
-#End If
 
     Private Sub OpenImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108156929), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Open)
-#End If
     End Sub
 
     Private Sub SaveImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108156975), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Normal)
-#End If
     End Sub
 
     Private Sub DeleteImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157003), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Mixed)
-#End If
     End Sub
 
     Private Sub AddImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108154368), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' The space check runs first, so its warning appears before the Image-mode confirmation.
         ' Because of AndAlso, the confirmation is skipped if the space check fails.
-#If EXTRACT_PART Then
         If CheckAvailableDiskSpace(Ribbon.ResolveSelection()) AndAlso CheckCanDeleteMode(ActionKind.Image) Then
             DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
             Dim items As Object() = Ribbon.ResolveSelection().ToArray()
@@ -714,7 +705,6 @@ Partial Public NotInheritable Class PartitionManagerView
             End If
             AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108154142), sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
-#End If
     End Sub
 
     Private Sub PartitionsButton_Click(sender As Object, e As RoutedEventArgs)

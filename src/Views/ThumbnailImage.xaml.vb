@@ -94,6 +94,21 @@ Public NotInheritable Class PersistentNoticeView
 		RegisterHelpTextDismissed(Me.PersistentId)
 	End Sub
 
+	''' <summary>
+	''' Keeps the notice hidden from now on: the setting that OnViewLoaded reads is stored.
+	''' </summary>
+	Private Shared Sub RegisterHelpTextDismissed(id As String)
+		SyncLock SettingsCache.SyncRoot
+			Dim sectionValues As Dictionary(Of String, String) = Nothing
+			If Not SettingsCache.Sections.TryGetValue(StringResolver.Lookup(-2108069440), sectionValues) Then
+				sectionValues = New Dictionary(Of String, String)
+				SettingsCache.Sections.Add(StringResolver.Lookup(-2108069440), sectionValues)
+			End If
+			sectionValues(id) = StringResolver.Lookup(-2108067366)
+		End SyncLock
+		SettingsCache.Flush()
+	End Sub
+
 	Private Sub XbtnCloseX_MouseUp(sender As Object, e As Input.MouseButtonEventArgs)
 		Me.Visibility = Visibility.Collapsed
 	End Sub

@@ -11,18 +11,18 @@ Imports System.Windows.Threading
 
 Namespace Views
 Partial Public NotInheritable Class ExtractWindow
-    Inherits PageBase
+    Inherits RemoteControlBase
 
     Friend extract_job As New ExtractJob(Me)
     Private fileset_extraction As HostContext
     Private archive_extraction As ArchiveExtraction
-    Private fslist As SourceFile()
+    Private fslist As StorageDevice2()
     Friend Controls As New ExportRibbon(Me)
-    Private page_state As PageState = PageState.Full
+    Private page_state As Command = Command.None
     Private page_key As String = "extract"
     Private analysis_timer As New DispatcherTimer()
     Public Entries As New ObservableCollection(Of EntryRow)()
-    Private progress_clock As New ThrottleClock()
+    Private progress_clock As New UptimeClock()
     Friend SelectedArchive As FolderNode = Nothing
     Private previous_disable_reason As String = String.Empty
     Private graph_done As Double
@@ -32,7 +32,7 @@ Partial Public NotInheritable Class ExtractWindow
     Private clicked_node As ArchiveFolder
     Private anchor_file As Integer = -1
     Private anchor_entry As Integer = 0
-    Private selection As New List(Of SelectableNode)()
+    Private selection As New List(Of ViewItemBase)()
     Private key_anchor_file As Integer = -1
     Private key_anchor_entry As Integer = 0
 
@@ -54,9 +54,9 @@ Partial Public NotInheritable Class ExtractWindow
 
         Me.ViewModeSelector._containerWindow = Me
 
-        Me.fslist = New SourceFile(fss.Length - 1) {}
+        Me.fslist = New StorageDevice2(fss.Length - 1) {}
         For i As Integer = 0 To fss.Length - 1
-            Me.fslist(i) = CType(fss(i), SourceFile)
+            Me.fslist(i) = CType(fss(i), StorageDevice2)
         Next
 
         Dim totalBytes As Long, doneBytes As Long
@@ -67,14 +67,14 @@ Partial Public NotInheritable Class ExtractWindow
             Me.RootGrid.Visibility = Visibility.Collapsed
             Me.ArchiveGrid.Visibility = Visibility.Visible
 
-            Me.Controls.GetViewZeroButton.Visibility = Visibility.Collapsed
-            Me.Controls.GetViewOneButton.Visibility = Visibility.Visible
-            Me.Controls.GetFileGroup.Visibility = Visibility.Collapsed
+            Me.Controls.ViewZeroButton.Visibility = Visibility.Collapsed
+            Me.Controls.ViewOneButton.Visibility = Visibility.Visible
+            Me.Controls.FileGroup.Visibility = Visibility.Collapsed
         Else
             Me.fileset_extraction = New HostContext(Me, Me.fslist, surfaces)
 
-            Me.Controls.GetViewZeroButton.Visibility = Visibility.Visible
-            Me.Controls.GetViewOneButton.Visibility = Visibility.Collapsed
+            Me.Controls.ViewZeroButton.Visibility = Visibility.Visible
+            Me.Controls.ViewOneButton.Visibility = Visibility.Collapsed
 
             Dim a As String = If(Me.fslist.Length = 1, Me.fslist(0).DisplayName, String.Format("{0} file systems", Me.fslist.Length))
 
@@ -84,8 +84,8 @@ Partial Public NotInheritable Class ExtractWindow
 
             Me.EntryList.ItemsSource = Me.Entries
 
-            For stage As FileSystems.FileSystemKind = FileSystems.FileSystemKind.FAT To FileSystems.FileSystemKind.Last
-                If FileSystems._seenFlags(stage) Then
+            For stage As TimeConversion.FileSystemType = TimeConversion.FileSystemType.FAT To TimeConversion.FileSystemType.RAW
+                If TimeConversion._seenFlags(stage) Then
                     For i As Integer = 0 To Me.fileset_extraction.Stages(stage).Length - 1
                         Dim fsdesc As String = Me.fileset_extraction.Stages(stage)(i).GetName()
 
@@ -98,7 +98,7 @@ Partial Public NotInheritable Class ExtractWindow
                 End If
             Next
 
-            UiHelpers.ResetColumnWidths(Me.EntryList)
+            DisplayHelpers.ResetColumnWidths(Me.EntryList)
         End If
 
         Me.Host().AddStateChanged(New ScanTask.StateChangedHandler(AddressOf progress_restore))
@@ -118,49 +118,49 @@ Partial Public NotInheritable Class ExtractWindow
     Private Const state_marker As UInteger = &HABCDEF00UI
 
     Private Shared Sub write_uint(ByVal value As UInteger)
-        Dim buffer As Byte() = ProtocolStream.Scratch
+        Dim buffer As Byte() = BinaryIo.Buffer
         buffer(0) = CByte(value And 255UI)
         buffer(1) = CByte((value >> 8) And 255UI)
         buffer(2) = CByte((value >> 16) And 255UI)
         buffer(3) = CByte((value >> 24) And 255UI)
-        ProtocolStream.Output.Write(ProtocolStream.Scratch, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
     Private Shared Sub write_int(ByVal value As Integer)
-        Dim buffer As Byte() = ProtocolStream.Scratch
+        Dim buffer As Byte() = BinaryIo.Buffer
         buffer(0) = CByte(value And 255)
         buffer(1) = CByte((value >> 8) And 255)
         buffer(2) = CByte((value >> 16) And 255)
         buffer(3) = CByte((value >> 24) And 255)
-        ProtocolStream.Output.Write(ProtocolStream.Scratch, 0, 4)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
     Private Shared Sub write_marker()
         write_uint(state_marker)
-        write_int(ProtocolStream.Sequence)
-        ProtocolStream.Sequence = (ProtocolStream.Sequence + 1) And 65535
+        write_int(BinaryIo.Sequence)
+        BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
     End Sub
 
     Private Shared Function read_uint() As UInteger
-        ProtocolStream.ReadBytes(ProtocolStream.Scratch, 0, 4)
-        Return BitConverter.ToUInt32(ProtocolStream.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Return BitConverter.ToUInt32(BinaryIo.Buffer, 0)
     End Function
 
     Private Shared Function read_int() As Integer
-        ProtocolStream.ReadBytes(ProtocolStream.Scratch, 0, 4)
-        Return BitConverter.ToInt32(ProtocolStream.Scratch, 0)
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        Return BitConverter.ToInt32(BinaryIo.Buffer, 0)
     End Function
 
     Private Shared Sub check_marker()
         Dim marker As UInteger = read_uint()
         Dim sequence As Integer = read_int()
-        If Not (marker = state_marker) Or Not (sequence = ProtocolStream.Sequence) Then
+        If Not (marker = state_marker) Or Not (sequence = BinaryIo.Sequence) Then
             Throw New InvalidOperationException("Saved state is corrupted.")
         End If
-        ProtocolStream.Sequence = (ProtocolStream.Sequence + 1) And 65535
+        BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
     End Sub
 
-    Friend Overrides Sub WriteHeader()
+    Friend Sub WriteHeader()
         write_marker()
 
         If Not Me.fileset_extraction Is Nothing Then
@@ -181,7 +181,7 @@ Partial Public NotInheritable Class ExtractWindow
         ElseIf Not Me.archive_extraction Is Nothing Then
             Me.archive_extraction.WriteStateSnapshot()
         Else
-            Throw New Utilities.InvalidStateException()
+            Throw New Helpers.EngineException()
         End If
 
         write_marker()
@@ -194,9 +194,9 @@ Partial Public NotInheritable Class ExtractWindow
         Dim count As Integer = read_int()
         check_marker()
 
-        Dim sources As SourceFile() = New SourceFile(count - 1) {}
+        Dim sources As StorageDevice2() = New StorageDevice2(count - 1) {}
         For i As Integer = 0 To count - 1
-            sources(i) = SourceFile.ReadDisk()
+            sources(i) = StorageDevice2.ReadDisk()
             check_marker()
         Next
 
@@ -213,13 +213,13 @@ Partial Public NotInheritable Class ExtractWindow
 
         page.progress_restore()
 
-        Dim main As MainWindow2 = UiHelpers._currentDevice
+        Dim main As MainWindow2 = DisplayHelpers._currentDevice
         If main.GetPageTabs.Items.Count >= 3 Then
             main.SetBusy(True)
         End If
 
         main.AddPageToRibbon(page)
-        Dim item As New PageListItem(title, page, True)
+        Dim item As New TabEntry(title, page, True)
         Dim index As Integer = main.GetPageTabs.Items.Count
         If index > 2 Then
             index -= 2
@@ -246,29 +246,38 @@ Partial Public NotInheritable Class ExtractWindow
         Return a
     End Function
 
-    Public Overrides ReadOnly Property RibbonTab As RibbonPartitionTab
-        Get
-            Return Me.Controls
-        End Get
-    End Property
+    Public Overrides Function GetRibbonTab() As RibbonPartitionTab
+        Return Me.Controls
+    End Function
 
-    Friend Overrides ReadOnly Property State As PageState
-        Get
-            Return Me.page_state
-        End Get
-    End Property
+    Friend Overrides Function GetCommand() As Command
+        Return Me.page_state
+    End Function
 
-    Friend Overrides ReadOnly Property GetKey As String
-        Get
-            Return Me.page_key
-        End Get
-    End Property
+    Friend Overrides Function GetLabel() As String
+        Return Me.page_key
+    End Function
+
+    Friend Overrides Sub FlushState()
+    End Sub
+
+    Friend Function GetResultsPanel() As PersistentNoticeView
+        Return Me.ResultsPanel
+    End Function
+
+    Friend Function GetDetailProgress() As ProgressBar
+        Return Me.DetailProgress
+    End Function
+
+    Friend Function GetDetailLabel() As Label
+        Return Me.DetailLabel
+    End Function
 
 #End Region
 
 #Region "Deinitialization"
 
-    Public Overrides Sub Detach()
+    Public Overrides Sub Reset()
         Me.Host().IsCancelled = True
         Me.Host().StopWorker()
 
@@ -284,7 +293,7 @@ Partial Public NotInheritable Class ExtractWindow
         End With
     End Sub
 
-    Public Overrides Function CanClose() As Boolean
+    Public Overrides Function TryStart() As Boolean
         Dim a As Boolean
         If Not Me.extract_job.Worker Is Nothing Then
             a = False
@@ -300,7 +309,7 @@ Partial Public NotInheritable Class ExtractWindow
         Return a
     End Function
 
-    Public Overrides Function TryGetBlockReason(ByRef a As String) As Boolean
+    Public Overrides Function TryGetKey(ByRef a As String) As Boolean
         a = String.Empty
         If Not Me.fileset_extraction Is Nothing AndAlso Not Me.fileset_extraction._workerThread Is Nothing Then
             a = "File extraction is in progress."
@@ -318,15 +327,15 @@ Partial Public NotInheritable Class ExtractWindow
         Return e
     End Function
 
-    Public Overrides Sub CollectSources(ByVal a As HashSet(Of SourceFile))
+    Public Overrides Sub CollectItems(ByVal a As HashSet(Of StorageDevice2))
         If Not Me.fileset_extraction Is Nothing Then
-            For Each d As SourceFile In Me.fileset_extraction.Drives
+            For Each d As StorageDevice2 In Me.fileset_extraction.Drives
                 d.CollectOwners(a)
             Next
         End If
 
         If Not Me.archive_extraction Is Nothing Then
-            For Each d As SourceFile In Me.archive_extraction.Sources
+            For Each d As StorageDevice2 In Me.archive_extraction.Sources
                 d.CollectOwners(a)
             Next
         End If
@@ -337,8 +346,8 @@ Partial Public NotInheritable Class ExtractWindow
 #Region "Periodic Interface Updating"
 
     Private Sub progress_start()
-        Me.Controls.GetStartButton.IsEnabled = False
-        Me.Controls.GetRefreshButton.IsEnabled = True
+        Me.Controls.StartButton.IsEnabled = False
+        Me.Controls.RefreshButton.IsEnabled = True
 
         Me.RootGrid.Visibility = Visibility.Collapsed
         Me.ProgressGrid.Visibility = Visibility.Visible
@@ -348,19 +357,19 @@ Partial Public NotInheritable Class ExtractWindow
 
         Me.Host().StartWorker()
 
-        Logger.WriteToFile("progress_start", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile("progress_start", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
     Private Sub progress_end1()
-        Me.Controls.GetStartButton.IsEnabled = True
-        Me.Controls.GetRefreshButton.IsEnabled = False
+        Me.Controls.StartButton.IsEnabled = True
+        Me.Controls.RefreshButton.IsEnabled = False
 
         If Not Me.fileset_extraction Is Nothing Then
             Me.RootGrid.Visibility = Visibility.Visible
         ElseIf Not Me.archive_extraction Is Nothing Then
             Me.ArchiveGrid.Visibility = Visibility.Visible
         Else
-            Throw New Utilities.InvalidStateException()
+            Throw New Helpers.EngineException()
         End If
         Me.ProgressGrid.Visibility = Visibility.Collapsed
 
@@ -368,13 +377,13 @@ Partial Public NotInheritable Class ExtractWindow
         Me.ActivityProgress.IsIndeterminate = False
         Me.FileText.Text = String.Empty
 
-        Logger.WriteToFile("progress_end", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile("progress_end", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
     Private Sub progress_restore()
-        Me.Controls.GetStartButton.IsEnabled = False
-        Me.Controls.GetRefreshButton.IsEnabled = False
-        Me.Controls.GetRefreshScreenTip.DisableReason = "Not available while extracting"
+        Me.Controls.StartButton.IsEnabled = False
+        Me.Controls.RefreshButton.IsEnabled = False
+        Me.Controls.RefreshScreenTip.DisableReason = "Not available while extracting"
 
         Me.RootGrid.Visibility = Visibility.Collapsed
         Me.ArchiveGrid.Visibility = Visibility.Collapsed
@@ -383,7 +392,7 @@ Partial Public NotInheritable Class ExtractWindow
         Me.ArchiveTree.ItemsSource = Nothing
         Me.ArchiveTree.ItemsSource = Me.Host().GetHostReference().Subdirs
 
-        Me.Controls.GetShowPanelButton.Visibility = Visibility.Visible
+        Me.Controls.ShowPanelButton.Visibility = Visibility.Visible
 
         Me.Host().StartWorker()
     End Sub
@@ -393,10 +402,10 @@ Partial Public NotInheritable Class ExtractWindow
 #Region "Actions"
 
     Private Sub acquire(ByVal z As Object)
-        Dim output As FileIo.OutputFile
+        Dim output As FileIo.NativeFileStream
         Dim writebuf As Byte()
 
-        BackgroundWork.UpdateStatus("Saving")
+        ProgressRunner.UpdateStatus("Saving")
 
         If Not Me.fileset_extraction Is Nothing Then Me.fileset_extraction.StopWorker()
         If Not Me.archive_extraction Is Nothing Then Me.archive_extraction.StopWorker()
@@ -406,7 +415,7 @@ Partial Public NotInheritable Class ExtractWindow
         Dim pos, toread, fres As Long
         Dim first As FileEntry = group.GetEntry(0)
 
-        output = CType(z, FileIo.OutputFile)
+        output = CType(z, FileIo.NativeFileStream)
         Dim readbuf As Byte() = BufferPool.RentBuffer(131072)
         writebuf = BufferPool.RentBuffer(131072)
 
@@ -414,21 +423,21 @@ Partial Public NotInheritable Class ExtractWindow
             pos = 0
             toread = first.GetSize()
 
-            group.BeginRead(group.tag(), 0)
-            group.PrepareRead(group.tag(), 0)
+            group.BeginRead(group.GetTag(), 0)
+            group.PrepareRead(group.GetTag(), 0)
 
             pending = Nothing
             While toread > 0
                 Dim writelen As Long
 
-                If BackgroundWork.IsCancelled Then
+                If ProgressRunner._isFinished Then
                     Exit While
                 End If
 
-                BackgroundWork.UpdateStatus(String.Format("Page.acquire.reading {0} {1:0.00}", group.GetName(), pos / first.GetSize()))
+                ProgressRunner.UpdateStatus(String.Format("Page.acquire.reading {0} {1:0.00}", group.GetName(), pos / first.GetSize()))
 
                 fres = Math.Min(131072L, toread)
-                group.ReadBytes(group.tag(), pos, fres, readbuf, 0L, 0)
+                group.ReadData(group.GetTag(), pos, fres, readbuf, 0L, 0)
                 pos += fres
                 toread -= fres
 
@@ -451,9 +460,9 @@ Partial Public NotInheritable Class ExtractWindow
                 pending.Wait()
             End If
 
-            group.EndRead(group.tag(), 0)
+            group.EndRead(group.GetTag(), 0)
         Catch ex As Exception
-            Logger.LogMessage("Page.acquire.2 {0}", ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage("Page.acquire.2 {0}", ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Finally
             BufferPool.ReturnBuffer(readbuf)
             BufferPool.ReturnBuffer(writebuf)
@@ -466,10 +475,10 @@ Partial Public NotInheritable Class ExtractWindow
     Private Sub verify(ByVal a As Object)
         Trace.Assert(Not Me.archive_extraction Is Nothing)
 
-        BackgroundWork.UpdateStatus("Saving")
+        ProgressRunner.UpdateStatus("Saving")
 
         Me.archive_extraction.StopWorker()
-        Me.archive_extraction.ExportSelection(CType(Me.clicked_node, ArchiveExtraction.ArchiveSelection), CType(a, FileIo.OutputFile))
+        Me.archive_extraction.ExportSelection(CType(Me.clicked_node, ArchiveExtraction.ArchiveSelection), CType(a, FileIo.NativeFileStream))
         Me.archive_extraction.StartWorker()
     End Sub
 
@@ -487,7 +496,7 @@ Partial Public NotInheritable Class ExtractWindow
 #Region "Progress Monitoring"
 
     Friend Sub ReportFileProgress(ByVal il_cancellable As String, ByVal desc As String, ByVal frac As Double)
-        Dim clock As ThrottleClock = Me.progress_clock
+        Dim clock As UptimeClock = Me.progress_clock
         Dim due As Boolean
 
         If DateTime.UtcNow.Subtract(clock.StartedUtc).TotalSeconds >= 1 Then
@@ -523,7 +532,7 @@ Partial Public NotInheritable Class ExtractWindow
     End Sub
 
     Private Sub update_graph()
-        Dim total As Long = Me.Host().Progress.Total
+        Dim total As Long = Me.Host().Progress.TotalBlocks
         Dim done, failed, pending, rest As Double
 
         If total = 0 Then
@@ -532,9 +541,9 @@ Partial Public NotInheritable Class ExtractWindow
             pending = 0
             rest = 100
         Else
-            Dim succeeded As Long = Me.Host().Progress.Succeeded
-            Dim attempted As Long = Me.Host().Progress.Attempted
-            Dim processed As Long = Me.Host().Progress.Processed
+            Dim succeeded As Long = Me.Host().Progress.GoodBlocks
+            Dim attempted As Long = Me.Host().Progress.ScannedBlocks
+            Dim processed As Long = Me.Host().Progress.ProcessedBlocks
 
             done = succeeded * 100.0 / total
             failed = (attempted - succeeded) * 100.0 / total
@@ -608,15 +617,15 @@ Partial Public NotInheritable Class ExtractWindow
             bmp.Render(visual)
             bmp.Freeze()
 
-            Me.Controls.GetPanelImage.Source = bmp
+            Me.Controls.PanelImage.Source = bmp
 
             Dim tip As String = "Extraction results" & vbCrLf
-            tip = tip & String.Format("Extracted: {0}", Me.Host().Progress.Succeeded) & vbCrLf
-            tip = tip & String.Format("Failed: {0}", Me.Host().Progress.Attempted - Me.Host().Progress.Succeeded) & vbCrLf
-            tip = tip & String.Format("In progress: {0}", Me.Host().Progress.Processed - Me.Host().Progress.Attempted) & vbCrLf
-            tip &= String.Format("Remaining: {0}", Me.Host().Progress.Total - Me.Host().Progress.Processed)
+            tip = tip & String.Format("Extracted: {0}", Me.Host().Progress.GoodBlocks) & vbCrLf
+            tip = tip & String.Format("Failed: {0}", Me.Host().Progress.ScannedBlocks - Me.Host().Progress.GoodBlocks) & vbCrLf
+            tip = tip & String.Format("In progress: {0}", Me.Host().Progress.ProcessedBlocks - Me.Host().Progress.ScannedBlocks) & vbCrLf
+            tip &= String.Format("Remaining: {0}", Me.Host().Progress.TotalBlocks - Me.Host().Progress.ProcessedBlocks)
 
-            Me.Controls.GetPanelImage.ToolTip = tip
+            Me.Controls.PanelImage.ToolTip = tip
 
             Me.graph_done = done
             Me.graph_failed = failed
@@ -671,7 +680,7 @@ Partial Public NotInheritable Class ExtractWindow
                 anychanges = anychanges Or v.RefreshMessage()
             Next
             If anychanges Then
-                UiHelpers.ResetColumnWidths(Me.EntryList)
+                DisplayHelpers.ResetColumnWidths(Me.EntryList)
             End If
         End If
 
@@ -716,7 +725,7 @@ Partial Public NotInheritable Class ExtractWindow
 
         Me.SelectionList.Items.Clear()
         If Not Me.SelectedArchive Is Nothing Then
-            For Each item As StatItem In Me.SelectedArchive.Stats
+            For Each item As ExportStatistic In Me.SelectedArchive.Stats
                 Me.SelectionList.Items.Add(item)
             Next
             Me.SelectedArchive.SetFilesState(True)
@@ -724,35 +733,35 @@ Partial Public NotInheritable Class ExtractWindow
     End Sub
 
     Private Sub ProgressGrid_IsVisibleChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
-        Me.Controls.GetFilterGroup.IsEnabled = Me.ProgressGrid.IsVisible
-        Me.Controls.GetViewZeroButton.IsEnabled = Me.ProgressGrid.IsVisible
-        Me.Controls.GetViewTwoButton.IsEnabled = Me.ProgressGrid.IsVisible
-        Me.Controls.GetViewOneButton.IsEnabled = Me.ProgressGrid.IsVisible
-        Me.Controls.GetExtractButton.IsEnabled = Me.ProgressGrid.IsVisible
-        Me.Controls.GetSaveButton.IsEnabled = Me.ProgressGrid.IsVisible
+        Me.Controls.FilterGroup.IsEnabled = Me.ProgressGrid.IsVisible
+        Me.Controls.ViewZeroButton.IsEnabled = Me.ProgressGrid.IsVisible
+        Me.Controls.ViewTwoButton.IsEnabled = Me.ProgressGrid.IsVisible
+        Me.Controls.ViewOneButton.IsEnabled = Me.ProgressGrid.IsVisible
+        Me.Controls.MoreMenuButton.IsEnabled = Me.ProgressGrid.IsVisible
+        Me.Controls.HelpMenuButton.IsEnabled = Me.ProgressGrid.IsVisible
     End Sub
 
     Private Sub fs_show_unall_changed(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
-        Me.Controls.GetViewThreeButton.IsEnabled = Me.OptionsGrid.IsVisible
-        Me.Controls.GetFileGroup.IsEnabled = Not Me.OptionsGrid.IsVisible
+        Me.Controls.ViewThreeButton.IsEnabled = Me.OptionsGrid.IsVisible
+        Me.Controls.FileGroup.IsEnabled = Not Me.OptionsGrid.IsVisible
 
-        Me.previous_disable_reason = Me.Controls.GetRefreshScreenTip.DisableReason
+        Me.previous_disable_reason = Me.Controls.RefreshScreenTip.DisableReason
         If Me.OptionsGrid.IsVisible Then
-            Me.Controls.GetRefreshScreenTip.DisableReason = "Unallocated space view disabled"
+            Me.Controls.RefreshScreenTip.DisableReason = "Unallocated space view disabled"
         Else
-            Me.Controls.GetRefreshScreenTip.DisableReason = Me.previous_disable_reason
+            Me.Controls.RefreshScreenTip.DisableReason = Me.previous_disable_reason
         End If
 
         If Me.OptionsGrid.IsVisible Then
-            Me.Controls.GetViewZeroScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
-            Me.Controls.GetViewTwoScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
+            Me.Controls.ViewZeroScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
+            Me.Controls.ViewTwoScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
         End If
     End Sub
 
     Private Sub fu_show_raw_changed(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
         If Me.RootGrid.IsVisible Then
-            Me.Controls.GetViewZeroScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
-            Me.Controls.GetViewTwoScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
+            Me.Controls.ViewZeroScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
+            Me.Controls.ViewTwoScreenTip.DisableReason = "Disabled when unallocated space view is enabled"
         End If
     End Sub
 
@@ -780,11 +789,11 @@ Partial Public NotInheritable Class ExtractWindow
         Dim treeViewItem As TreeViewItem = EnsureTreeViewItem(TryCast(e.OriginalSource, DependencyObject))
 
         If Not treeViewItem Is Nothing AndAlso treeViewItem.IsDescendantOf(Me.FolderTree) Then
-            Dim cn As SelectableNode = CType(treeViewItem.DataContext, SelectableNode)
+            Dim cn As ViewItemBase = CType(treeViewItem.DataContext, ViewItemBase)
 
             If Not cn Is Nothing Then
                 Dim b As Boolean? = cn.IsChecked
-                For Each n As SelectableNode In Me.selection
+                For Each n As ViewItemBase In Me.selection
                     n.SetCheckedState(b)
                 Next
             End If
@@ -794,14 +803,14 @@ Partial Public NotInheritable Class ExtractWindow
 
         Me.SelectionList.Items.Clear()
         If Not Me.SelectedArchive Is Nothing Then
-            For Each item As StatItem In Me.SelectedArchive.Stats
+            For Each item As ExportStatistic In Me.SelectedArchive.Stats
                 Me.SelectionList.Items.Add(item)
             Next
         End If
     End Sub
 
     Private Sub analysis_requesting(ByVal sender As Object, ByVal e As RequestNavigateEventArgs)
-        Utilities.SetFormCaption("https://help.example/extract", Nothing)
+        Helpers.SetFormCaption("https://help.example/extract", Nothing)
     End Sub
 
 #End Region
@@ -813,10 +822,10 @@ Partial Public NotInheritable Class ExtractWindow
         Dim key As String = "save_folder"
         Dim initial As String
 
-        SyncLock SaveLocations.SyncRoot
+        SyncLock SettingsCache.SyncRoot
             Dim keys As Dictionary(Of String, String) = Nothing
             Dim value As String = Nothing
-            If Not SaveLocations.Locations.TryGetValue(category, keys) Then
+            If Not SettingsCache.Sections.TryGetValue(category, keys) Then
                 initial = String.Empty
             ElseIf Not keys.TryGetValue(key, value) Then
                 initial = String.Empty
@@ -833,14 +842,14 @@ Partial Public NotInheritable Class ExtractWindow
         dlg.FileName = Me.clicked_node.GetName()
         dlg.AddExtension = False
 
-        If FileDialogs.ShowDialogSafely(dlg) Then
+        If FileDialogHelper.ShowDialogSafely(dlg) Then
             Dim folder As String = IO.Path.GetDirectoryName(dlg.FileName)
 
-            SyncLock SaveLocations.SyncRoot
+            SyncLock SettingsCache.SyncRoot
                 Dim keys As Dictionary(Of String, String) = Nothing
-                If Not SaveLocations.Locations.TryGetValue(category, keys) Then
+                If Not SettingsCache.Sections.TryGetValue(category, keys) Then
                     keys = New Dictionary(Of String, String)()
-                    SaveLocations.Locations.Add(category, keys)
+                    SettingsCache.Sections.Add(category, keys)
                 End If
                 keys(key) = folder
             End SyncLock
@@ -848,19 +857,19 @@ Partial Public NotInheritable Class ExtractWindow
             Try
                 While Not FileIo.Initialized
                     FileIo.Initialize()
-                    If Not FileIo.Initialized AndAlso MessageBoxResult.Cancel = Dialogs.ShowMessage("The output file cannot be created." & Environment.NewLine & "Click OK to try again.", "File Extraction", MessageBoxImage.Asterisk, MessageBoxButton.OKCancel, MessageBoxResult.OK) Then
+                    If Not FileIo.Initialized AndAlso MessageBoxResult.Cancel = Dialogs.CreateMessage("The output file cannot be created." & Environment.NewLine & "Click OK to try again.", "File Extraction", MessageBoxImage.Asterisk, MessageBoxButton.OKCancel, MessageBoxResult.OK) Then
                         Return
                     End If
                 End While
 
-                Dim output As New FileIo.OutputFile(dlg.FileName, IO.FileMode.Create, IO.FileAccess.ReadWrite)
+                Dim output As New FileIo.NativeFileStream(dlg.FileName, IO.FileMode.Create, IO.FileAccess.ReadWrite)
                 Select Case kind
                     Case SaveKind.RawFile
-                        BackgroundWork.RunWithProgress(New BackgroundWork.WorkItem(AddressOf acquire), output, True, String.Empty)
+                        ProgressRunner.RunWithProgress(New ProgressRunner.WorkCallback(AddressOf acquire), output, True, String.Empty)
                     Case SaveKind.Archive
-                        BackgroundWork.RunWithProgress(New BackgroundWork.WorkItem(AddressOf verify), output, True, String.Empty)
+                        ProgressRunner.RunWithProgress(New ProgressRunner.WorkCallback(AddressOf verify), output, True, String.Empty)
                     Case Else
-                        Throw New Utilities.InvalidStateException()
+                        Throw New Helpers.EngineException()
                 End Select
                 output.Close()
             Catch ex As Exception
@@ -922,30 +931,30 @@ Partial Public NotInheritable Class ExtractWindow
     Private Sub show_preview(ByVal folder As ArchiveFolder, ByVal index As Integer)
         Me.ViewModeSelector.OnRefreshRequested()
 
-        Me.Controls.GetModeFirstToggle.IsEnabled = False
-        Me.Controls.GetModeSecondToggle.IsEnabled = False
-        Me.Controls.GetModeThirdToggle.IsEnabled = False
-        Me.Controls.GetModeFourthToggle.IsEnabled = False
-        Me.Controls.GetModeFifthToggle.IsEnabled = False
+        Me.Controls.ModeFirstToggle.IsEnabled = False
+        Me.Controls.ModeSecondToggle.IsEnabled = False
+        Me.Controls.ModeThirdToggle.IsEnabled = False
+        Me.Controls.ModeFourthToggle.IsEnabled = False
+        Me.Controls.ModeFifthToggle.IsEnabled = False
 
-        Me.Controls.GetModeFirstToggle.IsChecked = False
-        Me.Controls.GetModeSecondToggle.IsChecked = False
-        Me.Controls.GetModeThirdToggle.IsChecked = False
-        Me.Controls.GetModeFourthToggle.IsChecked = False
-        Me.Controls.GetModeFifthToggle.IsChecked = False
+        Me.Controls.ModeFirstToggle.IsChecked = False
+        Me.Controls.ModeSecondToggle.IsChecked = False
+        Me.Controls.ModeThirdToggle.IsChecked = False
+        Me.Controls.ModeFourthToggle.IsChecked = False
+        Me.Controls.ModeFifthToggle.IsChecked = False
 
         If Not folder Is Nothing Then
             Me.ViewModeSelector.NotifyImageChanged(folder, index)
 
-            Me.Controls.GetModeFirstToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.First) <> 0
-            Me.Controls.GetModeSecondToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.Second) <> 0
-            Me.Controls.GetModeThirdToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.Third) <> 0
-            Me.Controls.GetModeFourthToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.Fourth) <> 0
+            Me.Controls.ModeFirstToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.MarkNone) <> 0
+            Me.Controls.ModeSecondToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.MarkAll) <> 0
+            Me.Controls.ModeThirdToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.MarkNotUsed) <> 0
+            Me.Controls.ModeFourthToggle.IsEnabled = (Me.ViewModeSelector.GetCurrentModel() And PixelGridView.GridModel.MarkJustUsed) <> 0
 
-            Me.Controls.GetModeFirstToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.First
-            Me.Controls.GetModeSecondToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.Second
-            Me.Controls.GetModeThirdToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.Third
-            Me.Controls.GetModeFourthToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.Fourth
+            Me.Controls.ModeFirstToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.MarkNone
+            Me.Controls.ModeSecondToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.MarkAll
+            Me.Controls.ModeThirdToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.MarkNotUsed
+            Me.Controls.ModeFourthToggle.IsChecked = Me.ViewModeSelector.GetPrimaryModel() = PixelGridView.GridModel.MarkJustUsed
         End If
     End Sub
 
@@ -970,8 +979,8 @@ Partial Public NotInheritable Class ExtractWindow
         End If
     End Sub
 
-    Private Function node_at(ByVal folder As FolderNode, ByVal file As Integer, ByVal entry As Integer) As SelectableNode
-        Dim node As SelectableNode
+    Private Function node_at(ByVal folder As FolderNode, ByVal file As Integer, ByVal entry As Integer) As ViewItemBase
+        Dim node As ViewItemBase
         If file < 0 OrElse file >= folder.Files.Count Then
             node = Nothing
         Else
@@ -1074,7 +1083,7 @@ Partial Public NotInheritable Class ExtractWindow
         Next
     End Sub
 
-    Private Sub node_position(ByVal node As SelectableNode, ByRef file As Integer, ByRef entry As Integer)
+    Private Sub node_position(ByVal node As ViewItemBase, ByRef file As Integer, ByRef entry As Integer)
         file = -1
         entry = -1
 
@@ -1082,15 +1091,15 @@ Partial Public NotInheritable Class ExtractWindow
             If TypeOf node Is FileEntry Then
                 Dim fe As FileEntry = CType(node, FileEntry)
                 Dim group As ArchiveFolder = fe._group
-                file = group.GetFolder().Files.IndexOf(group)
+                file = group.GetParent().Files.IndexOf(group)
                 entry = group.IndexOfEntry(fe)
             ElseIf TypeOf node Is ArchiveFolder Then
                 Dim group As ArchiveFolder = CType(node, ArchiveFolder)
-                file = group.GetFolder().Files.IndexOf(group)
+                file = group.GetParent().Files.IndexOf(group)
                 entry = 0
                 Trace.Assert(file >= 0)
             Else
-                Throw New Utilities.InvalidStateException()
+                Throw New Helpers.EngineException()
             End If
         End If
     End Sub
@@ -1122,7 +1131,7 @@ Partial Public NotInheritable Class ExtractWindow
         End If
 
         If Me.selection.Count > 1 AndAlso Not find_checkbox(TryCast(e.OriginalSource, DependencyObject)) Is Nothing Then
-            Dim clicked As SelectableNode = TryCast(item.DataContext, SelectableNode)
+            Dim clicked As ViewItemBase = TryCast(item.DataContext, ViewItemBase)
             If Not clicked Is Nothing AndAlso clicked.IsSelected Then
                 Dim state As Boolean = Not clicked.IsChecked.Equals(True)
                 For i As Integer = 0 To Me.selection.Count - 1
@@ -1135,7 +1144,7 @@ Partial Public NotInheritable Class ExtractWindow
 
         If Me.anchor_file < 0 OrElse e.LeftButton <> MouseButtonState.Pressed OrElse (Keyboard.Modifiers And (ModifierKeys.Control Or ModifierKeys.Shift)) = 0 Then
             clear_selection(True)
-            Dim node As SelectableNode = CType(item.DataContext, SelectableNode)
+            Dim node As ViewItemBase = CType(item.DataContext, ViewItemBase)
             node.IsSelected = True
             node_position(node, Me.anchor_file, Me.anchor_entry)
             Me.selection.Add(node)
@@ -1148,13 +1157,13 @@ Partial Public NotInheritable Class ExtractWindow
 
         If e.LeftButton = MouseButtonState.Pressed AndAlso (Keyboard.Modifiers And ModifierKeys.Shift) <> 0 AndAlso (Keyboard.Modifiers And ModifierKeys.Control) = 0 Then
             clear_selection(False)
-            node_position(CType(item.DataContext, SelectableNode), file, entry)
+            node_position(CType(item.DataContext, ViewItemBase), file, entry)
             folder = CType(Me.ArchiveTree.SelectedItem, FolderNode)
             select_range(folder, Me.anchor_file, Me.anchor_entry, file, entry)
         End If
 
         If e.LeftButton = MouseButtonState.Pressed AndAlso (Keyboard.Modifiers And ModifierKeys.Control) <> 0 AndAlso (Keyboard.Modifiers And ModifierKeys.Shift) = 0 Then
-            Dim node As SelectableNode = CType(item.DataContext, SelectableNode)
+            Dim node As ViewItemBase = CType(item.DataContext, ViewItemBase)
             If node.IsSelected Then
                 node.IsSelected = False
                 Me.selection.Remove(node)
@@ -1163,6 +1172,49 @@ Partial Public NotInheritable Class ExtractWindow
                 Me.selection.Add(node)
             End If
             node_position(node, Me.anchor_file, Me.anchor_entry)
+        End If
+    End Sub
+
+    Private Sub FolderTree_SelectedItemChanged(ByVal sender As Object, ByVal e As RoutedPropertyChangedEventArgs(Of Object))
+        Dim folder As ArchiveFolder = Nothing
+        Dim index As Integer
+        selectednodetostartof(e.NewValue, folder, index)
+        show_preview(folder, index)
+    End Sub
+
+    ''' <summary>
+    ''' Up and Down move the selection through the files and their shown versions; with Shift they
+    ''' select the range from where the keys started.
+    ''' </summary>
+    Private Sub FolderTree_PreviewKeyDown(ByVal sender As Object, ByVal e As KeyEventArgs)
+        Dim folder As FolderNode = CType(Me.ArchiveTree.SelectedItem, FolderNode)
+        If (e.Key <> Key.Up AndAlso e.Key <> Key.Down) OrElse folder Is Nothing OrElse Me.FolderTree.SelectedItem Is Nothing Then Return
+
+        Dim file, entry, new_file, new_entry As Integer
+        node_position(CType(Me.FolderTree.SelectedItem, ViewItemBase), file, entry)
+        e.Handled = True
+        If Not step_selection(folder, file, entry, If(e.Key = Key.Down, 1, -1), new_file, new_entry) Then Return
+
+        If (Keyboard.Modifiers And ModifierKeys.Shift) <> 0 Then
+            If Me.key_anchor_file < 0 Then
+                Me.key_anchor_file = file
+                Me.key_anchor_entry = entry
+            End If
+            clear_selection(False)
+            select_range(folder, Me.key_anchor_file, Me.key_anchor_entry, new_file, new_entry)
+        Else
+            Me.key_anchor_file = -1
+            clear_selection(True)
+            Dim node As ViewItemBase = node_at(folder, new_file, new_entry)
+            node.IsSelected = True
+            Me.selection.Add(node)
+            node_position(node, Me.anchor_file, Me.anchor_entry)
+        End If
+
+        Dim item As TreeViewItem = tree_item_at(new_file, new_entry)
+        If Not item Is Nothing Then
+            item.IsSelected = True
+            item.BringIntoView()
         End If
     End Sub
 
@@ -1180,12 +1232,12 @@ Partial Public NotInheritable Class ExtractWindow
     Public NotInheritable Class EntryRow
         Implements INotifyPropertyChanged
 
-        Friend Source As MessageSource
+        Friend Source As StorageDevice
         Private _msg As String
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-        Public Sub New(ByVal src As MessageSource, ByVal name As String)
+        Public Sub New(ByVal src As StorageDevice, ByVal name As String)
             FsName = name
             Msg = String.Empty
             Source = src
@@ -1275,7 +1327,7 @@ Partial Public NotInheritable Class ExtractWindow
 
                 If Me.Scope <> ExtractScope.CheckedOnly OrElse entry.IsChecked.Equals(True) Then
                     If Me.Scope <> ExtractScope.FirstOnly OrElse index <= 0 Then
-                        Logger.WriteToFile("extract_entry {0} {1} {2} {3} {4}", folder, group.GetName(), index, entry.GetSize(), SizeFormatter.FormatSize(entry.GetSize()), Nothing, Nothing, Nothing, Nothing, Nothing)
+                        TraceLog.WriteToFile("extract_entry {0} {1} {2} {3} {4}", folder, group.GetName(), index, entry.GetSize(), SizeFormatter.FormatSize(entry.GetSize()), Nothing, Nothing, Nothing, Nothing, Nothing)
 
                         Dim name As String = entry_name(group.GetName())
                         Dim base_name As String = IO.Path.GetFileNameWithoutExtension(name)
@@ -1289,11 +1341,11 @@ Partial Public NotInheritable Class ExtractWindow
 
                             Dim suffix As String = If(attempt = 0, String.Empty, String.Format(" [{0}]", attempt))
                             Me.CurrentPath = String.Format("{0}{1}{2}{3}", base_name, version, suffix, ext)
-                            Logger.WriteToFile("extract_entry name {0}", Me.CurrentPath, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                            TraceLog.WriteToFile("extract_entry name {0}", Me.CurrentPath, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                             Dim exists As Boolean
                             SyncLock ExtractionCache.SyncRoot
-                                exists = ExtractionCache.GetNames(StringHasher.NormalizeCase(folder)).Contains(StringHasher.NormalizeCase(Me.CurrentPath))
+                                exists = ExtractionCache.GetNames(folder.ToUpperInvariant()).Contains(Me.CurrentPath.ToUpperInvariant())
                             End SyncLock
 
                             If exists Then
@@ -1303,10 +1355,10 @@ Partial Public NotInheritable Class ExtractWindow
                                     Case ConflictChoice.Skip
                                         Exit For
                                     Case Else
-                                        Throw New Utilities.InvalidStateException()
+                                        Throw New Helpers.EngineException()
                                 End Select
                             Else
-                                Dim output As FileIo.OutputFile
+                                Dim output As FileIo.NativeFileStream
                                 Try
                                     output = ExtractionCache.CreateFile(folder, Me.CurrentPath, New DateTime(group.GetEntry(index).GetCreateTime()), New DateTime(group.GetEntry(index).GetModifyTime()))
                                 Catch ex As UnauthorizedAccessException
@@ -1358,8 +1410,8 @@ Partial Public NotInheritable Class ExtractWindow
 
         Private Sub extract_folder(ByVal folder As FolderNode, ByVal path As String)
             If Not Me.Cancelled Then
-                Dim source As Object = folder.tag()
-                Logger.WriteToFile("extract_folder {0} {1} {2}", path, folder.Subdirs.Count, folder.Files.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                Dim source As Object = folder.GetTag()
+                TraceLog.WriteToFile("extract_folder {0} {1} {2}", path, folder.Subdirs.Count, folder.Files.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 For i As Integer = 0 To folder.Subdirs.Count - 1
                     If Me.Cancelled Then
@@ -1378,12 +1430,12 @@ Partial Public NotInheritable Class ExtractWindow
                                 name &= String.Format(" [{0}]", attempt)
                             End If
 
-                            If ExtractionCache.CreateDirectory(Utilities.ResolveString(path & name)) Then
+                            If ExtractionCache.CreateDirectory(Helpers.ResolveString(path & name)) Then
                                 ExtractionCache.GetNames(path.ToUpperInvariant()).Add(name.ToUpperInvariant())
                                 created = True
                             ElseIf name.Substring(0, 1) = "." Then
                                 name = "_" & name.Substring(1)
-                                If ExtractionCache.CreateDirectory(Utilities.ResolveString(path & name)) Then
+                                If ExtractionCache.CreateDirectory(Helpers.ResolveString(path & name)) Then
                                     ExtractionCache.GetNames(path.ToUpperInvariant()).Add(name.ToUpperInvariant())
                                     created = True
                                 End If
@@ -1392,7 +1444,7 @@ Partial Public NotInheritable Class ExtractWindow
                             attempt += 1
                         Loop
 
-                        extract_folder(subdir, Utilities.ResolveString(path & name))
+                        extract_folder(subdir, Helpers.ResolveString(path & name))
                     End If
                 Next
 
@@ -1419,22 +1471,22 @@ Partial Public NotInheritable Class ExtractWindow
 
             Try
                 Me.owner.Host().StopRequested = True
-                Logger.WriteToFile("extract: waiting for worker", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.WriteToFile("extract: waiting for worker", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 While Not Me.owner.Host().Worker Is Nothing
                     Thread.Sleep(100)
-                    Logger.WriteToFile("extract: still waiting for worker", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    TraceLog.WriteToFile("extract: still waiting for worker", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End While
-                Logger.WriteToFile("extract: counting", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.WriteToFile("extract: counting", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 count_items(Me.owner.Host().GetHostReference())
-                Logger.LogMessage("extract: {0} in {1} files", SizeFormatter.FormatSize(Me.TotalBytes), Me.TotalFiles, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.LogMessage("extract: {0} in {1} files", SizeFormatter.FormatSize(Me.TotalBytes), Me.TotalFiles, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 Application.Current.Dispatcher.Invoke(New Action(
                     Sub()
                         Me.owner.TitleLabel.Content = String.Format("Extracting {0} files ({1}) to {2}", Me.TotalFiles, SizeFormatter.FormatSize(Me.TotalBytes), Me.RootPath)
                     End Sub))
 
-                Me.RootPath = Utilities.ResolveString(Me.RootPath)
+                Me.RootPath = Helpers.ResolveString(Me.RootPath)
                 ExtractionCache.Directories.Clear()
                 ExtractionCache.Files.Clear()
                 ExtractionCache.CreateDirectory(Me.RootPath)
@@ -1445,7 +1497,7 @@ Partial Public NotInheritable Class ExtractWindow
                 error_message = ex.Message
             Finally
                 ExtractionCache.Finish()
-                Logger.LogMessage("extract: finished {0}", error_message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.LogMessage("extract: finished {0}", error_message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End Try
 
             If Not Me.owner.Host().IsCancelled Then
@@ -1455,12 +1507,12 @@ Partial Public NotInheritable Class ExtractWindow
             Application.Current.Dispatcher.Invoke(New Action(
                 Sub()
                     If error_message <> String.Empty Then
-                        Dialogs.ShowMessage("Extraction failed." & Environment.NewLine & error_message, "File Extraction", MessageBoxImage.Hand)
+                        Dialogs.CreateMessage("Extraction failed." & Environment.NewLine & error_message, "File Extraction", MessageBoxImage.Hand)
                     End If
 
                     Me.owner.ProgressGrid.Visibility = Visibility.Visible
                     Me.owner.OptionsGrid.Visibility = Visibility.Collapsed
-                    Me.owner.Controls.GetExtractButton.IsEnabled = True
+                    Me.owner.Controls.MoreMenuButton.IsEnabled = True
                 End Sub))
 
             Me.Worker = Nothing
