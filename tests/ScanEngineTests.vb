@@ -9,7 +9,7 @@ Imports Views
 ''' </summary>
 Public Class ScanEngineTests
 
-    Private Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes(String.Join(",", Enumerable.Range(0, 2000)))
+    Friend Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes(String.Join(",", Enumerable.Range(0, 2000)))
 
     <Theory>
     <InlineData(16)>
@@ -124,7 +124,7 @@ Public Class ScanEngineTests
         Assert.Throws(Of InvalidOperationException)(Sub() broken.ReadStateSnapshot())
     End Sub
 
-    Private Shared Function Scan(image As String) As HostContext
+    Friend Shared Function Scan(image As String) As HostContext
         Dim host As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
         host.ScanPass(False)
         ' RunScan's stage loop, without the progress shown on the page: RAW (10) reports last.
@@ -136,7 +136,7 @@ Public Class ScanEngineTests
         Return host
     End Function
 
-    Private Shared Function FilesByName(root As FolderNode) As Dictionary(Of String, ArchiveFolder)
+    Friend Shared Function FilesByName(root As FolderNode) As Dictionary(Of String, ArchiveFolder)
         Dim result As New Dictionary(Of String, ArchiveFolder)
         For Each subdir As FolderNode In root.Subdirs
             For Each pair In FilesByName(subdir)
@@ -172,7 +172,7 @@ Public Class ScanEngineTests
     ''' <summary>
     ''' A JPEG start (FF D8 FF E0) followed by bytes that differ per seed.
     ''' </summary>
-    Private Shared Function Jpeg(seed As Integer, length As Integer) As Byte()
+    Friend Shared Function Jpeg(seed As Integer, length As Integer) As Byte()
         Dim data As Byte() = New Byte(length - 1) {}
         Dim random As New Random(seed)
         random.NextBytes(data)
@@ -180,20 +180,20 @@ Public Class ScanEngineTests
         Return data
     End Function
 
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "scan-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
     End Function
 
-    Private Shared Sub WriteFile(folder As String, image As String, name As String, data As Byte())
+    Friend Shared Sub WriteFile(folder As String, image As String, name As String, data As Byte())
         Dim source As String = Path.Combine(folder, "source.bin")
         File.WriteAllBytes(source, data)
         If name.Contains("/") Then Run("mmd", String.Format("-D s -i {0} ""::/{1}""", image, name.Substring(0, name.IndexOf("/"c))))
         Run("mcopy", String.Format("-i {0} {1} ""::/{2}""", image, source, name))
     End Sub
 
-    Private Shared Sub Run(tool As String, arguments As String)
+    Friend Shared Sub Run(tool As String, arguments As String)
         Dim info As New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("MTOOLS_SKIP_CHECK") = "1"
         Using process As Process = Process.Start(info)

@@ -48,6 +48,10 @@ Partial Public NotInheritable Class ExtractWindow
         ''' </summary>
         Friend Sub Start(ByVal scope As ExtractScope, ByVal root As String)
             Me.Scope = scope
+            If Not CanSave(Me.owner.Host().GetHostReference()) Then
+                Dialogs.CreateMessage("Saving these files needs a higher licence level.", "File Extraction", MessageBoxImage.Hand)
+                Return
+            End If
             Me.RootPath = root
             Me.Cancelled = False
             Me.TotalFiles = 0 : Me.TotalBytes = 0 : Me.DoneFiles = 0 : Me.DoneBytes = 0
@@ -57,6 +61,21 @@ Partial Public NotInheritable Class ExtractWindow
             Me.Worker = New Thread(AddressOf run)
             Me.Worker.Start()
         End Sub
+
+        ''' <summary>
+        ''' True when the licence level reaches the access level of every file that the scope takes,
+        ''' the same test that enables the tree's Save and Copy commands.
+        ''' </summary>
+        Friend Function CanSave(ByVal folder As FolderNode) As Boolean
+            For Each subdir As FolderNode In folder.Subdirs
+                If Not CanSave(subdir) Then Return False
+            Next
+            For Each group As ArchiveFolder In folder.Files
+                If Me.Scope = ExtractScope.CheckedOnly AndAlso group.IsChecked.Equals(False) Then Continue For
+                If CInt(AccessChecks.GetCurrentLevel()) < CInt(group.GetAccessLevel()) Then Return False
+            Next
+            Return True
+        End Function
     End Class
 End Class
 End Namespace

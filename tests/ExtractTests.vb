@@ -1,0 +1,109 @@
+Imports System.Reflection
+Imports Views
+
+''' <summary>
+''' The recovery page's extraction job behind its WPF surface, on a FAT image scanned as the page
+''' scans it: the licence check that the ribbon's Start makes, the job's steps after it, and a
+''' target folder that already holds the names.
+''' </summary>
+Public Class ExtractTests
+    Implements IDisposable
+
+    Private ReadOnly _folder As String = ScanEngineTests.NewFolder()
+    Private ReadOnly _savedDirectory As String = Environment.CurrentDirectory
+    Private ReadOnly _host As HostContext
+
+    Public Sub New()
+        Dim image As String = Path.Combine(_folder, "fat.img")
+        ScanEngineTests.Run("mkfs.vfat", String.Format("-F 16 -C {0} 32768", image))
+        ScanEngineTests.WriteFile(_folder, image, "My documents/Meeting notes.txt", ScanEngineTests.Notes)
+        For i As Integer = 1 To 5
+            ScanEngineTests.WriteFile(_folder, image, String.Format("Photo number {0}.jpg", i), ScanEngineTests.Jpeg(i, 65536))
+        Next
+        _host = ScanEngineTests.Scan(image)
+        ' The output file's path starts with a hidden string (a path prefix) that the stand-in gives
+        ' as its id; from this folder that prefix leads to the file system's root.
+        Environment.CurrentDirectory = _folder
+        ScanEngineTests.Run("ln", String.Format("-s / ./{0}", StringResolver.Lookup(-2108049143)))
+        FileIo.Initialize()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.CurrentDirectory = _savedDirectory
+        Directory.Delete(_folder, True)
+    End Sub
+
+    ''' <summary>
+    ''' ExtractJob.run's steps after it has stopped the checker, without its progress on the page.
+    ''' </summary>
+    Private Shared Sub RunJob(job As ExtractWindow.ExtractJob, root As FolderNode)
+        Dim steps As Type = GetType(ExtractWindow.ExtractJob)
+        Dim flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        steps.GetMethod("count_items", flags).Invoke(job, {root})
+        job.RootPath = Helpers.ResolveString(job.RootPath)
+        ExtractionCache.Directories.Clear()
+        ExtractionCache.Files.Clear()
+        ExtractionCache.CreateDirectory(job.RootPath)
+        steps.GetMethod("extract_folder", flags).Invoke(job, {root, job.RootPath})
+        ExtractionCache.Finish()
+    End Sub
+
+    Private Function VolumeRoot() As FolderNode
+        Return _host.Stages(0)(0).GetRoot()
+    End Function
+
+    <Fact>
+    Public Sub UnlicensedCopyIsRefusedAndTheJobWritesTheTreeWithTheSameBytes()
+        ' At the unlicensed level the FAT stage's files cannot be saved or copied, so the ribbon's
+        ' Start refuses the job; a stage whose level is the lowest could be saved.
+        Dim notes As ArchiveFolder = ScanEngineTests.FilesByName(VolumeRoot())("Meeting notes.txt")
+        Assert.True(AccessChecks.GetCurrentLevel() < notes.GetAccessLevel())
+        Dim job As New ExtractWindow.ExtractJob(Nothing)
+        Assert.False(job.CanSave(VolumeRoot()))
+        Assert.True(CInt(AccessChecks.GetCurrentLevel()) >= CInt(Levels.ChunkMap.Detailed))
+
+        job.RootPath = Path.Combine(_folder, "out")
+        RunJob(job, VolumeRoot())
+
+        Dim written As String() = Directory.GetFiles(job.RootPath, "*", SearchOption.AllDirectories)
+        Assert.Equal(6L, job.TotalFiles)
+        Assert.Equal(6L, job.DoneFiles)
+        Assert.Equal(6, written.Length)
+        Dim notesFile As String = written.Single(Function(f) Path.GetFileName(f) = "Meeting notes.txt")
+        ' The folder keeps its place in the tree (its name comes from a hidden string here).
+        Assert.Equal(Path.GetFullPath(job.RootPath), Path.GetDirectoryName(Path.GetDirectoryName(notesFile)) & Path.DirectorySeparatorChar)
+        Assert.Equal(ScanEngineTests.Notes, File.ReadAllBytes(notesFile))
+        Dim photo As String = written.Single(Function(f) Path.GetFileName(f) = "Photo number 3.jpg")
+        Assert.Equal(ScanEngineTests.Jpeg(3, 65536), File.ReadAllBytes(photo))
+    End Sub
+
+    ''' <summary>
+    ''' The job's conflict choice is Rename: a file whose name the target folder already holds (in
+    ''' any case) is written as "name [1]", and a folder that exists gets a new one beside it.
+    ''' </summary>
+    <Fact>
+    Public Sub NamesTheTargetAlreadyHoldsAreWrittenUnderTheNextName()
+        Dim job As New ExtractWindow.ExtractJob(Nothing)
+        Dim target As String = Path.Combine(_folder, "out")
+        Directory.CreateDirectory(target)
+        File.WriteAllText(Path.Combine(target, "PHOTO NUMBER 1.JPG"), "kept")
+        Assert.Equal(ExtractWindow.ExtractJob.ConflictChoice.Rename, job.Conflict)
+
+        job.RootPath = target
+        RunJob(job, VolumeRoot())
+        job.RootPath = target
+        RunJob(job, VolumeRoot())
+
+        Assert.Equal("kept", File.ReadAllText(Path.Combine(target, "PHOTO NUMBER 1.JPG")))
+        Assert.Equal(ScanEngineTests.Jpeg(1, 65536), File.ReadAllBytes(Path.Combine(target, "Photo number 1 [1].jpg")))
+        Assert.Equal(ScanEngineTests.Jpeg(1, 65536), File.ReadAllBytes(Path.Combine(target, "Photo number 1 [2].jpg")))
+        Assert.Equal(ScanEngineTests.Jpeg(2, 65536), File.ReadAllBytes(Path.Combine(target, "Photo number 2 [1].jpg")))
+        ' The folder written the first time is kept; the second run writes its copy beside it.
+        Dim folders As String() = Directory.GetDirectories(target)
+        Assert.Equal(2, folders.Length)
+        Assert.Equal(folders(0) & " [1]", folders(1))
+        For Each folder As String In folders
+            Assert.Equal(ScanEngineTests.Notes, File.ReadAllBytes(Path.Combine(folder, "Meeting notes.txt")))
+        Next
+    End Sub
+End Class
