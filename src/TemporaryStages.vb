@@ -1,7 +1,7 @@
 ' TEMPORARY. HostContext builds one stage per file-system type; the stages below have issues of
 ' their own that have not landed yet. Until each lands, its class stands here under its own name
 ' and finds nothing, so that the scan engine builds and runs. Each stage's issue deletes its class
-' from this file (the page's issue deletes ExtractWindow, the NTFS issue ByteBuffer2, the media
+' from this file (the NTFS issue deletes ByteBuffer2, the media
 ' issue MediaFileChecker); the file goes once it is empty.
 
 Friend MustInherit Class TemporaryStage

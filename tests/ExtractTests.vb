@@ -29,6 +29,8 @@ Public Class ExtractTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' The link goes first, so that removing the folder cannot reach what it points to.
+        ScanEngineTests.Run("rm", "./" & StringResolver.Lookup(-2108049143))
         Environment.CurrentDirectory = _savedDirectory
         Directory.Delete(_folder, True)
     End Sub

@@ -151,8 +151,11 @@ Partial Public NotInheritable Class ExportRibbon
         SaveTable(CType(m.Tag, String)(0) = "A"c, f)
     End Sub
 
+    ''' <summary>
+    ''' Shows or hides the page's results notice.
+    ''' </summary>
     Private Sub ChangeAllPanels(shown As Boolean)
-        Throw New NotImplementedException()
+        Presenter.GetResultsPanel().Visibility = If(shown, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
     End Sub
 #End Region
     Private Sub RefreshButton_Click(sender As Object, e As Windows.RoutedEventArgs)
