@@ -173,9 +173,7 @@ Partial Public NotInheritable Class PartitionManagerView
         If ShowFileSaver(StringResolver.Lookup(-2108155417), StringResolver.Lookup(-2108155456), StringResolver.Lookup(-2108155464), source, fileName) Then
             Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Raw, source)
             If image IsNot Nothing Then
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
-#End If
             End If
         End If
     End Sub
@@ -194,9 +192,7 @@ Partial Public NotInheritable Class PartitionManagerView
             End If
             Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Vhd, source)
             If image IsNot Nothing Then
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
-#End If
             End If
         End If
     End Sub
@@ -210,9 +206,7 @@ Partial Public NotInheritable Class PartitionManagerView
             If image IsNot Nothing Then
                 ' Passing the selected tab puts the new page right after it. If no tab is
                 ' selected, the default position is used.
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True, DisplayHelpers._currentDevice.PageTabs.SelectedItem)
-#End If
             End If
         End If
     End Sub
@@ -447,7 +441,6 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' queued, and handed in as the argument.
     ''' </summary>
     Private Sub RunAnalysis()
-#If RAID_PART Then
         ProgressRunner.RunWithProgress(New ProgressRunner.WorkCallback(
             Sub(a As Object)
                 Dim items As List(Of Object) = CType(a, List(Of Object))
@@ -470,7 +463,6 @@ Partial Public NotInheritable Class PartitionManagerView
                 ImageFinalizer.Scan(items)
                 If ProgressRunner._isFinished Then Return
             End Sub), Ribbon.ResolveSelection(), True, Nothing)
-#End If
     End Sub
 
     Private Sub Ribbon_MergeFinished(sender As Object, e As EventArgs)
@@ -489,9 +481,7 @@ Partial Public NotInheritable Class PartitionManagerView
         Next
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157841), sources.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         For i As Integer = 0 To sources.Count - 1
-#If HEX_PART Then
             AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108157875), sources(i).DisplayName), New MainPageView(sources(i)), True, i = 0)
-#End If
         Next
     End Sub
 
@@ -503,7 +493,6 @@ Partial Public NotInheritable Class PartitionManagerView
     ''' </summary>
     Private Sub btnConflictViewer_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157859), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If RAID_PART Then
         Dim sources As New List(Of StorageDevice2)()
         For Each item As StorageDevice2 In Ribbon._checkedDisks
             sources.Add(item)
@@ -531,14 +520,15 @@ Partial Public NotInheritable Class PartitionManagerView
                             stolen.Offset = otherCombined.Offset
                             stolen.Length = otherCombined.Length
                             stolen.Members.Add(source)
+#If BOOT_DETECTION Then
                             PartitionIndex.Register(stolen)
+#End If
                             source.Partitions.Add(stolen)
                         End If
                     End If
                 Next
             Next
         Next
-#End If
     End Sub
 
     Private Sub btnLostCluster_Click(sender As Object, e As RoutedEventArgs)
