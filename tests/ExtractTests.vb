@@ -20,6 +20,7 @@ Public Class ExtractTests
         For i As Integer = 1 To 5
             ScanEngineTests.WriteFile(_folder, image, String.Format("Photo number {0}.jpg", i), ScanEngineTests.Jpeg(i, 65536))
         Next
+        ScanEngineTests.WriteFile(_folder, image, "Zeros at the end.bin", ZerosAtTheEnd())
         _host = ScanEngineTests.Scan(image)
         ' The output file's path starts with a hidden string (a path prefix) that the stand-in gives
         ' as its id; from this folder that prefix leads to the file system's root.
@@ -50,6 +51,18 @@ Public Class ExtractTests
         ExtractionCache.Finish()
     End Sub
 
+    ''' <summary>
+    ''' One MiB of data, then one MiB of zeros: the job writes the zeros as a sparse run, and the
+    ''' file's end is set when it closes.
+    ''' </summary>
+    Private Shared Function ZerosAtTheEnd() As Byte()
+        Dim data As Byte() = New Byte(2097151) {}
+        For i As Integer = 0 To 1048575
+            data(i) = CByte(i Mod 251 + 1)
+        Next
+        Return data
+    End Function
+
     Private Function VolumeRoot() As FolderNode
         Return _host.Stages(0)(0).GetRoot()
     End Function
@@ -68,15 +81,16 @@ Public Class ExtractTests
         RunJob(job, VolumeRoot())
 
         Dim written As String() = Directory.GetFiles(job.RootPath, "*", SearchOption.AllDirectories)
-        Assert.Equal(6L, job.TotalFiles)
-        Assert.Equal(6L, job.DoneFiles)
-        Assert.Equal(6, written.Length)
+        Assert.Equal(7L, job.TotalFiles)
+        Assert.Equal(7L, job.DoneFiles)
+        Assert.Equal(7, written.Length)
         Dim notesFile As String = written.Single(Function(f) Path.GetFileName(f) = "Meeting notes.txt")
         ' The folder keeps its place in the tree (its name comes from a hidden string here).
         Assert.Equal(Path.GetFullPath(job.RootPath), Path.GetDirectoryName(Path.GetDirectoryName(notesFile)) & Path.DirectorySeparatorChar)
         Assert.Equal(ScanEngineTests.Notes, File.ReadAllBytes(notesFile))
         Dim photo As String = written.Single(Function(f) Path.GetFileName(f) = "Photo number 3.jpg")
         Assert.Equal(ScanEngineTests.Jpeg(3, 65536), File.ReadAllBytes(photo))
+        Assert.Equal(ZerosAtTheEnd(), File.ReadAllBytes(Path.Combine(job.RootPath, "Zeros at the end.bin")))
     End Sub
 
     ''' <summary>
