@@ -9,7 +9,7 @@ Imports Views
 ''' </summary>
 Public Class ScanEngineTests
 
-    Private Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes(String.Join(",", Enumerable.Range(0, 2000)))
+    Friend Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes(String.Join(",", Enumerable.Range(0, 2000)))
 
     <Theory>
     <InlineData(16)>
