@@ -21,6 +21,18 @@ Friend NotInheritable Class SettingsCache
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Drops one section, here and in the registry, so each of its settings reads its default.
+    ''' </summary>
+    Friend Shared Sub Reset(section As String)
+        SyncLock SyncRoot
+            Sections.Remove(section)
+            Using root As RegistryKey = Registry.CurrentUser.CreateSubKey(KeyPath)
+                root.DeleteSubKeyTree(section, False)
+            End Using
+        End SyncLock
+    End Sub
+
     Friend Shared Sub Flush()
         SyncLock SyncRoot
             Using root As RegistryKey = Registry.CurrentUser.CreateSubKey(KeyPath)

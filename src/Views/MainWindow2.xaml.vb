@@ -16,6 +16,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
     Dim _actionTimer As New System.Windows.Threading.DispatcherTimer
     Friend _diskPage As RemoteControlBase
     Friend _partitionPage As RemoteControlBase
+    Friend HomeEntry As App.DiskManagement.Views.SettingsWindow
     ''' <summary>Set to close without asking: by a running script or a forced close.</summary>
     Friend utb As Boolean
     Friend Shadows ReadOnly Owner As New PanelOwner
@@ -282,12 +283,16 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
         Title = AppInfo.GetTitle()
 
-        ' The opened devices go first, so the disk list lands before them and they stay last.
+        ' Each tab lands before the last one: the settings go first and stay last, the disk list
+        ' goes before them and the opened devices between the two, so the last two tabs are the
+        ' opened devices and the settings.
+        HomeEntry = New App.DiskManagement.Views.SettingsWindow
+        AddEntry("Settings", HomeEntry, False, False)
         _partitionPage = New OpenedDevicesPage
-        AddEntry(CStr(_partitionPage.GetRibbonTab().Header), _partitionPage, False, False)
         Dim diskPage As New DiskScanWindow
         _diskPage = diskPage
         AddEntry(_diskPage.GetLabel(), _diskPage, False, True)
+        AddEntry(CStr(_partitionPage.GetRibbonTab().Header), _partitionPage, False, False)
         ' The page's first scan of the drive slots starts with the window.
         diskPage._workerThread.Start(New HashSet(Of StorageDevice2))
 

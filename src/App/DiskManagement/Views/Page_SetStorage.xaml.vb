@@ -7,22 +7,22 @@ Imports System.Windows.Navigation
 
 Namespace App.DiskManagement.Views
     Public NotInheritable Class SettingsWindow
-        Inherits FormBase
+        Inherits RemoteControlBase
 
         ''' <summary>
         ''' The field initializer runs before the constructor body, so the binder receives this page
         ''' before its controls exist.
         ''' </summary>
         Friend Binder As New SettingsBinder(Me)
-        Private _mode As FormBase.DisplayMode = FormBase.DisplayMode.Settings
+        Private _mode As Command = Command.None
         Private _caption As String = StringLookup.GetString(750764814)
 
         Public Event Apply As ApplyHandler
 
         Public Sub New()
             Me.InitializeComponent()
-            Me.VersionLabel.Content = String.Format(StringLookup.GetString(750682745), BuildInfo.GetVersion())
-            Dim year As Integer = BuildInfo.GetBuildDate().Year
+            Me.VersionLabel.Content = String.Format(StringLookup.GetString(750682745), AppInfo.GetBuildNumber())
+            Dim year As Integer = AppInfo.GetBuildDate().Year
             ' Builds up to the cutoff year get a fixed text. Later builds get the build year
             ' formatted into the text.
             If year <= 2022 Then
@@ -34,41 +34,35 @@ Namespace App.DiskManagement.Views
             Me.LoadSettings()
         End Sub
 
-        Friend Overrides Sub OnShow()
+        Friend Overrides Sub FlushState()
         End Sub
 
         Friend Shared Sub ResetStatics()
         End Sub
 
-        Friend Overrides ReadOnly Property GetMode As FormBase.DisplayMode
-            Get
-                Return _mode
-            End Get
-        End Property
+        Friend Overrides Function GetCommand() As Command
+            Return _mode
+        End Function
 
-        Friend Overrides ReadOnly Property Caption As String
-            Get
-                Return _caption
-            End Get
-        End Property
+        Friend Overrides Function GetLabel() As String
+            Return _caption
+        End Function
 
-        Public Overrides ReadOnly Property DataBinder As BinderBase
-            Get
-                Return Binder
-            End Get
-        End Property
+        Public Overrides Function GetRibbonTab() As Global.Views.RibbonPartitionTab
+            Return Binder
+        End Function
 
-        Public Overrides Sub OnApply()
+        Public Overrides Sub Reset()
         End Sub
 
-        Public Overrides Function CanApply() As Boolean
+        Public Overrides Function TryStart() As Boolean
             Return True
         End Function
 
         ''' <summary>
         ''' Always succeeds and leaves message as passed.
         ''' </summary>
-        Public Overrides Function TryValidate(ByRef message As String) As Boolean
+        Public Overrides Function TryGetKey(ByRef message As String) As Boolean
             Return True
         End Function
 
@@ -152,7 +146,7 @@ Namespace App.DiskManagement.Views
             ' order. Setting SelectedIndex here, as with the other combo boxes below, raises its
             ' SelectionChanged handler when the index changes, and that handler writes the value
             ' straight back.
-            Me.LanguageBox.SelectedIndex = CInt(ConfigStore.GetDisplayMode())
+            Me.LanguageBox.SelectedIndex = CInt(ThemeSwitcher.LoadThemeSetting())
 
             Me.AdvancedCheck.IsChecked = ReadBool(StringLookup.GetString(750649686), StringLookup.GetString(750767273), True)
             ' This must follow the AdvancedCheck assignment because it reads that box.
@@ -280,8 +274,8 @@ Namespace App.DiskManagement.Views
         Friend Sub ResetDefaults()
             SettingsCache.Reset(StringLookup.GetString(750654475))
             Me.LanguageBox.SelectedIndex = 0
-            ConfigStore.SetDisplayMode(Global.DisplayMode.Default)
-            ConfigStore.ApplyDisplayMode(Global.DisplayMode.Default)
+            ThemeSwitcher.SaveThemeSetting(ThemeKind.Vom_System)
+            ThemeSwitcher.ApplyTheme(ThemeKind.Vom_System)
 
             WriteBool(StringLookup.GetString(750649686), StringLookup.GetString(750767273), True)
 
@@ -343,24 +337,24 @@ Namespace App.DiskManagement.Views
         ''' are rewritten so the cache matches the checkboxes.
         ''' </summary>
         Private Sub UpdateFeatureFlags()
-            FeatureFlags.Flags(10) = Me.TrayIconCheck.IsChecked.Value
-            If Not FeatureFlags.Flags(10) Then
+            TimeConversion._seenFlags(10) = Me.TrayIconCheck.IsChecked.Value
+            If Not TimeConversion._seenFlags(10) Then
                 Me.StartupCheck.IsChecked = False
                 Me.UpdateCheck.IsChecked = False
             End If
 
-            Me.StartupCheck.IsEnabled = FeatureFlags.Flags(10)
-            Me.UpdateCheck.IsEnabled = FeatureFlags.Flags(10)
-            FeatureFlags.Flags(0) = Me.StartupCheck.IsChecked.Value
-            FeatureFlags.Flags(1) = Me.UpdateCheck.IsChecked.Value
-            FeatureFlags.Flags(2) = Me.ProxyCheck.IsChecked.Value
-            FeatureFlags.Flags(4) = Me.LogCheck.IsChecked.Value
-            FeatureFlags.Flags(5) = Me.DebugCheck.IsChecked.Value
-            FeatureFlags.Flags(9) = Me.TelemetryCheck.IsChecked.Value
-            FeatureFlags.Flags(6) = Me.CacheCheck.IsChecked.Value
-            FeatureFlags.Flags(8) = Me.PreviewCheck.IsChecked.Value
-            FeatureFlags.Flags(7) = Me.NotifyCheck.IsChecked.Value
-            FeatureFlags.Flags(3) = False
+            Me.StartupCheck.IsEnabled = TimeConversion._seenFlags(10)
+            Me.UpdateCheck.IsEnabled = TimeConversion._seenFlags(10)
+            TimeConversion._seenFlags(0) = Me.StartupCheck.IsChecked.Value
+            TimeConversion._seenFlags(1) = Me.UpdateCheck.IsChecked.Value
+            TimeConversion._seenFlags(2) = Me.ProxyCheck.IsChecked.Value
+            TimeConversion._seenFlags(4) = Me.LogCheck.IsChecked.Value
+            TimeConversion._seenFlags(5) = Me.DebugCheck.IsChecked.Value
+            TimeConversion._seenFlags(9) = Me.TelemetryCheck.IsChecked.Value
+            TimeConversion._seenFlags(6) = Me.CacheCheck.IsChecked.Value
+            TimeConversion._seenFlags(8) = Me.PreviewCheck.IsChecked.Value
+            TimeConversion._seenFlags(7) = Me.NotifyCheck.IsChecked.Value
+            TimeConversion._seenFlags(3) = False
 
             WriteBool(StringLookup.GetString(750739608), StringLookup.GetString(750665453), Me.StartupCheck.IsChecked.Value)
             WriteBool(StringLookup.GetString(750739608), StringLookup.GetString(750658888), Me.UpdateCheck.IsChecked.Value)
@@ -380,7 +374,7 @@ Namespace App.DiskManagement.Views
         ''' </summary>
         Private Sub HelpButton_Click(sender As Object, e As RoutedEventArgs)
             SettingsCache.Reset(StringLookup.GetString(750654475))
-            Dialogs.ShowMessage(StringLookup.GetString(750767166), String.Empty, MessageBoxImage.Information)
+            Dialogs.CreateMessage(StringLookup.GetString(750767166), String.Empty, MessageBoxImage.Information)
         End Sub
 
         ''' <summary>
@@ -389,9 +383,9 @@ Namespace App.DiskManagement.Views
         ''' </summary>
         Private Sub UpdateAdvancedVisibility()
             If Me.AdvancedCheck.IsChecked.GetValueOrDefault() Then
-                AppHost.MainWindow.Resources(StringLookup.GetString(750767205)) = Visibility.Visible
+                DisplayHelpers._currentDevice.Resources(StringLookup.GetString(750767205)) = Visibility.Visible
             Else
-                AppHost.MainWindow.Resources(StringLookup.GetString(750767205)) = Visibility.Collapsed
+                DisplayHelpers._currentDevice.Resources(StringLookup.GetString(750767205)) = Visibility.Collapsed
             End If
         End Sub
 
@@ -419,7 +413,7 @@ Namespace App.DiskManagement.Views
         ''' The link is recorded first and then opened, using the same URI text for both.
         ''' </summary>
         Private Sub Hyperlink_RequestNavigate(sender As Object, e As RequestNavigateEventArgs)
-            Telemetry.Track(StringLookup.GetString(750767530), e.Uri.ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringLookup.GetString(750767530), e.Uri.ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Common.OpenUrl(e.Uri.ToString(), Nothing)
         End Sub
 
@@ -461,7 +455,7 @@ Namespace App.DiskManagement.Views
             openFileDialog.CheckFileExists = True
             openFileDialog.Multiselect = False
             ' The file name is stored and shown only when the dialog is confirmed.
-            If DialogService.ShowDialog(openFileDialog) Then
+            If FileDialogHelper.ShowDialogSafely(openFileDialog) Then
                 Dim fileName As String = openFileDialog.FileName
                 WriteString(StringLookup.GetString(750745532), StringLookup.GetString(750698209), fileName)
                 Me.StatusText.Text = fileName
@@ -486,8 +480,8 @@ Namespace App.DiskManagement.Views
             ' display mode, which is then both stored and applied.
             If selectedIndex >= 0 Then
                 Dim mode As Integer = selectedIndex
-                ConfigStore.SetDisplayMode(CType(mode, Global.DisplayMode))
-                ConfigStore.ApplyDisplayMode(CType(mode, Global.DisplayMode))
+                ThemeSwitcher.SaveThemeSetting(CType(mode, ThemeKind))
+                ThemeSwitcher.ApplyTheme(CType(mode, ThemeKind))
             End If
         End Sub
 
