@@ -147,9 +147,10 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
                 If Not ActionFileLoader.AwaitButton(action.Title, action.Source.ToUpperInvariant = "TRUE") Then Exit Sub
             Case ExecutionContext.AwaitLabel
                 If Not ActionFileLoader.AwaitLabel(action.Title) Then Exit Sub
-            Case ExecutionContext.ConfigReset : ActionFileLoader.ResetConfig()
-            Case ExecutionContext.ConfigSetBoolFalse : ActionFileLoader.SetConfigBool(action.Title, action.Source, False)
-            Case ExecutionContext.ConfigSetBoolTrue : ActionFileLoader.SetConfigBool(action.Title, action.Source, True)
+            ' The settings tab shows, and hands on, what the script stored.
+            Case ExecutionContext.ConfigReset : ActionFileLoader.ResetConfig() : HomeEntry.ResetDefaults()
+            Case ExecutionContext.ConfigSetBoolFalse : ActionFileLoader.SetConfigBool(action.Title, action.Source, False) : HomeEntry.LoadSettings()
+            Case ExecutionContext.ConfigSetBoolTrue : ActionFileLoader.SetConfigBool(action.Title, action.Source, True) : HomeEntry.LoadSettings()
             ' MainWindow_Closing then skips its confirmation because utb is set.
             Case ExecutionContext.CloseApp : Application.Current.Shutdown()
             ' An unknown kind throws and stays at the head of the queue.
