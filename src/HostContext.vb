@@ -114,10 +114,6 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       Stages(7)(by) = New XfsVolume(Me, devices(by), by)
     Next
     Stages(9)(0) = New BlockMerger(Me, Drives)
-    ' Nothing else marks the file-system types to look for, so every stage built here takes part.
-    For x As Integer = 0 To Stages.Length - 1
-      TimeConversion._seenFlags(x) = True
-    Next
 
     For x As TimeConversion.FileSystemType = TimeConversion.FileSystemType.FAT To CType(Stages.Length - 1, TimeConversion.FileSystemType)
       For by = 0 To Stages(x).Length - 1

@@ -125,6 +125,10 @@ Public Class ScanEngineTests
     End Sub
 
     Friend Shared Function Scan(image As String) As HostContext
+        ' The settings page marks the file-system types to look for; here every type takes part.
+        For x As Integer = 0 To TimeConversion._seenFlags.Length - 1
+            TimeConversion._seenFlags(x) = True
+        Next
         Dim host As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
         host.ScanPass(False)
         ' RunScan's stage loop, without the progress shown on the page: RAW (10) reports last.
