@@ -9,7 +9,7 @@ Friend NotInheritable Class BlockingSetTable
     Private ReadOnly _locks As SizeFormatter.LockHandle()
 
     Friend Sub WaitAndAdd(ByVal key As CacheKey)
-        Dim index As Integer = CInt(key.Hash And ThreadSlot.SlotMask)
+        Dim index As Integer = CInt(key.GetHashCode() And ThreadSlot.SlotMask)
         Dim gate As SizeFormatter.LockHandle = _locks(index)
         Dim entries As HashSet(Of CacheKey) = _sets(index)
 
@@ -22,7 +22,7 @@ Friend NotInheritable Class BlockingSetTable
     End Sub
 
     Friend Sub RemoveAndPulse(ByVal key As CacheKey)
-        Dim index As Integer = CInt(key.Hash And ThreadSlot.SlotMask)
+        Dim index As Integer = CInt(key.GetHashCode() And ThreadSlot.SlotMask)
         Dim gate As SizeFormatter.LockHandle = _locks(index)
         Dim entries As HashSet(Of CacheKey) = _sets(index)
 

@@ -111,7 +111,7 @@ Friend Module MessageFormatter
         ' The lazy creation is not locked. Concurrent first calls may each create a manager, and
         ' the last one stored is kept.
         If _resourceManager Is Nothing Then
-            _resourceManager = New ResourceManager(GetType(FormatterResources))
+            _resourceManager = New ResourceManager(GetType(MessageFormatter))
         End If
         Return _resourceManager
     End Function

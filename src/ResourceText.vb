@@ -118,7 +118,7 @@ Friend Module ResourceText
     Friend Function GetResourceManager() As Global.System.Resources.ResourceManager
         ' Built on first use and reused by every later lookup.
         If Object.ReferenceEquals(resourceMan, Nothing) Then
-            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(GetType(awe))
+            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(GetType(ResourceText))
             resourceMan = temp
         End If
         Return resourceMan
