@@ -1,3 +1,5 @@
+Imports System.Windows.Forms
+
 Friend Module ProgressDisplay
 #Region "Helper Methods (WinForms)"
   Friend Sub SetProgress(
