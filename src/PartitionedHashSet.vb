@@ -11,6 +11,16 @@ Friend NotInheritable Class PartitionedHashSet(Of T)
     ''' </summary>
     Friend _partitions As HashSet(Of T)()
 
+    ''' <summary>
+    ''' One partition per thread slot, so that SlotMask picks a valid one.
+    ''' </summary>
+    Public Sub New()
+        ReDim _partitions(ThreadSlot.SlotCount - 1)
+        For i As Integer = 0 To _partitions.Length - 1
+            _partitions(i) = New HashSet(Of T)()
+        Next
+    End Sub
+
     Friend Function Contains3(ByVal value As T) As Boolean
         ' Reads without a lock. HashSet does not support concurrent reads and writes, so this must
         ' not overlap an Add to the same partition.

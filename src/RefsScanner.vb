@@ -27,7 +27,7 @@ Partial Friend NotInheritable Class RefsScanner
         MyBase.New(host, device, depth)
         ' This context is never put in contextMap, so SetIdle never turns it into a volume.
         Dim root As New ObjectNode(New VolumeContext(Me, VolumeVersion.V1, Long.MinValue))
-        root.SetDisplayText(StringResolver.Lookup(-2108085272))
+        root.SetName(StringResolver.Lookup(-2108085272))
         rootNode = root
         label = StringResolver.Lookup(-2108153843)
     End Sub
@@ -355,13 +355,13 @@ Partial Friend NotInheritable Class RefsScanner
         candidate = Nothing
         Dim streamKey As CacheKey
         Dim targets As List(Of ProxyWrapper)
-        Dim listKind As ExtentInfo.ListType
+        Dim listKind As ObjectBinding.ExtentInfo.ListType
         Dim fileSize As Long
         Dim modifyTime As ULong
         Dim isNew As Boolean
         Dim existing As List(Of ProxyWrapper)
         Dim other As ObjectBinding
-        Dim extent As ExtentInfo
+        Dim extent As ObjectBinding.ExtentInfo
         Dim proxy As ProxyWrapper
         ' When both stream keys occur, the later row wins. listKind records which key was found.
         For i As Integer = 0 To table.entries.Count - 1
@@ -370,12 +370,12 @@ Partial Friend NotInheritable Class RefsScanner
             If hexKey = StringResolver.Lookup(-2108153133) Then
                 streamData = item.valueBytes
                 candidate = item
-                listKind = ExtentInfo.ListType.NoList
+                listKind = ObjectBinding.ExtentInfo.ListType.NoList
             End If
             If hexKey = StringResolver.Lookup(-2108153213) Then
                 streamData = item.valueBytes
                 candidate = item
-                listKind = ExtentInfo.ListType.HasList
+                listKind = ObjectBinding.ExtentInfo.ListType.HasList
             End If
         Next
         If streamData Is Nothing Then
@@ -424,7 +424,7 @@ Partial Friend NotInheritable Class RefsScanner
         If context.pendingBinds.TryGetValue(streamKey, existing) Then
             For k As Integer = 0 To existing.Count - 1
                 other = DirectCast(existing(k)._group, ObjectBinding)
-                If other.GetDisplayText() = name AndAlso other.ownerId = parentId Then
+                If other.GetName() = name AndAlso other.ownerId = parentId Then
                     isNew = False
                     Exit For
                 End If
@@ -441,14 +441,14 @@ Partial Friend NotInheritable Class RefsScanner
             ' ProxyWrapper attached to it.
             If Not bindings.TryGetValue(name, binding) Then
                 binding = New ObjectBinding(Me)
-                binding.SetDisplayText(name)
+                binding.SetName(name)
                 binding.ownerId = parentId
                 bindings.Add(name, binding)
             End If
             ' The extent points back into the checkpoint: block baseBlock of this record, at the
-            ' stream row's offset inside it, for the row's length. OpenEntry reads it from
+            ' stream row's offset inside it, for the row's length. OpenCore reads it from
             ' extentNumber * blockSize + startOffset.
-            extent = New ExtentInfo(context, baseBlock, candidate.valueOffset, candidate.valueBytes.Length)
+            extent = New ObjectBinding.ExtentInfo(context, baseBlock, candidate.valueOffset, candidate.valueBytes.Length)
             extent.listKind = listKind
             Dim wrapper As New ProxyWrapper(binding)
             wrapper.Extent = extent
@@ -650,9 +650,9 @@ Partial Friend NotInheritable Class RefsScanner
             volumeNode = New ObjectNode(context)
             ' Numbered by how many volumes are already shown, so only non-empty volumes take
             ' numbers.
-            volumeNode.SetDisplayText(String.Format(StringResolver.Lookup(-2108094785), CreateRoot().Subdirs.Count))
+            volumeNode.SetName(String.Format(StringResolver.Lookup(-2108094785), CreateRoot().Subdirs.Count))
             orphanNode = New ObjectNode(context)
-            orphanNode.SetDisplayText(StringResolver.Lookup(-2108082290))
+            orphanNode.SetName(StringResolver.Lookup(-2108082290))
             nodes = New Dictionary(Of ULong, ObjectNode)()
             visitedIds = New HashSet(Of ULong)()
             context.objectMap.ForEach(Sub(childId As ULong, parentId As ULong, version As ULong)
@@ -670,9 +670,9 @@ Partial Friend NotInheritable Class RefsScanner
                 Dim node As New ObjectNode(context)
                 Dim name As String = Nothing
                 If context.nameMap.TryGetVersioned(objectId, name) Then
-                    node.SetDisplayText(name)
+                    node.SetName(name)
                 Else
-                    node.SetDisplayText(objectId.ToString(StringResolver.Lookup(-2108051296)))
+                    node.SetName(objectId.ToString(StringResolver.Lookup(-2108051296)))
                 End If
                 nodes.Add(objectId, node)
             Next
@@ -970,16 +970,16 @@ Partial Friend NotInheritable Class RefsScanner
             End If
             TraceLog.WriteToFile(StringResolver.Lookup(-2108150208), versionKey, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Add2(versionKey, entry)
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108150225), GetCount(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108150225), GetEntryCount(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End Sub
 
         ''' <summary>
-        ''' Synchronized, like CloseEntry, because both change chunkMap. Rents a buffer for the
-        ''' stream row and queues its read; PrepareEntry has to run before the buffer is used. Only
+        ''' Synchronized, like CloseCore, because both change chunkMap. Rents a buffer for the
+        ''' stream row and queues its read; LoadCore has to run before the buffer is used. Only
         ''' extents with flags 0 are read, and 0 is what the ExtentInfo constructor sets.
         ''' </summary>
         <MethodImpl(MethodImplOptions.Synchronized)>
-        Protected Overrides Sub OpenEntry(sender As Object, index As Integer)
+        Protected Overrides Sub OpenCore(sender As Object, index As Integer)
             Dim proxy As ProxyWrapper = DirectCast(GetEntry(index), ProxyWrapper)
             If chunkMap Is Nothing Then
                 chunkMap = New Dictionary(Of Integer, ReadContext)()
@@ -993,16 +993,16 @@ Partial Friend NotInheritable Class RefsScanner
             End If
         End Sub
 
-        Protected Overrides Sub PrepareEntry(sender As Object, index As Integer)
+        Protected Overrides Sub LoadCore(sender As Object, index As Integer)
             Dim proxy As ProxyWrapper = DirectCast(GetEntry(index), ProxyWrapper)
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108150269), GetDisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108150269), GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' Completes queued reads so that context.buffer holds the stream row before it is
             ' parsed.
             proxy.Extent.volume.reader.FlushPendingWrites()
-            ' Throws KeyNotFoundException unless OpenEntry ran for this index.
+            ' Throws KeyNotFoundException unless OpenCore ran for this index.
             Dim context As ReadContext = chunkMap(index)
             If proxy.Extent.length > 0 Then
-                TraceLog.WriteToFile(StringResolver.Lookup(-2108150246), GetDisplayText(), proxy.Extent.listKind, TraceLog.HexDump(context.buffer, 0, CInt(proxy.Extent.length), Nothing), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                TraceLog.WriteToFile(StringResolver.Lookup(-2108150246), GetName(), proxy.Extent.listKind, TraceLog.HexDump(context.buffer, 0, CInt(proxy.Extent.length), Nothing), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Dim table As EntryTable
                 Dim kind As ExtentInfo.ListType
                 Dim visited As New HashSet(Of Long)()
@@ -1018,7 +1018,7 @@ Partial Friend NotInheritable Class RefsScanner
                 table.LogEntries(StringResolver.Lookup(-2108150023))
                 WalkEntries(context, proxy.Extent, table, visited, 0)
             End If
-            ' Sorted once, after the whole walk and before any ReadEntryData.
+            ' Sorted once, after the whole walk and before any ReadCore.
             context.ranges.Sort()
             context.ranges.LogEntries()
         End Sub
@@ -1104,22 +1104,22 @@ Partial Friend NotInheritable Class RefsScanner
             WalkEntries(context, extent, table, visited, depth + 1)
         End Sub
 
-        Protected Overrides Sub ReadEntryData(sender As Object, position As Long, count As Long, buffer As Byte(), bufferOffset As Long, index As Integer)
+        Protected Overrides Sub ReadCore(sender As Object, position As Long, count As Long, buffer As Byte(), bufferOffset As Long, index As Integer)
             Dim proxy As ProxyWrapper = DirectCast(GetEntry(index), ProxyWrapper)
             Dim context As ReadContext = chunkMap(index)
             If ClipRange(proxy.GetSize(), position, count, bufferOffset, buffer) Then
                 With context
                     Dim scanner As RefsScanner = DirectCast(sender, RefsScanner)
-                    Views.ArchiveFolder.ReadRanges(.ranges, proxy.Extent.volume.reader, proxy.Extent.volume.GetRecordSize(), 0, position, count, buffer, bufferOffset, .writeBuffer, Nothing)
+                    Views.ArchiveFolder.CopyRanges(.ranges, proxy.Extent.volume.reader, proxy.Extent.volume.GetRecordSize(), 0, position, count, buffer, bufferOffset, .writeBuffer, Nothing)
                 End With
             End If
         End Sub
 
         <MethodImpl(MethodImplOptions.Synchronized)>
-        Protected Overrides Sub CloseEntry(sender As Object, index As Integer)
+        Protected Overrides Sub CloseCore(sender As Object, index As Integer)
             Dim context As ReadContext = chunkMap(index)
             BufferPool.ReturnBuffer(context.buffer)
-            EntryList.Registry.Release(context.ranges)
+            EntryList.Registry.[Return](context.ranges)
             chunkMap.Remove(index)
             If chunkMap.Count = 0 Then
                 chunkMap = Nothing
@@ -1246,7 +1246,7 @@ Partial Friend NotInheritable Class RefsScanner
             End Set
         End Property
 
-        Protected Overrides Function GetPathKey() As String
+        Protected Overrides Function GetThisOrSourceDriveCompactPath() As String
             Return pathKey
         End Function
 

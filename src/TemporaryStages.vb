@@ -72,13 +72,6 @@ End Class
 Friend NotInheritable Class ByteBuffer2
 End Class
 
-Friend NotInheritable Class RefsScanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.ReFS)
-    End Sub
-End Class
-
 Friend NotInheritable Class ApfsScanner
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
@@ -104,13 +97,6 @@ Friend NotInheritable Class Stage8Scanner
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
         MyBase.New(host, device, index, TimeConversion.FileSystemType.F2FS)
-    End Sub
-End Class
-
-Friend NotInheritable Class XfsVolume
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.XFS)
     End Sub
 End Class
 

@@ -342,15 +342,15 @@ Friend NotInheritable Class XfsVolume
             ' GetVersionId. Sizes that overflow Long abort the directory here.
             node.SetVersionId(CLng(dinode.DataSize()))
             time = dinode.Size()
-            node.Open(Me, 0)
-            node.Prepare(Me, 0)
+            node.BeginRead(Me, 0)
+            node.PrepareRead(Me, 0)
         Catch ex As OverflowException
             Return
         End Try
         Select Case dinode.Layout
             Case InodeFormat.XFS_DINODE_FMT_LOCAL
                 local = BufferPool.RentBuffer(CInt(dinode.DataSize()))
-                node.ReadAt(Me, 0L, CLng(dinode.DataSize()), local, 0L, 0)
+                node.ReadData(Me, 0L, CLng(dinode.DataSize()), local, 0L, 0)
                 ParseShortFormDirectory(group, local, dinode, number, mode)
                 BufferPool.ReturnBuffer(local)
             Case InodeFormat.XFS_DINODE_FMT_EXTENTS, InodeFormat.XFS_DINODE_FMT_BTREE
@@ -391,7 +391,7 @@ Friend NotInheritable Class XfsVolume
                 End Try
                 BufferPool.ReturnBuffer(buffer)
         End Select
-        node.Close(Me, 0)
+        node.EndRead(Me, 0)
     End Sub
 
     ''' <summary>
@@ -466,8 +466,8 @@ Friend NotInheritable Class XfsVolume
             Try
                 ' ChangedTime feeds the last-write time and ModifiedTime feeds the creation time.
                 ' Swapping them changes what the listing shows.
-                file.SetLastWriteTime(changed)
-                file.SetCreationTime(created)
+                file.SetModifyTime(changed)
+                file.SetCreateTime(created)
                 file.SetVersionId(CLng(dinode.DataSize()))
                 file.DiskOffset = offset
             Catch ex As OverflowException
@@ -479,9 +479,9 @@ Friend NotInheritable Class XfsVolume
             Dim ranges As EntryList = EntryList.Registry.Rent()
             file.CollectExtents(Me, file, ranges, True)
             If ranges.Count > 0 AndAlso ranges(0).Offset = 0L Then
-                Dim table As AgTable = GetHost()._tables(GetDepth())
+                Dim table As AgTable = GetHost().qvm(GetDepth())
                 Dim address As Long = ranges(0).Address
-                Dim hashes As PartitionedHashSet(Of Long) = table._hashSets(7)
+                Dim hashes As PartitionedHashSet(Of Long) = table.grl(CInt(GetStatusCode()))
                 Dim slot As Integer = CInt(address.GetHashCode() And CLng(ThreadSlot.SlotMask))
                 SyncLock hashes._partitions(slot)
                     hashes._partitions(slot).Add(address)
@@ -1076,8 +1076,8 @@ Friend NotInheritable Class XfsVolume
             _inode = inode
         End Sub
 
-        Friend Overrides Sub ResetVersion()
-            MyBase.ResetVersion()
+        Friend Overrides Sub Serialize()
+            MyBase.Serialize()
             PutUInt64(BinaryIo.Buffer, 0, _inode)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
             PutInt64(BinaryIo.Buffer, 0, DiskOffset)
@@ -1120,7 +1120,7 @@ Friend NotInheritable Class XfsVolume
                 Dim group As AllocationGroup
                 Dim range As EntryList.RangeEntry
                 ReadStruct(buffer, 0L, dinode)
-                group = volume.GetGroup(dinode.Owner(), DirectCast(GetOwner(), XfsVolume))
+                group = volume.GetGroup(dinode.Owner(), DirectCast(GetTag(), XfsVolume))
                 ' The first read uses the volume-wide size, which starts at 4096. When that
                 ' differs from the group's inode size, the inode is re-read at the right size, and
                 ' the size is stored for later calls. SetBlockSize ignores values outside 1..8192.
@@ -1612,7 +1612,7 @@ Friend NotInheritable Class XfsVolume
             ' Naming a file takes it out of the orphan set, so DumpState stops relabeling it.
             If _files.TryGetValue(inode, file) Then
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108125050), StringInterner.Resolve(nameId), inode, score, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                file.SetNameId(nameId)
+                file.SetName(StringInterner.Resolve(nameId))
                 Dim slot As Integer = CInt(inode.GetHashCode() And CLng(ThreadSlot.SlotMask))
                 SyncLock _orphans._partitions(slot)
                     _orphans._partitions(slot).Remove(inode)
@@ -1620,7 +1620,7 @@ Friend NotInheritable Class XfsVolume
             End If
             If _folders.TryGetValue(inode, folder) Then
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108124295), StringInterner.Resolve(nameId), inode, score, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                folder.SetNameId(nameId)
+                folder.SetName(StringInterner.Resolve(nameId))
             End If
         End Sub
 
@@ -1638,7 +1638,7 @@ Friend NotInheritable Class XfsVolume
                 Dim link As ChildLink
                 If _children.TryGetValue(inode, link) Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108124179), inode, StringInterner.Resolve(link.NameId), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    folder.SetNameId(link.NameId)
+                    folder.SetName(StringInterner.Resolve(link.NameId))
                 End If
                 Dim parentLink As ParentLink
                 If _parents.TryGetValue(inode, parentLink) Then
@@ -1688,8 +1688,8 @@ Friend NotInheritable Class XfsVolume
             Dim parentLink As ParentLink
             Dim folder As FolderNode
             If _children.TryGetValue(inode, link) Then
-                file.SetNameId(link.NameId)
-                TraceLog.WriteToFile(StringResolver.Lookup(-2108124283), inode, StringInterner.Resolve(file.GetNameId()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                file.SetName(StringInterner.Resolve(link.NameId))
+                TraceLog.WriteToFile(StringResolver.Lookup(-2108124283), inode, file.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
                 Dim slot As Integer = CInt(inode.GetHashCode() And CLng(ThreadSlot.SlotMask))
                 SyncLock _orphans._partitions(slot)
@@ -1736,7 +1736,7 @@ Friend NotInheritable Class XfsVolume
                 ElseIf folder.GetParent() Is LostFolder Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108124499), inode, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108124522), folder.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    TraceLog.WriteToFile(StringResolver.Lookup(-2108124522), folder.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     folder.GetParent().Subdirs.Remove(folder)
                     LostFolder.Subdirs.Add(folder)
                     folder.SetParent(LostFolder)
@@ -1780,10 +1780,10 @@ Friend NotInheritable Class XfsVolume
                         If length < 4L Then
                             Continue For
                         End If
-                        file.Open(_volume, 0)
-                        file.Prepare(_volume, 0)
-                        file.ReadAt(_volume, 0L, Math.Min(length, 512L), header, 0L, 0)
-                        file.Close(_volume, 0)
+                        file.BeginRead(_volume, 0)
+                        file.PrepareRead(_volume, 0)
+                        file.ReadData(_volume, 0L, Math.Min(length, 512L), header, 0L, 0)
+                        file.EndRead(_volume, 0)
                         Dim options As CountedList(Of LaunchOptions) = AgTable.ResultPool.Rent()
                         Try
                             AgTable.Detect(header, 0, options)
@@ -2244,7 +2244,7 @@ Friend NotInheritable Class XfsVolume
         Friend Sub Dump()
             Dim args(0) As Object
             args(0) = Me
-            ScriptHost.Current().Invoke(ScriptHost.GetScope(), "kEq[)T:VV.", args)
+            ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "kEq[)T:VV.", args)
         End Sub
 
     End Class

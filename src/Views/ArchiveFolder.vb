@@ -185,11 +185,12 @@ Friend MustInherit Class ArchiveFolder
                 chunk = Math.Min(ranges(index).GetLength() * blockSize - within, count)
             End If
             If chunk <= 0 Then
-                Fill(buffer, offset, count)
-                If state IsNot Nothing Then state.MissingBytes += count
-                Return
-            End If
-            If ranges(index).Address < 0 Then
+                ' No range covers the block: the pattern runs up to the next range, or to the end.
+                chunk = count
+                If index + 1 < ranges.Count Then chunk = Math.Min(count, ranges(index + 1).Offset * blockSize - position)
+                Fill(buffer, offset, chunk)
+                If state IsNot Nothing Then state.MissingBytes += chunk
+            ElseIf ranges(index).Address < 0 Then
                 Array.Clear(buffer, CInt(offset), CInt(chunk))
                 If state IsNot Nothing Then state.MissingBytes += chunk
             Else
