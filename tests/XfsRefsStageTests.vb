@@ -49,6 +49,113 @@ Public Class XfsRefsStageTests
         Assert.Equal(three, ScanEngineTests.ReadAll(files("three.bin")))
     End Sub
 
+    ''' <summary>
+    ''' No tool here writes ReFS, so the image holds what RefsScanner reads of a version 3 volume
+    ''' with 16 KiB blocks: at block 10 a node ("MSB+") of the folder 1792, whose rows name the
+    ''' folder "Documents", link it under the volume's root 1536 and hold the file report.txt
+    ''' (a header row, then the stream row: its sizes and one range, block 100); at block 11 an
+    ''' object table; at block 12 a node naming stale.txt whose own block numbers disagree with
+    ''' where it lies, which is passed over.
+    ''' </summary>
+    <Fact>
+    Public Sub RefsScanFindsTheVolumeAndItsFileAndPassesOverABadBlock()
+        Dim text As Byte() = Encoding.ASCII.GetBytes(String.Join(" ", Enumerable.Range(0, 1000)))
+        Dim disk As Byte() = New Byte(2 * 1048576 - 1) {}
+        Array.Copy(text, 0, disk, 100 * 16384, text.Length)
+        Dim header As Byte() = New Byte(15) {}
+        BitConverter.GetBytes(131000000000000000L).CopyTo(header, 0)
+        BitConverter.GetBytes(132000000000000000L).CopyTo(header, 8)
+        Dim sizes As Byte() = Row(4, New Byte(27) {}, 72)
+        BitConverter.GetBytes(16384L).CopyTo(sizes, 52)
+        BitConverter.GetBytes(CLng(text.Length)).CopyTo(sizes, 60)
+        Dim range As Byte() = New Byte(31) {}
+        BitConverter.GetBytes(1L).CopyTo(range, 8)
+        BitConverter.GetBytes(100L).CopyTo(range, 16)
+        Dim stream As Byte() = Row(4, Join(sizes, Row(8, range)))
+        Dim link As Byte() = New Byte(27) {}
+        BitConverter.GetBytes(1536L).CopyTo(link, 20)
+        Dim folderId As Byte() = New Byte(15) {}
+        BitConverter.GetBytes(1792L).CopyTo(folderId, 8)
+        Node(disk, 10, 0, Keyed(&H20030, "Documents", folderId),
+             Keyed(16, "", Join(Row(4, New Byte(7) {}), Row(4, New Byte(7) {}), Row(4, New Byte(7) {}), Row(4, link))),
+             Keyed(&H10030, "report.txt", Join(Row(4, header), stream)))
+        Dim objectRow As Byte() = New Byte(159) {}
+        BitConverter.GetBytes(2L).CopyTo(objectRow, 0)
+        BitConverter.GetBytes(4096L).CopyTo(objectRow, 144)
+        BitConverter.GetBytes(65536L).CopyTo(objectRow, 152)
+        Node(disk, 11, 0, RowWithKey(objectRow.Take(16).ToArray(), objectRow))
+        Node(disk, 12, 99, Keyed(&H10030, "stale.txt", Join(Row(4, header), stream)))
+        Dim image As String = Path.Combine(ScanEngineTests.NewFolder(), "refs.img")
+        File.WriteAllBytes(image, disk)
+
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(3)(0).GetRoot())
+
+        Assert.Equal({"report.txt"}, files.Keys.ToArray())
+        Assert.Equal("Documents", files("report.txt").GetParent().GetName())
+        Assert.Equal(CLng(text.Length), files("report.txt").GetEntry(0).GetSize())
+        Assert.Equal(text, ScanEngineTests.ReadAll(files("report.txt")))
+    End Sub
+
+    ''' <summary>
+    ''' A node of the folder 1792 at block: its header, then the row table that starts 32 bytes
+    ''' after the 80-byte header, its rows and the index of their offsets. slice is the first of
+    ''' the three block numbers after the node's own; 0 leaves them out.
+    ''' </summary>
+    Private Shared Sub Node(disk As Byte(), block As Long, slice As Long, ParamArray rows As Byte()())
+        Dim start As Integer = CInt(block * 16384)
+        Encoding.ASCII.GetBytes("MSB+").CopyTo(disk, start)
+        BitConverter.GetBytes(1).CopyTo(disk, start + 12)
+        BitConverter.GetBytes(5L).CopyTo(disk, start + 16)
+        BitConverter.GetBytes(block).CopyTo(disk, start + 32)
+        BitConverter.GetBytes(slice).CopyTo(disk, start + 40)
+        BitConverter.GetBytes(1792L).CopyTo(disk, start + 72)
+        BitConverter.GetBytes(32).CopyTo(disk, start + 80)
+        Dim table As Integer = start + 112
+        Dim position As Integer = 32
+        Dim offsets As New List(Of Integer)
+        For Each item As Byte() In rows
+            offsets.Add(position)
+            item.CopyTo(disk, table + position)
+            position += item.Length
+        Next
+        BitConverter.GetBytes(position).CopyTo(disk, table + 16)
+        BitConverter.GetBytes(offsets.Count).CopyTo(disk, table + 20)
+        For i As Integer = 0 To offsets.Count - 1
+            BitConverter.GetBytes(offsets(i)).CopyTo(disk, table + position + 4 * i)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A row whose key is the 4-byte key type followed by the name in UTF-16.
+    ''' </summary>
+    Private Shared Function Keyed(keyType As Integer, name As String, value As Byte()) As Byte()
+        Return RowWithKey(Join(BitConverter.GetBytes(keyType), Encoding.Unicode.GetBytes(name)), value)
+    End Function
+
+    Private Shared Function Row(keyLength As Integer, value As Byte(), Optional length As Integer = 0) As Byte()
+        Return RowWithKey(New Byte(keyLength - 1) {}, value, length)
+    End Function
+
+    ''' <summary>
+    ''' A row: its length, the key's offset and length, flags, the value's offset and length, then
+    ''' the key at 16 and the value after it.
+    ''' </summary>
+    Private Shared Function RowWithKey(key As Byte(), value As Byte(), Optional length As Integer = 0) As Byte()
+        Dim result As Byte() = New Byte(Math.Max(length, 16 + key.Length + value.Length) - 1) {}
+        BitConverter.GetBytes(result.Length).CopyTo(result, 0)
+        BitConverter.GetBytes(CUShort(16)).CopyTo(result, 4)
+        BitConverter.GetBytes(CUShort(key.Length)).CopyTo(result, 6)
+        BitConverter.GetBytes(CUShort(16 + key.Length)).CopyTo(result, 10)
+        BitConverter.GetBytes(CUShort(value.Length)).CopyTo(result, 12)
+        key.CopyTo(result, 16)
+        value.CopyTo(result, 16 + key.Length)
+        Return result
+    End Function
+
+    Private Shared Function Join(ParamArray parts As Byte()()) As Byte()
+        Return parts.SelectMany(Function(part) part).ToArray()
+    End Function
+
     Private Shared Function RandomBytes(seed As Integer, length As Integer) As Byte()
         Dim data As Byte() = New Byte(length - 1) {}
         Call New Random(seed).NextBytes(data)
