@@ -17,6 +17,49 @@ Partial Friend NotInheritable Class RefsScanner
     End Function
 
     ''' <summary>
+    ''' After the tree, each volume's key, its block-size votes and its band rows, so that the
+    ''' files of a reopened scan read as before.
+    ''' </summary>
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
+        BinaryIo.Output.Write(BitConverter.GetBytes(contextMap.Count), 0, 4)
+        For Each pair As KeyValuePair(Of TableKey, VolumeContext) In contextMap
+            BinaryIo.Output.Write(BitConverter.GetBytes(CULng(pair.Key.contextKind)), 0, 8)
+            BinaryIo.Output.Write(BitConverter.GetBytes(pair.Key.offset), 0, 8)
+            pair.Value.extentTable.SaveEntries()
+            Dim rows As New List(Of Byte)
+            pair.Value.recordMap.ForEach(Sub(band As Long, record As NodeRecord, version As ULong)
+                                             rows.AddRange(BitConverter.GetBytes(band))
+                                             rows.AddRange(BitConverter.GetBytes(record.extentStart))
+                                             rows.AddRange(BitConverter.GetBytes(record.extentCount))
+                                             rows.AddRange(BitConverter.GetBytes(version))
+                                         End Sub)
+            BinaryIo.Output.Write(BitConverter.GetBytes(rows.Count \ 32), 0, 4)
+            BinaryIo.Output.Write(rows.ToArray(), 0, rows.Count)
+        Next
+    End Sub
+
+    Friend Overrides Sub ReadHeader()
+        MyBase.ReadHeader()
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        For index As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 16)
+            Dim context As VolumeContext = GetContext(CType(BitConverter.ToUInt64(BinaryIo.Buffer, 0), VolumeVersion), BitConverter.ToInt64(BinaryIo.Buffer, 8))
+            context.extentTable.LoadEntries()
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            Dim rows As Byte() = New Byte(32 * BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1) {}
+            BinaryIo.ReadExact(rows, 0, rows.Length)
+            For row As Integer = 0 To rows.Length - 1 Step 32
+                Dim record As NodeRecord
+                record.objectKey = BitConverter.ToInt64(rows, row)
+                record.extentStart = BitConverter.ToInt64(rows, row + 8)
+                record.extentCount = BitConverter.ToInt64(rows, row + 16)
+                context.recordMap.Put(record.objectKey, record, BitConverter.ToUInt64(rows, row + 24))
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
     ''' The 16-bit flags of a node row (row bytes 8..9).
     ''' </summary>
     <Flags>
@@ -36,6 +79,25 @@ Partial Friend NotInheritable Class RefsScanner
 
         Public Sub New(group As Views.ArchiveFolder)
             MyBase.New(group)
+        End Sub
+
+        ''' <summary>
+        ''' After the size and times: the volume's key, then where the stream row lies.
+        ''' </summary>
+        Friend Overrides Sub Serialize()
+            MyBase.Serialize()
+            For Each value As Long In {CLng(Extent.volume.kind), Extent.volume.baseOffset, Extent.extentNumber, Extent.startOffset, Extent.length, CLng(Extent.listKind)}
+                BinaryIo.Output.Write(BitConverter.GetBytes(value), 0, 8)
+            Next
+        End Sub
+
+        Friend Overrides Sub Deserialize(scanner As IScanner)
+            MyBase.Deserialize(scanner)
+            Dim values As Byte() = New Byte(47) {}
+            BinaryIo.ReadExact(values, 0, 48)
+            Dim context As VolumeContext = DirectCast(scanner, RefsScanner).GetContext(CType(BitConverter.ToInt64(values, 0), VolumeVersion), BitConverter.ToInt64(values, 8))
+            Extent = New ObjectBinding.ExtentInfo(context, BitConverter.ToInt64(values, 16), BitConverter.ToInt64(values, 24), BitConverter.ToInt64(values, 32))
+            Extent.listKind = CType(BitConverter.ToInt64(values, 40), ObjectBinding.ExtentInfo.ListType)
         End Sub
     End Class
 

@@ -38,7 +38,8 @@ Public Class XfsRefsStageTests
         Output("xfs_db", String.Format("-x -c ""path /three.bin"" -c ""write core.nextents 2"" -c ""write u3.bmx[0].blockcount 1"" -c ""write u3.bmx[1].startoff 2"" -c ""write u3.bmx[1].startblock {0}"" -c ""write u3.bmx[1].blockcount 1"" {1}", CLng(extent.Groups(1).Value) + 2, image))
         Array.Clear(three, 4096, 4096)
 
-        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(7)(0).GetRoot())
+        Dim host As HostContext = ScanEngineTests.Scan(image)
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(7)(0).GetRoot())
 
         Assert.Equal("deeper", files("big.bin").GetParent().GetName())
         Assert.Equal("docs", files("big.bin").GetParent().GetParent().GetName())
@@ -47,6 +48,7 @@ Public Class XfsRefsStageTests
         Assert.Equal(notes, ScanEngineTests.ReadAll(files("notes.txt")))
         Assert.Equal(big, ScanEngineTests.ReadAll(files("big.bin")))
         Assert.Equal(three, ScanEngineTests.ReadAll(files("three.bin")))
+        Assert.Equal(three, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(Reopen(host, image).Stages(7)(0).GetRoot())("three.bin")))
     End Sub
 
     ''' <summary>
@@ -88,12 +90,14 @@ Public Class XfsRefsStageTests
         Dim image As String = Path.Combine(ScanEngineTests.NewFolder(), "refs.img")
         File.WriteAllBytes(image, disk)
 
-        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(3)(0).GetRoot())
+        Dim host As HostContext = ScanEngineTests.Scan(image)
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(3)(0).GetRoot())
 
         Assert.Equal({"report.txt"}, files.Keys.ToArray())
         Assert.Equal("Documents", files("report.txt").GetParent().GetName())
         Assert.Equal(CLng(text.Length), files("report.txt").GetEntry(0).GetSize())
         Assert.Equal(text, ScanEngineTests.ReadAll(files("report.txt")))
+        Assert.Equal(text, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(Reopen(host, image).Stages(3)(0).GetRoot())("report.txt")))
     End Sub
 
     ''' <summary>
@@ -154,6 +158,20 @@ Public Class XfsRefsStageTests
 
     Private Shared Function Join(ParamArray parts As Byte()()) As Byte()
         Return parts.SelectMany(Function(part) part).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Saves the scan as the recovery page does and reads it back into a new HostContext.
+    ''' </summary>
+    Private Shared Function Reopen(host As HostContext, image As String) As HostContext
+        BinaryIo.Output = New MemoryStream()
+        BinaryIo.Sequence = 0
+        host.WriteStateSnapshot()
+        BinaryIo.Output.Position = 0
+        BinaryIo.Sequence = 0
+        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
+        reopened.ReadStateSnapshot()
+        Return reopened
     End Function
 
     Private Shared Function RandomBytes(seed As Integer, length As Integer) As Byte()
