@@ -9,6 +9,9 @@ Imports Views
 ''' </summary>
 Public Class XfsRefsStageTests
 
+    Private Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes("notes kept in a folder")
+    Private Shared ReadOnly Big As Byte() = RandomBytes(1, 300000)
+
     ''' <summary>
     ''' mkfs.xfs fills the image from a protofile, each file in one extent; xfs_db then splits
     ''' three.bin's extent in two around a hole, so that the file reads its first and last blocks
@@ -16,23 +19,8 @@ Public Class XfsRefsStageTests
     ''' </summary>
     <Fact>
     Public Sub XfsScanListsFoldersAndFilesAndReadsTheirData()
-        Dim folder As String = ScanEngineTests.NewFolder()
-        Dim notes As Byte() = Encoding.ASCII.GetBytes("notes kept in a folder")
-        Dim big As Byte() = RandomBytes(1, 300000)
         Dim three As Byte() = RandomBytes(2, 12288)
-        File.WriteAllBytes(Path.Combine(folder, "notes"), notes)
-        File.WriteAllBytes(Path.Combine(folder, "big"), big)
-        File.WriteAllBytes(Path.Combine(folder, "three"), three)
-        Dim proto As String = Path.Combine(folder, "proto")
-        File.WriteAllText(proto, String.Join(vbLf, "/dev/null", "0 0", "d--755 0 0",
-            "docs d--755 0 0", "notes.txt ---644 0 0 " & Path.Combine(folder, "notes"),
-            "deeper d--755 0 0", "big.bin ---644 0 0 " & Path.Combine(folder, "big"), "$", "$",
-            "three.bin ---644 0 0 " & Path.Combine(folder, "three"), "$", ""))
-        Dim image As String = Path.Combine(folder, "xfs.img")
-        Using stream As New FileStream(image, FileMode.Create)
-            stream.SetLength(64 * 1048576)
-        End Using
-        Output("mkfs.xfs", String.Format("-q -p {0} {1}", proto, image))
+        Dim image As String = XfsImage(three)
         Dim extent As Match = Regex.Match(Output("xfs_db", String.Format("-r -c ""path /three.bin"" -c ""p u3.bmx"" {0}", image)), "0:\[0,(\d+),3,0\]")
         Assert.True(extent.Success)
         Output("xfs_db", String.Format("-x -c ""path /three.bin"" -c ""write core.nextents 2"" -c ""write u3.bmx[0].blockcount 1"" -c ""write u3.bmx[1].startoff 2"" -c ""write u3.bmx[1].startblock {0}"" -c ""write u3.bmx[1].blockcount 1"" {1}", CLng(extent.Groups(1).Value) + 2, image))
@@ -44,12 +32,51 @@ Public Class XfsRefsStageTests
         Assert.Equal("deeper", files("big.bin").GetParent().GetName())
         Assert.Equal("docs", files("big.bin").GetParent().GetParent().GetName())
         Assert.Equal("docs", files("notes.txt").GetParent().GetName())
-        Assert.Equal(CLng(big.Length), files("big.bin").GetEntry(0).GetSize())
-        Assert.Equal(notes, ScanEngineTests.ReadAll(files("notes.txt")))
-        Assert.Equal(big, ScanEngineTests.ReadAll(files("big.bin")))
+        Assert.Equal(CLng(Big.Length), files("big.bin").GetEntry(0).GetSize())
+        Assert.Equal(Notes, ScanEngineTests.ReadAll(files("notes.txt")))
+        Assert.Equal(Big, ScanEngineTests.ReadAll(files("big.bin")))
         Assert.Equal(three, ScanEngineTests.ReadAll(files("three.bin")))
         Assert.Equal(three, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(Reopen(host, image).Stages(7)(0).GetRoot())("three.bin")))
     End Sub
+
+    ''' <summary>
+    ''' With the inode of docs damaged, its entry notes.txt is named by no directory: the file goes
+    ''' into the lost folder (beside the volume's unnamed metadata files) and still reads back. docs
+    ''' itself stays, named by the root.
+    ''' </summary>
+    <Fact>
+    Public Sub XfsFileOfADamagedFolderGoesToTheLostFolder()
+        Dim image As String = XfsImage(RandomBytes(2, 12288))
+        Output("xfs_db", String.Format("-x -c ""path /docs"" -c ""write -d core.magic 0"" {0}", image))
+
+        Dim root As FolderNode = ScanEngineTests.Scan(image).Stages(7)(0).GetRoot()
+
+        Dim lost As FolderNode = root.Subdirs.Single(Function(folder) folder.GetName() = StringResolver.Lookup(-2108121609))
+        Assert.Equal(Notes, ScanEngineTests.ReadAll(lost.Files.Single(Function(file) file.GetEntry(0).GetSize() = Notes.Length)))
+        Assert.Equal(Big, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(root)("big.bin")))
+        Assert.Contains(root.Subdirs, Function(folder) folder.GetName() = "docs")
+    End Sub
+
+    ''' <summary>
+    ''' A 64 MiB XFS image with docs/notes.txt, docs/deeper/big.bin and three.bin.
+    ''' </summary>
+    Private Shared Function XfsImage(three As Byte()) As String
+        Dim folder As String = ScanEngineTests.NewFolder()
+        File.WriteAllBytes(Path.Combine(folder, "notes"), Notes)
+        File.WriteAllBytes(Path.Combine(folder, "big"), Big)
+        File.WriteAllBytes(Path.Combine(folder, "three"), three)
+        Dim proto As String = Path.Combine(folder, "proto")
+        File.WriteAllText(proto, String.Join(vbLf, "/dev/null", "0 0", "d--755 0 0",
+            "docs d--755 0 0", "notes.txt ---644 0 0 " & Path.Combine(folder, "notes"),
+            "deeper d--755 0 0", "big.bin ---644 0 0 " & Path.Combine(folder, "big"), "$", "$",
+            "three.bin ---644 0 0 " & Path.Combine(folder, "three"), "$", ""))
+        Dim image As String = Path.Combine(folder, "xfs.img")
+        Using stream As New FileStream(image, FileMode.Create)
+            stream.SetLength(64 * 1048576)
+        End Using
+        Output("mkfs.xfs", String.Format("-q -p {0} {1}", proto, image))
+        Return image
+    End Function
 
     ''' <summary>
     ''' No tool here writes ReFS, so the image holds what RefsScanner reads of a version 3 volume
