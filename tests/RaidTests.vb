@@ -1,12 +1,12 @@
 Public Class RaidTests
 
-    Private Const Stripe As Integer = 4096
+    Friend Const Stripe As Integer = 4096
 
     ' Left-symmetric RAID 5 over three members, one cycle of three stripe rows: the cell is the
     ' data block of the cycle that the member holds in that row, -1 its parity block.
     Private Shared ReadOnly LeftSymmetric As Integer(,) = {{0, 1, -1}, {3, -1, 2}, {-1, 4, 5}}
 
-    Private Shared Function KnownBytes(size As Integer) As Byte()
+    Friend Shared Function KnownBytes(size As Integer) As Byte()
         Dim data(size - 1) As Byte
         Call New Random(12).NextBytes(data)
         Return data
@@ -14,7 +14,7 @@ Public Class RaidTests
 
     ' Cuts members from data by a layout grid that repeats every grid row count; each member is
     ' given extra zero sectors after its data.
-    Private Shared Function Cut(data As Byte(), grid As Integer(,), extraSectors As Integer) As Byte()()
+    Friend Shared Function Cut(data As Byte(), grid As Integer(,), extraSectors As Integer) As Byte()()
         Dim rowsPerCycle As Integer = grid.GetLength(0)
         Dim memberCount As Integer = grid.GetLength(1)
         Dim blocksPerCycle As Integer = 0
@@ -49,7 +49,7 @@ Public Class RaidTests
     End Function
 
     ' Writes each member to an image file and opens it as the program opens images.
-    Private Shared Function Open(members As Byte()()) As List(Of StorageDevice2)
+    Friend Shared Function Open(members As Byte()()) As List(Of StorageDevice2)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "raidtests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Dim devices As New List(Of StorageDevice2)
@@ -61,7 +61,7 @@ Public Class RaidTests
         Return devices
     End Function
 
-    Private Shared Sub AssertReadsBack(expected As Byte(), volume As StorageDevice2)
+    Friend Shared Sub AssertReadsBack(expected As Byte(), volume As StorageDevice2)
         Assert.Equal(CLng(expected.Length), volume.GetSize())
         Dim actual(expected.Length - 1) As Byte
         ' An odd piece first, so reads that cross stripe boundaries are taken too.
@@ -99,6 +99,61 @@ Public Class RaidTests
             volume.Members.AddRange({files(0), If(missing, files(1)), files(2)})
             AssertReadsBack(data, volume)
         Next
+    End Sub
+
+    ' RAID 6 with P and Q rotating back one member a row and data starting after Q, as the
+    ' scanner sets it up for rotating parity N with data continuation.
+    <Fact>
+    Public Sub Raid6ReadsBackOriginal()
+        Dim data As Byte() = KnownBytes(16 * Stripe)
+        Dim files As List(Of StorageDevice2) = Open(Cut(data, {{0, 1, -1, -1}, {3, -1, -1, 2}, {-1, -1, 4, 5}, {-1, 6, 7, -1}}, 0))
+        Dim volume As New Raid6Volume()
+        volume.SetBlockSize(Stripe)
+        volume.ParityLayout = Layouts.ParityMode.Symmetric
+        volume.ParityStart = 2
+        volume.ParityStep = 3
+        volume.Members.AddRange(files)
+        AssertReadsBack(data, volume)
+    End Sub
+
+    ' RAID 1E, adjacent copies: the member chunks counted row by row hold block 0, block 0,
+    ' block 1, block 1, ... With member 0 missing, the blocks whose first copy it held are read
+    ' from their second copy.
+    <Fact>
+    Public Sub Raid1EReadsSecondCopyOfMissingMember()
+        Dim data As Byte() = KnownBytes(6 * Stripe)
+        Dim members As Byte()() = {New Byte(4 * Stripe - 1) {}, New Byte(4 * Stripe - 1) {}, New Byte(4 * Stripe - 1) {}}
+        For chunk As Integer = 0 To 11
+            Array.Copy(data, (chunk \ 2) * Stripe, members(chunk Mod 3), (chunk \ 3) * Stripe, Stripe)
+        Next
+        Dim files As List(Of StorageDevice2) = Open(members)
+        Dim volume As New Raid1EVolume()
+        volume.SetBlockSize(Stripe)
+        volume.Members.AddRange({New DiskSegment(files(0).GetSize()), files(1), files(2)})
+        AssertReadsBack(data, volume)
+    End Sub
+
+    ' A RAID set saved with the session comes back with its layout and members.
+    <Fact>
+    Public Sub Raid5SurvivesSaveAndLoad()
+        Dim saved As New Raid5Array()
+        saved.SetBlockSize(Stripe)
+        saved.ParityLayout = Layouts.ParityMode.Symmetric
+        saved.ParityStart = 2
+        saved.ParityStep = 1
+        For i As Integer = 1 To 3
+            saved.Members.Add(New DiskSegment(i * 65536L))
+        Next
+        Dim loaded As Raid5Array
+        BinaryIo.Output = New MemoryStream()
+        saved.WriteHeader()
+        BinaryIo.Output.Position = 0
+        loaded = Assert.IsType(Of Raid5Array)(StorageDevice2.ReadDisk())
+        Assert.Equal(CLng(Stripe), loaded.GetBlockSize())
+        Assert.Equal(Layouts.ParityMode.Symmetric, loaded.ParityLayout)
+        Assert.Equal(2L, loaded.ParityStart)
+        Assert.Equal(1L, loaded.ParityStep)
+        Assert.Equal(saved.Members.Select(Function(m) m.GetSize()), loaded.Members.Select(Function(m) m.GetSize()))
     End Sub
 
     ' Member images carrying DDF-style metadata as RaidScanner reads it (big-endian): the anchor
