@@ -80,50 +80,49 @@ Public Class XfsRefsStageTests
 
     ''' <summary>
     ''' No tool here writes ReFS, so the image holds what RefsScanner reads of a version 3 volume
-    ''' with 16 KiB blocks: at block 10 a node ("MSB+") of the folder 1792, whose rows name the
-    ''' folder "Documents", link it under the volume's root 1536 and hold the file report.txt
-    ''' (a header row, then the stream row: its sizes and one range, block 100); at block 11 an
-    ''' object table; at block 12 a node naming stale.txt whose own block numbers disagree with
-    ''' where it lies, which is passed over.
+    ''' with 16 KiB blocks. Block 10 is a node ("MSB+") of generation 5 of the folder 1792: its rows
+    ''' name the folder "Documents", link it under the volume's root 1536 and hold report.txt; block
+    ''' 11 is an object table; block 12, of generation 4, names the folder otherwise and holds an
+    ''' older report.txt; block 13 names stale.txt, but its own block numbers disagree with where it
+    ''' lies, so it is passed over.
     ''' </summary>
     <Fact>
-    Public Sub RefsScanFindsTheVolumeAndItsFileAndPassesOverABadBlock()
+    Public Sub RefsScanFindsTheVolumeItsFileAndAnOlderVersionAndPassesOverABadBlock()
         Dim text As Byte() = Encoding.ASCII.GetBytes(String.Join(" ", Enumerable.Range(0, 1000)))
+        Dim older As Byte() = Encoding.ASCII.GetBytes("the report as it was")
         Dim disk As Byte() = New Byte(2 * 1048576 - 1) {}
         Array.Copy(text, 0, disk, 100 * 16384, text.Length)
-        Dim header As Byte() = New Byte(15) {}
-        BitConverter.GetBytes(131000000000000000L).CopyTo(header, 0)
-        BitConverter.GetBytes(132000000000000000L).CopyTo(header, 8)
-        Dim sizes As Byte() = Row(4, New Byte(27) {}, 72)
-        BitConverter.GetBytes(16384L).CopyTo(sizes, 52)
-        BitConverter.GetBytes(CLng(text.Length)).CopyTo(sizes, 60)
-        Dim range As Byte() = New Byte(31) {}
-        BitConverter.GetBytes(1L).CopyTo(range, 8)
-        BitConverter.GetBytes(100L).CopyTo(range, 16)
-        Dim stream As Byte() = Row(4, Join(sizes, Row(8, range)))
+        Array.Copy(older, 0, disk, 101 * 16384, older.Length)
         Dim link As Byte() = New Byte(27) {}
         BitConverter.GetBytes(1536L).CopyTo(link, 20)
-        Dim folderId As Byte() = New Byte(15) {}
-        BitConverter.GetBytes(1792L).CopyTo(folderId, 8)
-        Node(disk, 10, 0, Keyed(&H20030, "Documents", folderId),
+        Node(disk, 10, 0, 5, FolderName("Documents"),
              Keyed(16, "", Join(Row(4, New Byte(7) {}), Row(4, New Byte(7) {}), Row(4, New Byte(7) {}), Row(4, link))),
-             Keyed(&H10030, "report.txt", Join(Row(4, header), stream)))
+             FileRow("report.txt", text.Length, 100))
         Dim objectRow As Byte() = New Byte(159) {}
         BitConverter.GetBytes(2L).CopyTo(objectRow, 0)
         BitConverter.GetBytes(4096L).CopyTo(objectRow, 144)
         BitConverter.GetBytes(65536L).CopyTo(objectRow, 152)
-        Node(disk, 11, 0, RowWithKey(objectRow.Take(16).ToArray(), objectRow))
-        Node(disk, 12, 99, Keyed(&H10030, "stale.txt", Join(Row(4, header), stream)))
+        Node(disk, 11, 0, 5, RowWithKey(objectRow.Take(16).ToArray(), objectRow))
+        Node(disk, 12, 0, 4, FolderName("Old name"), FileRow("report.txt", older.Length, 101))
+        Node(disk, 13, 99, 5, FileRow("stale.txt", text.Length, 100))
         Dim image As String = Path.Combine(ScanEngineTests.NewFolder(), "refs.img")
         File.WriteAllBytes(image, disk)
 
         Dim host As HostContext = ScanEngineTests.Scan(image)
         Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(3)(0).GetRoot())
 
+        Dim report As ArchiveFolder = files("report.txt")
         Assert.Equal({"report.txt"}, files.Keys.ToArray())
-        Assert.Equal("Documents", files("report.txt").GetParent().GetName())
-        Assert.Equal(CLng(text.Length), files("report.txt").GetEntry(0).GetSize())
-        Assert.Equal(text, ScanEngineTests.ReadAll(files("report.txt")))
+        Assert.Equal("Documents", report.GetParent().GetName())
+        Assert.Equal(CLng(text.Length), report.GetEntry(0).GetSize())
+        Assert.Equal(text, ScanEngineTests.ReadAll(report))
+        Assert.Equal(2, report.GetEntryCount())
+        Dim first As Byte() = New Byte(older.Length - 1) {}
+        report.BeginRead(report.GetTag(), 1)
+        report.PrepareRead(report.GetTag(), 1)
+        report.ReadData(report.GetTag(), 0, first.Length, first, 0, 1)
+        report.EndRead(report.GetTag(), 1)
+        Assert.Equal(older, first)
         Assert.Equal(text, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(Reopen(host, image).Stages(3)(0).GetRoot())("report.txt")))
     End Sub
 
@@ -132,11 +131,11 @@ Public Class XfsRefsStageTests
     ''' after the 80-byte header, its rows and the index of their offsets. slice is the first of
     ''' the three block numbers after the node's own; 0 leaves them out.
     ''' </summary>
-    Private Shared Sub Node(disk As Byte(), block As Long, slice As Long, ParamArray rows As Byte()())
+    Private Shared Sub Node(disk As Byte(), block As Long, slice As Long, generation As Long, ParamArray rows As Byte()())
         Dim start As Integer = CInt(block * 16384)
         Encoding.ASCII.GetBytes("MSB+").CopyTo(disk, start)
         BitConverter.GetBytes(1).CopyTo(disk, start + 12)
-        BitConverter.GetBytes(5L).CopyTo(disk, start + 16)
+        BitConverter.GetBytes(generation).CopyTo(disk, start + 16)
         BitConverter.GetBytes(block).CopyTo(disk, start + 32)
         BitConverter.GetBytes(slice).CopyTo(disk, start + 40)
         BitConverter.GetBytes(1792L).CopyTo(disk, start + 72)
@@ -155,6 +154,33 @@ Public Class XfsRefsStageTests
             BitConverter.GetBytes(offsets(i)).CopyTo(disk, table + position + 4 * i)
         Next
     End Sub
+
+    ''' <summary>
+    ''' A file row: a header row with the times, then the stream row, whose first row holds the
+    ''' allocated and the file size at 52 and 60 and whose second row maps block 0 of the file
+    ''' onto dataBlock.
+    ''' </summary>
+    Private Shared Function FileRow(name As String, size As Long, dataBlock As Long) As Byte()
+        Dim header As Byte() = New Byte(15) {}
+        BitConverter.GetBytes(131000000000000000L).CopyTo(header, 0)
+        BitConverter.GetBytes(132000000000000000L).CopyTo(header, 8)
+        Dim sizes As Byte() = Row(4, New Byte(27) {}, 72)
+        BitConverter.GetBytes(16384L).CopyTo(sizes, 52)
+        BitConverter.GetBytes(size).CopyTo(sizes, 60)
+        Dim range As Byte() = New Byte(31) {}
+        BitConverter.GetBytes(1L).CopyTo(range, 8)
+        BitConverter.GetBytes(dataBlock).CopyTo(range, 16)
+        Return Keyed(&H10030, name, Join(Row(4, header), Row(4, Join(sizes, Row(8, range)))))
+    End Function
+
+    ''' <summary>
+    ''' A row naming the folder 1792.
+    ''' </summary>
+    Private Shared Function FolderName(name As String) As Byte()
+        Dim value As Byte() = New Byte(15) {}
+        BitConverter.GetBytes(1792L).CopyTo(value, 8)
+        Return Keyed(&H20030, name, value)
+    End Function
 
     ''' <summary>
     ''' A row whose key is the 4-byte key type followed by the name in UTF-16.
