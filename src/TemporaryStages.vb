@@ -61,13 +61,6 @@ Friend MustInherit Class TemporaryStage
     End Sub
 End Class
 
-Friend NotInheritable Class RefsScanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.ReFS)
-    End Sub
-End Class
-
 Friend NotInheritable Class ApfsScanner
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
@@ -93,13 +86,6 @@ Friend NotInheritable Class Stage8Scanner
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
         MyBase.New(host, device, index, TimeConversion.FileSystemType.F2FS)
-    End Sub
-End Class
-
-Friend NotInheritable Class XfsVolume
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.XFS)
     End Sub
 End Class
 
