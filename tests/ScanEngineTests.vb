@@ -124,7 +124,7 @@ Public Class ScanEngineTests
         Assert.Throws(Of InvalidOperationException)(Sub() broken.ReadStateSnapshot())
     End Sub
 
-    Private Shared Function Scan(image As String) As HostContext
+    Friend Shared Function Scan(image As String) As HostContext
         Dim host As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
         host.ScanPass(False)
         ' RunScan's stage loop, without the progress shown on the page: RAW (10) reports last.
@@ -136,7 +136,7 @@ Public Class ScanEngineTests
         Return host
     End Function
 
-    Private Shared Function FilesByName(root As FolderNode) As Dictionary(Of String, ArchiveFolder)
+    Friend Shared Function FilesByName(root As FolderNode) As Dictionary(Of String, ArchiveFolder)
         Dim result As New Dictionary(Of String, ArchiveFolder)
         For Each subdir As FolderNode In root.Subdirs
             For Each pair In FilesByName(subdir)
@@ -160,7 +160,7 @@ Public Class ScanEngineTests
         Return text.Append(")").ToString()
     End Function
 
-    Private Shared Function ReadAll(file As ArchiveFolder) As Byte()
+    Friend Shared Function ReadAll(file As ArchiveFolder) As Byte()
         Dim data As Byte() = New Byte(CInt(file.GetEntry(0).GetSize()) - 1) {}
         file.BeginRead(file.GetTag(), 0)
         file.PrepareRead(file.GetTag(), 0)
@@ -180,7 +180,7 @@ Public Class ScanEngineTests
         Return data
     End Function
 
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "scan-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
@@ -193,7 +193,7 @@ Public Class ScanEngineTests
         Run("mcopy", String.Format("-i {0} {1} ""::/{2}""", image, source, name))
     End Sub
 
-    Private Shared Sub Run(tool As String, arguments As String)
+    Friend Shared Sub Run(tool As String, arguments As String)
         Dim info As New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("MTOOLS_SKIP_CHECK") = "1"
         Using process As Process = Process.Start(info)

@@ -1,0 +1,42 @@
+''' <summary>
+''' The HFS+ (5), ext (6) and F2FS (8) stages in the recovery scan, on images that the file
+''' systems' own tools make here.
+''' </summary>
+Public Class Stages568Tests
+
+    <Fact>
+    Public Sub ExtScanListsFoldersFilesAndTheDeletedOneAndPassesOverABadChecksum()
+        Dim folder As String = ScanEngineTests.NewFolder()
+        Dim tree As String = Path.Combine(folder, "tree")
+        Directory.CreateDirectory(Path.Combine(tree, "docs", "deep"))
+        File.WriteAllBytes(Path.Combine(tree, "docs", "deep", "notes.bin"), Data(1, 70000))
+        File.WriteAllBytes(Path.Combine(tree, "small.txt"), Data(2, 300))
+        File.WriteAllBytes(Path.Combine(tree, "gone.bin"), Data(3, 9000))
+        Dim image As String = Path.Combine(folder, "ext4.img")
+        ScanEngineTests.Run("mkfs.ext4", String.Format("-q -b 4096 -d {0} {1} 4M", tree, image))
+        ScanEngineTests.Run("debugfs", String.Format("-w -R ""rm /gone.bin"" {0}", image))
+
+        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot())
+        Assert.Equal("deep", files("notes.bin").GetParent().GetName())
+        Assert.Equal("docs", files("notes.bin").GetParent().GetParent().GetName())
+        Assert.Equal(Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+        Assert.False(files("small.txt").IsDeleted())
+        Assert.True(files("gone.bin").IsDeleted())
+        Assert.Equal(Data(3, 9000), ScanEngineTests.ReadAll(files("gone.bin")))
+
+        ' The volume name changes under the superblock's checksum: no volume is found.
+        Dim bytes As Byte() = File.ReadAllBytes(image)
+        bytes(1024 + &H78) = CByte(bytes(1024 + &H78) Xor 1)
+        File.WriteAllBytes(image, bytes)
+        Assert.Empty(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot().Subdirs)
+    End Sub
+
+    Private Shared Function Data(seed As Integer, length As Integer) As Byte()
+        Dim bytes As Byte() = New Byte(length - 1) {}
+        Dim random As New Random(seed)
+        random.NextBytes(bytes)
+        Return bytes
+    End Function
+
+End Class
