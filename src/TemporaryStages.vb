@@ -93,13 +93,6 @@ Friend NotInheritable Class Stage5Scanner
     End Sub
 End Class
 
-Friend NotInheritable Class Stage8Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.F2FS)
-    End Sub
-End Class
-
 Friend NotInheritable Class XfsVolume
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)

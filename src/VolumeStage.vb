@@ -22,7 +22,8 @@ Friend MustInherit Class VolumeStage
     End Sub
 
     ''' <summary>
-    ''' Reads the volume that starts at start into folder; a volume that does not read throws.
+    ''' Reads the volume that starts at start into folder; a volume that does not read throws, and
+    ''' is left out.
     ''' </summary>
     Protected MustOverride Sub ReadVolume(start As Long, folder As FolderNode)
 
@@ -83,11 +84,11 @@ Friend MustInherit Class VolumeStage
                 folder.SetName(start.ToString(Globalization.CultureInfo.InvariantCulture))
                 Try
                     ReadVolume(start, folder)
+                    folder.SetParent(_root)
+                    _root.Subdirs.Add(folder)
                 Catch ex As Exception When TypeOf ex Is IndexOutOfRangeException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is IO.InvalidDataException
                     TraceLog.WriteToFile(ex.Message, start, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End Try
-                folder.SetParent(_root)
-                _root.Subdirs.Add(folder)
             Next
             FlattenTree()
         End SyncLock

@@ -7,10 +7,7 @@ Public Class Stages568Tests
     <Fact>
     Public Sub ExtScanListsFoldersFilesAndTheDeletedOneAndPassesOverABadChecksum()
         Dim folder As String = ScanEngineTests.NewFolder()
-        Dim tree As String = Path.Combine(folder, "tree")
-        Directory.CreateDirectory(Path.Combine(tree, "docs", "deep"))
-        File.WriteAllBytes(Path.Combine(tree, "docs", "deep", "notes.bin"), Data(1, 70000))
-        File.WriteAllBytes(Path.Combine(tree, "small.txt"), Data(2, 300))
+        Dim tree As String = MakeTree(folder, 70000)
         File.WriteAllBytes(Path.Combine(tree, "gone.bin"), Data(3, 9000))
         Dim image As String = Path.Combine(folder, "ext4.img")
         ScanEngineTests.Run("mkfs.ext4", String.Format("-q -b 4096 -d {0} {1} 4M", tree, image))
@@ -31,6 +28,48 @@ Public Class Stages568Tests
         File.WriteAllBytes(image, bytes)
         Assert.Empty(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot().Subdirs)
     End Sub
+
+    <Fact>
+    Public Sub F2fsScanListsFoldersAndFilesAndUsesTheSecondSuperblockWhenTheFirstIsBad()
+        Dim folder As String = ScanEngineTests.NewFolder()
+        Dim tree As String = MakeTree(folder, 5000000)
+        For i As Integer = 1 To 30
+            File.WriteAllBytes(Path.Combine(tree, "docs", String.Format("name number {0} with a long name.txt", i)), Data(i, 5000))
+        Next
+        Dim image As String = Path.Combine(folder, "f2fs.img")
+        Using stream As New FileStream(image, FileMode.Create)
+            stream.SetLength(128 * 1048576)
+        End Using
+        ScanEngineTests.Run("mkfs.f2fs", "-q " & image)
+        ScanEngineTests.Run("sload.f2fs", String.Format("-f {0} {1}", tree, image))
+        Dim bytes As Byte() = File.ReadAllBytes(image)
+        bytes(1024) = CByte(bytes(1024) Xor 1)
+        File.WriteAllBytes(image, bytes)
+
+        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(8)(0).GetRoot())
+        Assert.Equal(32, files.Count)
+        Assert.Equal("deep", files("notes.bin").GetParent().GetName())
+        Assert.Equal("docs", files("name number 30 with a long name.txt").GetParent().GetName())
+        Assert.Equal(Data(1, 5000000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+        Assert.Equal(Data(30, 5000), ScanEngineTests.ReadAll(files("name number 30 with a long name.txt")))
+
+        ' With the second copy's magic broken too, no volume is found.
+        bytes(1024 + 4096) = CByte(bytes(1024 + 4096) Xor 1)
+        File.WriteAllBytes(image, bytes)
+        Assert.Empty(ScanEngineTests.Scan(image).Stages(8)(0).GetRoot().Subdirs)
+    End Sub
+
+    ''' <summary>
+    ''' docs/deep/notes.bin of the given length and small.txt.
+    ''' </summary>
+    Private Shared Function MakeTree(folder As String, notesLength As Integer) As String
+        Dim tree As String = Path.Combine(folder, "tree")
+        Directory.CreateDirectory(Path.Combine(tree, "docs", "deep"))
+        File.WriteAllBytes(Path.Combine(tree, "docs", "deep", "notes.bin"), Data(1, notesLength))
+        File.WriteAllBytes(Path.Combine(tree, "small.txt"), Data(2, 300))
+        Return tree
+    End Function
 
     Private Shared Function Data(seed As Integer, length As Integer) As Byte()
         Dim bytes As Byte() = New Byte(length - 1) {}
