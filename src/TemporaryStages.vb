@@ -86,13 +86,6 @@ Friend NotInheritable Class ApfsScanner
     End Sub
 End Class
 
-Friend NotInheritable Class Stage5Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.HfsPlus)
-    End Sub
-End Class
-
 Friend NotInheritable Class XfsVolume
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)

@@ -120,9 +120,9 @@ Friend MustInherit Class VolumeStage
         Return data
     End Function
 
-    Protected Function ReadRanges(ranges As EntryList, count As Long) As Byte()
+    Protected Function ReadRanges(ranges As EntryList, count As Long, Optional position As Long = 0) As Byte()
         Dim data As Byte() = New Byte(CInt(count) - 1) {}
-        ArchiveFolder.CopyRanges(ranges, _scope, 1L, 0L, 0L, count, data, 0L, New EntryList.RangeEntry(), Nothing)
+        ArchiveFolder.CopyRanges(ranges, _scope, 1L, 0L, position, count, data, 0L, New EntryList.RangeEntry(), Nothing)
         Return data
     End Function
 

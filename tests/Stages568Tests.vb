@@ -61,6 +61,25 @@ Public Class Stages568Tests
     End Sub
 
     ''' <summary>
+    ''' xorriso's HFS+ tree of an ISO image (mkfs.hfsplus has no package here): a volume that
+    ''' starts inside the drive, its alternate header at the end not read as a second volume.
+    ''' </summary>
+    <Fact>
+    Public Sub HfsPlusScanFindsTheVolumeWithItsRootFolderAndReadsData()
+        Dim folder As String = ScanEngineTests.NewFolder()
+        Dim image As String = Path.Combine(folder, "hfsplus.iso")
+        ScanEngineTests.Run("xorriso", String.Format("-as mkisofs -hfsplus -o {0} {1}", image, MakeTree(folder, 70000)))
+
+        Dim root As Views.FolderNode = ScanEngineTests.Scan(image).Stages(5)(0).GetRoot()
+        Assert.Equal("docs", root.Subdirs.Single().GetName())
+        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(root)
+        Assert.Same(root, files("small.txt").GetParent())
+        Assert.Equal("deep", files("notes.bin").GetParent().GetName())
+        Assert.Equal(Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+    End Sub
+
+    ''' <summary>
     ''' docs/deep/notes.bin of the given length and small.txt.
     ''' </summary>
     Private Shared Function MakeTree(folder As String, notesLength As Integer) As String
