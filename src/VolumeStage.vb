@@ -59,6 +59,28 @@ Friend MustInherit Class VolumeStage
         Return _root
     End Function
 
+    ''' <summary>
+    ''' After the base record, the count of volume starts found and each start, 8 bytes low byte
+    ''' first, so that a reopened scan that goes on still reads them.
+    ''' </summary>
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
+        Dim starts As New List(Of Long)(_starts)
+        BinaryIo.Output.Write(BitConverter.GetBytes(starts.Count), 0, 4)
+        For Each start As Long In starts
+            BinaryIo.Output.Write(BitConverter.GetBytes(start), 0, 8)
+        Next
+    End Sub
+
+    Friend Overrides Sub ReadHeader()
+        MyBase.ReadHeader()
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        For i As Integer = 1 To BitConverter.ToInt32(BinaryIo.Buffer, 0)
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            AddVolume(BitConverter.ToInt64(BinaryIo.Buffer, 0))
+        Next
+    End Sub
+
     Protected Sub AddVolume(start As Long)
         SyncLock _starts
             _starts.Add(start)

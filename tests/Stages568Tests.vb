@@ -9,18 +9,38 @@ Public Class Stages568Tests
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim tree As String = MakeTree(folder, 70000)
         File.WriteAllBytes(Path.Combine(tree, "gone.bin"), Data(3, 9000))
+        Dim photo As Byte() = Data(4, 8192)
+        photo(0) = &HFF : photo(1) = &HD8 : photo(2) = &HFF : photo(3) = &HE0
+        File.WriteAllBytes(Path.Combine(tree, "photo.jpg"), photo)
         Dim image As String = Path.Combine(folder, "ext4.img")
         ScanEngineTests.Run("mkfs.ext4", String.Format("-q -b 4096 -d {0} {1} 4M", tree, image))
         ScanEngineTests.Run("debugfs", String.Format("-w -R ""rm /gone.bin"" {0}", image))
 
-        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot())
+        Dim host As HostContext = ScanEngineTests.Scan(image)
+        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(6)(0).GetRoot())
         Assert.Equal("deep", files("notes.bin").GetParent().GetName())
+        ' The photo's start is claimed, so RAW does not carve it again.
+        Assert.Equal(photo, ScanEngineTests.ReadAll(files("photo.jpg")))
+        Assert.Empty(ScanEngineTests.FilesByName(host.Stages(10)(0).GetRoot()))
         Assert.Equal("docs", files("notes.bin").GetParent().GetParent().GetName())
         Assert.Equal(Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
         Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
         Assert.False(files("small.txt").IsDeleted())
         Assert.True(files("gone.bin").IsDeleted())
         Assert.Equal(Data(3, 9000), ScanEngineTests.ReadAll(files("gone.bin")))
+
+        ' A saved scan reopens with the files' ranges and the volumes found.
+        Dim saved As New MemoryStream()
+        BinaryIo.Output = saved
+        BinaryIo.Sequence = 0
+        host.WriteStateSnapshot()
+        BinaryIo.Output = New MemoryStream(saved.ToArray())
+        BinaryIo.Sequence = 0
+        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
+        reopened.ReadStateSnapshot()
+        Assert.Equal(Data(1, 70000), ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(reopened.Stages(6)(0).GetRoot())("notes.bin")))
+        reopened.Stages(6)(0).SetIdle(True)
+        Assert.True(ScanEngineTests.FilesByName(reopened.Stages(6)(0).GetRoot()).ContainsKey("notes.bin"))
 
         ' The volume name changes under the superblock's checksum: no volume is found.
         Dim bytes As Byte() = File.ReadAllBytes(image)
