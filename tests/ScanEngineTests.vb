@@ -172,7 +172,7 @@ Public Class ScanEngineTests
     ''' <summary>
     ''' A JPEG start (FF D8 FF E0) followed by bytes that differ per seed.
     ''' </summary>
-    Private Shared Function Jpeg(seed As Integer, length As Integer) As Byte()
+    Friend Shared Function Jpeg(seed As Integer, length As Integer) As Byte()
         Dim data As Byte() = New Byte(length - 1) {}
         Dim random As New Random(seed)
         random.NextBytes(data)
@@ -186,22 +186,24 @@ Public Class ScanEngineTests
         Return folder
     End Function
 
-    Private Shared Sub WriteFile(folder As String, image As String, name As String, data As Byte())
+    Friend Shared Sub WriteFile(folder As String, image As String, name As String, data As Byte())
         Dim source As String = Path.Combine(folder, "source.bin")
         File.WriteAllBytes(source, data)
         If name.Contains("/") Then Run("mmd", String.Format("-D s -i {0} ""::/{1}""", image, name.Substring(0, name.IndexOf("/"c))))
         Run("mcopy", String.Format("-i {0} {1} ""::/{2}""", image, source, name))
     End Sub
 
-    Friend Shared Sub Run(tool As String, arguments As String)
+    Friend Shared Function Run(tool As String, arguments As String) As String
         Dim info As New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("MTOOLS_SKIP_CHECK") = "1"
         Using process As Process = Process.Start(info)
-            Dim errors As String = process.StandardError.ReadToEnd() & process.StandardOutput.ReadToEnd()
+            Dim output As String = process.StandardOutput.ReadToEnd()
+            Dim errors As String = process.StandardError.ReadToEnd()
             process.WaitForExit()
-            Assert.True(process.ExitCode = 0, tool & ": " & errors)
+            Assert.True(process.ExitCode = 0, tool & ": " & errors & output)
+            Return output
         End Using
-    End Sub
+    End Function
 
     ''' <summary>
     ''' exfatprogs makes an empty volume and has no tool that adds files, so this puts entry sets
