@@ -50,6 +50,18 @@ Public Class Stages568Tests
     End Sub
 
     <Fact>
+    Public Sub Ext2FilesReadThroughTheirBlockMaps()
+        Dim folder As String = ScanEngineTests.NewFolder()
+        Dim image As String = Path.Combine(folder, "ext2.img")
+        ScanEngineTests.Run("mkfs.ext2", String.Format("-q -b 1024 -d {0} {1} 4M", MakeTree(folder, 300000), image))
+
+        ' 300000 bytes in 1 KiB blocks run through the double indirect block.
+        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot())
+        Assert.Equal(Data(1, 300000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+    End Sub
+
+    <Fact>
     Public Sub F2fsScanListsFoldersAndFilesAndUsesTheSecondSuperblockWhenTheFirstIsBad()
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim tree As String = MakeTree(folder, 5000000)
