@@ -109,7 +109,7 @@ Friend MustInherit Class VolumeStage
                     folder.SetParent(_root)
                     _root.Subdirs.Add(folder)
                 Catch ex As Exception When TypeOf ex Is IndexOutOfRangeException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is IO.InvalidDataException
-                    TraceLog.WriteToFile(ex.Message, start, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    TraceLog.WriteToFile(ex.Message, start)
                 End Try
             Next
             FlattenTree()
