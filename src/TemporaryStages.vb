@@ -1,8 +1,7 @@
 ' TEMPORARY. HostContext builds one stage per file-system type; the stages below have issues of
 ' their own that have not landed yet. Until each lands, its class stands here under its own name
 ' and finds nothing, so that the scan engine builds and runs. Each stage's issue deletes its class
-' from this file (the page's issue deletes ExtractWindow, the NTFS issue ByteBuffer2); the file
-' goes once it is empty.
+' from this file (the NTFS issue deletes ByteBuffer2); the file goes once it is empty.
 
 Friend MustInherit Class TemporaryStage
     Inherits ScopedBase
@@ -96,21 +95,3 @@ Friend NotInheritable Class BlockMerger
         Return True
     End Function
 End Class
-
-Namespace Views
-    ''' <summary>
-    ''' The recovery page (Views/mainPage.xaml.vb) that owns a scan; the members the scan calls.
-    ''' </summary>
-    Public NotInheritable Class ExtractWindow
-        Friend Sub ReportFileProgress(name As String, detail As String, fraction As Double)
-        End Sub
-
-        Friend Function GetDetailProgress() As System.Windows.Controls.ProgressBar
-            Return Nothing
-        End Function
-
-        Friend Function GetDetailLabel() As System.Windows.Controls.Label
-            Return Nothing
-        End Function
-    End Class
-End Namespace

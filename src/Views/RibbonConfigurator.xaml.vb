@@ -173,9 +173,7 @@ Partial Public NotInheritable Class PartitionManagerView
         If ShowFileSaver(StringResolver.Lookup(-2108155417), StringResolver.Lookup(-2108155456), StringResolver.Lookup(-2108155464), source, fileName) Then
             Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Raw, source)
             If image IsNot Nothing Then
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
-#End If
             End If
         End If
     End Sub
@@ -194,9 +192,7 @@ Partial Public NotInheritable Class PartitionManagerView
             End If
             Dim image As StorageDevice2 = FillPattern.CreateImage(fileName, FillPattern.ImageLoadMode.Vhd, source)
             If image IsNot Nothing Then
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True)
-#End If
             End If
         End If
     End Sub
@@ -210,9 +206,7 @@ Partial Public NotInheritable Class PartitionManagerView
             If image IsNot Nothing Then
                 ' Passing the selected tab puts the new page right after it. If no tab is
                 ' selected, the default position is used.
-#If IMAGING_PART Then
                 AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108155517), source.DisplayName), New SurfaceScanWindow(source, image), True, True, DisplayHelpers._currentDevice.PageTabs.SelectedItem)
-#End If
             End If
         End If
     End Sub
@@ -392,9 +386,7 @@ Partial Public NotInheritable Class PartitionManagerView
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108154172), Ribbon._checkedDisks.Count, Ribbon._checkedPartitions.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
         If CheckCanDeleteMode(ActionKind.Analyze) Then
-#If LAYOUT_PART Then
             AddPage(DisplayHelpers._currentDevice, StringResolver.Lookup(-2108154203), New MainWindow3(Ribbon.ResolveSelection()), True, True)
-#End If
         End If
     End Sub
 
@@ -487,9 +479,7 @@ Partial Public NotInheritable Class PartitionManagerView
         Next
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157841), sources.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         For i As Integer = 0 To sources.Count - 1
-#If HEX_PART Then
             AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108157875), sources(i).DisplayName), New MainPageView(sources(i)), True, i = 0)
-#End If
         Next
     End Sub
 
@@ -542,9 +532,7 @@ Partial Public NotInheritable Class PartitionManagerView
     Private Sub btnLostCluster_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157897), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
-#If LAYOUT_PART Then
         AddPage(DisplayHelpers._currentDevice, StringResolver.Lookup(-2108157939), New SectorLayoutPage(Ribbon.ResolveSelection()), True, True)
-#End If
     End Sub
 
     Private Sub btnSettings_Click(sender As Object, e As RoutedEventArgs)
@@ -626,7 +614,6 @@ Partial Public NotInheritable Class PartitionManagerView
         Return targets
     End Function
 
-#If EXTRACT_PART Then
     Private Sub StartExtraction(ByVal kind As ArchiveExtraction.ExtractionKind)
         ' The memory check comes before any selection check or dialog about the selection.
         If Not MemoryPressureMonitor.HasEnoughMemory() Then
@@ -663,34 +650,26 @@ Partial Public NotInheritable Class PartitionManagerView
             AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108156954), kindText, sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
     End Sub
-#End If
 
     Private Sub OpenImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108156929), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Open)
-#End If
     End Sub
 
     Private Sub SaveImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108156975), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Normal)
-#End If
     End Sub
 
     Private Sub DeleteImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108157003), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-#If EXTRACT_PART Then
         StartExtraction(ArchiveExtraction.ExtractionKind.Mixed)
-#End If
     End Sub
 
     Private Sub AddImageButton_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108154368), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' The space check runs first, so its warning appears before the Image-mode confirmation.
         ' Because of AndAlso, the confirmation is skipped if the space check fails.
-#If EXTRACT_PART Then
         If CheckAvailableDiskSpace(Ribbon.ResolveSelection()) AndAlso CheckCanDeleteMode(ActionKind.Image) Then
             DiskScanWindow.LogDiskTree(TypeOf Ribbon Is OpenedDevicesPage)
             Dim items As Object() = Ribbon.ResolveSelection().ToArray()
@@ -712,7 +691,6 @@ Partial Public NotInheritable Class PartitionManagerView
             End If
             AddPage(DisplayHelpers._currentDevice, String.Format(StringResolver.Lookup(-2108154142), sourceText, SizeFormatter.FormatSize(totalSize)), extractPage, True, True)
         End If
-#End If
     End Sub
 
     Private Sub PartitionsButton_Click(sender As Object, e As RoutedEventArgs)
