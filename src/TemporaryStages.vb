@@ -68,27 +68,6 @@ Friend NotInheritable Class ApfsScanner
     End Sub
 End Class
 
-Friend NotInheritable Class Stage5Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.HfsPlus)
-    End Sub
-End Class
-
-Friend NotInheritable Class Stage6Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.EXT)
-    End Sub
-End Class
-
-Friend NotInheritable Class Stage8Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.F2FS)
-    End Sub
-End Class
-
 ''' <summary>
 ''' Stage 9 is one instance over all drives, so it reads every drive's chunks (CanRead).
 ''' </summary>
