@@ -13,7 +13,7 @@ Friend NotInheritable Class VirtualDiskImage
     ''' <summary>Number of 4 KB blocks in the image.</summary>
     Private _blockCount As Int64
     ''' <summary>Image file offset of each block, or 0 where the block is not allocated.</summary>
-    Private _blockMap As New SparseArray(Of Int64)
+    Private _blockMap As New SparseLongMap(Of Int64)
     ''' <summary>Readers for each parallel thread.</summary>
     Private _readers(3) As SegmentReader
     ''' <summary>Bus type of this disk.</summary>
@@ -148,7 +148,7 @@ Friend NotInheritable Class VirtualDiskImage
         Return run
     End Function
     Friend Shared Sub RegisterDisk()
-        ScriptHost.GetInstance().Register(ScriptHost.GetDefaultContext(), "es`""oT:VSX", Nothing)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "es`""oT:VSX", Nothing)
     End Sub
     ''' <summary>
     ''' True only if every block the range touches is unmapped. A zero-length range gives True.
@@ -162,7 +162,7 @@ Friend NotInheritable Class VirtualDiskImage
             Dim available As Int64 = 4096 - inPage
             Dim chunk As Int64 = length
             If (available < chunk) Then chunk = available
-            If (pageIndex >= _blockMap.GetLength()) Then Return False
+            If (pageIndex >= _blockMap.GetCount()) Then Return False
             If (_blockMap(pageIndex) <> 0) Then Return False
             offset += chunk
             length -= chunk
