@@ -1,8 +1,7 @@
 ' TEMPORARY. HostContext builds one stage per file-system type; the stages below have issues of
 ' their own that have not landed yet. Until each lands, its class stands here under its own name
 ' and finds nothing, so that the scan engine builds and runs. Each stage's issue deletes its class
-' from this file (the page's issue deletes ExtractWindow, the NTFS issue ByteBuffer2); the file
-' goes once it is empty.
+' from this file (the NTFS issue deletes ByteBuffer2); the file goes once it is empty.
 
 Friend MustInherit Class TemporaryStage
     Inherits ScopedBase
@@ -62,66 +61,9 @@ Friend MustInherit Class TemporaryStage
     End Sub
 End Class
 
-Friend NotInheritable Class RefsScanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.ReFS)
-    End Sub
-End Class
-
 Friend NotInheritable Class ApfsScanner
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
         MyBase.New(host, device, index, TimeConversion.FileSystemType.APFS)
     End Sub
 End Class
-
-Friend NotInheritable Class Stage5Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.HfsPlus)
-    End Sub
-End Class
-
-Friend NotInheritable Class Stage6Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.EXT)
-    End Sub
-End Class
-
-Friend NotInheritable Class Stage8Scanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.F2FS)
-    End Sub
-End Class
-
-Friend NotInheritable Class XfsVolume
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.XFS)
-    End Sub
-End Class
-
-Namespace Views
-    ''' <summary>
-    ''' The recovery page (Views/mainPage.xaml.vb) that owns a scan; the members the scan calls.
-    ''' </summary>
-    Public NotInheritable Class ExtractWindow
-        Friend Sub ReportFileProgress(name As String, detail As String, fraction As Double)
-        End Sub
-
-        Friend Function GetDetailProgress() As System.Windows.Controls.ProgressBar
-            Return Nothing
-        End Function
-
-        Friend Function GetDetailLabel() As System.Windows.Controls.Label
-            Return Nothing
-        End Function
-
-        Friend Function GetResultsPanel() As System.Windows.Controls.Control
-            Return Nothing
-        End Function
-    End Class
-End Namespace

@@ -58,9 +58,7 @@ Public Class BtrfsStageTests
         PageGroups.PendingPages.Add(drive)
         BinaryIo.DeviceMap.Clear()
         BinaryIo.DeviceMap(0) = 0
-        Dim host As New HostContext(Nothing, {drive}, {Nothing})
-        host.ScanPass(False)
-        host.Stages(9)(0).ReportStatus(TimeConversion.ScanStatus.ScanDone)
+        Dim host As HostContext = ScanDrives({drive})
         Dim saved As New MemoryStream()
         BinaryIo.Output = saved
         BinaryIo.Sequence = 0
@@ -85,9 +83,7 @@ Public Class BtrfsStageTests
         Dim content As Dictionary(Of String, Byte()) = MakeRaid1(folder, images)
 
         For Each drives As String() In New String()() {images, New String() {images(0)}, New String() {images(1)}}
-            Dim host As New HostContext(Nothing, drives.Select(Function(image) FillPattern.OpenImage(image)).ToArray(), New KernelItem(drives.Length - 1) {})
-            host.ScanPass(False)
-            host.Stages(9)(0).ReportStatus(TimeConversion.ScanStatus.ScanDone)
+            Dim host As HostContext = ScanDrives(drives.Select(Function(image) FillPattern.OpenImage(image)).ToArray())
             Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(9)(0).GetRoot())
             For Each pair In content
                 Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))
@@ -127,6 +123,15 @@ Public Class BtrfsStageTests
             ScanEngineTests.Run("losetup", "-d " & String.Join(" ", loops))
         End Try
         Return content
+    End Function
+
+    ''' <summary>HostContext's scan of the drives for Btrfs alone, then the stage's report.</summary>
+    Private Shared Function ScanDrives(drives As StorageDevice2()) As HostContext
+        TimeConversion._seenFlags(9) = True
+        Dim host As New HostContext(Nothing, drives, New KernelItem(drives.Length - 1) {})
+        host.ScanPass(False)
+        host.Stages(9)(0).ReportStatus(TimeConversion.ScanStatus.ScanDone)
+        Return host
     End Function
 
     Private Shared Sub MakeImage(image As String, megabytes As Integer)
