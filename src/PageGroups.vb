@@ -228,7 +228,7 @@ Friend NotInheritable Class PageGroups
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
     End Sub
 
-    Private Shared Sub WriteInt32(value As Integer)
+    Friend Shared Sub WriteInt32(value As Integer)
         Dim buffer As Byte() = BinaryIo.Buffer
         buffer(0) = CByte(value And 255)
         buffer(1) = CByte((value >> 8) And 255)
@@ -269,7 +269,7 @@ Friend NotInheritable Class PageGroups
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 1)
     End Sub
 
-    Private Shared Sub WriteString(text As String)
+    Friend Shared Sub WriteString(text As String)
         If text Is Nothing Then
             WriteByteArray(Nothing)
         Else
@@ -277,7 +277,7 @@ Friend NotInheritable Class PageGroups
         End If
     End Sub
 
-    Private Shared Function ReadInt32() As Integer
+    Friend Shared Function ReadInt32() As Integer
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         Return BitConverter.ToInt32(BinaryIo.Buffer, 0)
     End Function
@@ -319,7 +319,7 @@ Friend NotInheritable Class PageGroups
         End If
     End Function
 
-    Private Shared Function ReadString() As String
+    Friend Shared Function ReadString() As String
         Dim bytes As Byte() = ReadByteArray()
         If bytes Is Nothing Then
             Return Nothing

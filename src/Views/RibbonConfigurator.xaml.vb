@@ -801,21 +801,30 @@ Partial Public NotInheritable Class PartitionManagerView
     End Sub
 
     ''' <summary>
-    ''' Export: saves the disk list and the opened devices to a file, in the session stream's layout.
+    ''' Export: saves the session to a file: the disk list, the opened devices, then each recovery
+    ''' tab's title and page state.
     ''' </summary>
     Private Sub miActiveDeploy_Click(sender As Object, e As RoutedEventArgs)
         Dim dialog As New Microsoft.Win32.SaveFileDialog()
         If Not FileDialogHelper.ShowDialogSafely(dialog) Then Return
+        Dim pages As List(Of TabEntry) = DisplayHelpers._currentDevice.PageTabs.Items.OfType(Of TabEntry)().Where(Function(entry) TypeOf entry.Content Is ExtractWindow).ToList()
         Using stream As New FileStream(dialog.FileName, FileMode.Create)
             BinaryIo.Output = stream
             BinaryIo.Sequence = 0
             PageGroups.SaveDiskList()
             PageGroups.SaveItems()
+            PageGroups.WriteInt32(pages.Count)
+            For Each entry As TabEntry In pages
+                PageGroups.WriteString(entry.Header)
+                DirectCast(entry.Content, RemoteControlBase).FlushState()
+            Next
         End Using
+        BinaryIo.Output = Nothing
     End Sub
 
     ''' <summary>
-    ''' Import: restores a saved disk list and the opened devices it lists.
+    ''' Import: restores a saved session: the disk list, the opened devices it lists, and each
+    ''' recovery page in a tab of its own.
     ''' </summary>
     Private Sub btnAltDeploy_Changed(sender As Object, e As RoutedEventArgs)
         Dim dialog As New Microsoft.Win32.OpenFileDialog()
@@ -826,7 +835,11 @@ Partial Public NotInheritable Class PartitionManagerView
             BinaryIo.DeviceMap.Clear()
             PageGroups.LoadDiskList()
             PageGroups.RestoreItems()
+            For i As Integer = 1 To PageGroups.ReadInt32()
+                ExtractWindow.ReadAndOpen(PageGroups.ReadString())
+            Next
         End Using
+        BinaryIo.Output = Nothing
         Ribbon.ReloadDisks()
     End Sub
 End Class

@@ -203,10 +203,8 @@ Partial Public NotInheritable Class ExtractWindow
         Dim surfaces As KernelItem() = New KernelItem(count - 1) {}
         Dim page As New ExtractWindow(sources, surfaces, mode, True)
         If mode = ArchiveExtraction.ExtractionKind.None Then
-            page.fileset_extraction = New HostContext(page, sources, surfaces)
             page.fileset_extraction.ReadStateSnapshot()
         Else
-            page.archive_extraction = New ArchiveExtraction(page, sources, mode)
             page.archive_extraction.ReadStateSnapshot()
         End If
         check_marker()
@@ -259,6 +257,7 @@ Partial Public NotInheritable Class ExtractWindow
     End Function
 
     Friend Overrides Sub FlushState()
+        WriteHeader()
     End Sub
 
     Friend Function GetResultsPanel() As PersistentNoticeView
