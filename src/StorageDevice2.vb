@@ -634,12 +634,10 @@ Partial Public MustInherit Class StorageDevice2
                 Dim thin = New bcp
                 thin.LoadID()
                 ret = thin
-#If RAID_PART Then
             Case DiskKind.DmSnap
                 Dim snap = New PageMap
                 snap.LoadID()
                 ret = snap
-#End If
             Case DiskKind.SynologyCached
                 Dim cached = New PartitionTableWriter
                 cached.LoadID()

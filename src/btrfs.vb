@@ -109,7 +109,7 @@ Friend NotInheritable Class PageMap
         MyBase.New()
     End Sub
 
-    Friend Overrides Function __n54613b2f9551004cffe991d7() As StorageDevice2.DiskKind
+    Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return _kind
     End Function
 
@@ -117,8 +117,8 @@ Friend NotInheritable Class PageMap
     ''' Writes the keys, then the values, each as an Int32 count followed by raw 8-byte longs. A
     ''' Dictionary enumerates Keys and Values in matching order, so index i pairs up again on read.
     ''' </summary>
-    Friend Overrides Sub Serialize()
-        MyBase.Serialize()
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
         Dim keys As Long() = Me.Entries.Keys.ToArray()
         Dim values As Long() = Me.Entries.Values.ToArray()
         Dim items As Long() = keys
@@ -187,8 +187,8 @@ Friend NotInheritable Class PageMap
     ''' arrays are read and their lengths agree, so a length mismatch leaves the current map
     ''' untouched.
     ''' </summary>
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub LoadID()
+        MyBase.LoadID()
         Dim keys, values As Long()
         Dim count As Integer
         Dim items As Long()
