@@ -132,17 +132,17 @@ Partial Friend NotInheritable Class ApfsScanner
                             Dim childId As ULong = CULng(data(valuePosition + 0)) Or (CULng(data(valuePosition + 1)) << 8) Or (CULng(data(valuePosition + 2)) << 16) Or (CULng(data(valuePosition + 3)) << 24) Or (CULng(data(valuePosition + 4)) << 32) Or (CULng(data(valuePosition + 5)) << 40) Or (CULng(data(valuePosition + 6)) << 48) Or (CULng(data(valuePosition + 7)) << 56)
 
                             Dim nameValue As InternedString = CType(name, InternedString)
-                            Dim nameKey As CacheKey = _fileNames._resolver.Register(nameValue)
+                            Dim nameKey As CacheKey = _stringIndex._resolver.Register(nameValue)
                             Dim nameGroupKey As SortedIndex(Of ULong, InternedString).IndexKey = Nothing
                             Dim nameGroups As SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry)) = Nothing
                             Dim nameItems As List(Of SortedIndex(Of ULong, InternedString).IndexEntry) = Nothing
                             Dim nameItem As SortedIndex(Of ULong, InternedString).IndexEntry = Nothing
                             nameGroupKey.Offset = buffer.Offset
                             nameGroupKey.Version = transactionId
-                            SyncLock _fileNames._syncRoot
-                                If Not _fileNames._groups.TryGetValue(ownerKey, nameGroups) Then
+                            SyncLock _stringIndex._syncRoot
+                                If Not _stringIndex._groups.TryGetValue(ownerKey, nameGroups) Then
                                     nameGroups = New SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry))()
-                                    _fileNames._groups.Add(ownerKey, nameGroups)
+                                    _stringIndex._groups.Add(ownerKey, nameGroups)
                                 End If
                                 nameItems = Nothing
                                 If Not nameGroups.TryGetValue(nameGroupKey, nameItems) Then
@@ -206,24 +206,24 @@ Partial Friend NotInheritable Class ApfsScanner
                                             address = pin.AddrOfPinnedObject()
                                             extraField = CType(Marshal.PtrToStructure(New IntPtr(address.ToInt64() + position), GetType(ExtraHeader)), ExtraHeader)
                                             pin.Free()
-                                            inodeEntry.changeTime = extraField.ChangeTime
+                                            inodeEntry.changeTime = extraField.Size
                                         ElseIf fieldKind = EntryKind.FilesystemUuid Then
                                             TraceLog.WriteToFile(StringResolver.Lookup(-2108084409), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                                         End If
                                         fieldData = CInt(fieldData + SizeFormatter.AlignUp(fieldSize, 8L))
                                     Next
 
-                                    Dim inodeKey As CacheKey = _inodes._resolver.Register(inodeEntry)
+                                    Dim inodeKey As CacheKey = _fragmentEntryIndex._resolver.Register(inodeEntry)
                                     Dim inodeGroupKey As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey = Nothing
                                     Dim inodeGroups As SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)) = Nothing
                                     Dim inodeItems As List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry) = Nothing
                                     Dim inodeItem As SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry = Nothing
                                     inodeGroupKey.Offset = buffer.Offset
                                     inodeGroupKey.Version = transactionId
-                                    SyncLock _inodes._syncRoot
-                                        If Not _inodes._groups.TryGetValue(ownerKey, inodeGroups) Then
+                                    SyncLock _fragmentEntryIndex._syncRoot
+                                        If Not _fragmentEntryIndex._groups.TryGetValue(ownerKey, inodeGroups) Then
                                             inodeGroups = New SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry))()
-                                            _inodes._groups.Add(ownerKey, inodeGroups)
+                                            _fragmentEntryIndex._groups.Add(ownerKey, inodeGroups)
                                         End If
                                         inodeItems = Nothing
                                         If Not inodeGroups.TryGetValue(inodeGroupKey, inodeItems) Then
@@ -241,21 +241,21 @@ Partial Friend NotInheritable Class ApfsScanner
                             Dim extentKey As FragmentKey = Nothing
                             Dim extentValue As FragmentValue
                             extentKey.ObjectId = objectId
-                            extentKey.Offset = BitConverter.ToInt64(data, entry.Key.Offset + 8)
+                            extentKey.LogicalOffset = BitConverter.ToInt64(data, entry.Key.Offset + 8)
                             extentValue = New FragmentValue(data, entry.Value.Offset)
                             TraceLog.WriteToFile(StringResolver.Lookup(-2108084395), extentValue, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-                            Dim extentCacheKey As CacheKey = _extents._resolver.Register(extentValue)
+                            Dim extentCacheKey As CacheKey = _fragmentIndex._resolver.Register(extentValue)
                             Dim extentGroupKey As SortedIndex(Of FragmentKey, FragmentValue).IndexKey = Nothing
                             Dim extentGroups As SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)) = Nothing
                             Dim extentItems As List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry) = Nothing
                             Dim extentItem As SortedIndex(Of FragmentKey, FragmentValue).IndexEntry = Nothing
                             extentGroupKey.Offset = buffer.Offset
                             extentGroupKey.Version = transactionId
-                            SyncLock _extents._syncRoot
-                                If Not _extents._groups.TryGetValue(ownerKey, extentGroups) Then
+                            SyncLock _fragmentIndex._syncRoot
+                                If Not _fragmentIndex._groups.TryGetValue(ownerKey, extentGroups) Then
                                     extentGroups = New SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry))()
-                                    _extents._groups.Add(ownerKey, extentGroups)
+                                    _fragmentIndex._groups.Add(ownerKey, extentGroups)
                                 End If
                                 extentItems = Nothing
                                 If Not extentGroups.TryGetValue(extentGroupKey, extentItems) Then
@@ -335,7 +335,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     Else
                         Dim valuePosition As Integer = entries(index).Value.Offset
                         childId = CULng(data(valuePosition + 0)) Or (CULng(data(valuePosition + 1)) << 8) Or (CULng(data(valuePosition + 2)) << 16) Or (CULng(data(valuePosition + 3)) << 24) Or (CULng(data(valuePosition + 4)) << 32) Or (CULng(data(valuePosition + 5)) << 40) Or (CULng(data(valuePosition + 6)) << 48) Or (CULng(data(valuePosition + 7)) << 56)
-                        node.Children.Add(childId)
+                        node.CellKeys.Add(childId)
                     End If
                 Next
 

@@ -3,30 +3,30 @@ Partial Friend NotInheritable Class ApfsScanner
     Implements IScanner
 
     Private Sub HandleRecord(ByVal key As CacheKey, ByVal position As Long, ByVal data As Byte(), ByVal offsets As BlockOffsets, ByVal recordId As ULong, ByVal parentId As ULong)
-        Dim offset As Integer = offsets.KeyRange.Offset
+        Dim offset As Integer = offsets.Key.Offset
         Dim objectId As ULong = (CULng(data(offset)) Or (CULng(data(offset + 1)) << 8) Or (CULng(data(offset + 2)) << 16) Or (CULng(data(offset + 3)) << 24) Or (CULng(data(offset + 4)) << 32) Or (CULng(data(offset + 5)) << 40) Or (CULng(data(offset + 6)) << 48) Or (CULng(data(offset + 7)) << 56)) And &HFFFFFFFFUL
-        Dim nameLength As UShort = BitConverter.ToUInt16(data, offsets.KeyRange.Offset + 8)
+        Dim nameLength As UShort = BitConverter.ToUInt16(data, offsets.Key.Offset + 8)
         If nameLength > 1 Then
             nameLength = CUShort(nameLength - 1)
-            Dim name As String = System.Text.Encoding.UTF8.GetString(data, offsets.KeyRange.Offset + 10, nameLength)
-            Dim flags As MessageFlags = CType(BitConverter.ToUInt16(data, offsets.ValueRange.Offset + 0), MessageFlags)
-            Dim length As Integer = BitConverter.ToUInt16(data, offsets.ValueRange.Offset + 2)
+            Dim name As String = System.Text.Encoding.UTF8.GetString(data, offsets.Key.Offset + 10, nameLength)
+            Dim flags As MessageFlags = CType(BitConverter.ToUInt16(data, offsets.Value.Offset + 0), MessageFlags)
+            Dim length As Integer = BitConverter.ToUInt16(data, offsets.Value.Offset + 2)
             TraceLog.WriteToFile(StringResolver.Lookup(-2108085129), objectId, name, flags, length, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             If name = StringResolver.Lookup(-2108085159) Then
                 If (1 And CUShort(flags)) <> 0 Then
                     Dim record As New AnalysisBase.CacheRecord()
-                    offset = offsets.ValueRange.Offset + 4
-                    record.StreamId = CULng(data(offset)) Or (CULng(data(offset + 1)) << 8) Or (CULng(data(offset + 2)) << 16) Or (CULng(data(offset + 3)) << 24) Or (CULng(data(offset + 4)) << 32) Or (CULng(data(offset + 5)) << 40) Or (CULng(data(offset + 6)) << 48) Or (CULng(data(offset + 7)) << 56)
-                    Dim index As SortedIndex(Of ULong, AnalysisBase.CacheRecord) = RecordIndex
-                    Dim recordKey As CacheKey = index.KeyCache.GetKey(record)
+                    offset = offsets.Value.Offset + 4
+                    record.SourceObject = CULng(data(offset)) Or (CULng(data(offset + 1)) << 8) Or (CULng(data(offset + 2)) << 16) Or (CULng(data(offset + 3)) << 24) Or (CULng(data(offset + 4)) << 32) Or (CULng(data(offset + 5)) << 40) Or (CULng(data(offset + 6)) << 48) Or (CULng(data(offset + 7)) << 56)
+                    Dim index As SortedIndex(Of ULong, AnalysisBase.CacheRecord) = _recordIndex
+                    Dim recordKey As CacheKey = index._resolver.Register(record)
                     Dim indexKey As SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexKey
-                    indexKey.Position = position
-                    indexKey.ParentId = parentId
+                    indexKey.Offset = position
+                    indexKey.Version = parentId
                     Dim groups As SortedDictionary(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry)) = Nothing
-                    SyncLock index.SyncRoot
-                        If Not index.Groups.TryGetValue(key, groups) Then
+                    SyncLock index._syncRoot
+                        If Not index._groups.TryGetValue(key, groups) Then
                             groups = New SortedDictionary(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry))()
-                            index.Groups.Add(key, groups)
+                            index._groups.Add(key, groups)
                         End If
                         Dim entries As List(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry) = Nothing
                         If Not groups.TryGetValue(indexKey, entries) Then
@@ -34,23 +34,23 @@ Partial Friend NotInheritable Class ApfsScanner
                             groups.Add(indexKey, entries)
                         End If
                         Dim entry As SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry
-                        entry.Id = objectId
-                        entry.Key = recordKey
+                        entry.Key = objectId
+                        entry.Value = recordKey
                         entries.Add(entry)
                     End SyncLock
                     Return
                 End If
-                AddInlineData(key, position, parentId, data, offsets.ValueRange.Offset + 4, length, objectId)
+                AddInlineData(key, position, parentId, data, offsets.Value.Offset + 4, length, objectId)
                 Return
             End If
             If name = StringResolver.Lookup(-2108085199) Then
                 If (1 And CUShort(flags)) = 0 Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108085226), flags, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
-                TraceLog.WriteToFile(StringResolver.Lookup(-2108083500), TraceLog.HexDump(data, offsets.ValueRange.Offset + 4, length, Nothing), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                offset = offsets.ValueRange.Offset + 4
+                TraceLog.WriteToFile(StringResolver.Lookup(-2108083500), TraceLog.HexDump(data, offsets.Value.Offset + 4, length, Nothing), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                offset = offsets.Value.Offset + 4
                 Dim streamId As ULong = CULng(data(offset)) Or (CULng(data(offset + 1)) << 8) Or (CULng(data(offset + 2)) << 16) Or (CULng(data(offset + 3)) << 24) Or (CULng(data(offset + 4)) << 32) Or (CULng(data(offset + 5)) << 40) Or (CULng(data(offset + 6)) << 48) Or (CULng(data(offset + 7)) << 56)
-                Dim headerOffset As Long = offsets.ValueRange.Offset + 4 + 8
+                Dim headerOffset As Long = offsets.Value.Offset + 4 + 8
                 Dim header As ExtraHeader
                 Trace.Assert(data.Length >= headerOffset + System.Runtime.InteropServices.Marshal.SizeOf(header))
                 If headerOffset < 0 OrElse data.Length < headerOffset + System.Runtime.InteropServices.Marshal.SizeOf(header) Then
@@ -63,15 +63,15 @@ Partial Friend NotInheritable Class ApfsScanner
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108084998), streamId, header, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Dim reference As New EntryReference(streamId, CULng(header.Size), header.AllocatedSize)
                 Dim index As SortedIndex(Of ULong, EntryReference) = _referenceIndex
-                Dim referenceKey As CacheKey = index.KeyCache.GetKey(reference)
+                Dim referenceKey As CacheKey = index._resolver.Register(reference)
                 Dim indexKey As SortedIndex(Of ULong, EntryReference).IndexKey
-                indexKey.Position = position
-                indexKey.ParentId = parentId
+                indexKey.Offset = position
+                indexKey.Version = parentId
                 Dim groups As SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry)) = Nothing
-                SyncLock index.SyncRoot
-                    If Not index.Groups.TryGetValue(key, groups) Then
+                SyncLock index._syncRoot
+                    If Not index._groups.TryGetValue(key, groups) Then
                         groups = New SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry))()
-                        index.Groups.Add(key, groups)
+                        index._groups.Add(key, groups)
                     End If
                     Dim entries As List(Of SortedIndex(Of ULong, EntryReference).IndexEntry) = Nothing
                     If Not groups.TryGetValue(indexKey, entries) Then
@@ -79,48 +79,42 @@ Partial Friend NotInheritable Class ApfsScanner
                         groups.Add(indexKey, entries)
                     End If
                     Dim entry As SortedIndex(Of ULong, EntryReference).IndexEntry
-                    entry.Id = recordId
-                    entry.Key = referenceKey
+                    entry.Key = recordId
+                    entry.Value = referenceKey
                     entries.Add(entry)
                 End SyncLock
             End If
         End If
     End Sub
 
-    Friend Overrides Sub OnShutdown(ByVal status As TimeConversion.ScanStatus)
-        ClearCaches(True)
+    Friend Overrides Sub ReportStatus(ByVal status As TimeConversion.ScanStatus)
+        SetIdle(True)
     End Sub
 
-    Friend Overrides Sub ClearCaches(ByVal clearAll As Boolean)
-        Dim table As AgTable = GetSession().AgTables(GetAgIndex())
+    Friend Overrides Sub SetIdle(ByVal clearAll As Boolean)
+        Dim table As AgTable = GetHost().qvm(GetDepth())
         Dim fsType As TimeConversion.FileSystemType = TimeConversion.FileSystemType.APFS
-        Dim sets As PartitionedHashSet(Of Long) = table.Sets(CInt(fsType))
+        Dim sets As PartitionedHashSet(Of Long) = table.grl(CInt(fsType))
         For slot As Integer = 0 To ThreadSlot.SlotCount - 1
             SyncLock sets._partitions(slot)
                 sets._partitions(slot).Clear()
             End SyncLock
         Next
-        GetWorkState().Pending.Clear()
-        GetWorkState().Visited.Clear()
         TraceLog.WriteToFile(StringResolver.Lookup(-2108084442), ProcessedCount, SkippedCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        _primaryCache.Reset(False)
-        _secondaryCache.Reset(False)
         BuildClusters()
         ReleaseMemory()
     End Sub
 
-    Friend Overrides Sub WriteState()
-        MyBase.WriteState()
-        _primaryCache.Save()
-        _secondaryCache.Save()
-        Dim count As Integer = _buildContexts.Length
+    Friend Overrides Sub WriteHeader()
+        MyBase.WriteHeader()
+        Dim count As Integer = Contexts.Length
         Dim buffer As Byte() = BinaryIo.Buffer
         buffer(0) = CByte(count And 255)
         buffer(1) = CByte((count >> 8) And 255)
         buffer(2) = CByte((count >> 16) And 255)
         buffer(3) = CByte((count >> 24) And 255)
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
-        For i As Integer = 0 To _buildContexts.Length - 1
+        For i As Integer = 0 To Contexts.Length - 1
             Dim magic As UInteger = &HABCDEF00UI
             buffer = BinaryIo.Buffer
             buffer(0) = CByte(magic And 255UI)
@@ -136,14 +130,12 @@ Partial Friend NotInheritable Class ApfsScanner
             buffer(3) = CByte((sequence >> 24) And 255)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
             BinaryIo.Sequence = (BinaryIo.Sequence + 1) And 65535
-            _buildContexts(i).WriteHeader()
+            Contexts(i).WriteHeader()
         Next
     End Sub
 
-    Friend Overrides Sub ReadState()
-        MyBase.ReadState()
-        _primaryCache.Load()
-        _secondaryCache.Load()
+    Friend Overrides Sub ReadHeader()
+        MyBase.ReadHeader()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
             Dim magic As UInteger = &HABCDEF00UI
@@ -175,52 +167,6 @@ Partial Friend NotInheritable Class ApfsScanner
         Dim xWatch As New UptimeClock
         System.Threading.Tasks.Parallel.ForEach(filememberstreams, New Action(Of List(Of Long))(AddressOf enumerateAction.EnumerateExtents))
         TraceLog.LogMessage(StringResolver.Lookup(-2108088162), datadir, xWatch.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-    End Sub
-
-    Private Sub BuildWeights()
-        ' file header assosciate to file extents
-        Dim fileHeaderList As New Dictionary(Of Long, NodeStats)
-        For Each fileExtentTable As KeyValuePair(Of Long, NodeInfo) In FileNodeTables
-            If (fileExtentTable.Value.NofExtentrecs > 0) Then fileHeaderList.Add(fileExtentTable.Key, New NodeStats)
-        Next
-        'file extents
-        Dim fileExtnTable As New Dictionary(Of UInt64, List(Of Long))
-        For Each fileExtentTable As KeyValuePair(Of Long, NodeInfo) In FileNodeTables
-            If (fileExtentTable.Value.NofExtentrecs = 0) Then
-            Else
-                fileHeaderList(fileExtentTable.Key).FileExtentSize = fileExtentTable.Value.FileExtentsStru.Count
-                For Each sack_Object As UInt64 In fileExtentTable.Value.FileExtentsStru
-                    Dim memberList1 As List(Of Long) = Nothing
-                    If (Not fileExtnTable.TryGetValue(sack_Object, memberList1)) Then
-                        memberList1 = New List(Of Long)()
-                        fileExtnTable.Add(sack_Object, memberList1)
-                    End If
-                    memberList1.Add(fileExtentTable.Key)
-                Next
-            End If
-        Next
-        ' file data stream member extents to each unique file data stream
-        ProcessGroupsInParallel(StringResolver.Lookup(-2108087474), fileHeaderList, fileExtnTable.Values)
-        Me.FileStatisticsList(StringResolver.Lookup(-2108087474), fileHeaderList)
-    End Sub
-
-    Private Sub FileStatisticsList(ByVal typename As String, ByVal remmap As Dictionary(Of Long, NodeStats))
-        Dim fileNodeStruStat As NodeStats
-        Dim xWatch As New UptimeClock
-        Dim fileHeader As NodeInfo
-        Dim count As Double
-        For Each keyValuePair2 As KeyValuePair(Of Long, NodeStats) In remmap
-            fileNodeStruStat = keyValuePair2.Value
-            If fileNodeStruStat.SharedCounts IsNot Nothing Then
-                If (fileNodeStruStat.FileExtentSize = 0) Then fileNodeStruStat.FileExtentSize = FileNodeTables(keyValuePair2.Key).FileExtentsStru.Count
-                fileHeader = FileNodeTables(keyValuePair2.Key)
-                For Each keyValuePair3 As KeyValuePair(Of Long, Integer) In fileNodeStruStat.SharedCounts
-                    count = keyValuePair3.Value / fileNodeStruStat.FileExtentSize
-                    fileHeader.FileNodeDist.Add(keyValuePair3.Key, count)
-                Next
-            End If
-        Next
-        TraceLog.LogMessage(StringResolver.Lookup(-2108087471), typename, xWatch.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
 End Class

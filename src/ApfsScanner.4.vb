@@ -30,11 +30,11 @@ Partial Friend NotInheritable Class ApfsScanner
                 digestKey = digest.ComputeDigest()
                 reportIndex += 1
                 progressText = String.Format(StringResolver.Lookup(-2108087496), reportIndex, reportTotal)
-                ReportProgress(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108087526), progressText), -1.0)
+                RecordMetric(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108087526), progressText), -1.0)
                 buffer.Context = New BuildContext(Me)
                 ' Context and its source are set before the index walks, whose callbacks are
                 ' methods of this buffer.
-                buffer.Context.source = digest
+                buffer.Context.digest = digest
                 _stringIndex.ForEachEntry(digestKey, AddressOf buffer.OnString)
                 _fragmentIndex.ForEachEntry(digestKey, AddressOf buffer.OnFragment)
                 _fragmentEntryIndex.ForEachEntry(digestKey, AddressOf buffer.OnFragmentEntry)
@@ -65,37 +65,37 @@ Partial Friend NotInheritable Class ApfsScanner
 
         ' collect root keys from every index
         Dim stringKeys As SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry)) = Nothing
-        If _stringIndex.Groups.TryGetValue(CacheKey.Empty, stringKeys) Then
+        If _stringIndex._groups.TryGetValue(CacheKey.Empty, stringKeys) Then
             For Each key As SortedIndex(Of ULong, InternedString).IndexKey In stringKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim fragmentKeys As SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)) = Nothing
-        If _fragmentIndex.Groups.TryGetValue(CacheKey.Empty, fragmentKeys) Then
+        If _fragmentIndex._groups.TryGetValue(CacheKey.Empty, fragmentKeys) Then
             For Each key As SortedIndex(Of FragmentKey, FragmentValue).IndexKey In fragmentKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim entryKeys As SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)) = Nothing
-        If _fragmentEntryIndex.Groups.TryGetValue(CacheKey.Empty, entryKeys) Then
+        If _fragmentEntryIndex._groups.TryGetValue(CacheKey.Empty, entryKeys) Then
             For Each key As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey In entryKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim recordKeys As SortedDictionary(Of SortedIndex(Of ULong, CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, CacheRecord).IndexEntry)) = Nothing
-        If _recordIndex.Groups.TryGetValue(CacheKey.Empty, recordKeys) Then
+        If _recordIndex._groups.TryGetValue(CacheKey.Empty, recordKeys) Then
             For Each key As SortedIndex(Of ULong, CacheRecord).IndexKey In recordKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim referenceKeys As SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry)) = Nothing
-        If _referenceIndex.Groups.TryGetValue(CacheKey.Empty, referenceKeys) Then
+        If _referenceIndex._groups.TryGetValue(CacheKey.Empty, referenceKeys) Then
             For Each key As SortedIndex(Of ULong, EntryReference).IndexKey In referenceKeys.Keys
-                _rootKeys.Add(key.Owner)
+                _rootKeys.Add(key.Offset)
             Next
         End If
 
@@ -113,7 +113,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 Dim cell As Cell = Nothing
                 Dim found As Boolean = False
                 Dim candidates As SortedList(Of ULong, CacheKey) = Nothing
-                If Not _cellIndex._buckets.TryGetValue(cellKey, candidates) Then
+                If Not _objectMap._buckets.TryGetValue(cellKey, candidates) Then
                     found = False
                 Else
                     Dim exactKey As CacheKey = Nothing
@@ -121,23 +121,23 @@ Partial Friend NotInheritable Class ApfsScanner
                     ' the nearest position. For example, position 100 with candidates at 90 and
                     ' 130 picks 90 (distance 10 against 30). On equal distances the strict < keeps
                     ' the lower key.
-                    If candidates.TryGetValue(node.Position, exactKey) Then
-                        cell = _cellIndex._resolver.Resolve(exactKey)
+                    If candidates.TryGetValue(node.TransactionId, exactKey) Then
+                        cell = _objectMap._resolver.GetItem(exactKey)
                         found = True
                     ElseIf candidates.Count = 1 Then
-                        cell = _cellIndex._resolver.Resolve(candidates.Values(0))
+                        cell = _objectMap._resolver.GetItem(candidates.Values(0))
                         found = True
                     Else
                         Dim bestDistance As Long = Long.MaxValue
                         Dim bestKey As CacheKey = Nothing
                         For k As Integer = 0 To candidates.Count - 1
-                            Dim distance As Long = Math.Abs(CLng(node.Position) - CLng(candidates.Keys(k)))
+                            Dim distance As Long = Math.Abs(CLng(node.TransactionId) - CLng(candidates.Keys(k)))
                             If distance < bestDistance Then
                                 bestDistance = distance
                                 bestKey = candidates.Values(k)
                             End If
                         Next
-                        cell = _cellIndex._resolver.Resolve(bestKey)
+                        cell = _objectMap._resolver.GetItem(bestKey)
                         found = True
                     End If
                 End If
@@ -151,14 +151,14 @@ Partial Friend NotInheritable Class ApfsScanner
 
                 ' For example, block 3 with a block size of 4096 and offset 0 gives 12288. Keys in
                 ' _nodes must use the same addressing for the lookup below to match.
-                Dim parentId As Long = cell.Block * _blockSize + _blockOffset
+                Dim parentId As Long = cell.Block * BlockSize + BaseOffset
                 node.ParentIds.Add(parentId)
                 ' A node is registered as a child only of a parent exactly one depth lower.
                 ' Depth-0 nodes still record ParentIds but are never anyone's child.
-                If node.Depth > 0 Then
+                If node.Level > 0 Then
                     Dim parent As NodeInfo = Nothing
                     If _nodes.TryGetValue(parentId, parent) Then
-                        If parent.Depth = node.Depth - 1 Then
+                        If parent.Level = node.Level - 1 Then
                             parent.Children.Add(pair.Key)
                         Else
                             TraceLog.WriteToFile(StringResolver.Lookup(-2108084623), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -180,32 +180,32 @@ Partial Friend NotInheritable Class ApfsScanner
             groups.Stats.Add(rootKey, New NodeStats())
         Next
 
-        ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108087852), -1.0)
+        RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108087852), -1.0)
         groups.StringGroups = New Dictionary(Of CacheKey, List(Of Long))()
         _stringIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnString)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108087876), groups.Stats, groups.StringGroups.Values)
 
-        ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108087936), -1.0)
+        RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108087936), -1.0)
         groups.FragmentGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _fragmentIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnFragment)
+        _fragmentIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnFragment)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088216), groups.Stats, groups.FragmentGroups.Values)
 
-        ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088194), -1.0)
+        RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088194), -1.0)
         groups.EntryGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _fragmentEntryIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnFragmentEntry)
+        _fragmentEntryIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnFragmentEntry)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088282), groups.Stats, groups.EntryGroups.Values)
 
-        ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088277), -1.0)
+        RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088277), -1.0)
         groups.RecordGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _recordIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnRecord)
+        _recordIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnRecord)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088301), groups.Stats, groups.RecordGroups.Values)
 
-        ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088095), -1.0)
+        RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088095), -1.0)
         groups.ReferenceGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _referenceIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnReference)
+        _referenceIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnReference)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088119), groups.Stats, groups.ReferenceGroups.Values)
 
-        ReportProgress(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088155), -1.0)
+        RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088155), -1.0)
 
         ' turn match counts into similarity ratios
         Dim similarityLabel As String = StringResolver.Lookup(-2108088183)
@@ -265,7 +265,7 @@ Partial Friend NotInheritable Class ApfsScanner
             Dim seeded As Boolean = False
             frontier.Clear()
             For Each pair As KeyValuePair(Of Long, NodeInfo) In _nodes
-                If pair.Value.Depth = 1 AndAlso pair.Value.Clusters.Count = 0 Then
+                If pair.Value.Level = 1 AndAlso pair.Value.Clusters.Count = 0 Then
                     frontier.Add(pair.Key)
                     pair.Value.Clusters.Add(clusterCount)
                     seeded = True
@@ -297,7 +297,7 @@ Partial Friend NotInheritable Class ApfsScanner
                             added.Add(childKey)
                         End If
                     Next
-                    If current.Depth > 0 Then
+                    If current.Level > 0 Then
                         For Each parentKey As Long In current.ParentIds
                             Dim parent As NodeInfo = Nothing
                             If _nodes.TryGetValue(parentKey, parent) Then
@@ -337,7 +337,7 @@ Partial Friend NotInheritable Class ApfsScanner
         leafCount = 0
         For Each pair As KeyValuePair(Of Long, NodeInfo) In _nodes
             Dim node As NodeInfo = pair.Value
-            If node.Depth = 0 Then
+            If node.Level = 0 Then
                 leafCount += 1
                 If node.Clusters.Count = 0 Then
                     orphanCount += 1
@@ -396,7 +396,7 @@ Partial Friend NotInheritable Class ApfsScanner
         leafCount = 0
         For Each pair As KeyValuePair(Of Long, NodeInfo) In _nodes
             Dim node As NodeInfo = pair.Value
-            If node.Depth = 0 Then
+            If node.Level = 0 Then
                 leafCount += 1
                 If node.Clusters.Count = 0 Then
                     orphanCount += 1
@@ -502,7 +502,7 @@ Partial Friend NotInheritable Class ApfsScanner
         Next
 
         state.Contexts = New SortedList(Of Integer, BuildContext)()
-        Dim contextCount As Integer = GetResults().Items.Count
+        Dim contextCount As Integer = Contexts.Length
         For Each clusterId As Integer In clusters.Keys
             state.Contexts.Add(clusterId, New BuildContext(Me))
             contextCount += 1

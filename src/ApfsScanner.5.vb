@@ -23,10 +23,10 @@ Partial Friend NotInheritable Class ApfsScanner
             ReDim Preserve scanner.Contexts(version)
             scanner.Contexts(version) = Me
             Dim root As New LongPairRecord(scanner, 1UL, 0UL)
-            Call root.SetDescription(StringResolver.Lookup(-2108082290))
+            Call root.SetName(StringResolver.Lookup(-2108082290))
             rootNode = root
             Dim versionRoot As New LongPairRecord(scanner, 1UL, 0UL)
-            Call versionRoot.SetDescription(String.Format(StringResolver.Lookup(-2108082285), version))
+            Call versionRoot.SetName(String.Format(StringResolver.Lookup(-2108082285), version))
             fallbackNode = versionRoot
             tileIndex = New OrderedBucketIndex(Of ULong, InternedString)(scanner.TileIndexBuckets)
             tileData = New OrderedBucketIndex(Of FragmentKey, FragmentValue)(scanner.TileDataBuckets)
@@ -123,7 +123,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     For i = 0 To pendingRanges.Count - 1
                         Dim delta As Sample = pendingRanges(i)
                         Dim chunk As New Record(delta.LogicalBlock, delta.PhysicalBlock, delta.BlockCount, delta.Flags)
-                        Dim physicalLocation As CacheKey = blockPool.RegisterItem(chunk)
+                        Dim physicalLocation As CacheKey = blockPool.Register(chunk)
                         ' If two pieces of the same ObjectId land in the same slot, the later one
                         ' in the list wins.
                         denseAssembly(delta.ObjectId)(deltaIndex(chunk.LogicalBlock)) = physicalLocation
@@ -505,15 +505,15 @@ Partial Friend NotInheritable Class ApfsScanner
                         ' uncompressed size.
                         Call data.SetSize(data.Compression.UncompressedSize)
                     End If
-                    Call data.SetAccessTime(record.AccessTime)
+                    Call data.SetCreateTime(record.AccessTime)
                     Call data.SetModifyTime(record.ModifyTime)
                     Dim itemKey As CacheKey
                     itemKey.High = address
                     itemKey.Low = record.ComputeKey().Low
                     ' The first item for an address and key wins, and later duplicates are
                     ' ignored.
-                    If Not group.HasItem(itemKey) Then
-                        Call group.AddItem(itemKey, data)
+                    If Not group.Contains2(itemKey) Then
+                        Call group.Add2(itemKey, data)
                     End If
                 Next
             End SyncLock
@@ -559,10 +559,7 @@ Partial Friend NotInheritable Class ApfsScanner
             ' between threads.
             Call Parallel.ForEach(Of ULong, ScanState)(dirtyFlags,
                                                        Function() New ScanState(),
-                                                       Function(key As ULong, loopState As ParallelLoopState, state As ScanState) As ScanState
-                                                           Call ResolveItem(state, key)
-                                                           Return state
-                                                       End Function,
+                                                       AddressOf VisitKey,
                                                        Sub(state As ScanState)
                                                        End Sub)
 

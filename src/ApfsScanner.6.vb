@@ -137,7 +137,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     ' so the lowest child key creates it and later keys reuse it.
                     If Not groups.TryGetValue(key, record) Then
                         record = New LongPairRecord(owner, pair.Key, childKey)
-                        record.SetNameId(entryLink.NameId)
+                        record.SetTextId(entryLink.NameId)
                         groups.Add(key, record)
                     End If
                     level = Nothing
@@ -185,10 +185,10 @@ Partial Friend NotInheritable Class ApfsScanner
                     ' Files shorter than 512 bytes leave the tail of the rented buffer at zero
                     ' rather than at earlier contents.
                     Array.Clear(buffer, 0, 512)
-                    file.OpenStream(owner, 0)
-                    file.ResetStream(owner, 0)
-                    file.ReadStream(owner, 0L, Math.Min(data.GetLength(), 512L), buffer, 0L, 0)
-                    file.CloseStream(owner, 0)
+                    file.BeginRead(owner, 0)
+                    file.PrepareRead(owner, 0)
+                    file.ReadData(owner, 0L, Math.Min(data.GetSize(), 512L), buffer, 0L, 0)
+                    file.EndRead(owner, 0)
                     Dim detected As CountedList(Of LaunchOptions) = Nothing
                     description = Nothing
                     detected = AgTable.ResultPool.Rent()
@@ -206,7 +206,7 @@ Partial Friend NotInheritable Class ApfsScanner
                         AgTable.ResultPool.[Return](detected)
                     End Try
                     If Not String.IsNullOrEmpty(description) Then
-                        file.SetDescription(String.Format(StringResolver.Lookup(-2108082492), file.Name, description))
+                        file.SetName(String.Format(StringResolver.Lookup(-2108082492), file.Name, description))
                     End If
                     BufferPool.ReturnBuffer(buffer)
                 End If
@@ -222,14 +222,14 @@ Partial Friend NotInheritable Class ApfsScanner
             Next
             For j = 0 To folder.Files.Count - 1
                 file = DirectCast(folder.Files(j), NodeBase)
-                For k = 0 To file.GetCount() - 1
+                For k = 0 To file.GetEntryCount() - 1
                     entry = DirectCast(file.GetEntry(k), NodeData)
-                    If entry.BlockKeys IsNot Nothing AndAlso entry.BlockKeys.Length <> 0 AndAlso Not (entry.BlockKeys(0) = CacheKey.Empty) Then
+                    If entry.Extents IsNot Nothing AndAlso entry.Extents.Length <> 0 AndAlso Not (entry.Extents(0) = CacheKey.Empty) Then
                         ' Only the first block of each entry is recorded. With block 100, block
                         ' size 4096 and base offset 1048576, the position is 1458176.
-                        Dim position As Long = blockPool.GetItem(entry.BlockKeys(0)).BlockNumber * owner.BlockSize + owner.BaseOffset
-                        Dim table As AgTable = owner.GetVolume().Tables(owner.GetTableIndex())
-                        Dim hits As PartitionedHashSet(Of Long) = table.HitSets(CInt(TimeConversion.FileSystemType.Apfs))
+                        Dim position As Long = blockPool.GetItem(entry.Extents(0)).PhysicalBlock * owner.BlockSize + owner.BaseOffset
+                        Dim table As AgTable = owner.GetHost().qvm(owner.GetDepth())
+                        Dim hits As PartitionedHashSet(Of Long) = table.grl(CInt(TimeConversion.FileSystemType.APFS))
                         ' Only the partition picked by the hash is locked, so threads adding to
                         ' other partitions do not wait.
                         Dim slot As Integer = CInt(position.GetHashCode() And ThreadSlot.SlotMask)
@@ -242,11 +242,11 @@ Partial Friend NotInheritable Class ApfsScanner
         End Sub
 
         Friend Sub ProcessInput(ByVal name As String)
-            owner.ReportProgress(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108082465), name), -1.0)
+            owner.RecordMetric(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108082465), name), -1.0)
             BuildLinkGraph(name)
             ' The lookup is cleared between the link graph and BuildAll.
             groupLookup.Clear()
-            owner.ReportProgress(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108082502), name), -1.0)
+            owner.RecordMetric(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108082502), name), -1.0)
             BuildAll(name)
             ' The root folder is placed under fallbackNode only if it holds something, so an empty
             ' root never shows up in the tree.
@@ -256,7 +256,7 @@ Partial Friend NotInheritable Class ApfsScanner
             End If
             owner.GetRootFolder().Subdirs.Add(fallbackNode)
             fallbackNode.SetParent(owner.GetRootFolder())
-            owner.ReportProgress(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108082529), name), -1.0)
+            owner.RecordMetric(StringResolver.Lookup(-2108082476), String.Format(StringResolver.Lookup(-2108082529), name), -1.0)
             Dim clock As New UptimeClock()
             ' The tree is fully attached before file types are sniffed, so every reachable file is
             ' visited.
@@ -344,20 +344,8 @@ Partial Friend NotInheritable Class ApfsScanner
             last = BitConverter.ToInt32(source, start) - 1
             For i = 0 To last
                 item = Record.Read()
-                context.blockPool.RegisterItem(item)
+                context.blockPool.Register(item)
             Next
-        End Sub
-
-        Private Sub AddSample(ByVal key As FragmentKey, ByVal id As ULong, ByVal value As FragmentValue)
-            ' Pending ranges always belong to one group. They are flushed before the first sample
-            ' of a new group is added.
-            If currentGroup <> key.GroupId Then
-                FlushPendingRanges()
-            End If
-            currentGroup = key.GroupId
-            ' Offsets become block numbers by integer division, and any remainder is dropped. With
-            ' block size 4096, offset 8192 gives 2 and 9000 also gives 2.
-            pendingRanges.Add(New Sample(id, key.Offset \ owner.BlockSize, CLng(value.Length), value.StartOffset \ owner.BlockSize, value.Flags))
         End Sub
 
         ''' <summary>
@@ -396,46 +384,46 @@ Partial Friend NotInheritable Class ApfsScanner
         Partial Friend NotInheritable Class ScanState
 
             Public Sub New()
-                keysById = New SortedList(Of ULong, CacheKey())()
-                cacheRecords = New SortedList(Of ULong, AnalysisBase.CacheRecord)()
-                pendingIds = New List(Of ULong)()
-                seenIds = New HashSet(Of ULong)()
+                ReferenceExtents = New SortedList(Of ULong, CacheKey())()
+                CompressionRecords = New SortedList(Of ULong, AnalysisBase.CacheRecord)()
+                KeyList = New List(Of ULong)()
+                KeySet = New HashSet(Of ULong)()
                 ' The upper bound is 1000, so the array holds 1001 elements.
-                idBuffer = New ULong(1000) {}
-                nodes = New SortedList(Of ULong, NodeRecord)()
-                extraNodes = New SortedList(Of ULong, NodeRecord)()
+                SortedKeys = New ULong(1000) {}
+                Records = New SortedList(Of ULong, NodeRecord)()
+                DistinctRecords = New SortedList(Of ULong, NodeRecord)()
             End Sub
 
             ''' <summary>
-            ''' Reset clears the collections so a state can be reused without reallocation. idBuffer
+            ''' Reset clears the collections so a state can be reused without reallocation. SortedKeys
             ''' keeps its array.
             ''' </summary>
             Friend Sub Reset()
-                keysById.Clear()
-                cacheRecords.Clear()
-                pendingIds.Clear()
-                seenIds.Clear()
-                nodes.Clear()
-                extraNodes.Clear()
+                ReferenceExtents.Clear()
+                CompressionRecords.Clear()
+                KeyList.Clear()
+                KeySet.Clear()
+                Records.Clear()
+                DistinctRecords.Clear()
             End Sub
 
         End Class
 
     End Class
 
-    Partial Private NotInheritable Class NodeRecord
+    Partial Friend NotInheritable Class NodeRecord
 
         Inherits CacheEntryBase
 
         Public Sub New(ByVal position As Long,
                        ByVal id As ULong,
                        ByVal size As Integer)
-            tag = Nothing
-            cacheRecord = Nothing
-            ownerType = Nothing
-            Me.startOffset = position
-            Me.nodeId = id
-            Me.blockCount = size
+            Extents = Nothing
+            Compression = Nothing
+            Reference = Nothing
+            Me.Size = position
+            Me.ParentId = id
+            Me.Kind = size
             Return
         End Sub
 

@@ -23,7 +23,7 @@ Partial Friend NotInheritable Class ApfsScanner
          If cachedHash <> CacheKey.Empty Then
             ComputeHash = cachedHash
          Else
-            Dim ms As ByteBuffer = ByteBuffer.Pooled.Value
+            Dim ms As ByteBuffer = ByteBuffer.Cached.Value
             ' The pooled buffer is shared, so it must be emptied first, or bytes left from an
             ' earlier use would enter the hash.
             ms.Clear()

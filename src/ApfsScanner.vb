@@ -4,7 +4,7 @@ Partial Friend NotInheritable Class ApfsScanner
     Inherits AnalysisBase
     Implements IScanner
 
-    Friend Overrides Sub ScanBlocks(buffer As PinnedScanBuffer)
+    Friend Overrides Sub Submit(buffer As PinnedScanBuffer)
         Dim context As ScanContext = Nothing
         context = New ScanContext(context)
         context.Owner = Me
@@ -149,7 +149,7 @@ Partial Friend NotInheritable Class ApfsScanner
                             objectType = _nodeState.Value.Header.ObjectType
                             If objectType <> IndexFormat.Superblock Then
                                 If objectType >= 2 AndAlso objectType <= 3 Then
-                                    AddCandidate(target, SignatureKind.ApfsBtreeNode, offset, foundSize, key)
+                                    QueueIo(target, SignatureKind.ApfsBtreeNode, offset, foundSize, key)
                                 End If
                             Else
                                 handle = Nothing
@@ -175,10 +175,10 @@ Partial Friend NotInheritable Class ApfsScanner
         Next
     End Sub
 
-    Friend Overrides Sub ProcessBtreeNodes()
-        Parallel.For(0, GetResults().Buffers(4)(GetPassIndex()).Count,
+    Friend Overrides Sub Reset()
+        Parallel.For(0, GetHost()._nextQueues(4)(GetDepth()).Count,
             Sub(index As Integer)
-                Dim item As ScanBuffer = GetResults().Buffers(4)(GetPassIndex())(index)
+                Dim item As ScanBuffer = GetHost()._nextQueues(4)(GetDepth())(index)
                 Try
                     Select Case item.Kind
                         Case SignatureKind.ApfsBtreeNode
@@ -187,13 +187,13 @@ Partial Friend NotInheritable Class ApfsScanner
                             ' Any kind other than a tree node is treated as an engine error. It
                             ' surfaces from Parallel.For, whereas ArgumentOutOfRangeException only
                             ' skips that item.
-                            Throw New EngineException()
+                            Throw New Helpers.EngineException()
                     End Select
                 Catch ex As ArgumentOutOfRangeException
                 End Try
             End Sub)
         ' This is reached only when no item threw anything other than ArgumentOutOfRangeException.
-        Completed.Set()
+        ReadyEvent.Set()
     End Sub
 
 End Class

@@ -388,7 +388,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   End Sub
 
   Friend Sub ReportProgress(ByVal name$, ByVal detail$, ByVal fraction#)
-    Descriptor.ReportFileProgress(name, detail, fraction)
+    Descriptor?.ReportFileProgress(name, detail, fraction)
   End Sub
 
   Friend Sub RunScan(ByVal a As TimeConversion.ScanStatus)

@@ -38,8 +38,8 @@ Friend NotInheritable Class LongPairRecord
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
-    Friend Overrides Sub Load(ByVal scanner As IScanner)
-        MyBase.Load(scanner)
+    Friend Overrides Sub Deserialize(ByVal scanner As IScanner)
+        MyBase.Deserialize(scanner)
         Dim buffer As Byte()
         Dim offset As Integer
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
@@ -54,17 +54,28 @@ Friend NotInheritable Class LongPairRecord
                        (CULng(buffer(offset + 4)) << 32) Or (CULng(buffer(offset + 5)) << 40) Or (CULng(buffer(offset + 6)) << 48) Or (CULng(buffer(offset + 7)) << 56)
     End Sub
 
-    Friend Overrides Function GetDescription() As String
-        Dim text As String
-        If GetTextId() = 0 Then
-            text = String.Format(StringResolver.Lookup(-2108082905), _firstValue, _secondValue)
-        Else
-            text = StringInterner.Resolve(GetTextId())
-        End If
-        Return text
+    Private _textId As Integer
+
+    Friend Function GetTextId() As Integer
+        Return _textId
     End Function
 
-    Friend Overrides Sub SetDescription(ByVal value As String)
-        MyBase.SetDescription(value)
+    Friend Sub SetTextId(ByVal value As Integer)
+        _textId = value
     End Sub
+
+    Friend Overrides Property Label As String
+        Get
+            Dim text As String
+            If GetTextId() = 0 Then
+                text = If(String.IsNullOrEmpty(MyBase.Label), String.Format(StringResolver.Lookup(-2108082905), _firstValue, _secondValue), MyBase.Label)
+            Else
+                text = StringInterner.Resolve(GetTextId())
+            End If
+            Return text
+        End Get
+        Set(ByVal value As String)
+            MyBase.Label = value
+        End Set
+    End Property
 End Class

@@ -52,7 +52,7 @@ Friend NotInheritable Class OrderedBucketIndex(Of TKey As IEquatable(Of TKey), T
             Dim runStart As ULong = entries.Keys(0)
             Dim runKey As CacheKey = entries.Values(0)
             While position < entries.Count
-                If entries.Values(position) Is runKey Then
+                If entries.Values(position) = runKey Then
                     runEnd = entries.Keys(position)
                 Else
                     visitor(bucket.Key, runStart, runEnd, _resolver.GetItem(runKey), runKey)

@@ -69,13 +69,6 @@ Friend NotInheritable Class RefsScanner
     End Sub
 End Class
 
-Friend NotInheritable Class ApfsScanner
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
-        MyBase.New(host, device, index, TimeConversion.FileSystemType.APFS)
-    End Sub
-End Class
-
 Friend NotInheritable Class Stage5Scanner
     Inherits TemporaryStage
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
