@@ -169,8 +169,8 @@ Partial Friend NotInheritable Class ApfsScanner
 
                             Dim inodeEntry As New FragmentIndexEntry()
                             Try
-                                inodeEntry.device = inodeHeader.ParentId
-                                inodeEntry.inode = inodeHeader.ObjectId
+                                inodeEntry.device = inodeHeader.ObjectId
+                                inodeEntry.inode = inodeHeader.ParentId
                                 inodeEntry.kind = inodeHeader.Kind
                                 inodeEntry.size = CLng(inodeHeader.Size)
                                 inodeEntry.mode = CType(inodeHeader.Mode, TimeConversion.UnixFileMode)

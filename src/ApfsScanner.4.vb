@@ -392,6 +392,15 @@ Partial Friend NotInheritable Class ApfsScanner
         Loop While assigned
         TraceLog.LogMessage(StringResolver.Lookup(-2108087986), voteClock.ElapsedSeconds, passCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
+        ' Leaves that no index node reaches and no vote placed, such as the root leaf of a small
+        ' volume's tree, make one cluster together.
+        For Each pair As KeyValuePair(Of Long, NodeInfo) In _nodes
+            If pair.Value.Level = 0 AndAlso pair.Value.Clusters.Count = 0 Then
+                If Not clusters.ContainsKey(clusterCount) Then clusters.Add(clusterCount, New HashSet(Of Long)())
+                pair.Value.Clusters.Add(clusterCount)
+            End If
+        Next
+
         orphanCount = 0
         leafCount = 0
         For Each pair As KeyValuePair(Of Long, NodeInfo) In _nodes

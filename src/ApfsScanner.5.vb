@@ -455,7 +455,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     groupKey.Low = CULng(record.Kind)
                     Dim group As NodeBase = Nothing
                     If Not groupLookup.TryGetValue(groupKey, group) Then
-                        group = New NodeBase(owner, owner.Contexts.Length - 1, currentObject)
+                        group = New NodeBase(owner, Array.IndexOf(owner.Contexts, Me), currentObject)
                         Call groupLookup.Add(groupKey, group)
                         Call group.SetKind(record.Kind)
                         Dim parentFolder As LongPairRecord = Nothing

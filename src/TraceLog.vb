@@ -471,6 +471,7 @@ Module TraceLog
     ''' wide. The output goes only to the log file, not to the buffer.
     ''' </summary>
     Friend Sub DumpObjectFields(title As String, target As Object)
+        If Not IsLogging Then Return
         Dim width As Integer = 40
         Dim padding As Integer = width - title.Length - 2
         ' Titles longer than 38 characters still get one fill character on each side.
