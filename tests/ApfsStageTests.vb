@@ -22,4 +22,110 @@ Public Class ApfsStageTests
         Assert.Equal(0L, stage.BaseOffset)
         Assert.Single(stage.GetRoot().Subdirs)
     End Sub
+
+    ''' <summary>
+    ''' A leaf of a volume's tree made here as the format defines it (a folder "docs" holding
+    ''' "hello.txt" with one extent), and an object map node that places it: the stage lists the
+    ''' file in its folder and reads its bytes.
+    ''' </summary>
+    <Fact>
+    Public Sub StageListsFileOfLeafNodeAndReadsIt()
+        Dim host As HostContext = ScanEngineTests.Scan(MakeImage(False))
+        Dim volume As FolderNode = Assert.Single(host.Stages(4)(0).GetRoot().Subdirs)
+        Dim docs As FolderNode = Assert.Single(volume.Subdirs)
+        Assert.Equal("docs", docs.GetName())
+        Dim file As ArchiveFolder = Assert.Single(docs.Files)
+        Assert.Equal("hello.txt", file.GetName())
+        Assert.Equal(CLng(Content.Length), file.GetEntry(0).GetSize())
+        Assert.Equal(Content, ScanEngineTests.ReadAll(file))
+    End Sub
+
+    ''' <summary>
+    ''' The same leaf with one byte changed after its checksum was taken is passed over.
+    ''' </summary>
+    <Fact>
+    Public Sub NodeWithBadChecksumIsPassedOver()
+        Dim host As HostContext = ScanEngineTests.Scan(MakeImage(True))
+        Assert.Empty(host.Stages(4)(0).GetRoot().Subdirs)
+    End Sub
+
+    Private Shared ReadOnly Content As Byte() = Text.Encoding.ASCII.GetBytes(String.Join(" ", Enumerable.Range(0, 300)))
+
+    ''' <summary>
+    ''' 4 MiB with 4096-byte blocks: the object map leaf at block 10 (physical), the volume's
+    ''' leaf at block 11 (virtual object 1026), the file's data at block 20.
+    ''' </summary>
+    Private Shared Function MakeImage(corrupt As Boolean) As String
+        Dim disk As Byte() = New Byte(4 * 1048576 - 1) {}
+        Dim omap As New List(Of Byte())
+        omap.Add(Concat(BitConverter.GetBytes(1026UL), BitConverter.GetBytes(5UL)))
+        omap.Add(Concat(BitConverter.GetBytes(0UI), BitConverter.GetBytes(4096UI), BitConverter.GetBytes(11L)))
+        Node(disk, 10, 10UL, &H4000US, 11UI, 7US, omap, corrupt:=False)
+
+        Dim records As New List(Of Byte())
+        records.AddRange({Key(3, 2UL), Inode(1UL, 2UL, &H41EDUS, "root", 0)})
+        records.AddRange({Concat(Key(9, 2UL), BitConverter.GetBytes(5UI), Text.Encoding.UTF8.GetBytes("docs" & vbNullChar)), Concat(BitConverter.GetBytes(16UL), New Byte(7) {}, BitConverter.GetBytes(4US))})
+        records.AddRange({Key(3, 16UL), Inode(2UL, 16UL, &H41EDUS, "docs", 0)})
+        records.AddRange({Concat(Key(9, 16UL), BitConverter.GetBytes(10UI), Text.Encoding.UTF8.GetBytes("hello.txt" & vbNullChar)), Concat(BitConverter.GetBytes(17UL), New Byte(7) {}, BitConverter.GetBytes(8US))})
+        records.AddRange({Key(3, 17UL), Inode(16UL, 17UL, &H81A4US, "hello.txt", Content.Length)})
+        records.AddRange({Concat(Key(8, 17UL), BitConverter.GetBytes(0UL)), Concat(BitConverter.GetBytes(4096UL), BitConverter.GetBytes(20UL), BitConverter.GetBytes(0UL))})
+        Node(disk, 11, 1026UL, 0US, 14UI, 3US, records, corrupt)
+        Array.Copy(Content, 0, disk, 20 * 4096, Content.Length)
+
+        Dim image As String = Path.Combine(Path.GetTempPath(), "apfs-" & Guid.NewGuid().ToString("N") & ".img")
+        File.WriteAllBytes(image, disk)
+        Return image
+    End Function
+
+    ''' <summary>
+    ''' A B-tree node (btree_node_phys_t) at a block: header, table of contents, keys from the
+    ''' front, values from the end (before btree_info_t in a root), Fletcher-64 in front.
+    ''' </summary>
+    Private Shared Sub Node(disk As Byte(), block As Integer, objectId As ULong, objectFlags As UShort, subtype As UInteger, nodeFlags As UShort, records As List(Of Byte()), corrupt As Boolean)
+        Dim node As Byte() = New Byte(4095) {}
+        Dim count As Integer = records.Count \ 2
+        Dim fixedSize As Boolean = (nodeFlags And 4US) <> 0
+        Dim tableLength As Integer = count * If(fixedSize, 4, 8)
+        Array.Copy(Concat(BitConverter.GetBytes(objectId), BitConverter.GetBytes(5UL), BitConverter.GetBytes(2US), BitConverter.GetBytes(objectFlags), BitConverter.GetBytes(subtype), BitConverter.GetBytes(nodeFlags), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUInt(count)), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUShort(tableLength))), 0, node, 8, 36)
+        Dim keyOffset As Integer = 0
+        Dim valueOffset As Integer = 0
+        For i As Integer = 0 To count - 1
+            Dim key As Byte() = records(2 * i)
+            Dim value As Byte() = records(2 * i + 1)
+            valueOffset += value.Length
+            Array.Copy(key, 0, node, 56 + tableLength + keyOffset, key.Length)
+            Array.Copy(value, 0, node, 4096 - 40 - valueOffset, value.Length)
+            Dim toc As Byte() = If(fixedSize, Concat(BitConverter.GetBytes(CUShort(keyOffset)), BitConverter.GetBytes(CUShort(valueOffset))), Concat(BitConverter.GetBytes(CUShort(keyOffset)), BitConverter.GetBytes(CUShort(key.Length)), BitConverter.GetBytes(CUShort(valueOffset)), BitConverter.GetBytes(CUShort(value.Length))))
+            Array.Copy(toc, 0, node, 56 + toc.Length * i, toc.Length)
+            keyOffset += key.Length
+        Next
+        Dim sum1, sum2 As ULong
+        Array.Copy(BitConverter.GetBytes(ApfsScanner.ScanHelpers.Fletcher64(node, 8, 4088, sum1, sum2)), 0, node, 0, 8)
+        If corrupt Then node(100) = node(100) Xor CByte(1)
+        Array.Copy(node, 0, disk, block * 4096, 4096)
+    End Sub
+
+    Private Shared Function Key(type As Integer, objectId As ULong) As Byte()
+        Return BitConverter.GetBytes(objectId Or (CULng(type) << 60))
+    End Function
+
+    ''' <summary>
+    ''' j_inode_val_t with a name field and, for a file, a data stream field.
+    ''' </summary>
+    Private Shared Function Inode(parent As ULong, id As ULong, mode As UShort, name As String, size As Integer) As Byte()
+        Dim time As Byte() = BitConverter.GetBytes(1600000000000000000UL)
+        Dim fixedPart As Byte() = Concat(BitConverter.GetBytes(parent), BitConverter.GetBytes(id), time, time, time, time, New Byte(31) {}, BitConverter.GetBytes(mode), New Byte(9) {})
+        Dim nameData As Byte() = Text.Encoding.UTF8.GetBytes(name & vbNullChar)
+        Dim padded As Byte() = New Byte(CInt(Math.Ceiling(nameData.Length / 8) * 8) - 1) {}
+        Array.Copy(nameData, padded, nameData.Length)
+        If size = 0 Then
+            Return Concat(fixedPart, BitConverter.GetBytes(1US), BitConverter.GetBytes(CUShort(padded.Length)), {4, 2}, BitConverter.GetBytes(CUShort(nameData.Length)), padded)
+        End If
+        Dim stream As Byte() = Concat(BitConverter.GetBytes(CULng(size)), BitConverter.GetBytes(4096UL), New Byte(23) {})
+        Return Concat(fixedPart, BitConverter.GetBytes(2US), BitConverter.GetBytes(CUShort(padded.Length + 40)), {4, 2}, BitConverter.GetBytes(CUShort(nameData.Length)), {8, 0}, BitConverter.GetBytes(40US), padded, stream)
+    End Function
+
+    Private Shared Function Concat(ParamArray parts As Byte()()) As Byte()
+        Return parts.SelectMany(Function(part) part).ToArray()
+    End Function
 End Class
