@@ -43,11 +43,7 @@ Friend MustInherit Class AnalysisBase
     End Function
 
     Friend Overrides Function GetRootContainer() As Views.FolderNode
-        Return New Views.FolderNode(Me)
-    End Function
-
-    Friend Overrides Function GetItemInfo(folder As Views.ArchiveFolder) As Views.FileEntry
-        Return New Views.FileEntry(folder)
+        Return New LongPairRecord(Me, 0UL, 0UL)
     End Function
 
     ''' <summary>

@@ -107,6 +107,8 @@ Partial Friend NotInheritable Class ApfsScanner
 
     Friend Overrides Sub WriteHeader()
         MyBase.WriteHeader()
+        _blockSizeVotes.SaveEntries()
+        _offsetVotes.SaveEntries()
         Dim count As Integer = Contexts.Length
         Dim buffer As Byte() = BinaryIo.Buffer
         buffer(0) = CByte(count And 255)
@@ -136,6 +138,8 @@ Partial Friend NotInheritable Class ApfsScanner
 
     Friend Overrides Sub ReadHeader()
         MyBase.ReadHeader()
+        _blockSizeVotes.LoadEntries()
+        _offsetVotes.LoadEntries()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         For i As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
             Dim magic As UInteger = &HABCDEF00UI

@@ -41,6 +41,10 @@ Partial Friend NotInheritable Class ApfsScanner
         Return New NodeBase(Me, 0, 0UL)
     End Function
 
+    Friend Overrides Function GetItemInfo(folder As Views.ArchiveFolder) As Views.FileEntry
+        Return New NodeData(DirectCast(folder, NodeBase))
+    End Function
+
     ''' <summary>
     ''' The block size that most checksummed physical objects agreed on.
     ''' </summary>
@@ -547,6 +551,57 @@ Partial Friend NotInheritable Class ApfsScanner
         Public Sub New(group As NodeBase)
             MyBase.New(group)
         End Sub
+
+        ''' <summary>
+        ''' After the base record: the extents, the resource fork's size and extents (a count,
+        ''' -1 for none, then the keys), and the decmpfs record behind a flag byte.
+        ''' </summary>
+        Friend Overrides Sub Serialize()
+            MyBase.Serialize()
+            WriteKeys(Extents)
+            BinaryIo.Output.Write(BitConverter.GetBytes(ReferenceSize), 0, 8)
+            WriteKeys(ReferenceExtents)
+            BinaryIo.Output.WriteByte(If(Compression Is Nothing, CByte(0), CByte(1)))
+            If Compression Is Nothing Then Return
+            For Each value As Long In {CLng(Compression.SourceObject), Compression.CompressionType, Compression.UncompressedSize, Compression.DataOffset, Compression.DataLength, Compression.BlockIndex}
+                BinaryIo.Output.Write(BitConverter.GetBytes(value), 0, 8)
+            Next
+        End Sub
+
+        Friend Overrides Sub Deserialize(scanner As IScanner)
+            MyBase.Deserialize(scanner)
+            Extents = ReadKeys()
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+            ReferenceSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            ReferenceExtents = ReadKeys()
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
+            If BinaryIo.Buffer(0) = 0 Then Return
+            Dim values As Long() = New Long(5) {}
+            For i As Integer = 0 To 5
+                BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
+                values(i) = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            Next
+            Compression = New CacheRecord() With {.SourceObject = CULng(values(0)), .CompressionType = CUInt(values(1)), .UncompressedSize = values(2), .DataOffset = values(3), .DataLength = values(4), .BlockIndex = values(5)}
+        End Sub
+
+        Private Shared Sub WriteKeys(keys As CacheKey())
+            BinaryIo.Output.Write(BitConverter.GetBytes(If(keys Is Nothing, -1, keys.Length)), 0, 4)
+            If keys Is Nothing Then Return
+            For Each key As CacheKey In keys
+                key.Write()
+            Next
+        End Sub
+
+        Private Shared Function ReadKeys() As CacheKey()
+            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+            Dim count As Integer = BitConverter.ToInt32(BinaryIo.Buffer, 0)
+            If count < 0 Then Return Nothing
+            Dim keys As CacheKey() = New CacheKey(count - 1) {}
+            For i As Integer = 0 To count - 1
+                keys(i) = CacheKey.Read()
+            Next
+            Return keys
+        End Function
     End Class
 
     ''' <summary>
@@ -581,8 +636,9 @@ Partial Friend NotInheritable Class ApfsScanner
         End Sub
 
         Friend Shared Function Read() As Record
-            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 25)
-            Return New Record(BitConverter.ToInt64(BinaryIo.Buffer, 0), BitConverter.ToInt64(BinaryIo.Buffer, 8), BitConverter.ToInt64(BinaryIo.Buffer, 16), BinaryIo.Buffer(24))
+            Dim data As Byte() = New Byte(24) {}
+            BinaryIo.ReadExact(data, 0, 25)
+            Return New Record(BitConverter.ToInt64(data, 0), BitConverter.ToInt64(data, 8), BitConverter.ToInt64(data, 16), data(24))
         End Function
     End Class
 

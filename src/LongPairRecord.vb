@@ -54,23 +54,20 @@ Friend NotInheritable Class LongPairRecord
                        (CULng(buffer(offset + 4)) << 32) Or (CULng(buffer(offset + 5)) << 40) Or (CULng(buffer(offset + 6)) << 48) Or (CULng(buffer(offset + 7)) << 56)
     End Sub
 
-    Private _textId As Integer
-
-    Friend Function GetTextId() As Integer
-        Return _textId
-    End Function
-
+    ''' <summary>
+    ''' Names the folder by an interned name id; 0 stands for no name.
+    ''' </summary>
     Friend Sub SetTextId(ByVal value As Integer)
-        _textId = value
+        If value <> 0 Then SetName(StringInterner.Resolve(value))
     End Sub
 
     Friend Overrides Property Label As String
         Get
             Dim text As String
-            If GetTextId() = 0 Then
-                text = If(String.IsNullOrEmpty(MyBase.Label), String.Format(StringResolver.Lookup(-2108082905), _firstValue, _secondValue), MyBase.Label)
+            If String.IsNullOrEmpty(MyBase.Label) Then
+                text = String.Format(StringResolver.Lookup(-2108082905), _firstValue, _secondValue)
             Else
-                text = StringInterner.Resolve(GetTextId())
+                text = MyBase.Label
             End If
             Return text
         End Get

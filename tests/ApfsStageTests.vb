@@ -49,6 +49,28 @@ Public Class ApfsStageTests
         Assert.Empty(host.Stages(4)(0).GetRoot().Subdirs)
     End Sub
 
+    ''' <summary>
+    ''' A saved scan reopens with the file in its folder, still readable.
+    ''' </summary>
+    <Fact>
+    Public Sub SavedScanReopensAndReadsFile()
+        Dim image As String = MakeImage(False)
+        Dim host As HostContext = ScanEngineTests.Scan(image)
+        Dim saved As New MemoryStream()
+        BinaryIo.Output = saved
+        BinaryIo.Sequence = 0
+        host.WriteStateSnapshot()
+        saved.Position = 0
+        BinaryIo.Sequence = 0
+        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
+        reopened.ReadStateSnapshot()
+
+        Assert.Equal(saved.Length, saved.Position)
+        Dim docs As FolderNode = Assert.Single(Assert.Single(reopened.Stages(4)(0).GetRoot().Subdirs).Subdirs)
+        Assert.Equal("docs", docs.GetName())
+        Assert.Equal(Content, ScanEngineTests.ReadAll(Assert.Single(docs.Files)))
+    End Sub
+
     Private Shared ReadOnly Content As Byte() = Text.Encoding.ASCII.GetBytes(String.Join(" ", Enumerable.Range(0, 300)))
 
     ''' <summary>
