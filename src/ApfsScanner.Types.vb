@@ -495,7 +495,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     For chunk As Integer = 0 To chunks - 1
                         Dim start As Integer = BitConverter.ToInt32(packed, table + 4 + chunk * 8)
                         Dim length As Integer = BitConverter.ToInt32(packed, table + 8 + chunk * 8)
-                        Inflate(packed, 256 + start, length, output)
+                        Inflate(packed, table + start, length, output)
                     Next
                 Case Else
                     output.Write(packed, 0, packed.Length)

@@ -50,6 +50,18 @@ Public Class ApfsStageTests
     End Sub
 
     ''' <summary>
+    ''' Two states of the volume's leaf remain: the file shows both versions, each with its size.
+    ''' </summary>
+    <Fact>
+    Public Sub FileKeepsEveryStateAsVersion()
+        Dim older As Byte() = Text.Encoding.ASCII.GetBytes("an older state")
+        Dim host As HostContext = ScanEngineTests.Scan(MakeImage(False, older))
+        Dim docs As FolderNode = Assert.Single(Assert.Single(host.Stages(4)(0).GetRoot().Subdirs).Subdirs)
+        Dim file As ArchiveFolder = Assert.Single(docs.Files)
+        Assert.Equal({CLng(older.Length), CLng(Content.Length)}, Enumerable.Range(0, file.GetEntryCount()).Select(Function(i) file.GetEntry(i).GetSize()).OrderBy(Function(size) size))
+    End Sub
+
+    ''' <summary>
     ''' A saved scan reopens with the file in its folder, still readable.
     ''' </summary>
     <Fact>
@@ -75,40 +87,45 @@ Public Class ApfsStageTests
 
     ''' <summary>
     ''' 4 MiB with 4096-byte blocks: the object map leaf at block 10 (physical), the volume's
-    ''' leaf at block 11 (virtual object 1026), the file's data at block 20.
+    ''' leaf at block 11 (virtual object 1026, transaction 5), the file's data at block 20; an
+    ''' older state of the leaf (transaction 4) with other data at blocks 12 and 21.
     ''' </summary>
-    Private Shared Function MakeImage(corrupt As Boolean) As String
+    Private Shared Function MakeImage(corrupt As Boolean, Optional older As Byte() = Nothing) As String
         Dim disk As Byte() = New Byte(4 * 1048576 - 1) {}
         Dim omap As New List(Of Byte())
         omap.Add(Concat(BitConverter.GetBytes(1026UL), BitConverter.GetBytes(5UL)))
         omap.Add(Concat(BitConverter.GetBytes(0UI), BitConverter.GetBytes(4096UI), BitConverter.GetBytes(11L)))
-        Node(disk, 10, 10UL, &H4000US, 11UI, 7US, omap, corrupt:=False)
-
-        Dim records As New List(Of Byte())
-        records.AddRange({Key(3, 2UL), Inode(1UL, 2UL, &H41EDUS, "root", 0)})
-        records.AddRange({Concat(Key(9, 2UL), BitConverter.GetBytes(5UI), Text.Encoding.UTF8.GetBytes("docs" & vbNullChar)), Concat(BitConverter.GetBytes(16UL), New Byte(7) {}, BitConverter.GetBytes(4US))})
-        records.AddRange({Key(3, 16UL), Inode(2UL, 16UL, &H41EDUS, "docs", 0)})
-        records.AddRange({Concat(Key(9, 16UL), BitConverter.GetBytes(10UI), Text.Encoding.UTF8.GetBytes("hello.txt" & vbNullChar)), Concat(BitConverter.GetBytes(17UL), New Byte(7) {}, BitConverter.GetBytes(8US))})
-        records.AddRange({Key(3, 17UL), Inode(16UL, 17UL, &H81A4US, "hello.txt", Content.Length)})
-        records.AddRange({Concat(Key(8, 17UL), BitConverter.GetBytes(0UL)), Concat(BitConverter.GetBytes(4096UL), BitConverter.GetBytes(20UL), BitConverter.GetBytes(0UL))})
-        Node(disk, 11, 1026UL, 0US, 14UI, 3US, records, corrupt)
-        Array.Copy(Content, 0, disk, 20 * 4096, Content.Length)
+        Node(disk, 10, 10UL, 5UL, &H4000US, 11UI, 7US, omap, corrupt:=False)
+        Leaf(disk, 11, 5UL, Content, 20, corrupt)
+        If older IsNot Nothing Then Leaf(disk, 12, 4UL, older, 21, False)
 
         Dim image As String = Path.Combine(Path.GetTempPath(), "apfs-" & Guid.NewGuid().ToString("N") & ".img")
         File.WriteAllBytes(image, disk)
         Return image
     End Function
 
+    Private Shared Sub Leaf(disk As Byte(), block As Integer, transaction As ULong, data As Byte(), dataBlock As Integer, corrupt As Boolean)
+        Dim records As New List(Of Byte())
+        records.AddRange({Key(3, 2UL), Inode(1UL, 2UL, &H41EDUS, "root", 0)})
+        records.AddRange({Concat(Key(9, 2UL), BitConverter.GetBytes(5UI), Text.Encoding.UTF8.GetBytes("docs" & vbNullChar)), Concat(BitConverter.GetBytes(16UL), New Byte(7) {}, BitConverter.GetBytes(4US))})
+        records.AddRange({Key(3, 16UL), Inode(2UL, 16UL, &H41EDUS, "docs", 0)})
+        records.AddRange({Concat(Key(9, 16UL), BitConverter.GetBytes(10UI), Text.Encoding.UTF8.GetBytes("hello.txt" & vbNullChar)), Concat(BitConverter.GetBytes(17UL), New Byte(7) {}, BitConverter.GetBytes(8US))})
+        records.AddRange({Key(3, 17UL), Inode(16UL, 17UL, &H81A4US, "hello.txt", data.Length)})
+        records.AddRange({Concat(Key(8, 17UL), BitConverter.GetBytes(0UL)), Concat(BitConverter.GetBytes(4096UL), BitConverter.GetBytes(CULng(dataBlock)), BitConverter.GetBytes(0UL))})
+        Node(disk, block, 1026UL, transaction, 0US, 14UI, 3US, records, corrupt)
+        Array.Copy(data, 0, disk, dataBlock * 4096, data.Length)
+    End Sub
+
     ''' <summary>
     ''' A B-tree node (btree_node_phys_t) at a block: header, table of contents, keys from the
     ''' front, values from the end (before btree_info_t in a root), Fletcher-64 in front.
     ''' </summary>
-    Private Shared Sub Node(disk As Byte(), block As Integer, objectId As ULong, objectFlags As UShort, subtype As UInteger, nodeFlags As UShort, records As List(Of Byte()), corrupt As Boolean)
+    Private Shared Sub Node(disk As Byte(), block As Integer, objectId As ULong, transaction As ULong, objectFlags As UShort, subtype As UInteger, nodeFlags As UShort, records As List(Of Byte()), corrupt As Boolean)
         Dim node As Byte() = New Byte(4095) {}
         Dim count As Integer = records.Count \ 2
         Dim fixedSize As Boolean = (nodeFlags And 4US) <> 0
         Dim tableLength As Integer = count * If(fixedSize, 4, 8)
-        Array.Copy(Concat(BitConverter.GetBytes(objectId), BitConverter.GetBytes(5UL), BitConverter.GetBytes(2US), BitConverter.GetBytes(objectFlags), BitConverter.GetBytes(subtype), BitConverter.GetBytes(nodeFlags), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUInt(count)), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUShort(tableLength))), 0, node, 8, 36)
+        Array.Copy(Concat(BitConverter.GetBytes(objectId), BitConverter.GetBytes(transaction), BitConverter.GetBytes(2US), BitConverter.GetBytes(objectFlags), BitConverter.GetBytes(subtype), BitConverter.GetBytes(nodeFlags), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUInt(count)), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUShort(tableLength))), 0, node, 8, 36)
         Dim keyOffset As Integer = 0
         Dim valueOffset As Integer = 0
         For i As Integer = 0 To count - 1
