@@ -78,12 +78,19 @@ Partial Friend NotInheritable Class ApfsScanner
     End Sub
 
     ''' <summary>
-    ''' Reads the keybag blocks that a container superblock points to (nx_keylocker), and returns
-    ''' its key records (kb_locker_t entries: UUID, tag, key data).
+    ''' Reads the keybag blocks that a container superblock points to (nx_keylocker), decrypts
+    ''' them (AES-XTS in 512-byte units, the container's UUID as both keys), and returns its key
+    ''' records (kb_locker_t entries: UUID, tag, key data).
     ''' </summary>
     Private Function ReadExtents(start As Long, count As Long, blockSize As UInteger) As ExtentResult
         Dim data As Byte() = New Byte(CInt(count * blockSize) - 1) {}
         _scope.TryReadCached(BaseOffset + start * blockSize, data, data.Length, 0, 0)
+        Dim uuid As Byte() = BitConverter.GetBytes(_nodeState.Value.Superblock.UuidLow).Concat(BitConverter.GetBytes(_nodeState.Value.Superblock.UuidHigh)).ToArray()
+        Dim context As Byte() = New Byte(NativeCrypto.AesContextSize() - 1) {}
+        NativeCrypto.AesInit(context, True, uuid, 16)
+        For unit As Integer = 0 To data.Length \ 512 - 1
+            NativeCrypto.AesXtsDecryptSector(128, data, unit * 512, data, unit * 512, context, context, CULng(start * blockSize \ 512 + unit))
+        Next
         Dim result As New ExtentResult()
         Dim items As New List(Of FileDigest)
         ' kb_locker_t after the 32-byte object header: version u16, nkeys u16, nbytes u32, 8 pad.
@@ -832,6 +839,8 @@ Partial Friend NotInheritable Class ApfsScanner
         <FieldOffset(32)> Friend Magic As UInteger
         <FieldOffset(36)> Friend BlockSize As UInteger
         <FieldOffset(40)> Friend BlockCount As ULong
+        <FieldOffset(72)> Friend UuidLow As ULong
+        <FieldOffset(80)> Friend UuidHigh As ULong
         <FieldOffset(1296)> Friend Range As BlockRange
     End Structure
 

@@ -400,3 +400,132 @@ int AesContextSize(void)
 {
     return (int)(2 * 60 * sizeof(uint32_t) + sizeof(int));
 }
+
+/* AES (FIPS-197) with tables computed at first use, and XTS (IEEE 1619) decryption of 512-byte
+ * units. A context holds the expanded encryption key (up to 60 words) and the round count. */
+static uint8_t sbox[256], inv_sbox[256];
+
+static uint8_t xtime(uint8_t value)
+{
+    return (uint8_t)((value << 1) ^ ((value & 0x80) ? 0x1b : 0));
+}
+
+static uint8_t gmul(uint8_t a, uint8_t b)
+{
+    uint8_t product = 0;
+    while (b) {
+        if (b & 1) product ^= a;
+        a = xtime(a);
+        b >>= 1;
+    }
+    return product;
+}
+
+static void aes_tables(void)
+{
+    if (sbox[0] == 0x63) return;
+    /* sbox[0] is set last, so a finished table is what the test above sees. */
+    for (int i = 255; i >= 0; i--) {
+        uint8_t inverse = 0;
+        for (int j = 1; j < 256 && i; j++)
+            if (gmul((uint8_t)i, (uint8_t)j) == 1) { inverse = (uint8_t)j; break; }
+        uint8_t s = inverse, x = inverse;
+        for (int k = 0; k < 4; k++) {
+            x = (uint8_t)((x << 1) | (x >> 7));
+            s ^= x;
+        }
+        s ^= 0x63;
+        sbox[i] = s;
+        inv_sbox[s] = (uint8_t)i;
+    }
+}
+
+typedef struct { uint32_t words[60]; uint32_t unused[60]; int rounds; } aes_context;
+
+void AesInit(uint8_t *context, int decrypt, const uint8_t *key, int keyLength)
+{
+    aes_context *ctx = (aes_context *)context;
+    int nk = keyLength / 4, total;
+    uint8_t rcon = 1;
+    (void)decrypt;
+    aes_tables();
+    ctx->rounds = nk + 6;
+    total = 4 * (ctx->rounds + 1);
+    for (int i = 0; i < nk; i++)
+        ctx->words[i] = (uint32_t)key[4 * i] << 24 | (uint32_t)key[4 * i + 1] << 16 | (uint32_t)key[4 * i + 2] << 8 | key[4 * i + 3];
+    for (int i = nk; i < total; i++) {
+        uint32_t t = ctx->words[i - 1];
+        if (i % nk == 0) {
+            t = (t << 8) | (t >> 24);
+            t = (uint32_t)sbox[t >> 24] << 24 | (uint32_t)sbox[(t >> 16) & 255] << 16 | (uint32_t)sbox[(t >> 8) & 255] << 8 | sbox[t & 255];
+            t ^= (uint32_t)rcon << 24;
+            rcon = xtime(rcon);
+        } else if (nk > 6 && i % nk == 4) {
+            t = (uint32_t)sbox[t >> 24] << 24 | (uint32_t)sbox[(t >> 16) & 255] << 16 | (uint32_t)sbox[(t >> 8) & 255] << 8 | sbox[t & 255];
+        }
+        ctx->words[i] = ctx->words[i - nk] ^ t;
+    }
+}
+
+static void add_round_key(uint8_t *state, const aes_context *ctx, int round)
+{
+    for (int c = 0; c < 4; c++)
+        for (int r = 0; r < 4; r++)
+            state[4 * c + r] ^= (uint8_t)(ctx->words[4 * round + c] >> (24 - 8 * r));
+}
+
+static void aes_encrypt_block(const aes_context *ctx, uint8_t *state)
+{
+    uint8_t t[16];
+    add_round_key(state, ctx, 0);
+    for (int round = 1; round <= ctx->rounds; round++) {
+        for (int i = 0; i < 16; i++) t[i] = sbox[state[(i + 4 * (i % 4)) % 16]];
+        if (round < ctx->rounds)
+            for (int c = 0; c < 4; c++) {
+                uint8_t *col = t + 4 * c, a0 = col[0], a1 = col[1], a2 = col[2], a3 = col[3];
+                col[0] = (uint8_t)(xtime(a0) ^ xtime(a1) ^ a1 ^ a2 ^ a3);
+                col[1] = (uint8_t)(a0 ^ xtime(a1) ^ xtime(a2) ^ a2 ^ a3);
+                col[2] = (uint8_t)(a0 ^ a1 ^ xtime(a2) ^ xtime(a3) ^ a3);
+                col[3] = (uint8_t)(xtime(a0) ^ a0 ^ a1 ^ a2 ^ xtime(a3));
+            }
+        memcpy(state, t, 16);
+        add_round_key(state, ctx, round);
+    }
+}
+
+static void aes_decrypt_block(const aes_context *ctx, uint8_t *state)
+{
+    uint8_t t[16];
+    add_round_key(state, ctx, ctx->rounds);
+    for (int round = ctx->rounds - 1; round >= 0; round--) {
+        for (int i = 0; i < 16; i++) t[(i + 4 * (i % 4)) % 16] = inv_sbox[state[i]];
+        memcpy(state, t, 16);
+        add_round_key(state, ctx, round);
+        if (round > 0)
+            for (int c = 0; c < 4; c++) {
+                uint8_t *col = state + 4 * c, a0 = col[0], a1 = col[1], a2 = col[2], a3 = col[3];
+                col[0] = (uint8_t)(gmul(a0, 14) ^ gmul(a1, 11) ^ gmul(a2, 13) ^ gmul(a3, 9));
+                col[1] = (uint8_t)(gmul(a0, 9) ^ gmul(a1, 14) ^ gmul(a2, 11) ^ gmul(a3, 13));
+                col[2] = (uint8_t)(gmul(a0, 13) ^ gmul(a1, 9) ^ gmul(a2, 14) ^ gmul(a3, 11));
+                col[3] = (uint8_t)(gmul(a0, 11) ^ gmul(a1, 13) ^ gmul(a2, 9) ^ gmul(a3, 14));
+            }
+    }
+}
+
+/* Decrypts one 512-byte XTS unit: key1 decrypts the data, key2 (both AesInit contexts)
+ * encrypts the little-endian unit number into the first tweak. */
+void AesXtsDecryptSector(int keyBits, const uint8_t *data, int offset, uint8_t *output, int outputOffset, const uint8_t *key1, const uint8_t *key2, uint64_t sector)
+{
+    uint8_t tweak[16] = {0}, block[16];
+    (void)keyBits;
+    for (int i = 0; i < 8; i++) tweak[i] = (uint8_t)(sector >> (8 * i));
+    aes_encrypt_block((const aes_context *)key2, tweak);
+    for (int b = 0; b < 32; b++) {
+        for (int i = 0; i < 16; i++) block[i] = data[offset + 16 * b + i] ^ tweak[i];
+        aes_decrypt_block((const aes_context *)key1, block);
+        for (int i = 0; i < 16; i++) output[outputOffset + 16 * b + i] = block[i] ^ tweak[i];
+        uint8_t carry = tweak[15] >> 7;
+        for (int i = 15; i > 0; i--) tweak[i] = (uint8_t)((tweak[i] << 1) | (tweak[i - 1] >> 7));
+        tweak[0] = (uint8_t)((tweak[0] << 1) ^ (carry ? 0x87 : 0));
+    }
+}
