@@ -7,7 +7,7 @@ Public Class ApfsStageTests
 
     ''' <summary>
     ''' mkapfs makes a container with one volume whose root folder is empty: the scan finds the
-    ''' container (block size and start voted from its objects) and shows the volume's folder.
+    ''' container (block size and partition start voted from its objects) and shows the volume's folder.
     ''' </summary>
     <Fact>
     Public Sub ScanFindsContainerAndVolume()
@@ -16,10 +16,12 @@ Public Class ApfsStageTests
             stream.SetLength(128 * 1048576)
         End Using
         ScanEngineTests.Run("mkapfs", image)
-        Dim host As HostContext = ScanEngineTests.Scan(image)
+        ' The container starts 1 MiB into the disk, as in a partition.
+        ScanEngineTests.Run("dd", String.Format("if={0} of={0}.disk bs=1M seek=1 conv=sparse status=none", image))
+        Dim host As HostContext = ScanEngineTests.Scan(image & ".disk")
         Dim stage As ApfsScanner = DirectCast(host.Stages(4)(0), ApfsScanner)
         Assert.Equal(4096L, stage.BlockSize)
-        Assert.Equal(0L, stage.BaseOffset)
+        Assert.Equal(1048576L, stage.BaseOffset)
         Assert.Single(stage.GetRoot().Subdirs)
     End Sub
 
