@@ -11,7 +11,7 @@ Partial Friend NotInheritable Class ApfsScanner
     ' Nanoseconds since 1970 become 100-ns ticks since 1601.
     Private Const _timeBase As Long = 116444736000000000L
 
-    Private ReadOnly _digests As New List(Of FileDigest)
+    Friend ReadOnly _digests As New List(Of FileDigest)
     Private _scanBuffer As PinnedScanBuffer
     Private ReadOnly _nodeState As New ThreadLocal(Of ObjectSlot)(Function() New ObjectSlot())
     Private ReadOnly _state As New ThreadLocal(Of NodeSlot)(Function() New NodeSlot())

@@ -85,6 +85,65 @@ Public Class ApfsStageTests
         Assert.Equal(Content, ScanEngineTests.ReadAll(Assert.Single(docs.Files)))
     End Sub
 
+    ''' <summary>
+    ''' A container superblock whose key locker points to a keybag encrypted as the format
+    ''' defines it (AES-XTS, the container's UUID as key): its key record is read.
+    ''' </summary>
+    <Fact>
+    Public Sub ContainerKeyRecordsAreDecryptedAndRead()
+        Dim disk As Byte() = New Byte(1048576 - 1) {}
+        Dim uuid As Byte() = Enumerable.Range(1, 16).Select(Function(i) CByte(i * 7)).ToArray()
+        Dim superblock As Byte() = New Byte(4095) {}
+        Array.Copy(Concat(BitConverter.GetBytes(1UL), BitConverter.GetBytes(3UL), BitConverter.GetBytes(&H80000001UI), BitConverter.GetBytes(0UI), Text.Encoding.ASCII.GetBytes("NXSB"), BitConverter.GetBytes(4096UI), BitConverter.GetBytes(256UL)), 0, superblock, 8, 40)
+        Array.Copy(uuid, 0, superblock, 72, 16)
+        Array.Copy(Concat(BitConverter.GetBytes(30L), BitConverter.GetBytes(1UL)), 0, superblock, 1296, 16)
+        Dim sum1, sum2 As ULong
+        Array.Copy(BitConverter.GetBytes(ApfsScanner.ScanHelpers.Fletcher64(superblock, 8, 4088, sum1, sum2)), 0, superblock, 0, 8)
+        Array.Copy(superblock, disk, 4096)
+
+        Dim volumeKey As Byte() = Enumerable.Range(0, 40).Select(Function(i) CByte(i)).ToArray()
+        Dim keybag As Byte() = New Byte(4095) {}
+        Array.Copy(Concat(BitConverter.GetBytes(2US), BitConverter.GetBytes(1US), BitConverter.GetBytes(64UI)), 0, keybag, 32, 8)
+        Array.Copy(Concat(uuid, BitConverter.GetBytes(2US), BitConverter.GetBytes(CUShort(volumeKey.Length)), New Byte(3) {}, volumeKey), 0, keybag, 48, 64)
+        For unit As Integer = 0 To 7
+            EncryptXts(keybag, unit * 512, uuid, CULng(30 * 8 + unit))
+        Next
+        Array.Copy(keybag, 0, disk, 30 * 4096, 4096)
+        Dim image As String = Path.Combine(Path.GetTempPath(), "apfs-" & Guid.NewGuid().ToString("N") & ".img")
+        File.WriteAllBytes(image, disk)
+
+        Dim stage As ApfsScanner = DirectCast(ScanEngineTests.Scan(image).Stages(4)(0), ApfsScanner)
+        Dim record As ApfsScanner.FileDigest = Assert.Single(stage._digests)
+        Assert.Equal(uuid, record.key)
+        Assert.Equal(2UL, record.code)
+        Assert.Equal(volumeKey, record.payload)
+    End Sub
+
+    ''' <summary>
+    ''' AES-XTS encryption of one 512-byte unit in place, with the same key for data and tweak.
+    ''' </summary>
+    Private Shared Sub EncryptXts(data As Byte(), offset As Integer, key As Byte(), unit As ULong)
+        Using aes As Security.Cryptography.Aes = Security.Cryptography.Aes.Create()
+            aes.Mode = Security.Cryptography.CipherMode.ECB
+            aes.Padding = Security.Cryptography.PaddingMode.None
+            aes.Key = key
+            Dim encryptor As Security.Cryptography.ICryptoTransform = aes.CreateEncryptor()
+            Dim tweak As Byte() = encryptor.TransformFinalBlock(Concat(BitConverter.GetBytes(unit), New Byte(7) {}), 0, 16)
+            For block As Integer = offset To offset + 511 Step 16
+                Dim plain As Byte() = Enumerable.Range(0, 16).Select(Function(i) data(block + i) Xor tweak(i)).ToArray()
+                Dim cipher As Byte() = encryptor.TransformFinalBlock(plain, 0, 16)
+                For i As Integer = 0 To 15
+                    data(block + i) = cipher(i) Xor tweak(i)
+                Next
+                Dim carry As Boolean = (tweak(15) And &H80) <> 0
+                For i As Integer = 15 To 1 Step -1
+                    tweak(i) = CByte(((tweak(i) << 1) And 255) Or (tweak(i - 1) >> 7))
+                Next
+                tweak(0) = CByte(((tweak(0) << 1) And 255) Xor If(carry, &H87, 0))
+            Next
+        End Using
+    End Sub
+
     Private Shared ReadOnly Content As Byte() = Text.Encoding.ASCII.GetBytes(String.Join(" ", Enumerable.Range(0, 300)))
 
     ''' <summary>
