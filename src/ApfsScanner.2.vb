@@ -139,10 +139,10 @@ Partial Friend NotInheritable Class ApfsScanner
                             Dim nameItem As SortedIndex(Of ULong, InternedString).IndexEntry = Nothing
                             nameGroupKey.Offset = buffer.Offset
                             nameGroupKey.Version = transactionId
-                            SyncLock _stringIndex._syncRoot
-                                If Not _stringIndex._groups.TryGetValue(ownerKey, nameGroups) Then
+                            SyncLock _stringIndex.SyncRoot
+                                If Not _stringIndex.Groups.TryGetValue(ownerKey, nameGroups) Then
                                     nameGroups = New SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry))()
-                                    _stringIndex._groups.Add(ownerKey, nameGroups)
+                                    _stringIndex.Groups.Add(ownerKey, nameGroups)
                                 End If
                                 nameItems = Nothing
                                 If Not nameGroups.TryGetValue(nameGroupKey, nameItems) Then
@@ -220,10 +220,10 @@ Partial Friend NotInheritable Class ApfsScanner
                                     Dim inodeItem As SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry = Nothing
                                     inodeGroupKey.Offset = buffer.Offset
                                     inodeGroupKey.Version = transactionId
-                                    SyncLock _fragmentEntryIndex._syncRoot
-                                        If Not _fragmentEntryIndex._groups.TryGetValue(ownerKey, inodeGroups) Then
+                                    SyncLock _fragmentEntryIndex.SyncRoot
+                                        If Not _fragmentEntryIndex.Groups.TryGetValue(ownerKey, inodeGroups) Then
                                             inodeGroups = New SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry))()
-                                            _fragmentEntryIndex._groups.Add(ownerKey, inodeGroups)
+                                            _fragmentEntryIndex.Groups.Add(ownerKey, inodeGroups)
                                         End If
                                         inodeItems = Nothing
                                         If Not inodeGroups.TryGetValue(inodeGroupKey, inodeItems) Then
@@ -252,10 +252,10 @@ Partial Friend NotInheritable Class ApfsScanner
                             Dim extentItem As SortedIndex(Of FragmentKey, FragmentValue).IndexEntry = Nothing
                             extentGroupKey.Offset = buffer.Offset
                             extentGroupKey.Version = transactionId
-                            SyncLock _fragmentIndex._syncRoot
-                                If Not _fragmentIndex._groups.TryGetValue(ownerKey, extentGroups) Then
+                            SyncLock _fragmentIndex.SyncRoot
+                                If Not _fragmentIndex.Groups.TryGetValue(ownerKey, extentGroups) Then
                                     extentGroups = New SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry))()
-                                    _fragmentIndex._groups.Add(ownerKey, extentGroups)
+                                    _fragmentIndex.Groups.Add(ownerKey, extentGroups)
                                 End If
                                 extentItems = Nothing
                                 If Not extentGroups.TryGetValue(extentGroupKey, extentItems) Then

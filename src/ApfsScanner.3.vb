@@ -23,10 +23,10 @@ Partial Friend NotInheritable Class ApfsScanner
                     indexKey.Offset = position
                     indexKey.Version = parentId
                     Dim groups As SortedDictionary(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry)) = Nothing
-                    SyncLock index._syncRoot
-                        If Not index._groups.TryGetValue(key, groups) Then
+                    SyncLock index.SyncRoot
+                        If Not index.Groups.TryGetValue(key, groups) Then
                             groups = New SortedDictionary(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry))()
-                            index._groups.Add(key, groups)
+                            index.Groups.Add(key, groups)
                         End If
                         Dim entries As List(Of SortedIndex(Of ULong, AnalysisBase.CacheRecord).IndexEntry) = Nothing
                         If Not groups.TryGetValue(indexKey, entries) Then
@@ -68,10 +68,10 @@ Partial Friend NotInheritable Class ApfsScanner
                 indexKey.Offset = position
                 indexKey.Version = parentId
                 Dim groups As SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry)) = Nothing
-                SyncLock index._syncRoot
-                    If Not index._groups.TryGetValue(key, groups) Then
+                SyncLock index.SyncRoot
+                    If Not index.Groups.TryGetValue(key, groups) Then
                         groups = New SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry))()
-                        index._groups.Add(key, groups)
+                        index.Groups.Add(key, groups)
                     End If
                     Dim entries As List(Of SortedIndex(Of ULong, EntryReference).IndexEntry) = Nothing
                     If Not groups.TryGetValue(indexKey, entries) Then

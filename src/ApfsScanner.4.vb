@@ -65,35 +65,35 @@ Partial Friend NotInheritable Class ApfsScanner
 
         ' collect root keys from every index
         Dim stringKeys As SortedDictionary(Of SortedIndex(Of ULong, InternedString).IndexKey, List(Of SortedIndex(Of ULong, InternedString).IndexEntry)) = Nothing
-        If _stringIndex._groups.TryGetValue(CacheKey.Empty, stringKeys) Then
+        If _stringIndex.Groups.TryGetValue(CacheKey.Empty, stringKeys) Then
             For Each key As SortedIndex(Of ULong, InternedString).IndexKey In stringKeys.Keys
                 _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim fragmentKeys As SortedDictionary(Of SortedIndex(Of FragmentKey, FragmentValue).IndexKey, List(Of SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)) = Nothing
-        If _fragmentIndex._groups.TryGetValue(CacheKey.Empty, fragmentKeys) Then
+        If _fragmentIndex.Groups.TryGetValue(CacheKey.Empty, fragmentKeys) Then
             For Each key As SortedIndex(Of FragmentKey, FragmentValue).IndexKey In fragmentKeys.Keys
                 _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim entryKeys As SortedDictionary(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, List(Of SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)) = Nothing
-        If _fragmentEntryIndex._groups.TryGetValue(CacheKey.Empty, entryKeys) Then
+        If _fragmentEntryIndex.Groups.TryGetValue(CacheKey.Empty, entryKeys) Then
             For Each key As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey In entryKeys.Keys
                 _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim recordKeys As SortedDictionary(Of SortedIndex(Of ULong, CacheRecord).IndexKey, List(Of SortedIndex(Of ULong, CacheRecord).IndexEntry)) = Nothing
-        If _recordIndex._groups.TryGetValue(CacheKey.Empty, recordKeys) Then
+        If _recordIndex.Groups.TryGetValue(CacheKey.Empty, recordKeys) Then
             For Each key As SortedIndex(Of ULong, CacheRecord).IndexKey In recordKeys.Keys
                 _rootKeys.Add(key.Offset)
             Next
         End If
 
         Dim referenceKeys As SortedDictionary(Of SortedIndex(Of ULong, EntryReference).IndexKey, List(Of SortedIndex(Of ULong, EntryReference).IndexEntry)) = Nothing
-        If _referenceIndex._groups.TryGetValue(CacheKey.Empty, referenceKeys) Then
+        If _referenceIndex.Groups.TryGetValue(CacheKey.Empty, referenceKeys) Then
             For Each key As SortedIndex(Of ULong, EntryReference).IndexKey In referenceKeys.Keys
                 _rootKeys.Add(key.Offset)
             Next
@@ -187,22 +187,22 @@ Partial Friend NotInheritable Class ApfsScanner
 
         RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108087936), -1.0)
         groups.FragmentGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _fragmentIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnFragment)
+        _fragmentIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnFragment)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088216), groups.Stats, groups.FragmentGroups.Values)
 
         RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088194), -1.0)
         groups.EntryGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _fragmentEntryIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnFragmentEntry)
+        _fragmentEntryIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnFragmentEntry)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088282), groups.Stats, groups.EntryGroups.Values)
 
         RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088277), -1.0)
         groups.RecordGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _recordIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnRecord)
+        _recordIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnRecord)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088301), groups.Stats, groups.RecordGroups.Values)
 
         RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088095), -1.0)
         groups.ReferenceGroups = New Dictionary(Of CacheKey, List(Of Long))()
-        _referenceIndex.ForEachEntry(CacheKey.Empty, AddressOf groups.OnReference)
+        _referenceIndex.ForEachBinding(CacheKey.Empty, AddressOf groups.OnReference)
         ProcessGroupsInParallel(StringResolver.Lookup(-2108088119), groups.Stats, groups.ReferenceGroups.Values)
 
         RecordMetric(StringResolver.Lookup(-2108082476), StringResolver.Lookup(-2108088155), -1.0)

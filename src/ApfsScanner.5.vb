@@ -28,11 +28,11 @@ Partial Friend NotInheritable Class ApfsScanner
             Dim versionRoot As New LongPairRecord(scanner, 1UL, 0UL)
             Call versionRoot.SetName(String.Format(StringResolver.Lookup(-2108082285), version))
             fallbackNode = versionRoot
-            tileIndex = New OrderedBucketIndex(Of ULong, InternedString)(scanner.TileIndexBuckets)
-            tileData = New OrderedBucketIndex(Of FragmentKey, FragmentValue)(scanner.TileDataBuckets)
-            tileHints = New OrderedBucketIndex(Of ULong, FragmentIndexEntry)(scanner.TileHintBuckets)
-            stateMap = New OrderedBucketIndex(Of ULong, AnalysisBase.CacheRecord)(scanner.CacheRecords)
-            patchMap = New OrderedBucketIndex(Of ULong, EntryReference)(scanner.PatchBuckets)
+            tileIndex = New OrderedBucketIndex(Of ULong, InternedString)(scanner._stringIndex._resolver)
+            tileData = New OrderedBucketIndex(Of FragmentKey, FragmentValue)(scanner._fragmentIndex._resolver)
+            tileHints = New OrderedBucketIndex(Of ULong, FragmentIndexEntry)(scanner._fragmentEntryIndex._resolver)
+            stateMap = New OrderedBucketIndex(Of ULong, AnalysisBase.CacheRecord)(scanner._recordIndex._resolver)
+            patchMap = New OrderedBucketIndex(Of ULong, EntryReference)(scanner._referenceIndex._resolver)
         End Sub
 
 #Region "Clean-up and dispose"
@@ -205,7 +205,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 hintsByAddress = tileHints.GetBucketValues(objectId)
                 indexByAddress = tileIndex.GetBucketValues(objectId)
                 Dim bucket As SortedList(Of ULong, CacheKey) = Nothing
-                ' The bucket values are keys into owner.CacheRecords. A missing object uses the
+                ' The bucket values are keys into owner._recordIndex._resolver. A missing object uses the
                 ' shared empty bucket, which must stay empty for every caller.
                 If stateMap._buckets.TryGetValue(objectId, bucket) Then
                     stateKeysByAddress = bucket
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 ' Compression records, read from the object itself or from another object's data
                 For Each entry As KeyValuePair(Of ULong, CacheKey) In stateKeysByAddress
                     storedRecord = Nothing
-                    If owner.CacheRecords.TryGetItem(entry.Value, storedRecord) Then
+                    If owner._recordIndex._resolver.TryGetItem(entry.Value, storedRecord) Then
                         ' SourceObject 0 means the stored record is used as it stands. Otherwise
                         ' the compression header is read from the start of the source object's
                         ' data.

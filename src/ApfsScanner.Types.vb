@@ -21,17 +21,12 @@ Partial Friend NotInheritable Class ApfsScanner
     Private ReadOnly _rootKeys As New HashSet(Of Long)
     Friend Contexts As BuildContext() = New BuildContext() {}
 
-    Friend ReadOnly TileIndexBuckets As New KeyedRegistry(Of InternedString)
-    Friend ReadOnly TileDataBuckets As New KeyedRegistry(Of FragmentValue)
-    Friend ReadOnly TileHintBuckets As New KeyedRegistry(Of FragmentIndexEntry)
-    Friend ReadOnly CacheRecords As New KeyedRegistry(Of CacheRecord)
-    Friend ReadOnly PatchBuckets As New KeyedRegistry(Of EntryReference)
     Private _objectMap As New OrderedBucketIndex(Of ULong, Cell)(New KeyedRegistry(Of Cell))
-    Private _stringIndex As New SortedIndex(Of ULong, InternedString)(TileIndexBuckets)
-    Private _fragmentIndex As New SortedIndex(Of FragmentKey, FragmentValue)(TileDataBuckets)
-    Private _fragmentEntryIndex As New SortedIndex(Of ULong, FragmentIndexEntry)(TileHintBuckets)
-    Private _recordIndex As New SortedIndex(Of ULong, CacheRecord)(CacheRecords)
-    Private _referenceIndex As New SortedIndex(Of ULong, EntryReference)(PatchBuckets)
+    Private _stringIndex As New SortedIndex(Of ULong, InternedString)()
+    Private _fragmentIndex As New SortedIndex(Of FragmentKey, FragmentValue)()
+    Private _fragmentEntryIndex As New SortedIndex(Of ULong, FragmentIndexEntry)()
+    Private _recordIndex As New SortedIndex(Of ULong, CacheRecord)()
+    Private _referenceIndex As New SortedIndex(Of ULong, EntryReference)()
 
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
         MyBase.New(host, device, index)
@@ -70,11 +65,11 @@ Partial Friend NotInheritable Class ApfsScanner
         _nodes.Clear()
         _rootKeys.Clear()
         _objectMap = New OrderedBucketIndex(Of ULong, Cell)(New KeyedRegistry(Of Cell))
-        _stringIndex = New SortedIndex(Of ULong, InternedString)(TileIndexBuckets)
-        _fragmentIndex = New SortedIndex(Of FragmentKey, FragmentValue)(TileDataBuckets)
-        _fragmentEntryIndex = New SortedIndex(Of ULong, FragmentIndexEntry)(TileHintBuckets)
-        _recordIndex = New SortedIndex(Of ULong, CacheRecord)(CacheRecords)
-        _referenceIndex = New SortedIndex(Of ULong, EntryReference)(PatchBuckets)
+        _stringIndex = New SortedIndex(Of ULong, InternedString)()
+        _fragmentIndex = New SortedIndex(Of FragmentKey, FragmentValue)()
+        _fragmentEntryIndex = New SortedIndex(Of ULong, FragmentIndexEntry)()
+        _recordIndex = New SortedIndex(Of ULong, CacheRecord)()
+        _referenceIndex = New SortedIndex(Of ULong, EntryReference)()
     End Sub
 
     ''' <summary>
@@ -145,18 +140,18 @@ Partial Friend NotInheritable Class ApfsScanner
         AddEntry(_recordIndex, key, position, version, objectId, record)
     End Sub
 
-    Private Shared Sub AddEntry(Of TKey, TEntry As CacheEntryBase)(index As SortedIndex(Of TKey, TEntry), owner As CacheKey, position As Long, version As ULong, id As TKey, item As TEntry)
+    Private Shared Sub AddEntry(Of TKey, TEntry)(index As SortedIndex(Of TKey, TEntry), owner As CacheKey, position As Long, version As ULong, id As TKey, item As TEntry)
         Dim entry As SortedIndex(Of TKey, TEntry).IndexEntry
         entry.Key = id
         entry.Value = index._resolver.Register(item)
         Dim indexKey As SortedIndex(Of TKey, TEntry).IndexKey
         indexKey.Offset = position
         indexKey.Version = version
-        SyncLock index._syncRoot
+        SyncLock index.SyncRoot
             Dim groups As SortedDictionary(Of SortedIndex(Of TKey, TEntry).IndexKey, List(Of SortedIndex(Of TKey, TEntry).IndexEntry)) = Nothing
-            If Not index._groups.TryGetValue(owner, groups) Then
+            If Not index.Groups.TryGetValue(owner, groups) Then
                 groups = New SortedDictionary(Of SortedIndex(Of TKey, TEntry).IndexKey, List(Of SortedIndex(Of TKey, TEntry).IndexEntry))()
-                index._groups.Add(owner, groups)
+                index.Groups.Add(owner, groups)
             End If
             Dim entries As List(Of SortedIndex(Of TKey, TEntry).IndexEntry) = Nothing
             If Not groups.TryGetValue(indexKey, entries) Then
@@ -169,16 +164,17 @@ Partial Friend NotInheritable Class ApfsScanner
 
     ''' <summary>
     ''' Puts one index entry into a version's bucket index: the entry's id is the bucket, the
-    ''' record's transaction the position.
+    ''' record's transaction the position, the value registered with the index's resolver.
     ''' </summary>
-    Private Shared Sub AddBinding(Of TKey As IEquatable(Of TKey), TEntry As CacheEntryBase)(target As OrderedBucketIndex(Of TKey, TEntry), indexKey As SortedIndex(Of TKey, TEntry).IndexKey, entry As SortedIndex(Of TKey, TEntry).IndexEntry)
+    Private Shared Sub AddBinding(Of TKey As IEquatable(Of TKey), TEntry As CacheEntryBase)(target As OrderedBucketIndex(Of TKey, TEntry), version As ULong, id As TKey, value As TEntry)
+        Dim valueKey As CacheKey = target._resolver.Register(value)
         SyncLock target._allocator
             Dim bucket As SortedList(Of ULong, CacheKey) = Nothing
-            If Not target._buckets.TryGetValue(entry.Key, bucket) Then
+            If Not target._buckets.TryGetValue(id, bucket) Then
                 bucket = New SortedList(Of ULong, CacheKey)()
-                target._buckets.Add(entry.Key, bucket)
+                target._buckets.Add(id, bucket)
             End If
-            bucket(indexKey.Version) = entry.Value
+            bucket(version) = valueKey
         End SyncLock
     End Sub
 
@@ -241,24 +237,24 @@ Partial Friend NotInheritable Class ApfsScanner
             If previous IsNot Nothing Then Context = previous.Context
         End Sub
 
-        Friend Sub OnString(key As SortedIndex(Of ULong, InternedString).IndexKey, entry As SortedIndex(Of ULong, InternedString).IndexEntry)
-            AddBinding(Context.tileIndex, key, entry)
+        Friend Sub OnString(node As SortedIndex(Of ULong, InternedString).IndexKey, id As ULong, value As InternedString)
+            AddBinding(Context.tileIndex, node.Version, id, value)
         End Sub
 
-        Friend Sub OnFragment(key As SortedIndex(Of FragmentKey, FragmentValue).IndexKey, entry As SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)
-            AddBinding(Context.tileData, key, entry)
+        Friend Sub OnFragment(node As SortedIndex(Of FragmentKey, FragmentValue).IndexKey, id As FragmentKey, value As FragmentValue)
+            AddBinding(Context.tileData, node.Version, id, value)
         End Sub
 
-        Friend Sub OnFragmentEntry(key As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, entry As SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)
-            AddBinding(Context.tileHints, key, entry)
+        Friend Sub OnFragmentEntry(node As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, id As ULong, value As FragmentIndexEntry)
+            AddBinding(Context.tileHints, node.Version, id, value)
         End Sub
 
-        Friend Sub OnRecord(key As SortedIndex(Of ULong, CacheRecord).IndexKey, entry As SortedIndex(Of ULong, CacheRecord).IndexEntry)
-            AddBinding(Context.stateMap, key, entry)
+        Friend Sub OnRecord(node As SortedIndex(Of ULong, CacheRecord).IndexKey, id As ULong, value As CacheRecord)
+            AddBinding(Context.stateMap, node.Version, id, value)
         End Sub
 
-        Friend Sub OnReference(key As SortedIndex(Of ULong, EntryReference).IndexKey, entry As SortedIndex(Of ULong, EntryReference).IndexEntry)
-            AddBinding(Context.patchMap, key, entry)
+        Friend Sub OnReference(node As SortedIndex(Of ULong, EntryReference).IndexKey, id As ULong, value As EntryReference)
+            AddBinding(Context.patchMap, node.Version, id, value)
         End Sub
     End Class
 
@@ -294,24 +290,24 @@ Partial Friend NotInheritable Class ApfsScanner
             If Not members.Contains(node) Then members.Add(node)
         End Sub
 
-        Friend Sub OnString(key As SortedIndex(Of ULong, InternedString).IndexKey, entry As SortedIndex(Of ULong, InternedString).IndexEntry)
-            Add(StringGroups, entry.Value, key.Offset)
+        Friend Sub OnString(node As SortedIndex(Of ULong, InternedString).IndexKey, id As ULong, value As InternedString)
+            Add(StringGroups, value.ToUnsignedHandle(), node.Offset)
         End Sub
 
-        Friend Sub OnFragment(key As SortedIndex(Of FragmentKey, FragmentValue).IndexKey, entry As SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)
-            Add(FragmentGroups, entry.Value, key.Offset)
+        Friend Sub OnFragment(node As SortedIndex(Of FragmentKey, FragmentValue).IndexKey, id As FragmentKey, valueKey As CacheKey)
+            Add(FragmentGroups, valueKey, node.Offset)
         End Sub
 
-        Friend Sub OnFragmentEntry(key As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, entry As SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)
-            Add(EntryGroups, entry.Value, key.Offset)
+        Friend Sub OnFragmentEntry(node As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, id As ULong, valueKey As CacheKey)
+            Add(EntryGroups, valueKey, node.Offset)
         End Sub
 
-        Friend Sub OnRecord(key As SortedIndex(Of ULong, CacheRecord).IndexKey, entry As SortedIndex(Of ULong, CacheRecord).IndexEntry)
-            Add(RecordGroups, entry.Value, key.Offset)
+        Friend Sub OnRecord(node As SortedIndex(Of ULong, CacheRecord).IndexKey, id As ULong, valueKey As CacheKey)
+            Add(RecordGroups, valueKey, node.Offset)
         End Sub
 
-        Friend Sub OnReference(key As SortedIndex(Of ULong, EntryReference).IndexKey, entry As SortedIndex(Of ULong, EntryReference).IndexEntry)
-            Add(ReferenceGroups, entry.Value, key.Offset)
+        Friend Sub OnReference(node As SortedIndex(Of ULong, EntryReference).IndexKey, id As ULong, valueKey As CacheKey)
+            Add(ReferenceGroups, valueKey, node.Offset)
         End Sub
     End Class
 
@@ -346,33 +342,33 @@ Partial Friend NotInheritable Class ApfsScanner
             Return clusters
         End Function
 
-        Friend Sub OnString(key As SortedIndex(Of ULong, InternedString).IndexKey, entry As SortedIndex(Of ULong, InternedString).IndexEntry)
-            For Each cluster As Integer In GetClusters(key.Offset)
-                AddBinding(Contexts(cluster).tileIndex, key, entry)
+        Friend Sub OnString(node As SortedIndex(Of ULong, InternedString).IndexKey, id As ULong, value As InternedString)
+            For Each cluster As Integer In GetClusters(node.Offset)
+                AddBinding(Contexts(cluster).tileIndex, node.Version, id, value)
             Next
         End Sub
 
-        Friend Sub OnFragment(key As SortedIndex(Of FragmentKey, FragmentValue).IndexKey, entry As SortedIndex(Of FragmentKey, FragmentValue).IndexEntry)
-            For Each cluster As Integer In GetClusters(key.Offset)
-                AddBinding(Contexts(cluster).tileData, key, entry)
+        Friend Sub OnFragment(node As SortedIndex(Of FragmentKey, FragmentValue).IndexKey, id As FragmentKey, value As FragmentValue)
+            For Each cluster As Integer In GetClusters(node.Offset)
+                AddBinding(Contexts(cluster).tileData, node.Version, id, value)
             Next
         End Sub
 
-        Friend Sub OnFragmentEntry(key As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, entry As SortedIndex(Of ULong, FragmentIndexEntry).IndexEntry)
-            For Each cluster As Integer In GetClusters(key.Offset)
-                AddBinding(Contexts(cluster).tileHints, key, entry)
+        Friend Sub OnFragmentEntry(node As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey, id As ULong, value As FragmentIndexEntry)
+            For Each cluster As Integer In GetClusters(node.Offset)
+                AddBinding(Contexts(cluster).tileHints, node.Version, id, value)
             Next
         End Sub
 
-        Friend Sub OnRecord(key As SortedIndex(Of ULong, CacheRecord).IndexKey, entry As SortedIndex(Of ULong, CacheRecord).IndexEntry)
-            For Each cluster As Integer In GetClusters(key.Offset)
-                AddBinding(Contexts(cluster).stateMap, key, entry)
+        Friend Sub OnRecord(node As SortedIndex(Of ULong, CacheRecord).IndexKey, id As ULong, value As CacheRecord)
+            For Each cluster As Integer In GetClusters(node.Offset)
+                AddBinding(Contexts(cluster).stateMap, node.Version, id, value)
             Next
         End Sub
 
-        Friend Sub OnReference(key As SortedIndex(Of ULong, EntryReference).IndexKey, entry As SortedIndex(Of ULong, EntryReference).IndexEntry)
-            For Each cluster As Integer In GetClusters(key.Offset)
-                AddBinding(Contexts(cluster).patchMap, key, entry)
+        Friend Sub OnReference(node As SortedIndex(Of ULong, EntryReference).IndexKey, id As ULong, value As EntryReference)
+            For Each cluster As Integer In GetClusters(node.Offset)
+                AddBinding(Contexts(cluster).patchMap, node.Version, id, value)
             Next
         End Sub
     End Class
@@ -1018,102 +1014,6 @@ Partial Friend NotInheritable Class ApfsScanner
             Return key
         End Function
     End Class
-End Class
-
-''' <summary>
-''' Stores entries under a key made from their content, so equal entries share one key.
-''' </summary>
-Friend NotInheritable Class KeyedRegistry(Of T As CacheEntryBase)
-    Private ReadOnly _items As New Dictionary(Of CacheKey, T)
-
-    Friend Function Register(item As T) As CacheKey
-        Dim key As CacheKey = ComputeKey(item)
-        SyncLock _items
-            If Not _items.ContainsKey(key) Then _items.Add(key, item)
-        End SyncLock
-        Return key
-    End Function
-
-    Friend Function GetItem(key As CacheKey) As T
-        SyncLock _items
-            Return _items(key)
-        End SyncLock
-    End Function
-
-    Friend Function TryGetItem(key As CacheKey, ByRef item As T) As Boolean
-        SyncLock _items
-            Return _items.TryGetValue(key, item)
-        End SyncLock
-    End Function
-
-    Friend Function ItemCount() As Integer
-        Return _items.Count
-    End Function
-
-    Friend Sub ForEachItem(visitor As Action(Of T))
-        For Each item As T In _items.Values
-            visitor(item)
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' The key hashes the type and every field value of the entry.
-    ''' </summary>
-    Private Shared Function ComputeKey(item As T) As CacheKey
-        Dim fields As New Text.StringBuilder(item.GetType().FullName)
-        For Each field As Reflection.FieldInfo In item.GetType().GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
-            Dim value As Object = field.GetValue(item)
-            Dim bytes As Byte() = TryCast(value, Byte())
-            fields.Append("|"c).Append(If(bytes IsNot Nothing, BitConverter.ToString(bytes), Convert.ToString(value)))
-        Next
-        Dim data As Byte() = Text.Encoding.UTF8.GetBytes(fields.ToString())
-        Dim key As CacheKey
-        ChecksumSelfTest.NativeHash(data, 0L, CLng(data.Length), key.Low, key.High)
-        Return key
-    End Function
-End Class
-
-''' <summary>
-''' Index entries per owner (CacheKey.Empty for unencrypted data, else a container's key
-''' record), grouped by the node they were found in (Offset) and its transaction (Version).
-''' </summary>
-Friend NotInheritable Class SortedIndex(Of TKey, TEntry As CacheEntryBase)
-    Friend ReadOnly _resolver As KeyedRegistry(Of TEntry)
-    Friend ReadOnly _syncRoot As New Object()
-    Friend ReadOnly _groups As New Dictionary(Of CacheKey, SortedDictionary(Of IndexKey, List(Of IndexEntry)))
-
-    Public Sub New(resolver As KeyedRegistry(Of TEntry))
-        _resolver = resolver
-    End Sub
-
-    Friend Sub ForEachEntry(owner As CacheKey, visitor As EntryVisitor)
-        Dim groups As SortedDictionary(Of IndexKey, List(Of IndexEntry)) = Nothing
-        If Not _groups.TryGetValue(owner, groups) Then Return
-        For Each group As KeyValuePair(Of IndexKey, List(Of IndexEntry)) In groups
-            For Each entry As IndexEntry In group.Value
-                visitor(group.Key, entry)
-            Next
-        Next
-    End Sub
-
-    Friend Delegate Sub EntryVisitor(key As IndexKey, entry As IndexEntry)
-
-    Friend Structure IndexKey
-        Implements IComparable(Of IndexKey)
-
-        Friend Offset As Long
-        Friend Version As ULong
-
-        Public Function CompareTo(other As IndexKey) As Integer Implements IComparable(Of IndexKey).CompareTo
-            If Offset <> other.Offset Then Return Offset.CompareTo(other.Offset)
-            Return Version.CompareTo(other.Version)
-        End Function
-    End Structure
-
-    Friend Structure IndexEntry
-        Friend Key As TKey
-        Friend Value As CacheKey
-    End Structure
 End Class
 
 Partial Friend NotInheritable Class ApfsScanner

@@ -15,6 +15,34 @@ Public NotInheritable Class ProgressView
       SetValue(HideWhenDoneProperty, value)
     End Set
   End Property
+  ''' <summary>
+  ''' The caption shown beside the bar.
+  ''' </summary>
+  Public Shared ReadOnly LabelProperty As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("Label", GetType(String),
+      GetType(ProgressView), New System.Windows.FrameworkPropertyMetadata(String.Empty))
+  Public Property Label As String
+    Get
+      Return CStr(GetValue(LabelProperty))
+    End Get
+    Set(ByVal value As String)
+      SetValue(LabelProperty, value)
+    End Set
+  End Property
+
+  ''' <summary>
+  ''' The tooltip shown while the view is disabled.
+  ''' </summary>
+  Public Shared ReadOnly DisableReasonProperty As System.Windows.DependencyProperty = System.Windows.DependencyProperty.Register("DisableReason", GetType(String),
+      GetType(ProgressView), New System.Windows.FrameworkPropertyMetadata(String.Empty))
+  Public Property DisableReason As String
+    Get
+      Return CStr(GetValue(DisableReasonProperty))
+    End Get
+    Set(ByVal value As String)
+      SetValue(DisableReasonProperty, value)
+    End Set
+  End Property
+
   Sub New()
 
     ' This call is required by the designer.
@@ -24,7 +52,26 @@ Public NotInheritable Class ProgressView
 
   End Sub
 
+  ''' <summary>
+  ''' Shows done of total, in tenths of a percent clamped to 0..1000; done >= total, or a total of
+  ''' 0, counts as complete. status, when given, follows the percentage.
+  ''' </summary>
+  Friend Sub SetProgress(ByVal done As Long, ByVal total As Long, ByVal status As String)
+    Dim updater As New ProgressUpdater With {._owner = Me}
+    If done >= total Or total = 0 Then
+      updater._percent = 1000
+    Else
+      updater._percent = Math.Max(0, Math.Min(1000, CInt(CDbl(done) / total * 1000)))
+    End If
+    updater._status = String.Format(StringResolver.Lookup(-2108146690), updater._percent \ 10)
+    If Not String.IsNullOrWhiteSpace(status) Then
+      updater._status += StringResolver.Lookup(-2108060379) + status
+    End If
+    Dispatcher.Invoke(New Action(AddressOf updater.Apply))
+  End Sub
+
   Friend NotInheritable Class ProgressUpdater
+
     Public _percent As Integer
     Public _status As String
     Public _owner As ProgressView
