@@ -9,7 +9,7 @@ Imports Views
 ''' </summary>
 Public Class ScanEngineTests
 
-    Private Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes(String.Join(",", Enumerable.Range(0, 2000)))
+    Friend Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes(String.Join(",", Enumerable.Range(0, 2000)))
 
     <Theory>
     <InlineData(16)>
@@ -125,6 +125,10 @@ Public Class ScanEngineTests
     End Sub
 
     Friend Shared Function Scan(image As String) As HostContext
+        ' The settings page marks the file-system types to look for; here every type takes part.
+        For x As Integer = 0 To TimeConversion._seenFlags.Length - 1
+            TimeConversion._seenFlags(x) = True
+        Next
         Dim host As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
         host.ScanPass(False)
         ' RunScan's stage loop, without the progress shown on the page: RAW (10) reports last.
