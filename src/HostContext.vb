@@ -385,12 +385,13 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
   ''' <summary>
   ''' A scan without its page (the tests under Mono, where the WPF page cannot load) reports to
-  ''' nobody; the page's call stands apart, so such a scan never compiles it.
+  ''' nobody; the page's call stands apart and is not inlined, so such a scan never compiles it.
   ''' </summary>
   Friend Sub ReportProgress(ByVal name$, ByVal detail$, ByVal fraction#)
     If Descriptor IsNot Nothing Then ReportToPage(name, detail, fraction)
   End Sub
 
+  <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
   Private Sub ReportToPage(ByVal name$, ByVal detail$, ByVal fraction#)
     Descriptor.ReportFileProgress(name, detail, fraction)
   End Sub
