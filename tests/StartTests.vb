@@ -9,6 +9,7 @@ Public Class StartTests
             domain.DoCallBack(AddressOf LogGreeting)
         Finally
             AppDomain.Unload(domain)
+            Environment.SetEnvironmentVariable(StringResolver.Lookup(-2108061579), Nothing)
         End Try
 
         Assert.Contains("hello world", File.ReadAllText(logPath))
