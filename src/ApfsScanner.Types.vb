@@ -996,16 +996,20 @@ Partial Friend NotInheritable Class ApfsScanner
         End Sub
 
         Friend Sub AppendUInt64(value As ULong)
-            AppendInt64(CLng(value And &H7FFFFFFFFFFFFFFFUL) Or If((value >> 63) <> 0, Long.MinValue, 0L))
+            Append(BitConverter.GetBytes(value))
         End Sub
 
         Friend Sub AppendInt64(value As Long)
-            If Length + 8 > Capacity Then
+            Append(BitConverter.GetBytes(value))
+        End Sub
+
+        Private Sub Append(bytes As Byte())
+            If Length + bytes.Length > Capacity Then
                 Capacity *= 2
                 ReDim Preserve Data(Capacity - 1)
             End If
-            Array.Copy(BitConverter.GetBytes(value), 0, Data, Length, 8)
-            Length += 8
+            Array.Copy(bytes, 0, Data, Length, bytes.Length)
+            Length += bytes.Length
         End Sub
 
         Friend Function ToCacheKey() As CacheKey
