@@ -64,6 +64,32 @@ Public Class ApfsStageTests
     End Sub
 
     ''' <summary>
+    ''' The volume's tree has an index node over its leaf, both placed by the object map; a stale
+    ''' root leaf of an earlier transaction is reached by no index node. The index node's tree and
+    ''' the stale leaf, which shares no names with it, stand as two versions of the volume.
+    ''' </summary>
+    <Fact>
+    Public Sub IndexNodeLinksItsLeafIntoOneVersion()
+        Dim disk As Byte() = New Byte(4 * 1048576 - 1) {}
+        Dim omap As New List(Of Byte())
+        For Each mapping As Long() In {New Long() {1026, 11}, New Long() {1027, 12}}
+            omap.Add(Concat(BitConverter.GetBytes(mapping(0)), BitConverter.GetBytes(5UL)))
+            omap.Add(Concat(BitConverter.GetBytes(0UI), BitConverter.GetBytes(4096UI), BitConverter.GetBytes(mapping(1))))
+        Next
+        Node(disk, 10, 10UL, 5UL, &H4000US, 11UI, 7US, omap, corrupt:=False)
+        Node(disk, 11, 1026UL, 5UL, 0US, 14UI, 1US, New List(Of Byte())() From {Key(3, 2UL), BitConverter.GetBytes(1027UL)}, False, level:=1US)
+        Leaf(disk, 12, 5UL, Content, 20, False, 1027UL, 2US)
+        Dim older As Byte() = Text.Encoding.ASCII.GetBytes("an older state")
+        Leaf(disk, 13, 4UL, older, 21, False, folder:="old", name:="old.txt")
+        Dim image As String = Path.Combine(Path.GetTempPath(), "apfs-" & Guid.NewGuid().ToString("N") & ".img")
+        File.WriteAllBytes(image, disk)
+
+        Dim versions As List(Of FolderNode) = ScanEngineTests.Scan(image).Stages(4)(0).GetRoot().Subdirs
+        Assert.Equal(2, versions.Count)
+        Assert.Equal({CLng(older.Length), CLng(Content.Length)}, versions.Select(Function(version) Assert.Single(Assert.Single(version.Subdirs).Files).GetEntry(0).GetSize()).OrderBy(Function(size) size))
+    End Sub
+
+    ''' <summary>
     ''' A saved scan reopens with the file in its folder, still readable.
     ''' </summary>
     <Fact>
@@ -165,15 +191,15 @@ Public Class ApfsStageTests
         Return image
     End Function
 
-    Private Shared Sub Leaf(disk As Byte(), block As Integer, transaction As ULong, data As Byte(), dataBlock As Integer, corrupt As Boolean)
+    Private Shared Sub Leaf(disk As Byte(), block As Integer, transaction As ULong, data As Byte(), dataBlock As Integer, corrupt As Boolean, Optional objectId As ULong = 1026UL, Optional nodeFlags As UShort = 3US, Optional folder As String = "docs", Optional name As String = "hello.txt")
         Dim records As New List(Of Byte())
         records.AddRange({Key(3, 2UL), Inode(1UL, 2UL, &H41EDUS, "root", 0)})
-        records.AddRange({Concat(Key(9, 2UL), BitConverter.GetBytes(5UI), Text.Encoding.UTF8.GetBytes("docs" & vbNullChar)), Concat(BitConverter.GetBytes(16UL), New Byte(7) {}, BitConverter.GetBytes(4US))})
-        records.AddRange({Key(3, 16UL), Inode(2UL, 16UL, &H41EDUS, "docs", 0)})
-        records.AddRange({Concat(Key(9, 16UL), BitConverter.GetBytes(10UI), Text.Encoding.UTF8.GetBytes("hello.txt" & vbNullChar)), Concat(BitConverter.GetBytes(17UL), New Byte(7) {}, BitConverter.GetBytes(8US))})
-        records.AddRange({Key(3, 17UL), Inode(16UL, 17UL, &H81A4US, "hello.txt", data.Length)})
+        records.AddRange({Concat(Key(9, 2UL), BitConverter.GetBytes(CUInt(folder.Length + 1)), Text.Encoding.UTF8.GetBytes(folder & vbNullChar)), Concat(BitConverter.GetBytes(16UL), New Byte(7) {}, BitConverter.GetBytes(4US))})
+        records.AddRange({Key(3, 16UL), Inode(2UL, 16UL, &H41EDUS, folder, 0)})
+        records.AddRange({Concat(Key(9, 16UL), BitConverter.GetBytes(CUInt(name.Length + 1)), Text.Encoding.UTF8.GetBytes(name & vbNullChar)), Concat(BitConverter.GetBytes(17UL), New Byte(7) {}, BitConverter.GetBytes(8US))})
+        records.AddRange({Key(3, 17UL), Inode(16UL, 17UL, &H81A4US, name, data.Length)})
         records.AddRange({Concat(Key(8, 17UL), BitConverter.GetBytes(0UL)), Concat(BitConverter.GetBytes(4096UL), BitConverter.GetBytes(CULng(dataBlock)), BitConverter.GetBytes(0UL))})
-        Node(disk, block, 1026UL, transaction, 0US, 14UI, 3US, records, corrupt)
+        Node(disk, block, objectId, transaction, 0US, 14UI, nodeFlags, records, corrupt)
         Array.Copy(data, 0, disk, dataBlock * 4096, data.Length)
     End Sub
 
@@ -181,12 +207,12 @@ Public Class ApfsStageTests
     ''' A B-tree node (btree_node_phys_t) at a block: header, table of contents, keys from the
     ''' front, values from the end (before btree_info_t in a root), Fletcher-64 in front.
     ''' </summary>
-    Private Shared Sub Node(disk As Byte(), block As Integer, objectId As ULong, transaction As ULong, objectFlags As UShort, subtype As UInteger, nodeFlags As UShort, records As List(Of Byte()), corrupt As Boolean)
+    Private Shared Sub Node(disk As Byte(), block As Integer, objectId As ULong, transaction As ULong, objectFlags As UShort, subtype As UInteger, nodeFlags As UShort, records As List(Of Byte()), corrupt As Boolean, Optional level As UShort = 0US)
         Dim node As Byte() = New Byte(4095) {}
         Dim count As Integer = records.Count \ 2
         Dim fixedSize As Boolean = (nodeFlags And 4US) <> 0
         Dim tableLength As Integer = count * If(fixedSize, 4, 8)
-        Array.Copy(Concat(BitConverter.GetBytes(objectId), BitConverter.GetBytes(transaction), BitConverter.GetBytes(2US), BitConverter.GetBytes(objectFlags), BitConverter.GetBytes(subtype), BitConverter.GetBytes(nodeFlags), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUInt(count)), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUShort(tableLength))), 0, node, 8, 36)
+        Array.Copy(Concat(BitConverter.GetBytes(objectId), BitConverter.GetBytes(transaction), BitConverter.GetBytes(2US), BitConverter.GetBytes(objectFlags), BitConverter.GetBytes(subtype), BitConverter.GetBytes(nodeFlags), BitConverter.GetBytes(level), BitConverter.GetBytes(CUInt(count)), BitConverter.GetBytes(0US), BitConverter.GetBytes(CUShort(tableLength))), 0, node, 8, 36)
         Dim keyOffset As Integer = 0
         Dim valueOffset As Integer = 0
         For i As Integer = 0 To count - 1
@@ -194,7 +220,7 @@ Public Class ApfsStageTests
             Dim value As Byte() = records(2 * i + 1)
             valueOffset += value.Length
             Array.Copy(key, 0, node, 56 + tableLength + keyOffset, key.Length)
-            Array.Copy(value, 0, node, 4096 - 40 - valueOffset, value.Length)
+            Array.Copy(value, 0, node, If((nodeFlags And 1US) <> 0, 4096 - 40, 4096) - valueOffset, value.Length)
             Dim toc As Byte() = If(fixedSize, Concat(BitConverter.GetBytes(CUShort(keyOffset)), BitConverter.GetBytes(CUShort(valueOffset))), Concat(BitConverter.GetBytes(CUShort(keyOffset)), BitConverter.GetBytes(CUShort(key.Length)), BitConverter.GetBytes(CUShort(valueOffset)), BitConverter.GetBytes(CUShort(value.Length))))
             Array.Copy(toc, 0, node, 56 + toc.Length * i, toc.Length)
             keyOffset += key.Length
