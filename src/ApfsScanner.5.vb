@@ -23,16 +23,16 @@ Partial Friend NotInheritable Class ApfsScanner
             ReDim Preserve scanner.Contexts(version)
             scanner.Contexts(version) = Me
             Dim root As New LongPairRecord(scanner, 1UL, 0UL)
-            Call root.SetDescription(StringResolver.Lookup(-2108082290))
+            Call root.SetName(StringResolver.Lookup(-2108082290))
             rootNode = root
             Dim versionRoot As New LongPairRecord(scanner, 1UL, 0UL)
-            Call versionRoot.SetDescription(String.Format(StringResolver.Lookup(-2108082285), version))
+            Call versionRoot.SetName(String.Format(StringResolver.Lookup(-2108082285), version))
             fallbackNode = versionRoot
-            tileIndex = New OrderedBucketIndex(Of ULong, InternedString)(scanner.TileIndexBuckets)
-            tileData = New OrderedBucketIndex(Of FragmentKey, FragmentValue)(scanner.TileDataBuckets)
-            tileHints = New OrderedBucketIndex(Of ULong, FragmentIndexEntry)(scanner.TileHintBuckets)
-            stateMap = New OrderedBucketIndex(Of ULong, AnalysisBase.CacheRecord)(scanner.CacheRecords)
-            patchMap = New OrderedBucketIndex(Of ULong, EntryReference)(scanner.PatchBuckets)
+            tileIndex = New OrderedBucketIndex(Of ULong, InternedString)(scanner._stringIndex._resolver)
+            tileData = New OrderedBucketIndex(Of FragmentKey, FragmentValue)(scanner._fragmentIndex._resolver)
+            tileHints = New OrderedBucketIndex(Of ULong, FragmentIndexEntry)(scanner._fragmentEntryIndex._resolver)
+            stateMap = New OrderedBucketIndex(Of ULong, AnalysisBase.CacheRecord)(scanner._recordIndex._resolver)
+            patchMap = New OrderedBucketIndex(Of ULong, EntryReference)(scanner._referenceIndex._resolver)
         End Sub
 
 #Region "Clean-up and dispose"
@@ -205,7 +205,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 hintsByAddress = tileHints.GetBucketValues(objectId)
                 indexByAddress = tileIndex.GetBucketValues(objectId)
                 Dim bucket As SortedList(Of ULong, CacheKey) = Nothing
-                ' The bucket values are keys into owner.CacheRecords. A missing object uses the
+                ' The bucket values are keys into owner._recordIndex._resolver. A missing object uses the
                 ' shared empty bucket, which must stay empty for every caller.
                 If stateMap._buckets.TryGetValue(objectId, bucket) Then
                     stateKeysByAddress = bucket
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 ' Compression records, read from the object itself or from another object's data
                 For Each entry As KeyValuePair(Of ULong, CacheKey) In stateKeysByAddress
                     storedRecord = Nothing
-                    If owner.CacheRecords.TryGetItem(entry.Value, storedRecord) Then
+                    If owner._recordIndex._resolver.TryGetItem(entry.Value, storedRecord) Then
                         ' SourceObject 0 means the stored record is used as it stands. Otherwise
                         ' the compression header is read from the start of the source object's
                         ' data.
@@ -455,7 +455,7 @@ Partial Friend NotInheritable Class ApfsScanner
                     groupKey.Low = CULng(record.Kind)
                     Dim group As NodeBase = Nothing
                     If Not groupLookup.TryGetValue(groupKey, group) Then
-                        group = New NodeBase(owner, owner.Contexts.Length - 1, currentObject)
+                        group = New NodeBase(owner, Array.IndexOf(owner.Contexts, Me), currentObject)
                         Call groupLookup.Add(groupKey, group)
                         Call group.SetKind(record.Kind)
                         Dim parentFolder As LongPairRecord = Nothing
@@ -505,15 +505,15 @@ Partial Friend NotInheritable Class ApfsScanner
                         ' uncompressed size.
                         Call data.SetSize(data.Compression.UncompressedSize)
                     End If
-                    Call data.SetAccessTime(record.AccessTime)
+                    Call data.SetCreateTime(record.AccessTime)
                     Call data.SetModifyTime(record.ModifyTime)
                     Dim itemKey As CacheKey
                     itemKey.High = address
                     itemKey.Low = record.ComputeKey().Low
                     ' The first item for an address and key wins, and later duplicates are
                     ' ignored.
-                    If Not group.HasItem(itemKey) Then
-                        Call group.AddItem(itemKey, data)
+                    If Not group.Contains2(itemKey) Then
+                        Call group.Add2(itemKey, data)
                     End If
                 Next
             End SyncLock
@@ -559,10 +559,7 @@ Partial Friend NotInheritable Class ApfsScanner
             ' between threads.
             Call Parallel.ForEach(Of ULong, ScanState)(dirtyFlags,
                                                        Function() New ScanState(),
-                                                       Function(key As ULong, loopState As ParallelLoopState, state As ScanState) As ScanState
-                                                           Call ResolveItem(state, key)
-                                                           Return state
-                                                       End Function,
+                                                       AddressOf VisitKey,
                                                        Sub(state As ScanState)
                                                        End Sub)
 

@@ -383,7 +383,16 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
     TraceLog.WriteToFile(StringResolver.Lookup(-2108063877), aa.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
   End Sub
 
+  ''' <summary>
+  ''' A scan without its page (the tests under Mono, where the WPF page cannot load) reports to
+  ''' nobody; the page's call stands apart and is not inlined, so such a scan never compiles it.
+  ''' </summary>
   Friend Sub ReportProgress(ByVal name$, ByVal detail$, ByVal fraction#)
+    If Descriptor IsNot Nothing Then ReportToPage(name, detail, fraction)
+  End Sub
+
+  <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+  Private Sub ReportToPage(ByVal name$, ByVal detail$, ByVal fraction#)
     Descriptor.ReportFileProgress(name, detail, fraction)
   End Sub
 

@@ -38,8 +38,8 @@ Friend NotInheritable Class LongPairRecord
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
-    Friend Overrides Sub Load(ByVal scanner As IScanner)
-        MyBase.Load(scanner)
+    Friend Overrides Sub Deserialize(ByVal scanner As IScanner)
+        MyBase.Deserialize(scanner)
         Dim buffer As Byte()
         Dim offset As Integer
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
@@ -54,17 +54,25 @@ Friend NotInheritable Class LongPairRecord
                        (CULng(buffer(offset + 4)) << 32) Or (CULng(buffer(offset + 5)) << 40) Or (CULng(buffer(offset + 6)) << 48) Or (CULng(buffer(offset + 7)) << 56)
     End Sub
 
-    Friend Overrides Function GetDescription() As String
-        Dim text As String
-        If GetTextId() = 0 Then
-            text = String.Format(StringResolver.Lookup(-2108082905), _firstValue, _secondValue)
-        Else
-            text = StringInterner.Resolve(GetTextId())
-        End If
-        Return text
-    End Function
-
-    Friend Overrides Sub SetDescription(ByVal value As String)
-        MyBase.SetDescription(value)
+    ''' <summary>
+    ''' Names the folder by an interned name id; 0 stands for no name.
+    ''' </summary>
+    Friend Sub SetTextId(ByVal value As Integer)
+        If value <> 0 Then SetName(StringInterner.Resolve(value))
     End Sub
+
+    Friend Overrides Property Label As String
+        Get
+            Dim text As String
+            If String.IsNullOrEmpty(MyBase.Label) Then
+                text = String.Format(StringResolver.Lookup(-2108082905), _firstValue, _secondValue)
+            Else
+                text = MyBase.Label
+            End If
+            Return text
+        End Get
+        Set(ByVal value As String)
+            MyBase.Label = value
+        End Set
+    End Property
 End Class
