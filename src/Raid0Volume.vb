@@ -4,27 +4,17 @@
 Friend NotInheritable Class Raid0Volume
     Inherits RaidArray
 
-    Private _displayModel As String = "RAID 0"
 
-    Public Overrides Property DisplayModel As String
-        Get
-            Return _displayModel
-        End Get
-        Set(value As String)
-            _displayModel = value
-        End Set
-    End Property
+    Public Sub New()
+        DisplayModel = "RAID 0"
+    End Sub
 
     Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return StorageDevice2.DiskKind.Raid0
     End Function
 
     Friend Overrides Function GetDetectionKey() As String
-        Dim memberKeys As String = String.Empty
-        For i As Integer = 0 To Members.Count - 1
-            memberKeys &= Members(i).GetDetectionKey() & vbNewLine
-        Next
-        Return String.Format("RAID0 {0}" & vbNewLine & "{1}", GetBlockSize(), memberKeys)
+        Return String.Format("RAID0 {0}" & vbNewLine & "{1}", GetBlockSize(), GetMemberKeys())
     End Function
 
     ''' <summary>

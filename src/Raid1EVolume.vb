@@ -11,27 +11,17 @@ Friend NotInheritable Class Raid1EVolume
     End Enum
 
     Friend Layout As StripeMode
-    Private _displayModel As String = "RAID 1E"
 
-    Public Overrides Property DisplayModel As String
-        Get
-            Return _displayModel
-        End Get
-        Set(value As String)
-            _displayModel = value
-        End Set
-    End Property
+    Public Sub New()
+        DisplayModel = "RAID 1E"
+    End Sub
 
     Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return StorageDevice2.DiskKind.Raid1E
     End Function
 
     Friend Overrides Function GetDetectionKey() As String
-        Dim memberKeys As String = String.Empty
-        For i As Integer = 0 To Members.Count - 1
-            memberKeys &= Members(i).GetDetectionKey() & vbNewLine
-        Next
-        Return String.Format("RAID1E {0} {1}" & vbNewLine & "{2}", GetBlockSize(), Layout, memberKeys)
+        Return String.Format("RAID1E {0} {1}" & vbNewLine & "{2}", GetBlockSize(), Layout, GetMemberKeys())
     End Function
 
     Friend Overrides Function GetSize() As Long

@@ -179,6 +179,28 @@ Friend MustInherit Class RaidArray
         _busType = value
     End Sub
 
+    Private _displayModel As String
+
+    Public Overrides Property DisplayModel As String
+        Get
+            Return _displayModel
+        End Get
+        Set(value As String)
+            _displayModel = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The members' detection keys, each followed by a line break.
+    ''' </summary>
+    Protected Function GetMemberKeys() As String
+        Dim memberKeys As String = String.Empty
+        For i As Integer = 0 To Members.Count - 1
+            memberKeys &= Members(i).GetDetectionKey() & vbNewLine
+        Next
+        Return memberKeys
+    End Function
+
     Friend Overrides Function TryReadRaw(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
         Throw New InvalidOperationException()
     End Function

@@ -4,27 +4,17 @@
 Friend NotInheritable Class aqu
     Inherits RaidArray
 
-    Private _displayModel As String = "Span"
 
-    Public Overrides Property DisplayModel As String
-        Get
-            Return _displayModel
-        End Get
-        Set(value As String)
-            _displayModel = value
-        End Set
-    End Property
+    Public Sub New()
+        DisplayModel = "Span"
+    End Sub
 
     Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return StorageDevice2.DiskKind.RaidSpan
     End Function
 
     Friend Overrides Function GetDetectionKey() As String
-        Dim memberKeys As String = String.Empty
-        For i As Integer = 0 To Members.Count - 1
-            memberKeys &= Members(i).GetDetectionKey() & vbNewLine
-        Next
-        Return "Span" & vbNewLine & memberKeys
+        Return "Span" & vbNewLine & GetMemberKeys()
     End Function
 
     Friend Overrides Function GetSize() As Long
