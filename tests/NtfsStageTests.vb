@@ -22,13 +22,13 @@ Public Class NtfsStageTests
         Dim volume As FolderNode = host.Stages(2)(0).GetRoot().Subdirs.Single()
         Dim files As Dictionary(Of String, ArchiveFolder) = volume.Files.ToDictionary(Function(file) file.GetName())
 
-        Assert.Equal(Data(3, 200000), ScanEngineTests.ReadAll(files("big.bin")))
-        Assert.Equal(Data(2, 65536), ScanEngineTests.ReadAll(files("b.bin")))
+        Assert.Equal(ScanEngineTests.Data(3, 200000), ScanEngineTests.ReadAll(files("big.bin")))
+        Assert.Equal(ScanEngineTests.Data(2, 65536), ScanEngineTests.ReadAll(files("b.bin")))
         Assert.Equal(Small, ScanEngineTests.ReadAll(files("small.txt")))
         Assert.Equal(0L, files("a.bin").GetEntry(0).GetSize())
         Assert.True(files("gone.txt").IsDeleted())
         Assert.False(files("big.bin").IsDeleted())
-        Assert.Equal(Data(4, 20000), ScanEngineTests.ReadAll(files("gone.txt")))
+        Assert.Equal(ScanEngineTests.Data(4, 20000), ScanEngineTests.ReadAll(files("gone.txt")))
         Assert.False(files.ContainsKey("damaged.txt"))
         Assert.False(files.ContainsKey("torn.txt"))
         Assert.True(files("big.bin").GetTimestamp() > New Date(2020, 1, 1).Ticks)
@@ -38,18 +38,11 @@ Public Class NtfsStageTests
     Public Sub SavedNtfsScanReopensAndReads()
         Dim image As String = MakeImage()
         Dim host As HostContext = ScanEngineTests.Scan(image)
-        Dim saved As New MemoryStream()
-        BinaryIo.Output = saved
-        BinaryIo.Sequence = 0
-        host.WriteStateSnapshot()
-        saved.Position = 0
-        BinaryIo.Sequence = 0
-        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
-        reopened.ReadStateSnapshot()
+        Dim reopened As HostContext = ScanEngineTests.Reopen(host, image)
 
-        Assert.Equal(saved.Length, saved.Position)
+        Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
         Dim files As List(Of ArchiveFolder) = reopened.Stages(2)(0).GetRoot().Subdirs.Single().Files
-        Assert.Equal(Data(3, 200000), ScanEngineTests.ReadAll(files.Single(Function(file) file.GetName() = "big.bin")))
+        Assert.Equal(ScanEngineTests.Data(3, 200000), ScanEngineTests.ReadAll(files.Single(Function(file) file.GetName() = "big.bin")))
         Assert.Equal(Small, ScanEngineTests.ReadAll(files.Single(Function(file) file.GetName() = "small.txt")))
     End Sub
 
@@ -58,15 +51,14 @@ Public Class NtfsStageTests
     ''' nothing, so big.bin (200,000 bytes) lands in their holes and the space after: three runs.
     ''' </summary>
     Private Shared Function MakeImage() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "ntfs-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
+        Dim folder As String = ScanEngineTests.NewFolder()
         Dim image As String = Path.Combine(folder, "ntfs.img")
         Using stream As New FileStream(image, FileMode.Create)
             stream.SetLength(16 * 1048576)
         End Using
         ScanEngineTests.Run("mkntfs", "-F -f -q " & image)
         Dim names As String() = {"a.bin", "b.bin", "c.bin", "small.txt", "gone.txt", "damaged.txt", "torn.txt"}
-        Dim contents As Byte()() = {Data(1, 65536), Data(2, 65536), Data(1, 65536), Small, Data(4, 20000), Data(5, 3000), Small}
+        Dim contents As Byte()() = {ScanEngineTests.Data(1, 65536), ScanEngineTests.Data(2, 65536), ScanEngineTests.Data(1, 65536), Small, ScanEngineTests.Data(4, 20000), ScanEngineTests.Data(5, 3000), Small}
         For i As Integer = 0 To names.Length - 1
             Copy(folder, image, names(i), contents(i))
         Next
@@ -75,7 +67,7 @@ Public Class NtfsStageTests
         Copy(folder, image, "filler.bin", New Byte(CInt((clusters - 30) * 4096) - 1) {})
         ScanEngineTests.Run("ntfstruncate", image & " 64 0")
         ScanEngineTests.Run("ntfstruncate", image & " 66 0")
-        Copy(folder, image, "big.bin", Data(3, 200000))
+        Copy(folder, image, "big.bin", ScanEngineTests.Data(3, 200000))
 
         Using stream As New FileStream(image, FileMode.Open)
             Dim boot(511) As Byte
@@ -142,13 +134,6 @@ Public Class NtfsStageTests
         name.CopyTo(record, value + 66)
         BitConverter.GetBytes(used + grow).CopyTo(record, 24)
     End Sub
-
-    Private Shared Function Data(seed As Integer, length As Integer) As Byte()
-        Dim bytes As Byte() = New Byte(length - 1) {}
-        Dim random As New Random(seed)
-        random.NextBytes(bytes)
-        Return bytes
-    End Function
 
     Private Shared Sub Copy(folder As String, image As String, name As String, data As Byte())
         Dim source As String = Path.Combine(folder, name)

@@ -102,21 +102,14 @@ Public Class ScanEngineTests
         Next
         Dim host As HostContext = Scan(image)
 
-        Dim saved As New MemoryStream()
-        BinaryIo.Output = saved
-        BinaryIo.Sequence = 0
-        host.WriteStateSnapshot()
-        saved.Position = 0
-        BinaryIo.Sequence = 0
-        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
-        reopened.ReadStateSnapshot()
-
+        Dim reopened As HostContext = Reopen(host, image)
+        Dim saved As Stream = BinaryIo.Output
         Assert.Equal(saved.Length, saved.Position)
         Assert.Equal(Describe(host.GetHostReference()), Describe(reopened.GetHostReference()))
         Assert.Equal(Notes, ReadAll(FilesByName(reopened.Stages(0)(0).GetRoot())("Meeting notes.txt")))
 
         ' A damaged save is refused rather than read as another tree.
-        Dim damaged As Byte() = saved.ToArray()
+        Dim damaged As Byte() = CType(saved, MemoryStream).ToArray()
         damaged(damaged.Length - 1) = CByte(damaged(damaged.Length - 1) Xor 1)
         BinaryIo.Output = New MemoryStream(damaged)
         BinaryIo.Sequence = 0
@@ -164,6 +157,27 @@ Public Class ScanEngineTests
         Return text.Append(")").ToString()
     End Function
 
+    ''' <summary>
+    ''' Saves the scan as the recovery page does and reads it back into a new HostContext.
+    ''' </summary>
+    Friend Shared Function Reopen(host As HostContext, image As String) As HostContext
+        BinaryIo.Output = New MemoryStream()
+        BinaryIo.Sequence = 0
+        host.WriteStateSnapshot()
+        BinaryIo.Output.Position = 0
+        BinaryIo.Sequence = 0
+        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
+        reopened.ReadStateSnapshot()
+        Return reopened
+    End Function
+
+    Friend Shared Function Data(seed As Integer, length As Integer) As Byte()
+        Dim bytes As Byte() = New Byte(length - 1) {}
+        Dim random As New Random(seed)
+        random.NextBytes(bytes)
+        Return bytes
+    End Function
+
     Friend Shared Function ReadAll(file As ArchiveFolder) As Byte()
         Dim data As Byte() = New Byte(CInt(file.GetEntry(0).GetSize()) - 1) {}
         file.BeginRead(file.GetTag(), 0)
@@ -177,9 +191,7 @@ Public Class ScanEngineTests
     ''' A JPEG start (FF D8 FF E0) followed by bytes that differ per seed.
     ''' </summary>
     Friend Shared Function Jpeg(seed As Integer, length As Integer) As Byte()
-        Dim data As Byte() = New Byte(length - 1) {}
-        Dim random As New Random(seed)
-        random.NextBytes(data)
+        Dim data As Byte() = ScanEngineTests.Data(seed, length)
         data(0) = &HFF : data(1) = &HD8 : data(2) = &HFF : data(3) = &HE0
         Return data
     End Function
@@ -200,6 +212,10 @@ Public Class ScanEngineTests
     Friend Shared Function Run(tool As String, arguments As String) As String
         Dim info As New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         info.EnvironmentVariables("MTOOLS_SKIP_CHECK") = "1"
+        ' mkfs.xfs refuses volumes under 300 MB unless it is told that it runs for tests.
+        info.EnvironmentVariables("TEST_DIR") = "1"
+        info.EnvironmentVariables("TEST_DEV") = "1"
+        info.EnvironmentVariables("QA_CHECK_FS") = "1"
         Using process As Process = Process.Start(info)
             Dim output As String = process.StandardOutput.ReadToEnd()
             Dim errors As String = process.StandardError.ReadToEnd()

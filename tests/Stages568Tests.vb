@@ -8,9 +8,8 @@ Public Class Stages568Tests
     Public Sub ExtScanListsFoldersFilesAndTheDeletedOneAndPassesOverABadChecksum()
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim tree As String = MakeTree(folder, 70000)
-        File.WriteAllBytes(Path.Combine(tree, "gone.bin"), Data(3, 9000))
-        Dim photo As Byte() = Data(4, 8192)
-        photo(0) = &HFF : photo(1) = &HD8 : photo(2) = &HFF : photo(3) = &HE0
+        File.WriteAllBytes(Path.Combine(tree, "gone.bin"), ScanEngineTests.Data(3, 9000))
+        Dim photo As Byte() = ScanEngineTests.Jpeg(4, 8192)
         File.WriteAllBytes(Path.Combine(tree, "photo.jpg"), photo)
         Dim image As String = Path.Combine(folder, "ext4.img")
         ScanEngineTests.Run("mkfs.ext4", String.Format("-q -b 4096 -d {0} {1} 4M", tree, image))
@@ -23,22 +22,15 @@ Public Class Stages568Tests
         Assert.Equal(photo, ScanEngineTests.ReadAll(files("photo.jpg")))
         Assert.Empty(ScanEngineTests.FilesByName(host.Stages(10)(0).GetRoot()))
         Assert.Equal("docs", files("notes.bin").GetParent().GetParent().GetName())
-        Assert.Equal(Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
-        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+        Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(ScanEngineTests.Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
         Assert.False(files("small.txt").IsDeleted())
         Assert.True(files("gone.bin").IsDeleted())
-        Assert.Equal(Data(3, 9000), ScanEngineTests.ReadAll(files("gone.bin")))
+        Assert.Equal(ScanEngineTests.Data(3, 9000), ScanEngineTests.ReadAll(files("gone.bin")))
 
         ' A saved scan reopens with the files' ranges and the volumes found.
-        Dim saved As New MemoryStream()
-        BinaryIo.Output = saved
-        BinaryIo.Sequence = 0
-        host.WriteStateSnapshot()
-        BinaryIo.Output = New MemoryStream(saved.ToArray())
-        BinaryIo.Sequence = 0
-        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
-        reopened.ReadStateSnapshot()
-        Assert.Equal(Data(1, 70000), ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(reopened.Stages(6)(0).GetRoot())("notes.bin")))
+        Dim reopened As HostContext = ScanEngineTests.Reopen(host, image)
+        Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(reopened.Stages(6)(0).GetRoot())("notes.bin")))
         reopened.Stages(6)(0).SetIdle(True)
         Assert.True(ScanEngineTests.FilesByName(reopened.Stages(6)(0).GetRoot()).ContainsKey("notes.bin"))
 
@@ -57,8 +49,8 @@ Public Class Stages568Tests
 
         ' 300000 bytes in 1 KiB blocks run through the double indirect block.
         Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot())
-        Assert.Equal(Data(1, 300000), ScanEngineTests.ReadAll(files("notes.bin")))
-        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+        Assert.Equal(ScanEngineTests.Data(1, 300000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(ScanEngineTests.Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
     End Sub
 
     <Fact>
@@ -66,7 +58,7 @@ Public Class Stages568Tests
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim tree As String = MakeTree(folder, 5000000)
         For i As Integer = 1 To 30
-            File.WriteAllBytes(Path.Combine(tree, "docs", String.Format("name number {0} with a long name.txt", i)), Data(i, 5000))
+            File.WriteAllBytes(Path.Combine(tree, "docs", String.Format("name number {0} with a long name.txt", i)), ScanEngineTests.Data(i, 5000))
         Next
         Dim image As String = Path.Combine(folder, "f2fs.img")
         Using stream As New FileStream(image, FileMode.Create)
@@ -82,9 +74,9 @@ Public Class Stages568Tests
         Assert.Equal(32, files.Count)
         Assert.Equal("deep", files("notes.bin").GetParent().GetName())
         Assert.Equal("docs", files("name number 30 with a long name.txt").GetParent().GetName())
-        Assert.Equal(Data(1, 5000000), ScanEngineTests.ReadAll(files("notes.bin")))
-        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
-        Assert.Equal(Data(30, 5000), ScanEngineTests.ReadAll(files("name number 30 with a long name.txt")))
+        Assert.Equal(ScanEngineTests.Data(1, 5000000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(ScanEngineTests.Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+        Assert.Equal(ScanEngineTests.Data(30, 5000), ScanEngineTests.ReadAll(files("name number 30 with a long name.txt")))
 
         ' With the second copy's magic broken too, no volume is found.
         bytes(1024 + 4096) = CByte(bytes(1024 + 4096) Xor 1)
@@ -107,8 +99,8 @@ Public Class Stages568Tests
         Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(root)
         Assert.Same(root, files("small.txt").GetParent())
         Assert.Equal("deep", files("notes.bin").GetParent().GetName())
-        Assert.Equal(Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
-        Assert.Equal(Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+        Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
+        Assert.Equal(ScanEngineTests.Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
     End Sub
 
     ''' <summary>
@@ -117,16 +109,9 @@ Public Class Stages568Tests
     Private Shared Function MakeTree(folder As String, notesLength As Integer) As String
         Dim tree As String = Path.Combine(folder, "tree")
         Directory.CreateDirectory(Path.Combine(tree, "docs", "deep"))
-        File.WriteAllBytes(Path.Combine(tree, "docs", "deep", "notes.bin"), Data(1, notesLength))
-        File.WriteAllBytes(Path.Combine(tree, "small.txt"), Data(2, 300))
+        File.WriteAllBytes(Path.Combine(tree, "docs", "deep", "notes.bin"), ScanEngineTests.Data(1, notesLength))
+        File.WriteAllBytes(Path.Combine(tree, "small.txt"), ScanEngineTests.Data(2, 300))
         Return tree
-    End Function
-
-    Private Shared Function Data(seed As Integer, length As Integer) As Byte()
-        Dim bytes As Byte() = New Byte(length - 1) {}
-        Dim random As New Random(seed)
-        random.NextBytes(bytes)
-        Return bytes
     End Function
 
 End Class

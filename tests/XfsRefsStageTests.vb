@@ -10,7 +10,7 @@ Imports Views
 Public Class XfsRefsStageTests
 
     Private Shared ReadOnly Notes As Byte() = Encoding.ASCII.GetBytes("notes kept in a folder")
-    Private Shared ReadOnly Big As Byte() = RandomBytes(1, 300000)
+    Private Shared ReadOnly Big As Byte() = ScanEngineTests.Data(1, 300000)
 
     ''' <summary>
     ''' mkfs.xfs fills the image from a protofile, each file in one extent; xfs_db then splits
@@ -19,11 +19,11 @@ Public Class XfsRefsStageTests
     ''' </summary>
     <Fact>
     Public Sub XfsScanListsFoldersAndFilesAndReadsTheirData()
-        Dim three As Byte() = RandomBytes(2, 12288)
+        Dim three As Byte() = ScanEngineTests.Data(2, 12288)
         Dim image As String = XfsImage(three)
-        Dim extent As Match = Regex.Match(Output("xfs_db", String.Format("-r -c ""path /three.bin"" -c ""p u3.bmx"" {0}", image)), "0:\[0,(\d+),3,0\]")
+        Dim extent As Match = Regex.Match(ScanEngineTests.Run("xfs_db", String.Format("-r -c ""path /three.bin"" -c ""p u3.bmx"" {0}", image)), "0:\[0,(\d+),3,0\]")
         Assert.True(extent.Success)
-        Output("xfs_db", String.Format("-x -c ""path /three.bin"" -c ""write core.nextents 2"" -c ""write u3.bmx[0].blockcount 1"" -c ""write u3.bmx[1].startoff 2"" -c ""write u3.bmx[1].startblock {0}"" -c ""write u3.bmx[1].blockcount 1"" {1}", CLng(extent.Groups(1).Value) + 2, image))
+        ScanEngineTests.Run("xfs_db", String.Format("-x -c ""path /three.bin"" -c ""write core.nextents 2"" -c ""write u3.bmx[0].blockcount 1"" -c ""write u3.bmx[1].startoff 2"" -c ""write u3.bmx[1].startblock {0}"" -c ""write u3.bmx[1].blockcount 1"" {1}", CLng(extent.Groups(1).Value) + 2, image))
         Array.Clear(three, 4096, 4096)
 
         Dim host As HostContext = ScanEngineTests.Scan(image)
@@ -36,7 +36,7 @@ Public Class XfsRefsStageTests
         Assert.Equal(Notes, ScanEngineTests.ReadAll(files("notes.txt")))
         Assert.Equal(Big, ScanEngineTests.ReadAll(files("big.bin")))
         Assert.Equal(three, ScanEngineTests.ReadAll(files("three.bin")))
-        Assert.Equal(three, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(Reopen(host, image).Stages(7)(0).GetRoot())("three.bin")))
+        Assert.Equal(three, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Reopen(host, image).Stages(7)(0).GetRoot())("three.bin")))
     End Sub
 
     ''' <summary>
@@ -46,8 +46,8 @@ Public Class XfsRefsStageTests
     ''' </summary>
     <Fact>
     Public Sub XfsFileOfADamagedFolderGoesToTheLostFolder()
-        Dim image As String = XfsImage(RandomBytes(2, 12288))
-        Output("xfs_db", String.Format("-x -c ""path /docs"" -c ""write -d core.magic 0"" {0}", image))
+        Dim image As String = XfsImage(ScanEngineTests.Data(2, 12288))
+        ScanEngineTests.Run("xfs_db", String.Format("-x -c ""path /docs"" -c ""write -d core.magic 0"" {0}", image))
 
         Dim root As FolderNode = ScanEngineTests.Scan(image).Stages(7)(0).GetRoot()
 
@@ -74,7 +74,7 @@ Public Class XfsRefsStageTests
         Using stream As New FileStream(image, FileMode.Create)
             stream.SetLength(64 * 1048576)
         End Using
-        Output("mkfs.xfs", String.Format("-q -p {0} {1}", proto, image))
+        ScanEngineTests.Run("mkfs.xfs", String.Format("-q -p {0} {1}", proto, image))
         Return image
     End Function
 
@@ -123,7 +123,7 @@ Public Class XfsRefsStageTests
         report.ReadData(report.GetTag(), 0, first.Length, first, 0, 1)
         report.EndRead(report.GetTag(), 1)
         Assert.Equal(older, first)
-        Assert.Equal(text, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(Reopen(host, image).Stages(3)(0).GetRoot())("report.txt")))
+        Assert.Equal(text, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Reopen(host, image).Stages(3)(0).GetRoot())("report.txt")))
     End Sub
 
     ''' <summary>
@@ -211,43 +211,5 @@ Public Class XfsRefsStageTests
 
     Private Shared Function Join(ParamArray parts As Byte()()) As Byte()
         Return parts.SelectMany(Function(part) part).ToArray()
-    End Function
-
-    ''' <summary>
-    ''' Saves the scan as the recovery page does and reads it back into a new HostContext.
-    ''' </summary>
-    Private Shared Function Reopen(host As HostContext, image As String) As HostContext
-        BinaryIo.Output = New MemoryStream()
-        BinaryIo.Sequence = 0
-        host.WriteStateSnapshot()
-        BinaryIo.Output.Position = 0
-        BinaryIo.Sequence = 0
-        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
-        reopened.ReadStateSnapshot()
-        Return reopened
-    End Function
-
-    Private Shared Function RandomBytes(seed As Integer, length As Integer) As Byte()
-        Dim data As Byte() = New Byte(length - 1) {}
-        Call New Random(seed).NextBytes(data)
-        Return data
-    End Function
-
-    ''' <summary>
-    ''' Runs a tool and returns what it printed. mkfs.xfs refuses volumes under 300 MB unless it is
-    ''' told that it runs for tests.
-    ''' </summary>
-    Private Shared Function Output(tool As String, arguments As String) As String
-        Dim info As New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        info.EnvironmentVariables("TEST_DIR") = "1"
-        info.EnvironmentVariables("TEST_DEV") = "1"
-        info.EnvironmentVariables("QA_CHECK_FS") = "1"
-        Using process As Process = Process.Start(info)
-            Dim text As String = process.StandardOutput.ReadToEnd()
-            Dim errors As String = process.StandardError.ReadToEnd()
-            process.WaitForExit()
-            Assert.True(process.ExitCode = 0, tool & ": " & errors & text)
-            Return text
-        End Using
     End Function
 End Class
