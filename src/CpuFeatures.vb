@@ -1,8 +1,8 @@
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' Processor features that pick the native code paths. Windows reports them through
-''' IsProcessorFeaturePresent; where that call is missing, no feature is set.
+''' Processor features that pick the native code paths, as Windows reports them through
+''' IsProcessorFeaturePresent.
 ''' </summary>
 Friend NotInheritable Class CpuFeatures
 
@@ -25,11 +25,8 @@ Friend NotInheritable Class CpuFeatures
     End Function
 
     Shared Sub New()
-        Try
-            ' 40 is PF_AVX2_INSTRUCTIONS_AVAILABLE.
-            If IsProcessorFeaturePresent(40) Then icg = icg Or CpuFlags.AVX2
-        Catch
-        End Try
+        ' 40 is PF_AVX2_INSTRUCTIONS_AVAILABLE.
+        If IsProcessorFeaturePresent(40) Then icg = icg Or CpuFlags.AVX2
     End Sub
 
     Friend Shared ReadOnly Property Summary As String

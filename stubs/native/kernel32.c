@@ -1,5 +1,5 @@
 /* Stand-in for the kernel32.dll functions that the program calls (NativeMethods3 and
- * Helpers.GetCurrentProcessorNumber), built as libkernel32.so for Mono; App.config maps
+ * Helpers.GetCurrentProcessorNumber, CpuFeatures), built as libkernel32.so for Mono; App.config maps
  * "kernel32.dll" to it. A handle is a file descriptor, as Mono's own file handles are.
  * Files opened by path behave as on Windows: read, write, size, seek, overlapped requests that
  * complete at once, sparse files and zeroed ranges. A device path ("\\.\PhysicalDrive0") fails
@@ -317,4 +317,10 @@ uint32_t GetCurrentProcessorNumber(void)
 {
     int cpu = sched_getcpu();
     return cpu < 0 ? 0 : (uint32_t)cpu;
+}
+
+/* 40 is PF_AVX2_INSTRUCTIONS_AVAILABLE; other features are not reported. */
+int32_t IsProcessorFeaturePresent(uint32_t feature)
+{
+    return feature == 40 && __builtin_cpu_supports("avx2");
 }
