@@ -24,23 +24,9 @@ Friend NotInheritable Class Raid0Volume
         Return (MinimumOrder >> _blockShift << _blockShift) * Members.Count
     End Function
 
-    ''' <summary>
-    ''' Every block is read even when an earlier one fails; the result is False if any failed.
-    ''' </summary>
     Protected Overrides Function TryReadAt(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
-        If Not TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Normal) Then Return False
-        Dim result As Boolean = True
         Dim memberCount As Long = Members.Count
-        Do While count > 0
-            Dim block As Long = offset >> _blockShift
-            Dim inBlock As Long = offset And _blockMask
-            Dim chunk As Long = Math.Min(count, GetBlockSize() - inBlock)
-            Dim memberOffset As Long = (block \ memberCount << _blockShift) + inBlock
-            If Not Members(CInt(block Mod memberCount)).TryReadCached(memberOffset, buffer, chunk, bufferOffset, flags) Then result = False
-            offset += chunk
-            bufferOffset = CInt(bufferOffset + chunk)
-            count -= chunk
-        Loop
-        Return result
+        Return ReadByBlock(offset, buffer, count, bufferOffset,
+            Function(block, inBlock, chunk, at) Members(CInt(block Mod memberCount)).TryReadCached((block \ memberCount << _blockShift) + inBlock, buffer, chunk, at, flags))
     End Function
 End Class

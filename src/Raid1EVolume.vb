@@ -29,21 +29,13 @@ Friend NotInheritable Class Raid1EVolume
     End Function
 
     Protected Overrides Function TryReadAt(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
-        If Not TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Normal) Then Return False
-        Dim result As Boolean = True
         Dim memberCount As Long = Members.Count
-        Do While count > 0
-            Dim inBlock As Long = offset And _blockMask
-            Dim chunk As Long = Math.Min(count, GetBlockSize() - inBlock)
-            Dim copyIndex As Long = (offset >> _blockShift) * 2
-            If Not Members(CInt(copyIndex Mod memberCount)).TryReadCached((copyIndex \ memberCount << _blockShift) + inBlock, buffer, chunk, bufferOffset, flags) Then
+        Return ReadByBlock(offset, buffer, count, bufferOffset,
+            Function(block, inBlock, chunk, at)
+                Dim copyIndex As Long = block * 2
+                If Members(CInt(copyIndex Mod memberCount)).TryReadCached((copyIndex \ memberCount << _blockShift) + inBlock, buffer, chunk, at, flags) Then Return True
                 copyIndex += 1
-                If Not Members(CInt(copyIndex Mod memberCount)).TryReadCached((copyIndex \ memberCount << _blockShift) + inBlock, buffer, chunk, bufferOffset, flags) Then result = False
-            End If
-            offset += chunk
-            bufferOffset = CInt(bufferOffset + chunk)
-            count -= chunk
-        Loop
-        Return result
+                Return Members(CInt(copyIndex Mod memberCount)).TryReadCached((copyIndex \ memberCount << _blockShift) + inBlock, buffer, chunk, at, flags)
+            End Function)
     End Function
 End Class

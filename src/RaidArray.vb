@@ -201,6 +201,25 @@ Friend MustInherit Class RaidArray
         Return memberKeys
     End Function
 
+    ''' <summary>
+    ''' Reads block by block. readBlock gets the block number, the offset inside the block, the
+    ''' byte count and the buffer offset, and returns False when its read fails. Every block is
+    ''' read even when an earlier one fails; the result is False if any failed.
+    ''' </summary>
+    Protected Function ReadByBlock(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, readBlock As Func(Of Long, Long, Long, Integer, Boolean)) As Boolean
+        If Not TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Normal) Then Return False
+        Dim result As Boolean = True
+        Do While count > 0
+            Dim inBlock As Long = offset And _blockMask
+            Dim chunk As Long = Math.Min(count, GetBlockSize() - inBlock)
+            If Not readBlock(offset >> _blockShift, inBlock, chunk, bufferOffset) Then result = False
+            offset += chunk
+            bufferOffset = CInt(bufferOffset + chunk)
+            count -= chunk
+        Loop
+        Return result
+    End Function
+
     Friend Overrides Function TryReadRaw(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
         Throw New InvalidOperationException()
     End Function

@@ -55,21 +55,12 @@ Friend NotInheritable Class bcp
     End Sub
 
     Protected Overrides Function TryReadAt(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, flags As Integer) As Boolean
-        If Not TryReadFull(offset, buffer, count, bufferOffset, StorageDevice2.AccessMode.Normal) Then Return False
-        Dim result As Boolean = True
-        Do While count > 0
-            Dim inBlock As Long = offset And _blockMask
-            Dim chunk As Long = Math.Min(count, GetBlockSize() - inBlock)
-            Dim mapped As Long
-            If Entries.TryGetValue(offset >> _blockShift, mapped) Then
-                If Not Members(0).TryReadCached((mapped << _blockShift) + inBlock, buffer, chunk, bufferOffset, flags) Then result = False
-            Else
-                Array.Clear(buffer, bufferOffset, CInt(chunk))
-            End If
-            offset += chunk
-            bufferOffset = CInt(bufferOffset + chunk)
-            count -= chunk
-        Loop
-        Return result
+        Return ReadByBlock(offset, buffer, count, bufferOffset,
+            Function(block, inBlock, chunk, at)
+                Dim mapped As Long
+                If Entries.TryGetValue(block, mapped) Then Return Members(0).TryReadCached((mapped << _blockShift) + inBlock, buffer, chunk, at, flags)
+                Array.Clear(buffer, at, CInt(chunk))
+                Return True
+            End Function)
     End Function
 End Class
