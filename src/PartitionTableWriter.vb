@@ -16,14 +16,9 @@ Friend NotInheritable Class PartitionTableWriter
         Return False
     End Function
 
-    Public Overrides Property DisplayModel As String
-        Get
-            Return "Cached volume"
-        End Get
-        Set(value As String)
-            Throw New NotSupportedException()
-        End Set
-    End Property
+    Public Sub New()
+        DisplayModel = "Cached volume"
+    End Sub
 
     Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return StorageDevice2.DiskKind.SynologyCached

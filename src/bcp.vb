@@ -8,14 +8,9 @@ Friend NotInheritable Class bcp
     Friend Entries As New Dictionary(Of Long, Long)
     Friend VirtualSize As Long
 
-    Public Overrides Property DisplayModel As String
-        Get
-            Return "Thin"
-        End Get
-        Set(value As String)
-            Throw New NotSupportedException()
-        End Set
-    End Property
+    Public Sub New()
+        DisplayModel = "Thin"
+    End Sub
 
     Friend Overrides Function GetDiskKind() As StorageDevice2.DiskKind
         Return StorageDevice2.DiskKind.DmThin
