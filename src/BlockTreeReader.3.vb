@@ -229,7 +229,7 @@ Partial Public NotInheritable Class BlockTreeReader
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
             ' bytes refers to the shared buffer rather than a copy, so the checksum has to be
-            ' decoded before the next ReadInto overwrites it.
+            ' decoded before the next ReadExact overwrites it.
             Dim bytes() As Byte = BinaryIo.Buffer
             result.Checksum = CULng(bytes(0)) Or
                 (CULng(bytes(1)) << 8) Or

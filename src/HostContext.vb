@@ -272,7 +272,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
   ''' <summary>
   ''' A marker is the constant plus a 16-bit sequence number that wraps from 65535 to 0. Reading
-  ''' must start from the same MarkerSequence as writing did.
+  ''' must start from the same BinaryIo.Sequence as writing did.
   ''' </summary>
   Private Shared Sub WriteMarker()
     WriteInt32(StateMarker)
