@@ -12,9 +12,9 @@ Public Class RaidPagesTests
     <Fact>
     Public Sub Raid5LayoutFromPagesReadsBackImage()
         Const Lead As Integer = 1024
-        Dim data As Byte() = RaidTests.KnownBytes(24 * RaidTests.Stripe)
+        Dim data As Byte() = ScanEngineTests.Data(12, 24 * RaidTests.Stripe)
         Dim cut As Byte()() = RaidTests.Cut(data, ForwardAsymmetric, 0)
-        Dim junk As Byte() = RaidTests.KnownBytes(Lead)
+        Dim junk As Byte() = ScanEngineTests.Data(12, Lead)
         Dim shuffled As New List(Of Byte())
         For Each member As Integer In {2, 0, 3, 1}
             Dim image(Lead + cut(member).Length - 1) As Byte

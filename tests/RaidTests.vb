@@ -6,12 +6,6 @@ Public Class RaidTests
     ' data block of the cycle that the member holds in that row, -1 its parity block.
     Private Shared ReadOnly LeftSymmetric As Integer(,) = {{0, 1, -1}, {3, -1, 2}, {-1, 4, 5}}
 
-    Friend Shared Function KnownBytes(size As Integer) As Byte()
-        Dim data(size - 1) As Byte
-        Call New Random(12).NextBytes(data)
-        Return data
-    End Function
-
     ' Cuts members from data by a layout grid that repeats every grid row count; each member is
     ' given extra zero sectors after its data.
     Friend Shared Function Cut(data As Byte(), grid As Integer(,), extraSectors As Integer) As Byte()()
@@ -50,8 +44,7 @@ Public Class RaidTests
 
     ' Writes each member to an image file and opens it as the program opens images.
     Friend Shared Function Open(members As Byte()()) As List(Of StorageDevice2)
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "raidtests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
+        Dim folder As String = ScanEngineTests.NewFolder()
         Dim devices As New List(Of StorageDevice2)
         For i As Integer = 0 To members.Length - 1
             Dim name As String = Path.Combine(folder, "member" & i & ".img")
@@ -74,7 +67,7 @@ Public Class RaidTests
     ' the order 1, 2, 0 hold blocks 0, 1, 2 of each row.
     <Fact>
     Public Sub Raid0ReadsBackOriginal()
-        Dim data As Byte() = KnownBytes(9 * Stripe)
+        Dim data As Byte() = ScanEngineTests.Data(12, 9 * Stripe)
         Dim files As List(Of StorageDevice2) = Open(Cut(data, {{2, 0, 1}}, 0))
         Dim volume As New Raid0Volume()
         volume.SetBlockSize(Stripe)
@@ -87,7 +80,7 @@ Public Class RaidTests
     ' stand-in for a missing column).
     <Fact>
     Public Sub Raid5ReadsBackOriginalWithAndWithoutMissingMember()
-        Dim data As Byte() = KnownBytes(12 * Stripe)
+        Dim data As Byte() = ScanEngineTests.Data(12, 12 * Stripe)
         Dim files As List(Of StorageDevice2) = Open(Cut(data, LeftSymmetric, 0))
         Dim memberSize As Long = files(0).GetSize()
         For Each missing As StorageDevice2 In New StorageDevice2() {Nothing, New DiskSegment(memberSize), New ParityStripeSet(New List(Of StorageDevice2) From {files(0), files(2)})}
@@ -105,7 +98,7 @@ Public Class RaidTests
     ' scanner sets it up for rotating parity N with data continuation.
     <Fact>
     Public Sub Raid6ReadsBackOriginal()
-        Dim data As Byte() = KnownBytes(16 * Stripe)
+        Dim data As Byte() = ScanEngineTests.Data(12, 16 * Stripe)
         Dim files As List(Of StorageDevice2) = Open(Cut(data, {{0, 1, -1, -1}, {3, -1, -1, 2}, {-1, -1, 4, 5}, {-1, 6, 7, -1}}, 0))
         Dim volume As New Raid6Volume()
         volume.SetBlockSize(Stripe)
@@ -121,7 +114,7 @@ Public Class RaidTests
     ' from their second copy.
     <Fact>
     Public Sub Raid1EReadsSecondCopyOfMissingMember()
-        Dim data As Byte() = KnownBytes(6 * Stripe)
+        Dim data As Byte() = ScanEngineTests.Data(12, 6 * Stripe)
         Dim members As Byte()() = {New Byte(4 * Stripe - 1) {}, New Byte(4 * Stripe - 1) {}, New Byte(4 * Stripe - 1) {}}
         For chunk As Integer = 0 To 11
             Array.Copy(data, (chunk \ 2) * Stripe, members(chunk Mod 3), (chunk \ 3) * Stripe, Stripe)
@@ -215,7 +208,7 @@ Public Class RaidTests
     ' set that the members' metadata describe, under the name its table gives.
     <Fact>
     Public Sub AnalyzeChainAssemblesDetectedMembers()
-        Dim data As Byte() = KnownBytes(12 * Stripe)
+        Dim data As Byte() = ScanEngineTests.Data(12, 12 * Stripe)
         Dim items As New List(Of Object)(Open(WithMetadata(Cut(data, LeftSymmetric, 7), 48)))
         Dim before As Integer = PageGroups.OpenedPages.Count
         RaidScanner.TraceList(items)
@@ -234,7 +227,7 @@ Public Class RaidTests
     ' placeholder, and the set still reads back through parity.
     <Fact>
     Public Sub MemberWithWrongMagicIsNotTaken()
-        Dim data As Byte() = KnownBytes(12 * Stripe)
+        Dim data As Byte() = ScanEngineTests.Data(12, 12 * Stripe)
         Dim members As Byte()() = WithMetadata(Cut(data, LeftSymmetric, 7), 48)
         members(1)(members(1).Length - 512) = &HDF
         Dim devices As List(Of StorageDevice2) = Open(members)
