@@ -5,11 +5,7 @@
 Public Class ImagingTests
     Implements IDisposable
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "imaging-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-    End Sub
+    Private ReadOnly _folder As String = ScanEngineTests.NewFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(_folder, True)

@@ -3,11 +3,7 @@
 Public Class PagesTests
     Implements IDisposable
 
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "pages-" & Guid.NewGuid().ToString("N"))
-
-    Public Sub New()
-        Directory.CreateDirectory(_folder)
-    End Sub
+    Private ReadOnly _folder As String = ScanEngineTests.NewFolder()
 
     Public Sub Dispose() Implements IDisposable.Dispose
         PageGroups.OpenedPages.Clear()
