@@ -91,9 +91,9 @@ Partial Public NotInheritable Class BlockMerger
                     ' After sorting, only the last candidate is extended in this pass.
                     FirstSourceSector = CandidateSourceList(CandidateSourceList.Count - 1)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108093340), FirstSourceSector, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    For cnnt = 0 To FirstSourceSector.Refs.Length - 1
+                    For cnnt = 0 To FirstSourceSector.Stripes.Length - 1
 
-                        TraceLog.WriteToFile(StringResolver.Lookup(-2108093372), cnnt, FirstSourceSector.Refs(cnnt), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        TraceLog.WriteToFile(StringResolver.Lookup(-2108093372), cnnt, FirstSourceSector.Stripes(cnnt), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Next
                     ComputeStripeGeometry(FirstSourceSector, stripeFirst, SecToRead, stripeLast, True)
 
@@ -146,7 +146,7 @@ Partial Public NotInheritable Class BlockMerger
                                     resind.Clear()
                                     s8d.Clear()
 
-                                    FirstSourceSector.MapOffset(this << 12, Nothing, resind, s8d)
+                                    FirstSourceSector.Resolve(this << 12, Nothing, resind, s8d)
                                     Trace.Assert(resind.Count = s8d.Count)
 
 
@@ -173,9 +173,9 @@ Partial Public NotInheritable Class BlockMerger
                                     If lastSourceIndex >= 0 Then
                                         ' physOffset is a byte offset, so shifting by 9 gives a
                                         ' 512-byte sector number.
-                                        Devices(lastSourceIndex).Read(physOffset >> 9, checksum)
+                                        _checksumRecords(lastSourceIndex).ReadElement(physOffset >> 9, checksum)
 
-                                        pVolumeSession.HeaderMap.Read(this, header)
+                                        pVolumeSession.HeaderStore.ReadElement(this, header)
 
                                         AllDone = False
 
@@ -183,43 +183,43 @@ Partial Public NotInheritable Class BlockMerger
                                         ' A header counts as empty when all lengths are zero, or
                                         ' when any slot with a positive length carries 0 or one of
                                         ' the listed hash values.
-                                        If header.LengthA = 0 AndAlso header.LengthB = 0 AndAlso header.LengthC = 0 Then
+                                        If header.Gen4 = 0 AndAlso header.Gen8 = 0 AndAlso header.Gen32 = 0 Then
                                             headerEmpty = True
-                                        ElseIf header.LengthA > 0 AndAlso (header.HashA = 0UI OrElse header.HashA = 2566472073UI OrElse header.HashA = 633470483UI) Then
+                                        ElseIf header.Gen4 > 0 AndAlso (header.Sum4 = 0UI OrElse header.Sum4 = 2566472073UI OrElse header.Sum4 = 633470483UI) Then
                                             headerEmpty = True
-                                        ElseIf header.LengthB > 0 AndAlso (header.HashB = 0UI OrElse header.HashB = 853064667UI OrElse header.HashB = 1115828767UI) Then
+                                        ElseIf header.Gen8 > 0 AndAlso (header.Sum8 = 0UI OrElse header.Sum8 = 853064667UI OrElse header.Sum8 = 1115828767UI) Then
                                             headerEmpty = True
-                                        ElseIf header.LengthC > 0 AndAlso (header.HashC = 0UI OrElse header.HashC = 2464050792UI OrElse header.HashC = 2496799518UI OrElse header.HashC = 2997649325UI OrElse header.HashC = 3280894708UI) Then
+                                        ElseIf header.Gen32 > 0 AndAlso (header.Sum32 = 0UI OrElse header.Sum32 = 2464050792UI OrElse header.Sum32 = 2496799518UI OrElse header.Sum32 = 2997649325UI OrElse header.Sum32 = 3280894708UI) Then
                                             headerEmpty = True
                                         End If
 
                                         ' A checksum counts as empty if any of its four hashes is
-                                        ' 0 or a listed value. HashD shares slot C's list.
+                                        ' 0 or a listed value. Sha256 shares the 32-byte slot with Hash64.
                                         Dim checksumEmpty As Boolean =
-                                            checksum.HashA = 0UI OrElse checksum.HashA = 2566472073UI OrElse checksum.HashA = 633470483UI OrElse
-                                            checksum.HashB = 0UI OrElse checksum.HashB = 853064667UI OrElse checksum.HashB = 1115828767UI OrElse
-                                            checksum.HashC = 0UI OrElse checksum.HashC = 2464050792UI OrElse checksum.HashC = 2496799518UI OrElse
-                                            checksum.HashD = 0UI OrElse checksum.HashD = 2997649325UI OrElse checksum.HashD = 3280894708UI
+                                            checksum.Crc32c = 0UI OrElse checksum.Crc32c = 2566472073UI OrElse checksum.Crc32c = 633470483UI OrElse
+                                            checksum.XxHash = 0UI OrElse checksum.XxHash = 853064667UI OrElse checksum.XxHash = 1115828767UI OrElse
+                                            checksum.Hash64 = 0UI OrElse checksum.Hash64 = 2464050792UI OrElse checksum.Hash64 = 2496799518UI OrElse
+                                            checksum.Sha256 = 0UI OrElse checksum.Sha256 = 2997649325UI OrElse checksum.Sha256 = 3280894708UI
 
                                         ' Both empty counts as a match, and only one empty as a
                                         ' mismatch. Otherwise any slot with a positive length
                                         ' whose hash equals the checksum's matches, and slot C is
-                                        ' also checked against HashD.
+                                        ' also checked against Sha256.
                                         If headerEmpty AndAlso checksumEmpty Then
                                             AllDone = True
                                         ElseIf headerEmpty OrElse checksumEmpty Then
                                             AllDone = False
                                         Else
-                                            If ((header.LengthA > 0) AndAlso (header.HashA = checksum.HashA)) Then
+                                            If ((header.Gen4 > 0) AndAlso (header.Sum4 = checksum.Crc32c)) Then
                                                 AllDone = True
                                             End If
-                                            If ((header.LengthB > 0) AndAlso (header.HashB = checksum.HashB)) Then
+                                            If ((header.Gen8 > 0) AndAlso (header.Sum8 = checksum.XxHash)) Then
                                                 AllDone = True
                                             End If
-                                            If ((header.LengthC > 0) AndAlso (header.HashC = checksum.HashC)) Then
+                                            If ((header.Gen32 > 0) AndAlso (header.Sum32 = checksum.Hash64)) Then
                                                 AllDone = True
                                             End If
-                                            If ((header.LengthC > 0) AndAlso (header.HashC = checksum.HashD)) Then
+                                            If ((header.Gen32 > 0) AndAlso (header.Sum32 = checksum.Sha256)) Then
                                                 AllDone = True
                                             End If
                                         End If
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class BlockMerger
 
             ' The fraction is remaining units over the starting total, so it falls from 1 toward
             ' 0.
-            ReportProgress(StringResolver.Lookup(-2108090962), String.Format(StringResolver.Lookup(-2108092956), pStart + 1, pStop), usedBlocks.GetTotalLength() / totto)
+            RecordMetric(StringResolver.Lookup(-2108090962), String.Format(StringResolver.Lookup(-2108092956), pStart + 1, pStop), usedBlocks.GetTotalLength() / totto)
 
         Loop While CandidateSourceList.Count <> 0
 

@@ -67,17 +67,3 @@ Friend NotInheritable Class ApfsScanner
         MyBase.New(host, device, index, TimeConversion.FileSystemType.APFS)
     End Sub
 End Class
-
-''' <summary>
-''' Stage 9 is one instance over all drives, so it reads every drive's chunks (CanRead).
-''' </summary>
-Friend NotInheritable Class BlockMerger
-    Inherits TemporaryStage
-    Public Sub New(host As HostContext, drives As StorageDevice2())
-        MyBase.New(host, drives(0), 0, TimeConversion.FileSystemType.BTRFS)
-    End Sub
-
-    Friend Overrides Function CanRead() As Boolean
-        Return True
-    End Function
-End Class
