@@ -59,17 +59,10 @@ Public Class BtrfsStageTests
         BinaryIo.DeviceMap.Clear()
         BinaryIo.DeviceMap(0) = 0
         Dim host As HostContext = ScanDrives({drive})
-        Dim saved As New MemoryStream()
-        BinaryIo.Output = saved
-        BinaryIo.Sequence = 0
-        host.WriteStateSnapshot()
-        saved.Position = 0
-        BinaryIo.Sequence = 0
-        Dim reopened As New HostContext(Nothing, {drive}, {Nothing})
-        reopened.ReadStateSnapshot()
+        Dim reopened As HostContext = ScanEngineTests.Reopen(host, drive)
         PageGroups.PendingPages.Clear()
 
-        Assert.Equal(saved.Length, saved.Position)
+        Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
         Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(reopened.Stages(9)(0).GetRoot())
         For Each pair In content
             Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))

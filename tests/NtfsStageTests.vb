@@ -37,7 +37,7 @@ Public Class NtfsStageTests
     Public Sub SavedNtfsScanReopensAndReads()
         Dim image As String = MakeImage()
         Dim host As HostContext = ScanEngineTests.Scan(image)
-        Dim reopened As HostContext = ScanEngineTests.Reopen(host, image)
+        Dim reopened As HostContext = ScanEngineTests.Reopen(host, FillPattern.OpenImage(image))
 
         Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
         Dim files As List(Of ArchiveFolder) = reopened.Stages(2)(0).GetRoot().Subdirs.Single().Files

@@ -102,7 +102,7 @@ Public Class ScanEngineTests
         Next
         Dim host As HostContext = Scan(image)
 
-        Dim reopened As HostContext = Reopen(host, image)
+        Dim reopened As HostContext = Reopen(host, FillPattern.OpenImage(image))
         Dim saved As Stream = BinaryIo.Output
         Assert.Equal(saved.Length, saved.Position)
         Assert.Equal(Describe(host.GetHostReference()), Describe(reopened.GetHostReference()))
@@ -160,13 +160,13 @@ Public Class ScanEngineTests
     ''' <summary>
     ''' Saves the scan as the recovery page does and reads it back into a new HostContext.
     ''' </summary>
-    Friend Shared Function Reopen(host As HostContext, image As String) As HostContext
+    Friend Shared Function Reopen(host As HostContext, drive As StorageDevice2) As HostContext
         BinaryIo.Output = New MemoryStream()
         BinaryIo.Sequence = 0
         host.WriteStateSnapshot()
         BinaryIo.Output.Position = 0
         BinaryIo.Sequence = 0
-        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
+        Dim reopened As New HostContext(Nothing, {drive}, {Nothing})
         reopened.ReadStateSnapshot()
         Return reopened
     End Function

@@ -29,7 +29,7 @@ Public Class Stages568Tests
         Assert.Equal(ScanEngineTests.Data(3, 9000), ScanEngineTests.ReadAll(files("gone.bin")))
 
         ' A saved scan reopens with the files' ranges and the volumes found.
-        Dim reopened As HostContext = ScanEngineTests.Reopen(host, image)
+        Dim reopened As HostContext = ScanEngineTests.Reopen(host, FillPattern.OpenImage(image))
         Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(reopened.Stages(6)(0).GetRoot())("notes.bin")))
         reopened.Stages(6)(0).SetIdle(True)
         Assert.True(ScanEngineTests.FilesByName(reopened.Stages(6)(0).GetRoot()).ContainsKey("notes.bin"))

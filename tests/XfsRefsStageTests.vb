@@ -35,7 +35,7 @@ Public Class XfsRefsStageTests
         Assert.Equal(Notes, ScanEngineTests.ReadAll(files("notes.txt")))
         Assert.Equal(Big, ScanEngineTests.ReadAll(files("big.bin")))
         Assert.Equal(three, ScanEngineTests.ReadAll(files("three.bin")))
-        Assert.Equal(three, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Reopen(host, image).Stages(7)(0).GetRoot())("three.bin")))
+        Assert.Equal(three, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Reopen(host, FillPattern.OpenImage(image)).Stages(7)(0).GetRoot())("three.bin")))
     End Sub
 
     ''' <summary>
@@ -122,7 +122,7 @@ Public Class XfsRefsStageTests
         report.ReadData(report.GetTag(), 0, first.Length, first, 0, 1)
         report.EndRead(report.GetTag(), 1)
         Assert.Equal(older, first)
-        Assert.Equal(text, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Reopen(host, image).Stages(3)(0).GetRoot())("report.txt")))
+        Assert.Equal(text, ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Reopen(host, FillPattern.OpenImage(image)).Stages(3)(0).GetRoot())("report.txt")))
     End Sub
 
     ''' <summary>
