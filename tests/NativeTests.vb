@@ -1,3 +1,4 @@
+Imports System.Runtime.InteropServices
 Imports System.Text
 
 Public Class NativeTests
@@ -62,5 +63,58 @@ Public Class NativeTests
         md5.GetHashParts(low, high)
         Assert.Equal(&HB04FD23C98500190UL, low)
         Assert.Equal(&H727FE1287D3F96D6UL, high)
+    End Sub
+
+    ' A file opened by path reads back at the offsets asked, through an overlapped request as
+    ' NativeBuffer3 makes it and sequentially after a seek; the size is the file's.
+    <Fact>
+    Public Sub FileReadsBackAtOffsetsAsked()
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim data As Byte() = Enumerable.Range(0, 8192).Select(Function(i) CByte((i * 7) And 255)).ToArray()
+        IO.File.WriteAllBytes(path, data)
+        Dim handle As IntPtr = NativeMethods3.CreateFile(path, &H80000000UI, 3UI, IntPtr.Zero, 3UI, &H40000000UI, IntPtr.Zero)
+        Assert.NotEqual(NativeMethods3.InvalidHandleValue, handle)
+        Dim request As NativeMethods3.NativeRequest = Nothing
+        request.gzx = NativeMethods3.CreateEvent(IntPtr.Zero, False, False, Nothing)
+        Dim requestPtr As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(request))
+        Dim buffer As Byte() = New Byte(99) {}
+        Dim pin As GCHandle = GCHandle.Alloc(buffer, GCHandleType.Pinned)
+        Try
+            Dim size As Long
+            Assert.True(NativeMethods3.GetFileSizeEx(handle, size))
+            Assert.Equal(8192L, size)
+
+            Dim bytesRead As Integer
+            request.gzw = 5000L
+            Marshal.StructureToPtr(request, requestPtr, False)
+            Assert.True(NativeMethods3.ReadFile(handle, pin.AddrOfPinnedObject(), 100, bytesRead, requestPtr))
+            Assert.Equal(100, bytesRead)
+            Assert.Equal(data.Skip(5000).Take(100), buffer)
+
+            Dim position As Long
+            Assert.True(NativeMethods3.SetFilePointerEx(handle, 8150L, position, 0UI))
+            Assert.Equal(8150L, position)
+            Assert.True(NativeMethods3.ReadFile(handle, pin.AddrOfPinnedObject(), 100, bytesRead, IntPtr.Zero))
+            Assert.Equal(42, bytesRead)
+            Assert.Equal(data.Skip(8150), buffer.Take(42))
+        Finally
+            pin.Free()
+            Marshal.FreeHGlobal(requestPtr)
+            request.Dispose()
+            NativeMethods3.CloseHandle(handle)
+            IO.File.Delete(path)
+        End Try
+    End Sub
+
+    ' A missing file, and a physical drive this machine does not have, give the invalid handle
+    ' with ERROR_FILE_NOT_FOUND.
+    <Fact>
+    Public Sub MissingPathGivesInvalidHandle()
+        Dim missing As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        For Each path As String In {missing, "\\.\PhysicalDrive0"}
+            Dim handle As IntPtr = NativeMethods3.CreateFile(path, &H80000000UI, 3UI, IntPtr.Zero, 3UI, 0UI, IntPtr.Zero)
+            Assert.Equal(NativeMethods3.InvalidHandleValue, handle)
+            Assert.Equal(2, Marshal.GetLastWin32Error())
+        Next
     End Sub
 End Class
