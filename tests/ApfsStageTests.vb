@@ -95,17 +95,9 @@ Public Class ApfsStageTests
     <Fact>
     Public Sub SavedScanReopensAndReadsFile()
         Dim image As String = MakeImage(False)
-        Dim host As HostContext = ScanEngineTests.Scan(image)
-        Dim saved As New MemoryStream()
-        BinaryIo.Output = saved
-        BinaryIo.Sequence = 0
-        host.WriteStateSnapshot()
-        saved.Position = 0
-        BinaryIo.Sequence = 0
-        Dim reopened As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
-        reopened.ReadStateSnapshot()
+        Dim reopened As HostContext = ScanEngineTests.Reopen(ScanEngineTests.Scan(image), FillPattern.OpenImage(image))
 
-        Assert.Equal(saved.Length, saved.Position)
+        Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
         Dim docs As FolderNode = Assert.Single(Assert.Single(reopened.Stages(4)(0).GetRoot().Subdirs).Subdirs)
         Assert.Equal("docs", docs.GetName())
         Assert.Equal(Content, ScanEngineTests.ReadAll(Assert.Single(docs.Files)))
