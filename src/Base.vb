@@ -17,14 +17,6 @@ Public MustInherit Class Base
         Return True
     End Function
 
-    ''' <summary>
-    ''' Progress goes to the page that runs the scan; a scan with no page (as the tests run it)
-    ''' shows none.
-    ''' </summary>
-    Friend Shadows Sub RecordMetric(level As String, message As String, value As Double)
-        If GetHost().Descriptor IsNot Nothing Then MyBase.RecordMetric(level, message, value)
-    End Sub
-
     Friend Function GetFileCount() As Long
         Return _fileCount
     End Function
