@@ -606,10 +606,6 @@ Partial Public NotInheritable Class BlockMerger
             DeviceMap = New Long(CInt(width - 1L)) {}
             OffsetMap = New Long(CInt(width - 1L)) {}
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return String.Format("{0}+{1} -{2} @{3}: {4} {5}", Width, ParityCount, MaxMissing, LeadBlocks, MatchCount, Score)
-        End Function
     End Class
 
     ''' <summary>
@@ -835,20 +831,17 @@ Partial Public NotInheritable Class BlockMerger
         End Sub
 
         Private Sub BuildGroups(groups As Dictionary(Of UInteger, CountedList(Of Long)), positions As Long(), refs As UInteger(), count As Integer)
-            Try
-                For index As Integer = 0 To count - 1
-                    Dim list As CountedList(Of Long) = Nothing
-                    If Not groups.TryGetValue(refs(index), list) Then
-                        SyncLock Owner._listPool
-                            list = Owner._listPool.Rent()
-                        End SyncLock
-                        groups.Add(refs(index), list)
-                    End If
-                    list.Add(positions(index))
-                Next
-            Finally
-                Done.Signal()
-            End Try
+            For index As Integer = 0 To count - 1
+                Dim list As CountedList(Of Long) = Nothing
+                If Not groups.TryGetValue(refs(index), list) Then
+                    SyncLock Owner._listPool
+                        list = Owner._listPool.Rent()
+                    End SyncLock
+                    groups.Add(refs(index), list)
+                End If
+                list.Add(positions(index))
+            Next
+            Done.Signal()
         End Sub
     End Class
 
