@@ -744,10 +744,6 @@ Partial Friend NotInheritable Class ApfsScanner
             PhysicalBlock = BitConverter.ToUInt64(data, offset + 8)
             CryptoId = BitConverter.ToUInt64(data, offset + 16)
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return String.Format("{0} bytes at block {1}", ByteLength, PhysicalBlock)
-        End Function
     End Class
 
     ''' <summary>
@@ -1111,24 +1107,19 @@ Partial Friend NotInheritable Class ApfsScanner
         ''' </summary>
         Friend Shared Function Read() As FileDigest
             Dim item As New FileDigest()
-            item.code = CULng(ReadLong())
+            item.code = CULng(BlockTreeReader.ReadLong())
             item.key = ReadBytes()
-            item.revision = CULng(ReadLong())
+            item.revision = CULng(BlockTreeReader.ReadLong())
             item.payload = ReadBytes()
-            item.counter = ReadLong()
+            item.counter = BlockTreeReader.ReadLong()
             item.extra = ReadBytes()
             item.header = ReadBytes()
             item.footer = ReadBytes()
-            item.counter = ReadLong()
+            item.counter = BlockTreeReader.ReadLong()
             item.nonce = ReadBytes()
-            item.checksum = CUInt(ReadLong())
-            item.flags = CShort(ReadLong())
+            item.checksum = CUInt(BlockTreeReader.ReadLong())
+            item.flags = CShort(BlockTreeReader.ReadLong())
             Return item
-        End Function
-
-        Private Shared Function ReadLong() As Long
-            BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-            Return BitConverter.ToInt64(BinaryIo.Buffer, 0)
         End Function
 
         Private Shared Function ReadBytes() As Byte()
