@@ -73,7 +73,7 @@ Public Class BtrfsStageTests
     Public Sub BtrfsRaid1SetReadsCompressedFilesAlsoWithAMemberMissing()
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim images As String() = {Path.Combine(folder, "a.img"), Path.Combine(folder, "b.img")}
-        Dim content As Dictionary(Of String, Byte()) = MakeRaid1(folder, images)
+        Dim content As Dictionary(Of String, Byte()) = MakeSet(folder, images, "raid1")
 
         For Each drives As String() In New String()() {images, New String() {images(0)}, New String() {images(1)}}
             Dim host As HostContext = ScanDrives(drives.Select(Function(image) FillPattern.OpenImage(image)).ToArray())
@@ -84,21 +84,37 @@ Public Class BtrfsStageTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub BtrfsRaid5SetWithAMemberMissingReadsFromParity()
+        Dim folder As String = ScanEngineTests.NewFolder()
+        Dim images As String() = {Path.Combine(folder, "a.img"), Path.Combine(folder, "b.img"), Path.Combine(folder, "c.img")}
+        Dim content As Dictionary(Of String, Byte()) = MakeSet(folder, images, "raid5")
+
+        ' The middle member is missing: the stripes it held are read as the XOR of their rows.
+        Dim host As HostContext = ScanDrives({FillPattern.OpenImage(images(0)), FillPattern.OpenImage(images(2))})
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(9)(0).GetRoot())
+        For Each pair In content
+            Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))
+        Next
+    End Sub
+
     ''' <summary>
-    ''' A two-device raid1 set (data and metadata) filled through a loop mount, as --rootdir takes
-    ''' one device only: a file per codec (LZO, zlib, zstd) and one that does not compress.
+    ''' A multi-device set (data and metadata in the given profile) filled through a loop mount, as
+    ''' --rootdir takes one device only: a file per codec (LZO, zlib, zstd), one that does not
+    ''' compress, and enough small files that the leaves, which tell each drive's device by where they
+    ''' lie, outnumber the copies of them that RAID5 parity holds in half-empty rows.
     ''' </summary>
-    Private Shared Function MakeRaid1(folder As String, images As String()) As Dictionary(Of String, Byte())
+    Private Shared Function MakeSet(folder As String, images As String(), profile As String) As Dictionary(Of String, Byte())
         Dim content As New Dictionary(Of String, Byte())
         For Each image As String In images
             MakeImage(image, 160)
         Next
-        ScanEngineTests.Run("mkfs.btrfs", "-q -d raid1 -m raid1 " & String.Join(" ", images))
+        ScanEngineTests.Run("mkfs.btrfs", "-q -d " & profile & " -m " & profile & " " & String.Join(" ", images))
         Dim loops As String() = images.Select(Function(image) ScanEngineTests.Run("losetup", "-f --show " & image).Trim()).ToArray()
         Dim mount As String = Path.Combine(folder, "mnt")
         Directory.CreateDirectory(mount)
         Try
-            ScanEngineTests.Run("mount", "-o device=" & loops(1) & " " & loops(0) & " " & mount)
+            ScanEngineTests.Run("mount", "-o " & String.Join(",", loops.Skip(1).Select(Function(device) "device=" & device)) & " " & loops(0) & " " & mount)
             Try
                 For Each codec As String In {"lzo", "zlib", "zstd"}
                     ' A folder's compression property passes to the files made in it.
@@ -109,6 +125,10 @@ Public Class BtrfsStageTests
                 Next
                 content("random.bin") = ScanEngineTests.Jpeg(9, 500000)
                 File.WriteAllBytes(Path.Combine(mount, "random.bin"), content("random.bin"))
+                Directory.CreateDirectory(Path.Combine(mount, "many"))
+                For index As Integer = 0 To 1999
+                    File.WriteAllText(Path.Combine(mount, "many", index & ".txt"), "small file " & index)
+                Next
             Finally
                 ScanEngineTests.Run("umount", mount)
             End Try
