@@ -68,7 +68,7 @@ Friend NotInheritable Class ProgressRunner
                 Dim dispatcher As System.Windows.Threading.Dispatcher = System.Windows.Application.Current.Dispatcher
                 ' The label is set on the UI dispatcher. Invoke blocks the calling thread until
                 ' the label has been set.
-                dispatcher.Invoke(New Action(Sub() _waitWindow.StatusText.Text = _statusText))
+                dispatcher.Invoke(CType(New Action(Sub() _waitWindow.StatusText.Text = _statusText), [Delegate]))
             End If
         End If
     End Sub

@@ -122,4 +122,32 @@ Public Class ExtractTests
             Assert.Equal(ScanEngineTests.Notes, File.ReadAllBytes(Path.Combine(folder, "Meeting notes.txt")))
         Next
     End Sub
+
+    ''' <summary>
+    ''' The ribbon's export of the file list, as SaveTable builds it: the header row, then one row per
+    ''' file of the scanned tree, written as CSV and as HTML.
+    ''' </summary>
+    <Fact>
+    Public Sub TheFileListExportsAsCsvAndHtmlWithOneRowPerFile()
+        ' The ribbon's WPF base is known to the tests only at run time, so it is reached by name.
+        Dim ribbonType As Type = Type.GetType("Views.ExportRibbon, CymeTra", True)
+        Dim ribbon As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(ribbonType)
+        Dim rows As New List(Of TableWriter.TableRow)
+        Dim header As New TableWriter.TableRow From {StringResolver.Lookup(-2108156302), StringResolver.Lookup(-2108156345), StringResolver.Lookup(-2108156331), StringResolver.Lookup(-2108156382), StringResolver.Lookup(-2108156366), StringResolver.Lookup(-2108060077), StringResolver.Lookup(-2108156416), StringResolver.Lookup(-2108156394), StringResolver.Lookup(-2108156187)}
+        header.Style = TableWriter.RowStyle.HeaderLine
+        rows.Add(header)
+        ribbonType.GetMethod("CollectRows", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(ribbon, {rows, StringResolver.Lookup(-2108087135), _host.GetHostReference(), True})
+
+        Dim names As String() = ScanEngineTests.FilesByName(VolumeRoot()).Keys.ToArray()
+        Assert.Equal(7, names.Length)
+        For Each format As TableWriter.TableFormat In {TableWriter.TableFormat.CSV, TableWriter.TableFormat.HTML}
+            Dim lines As String() = TableWriter.ToFormattedString(format, Nothing, rows, Nothing).Split({vbCrLf, vbLf}, StringSplitOptions.None)
+            ' A line holds cells when it holds the header's first cell or a row's path.
+            Dim cellLines As String() = lines.Where(Function(l) l.Contains(StringResolver.Lookup(-2108156302)) OrElse l.Contains(StringResolver.Lookup(-2108087135))).ToArray()
+            Assert.Equal(names.Length + 1, cellLines.Length)
+            For Each name As String In names
+                Assert.Single(cellLines, Function(l) l.Contains(name))
+            Next
+        Next
+    End Sub
 End Class
