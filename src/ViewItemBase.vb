@@ -69,7 +69,7 @@ Public MustInherit Class ViewItemBase
         If DisplayHelpers._currentDevice.Dispatcher.CheckAccess() Then
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
         Else
-            DisplayHelpers._currentDevice.Dispatcher.Invoke(New Action(Sub() RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))))
+            DisplayHelpers._currentDevice.Dispatcher.Invoke(CType(New Action(Sub() RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))), [Delegate]))
         End If
     End Sub
 #End Region

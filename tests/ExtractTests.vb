@@ -124,6 +124,31 @@ Public Class ExtractTests
     End Sub
 
     ''' <summary>
+    ''' The ribbon's mark and unmark by filter, as its Apply button runs it over the tree: a name
+    ''' filter marks, a regular expression unmarks, and a size bound leaves a file as it was.
+    ''' </summary>
+    <Fact>
+    Public Sub FiltersMarkAndUnmarkTheFilesTheyMatch()
+        Dim ribbonType As Type = Type.GetType("Views.ExportRibbon, CymeTra", True)
+        Dim ribbon As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(ribbonType)
+        Dim apply As MethodInfo = ribbonType.GetMethod("ApplyFilter", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(VolumeRoot())
+        ' The folders raise their changes to the main window, which the tests lack: the files are
+        ' taken out of them, so that a mark stays with its file.
+        For Each file As ArchiveFolder In files.Values
+            file.SetParent(Nothing)
+            file.GetEntry(0).IsChecked = False
+        Next
+
+        apply.Invoke(ribbon, {VolumeRoot(), New FileFilter(0, 0, 1, "photo", 0, Long.MaxValue, 0, False)})
+        apply.Invoke(ribbon, {VolumeRoot(), New FileFilter(1, 0, 3, "number [12]\.", 0, Long.MaxValue, 0, False)})
+        apply.Invoke(ribbon, {VolumeRoot(), New FileFilter(0, 0, 1, "zeros", 0, 1048576, 0, False)})
+
+        Dim marked As String() = files.Where(Function(f) f.Value.GetEntry(0).IsChecked.Value).Select(Function(f) f.Key).OrderBy(Function(n) n).ToArray()
+        Assert.Equal({"Photo number 3.jpg", "Photo number 4.jpg", "Photo number 5.jpg"}, marked)
+    End Sub
+
+    ''' <summary>
     ''' The ribbon's export of the file list, as SaveTable builds it: the header row, then one row per
     ''' file of the scanned tree, written as CSV and as HTML.
     ''' </summary>
