@@ -5,10 +5,10 @@
 Friend NotInheritable Class Levels
 
     Friend Enum ChunkMap
-        Detailed = 0
         Basic = 1
         Files = 2
         Ready = 3
+        Detailed = 4
     End Enum
 
     ''' <summary>

@@ -17,6 +17,8 @@ Public Class BtrfsStageTests
             Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))
         Next
         Assert.Equal("docs", files("notes.txt").GetParent().GetName())
+        ' The unlicensed copy cannot save them.
+        Assert.False(New ExtractWindow.ExtractJob(Nothing).CanSave(host.Stages(9)(0).GetRoot()))
     End Sub
 
     <Fact>

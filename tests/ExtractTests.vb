@@ -70,12 +70,11 @@ Public Class ExtractTests
     <Fact>
     Public Sub UnlicensedCopyIsRefusedAndTheJobWritesTheTreeWithTheSameBytes()
         ' At the unlicensed level the FAT stage's files cannot be saved or copied, so the ribbon's
-        ' Start refuses the job; a stage whose level is the lowest could be saved.
+        ' Start refuses the job.
         Dim notes As ArchiveFolder = ScanEngineTests.FilesByName(VolumeRoot())("Meeting notes.txt")
         Assert.True(AccessChecks.GetCurrentLevel() < notes.GetAccessLevel())
         Dim job As New ExtractWindow.ExtractJob(Nothing)
         Assert.False(job.CanSave(VolumeRoot()))
-        Assert.True(CInt(AccessChecks.GetCurrentLevel()) >= CInt(Levels.ChunkMap.Detailed))
 
         job.RootPath = Path.Combine(_folder, "out")
         RunJob(job, VolumeRoot())
