@@ -41,15 +41,15 @@ Friend NotInheritable Class Stage5Scanner
     End Function
 
     Protected Overrides Sub ReadVolume(start As Long, folder As FolderNode)
+        Dim header As Byte() = ReadAt(start + 1024, 512)
         Try
-            ReadCatalog(start, folder)
+            ReadCatalog(start, header, folder)
         Catch ex As IO.InvalidDataException
             ' The header found may be the alternate one, 1024 bytes before the volume's end; a
-            ' volume whose own header is whole is read from that one.
-            Dim header As Byte() = ReadAt(start + 1024, 512)
+            ' volume whose own header is whole is read from that one, else through the alternate.
             Dim volumeStart As Long = start + 2048 - UInt32BE(header, &H28) * UInt32BE(header, &H2C)
             If volumeStart < 0 OrElse IsValid(ReadAt(volumeStart + 1024, 512), 0) Then Throw
-            ReadCatalog(volumeStart, folder)
+            ReadCatalog(volumeStart, header, folder)
         End Try
     End Sub
 
@@ -67,11 +67,10 @@ Friend NotInheritable Class Stage5Scanner
     End Function
 
     ''' <summary>
-    ''' Reads the catalog's leaf nodes in their chain, then places each folder and file under its
-    ''' parent folder; the root folder has the id 2.
+    ''' Reads the leaf nodes of the catalog that the header names in their chain, then places each
+    ''' folder and file under its parent folder; the root folder has the id 2.
     ''' </summary>
-    Private Sub ReadCatalog(start As Long, volume As FolderNode)
-        Dim header As Byte() = ReadAt(start + 1024, 512)
+    Private Sub ReadCatalog(start As Long, header As Byte(), volume As FolderNode)
         If Not IsValid(header, 0) Then Throw New IO.InvalidDataException()
         Dim blockSize As Long = UInt32BE(header, &H28)
         Dim catalog As EntryList = ForkRanges(header, &H110, start, blockSize)

@@ -1,10 +1,10 @@
 Imports Views
 
 ''' <summary>
-''' Stage 6, ext2/3/4: the superblock (or a backup copy) gives the volume, the group descriptors
-''' the inode tables; folders are read from the root inode down, file data through extents or
-''' block maps. Inodes that no folder reaches but whose blocks remain go to the lost folder,
-''' deleted ones marked so and named from what is left of their directory entries.
+''' Stage 6, ext2/3/4: the superblock gives the volume, the group descriptors the inode tables;
+''' folders are read from the root inode down, file data through extents or block maps. Inodes
+''' that no folder reaches but whose blocks remain go to the lost folder, deleted ones marked so
+''' and named from what is left of their directory entries.
 ''' </summary>
 Friend NotInheritable Class Stage6Scanner
     Inherits VolumeStage
@@ -25,10 +25,7 @@ Friend NotInheritable Class Stage6Scanner
     End Function
 
     Protected Overrides Function FindVolume(data As Byte(), position As Integer) As Long
-        If Not IsValid(data, position) Then Return -1
-        Dim group As Long = BitConverter.ToUInt16(data, position + &H5A)
-        If group = 0 Then Return 1024
-        Return (group * BitConverter.ToUInt32(data, position + &H20) + BitConverter.ToUInt32(data, position + &H14)) * (1024L << BitConverter.ToInt32(data, position + &H18))
+        Return If(IsValid(data, position) AndAlso BitConverter.ToUInt16(data, position + &H5A) = 0, 1024, -1)
     End Function
 
     Protected Overrides Sub ReadVolume(start As Long, folder As FolderNode)

@@ -115,3 +115,9 @@ Public Class Stages568Tests
     End Function
 
 End Class
+
+        ' With the volume's own header broken, the volume is read through the alternate one.
+        Dim bytes As Byte() = File.ReadAllBytes(image)
+        bytes(Enumerable.Range(0, bytes.Length \ 512).First(Function(i) bytes(i * 512) = &H48 AndAlso bytes(i * 512 + 1) = &H2B) * 512) = 0
+        File.WriteAllBytes(image, bytes)
+        Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(5)(0).GetRoot())("notes.bin")))
