@@ -103,7 +103,7 @@ Friend MustInherit Class VolumeStage
             SetBusyCount(0)
             For Each start As Long In _starts
                 Dim folder As New FolderNode(Me)
-                folder.SetName(start.ToString(Globalization.CultureInfo.InvariantCulture))
+                folder.SetName(String.Format(StringResolver.Lookup(-2108094785), _root.Subdirs.Count))
                 Try
                     ReadVolume(start, folder)
                     folder.SetParent(_root)
@@ -150,7 +150,7 @@ Friend MustInherit Class VolumeStage
 
     Protected Function AddFolder(parent As FolderNode, name As String) As FolderNode
         Dim folder As New FolderNode(Me)
-        folder.SetName(name)
+        folder.SetName(Helpers.SanitizeFileName(name))
         folder.SetParent(parent)
         parent.Subdirs.Add(folder)
         Return folder
@@ -162,7 +162,7 @@ Friend MustInherit Class VolumeStage
     ''' </summary>
     Protected Function AddFile(parent As FolderNode, name As String, size As Long, ranges As EntryList, modified As Long) As RangeFile
         Dim file As New RangeFile(Me)
-        file.SetName(name)
+        file.SetName(Helpers.SanitizeFileName(name))
         file.SetVersionId(size)
         file.Ranges = ranges
         If modified > 0 Then file.SetModifyTime(TimeConversion.UnixEpoch.AddSeconds(modified).Ticks)

@@ -41,24 +41,37 @@ Public Class Stages568Tests
         Assert.Empty(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot().Subdirs)
     End Sub
 
+    ''' <summary>
+    ''' Two volumes on one drive take the volume names the other stages give, and names are made
+    ''' safe for files as theirs are.
+    ''' </summary>
     <Fact>
-    Public Sub Ext2FilesReadThroughTheirBlockMaps()
+    Public Sub Ext2FilesReadThroughTheirBlockMapsInNamedVolumes()
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim image As String = Path.Combine(folder, "ext2.img")
-        ScanEngineTests.Run("mkfs.ext2", String.Format("-q -b 1024 -d {0} {1} 4M", MakeTree(folder, 300000), image))
+        Dim tree As String = MakeTree(folder, 300000)
+        File.WriteAllBytes(Path.Combine(tree, "tab" & vbTab & "name.txt"), ScanEngineTests.Data(5, 10))
+        ScanEngineTests.Run("mkfs.ext2", String.Format("-q -b 1024 -d {0} {1} 4M", tree, image))
+        Dim bytes As Byte() = File.ReadAllBytes(image)
+        File.WriteAllBytes(image, bytes.Concat(bytes).ToArray())
 
         ' 300000 bytes in 1 KiB blocks run through the double indirect block.
-        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(6)(0).GetRoot())
+        Dim root As Views.FolderNode = ScanEngineTests.Scan(image).Stages(6)(0).GetRoot()
+        Assert.Equal({String.Format(StringResolver.Lookup(-2108094785), 0), String.Format(StringResolver.Lookup(-2108094785), 1)}, root.Subdirs.Select(Function(volume) volume.GetName()))
+        Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(root.Subdirs(1))
         Assert.Equal(ScanEngineTests.Data(1, 300000), ScanEngineTests.ReadAll(files("notes.bin")))
         Assert.Equal(ScanEngineTests.Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+        Assert.Equal(ScanEngineTests.Data(5, 10), ScanEngineTests.ReadAll(files("tab_name.txt")))
     End Sub
 
     <Fact>
     Public Sub F2fsScanListsFoldersAndFilesAndUsesTheSecondSuperblockWhenTheFirstIsBad()
         Dim folder As String = ScanEngineTests.NewFolder()
         Dim tree As String = MakeTree(folder, 5000000)
+        ' Names hold no digits: under the hidden-string stand-in, SanitizeFileName's extra invalid
+        ' characters are those of a placeholder made of digits.
         For i As Integer = 1 To 30
-            File.WriteAllBytes(Path.Combine(tree, "docs", String.Format("name number {0} with a long name.txt", i)), ScanEngineTests.Data(i, 5000))
+            File.WriteAllBytes(Path.Combine(tree, "docs", String.Format("name {0} with a long name.txt", New String("x"c, i))), ScanEngineTests.Data(i, 5000))
         Next
         Dim image As String = Path.Combine(folder, "f2fs.img")
         Using stream As New FileStream(image, FileMode.Create)
@@ -73,10 +86,11 @@ Public Class Stages568Tests
         Dim files As Dictionary(Of String, Views.ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(8)(0).GetRoot())
         Assert.Equal(32, files.Count)
         Assert.Equal("deep", files("notes.bin").GetParent().GetName())
-        Assert.Equal("docs", files("name number 30 with a long name.txt").GetParent().GetName())
+        Dim longName As String = String.Format("name {0} with a long name.txt", New String("x"c, 30))
+        Assert.Equal("docs", files(longName).GetParent().GetName())
         Assert.Equal(ScanEngineTests.Data(1, 5000000), ScanEngineTests.ReadAll(files("notes.bin")))
         Assert.Equal(ScanEngineTests.Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
-        Assert.Equal(ScanEngineTests.Data(30, 5000), ScanEngineTests.ReadAll(files("name number 30 with a long name.txt")))
+        Assert.Equal(ScanEngineTests.Data(30, 5000), ScanEngineTests.ReadAll(files(longName)))
 
         ' With the second copy's magic broken too, no volume is found.
         bytes(1024 + 4096) = CByte(bytes(1024 + 4096) Xor 1)
@@ -101,6 +115,12 @@ Public Class Stages568Tests
         Assert.Equal("deep", files("notes.bin").GetParent().GetName())
         Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(files("notes.bin")))
         Assert.Equal(ScanEngineTests.Data(2, 300), ScanEngineTests.ReadAll(files("small.txt")))
+
+        ' With the volume's own header broken, the volume is read through the alternate one.
+        Dim bytes As Byte() = File.ReadAllBytes(image)
+        bytes(Enumerable.Range(0, bytes.Length \ 512).First(Function(i) bytes(i * 512) = &H48 AndAlso bytes(i * 512 + 1) = &H2B) * 512) = 0
+        File.WriteAllBytes(image, bytes)
+        Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(5)(0).GetRoot())("notes.bin")))
     End Sub
 
     ''' <summary>
@@ -115,9 +135,3 @@ Public Class Stages568Tests
     End Function
 
 End Class
-
-        ' With the volume's own header broken, the volume is read through the alternate one.
-        Dim bytes As Byte() = File.ReadAllBytes(image)
-        bytes(Enumerable.Range(0, bytes.Length \ 512).First(Function(i) bytes(i * 512) = &H48 AndAlso bytes(i * 512 + 1) = &H2B) * 512) = 0
-        File.WriteAllBytes(image, bytes)
-        Assert.Equal(ScanEngineTests.Data(1, 70000), ScanEngineTests.ReadAll(ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(5)(0).GetRoot())("notes.bin")))
