@@ -153,7 +153,13 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
             Case ExecutionContext.ConfigSetBoolTrue : ActionFileLoader.SetConfigBool(action.Title, action.Source, True) : HomeEntry.LoadSettings()
             ' MainWindow_Closing then skips its confirmation because utb is set.
             Case ExecutionContext.CloseApp : Application.Current.Shutdown()
-            ' An unknown kind throws and stays at the head of the queue.
+            ' Ticks the settings tab's LimitCheck and then LimitDetailCheck, which it enables only
+            ' while LimitCheck is on.
+            Case ExecutionContext.IgnoreBtrfsChunks
+                ActionFileLoader.SetConfigBool(StringLookup.GetString(750676069), StringLookup.GetString(750676322), True) : HomeEntry.LoadSettings()
+                ActionFileLoader.SetConfigBool(StringLookup.GetString(750676069), StringLookup.GetString(750676338), True) : HomeEntry.LoadSettings()
+            ' An unknown kind throws and stays at the head of the queue; so do TestSetBool and the
+            ' password kinds, whose targets are not in the sources.
             Case Else : Throw New Helpers.EngineException
         End Select
         ActionFileLoader._actions.RemoveAt(0)
