@@ -33,8 +33,12 @@ Friend NotInheritable Class SettingsCache
         End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' Stores the cache as it stands: stored sections and keys that it no longer holds are removed.
+    ''' </summary>
     Friend Shared Sub Flush()
         SyncLock SyncRoot
+            Registry.CurrentUser.DeleteSubKeyTree(KeyPath, False)
             Using root As RegistryKey = Registry.CurrentUser.CreateSubKey(KeyPath)
                 For Each section As KeyValuePair(Of String, Dictionary(Of String, String)) In Sections
                     Using sectionKey As RegistryKey = root.CreateSubKey(section.Key)

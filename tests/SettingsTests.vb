@@ -38,31 +38,70 @@ Public Class SettingsTests
         AppDomain.CurrentDomain.SetData("value", ReadBool(section, FatKey, True))
     End Sub
 
+    ''' <summary>
+    ''' Runs a test that stores settings, then puts back what the user had stored under the
+    ''' program's key before it.
+    ''' </summary>
+    Private Shared Sub KeepingStoredSettings(test As Action)
+        Const KeyPath As String = "Software\CymeTra"
+        Dim saved As New Dictionary(Of String, Dictionary(Of String, Object))
+        Using root = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(KeyPath)
+            For Each name In If(root?.GetSubKeyNames(), {})
+                Using section = root.OpenSubKey(name)
+                    saved(name) = section.GetValueNames().ToDictionary(Function(value) value, Function(value) section.GetValue(value))
+                End Using
+            Next
+        End Using
+        Try
+            test()
+        Finally
+            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(KeyPath, False)
+            For Each section In saved
+                Using key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(KeyPath & "\" & section.Key)
+                    For Each value In section.Value
+                        key.SetValue(value.Key, value.Value)
+                    Next
+                End Using
+            Next
+        End Try
+    End Sub
+
     <Fact>
     Public Sub UntickedStageStaysUntickedAtTheNextStart()
-        Try
-            WriteBool(StageSection, FatKey, False)
-            ' The main window flushes the settings when it closes.
-            SettingsCache.Flush()
-            Assert.False(ReadAtNextStart(StageSection))
-        Finally
-            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\CymeTra", False)
-        End Try
+        KeepingStoredSettings(
+            Sub()
+                WriteBool(StageSection, FatKey, False)
+                ' The main window flushes the settings when it closes.
+                SettingsCache.Flush()
+                Assert.False(ReadAtNextStart(StageSection))
+            End Sub)
     End Sub
 
     <Fact>
     Public Sub ResetSectionReadsItsDefaultsAtTheNextStart()
         Dim section = StringLookup.GetString(750654475)
-        Try
-            WriteBool(section, FatKey, False)
-            SettingsCache.Flush()
-            ' The page's reset button.
-            SettingsCache.Reset(section)
-            Assert.True(ReadBool(section, FatKey, True))
-            SettingsCache.Flush()
-            Assert.True(ReadAtNextStart(section))
-        Finally
-            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\CymeTra", False)
-        End Try
+        KeepingStoredSettings(
+            Sub()
+                WriteBool(section, FatKey, False)
+                SettingsCache.Flush()
+                ' The page's reset button.
+                SettingsCache.Reset(section)
+                Assert.True(ReadBool(section, FatKey, True))
+                SettingsCache.Flush()
+                Assert.True(ReadAtNextStart(section))
+            End Sub)
+    End Sub
+
+    ' A script's ConfigReset drops every setting, and the flush at close stores none of them.
+    <Fact>
+    Public Sub ScriptResetReadsDefaultsAtTheNextStart()
+        KeepingStoredSettings(
+            Sub()
+                WriteBool(StageSection, FatKey, False)
+                SettingsCache.Flush()
+                ActionFileLoader.ResetConfig()
+                SettingsCache.Flush()
+                Assert.True(ReadAtNextStart(StageSection))
+            End Sub)
     End Sub
 End Class

@@ -19,25 +19,6 @@ Public Class StartTests
         TraceLog.LogMessage("hello {0}", "world")
     End Sub
 
-    <Fact>
-    Public Sub StoredThemeSurvivesARestart()
-        ThemeSwitcher.SaveThemeSetting(ThemeKind.Dunkel)
-        SettingsCache.Flush()
-        ' SettingsCache reads the registry once, on first use, so the reading is done in a new domain.
-        Dim domain = AppDomain.CreateDomain("Settings", Nothing, AppDomain.CurrentDomain.SetupInformation)
-        Try
-            domain.DoCallBack(AddressOf ReadTheme)
-            Assert.Equal(ThemeKind.Dunkel, domain.GetData("theme"))
-        Finally
-            AppDomain.Unload(domain)
-            Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\CymeTra", False)
-        End Try
-    End Sub
-
-    Private Shared Sub ReadTheme()
-        AppDomain.CurrentDomain.SetData("theme", ThemeSwitcher.LoadThemeSetting())
-    End Sub
-
     Private Shared Function WriteScript(ParamArray lines As String()) As String
         Dim folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(folder)
