@@ -1,5 +1,3 @@
-Imports System.Drawing
-Imports System.Windows.Forms
 Public MustInherit Class ScopedBase
     Inherits StorageDevice
     Protected _scope As StorageDevice2
@@ -35,15 +33,15 @@ Public NotInheritable Class DefaultNamedItem
 End Class
 
 Friend NotInheritable Class FocusablePictureBox
-    Inherits PictureBox
+    Inherits System.Windows.Forms.PictureBox
 
     Public Sub New()
         ' These two settings let the box take focus by clicking and by Tab.
-        SetStyle(ControlStyles.Selectable, True)
+        SetStyle(System.Windows.Forms.ControlStyles.Selectable, True)
         TabStop = True
     End Sub
 
-    Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
+    Protected Overrides Sub OnMouseDown(e As System.Windows.Forms.MouseEventArgs)
         ' Focus is taken before the base handler, so MouseDown listeners already see the box as
         ' focused.
         Focus()
@@ -54,14 +52,14 @@ Friend NotInheritable Class FocusablePictureBox
     ''' Without this, arrow keys would move focus to other controls instead of reaching this box's
     ''' key events.
     ''' </summary>
-    Protected Overrides Function IsInputKey(keyData As Keys) As Boolean
-        If (keyData = Keys.Up _
-            OrElse keyData = Keys.Down) Then
+    Protected Overrides Function IsInputKey(keyData As System.Windows.Forms.Keys) As Boolean
+        If (keyData = System.Windows.Forms.Keys.Up _
+            OrElse keyData = System.Windows.Forms.Keys.Down) Then
 
             Return True
 
-        ElseIf (keyData = Keys.Left _
-            OrElse keyData = Keys.Right) Then
+        ElseIf (keyData = System.Windows.Forms.Keys.Left _
+            OrElse keyData = System.Windows.Forms.Keys.Right) Then
 
             Return True
 
@@ -81,7 +79,7 @@ Friend NotInheritable Class FocusablePictureBox
         MyBase.OnLeave(e)
     End Sub
 
-    Protected Overrides Sub OnPaint(pe As PaintEventArgs)
+    Protected Overrides Sub OnPaint(pe As System.Windows.Forms.PaintEventArgs)
         MyBase.OnPaint(pe)
 
         If Not Focused Then
@@ -92,7 +90,7 @@ Friend NotInheritable Class FocusablePictureBox
         ' Keeps the frame 2 pixels inside the edge; a 100x50 client area gives a 96x46 frame at
         ' (2,2).
         rect.Inflate(-2, -2)
-        ControlPaint.DrawFocusRectangle(pe.Graphics, rect)
+        System.Windows.Forms.ControlPaint.DrawFocusRectangle(pe.Graphics, rect)
     End Sub
 
 End Class

@@ -1,11 +1,9 @@
-Imports System.Windows.Forms
-
 Friend Module ProgressDisplay
 #Region "Helper Methods (WinForms)"
   Friend Sub SetProgress(
-      progressControl As ProgressBar,
+      progressControl As System.Windows.Forms.ProgressBar,
       percentage As Double,
-      toolTipDisplay As ToolTip
+      toolTipDisplay As System.Windows.Forms.ToolTip
   )
     ' percentage is a fraction. With Minimum 0, Maximum 100 and 0.375, CInt rounds 37.5 to even,
     ' giving 38.
@@ -39,10 +37,10 @@ Friend Module ProgressDisplay
   End Sub
 
   Friend Sub SetProgressRatio(
-      progressControl As ProgressBar,
+      progressControl As System.Windows.Forms.ProgressBar,
       currentValue As Long,
       maximumValue As Long,
-      toolTipDisplay As ToolTip
+      toolTipDisplay As System.Windows.Forms.ToolTip
   )
     SetProgress(
         progressControl,
