@@ -67,8 +67,6 @@ Namespace Fluent
         End Property
         Public Property Icon As Object
         Public Property LargeIcon As Object
-        Public Property SizeDefinition As String
-        Public Property KeyTip As String
     End Class
 
     Public Class ToggleButton
@@ -81,10 +79,6 @@ Namespace Fluent
                 Content = value
             End Set
         End Property
-        Public Property Icon As Object
-        Public Property LargeIcon As Object
-        Public Property SizeDefinition As String
-        Public Property KeyTip As String
     End Class
 
     ''' <summary>A button that opens its items (menu items or any content) in a popup below it.</summary>
@@ -93,13 +87,11 @@ Namespace Fluent
         Inherits Button
         Private ReadOnly _list As New ItemsControl
         Private ReadOnly _popup As New Popup With {.StaysOpen = False, .Placement = PlacementMode.Bottom}
-        Public Event DropDownOpened As EventHandler
         Public Event DropDownClosed As EventHandler
         Public Sub New()
             _popup.Child = New Border With {.Child = _list, .Background = SystemColors.MenuBrush, .BorderBrush = SystemColors.ActiveBorderBrush, .BorderThickness = New Thickness(1)}
             _popup.PlacementTarget = Me
             AddLogicalChild(_popup)
-            AddHandler _popup.Opened, Sub(s, e) RaiseEvent DropDownOpened(Me, EventArgs.Empty)
             AddHandler _popup.Closed, Sub(s, e) RaiseEvent DropDownClosed(Me, EventArgs.Empty)
             _list.AddHandler(System.Windows.Controls.MenuItem.ClickEvent, New RoutedEventHandler(Sub(s, e) IsDropDownOpen = False))
         End Sub

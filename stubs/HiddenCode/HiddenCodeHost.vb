@@ -6,10 +6,7 @@ Friend NotInheritable Class cy
 End Class
 
 Friend NotInheritable Class Dispatcher2
-    Private ReadOnly _host As cy
-
     Public Sub New(host As cy)
-        _host = host
     End Sub
 
     ' Runs a hidden method body that returns nothing: here, nothing is run.
