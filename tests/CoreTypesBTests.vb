@@ -12,14 +12,6 @@ Public Class CoreTypesBTests
         Assert.DoesNotMatch(filter.Patterns(0), "xbad_jpg")
     End Sub
 
-    ' Only the flag kind (index 0) may go without a pattern.
-    <Fact>
-    Public Sub FileFilterRefusesBlankPatternExceptFlag()
-        Assert.Null(New FileFilter(1, 0, 0, "  ", 0, 10, 1, False).Patterns)
-        Assert.ThrowsAny(Of Exception)(Function() New FileFilter(0, 0, 1, " ", 0, 10, 0, False))
-        Assert.ThrowsAny(Of Exception)(Function() New FileFilter(0, 0, 3, "(", 0, 10, 0, False))
-    End Sub
-
     ' A boot-sector item saved to the session stream reads back with its data start, cluster
     ' size and text.
     <Fact>

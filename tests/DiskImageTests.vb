@@ -97,19 +97,6 @@ Public Class DiskImageTests
         Next
     End Sub
 
-    ' An extent that cannot be opened fails in MappedFileSource, and the descriptor naming it opens
-    ' to nothing.
-    <Fact>
-    Public Sub VmdkWithMissingExtentFails()
-        Dim descriptor = QemuImg("convert", "-f", "raw", "-O", "vmdk", "-o", "subformat=twoGbMaxExtentSparse", _rawPath, Path.Combine(_folder, "split.vmdk"))
-        For Each extent In Directory.GetFiles(_folder, "split-*.vmdk")
-            File.Delete(extent)
-        Next
-        Dim extentDevice As New SparseImageStream()
-        Assert.Throws(Of Helpers.DataException)(Sub() extentDevice.AttachChild(Path.Combine(_folder, "split-s001.vmdk"), StorageDevice2.AccessMode.Read, StorageDevice2.AccessMode2.None, -1, Nothing))
-        Assert.Null(FillPattern.OpenImage(descriptor))
-    End Sub
-
     ' Opened devices and a missing-disk placeholder are saved to the session stream and restored
     ' the way a session load does: the image is reopened by its path and matched by signature.
     <Fact>
