@@ -1,7 +1,7 @@
 ' Stand-in for ControlzEx.Theming.ThemeManager (the ControlzEx library is not served by the package
 ' registry). The ribbon stand-in beside it has no themes of its own, so changing the base color
-' ("Light", "Dark") has nothing to restyle; the program's own light and dark dictionaries are
-' swapped by ThemeSwitcher.
+' ("Light", "Dark") has nothing to restyle. The light and dark dictionaries that ThemeSwitcher
+' loads by hidden names are not in the sources.
 Namespace ControlzEx.Theming
 
     Public NotInheritable Class ThemeManager
