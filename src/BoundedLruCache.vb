@@ -167,17 +167,17 @@ Friend NotInheritable Class BoundedLruCache
     ''' </summary>
     Private Sub ReadCacheAdd(ByVal index As CacheKey, ByVal readData As CacheItem, ByVal segment As Integer)
 
-        AddReadCachePointToQueue(segment, readData.Size())
+        AddReadCachePointToQueue(segment, readData.GetByteSize())
 
 
-        Dim entry As New CacheNode With {._key = index, ._item = readData, ._itemSize = readData.Size()}
+        Dim entry As New CacheNode With {._key = index, ._item = readData, ._itemSize = readData.GetByteSize()}
 
         Dim rNode As New LinkedListNode(Of CacheNode)(entry)
 
         Me.readRecentList(segment).AddFirst(rNode)
         Me.readCachePointer(segment).Add(index, rNode)
 
-        Me.readCacheUsage(segment) += readData.Size()
+        Me.readCacheUsage(segment) += readData.GetByteSize()
     End Sub
 
 
@@ -210,15 +210,15 @@ Friend NotInheritable Class BoundedLruCache
     End Sub
     Private Sub WriteCacheAdd(ByVal index As CacheKey, ByVal writeData As CacheItem, ByVal segment As Integer)
 
-        AddWriteCachePointToQueue(segment, writeData.Size())
+        AddWriteCachePointToQueue(segment, writeData.GetByteSize())
 
-        Dim entry As New CacheNode With {._key = index, ._item = writeData, ._itemSize = writeData.Size()}
+        Dim entry As New CacheNode With {._key = index, ._item = writeData, ._itemSize = writeData.GetByteSize()}
 
         Dim node As New LinkedListNode(Of CacheNode)(entry)
         Me.writeRecentList(segment).AddFirst(node)
         Me.writeCachePointer(segment).Add(index, node)
 
-        Me.writeCacheUsage(segment) += writeData.Size()
+        Me.writeCacheUsage(segment) += writeData.GetByteSize()
 
     End Sub
 
@@ -379,7 +379,7 @@ Friend NotInheritable Class BoundedLruCache
         TraceLog.WriteToFile(StringResolver.Lookup(-2108083500), Me.GetCacheStats(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
-    Friend Sub Reset()
+    Friend Sub Reset() Implements ICacheStatistics.Clear
 
 
         ' Statistics are logged before the counters are cleared.
@@ -429,7 +429,7 @@ Friend NotInheritable Class BoundedLruCache
         Next
     End Sub
 
-    Friend Function Resize(replaceDistance As Long) As Long
+    Friend Function Resize(replaceDistance As Long) As Long Implements ICacheStatistics.ReleaseMemory
 
         Dim ii As Integer
         Dim num As Long
@@ -498,6 +498,10 @@ Friend NotInheritable Class BoundedLruCache
 
     Private Function GetAccessTime() As Long Implements ICacheStatistics.GetLastUsage
         Return Me.diskTime
+    End Function
+
+    Private Function GetCachedBytes() As Long Implements ICacheStatistics.GetCachedBytes
+        Return Me.TotalSize
     End Function
 
 
