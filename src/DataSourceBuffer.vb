@@ -13,7 +13,7 @@ Friend NotInheritable Class DataSourceBuffer
 		_device = device
 	End Sub
 
-	Protected Overrides Sub FillBuffer(offset As Long, count As Long)
+	Protected Overrides Sub ReadSegment(offset As Long, count As Long)
 		' This is the number of bytes left on the device, capped at count. With a device size of
 		' 1000, offset 900 and count 256, this gives 100.
 		Dim available As Long = Math.Min(_device.GetSize() - offset, count)
