@@ -202,8 +202,9 @@ Partial Friend MustInherit Class FatVolumeBase
         i = 0
         TraceLog.LogMessage(StringResolver.Lookup(-2108051136), matches.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         For Each match In matches
-            ' Only places matched more than 3 times count. With none, SetTimestamp(0) is stored
-            ' and the layout is left as it was.
+            ' Only places matched more than 3 times count. With none, the layout is left as it
+            ' was: a boot sector's stays, since its table start is set (GetMinValue above 0), and
+            ' a guessed one is dropped by storing SetTimestamp(0).
             If match.Value > 3 Then
 
                 i += 1
@@ -212,7 +213,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         If i = 0 Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051159), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _volume.SetTimestamp(0)
+            If _volume.GetMinValue() = 0 Then _volume.SetTimestamp(0)
             Return
         End If
         Dim matchPaths(i - 1) As CacheKey, matchVals(i - 1) As Long
