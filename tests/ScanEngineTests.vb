@@ -4,8 +4,9 @@ Imports Views
 
 ''' <summary>
 ''' The recovery scan run as the recovery page runs it (HostContext over opened images, then the
-''' stages' reports), on FAT and exFAT images made here. The FAT stage finds no boot sector: it
-''' learns the layout from the JPEG files that the RAW stage finds, as it does on a damaged disk.
+''' stages' reports), on FAT and exFAT images made here. Scan hands the stages no boot sector, so
+''' they learn the layout from the JPEG files that the RAW stage finds, as on a damaged disk;
+''' ScanListed hands on the boot sector that the hub's open-files path detects.
 ''' </summary>
 Public Class ScanEngineTests
 
@@ -42,12 +43,7 @@ Public Class ScanEngineTests
 
     <Fact>
     Public Sub ExFatScanListsEntrySetsAndReadsData()
-        Dim folder As String = NewFolder()
-        Dim image As String = Path.Combine(folder, "exfat.img")
-        Using stream As New FileStream(image, FileMode.Create)
-            stream.SetLength(16 * 1048576)
-        End Using
-        Run("mkfs.exfat", String.Format("-c 4096 {0}", image))
+        Dim image As String = NewExFatImage()
         Dim writer As New ExFatWriter(image)
         For i As Integer = 1 To 5
             writer.Add(String.Format("Photo number {0}.jpg", i), Jpeg(i, 40000), True)
@@ -65,6 +61,49 @@ Public Class ScanEngineTests
         Assert.True(files("gone.txt").IsDeleted())
         Assert.Equal(Notes, ReadAll(notesFile))
         Assert.Equal(Notes, ReadAll(files("split across clusters.txt")))
+    End Sub
+
+    ''' <summary>
+    ''' Volumes holding documents only, opened through the hub's open-files path and scanned with
+    ''' the boot sector that the hub hands to the recovery page: with no photos to learn the layout
+    ''' from, the stages take it from that boot sector, and a file whose clusters do not follow one
+    ''' another reads back whole through the allocation table. mtools fills the gap that a deleted
+    ''' file leaves when FAT32's hint of the next free cluster says it does not know one.
+    ''' </summary>
+    <Theory>
+    <InlineData(16)>
+    <InlineData(32)>
+    Public Sub FatVolumeWithDocumentsOnlyIsReadFromItsDetectedBootSector(bits As Integer)
+        Dim folder As String = NewFolder()
+        Dim image As String = Path.Combine(folder, "fat.img")
+        Run("mkfs.vfat", String.Format("-F {0} -C {1} {2}", bits, image, If(bits = 16, 32768, 65536)))
+        WriteFile(folder, image, "My documents/Meeting notes.txt", Notes)
+        WriteFile(folder, image, "Gap.txt", Data(1, 3000))
+        WriteFile(folder, image, "After the gap.txt", Data(2, 3000))
+        Run("mdel", String.Format("-i {0} ::/Gap.txt", image))
+        If bits = 32 Then
+            Using stream As New FileStream(image, FileMode.Open)
+                stream.Position = 512 + 492
+                stream.Write(BitConverter.GetBytes(UInteger.MaxValue), 0, 4)
+            End Using
+        End If
+        WriteFile(folder, image, "Fragmented.txt", Data(3, 20000))
+
+        Dim files As Dictionary(Of String, ArchiveFolder) = FilesByName(ScanListed(image).Stages(0)(0).GetRoot())
+        Assert.Equal(Notes, ReadAll(files("Meeting notes.txt")))
+        Assert.Equal(Data(3, 20000), ReadAll(files("Fragmented.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ExFatVolumeWithDocumentsOnlyIsReadFromItsDetectedBootSector()
+        Dim image As String = NewExFatImage()
+        Dim writer As New ExFatWriter(image)
+        writer.Add("notes with a name longer than fifteen.txt", Notes, True)
+        writer.Add("fragmented.txt", Data(3, 20000), True, 2)
+
+        Dim files As Dictionary(Of String, ArchiveFolder) = FilesByName(ScanListed(image).Stages(1)(0).GetRoot())
+        Assert.Equal(Notes, ReadAll(files("notes with a name longer than fifteen.txt")))
+        Assert.Equal(Data(3, 20000), ReadAll(files("fragmented.txt")))
     End Sub
 
     ''' <summary>
@@ -117,12 +156,35 @@ Public Class ScanEngineTests
         Assert.Throws(Of InvalidOperationException)(Sub() broken.ReadStateSnapshot())
     End Sub
 
+    Private Shared Function NewExFatImage() As String
+        Dim image As String = Path.Combine(NewFolder(), "exfat.img")
+        Using stream As New FileStream(image, FileMode.Create)
+            stream.SetLength(16 * 1048576)
+        End Using
+        Run("mkfs.exfat", String.Format("-c 4096 {0}", image))
+        Return image
+    End Function
+
     Friend Shared Function Scan(image As String) As HostContext
+        Return Scan(FillPattern.OpenImage(image), Nothing)
+    End Function
+
+    ''' <summary>
+    ''' The image listed through the hub's open-files path, and its whole-disk partition scanned
+    ''' with the boot sector that the hub's scan button hands on with it.
+    ''' </summary>
+    Friend Shared Function ScanListed(image As String) As HostContext
+        Dim partition As StorageDevice2 = PageGroups.AddImageFiles({image}, New List(Of String))(0).Partitions(0)
+        PageGroups.PendingPages.Clear()
+        Return Scan(partition, partition._detectedBootSector)
+    End Function
+
+    Friend Shared Function Scan(drive As StorageDevice2, bootSector As KernelItem) As HostContext
         ' The settings page marks the file-system types to look for; here every type takes part.
         For x As Integer = 0 To TimeConversion._seenFlags.Length - 1
             TimeConversion._seenFlags(x) = True
         Next
-        Dim host As New HostContext(Nothing, {FillPattern.OpenImage(image)}, {Nothing})
+        Dim host As New HostContext(Nothing, {drive}, {bootSector})
         host.ScanPass(False)
         ' RunScan's stage loop, without the progress shown on the page: RAW (10) reports last.
         For Each kind As StorageDevice() In host.Stages
@@ -228,7 +290,8 @@ Public Class ScanEngineTests
     ''' <summary>
     ''' exfatprogs makes an empty volume and has no tool that adds files, so this puts entry sets
     ''' (file, stream extension, names, with their checksum) into the root directory and the data
-    ''' into free clusters that follow one another, marked as needing no allocation chain.
+    ''' into free clusters that follow one another, marked as needing no allocation chain; with a
+    ''' stride above 1 the clusters leave gaps and are linked in the allocation table instead.
     ''' AddSplit puts the file entry in the root cluster's last slot and the rest of its set at the
     ''' start of another cluster.
     ''' </summary>
@@ -237,6 +300,7 @@ Public Class ScanEngineTests
         Private ReadOnly _heap As Long
         Private ReadOnly _clusterSize As Long
         Private ReadOnly _root As Long
+        Private ReadOnly _table As Long
         Private _nextCluster As Long
         Private _slot As Long
 
@@ -246,6 +310,7 @@ Public Class ScanEngineTests
             Dim sectorSize As Long = 1L << boot(108)
             _clusterSize = sectorSize << boot(109)
             _heap = BitConverter.ToUInt32(boot, 88) * sectorSize
+            _table = BitConverter.ToUInt32(boot, 80) * sectorSize
             _root = ClusterPosition(BitConverter.ToUInt32(boot, 96))
             _nextCluster = BitConverter.ToUInt32(boot, 92) \ 2 + 2
             Dim directory As Byte() = Read(_root, CInt(_clusterSize))
@@ -258,14 +323,14 @@ Public Class ScanEngineTests
             Return _heap + (cluster - 2) * _clusterSize
         End Function
 
-        Friend Sub Add(name As String, data As Byte(), inUse As Boolean)
-            Dim entrySet As Byte() = MakeSet(name, data, inUse)
+        Friend Sub Add(name As String, data As Byte(), inUse As Boolean, Optional stride As Long = 1)
+            Dim entrySet As Byte() = MakeSet(name, data, inUse, stride)
             Write(_root + _slot, entrySet)
             _slot += entrySet.Length
         End Sub
 
         Friend Sub AddSplit(name As String, data As Byte())
-            Dim entrySet As Byte() = MakeSet(name, data, True)
+            Dim entrySet As Byte() = MakeSet(name, data, True, 1)
             Dim last As Long = _root + _clusterSize - 32
             Dim fillers As Byte() = New Byte(15 * 32 - 1) {}
             For i As Integer = 0 To fillers.Length - 1 Step 32
@@ -277,14 +342,14 @@ Public Class ScanEngineTests
             _nextCluster += 1
         End Sub
 
-        Private Function MakeSet(name As String, data As Byte(), inUse As Boolean) As Byte()
+        Private Function MakeSet(name As String, data As Byte(), inUse As Boolean, stride As Long) As Byte()
             Dim nameEntries As Integer = (name.Length + 14) \ 15
             Dim entrySet As Byte() = New Byte((2 + nameEntries) * 32 - 1) {}
             entrySet(0) = &H85 : entrySet(1) = CByte(1 + nameEntries) : entrySet(4) = &H20
             Dim stamp As UInteger = (45UI << 25) Or (6UI << 21) Or (15UI << 16) Or (12UI << 11)
             BitConverter.GetBytes(stamp).CopyTo(entrySet, 8)
             BitConverter.GetBytes(stamp).CopyTo(entrySet, 12)
-            entrySet(32) = &HC0 : entrySet(33) = 3 : entrySet(35) = CByte(name.Length)
+            entrySet(32) = &HC0 : entrySet(33) = CByte(If(stride = 1, 3, 1)) : entrySet(35) = CByte(name.Length)
             BitConverter.GetBytes(CLng(data.Length)).CopyTo(entrySet, 40)
             BitConverter.GetBytes(CUInt(_nextCluster)).CopyTo(entrySet, 52)
             BitConverter.GetBytes(CLng(data.Length)).CopyTo(entrySet, 56)
@@ -303,8 +368,12 @@ Public Class ScanEngineTests
                     entrySet(i) = CByte(entrySet(i) And 127)
                 Next
             End If
-            Write(ClusterPosition(_nextCluster), data)
-            _nextCluster += (data.Length + _clusterSize - 1) \ _clusterSize
+            For offset As Integer = 0 To data.Length - 1 Step CInt(_clusterSize)
+                Write(ClusterPosition(_nextCluster), data.Skip(offset).Take(CInt(_clusterSize)).ToArray())
+                Dim following As UInteger = If(offset + _clusterSize < data.Length, CUInt(_nextCluster + stride), UInteger.MaxValue)
+                If stride > 1 Then Write(_table + 4 * _nextCluster, BitConverter.GetBytes(following))
+                _nextCluster += stride
+            Next
             Return entrySet
         End Function
 
