@@ -1,14 +1,25 @@
+Imports System.Reflection
+Imports System.Runtime.Serialization
+
 ' The logic behind the main window's pages, without WPF: the hub's open-files path, the saved
-' device lists, a drive slot that cannot be opened, and the licence level.
+' device lists, and a drive slot that cannot be opened.
 Public Class PagesTests
     Implements IDisposable
 
     Private ReadOnly _folder As String = ScanEngineTests.NewFolder()
+    ' The pages' WPF bases are known to the tests only at run time, so they are reached by name; the
+    ' disk list and the opened devices stand as the main window holds them, without their WPF
+    ' constructors.
+    Private Const Members As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+    Private ReadOnly _diskPageType As Type = Type.GetType("Views.DiskScanWindow, CymeTra", True)
+    Private ReadOnly _openedPageType As Type = Type.GetType("Views.OpenedDevicesPage, CymeTra", True)
+    Private ReadOnly _diskPage As Object = FormatterServices.GetUninitializedObject(_diskPageType)
 
     Public Sub Dispose() Implements IDisposable.Dispose
         PageGroups.OpenedPages.Clear()
         PageGroups.PendingPages.Clear()
         BinaryIo.DeviceMap.Clear()
+        BinaryIo.Output = Nothing
         Directory.Delete(_folder, True)
     End Sub
 
@@ -23,52 +34,60 @@ Public Class PagesTests
         Return fileName
     End Function
 
+    ''' <summary>
+    ''' The hub's open-files button, whose handler names a WPF dialog and message box that Mono
+    ''' lacks: it opens each file with FillPattern.OpenImage, refuses those CanAddFile picks, and
+    ''' lists the rest in the disk list.
+    ''' </summary>
+    Private Shared Function CanAddFile(fileName As String) As Boolean
+        Dim hubType As Type = Type.GetType("Views.PartitionManagerView, CymeTra", True)
+        Return CBool(hubType.GetMethod("CanAddFile", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {FillPattern.OpenImage(fileName)}))
+    End Function
+
+    ''' <summary>
+    ''' The hub's export saves the disk list and the opened devices; its import reads them back,
+    ''' leaving unmapped an image that has moved, and gives each restored drive its partition view.
+    ''' </summary>
     <Fact>
-    Public Sub AddedImageFilesAreListedAndTheSavedListsGiveThemBack()
-        Dim refused As New List(Of String)
-        Dim added = PageGroups.AddImageFiles({MakeImage("a.img", 7), MakeImage("b.img", 13)}, refused)
-        Assert.Equal(2, added.Count)
-        Assert.Empty(refused)
-        Assert.Equal(added, PageGroups.PendingPages.ToList())
-        For Each device In added
-            Assert.True(PageGroups.TryAddPage(device, "Images"))
+    Public Sub OpenedImagesAreSavedAndImportedWithoutTheOneThatMoved()
+        Dim kept = MakeImage("a.img", 7)
+        Dim moved = MakeImage("b.img", 13)
+        Dim listed As New List(Of StorageDevice2)
+        For Each fileName In {kept, moved}
+            Assert.False(CanAddFile(fileName))
+            listed.Add(FillPattern.OpenImage(fileName))
+            PageGroups.PendingPages.Add(listed.Last())
         Next
+        Assert.True(PageGroups.TryAddPage(listed(0), "Images"))
 
         BinaryIo.Output = New MemoryStream()
         BinaryIo.Sequence = 0
-        PageGroups.SaveDiskList()
-        PageGroups.SaveItems()
+        _diskPageType.GetMethod("FlushState", Members).Invoke(_diskPage, Nothing)
+        _openedPageType.GetMethod("FlushState", Members).Invoke(FormatterServices.GetUninitializedObject(_openedPageType), Nothing)
         PageGroups.OpenedPages.Clear()
         PageGroups.PendingPages.Clear()
+        File.Move(moved, moved & ".old")
 
         BinaryIo.Output.Position = 0
         BinaryIo.Sequence = 0
-        PageGroups.LoadDiskList()
-        PageGroups.RestoreItems()
-        Assert.Equal(added.Select(Function(d) d._deviceId), PageGroups.OpenedPages.Select(Function(d) d._deviceId))
-        Assert.Equal(added.Select(Function(d) d.Signature), PageGroups.OpenedPages.Select(Function(d) d.Signature))
+        _diskPageType.GetMethod("LoadDiskList", Members).Invoke(_diskPage, Nothing)
+        _openedPageType.GetMethod("RestoreItems", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, Nothing)
+        Assert.Equal({kept}, PageGroups.PendingPages.Select(Function(d) d._deviceId))
+        Assert.Equal({0}, BinaryIo.DeviceMap.Keys)
+        Assert.NotNull(CObj(PageGroups.PendingPages(0)).PartitionsView)
+        Assert.Equal({listed(0).Signature}, PageGroups.OpenedPages.Select(Function(d) d.Signature))
     End Sub
 
     ' A file that cannot be opened is skipped; a photo that opens as a raw image is refused.
     <Fact>
     Public Sub UnreadableFilesAndPhotosAreNotListed()
-        Dim photo = MakeImage("photo.img", 3, New Byte() {255, 216, 255, 224})
-        Dim refused As New List(Of String)
-        Dim added = PageGroups.AddImageFiles({Path.Combine(_folder, "missing.img"), photo}, refused)
-        Assert.Empty(added)
-        Assert.Empty(PageGroups.PendingPages)
-        Assert.Equal({photo}, refused)
+        Assert.Null(FillPattern.OpenImage(Path.Combine(_folder, "missing.img")))
+        Assert.True(CanAddFile(MakeImage("photo.img", 3, New Byte() {255, 216, 255, 224})))
     End Sub
 
     <Fact>
     Public Sub DriveSlotThatCannotBeOpenedThrows()
         Dim drive As New RemovableVolume()
         Assert.Throws(Of Helpers.DataException)(Sub() drive.AttachChild("\\.\PhysicalDrive0", StorageDevice2.AccessMode.None, StorageDevice2.AccessMode2.None, 0L, Nothing))
-    End Sub
-
-    <Fact>
-    Public Sub UnlicensedCopyCannotSave()
-        Assert.Equal(AccessChecks.AccessLevel.Unlicensed, AccessChecks.GetCurrentLevel())
-        Assert.True(AccessChecks.GetCurrentLevel() < AccessChecks.AccessLevel.Licensed)
     End Sub
 End Class

@@ -28,7 +28,41 @@ Public NotInheritable Class OpenedDevicesPage
     End Sub
 
     Friend Overrides Sub FlushState()
-        PageGroups.SaveItems()
+        Dim count As Integer
+        Dim e As Integer
+        Dim buffer As Byte()
+        Dim offset As Integer
+        count = PageGroups.OpenedPages.Count
+        buffer = BinaryIo.Buffer
+        offset = 0
+        ' The count is stored low byte first in four bytes, which is the layout
+        ' BitConverter.ToInt32 reads back in RestoreItems on little-endian Windows. For example,
+        ' 300 becomes 44, 1, 0, 0.
+        buffer(offset + 0) = CByte(count And 255)
+        buffer(offset + 1) = CByte((count >> 8) And 255)
+        buffer(offset + 2) = CByte((count >> 16) And 255)
+        buffer(offset + 3) = CByte((count >> 24) And 255)
+        BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
+        ' Device headers follow the count in list order. RestoreItems reads exactly that many
+        ' disks back, so both loops must stay in step.
+        For e = 0 To PageGroups.OpenedPages.Count - 1
+
+            PageGroups.OpenedPages(e).WriteHeader()
+
+        Next
+    End Sub
+
+    Friend Shared Sub RestoreItems()
+        Dim count As Integer
+        Dim e As Integer
+        BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
+        count = BitConverter.ToInt32(BinaryIo.Buffer, 0)
+
+        ' A zero or negative count restores nothing.
+        For e = 0 To count - 1
+            Dim device As StorageDevice2 = StorageDevice2.ReadDisk()
+            PageGroups.TryAddPage(device, device.ViewGroup)
+        Next
     End Sub
 
     Friend Overrides Function GetCommand() As RemoteControlBase.Command

@@ -211,6 +211,36 @@ Partial Public NotInheritable Class PartitionManagerView
         End If
     End Sub
 
+    ''' <summary>
+    ''' Only ByteMaskFilter sources up to 512 MiB (536,870,912 bytes) are inspected. Larger ones and
+    ''' other types return False without any read.
+    ''' </summary>
+    Private Shared Function CanAddFile(ByVal source As StorageDevice2) As Boolean
+        Dim result As Boolean
+        If Not TypeOf source Is ByteMaskFilter Then
+            result = False
+        ElseIf source.GetSize() > 536870912L Then
+            result = False
+        Else
+            ' New Byte(10) gives 11 elements, because the bound is the upper index. The result of
+            ' TryReadCached is not checked. The array starts zeroed, so a byte that stays unread
+            ' counts as 0 and fails the first test.
+            Dim header As Byte() = New Byte(10) {}
+            source.TryReadCached(0L, header, header.Length, 0, 0)
+            ' True only if the first three bytes are 255, 216 and 255, in that order.
+            If header(0) <> 255 Then
+                result = False
+            ElseIf header(1) <> 216 Then
+                result = False
+            ElseIf header(2) <> 255 Then
+                result = False
+            Else
+                result = True
+            End If
+        End If
+        Return result
+    End Function
+
     Private Sub btnAddFiles_Click(sender As Object, e As RoutedEventArgs)
         TraceLog.LogPrefixed(StringResolver.Lookup(-2108155058), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim source As StorageDevice2
@@ -246,13 +276,25 @@ Partial Public NotInheritable Class PartitionManagerView
             fileNames = New String() {ActionFileLoader._configPath}
         End If
 
-        Dim refused As New List(Of String)
-        For Each source In PageGroups.AddImageFiles(fileNames, refused)
-            AddHandler source.PartitionsView.Filter, AddressOf Ribbon.OnFilter
-        Next
-        ' Files for which CanAddFile returns True are reported and not added.
-        For Each fileName As String In refused
-            Dialogs.CreateMessage(StringResolver.Lookup(-2108155198) & Environment.NewLine & Environment.NewLine & String.Format(StringResolver.Lookup(-2108154580), fileName), StringResolver.Lookup(-2108086407), MessageBoxImage.Exclamation)
+        For i As Integer = 0 To fileNames.Length - 1
+            source = FillPattern.OpenImage(fileNames(i))
+            ' Files that FillPattern.OpenImage cannot open are skipped without a message. Files
+            ' for which CanAddFile returns True are reported and not added.
+            If source IsNot Nothing Then
+                If CanAddFile(source) Then
+                    Dialogs.CreateMessage(StringResolver.Lookup(-2108155198) & Environment.NewLine & Environment.NewLine & String.Format(StringResolver.Lookup(-2108154580), fileNames(i)), StringResolver.Lookup(-2108086407), MessageBoxImage.Exclamation)
+                Else
+                    Tracer.WriteEvent(source)
+                    ' The view must exist before the Filter handler below is attached to it.
+                    source.PartitionsView = New CollectionViewSource() With {.Source = source.Partitions}
+                    PageGroups.PendingPages.Add(source)
+                    TraceLog.LogMessage(StringResolver.Lookup(-2108154613), source.DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    For j As Integer = 0 To source.Partitions.Count - 1
+                        TraceLog.LogMessage(StringResolver.Lookup(-2108154389), source.Partitions(j).DisplayName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    Next
+                    AddHandler source.PartitionsView.Filter, AddressOf Ribbon.OnFilter
+                End If
+            End If
         Next
 
         ' Runs even when no file was added.
@@ -811,11 +853,11 @@ Partial Public NotInheritable Class PartitionManagerView
         Using stream As New FileStream(dialog.FileName, FileMode.Create)
             BinaryIo.Output = stream
             BinaryIo.Sequence = 0
-            PageGroups.SaveDiskList()
-            PageGroups.SaveItems()
-            PageGroups.WriteInt32(pages.Count)
+            DisplayHelpers._currentDevice._diskPage.FlushState()
+            DisplayHelpers._currentDevice._partitionPage.FlushState()
+            DiskScanWindow.WriteInt32(pages.Count)
             For Each entry As TabEntry In pages
-                PageGroups.WriteString(entry.Header)
+                DiskScanWindow.WriteString(entry.Header)
                 DirectCast(entry.Content, RemoteControlBase).FlushState()
             Next
         End Using
@@ -829,18 +871,20 @@ Partial Public NotInheritable Class PartitionManagerView
     Private Sub btnAltDeploy_Changed(sender As Object, e As RoutedEventArgs)
         Dim dialog As New Microsoft.Win32.OpenFileDialog()
         If Not FileDialogHelper.ShowDialogSafely(dialog) Then Return
+        Dim diskPage As DiskScanWindow = DirectCast(DisplayHelpers._currentDevice._diskPage, DiskScanWindow)
         Using stream As New FileStream(dialog.FileName, FileMode.Open, FileAccess.Read)
             BinaryIo.Output = stream
             BinaryIo.Sequence = 0
             BinaryIo.DeviceMap.Clear()
-            PageGroups.LoadDiskList()
-            PageGroups.RestoreItems()
-            For i As Integer = 1 To PageGroups.ReadInt32()
-                ExtractWindow.ReadAndOpen(PageGroups.ReadString())
+            diskPage.LoadDiskList()
+            OpenedDevicesPage.RestoreItems()
+            For i As Integer = 1 To DiskScanWindow.ReadInt32()
+                ExtractWindow.ReadAndOpen(DiskScanWindow.ReadString())
             Next
         End Using
         BinaryIo.Output = Nothing
-        Ribbon.ReloadDisks()
+        ' The opened-devices page rebuilds its own list when the restored devices reach it.
+        diskPage.ReloadDisks()
     End Sub
 End Class
 End Namespace

@@ -37,6 +37,15 @@ Namespace System.Windows.Controls
 
     Public Class TextBox
     End Class
+
+    Public Class Grid
+    End Class
+
+    Public Class DataGrid
+    End Class
+
+    Public Class MenuItem
+    End Class
 End Namespace
 
 Namespace System.Windows.Controls.Primitives
