@@ -12,6 +12,7 @@ Public Class ExtractTests
     Private ReadOnly _folder As String = ScanEngineTests.NewFolder()
     Private ReadOnly _savedDirectory As String = Environment.CurrentDirectory
     Private ReadOnly _host As HostContext
+    Private ReadOnly _link As String
 
     Public Sub New()
         Dim image As String = Path.Combine(_folder, "fat.img")
@@ -23,15 +24,18 @@ Public Class ExtractTests
         ScanEngineTests.WriteFile(_folder, image, "Zeros at the end.bin", ZerosAtTheEnd())
         _host = ScanEngineTests.Scan(image)
         ' The output file's path starts with a hidden string (a path prefix) that the stand-in gives
-        ' as its id; from this folder that prefix leads to the file system's root.
+        ' as its id, so from this folder a file of the target folder "out" is opened under that
+        ' prefix and the target's whole path; a link there leads back to "out".
         Environment.CurrentDirectory = _folder
-        ScanEngineTests.Run("ln", String.Format("-s / ./{0}", StringResolver.Lookup(-2108049143)))
-        FileIo.Initialize()
+        Dim mirror As String = Path.Combine(_folder, StringResolver.Lookup(-2108049143)) & _folder
+        Directory.CreateDirectory(mirror)
+        _link = Path.Combine(mirror, "out")
+        ScanEngineTests.Run("ln", String.Format("-s {0} {1}", Path.Combine(_folder, "out"), _link))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' The link goes first, so that removing the folder cannot reach what it points to.
-        ScanEngineTests.Run("rm", "./" & StringResolver.Lookup(-2108049143))
+        ' The link goes first, so that removing the folder does not go through it.
+        ScanEngineTests.Run("rm", _link)
         Environment.CurrentDirectory = _savedDirectory
         Directory.Delete(_folder, True)
     End Sub

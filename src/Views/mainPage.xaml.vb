@@ -1358,6 +1358,7 @@ Partial Public NotInheritable Class ExtractWindow
                                 End Select
                             Else
                                 Dim output As FileIo.NativeFileStream
+                                If Not FileIo.Initialized Then FileIo.Initialize()
                                 Try
                                     output = ExtractionCache.CreateFile(folder, Me.CurrentPath, New DateTime(group.GetEntry(index).GetCreateTime()), New DateTime(group.GetEntry(index).GetModifyTime()))
                                 Catch ex As UnauthorizedAccessException
