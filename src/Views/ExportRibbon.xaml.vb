@@ -231,8 +231,8 @@ Partial Public NotInheritable Class ExportRibbon
         Throw New InvalidOperationException("Machine not prepared")
     End Sub
     ''' <summary>
-    ''' Recurses into subfolders first. An archive whose name does not match is left as it is; it is
-    ''' never unmarked.
+    ''' Recurses into subfolders first. An archive whose name does not match (with Invert, that
+    ''' matches) is left as it is; it is never unmarked.
     ''' </summary>
     Private Sub ApplyFilter(folder As FolderNode, filter As FileFilter)
         For Each child As FolderNode In folder.Subdirs : ApplyFilter(child, filter) : Next
@@ -258,35 +258,36 @@ Partial Public NotInheritable Class ExportRibbon
                             End If
                         Next
                     End If
-                    If matched Then
-                        mark = True
-                        ' A Negative source turns the filter into an unmark pass over the same
-                        ' entries.
-                        If (.Source = FileFilter.SourceKind.Negative) Then
-                            mark = False
-                        End If
-                        Diagnostics.Trace.Assert(ViewItemBase.Counter = 0)
-                        ' A single-entry archive always takes this branch, whatever the output
-                        ' kind.
-                        If (archive.GetEntryCount() = 1) Or (.Output = FileFilter.OutputKind.All) Then
-                            For j As Integer = 0 To archive.GetEntryCount() - 1
-                                entry = archive.GetEntry(j)
-                                ' Both size bounds are inclusive. For example, MinSize 1024 and
-                                ' MaxSize 1024 mark only entries of exactly 1024 bytes.
-                                If (entry.GetSize() >= .MinSize AndAlso entry.GetSize() <= .MaxSize) Then entry.IsChecked = mark
-                            Next
-                        Else
-                            Select Case .Output 'which to mark
-                                Case FileFilter.OutputKind.First
-                                    firstEntry = archive.GetEntry(0)
-                                    If firstEntry.GetSize() >= .MinSize AndAlso firstEntry.GetSize() <= .MaxSize Then firstEntry.IsChecked = mark
-                                Case FileFilter.OutputKind.Last
-                                    lastEntry = archive.GetEntry(archive.GetEntryCount() - 1)
-                                    If lastEntry.GetSize() >= .MinSize AndAlso lastEntry.GetSize() <= .MaxSize Then lastEntry.IsChecked = mark
-                                ' Any other output kind throws, so new kinds must be handled here.
-                                Case Else : Throw New Helpers.EngineException()
-                            End Select
-                        End If
+                End If
+                ' Invert marks the names that the plain filter leaves.
+                If matched <> .Invert Then
+                    mark = True
+                    ' A Negative source turns the filter into an unmark pass over the same
+                    ' entries.
+                    If (.Source = FileFilter.SourceKind.Negative) Then
+                        mark = False
+                    End If
+                    Diagnostics.Trace.Assert(ViewItemBase.Counter = 0)
+                    ' A single-entry archive always takes this branch, whatever the output
+                    ' kind.
+                    If (archive.GetEntryCount() = 1) Or (.Output = FileFilter.OutputKind.All) Then
+                        For j As Integer = 0 To archive.GetEntryCount() - 1
+                            entry = archive.GetEntry(j)
+                            ' Both size bounds are inclusive. For example, MinSize 1024 and
+                            ' MaxSize 1024 mark only entries of exactly 1024 bytes.
+                            If (entry.GetSize() >= .MinSize AndAlso entry.GetSize() <= .MaxSize) Then entry.IsChecked = mark
+                        Next
+                    Else
+                        Select Case .Output 'which to mark
+                            Case FileFilter.OutputKind.First
+                                firstEntry = archive.GetEntry(0)
+                                If firstEntry.GetSize() >= .MinSize AndAlso firstEntry.GetSize() <= .MaxSize Then firstEntry.IsChecked = mark
+                            Case FileFilter.OutputKind.Last
+                                lastEntry = archive.GetEntry(archive.GetEntryCount() - 1)
+                                If lastEntry.GetSize() >= .MinSize AndAlso lastEntry.GetSize() <= .MaxSize Then lastEntry.IsChecked = mark
+                            ' Any other output kind throws, so new kinds must be handled here.
+                            Case Else : Throw New Helpers.EngineException()
+                        End Select
                     End If
                 End If
             End With
@@ -347,7 +348,7 @@ Partial Public NotInheritable Class ExportRibbon
 
         Try
             With request
-                ' Hidden inclusion is passed as a plain Boolean. A Nothing checkbox state becomes
+                ' The Invert box is passed as a plain Boolean. A Nothing checkbox state becomes
                 ' False.
                 .Filter = New FileFilter(SortByCombo.SelectedIndex, GroupByCombo.SelectedIndex, SelectionCombo.SelectedIndex, ValueTextBox.Text, low, high, TimeZoneCombo.SelectedIndex, If(IncludeHiddenCheck.IsChecked, True, False))
             End With
@@ -361,13 +362,13 @@ Partial Public NotInheritable Class ExportRibbon
         ' Group index 1 filters only under the selected tree node; any other index filters from
         ' the root.
         If GroupByCombo.SelectedIndex = 1 Then
-            If Presenter.FolderTree.SelectedItem Is Nothing Then
+            If Presenter.ArchiveTree.SelectedItem Is Nothing Then
                 FormatDropDown.IsDropDownOpen = False
                 Dialogs.CreateMessage("The machine is not selected.", StringResolver.Lookup(-2108086407), Windows.MessageBoxImage.Error)
                 TraceLog.LogPrefixed(StringResolver.Lookup(-2108159363), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Exit Sub
             Else
-                request.RootNode = DirectCast(Presenter.FolderTree.SelectedItem, FolderNode)
+                request.RootNode = DirectCast(Presenter.ArchiveTree.SelectedItem, FolderNode)
             End If
         Else
             request.RootNode = Presenter.Host().GetHostReference()
