@@ -145,7 +145,7 @@ Partial Friend NotInheritable Class ByteMaskFilter
     Private Sub AttachImage(ByVal iso As String)
         _deviceId = iso
         _alignment = 1L
-        If Not TryAcquireMembers() Then
+        If Not ReadRawUnreadableCheckEveryLevel() Then
             Throw New Helpers.DataException(iso)
         End If
         If Not NativeMethods3.GetFileSizeEx(Handle, Position) Then

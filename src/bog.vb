@@ -44,7 +44,7 @@ Friend MustInherit Class FileBackedDiskBase
     ''' Any open handle is closed first and Handle is left at the invalid value, so if reopening
     ''' fails the caller gets False and an invalid handle, never the old one.
     ''' </summary>
-    Friend Overrides Function TryAcquireMembers() As Boolean
+    Friend Overrides Function ReadRawUnreadableCheckEveryLevel() As Boolean
         If Handle <> NativeMethods3.InvalidHandleValue Then
             NativeMethods3.CloseHandle(Handle)
             Handle = NativeMethods3.InvalidHandleValue
