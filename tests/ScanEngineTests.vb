@@ -170,12 +170,14 @@ Public Class ScanEngineTests
     End Function
 
     ''' <summary>
-    ''' The image listed through the hub's open-files path, and its whole-disk partition scanned
-    ''' with the boot sector that the hub's scan button hands on with it.
+    ''' The image opened and its file system found as the hub's open-files loop does (the WPF
+    ''' handler itself cannot run under Mono), and its whole-disk partition scanned with the boot
+    ''' sector that the hub's scan button hands on with it.
     ''' </summary>
     Friend Shared Function ScanListed(image As String) As HostContext
-        Dim partition As StorageDevice2 = PageGroups.AddImageFiles({image}, New List(Of String))(0).Partitions(0)
-        PageGroups.PendingPages.Clear()
+        Dim drive As StorageDevice2 = FillPattern.OpenImage(image)
+        Tracer.WriteEvent(drive)
+        Dim partition As StorageDevice2 = drive.Partitions(0)
         Return Scan(partition, partition._detectedBootSector)
     End Function
 
