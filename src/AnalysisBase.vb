@@ -8,7 +8,6 @@ Friend MustInherit Class AnalysisBase
     Inherits ScopedBase
 
     Private ReadOnly _rootFolder As Views.FolderNode
-    Friend FileCount As Long
     Friend DirectoryCount As Long
     Friend ProcessedCount As Long
     Friend SkippedCount As Long

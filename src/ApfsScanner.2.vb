@@ -182,7 +182,7 @@ Partial Friend NotInheritable Class ApfsScanner
 
                             If inodeEntry.IsRegularFile Or inodeEntry.IsDirectory Then
                                 If inodeEntry.IsRegularFile Then
-                                    FileCount += 1
+                                    SetBusyCount(GetBusyCount() + 1)
                                 Else
                                     DirectoryCount += 1
                                 End If

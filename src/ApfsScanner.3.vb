@@ -100,7 +100,11 @@ Partial Friend NotInheritable Class ApfsScanner
                 sets._partitions(slot).Clear()
             End SyncLock
         Next
+        BlockCache.Clear()
+        ChunkCache.Clear()
         TraceLog.WriteToFile(StringResolver.Lookup(-2108084442), ProcessedCount, SkippedCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        _blockSizeVotes.RaiseStateChanged(False)
+        _offsetVotes.RaiseStateChanged(False)
         BuildClusters()
         ReleaseMemory()
     End Sub

@@ -5,7 +5,6 @@ Public MustInherit Class Base
     Inherits ScopedBase
 
     Friend ReadOnly Devices As StorageDevice2()
-    Private _fileCount As Long
     Private _dirCount As Long
 
     Public Sub New(host As HostContext, drives As StorageDevice2())
@@ -16,14 +15,6 @@ Public MustInherit Class Base
     Friend Overrides Function CanRead() As Boolean
         Return True
     End Function
-
-    Friend Function GetFileCount() As Long
-        Return _fileCount
-    End Function
-
-    Friend Sub SetFileCount(value As Long)
-        _fileCount = value
-    End Sub
 
     Friend Function GetDirCount() As Long
         Return _dirCount

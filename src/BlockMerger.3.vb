@@ -92,7 +92,7 @@ Partial Public NotInheritable Class BlockMerger
                         added = True
                     End If
                     If added Then
-                        SetFileCount(GetFileCount() + 1)
+                        SetBusyCount(GetBusyCount() + 1)
                     End If
                 ElseIf (_blockLayout.Mode And TimeConversion.UnixFileMode.S_IFDIR) <> 0 Then
                     SetDirCount(GetDirCount() + 1)

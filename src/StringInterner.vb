@@ -20,15 +20,16 @@ Friend NotInheritable Class StringInterner
     Private Shared ReadOnly multiIndexes() As ShardedDictionary(Of ULong, Generic.List(Of Integer))
 
     ''' <summary>
-    ''' Each of the 8 categories starts with one empty chunk. The hash bits above the 3 category
-    ''' bits pick the map partitions.
+    ''' Each of the 8 categories starts with one empty chunk and an empty entry (0) at index 0, so
+    ''' no value gets handle 0, which LongPairRecord takes for no name. The hash bits above the 3
+    ''' category bits pick the map partitions.
     ''' </summary>
     Shared Sub New()
         ReDim locks(7), chunkFill(7), chunks(7), entries(7), singleIndexes(7), multiIndexes(7)
         For category As Integer = 0 To 7
             locks(category) = New SizeFormatter.LockHandle()
             chunks(category) = New Generic.List(Of Byte()) From {New Byte(0 To 8388607) {}}
-            entries(category) = New ValueList(Of ULong)()
+            entries(category) = New ValueList(Of ULong) From {0UL}
             singleIndexes(category) = New ShardedDictionary(Of ULong, Integer)(3)
             multiIndexes(category) = New ShardedDictionary(Of ULong, Generic.List(Of Integer))(3)
         Next

@@ -40,6 +40,9 @@ Public Class ApfsStageTests
         Assert.Equal("hello.txt", file.GetName())
         Assert.Equal(CLng(Content.Length), file.GetEntry(0).GetSize())
         Assert.Equal(Content, ScanEngineTests.ReadAll(file))
+        ' The recovery page shows it, and no folder name takes handle 0, which stands for no name.
+        Assert.Same(file, ScanEngineTests.FilesByName(host.GetHostReference())("hello.txt"))
+        Assert.Equal(String.Empty, StringInterner.Resolve(0))
     End Sub
 
     ''' <summary>

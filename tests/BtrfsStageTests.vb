@@ -12,7 +12,8 @@ Public Class BtrfsStageTests
         Dim image As String = MakeFilledImage(content)
 
         Dim host As HostContext = ScanEngineTests.Scan(image)
-        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(9)(0).GetRoot())
+        ' As the recovery page shows them.
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.GetHostReference())
         For Each pair In content
             Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))
         Next
