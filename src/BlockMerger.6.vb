@@ -60,6 +60,9 @@ Partial Public NotInheritable Class BlockMerger
 						' For example, an item at disk offset 5242880 for a stripe at 4194304
 						' gives 1048576: that device starts 1 MiB into the disk.
 						Dim relativeOffset = items(itemIndex).DeviceOffset - stripeOffsets(stripeIndex)
+						' A device cannot start before its disk does: a mirror copy placed lower on
+						' another member gives no vote.
+						If relativeOffset < 0 Then Continue For
 
 						tables(items(itemIndex).DeviceNumber).Add(New DeviceExtent(deviceIds(stripeIndex), relativeOffset))
 

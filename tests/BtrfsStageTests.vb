@@ -102,17 +102,37 @@ Public Class BtrfsStageTests
     End Sub
 
     ''' <summary>
-    ''' A multi-device set (data and metadata in the given profile) filled through a loop mount, as
-    ''' --rootdir takes one device only: a file per codec (LZO, zlib, zstd), one that does not
-    ''' compress, and enough small files that the leaves, which tell each drive's device by where they
-    ''' lie, outnumber the copies of them that RAID5 parity holds in half-empty rows.
+    ''' Data raid0 and metadata raid1, as mkfs.btrfs lays out two devices: the metadata copies lie
+    ''' 20 MiB lower on the second member than on the first, so the second drive's leaves would also
+    ''' place the first member 20 MiB before its start. Each drive is matched to its own member and
+    ''' the striped files read back whole.
     ''' </summary>
-    Private Shared Function MakeSet(folder As String, images As String(), profile As String) As Dictionary(Of String, Byte())
+    <Fact>
+    Public Sub BtrfsSetWithStripedDataAndMirroredMetadataReadsBack()
+        Dim folder As String = ScanEngineTests.NewFolder()
+        Dim images As String() = {Path.Combine(folder, "a.img"), Path.Combine(folder, "b.img")}
+        Dim content As Dictionary(Of String, Byte()) = MakeSet(folder, images, "raid0", "raid1")
+
+        Dim host As HostContext = ScanDrives(images.Select(Function(image) FillPattern.OpenImage(image)).ToArray())
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(host.Stages(9)(0).GetRoot())
+        For Each pair In content
+            Assert.Equal(pair.Value, ScanEngineTests.ReadAll(files(pair.Key)))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A multi-device set (data in the given profile, metadata in it too or in the one given)
+    ''' filled through a loop mount, as --rootdir takes one device only: a file per codec (LZO,
+    ''' zlib, zstd), one that does not compress, and enough small files that the leaves, which tell
+    ''' each drive's device by where they lie, outnumber the copies of them that RAID5 parity holds
+    ''' in half-empty rows.
+    ''' </summary>
+    Private Shared Function MakeSet(folder As String, images As String(), profile As String, Optional metadata As String = Nothing) As Dictionary(Of String, Byte())
         Dim content As New Dictionary(Of String, Byte())
         For Each image As String In images
             MakeImage(image, 160)
         Next
-        ScanEngineTests.Run("mkfs.btrfs", "-q -d " & profile & " -m " & profile & " " & String.Join(" ", images))
+        ScanEngineTests.Run("mkfs.btrfs", "-q -d " & profile & " -m " & If(metadata, profile) & " " & String.Join(" ", images))
         Dim loops As String() = images.Select(Function(image) ScanEngineTests.Run("losetup", "-f --show " & image).Trim()).ToArray()
         Dim mount As String = Path.Combine(folder, "mnt")
         Directory.CreateDirectory(mount)
