@@ -158,7 +158,7 @@ Partial Friend NotInheritable Class FatVolume
     ''' Returns the largest value &lt;= value that is congruent to origin modulo size, clamped to
     ''' origin. Example: value 1000, origin 100, size 512 gives 1000 - 388 = 612.
     ''' </summary>
-    Private Shared Function AlignDown(value As Long, origin As Long, size As Long) As Long
+    Friend Shared Function AlignDown(value As Long, origin As Long, size As Long) As Long
         If value Mod size = origin Mod size Then
             Return value
         End If

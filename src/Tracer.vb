@@ -64,10 +64,10 @@ Public NotInheritable Class Tracer
             info.SetMaxValue(BitConverter.ToUInt32(buffer, 44))
         Else
             ' The root directory lies before the clusters: each entry's place, taken down to the
-            ' cluster grid as the FAT stage takes a found entry (never below prn), maps to the root.
+            ' cluster grid as the FAT stage takes a found entry, maps to the root.
             Dim places As New HashSet(Of Long)
             For entry As Long = 0 To rootEntries - 1
-                places.Add(Math.Max(info.prn, info.prn + (rootStart + 32L * entry - info.prn) \ info.GetScaledTimestamp() * info.GetScaledTimestamp()))
+                places.Add(FatVolume.AlignDown(rootStart + 32L * entry, info.prn, info.GetScaledTimestamp()))
             Next
             info.Values = places.ToArray()
         End If
