@@ -46,11 +46,13 @@ Public Class PagesTests
 
     ''' <summary>
     ''' The hub's export saves the disk list and the opened devices; its import reads them back,
-    ''' leaving unmapped an image that has moved, and gives each restored drive its partition view.
+    ''' leaving unmapped an image that has moved, and gives each restored drive its boot sector and
+    ''' partition view, and each restored opened device its view before the page's reload reads it.
     ''' </summary>
     <Fact>
     Public Sub OpenedImagesAreSavedAndImportedWithoutTheOneThatMoved()
-        Dim kept = MakeImage("a.img", 7)
+        Dim kept = Path.Combine(_folder, "a.img")
+        ScanEngineTests.Run("mkfs.vfat", String.Format("-F 16 -C {0} 32768", kept))
         Dim moved = MakeImage("b.img", 13)
         Dim listed As New List(Of StorageDevice2)
         For Each fileName In {kept, moved}
@@ -59,6 +61,7 @@ Public Class PagesTests
             PageGroups.PendingPages.Add(listed.Last())
         Next
         Assert.True(PageGroups.TryAddPage(listed(0), "Images"))
+        Assert.True(PageGroups.TryAddPage(listed(0).Partitions(0), "Images"))
 
         BinaryIo.Output = New MemoryStream()
         BinaryIo.Sequence = 0
@@ -75,7 +78,15 @@ Public Class PagesTests
         Assert.Equal({kept}, PageGroups.PendingPages.Select(Function(d) d._deviceId))
         Assert.Equal({0}, BinaryIo.DeviceMap.Keys)
         Assert.NotNull(CObj(PageGroups.PendingPages(0)).PartitionsView)
-        Assert.Equal({listed(0).Signature}, PageGroups.OpenedPages.Select(Function(d) d.Signature))
+        Assert.NotNull(PageGroups.PendingPages(0).Partitions(0)._detectedBootSector)
+        Assert.Equal(2, PageGroups.OpenedPages.Count)
+        Assert.Same(PageGroups.PendingPages(0), PageGroups.OpenedPages(0))
+
+        ' The restore posted the page's update once per device; the first to run gives every opened
+        ' device its view; its reload then stops at the lists that the page's WPF constructor makes.
+        Dim openedPage As Object = FormatterServices.GetUninitializedObject(_openedPageType)
+        Assert.Throws(Of TargetInvocationException)(Sub() _openedPageType.GetMethod("ShowOpenedDevices", Members).Invoke(openedPage, Nothing))
+        Assert.All(PageGroups.OpenedPages, Sub(device) Assert.NotNull(CObj(device).PartitionsView))
     End Sub
 
     ' A file that cannot be opened is skipped; a photo that opens as a raw image is refused.

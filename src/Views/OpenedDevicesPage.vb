@@ -75,20 +75,26 @@ Public NotInheritable Class OpenedDevicesPage
 
 
     ''' <summary>
-    ''' A newly opened device gets its filtered partition view, as the disk list's devices do, and
-    ''' the filter buttons are rebuilt for the changed list, on the UI thread.
+    ''' Each change of the list posts ShowOpenedDevices to the UI thread.
     ''' </summary>
     Private Sub OnOpenedPagesChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
-        Dispatcher.BeginInvoke(New Action(
-            Sub()
-                If e.NewItems IsNot Nothing Then
-                    For Each device As StorageDevice2 In e.NewItems
-                        device.PartitionsView = New System.Windows.Data.CollectionViewSource With {.Source = device.Partitions}
-                        AddHandler device.PartitionsView.Filter, AddressOf OnFilter
-                    Next
-                End If
-                ReloadDisks()
-            End Sub))
+        Dispatcher.BeginInvoke(New Action(AddressOf ShowOpenedDevices))
+    End Sub
+
+    ''' <summary>
+    ''' Every opened device that has no filtered partition view yet gets one, as the disk list's
+    ''' devices do, and the filter buttons are rebuilt for the changed list. Devices added in a row
+    ''' (a session's import, the Analyze chain) post one update each, and the first reload already
+    ''' reads the views of them all.
+    ''' </summary>
+    Private Sub ShowOpenedDevices()
+        For Each device As StorageDevice2 In PageGroups.OpenedPages
+            If device.PartitionsView Is Nothing Then
+                device.PartitionsView = New System.Windows.Data.CollectionViewSource With {.Source = device.Partitions}
+                AddHandler device.PartitionsView.Filter, AddressOf OnFilter
+            End If
+        Next
+        ReloadDisks()
     End Sub
 
 

@@ -136,6 +136,7 @@ Public NotInheritable Class DiskScanWindow
                 Dim drive As StorageDevice2 = FillPattern.OpenDevice(paths(i))
                 ' A file that cannot be opened (moved or deleted) stays unmapped.
                 If drive IsNot Nothing AndAlso SizeFormatter.ByteArraysEqual(signatures(i), drive.Signature) Then
+                    Tracer.WriteEvent(drive)
                     drive.PartitionsView = New CollectionViewSource With {.Source = drive.Partitions}
                     AddHandler drive.PartitionsView.Filter, AddressOf OnFilter
                     ' Read before Add, so it is the position the new drive takes at the end of the
