@@ -165,6 +165,9 @@ Partial Public NotInheritable Class ExportRibbonView
                                  out_stream.Close()
 
                              Catch ex As Exception
+                                 If out_stream IsNot Nothing Then
+                                     out_stream.Close()
+                                 End If
                                  Logger.ftf(StringTable.jpu(-1552318018), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                                  MessageBox.Show(StringTable.jpu(-1552318117) & Environment.NewLine & StringTable.jpu(-1552318103) & Environment.NewLine & ex.Message, StringTable.jpu(-1552382130), MessageBoxButton.OK, MessageBoxImage.Error)
                              End Try
