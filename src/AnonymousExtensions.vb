@@ -121,6 +121,7 @@ Friend Class GuardedEnumerator
         Me.EnsureValid()
         If (Me.m_NestedEnumerator IsNot Nothing) Then
             Me.m_NestedEnumerator.Reset()
+            Me.m_bIsAtEnd = True
         End If
     End Sub
 
