@@ -212,6 +212,7 @@ Partial Friend NotInheritable Class ApfsScanner
                                         End If
                                         fieldData = CInt(fieldData + SizeFormatter.AlignUp(fieldSize, 8L))
                                     Next
+                                End If
 
                                     Dim inodeKey As CacheKey = _fragmentEntryIndex._resolver.Register(inodeEntry)
                                     Dim inodeGroupKey As SortedIndex(Of ULong, FragmentIndexEntry).IndexKey = Nothing
@@ -234,7 +235,6 @@ Partial Friend NotInheritable Class ApfsScanner
                                         inodeItem.Value = inodeKey
                                         inodeItems.Add(inodeItem)
                                     End SyncLock
-                                End If
                             End If
 
                         Case RecordType.FileExtent
