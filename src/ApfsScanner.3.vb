@@ -4,7 +4,7 @@ Partial Friend NotInheritable Class ApfsScanner
 
     Private Sub HandleRecord(ByVal key As CacheKey, ByVal position As Long, ByVal data As Byte(), ByVal offsets As BlockOffsets, ByVal recordId As ULong, ByVal parentId As ULong)
         Dim offset As Integer = offsets.Key.Offset
-        Dim objectId As ULong = (CULng(data(offset)) Or (CULng(data(offset + 1)) << 8) Or (CULng(data(offset + 2)) << 16) Or (CULng(data(offset + 3)) << 24) Or (CULng(data(offset + 4)) << 32) Or (CULng(data(offset + 5)) << 40) Or (CULng(data(offset + 6)) << 48) Or (CULng(data(offset + 7)) << 56)) And &HFFFFFFFFUL
+        Dim objectId As ULong = (CULng(data(offset)) Or (CULng(data(offset + 1)) << 8) Or (CULng(data(offset + 2)) << 16) Or (CULng(data(offset + 3)) << 24) Or (CULng(data(offset + 4)) << 32) Or (CULng(data(offset + 5)) << 40) Or (CULng(data(offset + 6)) << 48) Or (CULng(data(offset + 7)) << 56)) And &HFFFFFFFFFFFFFFFUL
         Dim nameLength As UShort = BitConverter.ToUInt16(data, offsets.Key.Offset + 8)
         If nameLength > 1 Then
             nameLength = CUShort(nameLength - 1)
