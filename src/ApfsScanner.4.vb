@@ -472,12 +472,13 @@ Partial Friend NotInheritable Class ApfsScanner
                 If Not absorbed.Contains(first) Then
                     For second As Integer = 0 To clusters.Count - 1
                         If second <> first AndAlso Not absorbed.Contains(second) AndAlso overlap(first)(second) > 0.8 Then
-                            ' A pass only marks the receiving cluster as absorbed. The giving
-                            ' cluster (first) is removed after the pass, and it may be copied into
-                            ' several receivers in the same pass. Its key can then appear in
-                            ' merged more than once; SortedList.Remove does nothing for a key that
-                            ' is already gone.
+                            ' A pass marks both the receiving and the giving cluster as absorbed.
+                            ' The giving cluster (first) is removed after the pass, and it may be
+                            ' copied into several receivers in the same pass. Its key can then
+                            ' appear in merged more than once; SortedList.Remove does nothing for
+                            ' a key that is already gone.
                             absorbed.Add(second)
+                            absorbed.Add(first)
                             merged.Add(clusters.Keys(first))
                             clusters.Values(second).UnionWith(clusters.Values(first))
                         End If
