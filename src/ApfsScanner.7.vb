@@ -46,13 +46,13 @@ Partial Friend NotInheritable Class ApfsScanner
 
       Friend ReadOnly Property IsRegularFile As Boolean
          Get
-            Return (mode And TimeConversion.UnixFileMode.S_IFREG) <> 0
+            Return (mode And CType(&HF000, TimeConversion.UnixFileMode)) = TimeConversion.UnixFileMode.S_IFREG
          End Get
       End Property
 
       Friend ReadOnly Property IsDirectory As Boolean
          Get
-            Return (mode And TimeConversion.UnixFileMode.S_IFDIR) <> 0
+            Return (mode And CType(&HF000, TimeConversion.UnixFileMode)) = TimeConversion.UnixFileMode.S_IFDIR
          End Get
       End Property
 
