@@ -68,8 +68,8 @@ Namespace App
                 MessageBox.Show(StringTable.Get(-1211222323), StringTable.Get(-1211222499), MessageBoxButton.OK, MessageBoxImage.Error)
                 Return
             End If
-            ' All values are in bytes, and the partition must end within the disk.
-            If start + length > Disk.Size Then
+            ' All values are in bytes, and the partition must start and end within the disk.
+            If start < 0 OrElse start + length > Disk.Size Then
                 MessageBox.Show(StringTable.Get(-1211222364), StringTable.Get(-1211222499), MessageBoxButton.OK, MessageBoxImage.Error)
                 Return
             End If
