@@ -364,6 +364,10 @@ Namespace App.Analysis
             ' loop moves to the next lane.
             For _currentLane = 0 To sourceRec.igl() - 1
                 Dim profile(SampleCount - 1) As Double
+                For workerIndex As Integer = 0 To AppState.fex - 1
+                    Array.Clear(_accumulators(workerIndex).Sums, 0, _accumulators(workerIndex).Sums.Length)
+                    Array.Clear(_accumulators(workerIndex).Counts, 0, _accumulators(workerIndex).Counts.Length)
+                Next
                 Persistence.gwq(StringTable.bph(-423697650), 0, Frames.Count, AddressOf SumLane, Persistence.wr.None)
                 For sector As Integer = 0 To SampleCount - 1
                     For workerIndex As Integer = 0 To AppState.fex - 1
@@ -515,6 +519,9 @@ Namespace App.Analysis
                 Next
             End If
 
+            If panel.kal IsNot Nothing Then
+                panel.kal.Dispose()
+            End If
             panel.kal = New System.Drawing.Bitmap(CInt(panel.ActualWidth), CInt(panel.ActualHeight), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
             ' When every bar fits, each gets kai whole pixels and kah is cut to an exact multiple.
             ' Example: 256 bars on 994 pixels give 3 pixels each and 768 columns.
@@ -581,6 +588,7 @@ Namespace App.Analysis
                 End If
                 canvas.DrawLine(pen, column + 3, panel.kag + 3, column + 3, panel.kag - CInt(panel.kaj(column)) + 3)
             Next
+            canvas.Dispose()
 
             ' GetHbitmap creates a GDI bitmap owned by the caller. It is used only to build the
             ' BitmapSource and is then passed to kax.
@@ -1088,6 +1096,11 @@ Namespace App.Analysis
                 ' non-negative, so the first pass only starts reads.
                 _readBlock = -1L
                 _writtenBlock = -1L
+                If _readDone IsNot Nothing Then
+                    For Each readEvent As AutoResetEvent In _readDone
+                        readEvent.Close()
+                    Next
+                End If
                 ReDim _readDone(doo.Count - 1)
                 For diskIndex As Integer = 0 To doo.Count - 1
                     ' Events start signalled so the first pass does not block before any read
@@ -1100,7 +1113,7 @@ Namespace App.Analysis
                     Dim buffer(511) As Byte
                     _parityBuffers(workerIndex) = buffer
                 Next
-                blockIndex = 0L
+                blockIndex = -1L
                 Do While ProgressDone < ProgressTotal AndAlso Not Cancelled
                     progress.hdl(ProgressDone, ProgressTotal, String.Empty)
 
@@ -1179,7 +1192,7 @@ Namespace App.Analysis
                     Next
 
                     If _writtenBlock >= 0L Then
-                        allDone = False
+                        allDone = True
                         For diskIndex As Integer = 0 To doo.Count - 1
                             If Not AppState.fft(_writtenBuffers(diskIndex)) Then
                                 allDone = False
