@@ -18,6 +18,7 @@ Public NotInheritable Class MainWindow
     Dim _lastNetworkTime As TimeSpan
     Dim _errorLogged As Boolean
     Dim _commandTimer As DispatcherTimer = New DispatcherTimer()
+    Dim _commandTickAttached As Boolean
 
     Friend ReadOnly _sidePanel As New StatusPanel
     Friend ReadOnly _secondaryPanel As New ProcessPanel
@@ -169,6 +170,7 @@ Public NotInheritable Class MainWindow
         If Not CommandQueue.Steps.Any Then
             Logger.Write(StringTable.GetString(-423656497))
             _commandTimer.Stop()
+            CommandQueue.IsRunning = False
             Return
         End If
 
@@ -233,14 +235,17 @@ Public NotInheritable Class MainWindow
 
 
     ''' <summary>
-    ''' Nothing starts if the script is empty. IsRunning suppresses the close confirmation. Each
-    ''' call attaches the Tick handler again.
+    ''' Nothing starts if the script is empty. IsRunning suppresses the close confirmation. The
+    ''' Tick handler is attached only once.
     ''' </summary>
     Friend Sub StartCommandTimer()
         If Not CommandQueue.Steps.Any() Then Return
         CommandQueue.IsRunning = True
         _commandTimer.Interval = (New TimeSpan(0, 0, 1))
-        AddHandler _commandTimer.Tick, AddressOf RunNextCommand
+        If Not _commandTickAttached Then
+            AddHandler _commandTimer.Tick, AddressOf RunNextCommand
+            _commandTickAttached = True
+        End If
         _commandTimer.Start()
     End Sub
 
