@@ -181,10 +181,10 @@ Partial Public NotInheritable Class TransferWindow
                     Logger.Write(StringTable.Get(-423695554))
                     ' The source entry is opened and prepared before reading. The Finally block
                     ' closes it together with the created file.
-                    lp.Open(target, index)
-                    Logger.Write(StringTable.Get(-423695590))
-                    lp.Prepare(target, index)
                     Try
+                        lp.Open(target, index)
+                        Logger.Write(StringTable.Get(-423695590))
+                        lp.Prepare(target, index)
                         Dim l As Long = dt.Length
                         Dim offset As Long = 0
                         While l > 0
