@@ -182,6 +182,7 @@ Inherits PageBase
         Dim map As BoardControl = SectorMapView
         ReDim _rowCharts(CInt(map.Columns - 1))
         RowGrid.RowDefinitions.Clear()
+        RowGrid.Children.Clear()
         For i As Integer = 0 To CInt(map.Columns - 1)
             RowGrid.RowDefinitions.Add(New Windows.Controls.RowDefinition)
             Dim chart As New WaveView With {.VerticalAlignment = Windows.VerticalAlignment.Stretch, .HorizontalAlignment = Windows.HorizontalAlignment.Stretch, .Padding = New Windows.Thickness(2.0#)}
@@ -289,10 +290,10 @@ Inherits PageBase
         ReDim _rowData(CInt(map.Columns - 1))
         ' One bucket per worker, matching the bucket index handed to AccumulateRow.
         ReDim _buckets(BenchMath.WorkerCount - 1)
-        For i As Integer = 0 To BenchMath.WorkerCount - 1
-            _buckets(i) = New SampleBucket(_blockCount)
-        Next
         For _currentRow = 0 To CInt(map.Columns - 1)
+            For i As Integer = 0 To BenchMath.WorkerCount - 1
+                _buckets(i) = New SampleBucket(_blockCount)
+            Next
             Dim rowValues(CInt(_blockCount - 1)) As Double
             Parallel2.Run(StringTable.Get(-1211185837), 0, _scanPasses.Count, AddressOf AccumulateRow, Parallel2.RunOptions.None)
             For i As Integer = 0 To CInt(_blockCount - 1)
@@ -408,6 +409,7 @@ Inherits PageBase
                     Next
                 End If
 
+                If .Canvas IsNot Nothing Then .Canvas.Dispose()
                 .Canvas = New Drawing.Bitmap(CInt(.ActualWidth), CInt(.ActualHeight), Drawing.Imaging.PixelFormat.Format32bppArgb)
                 If .ScaledData.Length <= .PlotWidth Then
                     ' Whole pixels per sample; the plot is trimmed to an exact multiple. Example:
@@ -433,12 +435,12 @@ Inherits PageBase
                     Next
                 Else
                     ' Samples per column, rounded up so the plot fits. Example: 4096 samples on
-                    ' 1000 pixels give 5 per column and 819 columns.
+                    ' 1000 pixels give 5 per column and 820 columns, the last one partly filled.
                     .ZoomFactor = .ScaledData.Length \ .PlotWidth
                     If .ScaledData.Length Mod .PlotWidth <> 0 Then
                         .ZoomFactor += 1
                     End If
-                    .PlotWidth = .ScaledData.Length \ .ZoomFactor
+                    .PlotWidth = (.ScaledData.Length + .ZoomFactor - 1) \ .ZoomFactor
                     ' Stored negative to tell the shrinking mode apart from the widening one.
                     .ZoomFactor = -.ZoomFactor
                     If .Bars.Length <> .PlotWidth Then
@@ -476,6 +478,7 @@ Inherits PageBase
                     If .Marks(i) Then linePen = .MarkPen
                     gr.DrawLine(linePen, i + 3, .PlotHeight + 3, i + 3, .PlotHeight - CInt(.Bars(i)) + 3)
                 Next
+                gr.Dispose()
                 ' GetHbitmap makes a new GDI bitmap on each call that the garbage collector does
                 ' not free; it is handed to ReleaseBitmap once the WPF image has been built from
                 ' it.
@@ -512,6 +515,7 @@ Inherits PageBase
                         Next
                     End If
 
+                    If .Canvas IsNot Nothing Then .Canvas.Dispose()
                     .Canvas = New Drawing.Bitmap(CInt(.ActualWidth), CInt(.ActualHeight), Drawing.Imaging.PixelFormat.Format32bppArgb)
                     If .ScaledData.Length <= .PlotWidth Then
                         ' Same widening rule as the summary chart: whole pixels per sample.
@@ -538,7 +542,7 @@ Inherits PageBase
                         If .ScaledData.Length Mod .PlotWidth <> 0 Then
                             .ZoomFactor += 1
                         End If
-                        .PlotWidth = .ScaledData.Length \ .ZoomFactor
+                        .PlotWidth = (.ScaledData.Length + .ZoomFactor - 1) \ .ZoomFactor
                         .ZoomFactor = -.ZoomFactor
                         If .Bars.Length <> .PlotWidth Then
                             ReDim .Bars(.PlotWidth - 1)
@@ -574,6 +578,7 @@ Inherits PageBase
                         If .Marks(j) Then linePen = .MarkPen
                         gr.DrawLine(linePen, j + 3, .PlotHeight + 3, j + 3, .PlotHeight - CInt(.Bars(j)) + 3)
                     Next
+                    gr.Dispose()
                     ' The GDI bitmap from GetHbitmap is not freed by the garbage collector and is
                     ' released right after use.
                     Dim handle As IntPtr = .Canvas.GetHbitmap
@@ -984,6 +989,11 @@ Inherits PageBase
             _passCount = 0
             visited = New ZeroSet
             _readOffset = -1 : _readyOffset = -1
+            If _readDone IsNot Nothing Then
+                For Each doneEvent As Threading.AutoResetEvent In _readDone
+                    If doneEvent IsNot Nothing Then doneEvent.Dispose()
+                Next
+            End If
             ReDim _readDone(Devices.Count - 1)
             For i As Integer = 0 To Devices.Count - 1
                 ' The events start signalled so the first wait in the loop returns at once, before
@@ -998,7 +1008,7 @@ Inherits PageBase
             Next
 
             position = 0
-            Do While _passCount < _maxPasses AndAlso Not _cancelRequested
+            Do While _passCount < _maxPasses AndAlso Not _cancelRequested AndAlso position <= lastBlock
                 progress.Update(_passCount, _maxPasses, String.Empty)
                 For i As Integer = 0 To Devices.Count - 1
                     ' All reads of the previous iteration must finish before the swap, because the
@@ -1015,12 +1025,10 @@ Inherits PageBase
                     Loop While visited.Contains(position) AndAlso Not _cancelRequested
                 ElseIf _mode = ScanMode.Sequential Then
                     position += 1
-                    If position > lastBlock Then
-                        Exit Do
-                    End If
                 Else
                     Throw New BenchMath.InvalidStateException()
                 End If
+                If position <= lastBlock Then
                 visited.Add(position)
                 ' The reader tasks read _readOffset while they run; it is only changed again after
                 ' the next round of waits.
@@ -1036,10 +1044,11 @@ Inherits PageBase
                                                                          _readDone(index).Set()
                                                                      End Sub, deviceIndex)
                 Next
+                End If
                 ' On the first iteration nothing is ready yet; the loop goes round to wait for the
                 ' reads just started.
                 If _readyOffset < 0 Then Continue Do
-                allZero = False
+                allZero = True
                 For i As Integer = 0 To Devices.Count - 1
                     If Not BenchMath.IsZero(_readyBuffers(i)) Then
                         allZero = False
