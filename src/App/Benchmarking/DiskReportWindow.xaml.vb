@@ -78,7 +78,7 @@ Partial Public NotInheritable Class DiskReportWindow
             enableNVMe = True
 
             ' The Return skips the NVMe data check, and Finally still publishes both states.
-            If Not selected.Kind = PartitionKind.Unknown Then
+            If Not selected.Kind = PartitionKind.Nvme Then
                 enableNVMe = False
                 nvmeDisabledReason = "SMART attributes marked"
                 Return
@@ -140,6 +140,7 @@ Partial Public NotInheritable Class DiskReportWindow
                              End If
 
                              drives(driveId) = Nothing
+                             loadFailed = True
                          End Try
 
                          ' The counters are shared by all iterations, so they are updated and
