@@ -22,6 +22,24 @@ Partial Public NotInheritable Class OptionsDialog
             ' The current culture's OEM code page is the default. If no listed encoding matches
             ' it, index 0 stays selected.
             Dim codePage As Integer = CultureInfo.CurrentCulture.TextInfo.OEMCodePage
+            Dim keyPath As String = "Software\tortanix\RecoveryWorksheets"
+            Dim key As RegistryKey
+            SyncLock RegistryCache.gkn
+                If String.IsNullOrEmpty(keyPath) Then
+                    key = RegistryCache.gkm
+                Else
+                    Dim cached As RegistryKey = Nothing
+                    If RegistryCache.gkn.TryGetValue(keyPath.ToUpperInvariant(), cached) Then
+                        key = cached
+                    Else
+                        cached = RegistryCache.gkm.CreateSubKey(keyPath)
+                        RegistryCache.gkn.Add(keyPath.ToUpperInvariant(), cached)
+                        key = cached
+                    End If
+                End If
+            End SyncLock
+            ' A previously saved CodepageSelected takes precedence over the OEM default.
+            codePage = CInt(key.GetValue("CodepageSelected", codePage))
             Dim encodingCodePages As List(Of Integer) = New List(Of Integer)
             For Each info As EncodingInfo In Encoding.GetEncodings()
                 encodingCodePages.Add(info.CodePage)
