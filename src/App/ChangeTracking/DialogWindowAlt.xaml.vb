@@ -44,9 +44,14 @@ Public NotInheritable Class ExportRibbon
         Next
         Dim rowCount As Integer = resultsList.Items.Count
         For index As Integer = 0 To resultsList.Items.Count - 1
-            ' Only rows whose container has been generated are exported. Rows without one are left
-            ' out rather than written blank.
+            ' A row without a generated container is scrolled into view so one is generated. Rows
+            ' still without one are left out rather than written blank.
             Dim container As ListViewItem = CType(resultsList.ItemContainerGenerator.ContainerFromIndex(index), ListViewItem)
+            If container Is Nothing Then
+                resultsList.ScrollIntoView(resultsList.Items(index))
+                resultsList.UpdateLayout()
+                container = CType(resultsList.ItemContainerGenerator.ContainerFromIndex(index), ListViewItem)
+            End If
             If container IsNot Nothing Then
                 Dim presenter As GridViewRowPresenter = VisualHelpers.dfx(Of GridViewRowPresenter)(container)
                 Dim cells As String() = New String(columnCount - 1) {}
