@@ -55,7 +55,7 @@ Public Class DirectoryNode : Inherits TreeNode
             Dim totalSize = 0L
             Dim checkedFileCount = 0L
             Dim checkedSize = 0L
-            Dim directoryCount = 1L
+            Dim directoryCount = 0L
             CollectStats(directoryCount, fileCount, totalSize, checkedFileCount, checkedSize)
             Return New List(Of StatItem) From {New StatItem(ResourceStrings.dyq(726980235), directoryCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726980240), fileCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726979966), SizeFormatter.FormatSize(totalSize)), New StatItem(ResourceStrings.dyq(726979917), checkedFileCount.ToString(ResourceStrings.dyq(726980249))), New StatItem(ResourceStrings.dyq(726979928), SizeFormatter.FormatSize(checkedSize))}
         End Get
