@@ -344,7 +344,7 @@ Partial Public NotInheritable Class HexEditorControl
     End Function
 
     Private Function dmpOn_Line(ByVal start As Long) As String
-        Return String.Format("{0}{1}   |   {2}", GetStatusOffsetString(GetStatusOffset() + start),
+        Return String.Format("{0}" & vbTab & "{1}   |   {2}", GetStatusOffsetString(GetStatusOffset() + start),
             dmpOn_Target(start), dmpOn_Text(start))
     End Function
 
@@ -383,12 +383,12 @@ Partial Public NotInheritable Class HexEditorControl
         'Check which controls need to be selected
         If GetStatusSelectStart() >= 0 Then
 
-            Dim max_offset As Long = GetStatusOffset() + _lines.Count * 16L
+            Dim max_offset As Long = _lines.Count * 16L
             Dim offset As Long = GetStatusSelectStart() - GetStatusOffset()
             Dim length As Long = GetStatusSelectLength()
 
-            If offset < GetStatusOffset() Then
-                Dim verify As Long = CLng(GetStatusOffset() = GetStatusSelectStart())
+            If offset < 0 Then
+                Dim verify As Long = -offset
                 offset += verify
                 length -= verify
             End If
@@ -777,7 +777,7 @@ Partial Public NotInheritable Class HexEditorControl
         End If
 
         ' Moves that would leave the stream are ignored instead of clamped.
-        If off >= 0 And off < _sourceStream.Length Then
+        If _sourceStream IsNot Nothing AndAlso off >= 0 AndAlso off < _sourceStream.Length Then
             RenderAllOffsets(off)
         End If
     End Sub
@@ -882,7 +882,7 @@ Partial Public NotInheritable Class HexEditorControl
     Private Sub RenderAllOffsets(ByVal off As Long)
         If _sourceStream IsNot Nothing Then
             'Keep the offset within the stream
-            Dim maxOff As Long = _sourceStream.Length - 16
+            Dim maxOff As Long = Math.Max(_sourceStream.Length - 16, 0)
             Dim clamped As Long = 0
             If off > maxOff Then
                 clamped = maxOff
@@ -895,8 +895,9 @@ Partial Public NotInheritable Class HexEditorControl
             off = SizeFormatter.AlignDown(clamped, 16)
             _offset = off
             ' The scrollbar runs from 0 to 1 as a fraction of the stream length.
-            ScrollBar.Value = off / _sourceStream.Length
+            ScrollBar.Value = If(_sourceStream.Length > 0, off / _sourceStream.Length, 0)
             _sourceStream.Seek(off, SeekOrigin.Begin)
+            Array.Clear(_bytesReplaceValue, 0, _bytesReplaceValue.Length)
             _sourceStream.Read(_bytesReplaceValue, 0, _bytesReplaceValue.Length)
             If _lines.Count = 0 Then
                 FillViewer()
@@ -1006,7 +1007,7 @@ Partial Public NotInheritable Class HexEditorControl
             If bl <= 0 Then Exit While
             'Read the block from the stream
             _sourceStream.Seek(i, SeekOrigin.Begin)
-            _sourceStream.Read(b, 0, CInt(bl))
+            Dim rl As Long = _sourceStream.Read(b, 0, CInt(Math.Min(_sourceStream.Length - i, 262144 + sl)))
             If SearchArrays Is Nothing Then
                 'Skip the block at once if it holds only zeros
                 Dim isZero As Boolean = False
@@ -1045,7 +1046,7 @@ Partial Public NotInheritable Class HexEditorControl
                         sa = SearchArrays(z)
                         ' The first byte is tested before the rest of the pattern is compared. Any
                         ' pattern from any chosen encoding counts as a hit.
-                        If sa(0) = test Then
+                        If sa(0) = test AndAlso j + sa.Length <= rl Then
                             isFound = True
                             For y = 1 To sa.Length - 1
                                 If b(CInt(j + y)) <> sa(CInt(y)) Then
@@ -1249,7 +1250,7 @@ Partial Public NotInheritable Class HexEditorControl
                 e.Handled = True
             End If
             If e.Key = Key.Down Then
-                If _offset + 16 < _sourceStream.Length Then
+                If _sourceStream IsNot Nothing AndAlso _offset + 16 < _sourceStream.Length Then
                     RenderAllOffsets(_offset + 16)
                 End If
                 e.Handled = True
@@ -1274,14 +1275,14 @@ Partial Public NotInheritable Class HexEditorControl
             If (e.Key = Key.PageDown And Keyboard.Modifiers = ModifierKeys.Control) Or e.Key = Key.End Then
                 ' End and Ctrl+PageDown aim one page before the end. RenderAllOffsets clamps the
                 ' value.
-                RenderAllOffsets(_sourceStream.Length - length)
+                If _sourceStream IsNot Nothing Then RenderAllOffsets(_sourceStream.Length - length)
                 e.Handled = True
             End If
             If e.Key = Key.PageDown And Keyboard.Modifiers <> ModifierKeys.Control Then
                 'Page down
-                If _offset + length < _sourceStream.Length Then
+                If _sourceStream IsNot Nothing AndAlso _offset + length < _sourceStream.Length Then
                     RenderAllOffsets(_offset + length)
-                Else
+                ElseIf _sourceStream IsNot Nothing Then
                     RenderAllOffsets(_sourceStream.Length - length)
                 End If
                 e.Handled = True
