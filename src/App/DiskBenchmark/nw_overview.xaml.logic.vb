@@ -641,13 +641,21 @@ Namespace App.DiskBenchmark
             mypass = RecoveryPass.Retries
             ' Each round reads what is in queue 3. What fails again is collected in queue 4, which
             ' then becomes queue 3. Rounds end when nothing is left, when retry_retrymax is zero,
-            ' or when myzerofixed reaches retry_retrymax.
-            Do While Not retry_retrymax = 0 AndAlso mysectormarkqueues(3).mfe > 0
+            ' when myzerofixed reaches retry_retrymax, or on a stop, which keeps what is unread in
+            ' queue 3.
+            Do While Not retry_retrymax = 0 AndAlso mysectormarkqueues(3).mfe > 0 AndAlso Not BenchmarkEngine.kic AndAlso Not markrally
                 Logger.eln(ResourceStrings.dyq(727027615), SizeFormatter.FormatSize(mysectormarkqueues(3).mfe))
                 BytesWritten(3) = 0
 
 
                 im_disk_job()
+                If BenchmarkEngine.kic OrElse markrally Then
+                    For Each entera1 As PositionSet.qg In mysectormarkqueues(4)
+                        mysectormarkqueues(3).fcs(entera1.fdn(), entera1.mfh)
+                    Next
+                    jobsize(3) = mysectormarkqueues(3).mfe
+                    Exit Do
+                End If
                 mysecondbadcounter += 1
 
                 'retry statistics
