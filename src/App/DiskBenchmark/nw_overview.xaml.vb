@@ -46,6 +46,7 @@ Namespace App.DiskBenchmark
         Private BitsRecoveringImgWidth As Integer
         Private BitsRecovering_rangedirty As New Int32Rect(0, 0, 1, 1)
         Private bar_random As New Random
+        Private ReadOnly BitsRecovering_lock As New Object
 
         ''' <summary>
         ''' Seeds pass 0 with the whole source disk. The labels are filled once by hand because the
@@ -110,6 +111,9 @@ Namespace App.DiskBenchmark
         ''' </summary>
         Private Sub zzz_bmp_colorblock(firstrow As Integer, lastrow As Integer)
 
+            If zzz_bitmap Is Nothing Then
+                Return
+            End If
             zzz_bitmap.Lock()
             For myrow2 = firstrow To (lastrow - 1)
                 zzz_col(myrow2).paint(zzz_bitmap, bmpsquare)
@@ -128,6 +132,9 @@ Namespace App.DiskBenchmark
             queue_bytes.fcs(byte_position, byte_size)
             queue_input.fct(byte_position, byte_size)
             queue_output.fct(byte_position, byte_size)
+            If bytetotal = 0 Then
+                Return
+            End If
 
             Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
@@ -153,6 +160,9 @@ Namespace App.DiskBenchmark
         ''' </summary>
         Private Sub zzz_markmap_input(byte_position As Long, byte_size As Long, ByRef startrow As Integer, ByRef lastrow As Integer)
             queue_input.fcs(byte_position, byte_size)
+            If bytetotal = 0 Then
+                Return
+            End If
 
             Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
@@ -177,6 +187,9 @@ Namespace App.DiskBenchmark
         Private Sub zzz_markmap_output(byte_position As Long, byte_size As Long, ByRef startrow As Integer, ByRef lastrow As Integer)
             queue_output.fcs(byte_position, byte_size)
             queue_input.fct(byte_position, byte_size)
+            If bytetotal = 0 Then
+                Return
+            End If
             Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
             lastrow = CInt(SizeFormatter.AlignUp(byte_position + byte_size, row_size) \ row_size)
@@ -197,6 +210,9 @@ Namespace App.DiskBenchmark
             queue_bad.fcs(byte_position, byte_size)
             queue_input.fct(byte_position, byte_size)
             queue_output.fct(byte_position, byte_size)
+            If bytetotal = 0 Then
+                Return
+            End If
             Dim bytepos_rowstart As Long = SizeFormatter.AlignDown(byte_position, row_size)
             startrow = CInt(bytepos_rowstart \ row_size)
             lastrow = CInt(SizeFormatter.AlignUp(byte_position + byte_size, row_size) \ row_size)
@@ -348,8 +364,10 @@ Namespace App.DiskBenchmark
             If err = 0 Then
                 err = 1
             End If
-            my_errorcount = Math.Max(my_errorcount, err)
-            mychunkstate = CType(Math.Max(CInt(mychunkstate), CInt(state)), anx)
+            SyncLock BitsRecovering_lock
+                my_errorcount = Math.Max(my_errorcount, err)
+                mychunkstate = CType(Math.Max(CInt(mychunkstate), CInt(state)), anx)
+            End SyncLock
 
             'rate limit
             If BitsRecovering_dispop Is Nothing OrElse BitsRecovering_dispop.Status = DispatcherOperationStatus.Completed Then
@@ -414,17 +432,30 @@ Namespace App.DiskBenchmark
         ''' </summary>
         Private Sub BitsRecovering_FlushOutput()
             Dim bmp As WriteableBitmap = BitsRecoveringimg
+            If bmp Is Nothing Then
+                Return
+            End If
             bmp.Lock()
             Dim buffer As IntPtr = bmp.BackBuffer
             Dim nextrows As IntPtr = IntPtr.Add(buffer, bmp.BackBufferStride * 2)
             Dim bars As Integer
             Dim color As Integer
+            Dim flushstate As anx
+            Dim flushcount As Integer
+            ' Read and reset together so the next sample reflects only slices read after this
+            ' flush. oh_gameout raises the count back to at least 1.
+            SyncLock BitsRecovering_lock
+                flushstate = mychunkstate
+                flushcount = my_errorcount
+                mychunkstate = anx.Blank
+                my_errorcount = 0
+            End SyncLock
             ' movesize leaves out the last two rows, so the copy ends inside the buffer and the
             ' oldest two rows drop off the bottom.
             Dim movesize As Integer = (BitsRecoveringImgHeight - 2) * bmp.BackBufferStride
             NativeMemory.eqb(nextrows, buffer, New IntPtr(movesize))
 
-            Select Case mychunkstate
+            Select Case flushstate
                 Case anx.Failed
                     color = 15539236
                 Case anx.Data
@@ -439,7 +470,7 @@ Namespace App.DiskBenchmark
             Marshal.WriteInt32(IntPtr.Add(buffer, 0), 16777215)
             Marshal.WriteInt32(IntPtr.Add(buffer, 4), 16777215)
 
-            bars = my_errorcount
+            bars = flushcount
             ' Short bars get a small random jitter: 2 draws in 32 add one bar, and 1 in 32 adds
             ' two.
             If bars < 10 Then
@@ -465,10 +496,6 @@ Namespace App.DiskBenchmark
                 Next
             Next
 
-            ' Reset so the next sample reflects only slices read after this flush. oh_gameout
-            ' raises the count back to at least 1.
-            mychunkstate = anx.Blank
-            my_errorcount = 0
             bmp.AddDirtyRect(BitsRecovering_rangedirty)
             bmp.Unlock()
         End Sub
