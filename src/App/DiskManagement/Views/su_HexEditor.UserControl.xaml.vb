@@ -84,7 +84,7 @@ Partial Public NotInheritable Class HexViewer
             If GetStream().Length = 0 Then
                 offset = 0L
             Else
-                offset = Clamp(offset, 0L, GetStream().Length - 16L)
+                offset = Clamp(offset, 0L, Math.Max(0L, GetStream().Length - 16L))
                 offset = Alignment.AlignDown(offset, 16L)
                 _bufferOffset = offset
                 ' The scroll bar runs from 0 to 1, so its value is the fraction of the stream
@@ -653,7 +653,7 @@ Partial Public NotInheritable Class HexViewer
 
             Dim str = String.Empty
             Dim lsi = Alignment.AlignDown(GetSelectionStart(), 16L)
-            Dim length = GetSelectionLength()
+            Dim length = GetSelectionLength() + (GetSelectionStart() - lsi)
 
             While length > 0
                 Dim aHex = String.Empty, aAnsi = String.Empty
