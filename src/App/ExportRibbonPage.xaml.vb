@@ -41,7 +41,7 @@ Partial Public NotInheritable Class ExportRibbonPage
                 extension = "txt"
                 fileFilter = "Text (*.txt)|*.txt|All files (*.*)|*.*"
             Case "C"
-                separator = ";"
+                separator = ","
                 extension = "txt"
                 fileFilter = "Text (*.txt)|*.txt|All files (*.*)|*.*"
             Case "M"
