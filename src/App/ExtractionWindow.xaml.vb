@@ -183,9 +183,14 @@ Namespace App
                         End Try
                         ' The version is opened and rewound before the first read. CloseVersion in
                         ' the Finally is its matching close.
-                        record.OpenVersion(reader, versionIndex)
-                        record.SeekStart(reader, versionIndex)
                         Try
+                            record.OpenVersion(reader, versionIndex)
+                        Catch
+                            FileOperations.CloseFile(output)
+                            Throw
+                        End Try
+                        Try
+                            record.SeekStart(reader, versionIndex)
                             Dim remaining As Long = entry.Size
                             Dim offset As Long = 0
                             While remaining > 0
@@ -302,6 +307,8 @@ Namespace App
                 FileOperations.BeginBatch()
                 FileOperations.CreateDirectory(_destinationPath)
                 ExtractFolder(_job.RootFolder, _destinationPath)
+            Catch ex As Exception
+                errorText = ex.Message
             Finally
                 ' EndBatch pairs with BeginBatch and runs even when the walk throws.
                 FileOperations.EndBatch()
@@ -320,8 +327,7 @@ Namespace App
                                                                      Me.WarningGrid.Visibility = Visibility.Collapsed
                                                                      Me._controls.ExtractButton.IsEnabled = True
                                                                  End Sub)
-            ' This is reached only when nothing escaped the Try above. After an exception _worker
-            ' stays set, so CanClose keeps returning False.
+            ' This is reached whether or not the walk failed, so CanClose can return True again.
             Me._worker = Nothing
         End Sub
 
@@ -567,8 +573,8 @@ Namespace App
             ' warning grid visibility.
             Me._controls.CancelExtractButton.IsEnabled = Me.WarningGrid.IsVisible
             Me._controls.StartExtractButton.IsEnabled = Not Me.WarningGrid.IsVisible
-            Me._savedDisableReason = Me._controls.ActionGroup.DisableReason
             If Me.WarningGrid.IsVisible Then
+                Me._savedDisableReason = Me._controls.ActionGroup.DisableReason
                 Me._controls.ActionGroup.DisableReason = Global.Resources.GetString(-162088891)
             Else
                 Me._controls.ActionGroup.DisableReason = Me._savedDisableReason
