@@ -84,6 +84,7 @@ Partial Public NotInheritable Class HistogramView
         Me.ResampleData(Me.Samples, Me.BarHeight, Me.ScaledSamples)
 
         ' Create a bitmap.
+        If Me.PlotBitmap IsNot Nothing Then Me.PlotBitmap.Dispose()
         Me.PlotBitmap =
             New System.Drawing.Bitmap(CInt(Me.ActualWidth), CInt(Me.ActualHeight), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
 
@@ -228,6 +229,7 @@ Partial Public NotInheritable Class HistogramView
             ' Bars rise from the baseline at BarHeight + 3 by their scaled value.
             g.DrawLine(barPen, z + 3, Me.BarHeight + 3, z + 3, Me.BarHeight - CInt(Me.BarValues(z)) + 3)
         Next
+        g.Dispose()
     End Sub
 
 End Class
