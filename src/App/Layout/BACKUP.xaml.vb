@@ -44,7 +44,7 @@ Partial Public NotInheritable Class ExportWindow
                         ' The nine fields follow the same order as the nine header columns in
                         ' WriteReport. Changing one side means changing the other.
                         Dim record As New ReportWriter.ExportRecord(9)
-                        record.Add(CStr(IIf(result.IsChecked, wced("Lang.001"), wced("Lang.002"))))
+                        record.Add(CStr(IIf(result.IsChecked.GetValueOrDefault(True), wced("Lang.001"), wced("Lang.002"))))
                         record.Add(CStr(IIf(result.__n48782f722d928c6cbc6dc722(), wced("Lang.001"), wced("Lang.002"))))
                         record.Add(folderPath)
                         record.Add(fileName)
@@ -111,7 +111,7 @@ Partial Public NotInheritable Class ExportWindow
 
             ' FileMode.Create truncates an existing file. FileShare.Read lets other readers open
             ' it while it is being written.
-            Dim stream As New IO.FileStream(filePath, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.Read)
+            Using stream As New IO.FileStream(filePath, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.Read)
             Dim count1 As Long = 0
             Dim count2 As Long = 0
             Dim count3 As Long = 0
@@ -149,6 +149,7 @@ Partial Public NotInheritable Class ExportWindow
             ReportWriter.bue(format, stream, Nothing, records, Nothing)
 
             stream.Close()
+            End Using
 
         Catch ex As Exception
             Logger.gfw(wced("dje_zU5AYFESCNZBZC2RE4HAHWJHWGNN2FWGMQLP34NUV_ejd.010"), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
