@@ -62,7 +62,7 @@ Namespace App.Layout
                 Exit Sub
             End If
             ' A partition may end exactly at the limit but not past it.
-            If start + size > TargetDisk.__ncc9455265794ed9593718df4() Then
+            If start < 0 OrElse start + size > TargetDisk.__ncc9455265794ed9593718df4() Then
                 MessageBox.Show(Strings.ahm(1821473887), Strings.ahm(1821473844), MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
             End If
