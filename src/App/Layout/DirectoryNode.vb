@@ -47,6 +47,7 @@ Public Class DirectoryNode
         System.Threading.Interlocked.Add(totalSize, fileLength)
         System.Threading.Interlocked.Add(checkedFiles, selfOrCh)
         System.Threading.Interlocked.Add(checkedSize, yourselfOrCh)
+        System.Threading.Interlocked.Add(directoryCount, folderCount)
     End Sub
 
     Public Property Stats As System.Collections.Generic.List(Of StatItem)
