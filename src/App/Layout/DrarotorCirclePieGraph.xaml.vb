@@ -84,6 +84,7 @@ Public NotInheritable Class SegmentGraph
 
 		Initialize(_points, _nspoints, _hlen)
 
+		If _bitmap IsNot Nothing Then _bitmap.Dispose()
 		_bitmap = New System.Drawing.Bitmap(CInt(Me.ActualWidth), CInt(Me.ActualHeight), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
 		Dim x As Integer
 		Dim y2 As Double
@@ -115,11 +116,11 @@ Public NotInheritable Class SegmentGraph
 			Next
 		Else
 			' With more samples than columns, each column shows the peak of _wfact samples,
-			' rounded up. Example: 1000 samples, 194 px gives 6 per column and 166 columns. The
+			' rounded up. Example: 1000 samples, 194 px gives 6 per column and 167 columns. The
 			' negative sign marks this mode.
 			_wfact = _nspoints.Length \ _wlen
 			If _nspoints.Length Mod _wlen <> 0 Then _wfact += 1
-			_wlen = _nspoints.Length \ _wfact
+			_wlen = (_nspoints.Length + _wfact - 1) \ _wfact
 			_wfact = -_wfact
 			If _mpoints.Length <> _wlen Then
 				ReDim _mpoints(_wlen - 1)
@@ -157,6 +158,7 @@ Public NotInheritable Class SegmentGraph
 			' Bars rise from a baseline at _hlen + 3, leaving a 3-pixel margin.
 			nGraph.DrawLine(pen, x + 3, _hlen + 3, x + 3, _hlen - CInt(_mpoints(x)) + 3)
 		Next
+		nGraph.Dispose()
 
 		' GetHbitmap allocates a GDI handle the garbage collector does not release, so it is
 		' deleted after the BitmapSource is built.
