@@ -128,6 +128,9 @@ Namespace App.Layout
         End Sub
 
         Private Sub DrawCells(ByVal first As Integer, ByVal last As Integer)
+            If _cellCount = 0 Then
+                Exit Sub
+            End If
             _gridBitmap.Lock()
             For index As Integer = first To last - 1
                 _cells(index).DrawCell(_gridBitmap, _cellRect)
@@ -142,6 +145,11 @@ Namespace App.Layout
             ' sector recovered in a later pass stops showing as bad.
             _writeRanges.Exclude(offset, length)
             _verifyRanges.Exclude(offset, length)
+            If _cellCount = 0 Then
+                first = 0
+                last = 0
+                Exit Sub
+            End If
 
             Dim partLength As Long
             ' Splits the range across the cells it touches; each cell's sets hold offsets relative
@@ -171,6 +179,11 @@ Namespace App.Layout
         Private Sub MarkWrite(ByVal offset As Long, ByVal length As Long,
                               ByRef first As Integer, ByRef last As Integer)
             _writeRanges.Include(offset, length)
+            If _cellCount = 0 Then
+                first = 0
+                last = 0
+                Exit Sub
+            End If
 
             Dim cellStart As Long = SizeFormatter.AlignDown(offset, _bytesPerCell)
             first = CInt(cellStart \ _bytesPerCell)
@@ -192,6 +205,11 @@ Namespace App.Layout
                                ByRef first As Integer, ByRef last As Integer)
             _verifyRanges.Include(offset, length)
             _writeRanges.Exclude(offset, length)
+            If _cellCount = 0 Then
+                first = 0
+                last = 0
+                Exit Sub
+            End If
 
             Dim cellStart As Long = SizeFormatter.AlignDown(offset, _bytesPerCell)
             first = CInt(cellStart \ _bytesPerCell)
@@ -214,6 +232,11 @@ Namespace App.Layout
             _failedRanges.Include(offset, length)
             _writeRanges.Exclude(offset, length)
             _verifyRanges.Exclude(offset, length)
+            If _cellCount = 0 Then
+                first = 0
+                last = 0
+                Exit Sub
+            End If
 
             Dim partLength As Long
             Dim cellStart As Long = SizeFormatter.AlignDown(offset, _bytesPerCell)
@@ -784,7 +807,7 @@ Namespace App.Layout
             Loop While _currentPass <= ScanPass.SectorPass
 
             _currentPass = ScanPass.Retries
-            While _retryPolicy <> RetryLimit.None AndAlso _pending(3).Size > 0
+            While _retryPolicy <> RetryLimit.None AndAlso _pending(3).Size > 0 AndAlso Not AppState.IsShuttingDown AndAlso Not _stopRequested
                 Logger.Log(Strings.GetText(1821409041), SizeFormatter.FormatSize(_pending(3).Size),
                            Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 ' Progress restarts every round because the retry pass runs again over a shrinking
