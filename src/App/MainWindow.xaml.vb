@@ -58,6 +58,7 @@ Partial Public NotInheritable Class MainWindow
     Private _lastReadTime As TimeSpan
     Private _timerErrorLogged As Boolean
     Private _actionTimer As DispatcherTimer = New DispatcherTimer()
+    Private _actionHandlerAttached As Boolean
 
     Private Sub UpdateStatus()
         Try
@@ -207,7 +208,7 @@ Partial Public NotInheritable Class MainWindow
 
     End Sub
     ''' <summary>
-    ''' Every call attaches another Tick handler to the same timer. IsRunning also skips the exit
+    ''' The Tick handler is attached to the timer only once. IsRunning also skips the exit
     ''' prompt in MainWindow_Closing.
     ''' </summary>
     Friend Sub StartActionQueue()
@@ -218,10 +219,13 @@ Partial Public NotInheritable Class MainWindow
         ActionQueue.IsRunning = True
         _actionTimer.Interval = TimeSpan.FromSeconds(1)
 
-        AddHandler _actionTimer.Tick,
-            Sub(sender As Object, e As EventArgs)
-                ProcessNextAction()
-            End Sub
+        If Not _actionHandlerAttached Then
+            AddHandler _actionTimer.Tick,
+                Sub(sender As Object, e As EventArgs)
+                    ProcessNextAction()
+                End Sub
+            _actionHandlerAttached = True
+        End If
 
         _actionTimer.Start()
 
