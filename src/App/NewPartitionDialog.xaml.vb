@@ -59,8 +59,8 @@ Namespace App
                 MessageBox.Show(Global.Resources.afu(-162025442), Global.Resources.afu(-162025266), MessageBoxButton.OK, MessageBoxImage.Error)
                 Return
             End If
-            ' The region may end exactly at the disk's end, but not past it.
-            If start + size > Me.Disk.__nec427c2c4bbc82c9853bd191() Then
+            ' The region may start at the disk's start and end exactly at its end, but not outside it.
+            If start < 0 OrElse start + size > Me.Disk.__nec427c2c4bbc82c9853bd191() Then
                 MessageBox.Show(Global.Resources.afu(-162025417), Global.Resources.afu(-162025266), MessageBoxButton.OK, MessageBoxImage.Error)
                 Return
             End If
