@@ -249,7 +249,7 @@ Partial Public NotInheritable Class ParallelSolver
         Dim stripeIndex As Long
         ' The upper bound keeps every tallied block wholly inside the 8192-sector window.
         For blockStart As Long = alignedStart To startSector + (4096 * 2) - BlockSize Step BlockSize
-            stripeIndex = (blockStart - BlockOffset) \ BlockSize Mod layout.StripeCount
+            stripeIndex = ((blockStart - BlockOffset) \ BlockSize Mod layout.StripeCount + layout.StripeCount) Mod layout.StripeCount
             For d As Integer = 0 To CInt(layout.DiskCount() - 1)
                 For s As Integer = 0 To CInt(BlockSize - 1)
                     totals.Sums(d, CInt(stripeIndex)) += block.Values(d)(CInt(blockStart + s - startSector))
@@ -261,7 +261,7 @@ Partial Public NotInheritable Class ParallelSolver
         Dim firstSector As Long = alignedStart
         Dim lastSector As Long = alignedStart + (BlockSize - 1)
         Dim followingSector As Long = alignedStart + BlockSize
-        Dim stripeRow As Long = (firstSector - BlockOffset) \ BlockSize Mod layout.StripeCount
+        Dim stripeRow As Long = ((firstSector - BlockOffset) \ BlockSize Mod layout.StripeCount + layout.StripeCount) Mod layout.StripeCount
         Dim nextRow As Long = (stripeRow + 1) Mod GetLayout().StripeCount
         ' previousIndex points at the current block's first sector, lastIndex at its last sector,
         ' and followingIndex at the next block's first sector. All three advance by one block per
@@ -327,6 +327,13 @@ Partial Public NotInheritable Class ParallelSolver
             visited = New IndexList
             ReadOffset = -1
             ReadyOffset = -1
+            If ReadDone IsNot Nothing Then
+                For i As Integer = 0 To ReadDone.Length - 1
+                    If ReadDone(i) IsNot Nothing Then
+                        ReadDone(i).Close()
+                    End If
+                Next
+            End If
             ReDim ReadDone(Disks.Count - 1)
             For i As Integer = 0 To Disks.Count - 1
                 ReadDone(i) = New Threading.AutoResetEvent(True)
@@ -336,7 +343,7 @@ Partial Public NotInheritable Class ParallelSolver
                 Dim buffer As Byte() = New Byte(512 - 1) {}
                 ParityBuffers(i) = buffer
             Next
-            chunkIndex = 0
+            chunkIndex = -1
             While SampleCount < TargetSamples AndAlso Not CancelRequested
                 Dim total As Long = TargetSamples
                 ' A target of zero is treated as one to avoid dividing by zero.
@@ -382,9 +389,6 @@ Partial Public NotInheritable Class ParallelSolver
                     Loop While Not CancelRequested
                 ElseIf ScanMode = ScanState.Sequential Then
                     chunkIndex += 1
-                    If chunkIndex > chunkCount Then
-                        Exit While
-                    End If
                 Else
                     Throw New FileStore.StorageException()
                 End If
@@ -411,6 +415,7 @@ Partial Public NotInheritable Class ParallelSolver
                 ' A chunk is 4096 * 1024 bytes, the 8192 sectors of 512 bytes that one sample
                 ' covers.
                 ReadOffset = chunkIndex * (4096 * 1024)
+                If chunkIndex <= chunkCount Then
                 For i As Integer = 0 To Disks.Count - 1
                     Dim disk As Integer = i
                     WorkerPool.Queue(ResourceStrings.GetString(36874783), Sub(diskIndex As Integer)
@@ -420,10 +425,11 @@ Partial Public NotInheritable Class ParallelSolver
                                                                                ReadDone(diskIndex).Set()
                                                                            End Sub, disk)
                 Next
+                End If
                 ' ReadyOffset stays -1 until a chunk has been read, so the first pass only starts
                 ' reading.
                 If ReadyOffset >= 0 Then
-                    allZero = False
+                    allZero = True
                     For i As Integer = 0 To Disks.Count - 1
                         Dim buffer As Byte() = ReadyBuffers(i)
                         Dim length As Long = buffer.Length
@@ -466,9 +472,13 @@ Partial Public NotInheritable Class ParallelSolver
                         SampleCount += 1
                     End If
                 End If
+                ' The last sequential pass queues no read and only analyses the chunk read before.
+                If chunkIndex > chunkCount Then
+                    Exit While
+                End If
             End While
             ' Reads queued in the last pass are still running when the loop ends by its condition.
-            ' Exit While leaves before queuing, so no wait is needed then.
+            ' Exit While follows a pass that queued none, so no wait is needed then.
             If chunkIndex <= chunkCount Then
                 For i As Integer = 0 To Disks.Count - 1
                     ReadDone(i).WaitOne()
