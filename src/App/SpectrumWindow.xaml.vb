@@ -151,6 +151,7 @@ Namespace App
 
             ReDim ChannelViews(CInt(ts.ChannelCount() - 1))
             RowGrid.RowDefinitions.Clear()
+            RowGrid.Children.Clear()
 
             'panels
             Dim ix As Integer
@@ -290,6 +291,9 @@ Namespace App
             For CurrentChannel = 0 To CInt(ts.ChannelCount() - 1)
 
                 Dim itorData(CInt(SampleCount - 1)) As Single
+                For fm = 0 To SignalMath.WorkerCount - 1
+                    Accumulators(fm) = New BinAccumulator(SampleCount)
+                Next
                 ParallelRunner.RunRange(StringTable.Lookup(-162090301), 0, Segments.Count, AddressOf AccumulateSegment)
 
                 'average of the differences
@@ -884,6 +888,9 @@ Namespace App
                     Next
                 End If
 
+                If view.PlotBitmap IsNot Nothing Then
+                    view.PlotBitmap.Dispose()
+                End If
                 view.PlotBitmap = New Bitmap(CInt(view.ActualWidth), CInt(view.ActualHeight), System.Drawing.Imaging.PixelFormat.Format32bppArgb)
                 'expand or reduce
                 If view.ScaledSamples.Length <= view.BarCount Then
@@ -972,6 +979,7 @@ Namespace App
                     End If
                     g.DrawLine(pen, bar + 3, view.BarHeight + 3, bar + 3, view.BarHeight - CInt(view.BarValues(bar)) + 3)
                 Next
+                g.Dispose()
 
                 ' GetHbitmap allocates a GDI bitmap that the garbage collector does not free, so
                 ' it is released with DeleteObject once the WPF source exists.
@@ -1036,6 +1044,11 @@ Namespace App
                 PendingOffset = -1
                 ReadyOffset = -1
 
+                If ReadDone IsNot Nothing Then
+                    For Each doneEvent As AutoResetEvent In ReadDone
+                        doneEvent.Dispose()
+                    Next
+                End If
                 ReDim ReadDone(Disks.Count - 1)
                 For i As Integer = 0 To Disks.Count - 1
                     ' Created signalled so that the first WaitOne in the loop passes before any
@@ -1095,9 +1108,6 @@ Namespace App
                             fromSector += 1
                             ' The increment comes before the read, so sequential reading covers
                             ' blocks 1 through largeSectorCount inclusive.
-                            If fromSector > largeSectorCount Then
-                                Exit While
-                            End If
                         Case Else
                             Throw New SignalMath.SignalException()
                     End Select
@@ -1124,6 +1134,7 @@ Namespace App
                     ' bytes from there.
                     PendingOffset = fromSector * 4194304
 
+                    If fromSector <= largeSectorCount Then
                     For i As Integer = 0 To Disks.Count - 1
                         Dim sample As Integer = i
                         ParallelRunner.Start(StringTable.Lookup(-162089075), New ParallelRunner.IndexCallback(Sub(index As Integer)
@@ -1137,12 +1148,13 @@ Namespace App
                                                                                                                   ReadDone(index).[Set]()
                                                                                                               End Sub), sample)
                     Next
+                    End If
 
                     ' On the first pass ReadyOffset is still -1 and ReadyBuffers hold no disk data
                     ' yet. Each block is analysed in the iteration after the one that started its
                     ' read.
                     If ReadyOffset >= 0 Then
-                        allBlank = False
+                        allBlank = True
                         For i As Integer = 0 To Disks.Count - 1
                             If Not SignalMath.IsBlank(ReadyBuffers(i)) Then
                                 allBlank = False
@@ -1184,6 +1196,10 @@ Namespace App
                             Segments.Add(segment)
                             DoneSegments += 1
                         End If
+                    End If
+
+                    If fromSector > largeSectorCount Then
+                        Exit While
                     End If
                 End While
 
