@@ -151,6 +151,7 @@ Public NotInheritable Class LongValueBox
     End Sub
 
     Private Sub IncrementLongValue()
+        If Me.LongValue = Long.MaxValue Then Return
         Me.LongValue += 1
     End Sub
 
@@ -208,6 +209,11 @@ Public NotInheritable Class LongValueBox
     ''' </summary>
     Private Sub ValueTextBox_TextChanged(sender As Object, e As Controls.TextChangedEventArgs)
         SetLongValue(ValueTextBox.Text)
+
+        Dim typed = HexConverter.HexToLong(ValueTextBox.Text)
+        If typed.Item1 AndAlso typed.Item2 <> LongValue Then
+            OnLongValueChanged(Me, New DependencyPropertyChangedEventArgs(LongValueProperty, typed.Item2, LongValue))
+        End If
     End Sub
 
 #End Region
