@@ -224,6 +224,7 @@ Namespace App
             ' finished.
             For lPtr As Integer = 0 To 255
                 mScanStateList(lPtr) = New SlotStatus()
+                mScannedDevices(lPtr) = Nothing
             Next
             Cache.Clear()
 
