@@ -166,7 +166,8 @@ Partial Friend Structure ArraySlice(Of T)
 
     Private Shared Function CombineHashCodes(left As Integer, right As Integer) As Integer
         ' (left << 5) + left is left * 33. For example, 1 and 2 give 33 Xor 2 = 35.
-        Return ((left << 5) + left) Xor right
+        Dim combined As Long = ((CLng(left) << 5) + left) And &HFFFFFFFFL
+        Return CInt(If(combined > Integer.MaxValue, combined - &H100000000L, combined)) Xor right
     End Function
 
     Private Shared Function CombineHashCodes(first As Integer, second As Integer, third As Integer) As Integer
