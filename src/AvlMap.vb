@@ -727,7 +727,7 @@ Friend NotInheritable Class AvlMap(Of TValue)
             If movedForward Then
                 ' The +1 skips the entry just returned, because TryGetNextKey also matches the key
                 ' itself.
-                success = treeMap.TryGetNextKey(pair.Key + 1L, key, value)
+                success = pair.Key <> Int64.MaxValue AndAlso treeMap.TryGetNextKey(pair.Key + 1L, key, value)
             Else
                 movedForward = True
                 success = treeMap.TryGetFirst(key, value)
