@@ -62,6 +62,10 @@ Friend NotInheritable Class BitReader
     Private Sub FillBits(ByVal count As Integer, ByRef hasOverflown As Boolean)
         hasOverflown = False
         While bitCount < count
+            If bytesRemaining <= 0 OrElse readIndex >= sourceBytes.LongLength Then
+                hasOverflown = True
+                Return
+            End If
             ' Narrowing a Long above Integer.MaxValue throws OverflowException, which the read
             ' methods turn into hasOverflown.
             Dim value As UInteger = CUInt(sourceBytes(CType(readIndex, Integer)))
