@@ -44,6 +44,7 @@ Partial Friend NotInheritable Class BitmapWriter
         output.Write(infoHeaderBytes, 0, infoHeaderBytes.Length)
 
         snapshot = CreateSnapshot()
+        Try
         divisor = CInt(Math.Pow(2.0, CDbl(Math.Max(BitsPerChannel - 8, 0))))
         rowBytes = New Byte(GetWidth() * 4 - 1) {}
         For y = GetHeight() - 1 To 0 Step -1
@@ -54,10 +55,14 @@ Partial Friend NotInheritable Class BitmapWriter
                     rowBytes(x * 4 + 1) = CByte(pixel.Green \ divisor)
                     rowBytes(x * 4 + 2) = CByte(pixel.Red \ divisor)
                 Next
+            Else
+                Array.Clear(rowBytes, 0, rowBytes.Length)
             End If
             output.Write(rowBytes, 0, rowBytes.Length)
         Next
-        snapshot.Release()
+        Finally
+            snapshot.Release()
+        End Try
     End Sub
 
 End Class
