@@ -228,9 +228,9 @@ Partial Public NotInheritable Class BlockMerger
                                         If Not AllDone Then
                                             Exit For
                                         End If
-                                        ' Holds the last unit that matched, which also moves the
-                                        ' clipping point for later intervals.
-                                        FirstTargetSector = this
+                                        ' Holds the unit after the last one that matched, which
+                                        ' also moves the clipping point for later intervals.
+                                        FirstTargetSector = this + 1
                                     End If
                                 Next
                                 If Not AllDone Then
@@ -240,7 +240,7 @@ Partial Public NotInheritable Class BlockMerger
                         Next
 
                         ' Example: End2 40960 (unit 10) with units 10 to 12 matching leaves
-                        ' FirstTargetSector 12. That is a difference of 8192 bytes before rounding
+                        ' FirstTargetSector 13. That is a difference of 12288 bytes before rounding
                         ' up to SecToRead. With no match, the difference is zero or negative.
                         TooSmallFiles = SizeFormatter.AlignUp((FirstTargetSector << 12) - FirstSourceSector.End2, SecToRead)
 
