@@ -85,7 +85,7 @@ Partial Public NotInheritable Class BlockMerger
                             added = False
                         Else
                             ranges(inode) = range
-                            added = True
+                            added = False
                         End If
                     Else
                         ranges(inode) = range
@@ -120,7 +120,7 @@ Partial Public NotInheritable Class BlockMerger
                 Dim kind As BlockFlag = _extentItemHeader.Kind
                 ' determine the extent kind
                 If kind <> BlockFlag.Inline Then
-                    If kind <> BlockFlag.Regular Then
+                    If kind <> BlockFlag.Regular OrElse header.DataSize < Marshal.SizeOf(Of ExtentItemHeader)() + 32 Then
                         Return
                     End If
                     record.Offset = BitConverter.ToInt64(buffer, dataStart + 0)
