@@ -17,7 +17,7 @@ Partial Public NotInheritable Class BlockMerger
         Dim runClusters As New Dictionary(Of Long, List(Of ExtentItem))(pVolumeSession.ExtentItems.Count)
         Dim vs5 = pVolumeSession
 
-        Dim TEST_DEFRAG_BREAK As Boolean = True
+        Dim TEST_DEFRAG_BREAK As Boolean = False
         If TEST_DEFRAG_BREAK OrElse vs5.ExtentItems.Count >= 1000000 Then ThinExtentItems(vs5)
 
 
