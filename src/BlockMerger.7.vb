@@ -485,7 +485,7 @@ Partial Public NotInheritable Class BlockMerger
 
                                     ' Only 512-byte aligned physical offsets are recorded; 4096
                                     ' passes and 4100 does not.
-                                    If (offset And 511L) = 0 Then
+                                    If device >= 0 AndAlso (offset And 511L) = 0 Then
                                         Dim table As AgTable = GetHost().qvm(device)
                                         Dim hashSet As PartitionedHashSet(Of Long) = table.grl(CInt(TimeConversion.FileSystemType.BTRFS))
                                         ' Locking only the hash slot's partition lets threads
