@@ -104,7 +104,7 @@ Partial Friend NotInheritable Class BlockScheduler
 
         Me.candidateOffsets.Sort()
 
-        Array.Clear(Me.resultBuffer, 0, Me.resultBuffer.Length - 1)
+        Array.Clear(Me.resultBuffer, 0, Me.resultBuffer.Length)
         Me.matchCount = 0
         Me.matchedOffset = 0
         SourceReader.ReadAt(offset, Me.headBytes, Me.headLength, 0, 0)
