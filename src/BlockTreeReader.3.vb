@@ -277,8 +277,10 @@ Partial Public NotInheritable Class BlockTreeReader
             End If
 
             ' SHA-1 yields 20 bytes; only the first 8 feed the checksum.
-            Dim sha As New SHA1Cng()
-            Dim hash() As Byte = sha.ComputeHash(data)
+            Dim hash() As Byte
+            Using sha As New SHA1Cng()
+                hash = sha.ComputeHash(data)
+            End Using
             ' hash(0) becomes the low byte. For example, a digest starting 01 02 03 04 05 06 07 08
             ' gives &H0807060504030201.
             Checksum = CULng(hash(0)) Or
