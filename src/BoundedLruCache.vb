@@ -421,11 +421,13 @@ Friend NotInheritable Class BoundedLruCache
         Next
 
         ' Every segment gets the whole cacheSize, so total capacity is SlotCount times cacheSize.
-        ' Example: cacheSize 9 gives write 4 and read 5. These limits are written after the locked
-        ' loop.
+        ' Example: cacheSize 9 gives write 4 and read 5. These limits are written under each
+        ' segment lock after the clearing loop.
         For ii = 0 To ThreadSlot.SlotCount - 1
-            Me.writeSegmentMaxSize(ii) = Me.cacheSize \ 2
-            Me.readSegmentMaxSize(ii) = Me.cacheSize - Me.writeSegmentMaxSize(ii)
+            SyncLock Me.segmentLock(ii)
+                Me.writeSegmentMaxSize(ii) = Me.cacheSize \ 2
+                Me.readSegmentMaxSize(ii) = Me.cacheSize - Me.writeSegmentMaxSize(ii)
+            End SyncLock
         Next
     End Sub
 
