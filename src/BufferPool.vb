@@ -1,8 +1,10 @@
+Imports System.Runtime.CompilerServices
 Imports System.Threading
 
 ''' <summary>
 ''' Buffers are kept by exact bucket size across 1024 stripes, each with its own lock, so threads
-''' rarely wait on one another. A stripe is chosen from a counter masked with 1023. A buffer is
+''' rarely wait on one another. A rent stripe is chosen from a counter masked with 1023 and a
+''' return stripe from the array's identity hash masked with 1023. A buffer is
 ''' rented only from the stripe it was returned to.
 ''' </summary>
 Friend NotInheritable Class BufferPool
@@ -85,8 +87,8 @@ Friend NotInheritable Class BufferPool
                     Interlocked.Increment(_unmatchedReturns)
                     Return
                 End If
-                ' The stripe comes from the return counter, so a buffer may land in any stripe.
-                stripe = Interlocked.Increment(_returnCounter) And 1023L
+                ' The stripe comes from the array's identity, so a buffer always lands in the same stripe.
+                stripe = CLng(RuntimeHelpers.GetHashCode(buffer)) And 1023L
                 SyncLock _locks(stripe)
                     _returns(stripe) += 1L
                     ' The duplicate check sees only this stripe's set.
@@ -221,13 +223,13 @@ Friend NotInheritable Class BufferPool
         For stripe As Long = 0 To 1023
             SyncLock _locks(stripe)
                 For bucket As Integer = 0 To _bucketCount - 1
+                    Interlocked.Add(_pooledBytes, -(_buckets(stripe)(bucket).Count * _bucketSizes(bucket)))
                     _buckets(stripe)(bucket).Clear()
                 Next
                 _pooled(stripe).Clear()
             End SyncLock
         Next
         ' The soft limit is not reset here.
-        Interlocked.Exchange(_pooledBytes, 0L)
     End Sub
 
     Private NotInheritable Class BufferPoolStatistics
