@@ -18,8 +18,8 @@ Friend NotInheritable Class CaseInsensitiveStringComparer
     End Function
 
     ''' <summary>
-    ''' Nothing sorts before any string. Non-null strings are ordered by String.CompareTo, which
-    ''' uses the current culture.
+    ''' Nothing sorts before any string. Non-null strings are ordered with OrdinalIgnoreCase, which
+    ''' matches Equals.
     ''' </summary>
     Public Function Compare(ByVal x As String,
                             ByVal y As String) As Integer Implements IComparer(Of String).Compare
@@ -27,6 +27,6 @@ Friend NotInheritable Class CaseInsensitiveStringComparer
            y Is Nothing Then Return 0
         If x Is Nothing Then Return -1
         If y Is Nothing Then Return 1
-        Return x.CompareTo(y)
+        Return String.Compare(x, y, StringComparison.OrdinalIgnoreCase)
     End Function
 End Class
