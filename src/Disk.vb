@@ -309,7 +309,9 @@ Friend NotInheritable Class SparseImageStream
 
         ReDim tableBytes(CInt(tableCount * 4 - 1))
         ReDim directory(CInt(tableCount - 1))
-        ReadBlock(header._gdOffsetSectors * 512, tableBytes, tableBytes.Length, 0, 0)
+        If Not ReadBlock(header._gdOffsetSectors * 512, tableBytes, tableBytes.Length, 0, 0) Then
+            Throw New InvalidOperationException("grain directory read failed.")
+        End If
         System.Buffer.BlockCopy(tableBytes, 0, directory, 0, CInt(tableCount * 4))
 
         ReDim entryBytes(CInt(_lastOffset * 4 - 1))
@@ -326,7 +328,9 @@ Friend NotInheritable Class SparseImageStream
             If tableOffset <> chunkStart + chunkLength Then
                 ' The Min clamp stops the last table, which may be only partly used, from writing
                 ' past entryBytes.
-                ReadBlock(chunkStart, entryBytes, Math.Min(chunkLength, entryBytes.Length - writeOffset), CInt(writeOffset), 0)
+                If Not ReadBlock(chunkStart, entryBytes, Math.Min(chunkLength, entryBytes.Length - writeOffset), CInt(writeOffset), 0) Then
+                    Throw New InvalidOperationException("grain table read failed.")
+                End If
                 writeOffset += chunkLength
                 chunkStart = tableOffset
                 chunkLength = header._grainTableCoverage * 4
@@ -338,7 +342,9 @@ Friend NotInheritable Class SparseImageStream
         ' Flushes the run still open when the loop ends; with a single table this is the only
         ' read.
         If chunkLength > 0 AndAlso writeOffset < entryBytes.Length Then
-            ReadBlock(chunkStart, entryBytes, Math.Min(chunkLength, entryBytes.Length - writeOffset), CInt(writeOffset), 0)
+            If Not ReadBlock(chunkStart, entryBytes, Math.Min(chunkLength, entryBytes.Length - writeOffset), CInt(writeOffset), 0) Then
+                Throw New InvalidOperationException("grain table read failed.")
+            End If
         End If
 
         System.Buffer.BlockCopy(entryBytes, 0, entries, 0, entryBytes.Length)
