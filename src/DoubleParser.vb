@@ -174,7 +174,7 @@ Friend NotInheritable Class DoubleParser
         chunkLength = Math.Min(remaining, 9)
         remaining -= chunkLength
 
-        mantissa = ParseChunk(digits, chunkLength)
+        mantissa = ParseChunk(digits.gfm(position), chunkLength)
 
         If remaining > 0 Then
             chunkLength = Math.Min(remaining, 9)
@@ -183,7 +183,7 @@ Friend NotInheritable Class DoubleParser
             ' chunkLength digits.
             Dim multiplier As UInteger = CUInt(powersOf10(chunkLength - 1) >> (64 - powerShifts(chunkLength - 1)))
             ' Appends the second chunk: "12345678901" becomes 123456789 × 100 + 1.
-            mantissa = Multiply32(CUInt(mantissa), multiplier) + ParseChunk(digits.gfm(9), chunkLength)
+            mantissa = Multiply32(CUInt(mantissa), multiplier) + ParseChunk(digits.gfm(position + 9), chunkLength)
         End If
 
         ' Example: Version 1 with digits "125" gives scale 1 - 3 = -2, meaning 125 × 10^-2.
