@@ -515,7 +515,7 @@ Partial Friend NotInheritable Class FatVolume
             index += 4
         Next
         index -= 2
-        Do While index > 0
+        Do While index >= 0
             If BitConverter.ToUInt16(_nameBuffer, index) = &HFFFFUS Then
                 index -= 2
                 Continue Do
@@ -526,7 +526,7 @@ Partial Friend NotInheritable Class FatVolume
             End If
             Exit Do
         Loop
-        If index <= 0 Then
+        If index < 0 Then
             Return String.Empty
         End If
         Return Text.Encoding.Unicode.GetString(_nameBuffer, 0, index + 2)
@@ -825,6 +825,7 @@ Partial Friend NotInheritable Class FatVolume
                 End If
                 ' A slot that neither parser accepts drops every record taken from this sector.
                 RemoveRange(bofs, 512)
+                Exit For
             Next
         Next
     End Sub
