@@ -143,7 +143,7 @@ Partial Public NotInheritable Class CopyProgressWindow
         WriteLog("[{2}] Try $ {0}", targetPath)
         If Directory.Exists(targetPath) Then
             Return True
-        ElseIf OverwriteSetting = OverwriteMode.DisableAny Then
+        ElseIf OverwriteSetting = OverwriteMode.DisableAny AndAlso File.Exists(targetPath) Then
             Return True
         Else
             Dim fileHandle As IntPtr = hr.cti(targetPath, 268435456UI, 1UI, IntPtr.Zero, 3UI, 0UI, IntPtr.Zero)
@@ -350,6 +350,8 @@ Partial Public NotInheritable Class CopyProgressWindow
         Job.ggn = True
         Job.ghr()
         IsCancelled = True
+        _progressTimer.Stop()
+        RemoveHandler _progressTimer.Tick, AddressOf ProgressTimer_Tick
     End Sub
 
     ''' <summary>
