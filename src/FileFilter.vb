@@ -66,7 +66,7 @@ Partial Public NotInheritable Class FileFilter
                                 builder.Append("."c)
                             ' These regular-expression metacharacters are escaped so that they
                             ' match literally.
-                            Case "$"c, "("c, ")"c, "."c, "/"c, "["c,
+                            Case "$"c, "("c, ")"c, "+"c, "."c, "/"c, "["c,
                                 "\"c, "]"c, "^"c, "{"c, "|"c, "}"c
                                 builder.Append(StringResolver.Lookup(-2108087135) & mask(position))
                             Case Else
