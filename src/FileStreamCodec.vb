@@ -385,8 +385,6 @@ Partial Module FileStreamCodec
     Friend Sub ReadLongPairMap(ByVal map As LongPairMap(Of Long, Long))
         Trace.Assert(FileStreamCodec.fileStream.ReadByte = 18)
         Dim count As Integer = FileStreamCodec.ReadLength(1)
-        FileStreamCodec.EnsureBuffer(count)
-        FileStreamCodec.fileStream.Read(FileStreamCodec.buffer, 0, count)
         map.Clear()
         For n As Integer = 0 To count - 1
             Dim key As Long = FileStreamCodec.ReadInt64(), value As Long = FileStreamCodec.ReadInt64()
