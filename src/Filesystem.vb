@@ -49,7 +49,12 @@ Friend Module FileIo
 
 			MyBase.New
 
-			OpenFile(path, mode, access)
+			Try
+				OpenFile(path, mode, access)
+			Catch
+				pinnedHandle.Free()
+				Throw
+			End Try
 		End Sub
 
 		''' <summary>
@@ -72,7 +77,12 @@ Friend Module FileIo
 				lastWriteTime = DateTime.Now.ToFileTime()
 			End Try
 
-			OpenFile(path, mode, access)
+			Try
+				OpenFile(path, mode, access)
+			Catch
+				pinnedHandle.Free()
+				Throw
+			End Try
 		End Sub
 
 		Public Overrides Sub Close()
@@ -83,14 +93,13 @@ Friend Module FileIo
 			' Trailing all-zero writes only moved the pointer, so the file end is set here to
 			' cover them. For example, 4096 data bytes followed by 8192 zero bytes gives a
 			' highwater of 4096 and a size of 12288.
-			If openMode = sysio.FileMode.Create Then
-
-				If isSparse = True Then
-					If writeHighwater < fileSize Then
-						Me.Seek(fileSize, sysio.SeekOrigin.Begin)
-						NativeMethods3.SetEndOfFile(fileHandle)
-					End If
+			If isSparse = True Then
+				If writeHighwater < fileSize Then
+					Me.Seek(fileSize, sysio.SeekOrigin.Begin)
+					NativeMethods3.SetEndOfFile(fileHandle)
 				End If
+			End If
+			If openMode = sysio.FileMode.Create Then
 				' Times are set after the end-of-file change, as the last change made through the
 				' handle.
 				NativeMethods3.SetFileTime(fileHandle, creationTime, lastAccessTime, lastWriteTime)
