@@ -262,7 +262,7 @@ Partial Public NotInheritable Class BlockMerger
             Dim dLastRecord As Long = (_checksumRecords(dDiskIndex).GetHighestIndex() + 1)
             ' Records are read in chunks of 102400; BaseIndex gives the record number of element 0
             ' in the chunk.
-            For dRecordIndex As Long = 0 To dLastRecord Step 102400
+            For dRecordIndex As Long = 0 To dLastRecord - 1 Step 102400
                 dWorker = New BlockChunkWorker(dWorker)
                 dWorker.Batch = dBatch
                 _checksumRecords(dDiskIndex).ReadRange(dRecordIndex, dWorker.Batch.Records, 102400L)
@@ -477,6 +477,13 @@ Partial Public NotInheritable Class BlockMerger
                                 End If
                                 If dIntervalEnd >= dBlockEnd AndAlso dIntervalStart < dBlockEnd Then
                                     dTailOverlap = Math.Max(dTailOverlap, dBlockEnd - dIntervalStart)
+                                End If
+                                If dIntervalStart > dBlockStart AndAlso dIntervalEnd < dBlockEnd Then
+                                    If dIntervalEnd - dBlockStart <= dBlockEnd - dIntervalStart Then
+                                        dHeadOverlap = Math.Max(dHeadOverlap, dIntervalEnd - dBlockStart)
+                                    Else
+                                        dTailOverlap = Math.Max(dTailOverlap, dBlockEnd - dIntervalStart)
+                                    End If
                                 End If
                             End If
                         Next
