@@ -76,7 +76,7 @@ Partial Friend NotInheritable Class JpegDecoder
 		other._position = _position
 		other._setting = _setting
 		Dim i, j As Integer
-		For k As Integer = 0 To 3
+		For k As Integer = 0 To 4
 			_components(k).CopyStateTo(other._components(k))
 		Next
 		For i = 0 To _quantTables.Length - 1
@@ -462,11 +462,11 @@ Partial Friend NotInheritable Class JpegDecoder
 		Dim draw As Boolean
 		Dim cropX As Integer = 0
 		If mcuX > width - blockWidth Then
-			cropX = width - mcuX
+			cropX = mcuX + blockWidth - width
 		End If
 		cropY = 0
 		If mcuY > height - blockHeight Then
-			cropY = height - mcuY
+			cropY = mcuY + blockHeight - height
 		End If
 
 		Dim chromaIndex, cr, cb As Integer
@@ -877,7 +877,7 @@ Partial Friend NotInheritable Class JpegDecoder
 						Exit For
 					End If
 				Next
-				If _position >= limit Then
+				If _position >= limit OrElse _hasError OrElse _restartMismatch Then
 					Exit For
 				End If
 			Next
@@ -967,7 +967,7 @@ Partial Friend NotInheritable Class JpegDecoder
 						Next
 					End If
 					DecodeLosslessMcu()
-					If _mode = DecodeMode.Transformed AndAlso _mcuX = 0 Then
+					If _mcuX = 0 Then
 						For k = 0 To 4
 							comp = _components(k)
 							If comp._horizontalFactor <> 0 Then
@@ -998,7 +998,7 @@ Partial Friend NotInheritable Class JpegDecoder
 							Reset()
 							For Each item As Component In _components
 								If item IsNot Nothing Then
-									item._dcPredictor = 0
+									item._dcPredictor = CInt(Math.Pow(2, item._precision - 1))
 								End If
 							Next
 						End If
