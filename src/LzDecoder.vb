@@ -77,6 +77,10 @@ Friend NotInheritable Class LzDecoder
                         o += 1
 
                     End While
+
+                    If o >= maxO Then Exit While
+
+                    If d >= dMax Then Return CType(1, DecompressResult)
                 Else
                     ' a literal byte
                     output(o) = input(d)
