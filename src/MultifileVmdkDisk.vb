@@ -208,6 +208,7 @@ Friend NotInheritable Class MultifileVmdkDisk
     ''' <summary>
     ''' TryReadFull must pass before anything is read. The range must lie inside the extents: past
     ''' the end, diskIndex equals the extent count and Item throws ArgumentOutOfRangeException.
+    ''' Every extent's part is read even after one fails; the result is False if any failed.
     ''' </summary>
     Protected Overrides Function TryReadAt(offset As Long, buffer() As Byte, length As Long, start As Integer, index As Integer) As Boolean
         Dim diskIndex As Integer
@@ -217,6 +218,7 @@ Friend NotInheritable Class MultifileVmdkDisk
             Return False
         End If
         Dim reqlen = length
+        Dim result As Boolean = True
         Dim clock As New UptimeClock()
         While length > 0
             diskOffset = 0
@@ -228,7 +230,9 @@ Friend NotInheritable Class MultifileVmdkDisk
             End While
             sumSectionOffset = offset - diskOffset
             Dim currentSectorLen As Long = Math.Min(length, _FileLengths.Item(diskIndex) - sumSectionOffset)
-            _FilePathes.Item(diskIndex).TryReadCached(sumSectionOffset + _FileOffsets.Item(diskIndex), buffer, currentSectorLen, start, index)
+            If Not _FilePathes.Item(diskIndex).TryReadCached(sumSectionOffset + _FileOffsets.Item(diskIndex), buffer, currentSectorLen, start, index) Then
+                result = False
+            End If
             length -= currentSectorLen
             offset += currentSectorLen
             ' CInt throws OverflowException if start passes Integer.MaxValue.
@@ -237,7 +241,7 @@ Friend NotInheritable Class MultifileVmdkDisk
         ' The requested length is counted once per call, after all chunks.
         Threading.Interlocked.Add(_bytesTransferred, reqlen)
         RecordElapsed(clock.Elapsed)
-        Return True
+        Return result
     End Function
     Friend Overrides Function TryReadRaw(offset As Long, buffer() As Byte, length As Long, start As Integer, index As Integer) As Boolean
         Throw New NotSupportedException()
