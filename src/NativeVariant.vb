@@ -4,7 +4,7 @@
 ''' no-handle defaults.
 ''' </summary>
 Friend NotInheritable Class NativeVariant
-    Implements NativeObject
+    Inherits NativeObject
 
     Private handle As IntPtr
     Private isLoaded As Boolean = False
