@@ -38,9 +38,10 @@ Friend NotInheritable Class OwnedHandle
             If released <> IntPtr.Zero Then
                 NativeMethods.mbw(_owner, released)
             End If
-            Interlocked.Decrement(Counters.rgy)
         Catch ex As SqliteException
+            Return False
         Finally
+            Interlocked.Decrement(Counters.rgy)
             ' The handle ends up invalid whether or not the native release succeeded.
             SetHandleAsInvalid()
         End Try
