@@ -26,6 +26,10 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
         Public Overrides Function ToString() As String
             Return String.Format("Offset={0:X16} Modified={1}", FileOffset, IsDirty)
         End Function
+        Protected Overrides Sub Finalize()
+            If (_handle.IsAllocated) Then _handle.Free()
+            MyBase.Finalize()
+        End Sub
     End Class
     Private _elementSize As Int64
     Private _elementsPerPage As Int64
@@ -38,6 +42,7 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
     Private _default As T
     Private _single As T()
     Private _singleAddress As IntPtr
+    Private _singleHandle As GCHandle
     Public Sub New()
         _elementSize = Marshal.SizeOf(Of T)()
         ' Worked number: for an 8-byte T this gives 2048 elements per page. If the size of T does
@@ -51,7 +56,8 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
         ' A pinned one-element array is the staging area for moving a single T to and from raw
         ' page bytes.
         _single = New T(0) {}
-        _singleAddress = GCHandle.Alloc(_single, GCHandleType.Pinned).AddrOfPinnedObject
+        _singleHandle = GCHandle.Alloc(_single, GCHandleType.Pinned)
+        _singleAddress = _singleHandle.AddrOfPinnedObject
         _highestIndex = -1
         Dim sectionName As String = StringResolver.Lookup(-2108064611)
         Dim keyName As String = StringResolver.Lookup(-2108067929)
@@ -81,6 +87,10 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
     Friend Function GetHighestIndex() As Int64
         Return _highestIndex
     End Function
+    Protected Overrides Sub Finalize()
+        If (_singleHandle.IsAllocated) Then _singleHandle.Free()
+        MyBase.Finalize()
+    End Sub
     ''' <summary>
     ''' Marks the open file as sparse through FSCTL_SET_SPARSE.
     ''' </summary>
@@ -283,7 +293,7 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
         Dim currentNodeIndex As Int64 = uiDataIndex \ _elementsPerPage
         ' One buffer covers every page from the first to the last touched. Example: elements 2000
         ' to 2099 at 2048 per page span two pages, about 32 KB.
-        Dim fileData As Byte() = BufferPool.RentBuffer(CInt(CInt((uiDataIndex + elementCount - 1) \ _elementsPerPage - currentNodeIndex + 1L) * 16384L - 1L))
+        Dim fileData As Byte() = BufferPool.RentBuffer(CInt(CInt((uiDataIndex + elementCount - 1) \ _elementsPerPage - currentNodeIndex + 1L) * 16384L))
         Dim pinnedFileData As GCHandle = GCHandle.Alloc(fileData, GCHandleType.Pinned)
 
         Try
@@ -391,7 +401,7 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
 
         If (uiDataIndex < 0) Then Throw New IndexOutOfRangeException()
         If (elementCount = 0) Then Exit Sub
-        If (uiDataIndex + elementCount > _highestIndex) Then _highestIndex = uiDataIndex + elementCount
+        If (uiDataIndex + elementCount - 1 > _highestIndex) Then _highestIndex = uiDataIndex + elementCount - 1
 
         filePos2 = (uiDataIndex + elementCount) \ _elementsPerPage
 
