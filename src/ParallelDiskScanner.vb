@@ -44,7 +44,7 @@ Partial Public NotInheritable Class BootSectorWriter
         Dim header As FileRecordHeader
         Const BufferSize = 1048576
         Dim buffer(BufferSize - 1) As Byte
-        device.TryReadCached(device.GetSize() - buffer.Length, buffer, buffer.Length, 0, 0)
+        If Not device.TryReadCached(device.GetSize() - buffer.Length, buffer, buffer.Length, 0, 0) Then Exit Sub
         header = New FileRecordHeader
         ' This is the last offset where a whole header still fits. If the header is under 512
         ' bytes, the loop visits 2048 positions.
