@@ -44,7 +44,7 @@ Friend Module ProgressDisplay
   )
     SetProgress(
         progressControl,
-        CDbl(currentValue) / CDbl(maximumValue),
+        If(maximumValue = 0, 1.0, CDbl(currentValue) / CDbl(maximumValue)),
         toolTipDisplay)
   End Sub
 
