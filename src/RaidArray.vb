@@ -282,6 +282,9 @@ Friend MustInherit Class RaidArray
             ' Events are rebuilt only when the member count changes. An AutoResetEvent returns to
             ' unsignalled when its wait is released, so reused events start unsignalled.
             If _m_AEL_WorkCompleted.Count <> Me.Members.Count Then
+                For Each ev As Threading.AutoResetEvent In _m_AEL_WorkCompleted
+                    ev.Dispose()
+                Next
                 _m_AEL_WorkCompleted.Clear()
                 For n As Integer = 0 To Me.Members.Count - 1
                     _m_AEL_WorkCompleted.Add(New Threading.AutoResetEvent(False))
