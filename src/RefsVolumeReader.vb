@@ -527,7 +527,6 @@ Partial Friend NotInheritable Class RefsVolumeReader
             ' Every 512-byte step is tested for both signatures. The Catch skips positions where a
             ' check would read past the buffer.
             For position As Long = 0 To length - 1 Step 512
-                Me.LogSignature(Me.image, position)
                 Try
                     If IsSuperblockA(Me.image, position) Then
                         Me.AddCandidate(request, FeatureFlags.EntryKind.RefsV1, position, 65536, Nothing)
@@ -535,6 +534,7 @@ Partial Friend NotInheritable Class RefsVolumeReader
                     If IsSignature(Me.image, position) Then
                         Me.AddCandidate(request, FeatureFlags.EntryKind.RefsV3, position, 65536, Nothing)
                     End If
+                    Me.LogSignature(Me.image, position)
                 Catch ex As Exception
                 End Try
             Next
@@ -544,8 +544,8 @@ Partial Friend NotInheritable Class RefsVolumeReader
     Friend Overrides Sub ProcessEntries()
         For i As Integer = 0 To Me.GetStore().Lists(3)(Me.GetStage()).Count - 1
             Dim candidate As FeatureFlags.StorageEntry = Me.GetStore().Lists(3)(Me.GetStage())(i)
-            ' Only ArgumentOutOfRangeException is caught here; any other exception from a
-            ' candidate propagates out of the loop.
+            ' Only ArgumentException and IndexOutOfRangeException are caught here; any other
+            ' exception from a candidate propagates out of the loop.
             Try
                 Select Case candidate.Kind
                     Case FeatureFlags.EntryKind.RefsV1
@@ -555,7 +555,8 @@ Partial Friend NotInheritable Class RefsVolumeReader
                     Case Else
                         Throw New Common.ExportException()
                 End Select
-            Catch ex As ArgumentOutOfRangeException
+            Catch ex As ArgumentException
+            Catch ex As IndexOutOfRangeException
             End Try
         Next
         ' Set after all candidates are processed, whether or not any of them succeeded.
