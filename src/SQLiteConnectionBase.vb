@@ -104,14 +104,19 @@ Friend MustInherit Class SQLiteConnectionBase
     ''' Logs the disposal when a lock is still held and logging is enabled.
     ''' </remarks>
     Protected Overridable Sub Dispose2(ByVal disposing As Boolean)
-        ' A held lock is only logged here, not released; Close must run before disposal to release
-        ' it.
+        ' A held lock is logged and then released here; errors from the release are swallowed.
         Try
             If Not _disposed AndAlso _lockHandle <> IntPtr.Zero Then
                 Try
                     ' Logging errors are swallowed so the finalizer never throws.
                     If DiagnosticsHelper.IsLogPrepareEnabled(GetFlags()) Then
                         SqliteLogging.Log(ResultCode.Misuse, DiagnosticsHelper.FormatMessage(CultureInfo.CurrentCulture, StringResolver.Lookup(-2107940452), New Object() {If(disposing, StringResolver.Lookup(-2107940828), StringResolver.Lookup(-2107940780)), _lockHandle}))
+                    End If
+                Catch
+                End Try
+                Try
+                    If NativeMethods2.UnlockDatabase(_lockHandle) = ResultCode.Ok Then
+                        _lockHandle = IntPtr.Zero
                     End If
                 Catch
                 End Try
