@@ -153,6 +153,7 @@ Namespace Scanner
             Dim x As LayoutTable = Table
             channelViews = New ChannelView(CInt(x.DiskCount - 1)) {}
             ChannelGrid.RowDefinitions.Clear()
+            ChannelGrid.Children.Clear()
             For i = 0 To CInt(x.DiskCount - 1)
                 ChannelGrid.RowDefinitions.Add(New RowDefinition())
                 Dim view = New ChannelView() With {
@@ -972,6 +973,7 @@ Namespace Scanner
                     Try
                         Dim probed As ProbeStream
                         Dim allZero As Boolean
+                        Dim probedCount As Long = 0L
                         Dim timer As New Stats()
                         Samples.Clear()
                         blockCount = usableLength \ 4194304L
@@ -1021,36 +1023,42 @@ Namespace Scanner
 
                             ' Pick the next block.
                             If sampling = SamplingMode.Random Then
-                                Do
-                                    ' Only unprobed blocks are picked. On cancel, the last pick is
-                                    ' used even if it was already probed.
-                                    index = Globals.RandomBlock(blockCount)
-                                    If Not probed.WasProbed(index) Then
-                                        Exit Do
-                                    End If
-                                Loop Until CancelRequested
+                                If probedCount >= blockCount Then
+                                    ' Every block has been probed, so no read is issued and the
+                                    ' loop ends after the previous block is analyzed.
+                                    index = blockCount + 1L
+                                Else
+                                    Do
+                                        ' Only unprobed blocks are picked. On cancel, the last pick is
+                                        ' used even if it was already probed.
+                                        index = Globals.RandomBlock(blockCount)
+                                        If Not probed.WasProbed(index) Then
+                                            Exit Do
+                                        End If
+                                    Loop Until CancelRequested
+                                End If
                             ElseIf sampling = SamplingMode.Sequential Then
                                 index += 1L
                                 ' index is advanced before use, so sequential sampling reads
                                 ' blocks 1 to blockCount.
-                                If index > blockCount Then
-                                    Exit Do
-                                End If
                             Else
                                 Throw New InvalidModeException()
                             End If
-                            probed.MarkProbed(index)
-                            currentOffset = index * 4194304L
+                            If index <= blockCount Then
+                                probed.MarkProbed(index)
+                                probedCount += 1L
+                                currentOffset = index * 4194304L
 
-                            ' Read blocks.
-                            Parallel.For(0, Sources.Count,
-                                Sub(source)
-                                    ' A failed read is only logged, and sampling goes on.
-                                    If Not Sources(source).ReadAt(currentOffset, readBuffers(source), readBuffers(source).Length, 0, 0) Then
-                                        DebugLog.Write("FILE_CANT_READ", source, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                                    End If
-                                    readDone(source).Set()
-                                End Sub)
+                                ' Read blocks.
+                                Parallel.For(0, Sources.Count,
+                                    Sub(source)
+                                        ' A failed read is only logged, and sampling goes on.
+                                        If Not Sources(source).ReadAt(currentOffset, readBuffers(source), readBuffers(source).Length, 0, 0) Then
+                                            DebugLog.Write("FILE_CANT_READ", source, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                        End If
+                                        readDone(source).Set()
+                                    End Sub)
+                            End If
 
                             ' Analyze the previously read block.
                             If previousOffset >= 0L Then
@@ -1160,6 +1168,9 @@ Namespace Scanner
                                     SampleCount += 1
                                 End If
                             End If
+                            If index > blockCount Then
+                                Exit Do
+                            End If
                         Loop
 
                         ' Sequential mode leaves the loop after WaitOne has consumed every event
@@ -1180,13 +1191,14 @@ Namespace Scanner
                             Sub()
                                 SetBusy(False)
                                 stripeSize = Long.Parse(CType(ribbon.StripeSizeBox.SelectedItem, ComboBoxItem).Tag.ToString())
-                                stripeOffset = CLng(ribbon.StripeOffsetBox.Text)
+                                Long.TryParse(ribbon.StripeOffsetBox.Text, stripeOffset)
                                 ComputeCoefficients(True)
                                 ShowOptimizedHint()
                             End Sub)
                     Finally
                         ' worker is cleared in Finally, so IsIdle and CanClose turn true when the
                         ' thread ends, whether or not it failed.
+                        progressTimer.Dispatcher.BeginInvoke(New Action(AddressOf progressTimer.Stop))
                         worker = Nothing
                     End Try
                 End Sub)
