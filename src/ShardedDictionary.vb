@@ -198,8 +198,8 @@ Friend NotInheritable Class ShardedDictionary(Of T0, T1)
     End Function
 
     Public Function Remove(ByVal pair As KeyValuePair(Of T0, T1)) As Boolean Implements ICollection(Of KeyValuePair(Of T0, T1)).Remove
-        ' Removes by key alone; pair.Value is not compared.
-        Return Me.Remove(pair.Key)
+        ' Removes only when the stored value equals pair.Value.
+        Return Me.Contains(pair) AndAlso Me.Remove(pair.Key)
     End Function
 
     Public Function TryGetValue(ByVal key As T0, ByRef value As T1) As Boolean Implements IDictionary(Of T0, T1).TryGetValue
@@ -212,9 +212,8 @@ Friend NotInheritable Class ShardedDictionary(Of T0, T1)
     Public Function Contains(ByVal pair As KeyValuePair(Of T0, T1)) As Boolean Implements ICollection(Of KeyValuePair(Of T0, T1)).Contains
         Dim value = CType(Nothing, T1)
 
-        ' Uses the stored value's own Equals, which needs a non-Nothing value when T1 is a
-        ' reference type.
-        Return Me.TryGetValue(pair.Key, value) AndAlso value.Equals(pair.Value)
+        ' Uses the default equality comparer for T1, which also accepts a Nothing value.
+        Return Me.TryGetValue(pair.Key, value) AndAlso System.Collections.Generic.EqualityComparer(Of T1).Default.Equals(value, pair.Value)
     End Function
 
     Public Function GetEnumerator() As IEnumerator(Of KeyValuePair(Of T0, T1)) Implements IEnumerable(Of KeyValuePair(Of T0, T1)).GetEnumerator
