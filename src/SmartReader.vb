@@ -229,10 +229,10 @@ Friend NotInheritable Class SmartReader
                             TraceLog.LogMessage(StringResolver.Lookup(-2108136528), device.DisplayName, definition.AttributeId, directory(definition.AttributeId), definition.CriticalThreshold, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         Else
                             ' The sector count read is the smallest of the directory's count, the
-                            ' definition's maximum and what the buffer holds. With the 131072-byte
-                            ' buffer the last limit is 256 sectors.
+                            ' definition's maximum, what the buffer holds and what the one-byte
+                            ' count field can carry, which is 255 sectors.
                             Dim sectors = Math.Min(definition.CriticalThreshold, CInt(directory(definition.AttributeId)))
-                            sectors = Math.Min(sectors, sector.Data.Length \ 512)
+                            sectors = Math.Min(sectors, Math.Min(sector.Data.Length \ 512, CInt(Byte.MaxValue)))
                             Array.Clear(sector.Data, 0, sector.Data.Length)
                             command.CommandCode = &HD5
                             command.SectorIndex = CByte(definition.AttributeId)
