@@ -25,7 +25,7 @@ Friend NotInheritable Class SparseTable(Of TValue)
         ' There is always at least one list. For example, block 512 and device 2^40 give 2^31
         ' blocks, 2^31 \ 2^24 = 128 lists, and prefetchSize 33, so keys below 2^40 map to lists
         ' 0..127.
-        Dim ArrayCount = Math.Max(DeviceSize \ BlockSize, 16777216L) \ 16777216
+        Dim ArrayCount = (Math.Max(DeviceSize \ BlockSize, 16777216L) + 16777215L) \ 16777216
         ReDim dataLinien(CInt(ArrayCount - 1))
         For x = 0 To dataLinien.Length - 1
             dataLinien(x) = New SortedList(Of Long, TValue)
