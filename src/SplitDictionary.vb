@@ -161,7 +161,7 @@ Friend NotInheritable Class SplitDictionary(Of TKey, TValue) 'This class allows 
         For i As Integer = 0 To _chunks.Count - 1
             Dim found As TValue = Nothing
             If _chunks(i).TryGetValue(item.Key, found) Then
-                If found.Equals(item.Value) Then Return True
+                If EqualityComparer(Of TValue).Default.Equals(found, item.Value) Then Return True
             End If
         Next
         Return False
