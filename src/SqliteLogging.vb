@@ -246,6 +246,8 @@ Friend NotInheritable Class SqliteLogging
                 ' Reset so a later Initialize waits for its own run to finish.
                 handle.Reset()
             End If
+
+            Interlocked.Exchange(initializeLevel, 0)
         End SyncLock
     End Sub
 
