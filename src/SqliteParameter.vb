@@ -101,12 +101,12 @@ Friend NotInheritable Class SqliteParameter
 	End Sub
 
 	''' <summary>
-	''' Copies name, type, nullability, source column, version, value and null mapping into a new
-	''' instance.
+	''' Copies name, type, size, nullability, source column, version, value and null mapping into a
+	''' new instance.
 	''' </summary>
 	Private Sub New(ByVal source As SqliteParameter)
 		' Clone all the properties of source to the new instance.
-		Me.New(source.ParameterName, source.type, 0, source.Direction, source.IsNullable, CByte(0), CByte(0),
+		Me.New(source.ParameterName, source.type, source._size, source.Direction, source.IsNullable, CByte(0), CByte(0),
 			   source.SourceColumn, source.SourceVersion, source.Value)
 		' Set separately because the constructor called above has no null-mapping argument.
 		Me._sourceColumnNullMapping = source._sourceColumnNullMapping
