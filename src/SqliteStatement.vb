@@ -34,7 +34,8 @@ Friend NotInheritable Class SqliteStatement
         ResetCount = 0
         ColumnCount = 0
         _flags = connectionFlags
-        Dim nameIndex As Integer = 0
+        Dim nameIndex As Integer = If(previous IsNot Nothing, previous.GeneratedNameCount, 0)
+        GeneratedNameCount = nameIndex
         Dim count As Integer = Engine.GetParameterCount(Me, _flags)
         If count > 0 Then
             If previous IsNot Nothing Then
