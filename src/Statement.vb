@@ -98,6 +98,7 @@ Friend NotInheritable Class Statement
             Throw New InvalidOperationException()
         End If
         NativeMethods2.FinalizeStatement(statementHandle)
+        statementHandle = IntPtr.Zero
     End Sub
 
     Public Sub BindBlob(value As Byte())
