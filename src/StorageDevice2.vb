@@ -188,7 +188,7 @@ Partial Public MustInherit Class StorageDevice2
                         lines(i) = New List(Of String)(stacks(i).Split(EndOfLine, StringSplitOptions.RemoveEmptyEntries))
                     Next
                     ' common ends at the first line index where neighbouring stacks differ or one
-                    ' runs out. Lines from index 1 are then removed common times, so every stack
+                    ' runs out. Lines from index 1 are then removed common - 1 times, so every stack
                     ' keeps its first line.
                     Dim common = 1
                     Do
@@ -204,7 +204,7 @@ Partial Public MustInherit Class StorageDevice2
                         If Not same Then Exit Do
                         common += 1
                     Loop
-                    For k = 1 To common
+                    For k = 1 To common - 1
                         For i = 0 To lines.Length - 1
                             lines(i).RemoveAt(1)
                         Next
@@ -376,13 +376,14 @@ Partial Public MustInherit Class StorageDevice2
             _currentStatus = String.Format(StringResolver.Lookup(-2108138433), DisplayName, target, timeoutSeconds)
 
             ps.WindowStyle = If(rescueProcedure = UnusedAreaRescueProcedure.RestartHidden, ProcessWindowStyle.Hidden, ProcessWindowStyle.Normal)
-            Dim proc = System.Diagnostics.Process.Start(ps)
-            ' A timeout of −1 waits without limit. When the program does not exit within the
-            ' timeout, it is killed.
-            If Not proc.WaitForExit(rescueTimeout) Then
-                TraceLog.LogMessage(StringResolver.Lookup(-2108138268), rescueTimeout, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                proc.Kill()
-            End If
+            Using proc = System.Diagnostics.Process.Start(ps)
+                ' A timeout of −1 waits without limit. When the program does not exit within the
+                ' timeout, it is killed.
+                If Not proc.WaitForExit(rescueTimeout) Then
+                    TraceLog.LogMessage(StringResolver.Lookup(-2108138268), rescueTimeout, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    proc.Kill()
+                End If
+            End Using
         Catch ex As Exception
             TraceLog.WriteToFile(StringResolver.Lookup(-2108138293), ex.Message, _deviceId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Finally
