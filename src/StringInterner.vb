@@ -156,6 +156,9 @@ Friend NotInheritable Class StringInterner
         End If
 
         Dim byteCount As Integer = Text.Encoding.UTF8.GetByteCount(value)
+        If byteCount > 65535 Then
+            Throw New ArgumentOutOfRangeException("value")
+        End If
         ' The rented buffer may be longer than byteCount, so byteCount is passed on as the real
         ' length everywhere.
         Dim buffer() As Byte = BufferPool.RentBuffer(byteCount)
