@@ -44,6 +44,7 @@ Friend NotInheritable Class TableDecoder
         _bitDepth = bitDepth
         _rowCount = rowCount
         _columnCount = columnCount
+        _blockSize = blockSize
     End Sub
 
     Friend Overrides Function CloneState() As CodecBase
@@ -299,8 +300,7 @@ Friend NotInheritable Class TableDecoder
         _rankBias = 0
         _row = 0
         _column = 0
-        DecodeRows(target, length, &H186A0I, saveState)
-        Return True
+        Return DecodeRows(target, length, &H186A0I, saveState)
     End Function
 
     Private Function DecodeRows(ByVal target As Frame, ByVal length As Long, ByVal rows As Integer, ByVal saveState As Boolean) As Boolean
