@@ -52,7 +52,7 @@ Partial Public NotInheritable Class TableWriter
     ''' <summary>
     ''' A CSV cell is quoted only when it contains one of these characters.
     ''' </summary>
-    Private Shared CsvSpecialChars() As Char = {","c, """"c}
+    Private Shared CsvSpecialChars() As Char = {","c, """"c, ControlChars.Cr, ControlChars.Lf}
 #Region " Writes the data to stream "
     ''' <summary>
     ''' Writes the data to stream 
@@ -314,7 +314,7 @@ Partial Public NotInheritable Class TableWriter
 
                 Next
                 WriteHtmlRows(writer, rows, index, rows(index).Indent)
-                For k As Integer = 0 To nestedIndent - indent
+                For k As Integer = 0 To nestedIndent - indent - 1
                     writer.WriteLine("</tr>")
                 Next
             End If
@@ -359,8 +359,7 @@ Partial Public NotInheritable Class TableWriter
             attributes = String.Empty
         End If
 
-        writer.Write(String.Format("<font{0}>",
-            attributes))
+        writer.Write("<tr>")
         Dim tagName As String
         ' TypeCasting rows render each cell in bold.
         If (row.Style And RowStyle.TypeCasting) = RowStyle.TypeCasting Then
@@ -370,10 +369,10 @@ Partial Public NotInheritable Class TableWriter
         End If
         For i As Integer = 0 To row.Count - 1
             ' Cell text is HTML-encoded so markup characters in the data show literally.
-            writer.Write(String.Format("<{0}>{1}</{2}>", tagName, EncodeHtml(row(i)), tagName))
+            writer.Write(String.Format("<td{3}><{0}>{1}</{2}></td>", tagName, EncodeHtml(row(i)), tagName, attributes))
 
         Next
-        writer.WriteLine("</font>")
+        writer.WriteLine("</tr>")
     End Sub
 
     ''' <summary>
@@ -386,8 +385,8 @@ Partial Public NotInheritable Class TableWriter
         Using writer As New StreamWriter(output, Utf8NoBom, 131072, True)
             writer.WriteLine("<html>")
             writer.WriteLine("<head>")
-            writer.WriteLine("<meta http-equiv=""content-type, ")
-            writer.WriteLine("text/html; charset=ISO-8859-1"">")
+            writer.WriteLine("<meta http-equiv=""content-type"" ")
+            writer.WriteLine("content=""text/html; charset=UTF-8"">")
             writer.WriteLine("<title>Sheet 1</title>")
             writer.WriteLine("</head>")
             writer.WriteLine("<body link=""#0000ff"" vlink=""#800080"" dir=""ltr"">")
