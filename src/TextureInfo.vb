@@ -23,9 +23,13 @@ Public NotInheritable Class TextureInfo
         Me.Extent = ptrn.Extent
         Me.Spacing = ptrn.Spacing
 
-        ReDim Me.Values(ptrn.Values.Length - 1)
-        If Me.Values.Length > 0 Then
-            Array.Copy(ptrn.Values, Me.Values, Me.Values.Length)
+        If ptrn.Values Is Nothing Then
+            Me.Values = Nothing
+        Else
+            ReDim Me.Values(ptrn.Values.Length - 1)
+            If Me.Values.Length > 0 Then
+                Array.Copy(ptrn.Values, Me.Values, Me.Values.Length)
+            End If
         End If
 
         SetMinValue(ptrn.GetMinValue())
