@@ -22,7 +22,7 @@ Public NotInheritable Class ThreadWaitWindow
 
         ' Only Stopped closes the window, so a thread that was never started keeps it open
         ' indefinitely.
-        If (state = System.Threading.ThreadState.Stopped) Then
+        If ((state And System.Threading.ThreadState.Stopped) = System.Threading.ThreadState.Stopped) Then
             checkTimer.Stop()
             Close()
         End If
