@@ -208,6 +208,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
         target.CurrentIndex = CurrentIndex
         ScratchIfd.CopyTo(target.ScratchIfd)
         target.MakerNoteOffset = MakerNoteOffset
+        target.MakerNoteLength = MakerNoteLength
         target.VisitedFlags.Clear()
         For index As Integer = 0 To VisitedFlags.Count - 1
             target.VisitedFlags.Add(VisitedFlags(index))
@@ -477,7 +478,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
                     Select Case tag
 
                         Case &H828D                             ' CFARepeatPatternDim
-                            Dim rows As Integer = ReadUInt16(buffer, 2)
+                            Dim rows As Integer = ReadUInt16(buffer, 0)
                             Dim columns As Integer = ReadUInt16(buffer, 2)
                             If CLng(rows) * CLng(columns) <= data.Length Then
                                 directory.Cells = New Frame.CfaCell(rows - 1, columns - 1) {}
@@ -486,7 +487,7 @@ Partial Friend MustInherit Class TiffDirectoryReader
                         Case &H828E                             ' CFAPattern
                             For row As Integer = 0 To directory.Cells.GetLength(0) - 1
                                 For column As Integer = 0 To directory.Cells.GetLength(1) - 1
-                                    Dim cellIndex As Integer = row * directory.Cells.GetLength(0) + column
+                                    Dim cellIndex As Integer = row * directory.Cells.GetLength(1) + column
                                     If cellIndex >= buffer.Length Then Continue For
                                     Select Case buffer(cellIndex)
                                         Case 0 : directory.Cells(row, column).Red = Frame.CellFlag.Red
