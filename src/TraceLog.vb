@@ -178,9 +178,20 @@ Module TraceLog
     Friend Sub LogOnce(heading As String, messageObject As Object, Z As Object, AA As Object, AB As Object, AC As Object, AD As Object, AE As Object, AF As Object, AG As Object, AH As Object)
         Dim line As String = FormatMessage(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
 
-        ' The duplicate key is the whole formatted line, including the timestamp prefix when one
-        ' is shown.
-        If LoggedOnce.Add(line) Then
+        ' The duplicate key is the formatted message without the timestamp prefix.
+        Dim key As String
+        Try
+            key = String.Format(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+        Catch
+            key = line
+        End Try
+
+        Dim isNew As Boolean
+        SyncLock LoggedOnce
+            isNew = LoggedOnce.Add(key)
+        End SyncLock
+
+        If isNew Then
 
             Try
                 WriteToFile(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
@@ -473,9 +484,9 @@ Module TraceLog
     Friend Sub DumpObjectFields(title As String, target As Object)
         If Not IsLogging Then Return
         Dim width As Integer = 40
-        Dim padding As Integer = width - title.Length - 2
+        Dim padding As Integer = (width - title.Length - 2) \ 2
         ' Titles longer than 38 characters still get one fill character on each side.
-        If padding < 0 Then padding = 1
+        If padding < 1 Then padding = 1
 
         Dim banner As String = StrDup(padding, StringResolver.Lookup(-2108059807)) & StringResolver.Lookup(-2108083508) & title & StringResolver.Lookup(-2108083508) & StrDup(padding, StringResolver.Lookup(-2108059807))
         If banner.Length < width Then
