@@ -171,6 +171,7 @@ Partial Friend NotInheritable Class TreeRecordLoader
                                         End If
                                         FieldData = CInt(FieldData + BitOps.AlignUp(FieldSize, 8L))
                                     Next
+                                End If
 
                                     Dim TrackKey As ObjectKey = Tracks.Pool.Intern(Track)
                                     Dim GroupKey As New OrderedIndex(Of ULong, TrackInfo).IndexKey()
@@ -190,7 +191,6 @@ Partial Friend NotInheritable Class TreeRecordLoader
                                     Item.Key = ObjectId
                                     Item.Value = TrackKey
                                     Items.Add(Item)
-                                End If
                             End If
 
                         Case RecordKind.FileExtent
