@@ -29,6 +29,9 @@ Friend NotInheritable Class VersionTable
         If (_baseKey = key) Then
             Return _baseEntry
         Else
+            If (_extraKeys Is Nothing) Then
+                Throw New KeyNotFoundException
+            End If
 
             ' This relies on _extraKeys being sorted under BimComparer, which Add maintains by
             ' inserting at the complement of the BinarySearch result.
