@@ -432,6 +432,7 @@ Namespace Views
             e_arrow.Points = e_points
             e_arrow.SetResourceReference(Polygon.FillProperty, "uic_selectCol_Arrow_brush")
             RootGrid.Children.Add(e_arrow)
+            Panel.SetZIndex(e_arrow, 30)
             Grid.SetRowSpan(e_arrow, CInt(Rows))
             Grid.SetColumnSpan(e_arrow, CInt(GetColumns()))
         End Sub
