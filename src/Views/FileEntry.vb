@@ -60,7 +60,7 @@ Friend Class FileEntry
     Get
       ' The stored value is taken as DateTime ticks. New Date throws ArgumentOutOfRangeException
       ' for a negative value or one above Date.MaxValue.Ticks.
-      Return New Date(GetCreateTime()).ToString("yyyy-MM-dd hh:mm:ss")
+      Return New Date(GetCreateTime()).ToString("yyyy-MM-dd HH:mm:ss")
     End Get
     Set(value As String)
       Throw New InvalidOperationException
@@ -68,7 +68,7 @@ Friend Class FileEntry
   End Property
   Property DisplayMTime As String
     Get
-      Return New Date(GetModifyTime()).ToString("yyyy-MM-dd hh:mm:ss")
+      Return New Date(GetModifyTime()).ToString("yyyy-MM-dd HH:mm:ss")
     End Get
     Set(value As String)
       Throw New InvalidOperationException
