@@ -136,7 +136,7 @@ Public Class FolderNode
 
     Public Property Stats As List(Of ExportStatistic)
         Get
-            Dim brDirektoriuma As Long = 1L, brFajlova As Long = 0L, brBajtovaFajlova As Long = 0L, brObeleženihFajlova As Long = 0L, brObeleženihBajtova As Long = 0L
+            Dim brDirektoriuma As Long = 0L, brFajlova As Long = 0L, brBajtovaFajlova As Long = 0L, brObeleženihFajlova As Long = 0L, brObeleženihBajtova As Long = 0L
 
             AccumulateStats(brDirektoriuma, brFajlova, brBajtovaFajlova, brObeleženihFajlova, brObeleženihBajtova)
 
