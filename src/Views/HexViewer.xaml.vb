@@ -155,6 +155,7 @@ Partial Public NotInheritable Class HexViewer
     If GetStream() IsNot Nothing Then
       If GetStream().Length = 0 Then
         value = 0
+        _offset = value
       Else
         'ensure the byte offset still exists
         value = SizeFormatter.AlignDown(Clamp(value, 0, GetStream().Length - 16), 16)
