@@ -141,6 +141,7 @@ Partial Public NotInheritable Class MainWindow3
         With Board
             _rowCharts = New HistogramControl(CInt(.GetColumns() - 1)) {}
             RowsPanel.RowDefinitions.Clear()
+            RowsPanel.Children.Clear()
 
             For rowIndex = 0 To CInt(.GetColumns() - 1)
                 RowsPanel.RowDefinitions.Add(New RowDefinition())
@@ -992,6 +993,7 @@ Partial Public NotInheritable Class MainWindow3
         Try
             Dim visited As IntervalSet
             Dim allZero As Boolean
+            Dim visitedCount As Long = 0L
             Dim clock As New UptimeClock()
 
             SeriesList.Clear()
@@ -1041,6 +1043,10 @@ Partial Public NotInheritable Class MainWindow3
                 _workBuffers = bufferSwap
 
                 If _searchMode = SearchMode.Random Then
+                    If visitedCount >= lastBlock Then
+                        blockIndex = lastBlock + 1L
+                        Exit Do
+                    End If
                     Do
                         ' In random mode a block is drawn until an unvisited one is found or
                         ' cancellation is requested.
@@ -1059,6 +1065,7 @@ Partial Public NotInheritable Class MainWindow3
                 End If
 
                 visited.Add(blockIndex)
+                visitedCount += 1L
                 _readOffset = blockIndex * 4194304L
 
                 Parallel.For(0, Items.Count,
