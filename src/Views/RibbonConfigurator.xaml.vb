@@ -81,10 +81,7 @@ Partial Public NotInheritable Class PartitionManagerView
                 If index < 0 Then
                     index = owner.PageTabs.Items.Count - 2
                 Else
-                    index = owner.PageTabs.Items.Count
-                    If index > 2 Then
-                        index -= 2
-                    End If
+                    index += 1
                 End If
             End If
             owner.PageTabs.Items.Insert(index, item)
