@@ -82,9 +82,11 @@ Public NotInheritable Class HistogramControl
     ' Leaves a 3-pixel border on each side. Bars are drawn starting at x = 3.
     _plotHeight = ActualHeight - 6
     _plotWidth = ActualWidth - 6
+    If _plotWidth <= 0 Then Return
 
     Normalize(_samples, _normalized, _plotHeight)
 
+    If _bitmap IsNot Nothing Then _bitmap.Dispose()
     _bitmap = New Drawing.Bitmap(ActualWidth, ActualHeight, Drawing.Imaging.PixelFormat.Format32bppArgb)
 
     If _normalized.Length <= _plotWidth Then
@@ -116,7 +118,7 @@ Public NotInheritable Class HistogramControl
       ' Rounds up. Example: 1000 samples over 294 columns give a step of 4 and 250 columns.
       _step = _normalized.Length \ _plotWidth
       If _normalized.Length Mod _plotWidth <> 0 Then _step += 1
-      _plotWidth = _normalized.Length \ _step
+      _plotWidth = (_normalized.Length + _step - 1) \ _step
 
       ' A negative step marks the compressed mode. Each column then covers -_step samples.
       _step = 0 - _step
@@ -158,6 +160,7 @@ Public NotInheritable Class HistogramControl
       ' = 3.
       canvas.DrawLine(pen, k + 3, _plotHeight + 3, k + 3, _plotHeight - CInt(_columns(k)) + 3)
     Next k
+    canvas.Dispose()
 
     ' GetHbitmap creates a new GDI bitmap that garbage collection does not free. The BitmapSource
     ' copies its pixels, so the handle is deleted right after.
