@@ -310,9 +310,8 @@ Friend NotInheritable Class VirtualDiskImage
             _pendingRuns.Clear()
             _mergedRuns.Clear()
             RecordElapsed(clock.Elapsed)
+            _bytesTransferred += totalLength
         End SyncLock
-
-        _bytesTransferred += totalLength
 
         ' When enabled, each byte has a 1 in ErrorRate chance of getting one random bit flipped.
         If (FillPattern.InjectErrors) Then
