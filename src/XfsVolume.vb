@@ -688,11 +688,11 @@ Friend NotInheritable Class XfsVolume
                 Dim names As New List(Of Integer)()
                 Dim stamp As ULong = time
                 ' Only this magic carries a header with the 8 bytes at 16 used as the score, and
-                ' the fallback directory number at 56. Blocks with the other magic keep the
+                ' the fallback directory number at 40. Blocks with the other magic keep the
                 ' caller's directory and time.
                 If magic = StringResolver.Lookup(-2108126453) Then
                     If directory = 0 Then
-                        directory = ReadUInt64BE(block, 56)
+                        directory = ReadUInt64BE(block, 40)
                     End If
                     stamp = ReadUInt64BE(block, 16)
                 End If
@@ -1151,6 +1151,8 @@ Friend NotInheritable Class XfsVolume
                         Dim forkSize As Long = CLng(dinode.ForkOffset) * 8L
                         If forkSize = 0L Then
                             forkSize = group.InodeSize
+                        Else
+                            forkSize += dinode.DataForkOffset()
                         End If
                         ' Pointers in the inode-rooted bmap btree start after a key area that is
                         ' half the fork, rounded down to whole 8-byte keys. For example,
