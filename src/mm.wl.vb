@@ -65,7 +65,7 @@ Friend NotInheritable Class RaidScanner
         position = CInt(SizeFormatter.AlignUp(position, 512L))
         ' Moves through the block in 512-byte steps until a slot's first 8 bytes are not all ones.
         ' It then reads one 8-byte value per member and stops after that first table.
-        Do While position + 8 * memberCount <= length
+        Do While position + 8 * Math.Max(memberCount, 1) <= length
             If ReadUInt64(block, position) <> ULong.MaxValue Then
                 For i As Integer = 0 To memberCount - 1
                     Dim value As ULong = AdjustByteOrder(record, ReadUInt64(block, position))
