@@ -21,6 +21,7 @@ Public Class ScanEngineTests
         Run("mkfs.vfat", String.Format("-F {0} -C {1} {2}", bits, image, If(bits = 16, 32768, 65536)))
         WriteFile(folder, image, "My documents/Meeting notes.txt", Notes)
         WriteFile(folder, image, "A long file name.txt", Encoding.ASCII.GetBytes("long"))
+        WriteFile(folder, image, "+", Encoding.ASCII.GetBytes("one"))
         For i As Integer = 1 To 5
             WriteFile(folder, image, String.Format("Photo number {0}.jpg", i), Jpeg(i, 65536))
         Next
@@ -35,6 +36,8 @@ Public Class ScanEngineTests
         Assert.Same(root, files("Meeting notes.txt").GetParent().GetParent())
         Assert.Equal(CLng(Notes.Length), files("Meeting notes.txt").GetEntry(0).GetSize())
         Assert.Equal(4L, files("A long file name.txt").GetEntry(0).GetSize())
+        ' A long name of one character is kept, not replaced by its short name.
+        Assert.Equal(3L, files("+").GetEntry(0).GetSize())
         Assert.True(files("Gone away.txt").IsDeleted())
         Assert.False(files("Meeting notes.txt").IsDeleted())
         Assert.Equal(Notes, ReadAll(files("Meeting notes.txt")))
