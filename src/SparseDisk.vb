@@ -86,7 +86,7 @@ Friend NotInheritable Class SparseDisk
     '''   and the grain map is filled.
     ''' </summary>
     ''' <exception cref="InvalidOperationException">
-    '''   Thrown if the header is not valid.
+    '''   Thrown if the header is not valid or the grain tables cannot be read.
     ''' </exception>
     Protected Overrides Sub OnOpened()
         Dim hdr As New Header()
@@ -150,7 +150,9 @@ Friend NotInheritable Class SparseDisk
         ' Each directory entry is a 4-byte sector number of a grain table.
         Dim gdRaw = New Byte(((dirEntries * 4) - 1)) {}
         Dim grainDir() As UInteger = New UInteger((dirEntries - 1)) {}
-        ReadBlock(hdr._grainDirectoryOffset * 512L, gdRaw, gdRaw.Length, 0, 0)
+        If Not ReadBlock(hdr._grainDirectoryOffset * 512L, gdRaw, gdRaw.Length, 0, 0) Then
+            Throw New InvalidOperationException("grain directory read failed.")
+        End If
         System.Buffer.BlockCopy(gdRaw, 0, grainDir, 0, gdRaw.Length)
 
         ' One grain table is 4096 entries * 4 bytes = 16384 bytes, and this buffer is reused for
@@ -165,7 +167,9 @@ Friend NotInheritable Class SparseDisk
             ' A zero entry means the table is not stored, so all of its grains read as zeros.
             If gtLoc <> 0 Then 'But only deal with those that are represented in the file.
                 Dim readLoc = gtLoc * 512L
-                ReadBlock(readLoc, gtRaw, gtRaw.Length, 0, 0)
+                If Not ReadBlock(readLoc, gtRaw, gtRaw.Length, 0, 0) Then
+                    Throw New InvalidOperationException("grain table read failed.")
+                End If
                 System.Buffer.BlockCopy(gtRaw, 0, grainTable, 0, gtRaw.Length)
 
                 Dim j = 0L
