@@ -1044,37 +1044,38 @@ Partial Public NotInheritable Class MainWindow3
 
                 If _searchMode = SearchMode.Random Then
                     If visitedCount >= lastBlock Then
+                        ' Every block is visited: no read is issued, and the loop ends once the
+                        ' block read in the previous pass is scored.
                         blockIndex = lastBlock + 1L
-                        Exit Do
+                    Else
+                        Do
+                            ' In random mode a block is drawn until an unvisited one is found or
+                            ' cancellation is requested.
+                            blockIndex = Helpers.NextRandomLong(lastBlock)
+                            If Not visited.Contains(blockIndex) Then
+                                Exit Do
+                            End If
+                        Loop While Not CancelRequested
                     End If
-                    Do
-                        ' In random mode a block is drawn until an unvisited one is found or
-                        ' cancellation is requested.
-                        blockIndex = Helpers.NextRandomLong(lastBlock)
-                        If Not visited.Contains(blockIndex) Then
-                            Exit Do
-                        End If
-                    Loop While Not CancelRequested
                 ElseIf _searchMode = SearchMode.Sequential Then
                     blockIndex += 1L
-                    If blockIndex > lastBlock Then
-                        Exit Do
-                    End If
                 Else
                     Throw New Helpers.EngineException()
                 End If
 
-                visited.Add(blockIndex)
-                visitedCount += 1L
-                _readOffset = blockIndex * 4194304L
+                If blockIndex <= lastBlock Then
+                    visited.Add(blockIndex)
+                    visitedCount += 1L
+                    _readOffset = blockIndex * 4194304L
 
-                Parallel.For(0, Items.Count,
-                    Sub(diskIndex As Integer)
-                        If Not Items(diskIndex).TryReadCached(_readOffset, _readBuffers(diskIndex), _readBuffers(diskIndex).Length, 0, 0) Then
-                            TraceLog.WriteToFile(StringResolver.Lookup(-2108113377), diskIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                        End If
-                        _readDone(diskIndex).Set()
-                    End Sub)
+                    Parallel.For(0, Items.Count,
+                        Sub(diskIndex As Integer)
+                            If Not Items(diskIndex).TryReadCached(_readOffset, _readBuffers(diskIndex), _readBuffers(diskIndex).Length, 0, 0) Then
+                                TraceLog.WriteToFile(StringResolver.Lookup(-2108113377), diskIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                            End If
+                            _readDone(diskIndex).Set()
+                        End Sub)
+                End If
 
                 If _workOffset >= 0L Then
                     allZero = True
@@ -1180,6 +1181,9 @@ Partial Public NotInheritable Class MainWindow3
                         SeriesList.Add(view)
                         Completed += 1
                     End If
+                End If
+                If blockIndex > lastBlock Then
+                    Exit Do
                 End If
             Loop
 
