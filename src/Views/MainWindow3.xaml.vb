@@ -1211,6 +1211,7 @@ Partial Public NotInheritable Class MainWindow3
         Finally
             ' Clearing _worker in Finally lets TryStart and TryGetKey report ready again, even if
             ' the search threw.
+            _progressTimer.Dispatcher.BeginInvoke(New Action(AddressOf _progressTimer.Stop))
             _worker = Nothing
         End Try
     End Sub
