@@ -491,6 +491,7 @@ Partial Public Class PuzzleBoard
         oG.Fill = New SolidColorBrush(color)
 
         grid.Children.Add(oG)
+        Panel.SetZIndex(oG, 30)
         Grid.SetRowSpan(oG, Me.Rows)
         Grid.SetColumnSpan(oG, Me.GetColumns())
 

@@ -287,6 +287,7 @@ Partial Public NotInheritable Class PuzzlePage : Inherits ViewBase
                         head.Points = points
                         head.Fill = New SolidColorBrush(arrowColor)
                         .__n2e3fb5d06d7293383c94924e.Children.Add(head)
+                        Panel.SetZIndex(head, 30)
                         Grid.SetRowSpan(head, CInt(.kll))
                         Grid.SetColumnSpan(head, CInt(.kln))
                     End If

@@ -394,6 +394,7 @@ Partial Public NotInheritable Class ArrowBoard
         arrow.Fill = New SolidColorBrush(lineColor)
 
         Matrix.Children.Add(arrow)
+        Panel.SetZIndex(arrow, 30)
         Grid.SetRowSpan(arrow, GetRowCount())
         Grid.SetColumnSpan(arrow, GetColumnCount())
     End Sub
