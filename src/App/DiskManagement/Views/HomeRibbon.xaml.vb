@@ -658,10 +658,7 @@ Namespace App.DiskManagement.Views
                 If n_index < 0 Then
                     n_index = shell.TabControl.Items.Count - 2
                 Else
-                    n_index = shell.TabControl.Items.Count
-                    If n_index > 2 Then
-                        n_index -= 2
-                    End If
+                    n_index += 1
                 End If
             End If
             shell.TabControl.Items.Insert(n_index, item)
