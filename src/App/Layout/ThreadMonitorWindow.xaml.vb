@@ -38,8 +38,8 @@ Partial Public NotInheritable Class ThreadMonitorWindow
 
     Private Sub CheckThread()
         Dim state As System.Threading.ThreadState = _workerThread.ThreadState
-        ' Compares the whole flags value, so only a plain Stopped state closes the window.
-        If state = System.Threading.ThreadState.Stopped Then
+        ' Only the Stopped flag is tested, so a stopped background thread closes the window too.
+        If (state And System.Threading.ThreadState.Stopped) = System.Threading.ThreadState.Stopped Then
             _timer.Stop()
             Me.Close()
         End If
