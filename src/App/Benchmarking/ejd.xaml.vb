@@ -442,6 +442,7 @@ Partial Public NotInheritable Class MainWindow2
         Job.euk()
 
         Me.StopRequested = True
+        RefreshTimer.Stop()
 
     End Sub
 
