@@ -133,6 +133,27 @@ Public Class ScanEngineTests
         Assert.Empty(Scan(empty).GetHostReference().Subdirs)
     End Sub
 
+    ''' <summary>
+    ''' The scan's tidying of a volume's tree drops every empty file that bears a subfolder's name
+    ''' and keeps the other files.
+    ''' </summary>
+    <Fact>
+    Public Sub EmptyFilesNamedLikeASubfolderAreDroppedAndOthersKept()
+        Dim root As New FolderNode(Nothing)
+        Dim docs As New FolderNode(Nothing)
+        docs.SetName("docs")
+        root.Subdirs.Add(docs)
+        For Each name As String In {"docs", "docs", "notes.txt"}
+            Dim found As New VolumeStage.RangeFile(Nothing)
+            found.SetName(name)
+            found.SetVersionId(If(name = "notes.txt", 4L, 0L))
+            root.Files.Add(found)
+        Next
+
+        root.RemoveDuplicates(True)
+        Assert.Equal({"notes.txt"}, root.Files.Select(Function(file) file.GetName()))
+    End Sub
+
     <Fact>
     Public Sub SavedScanReopensToTheSameTree()
         Dim folder As String = NewFolder()
