@@ -1062,7 +1062,7 @@ Namespace App
                     ScratchBuffers(r) = w
                 Next
 
-                Dim fromSector As Long = 0
+                Dim fromSector As Long = -1
                 ' DoneSegments counts only kept segments. Reading goes on until TotalSegments
                 ' segments exist, cancel is requested or sequential reading runs out.
                 While DoneSegments < TotalSegments AndAlso Not CancelRequested
@@ -1106,8 +1106,8 @@ Namespace App
                             Loop While Not CancelRequested
                         Case SearchMode.Sequential
                             fromSector += 1
-                            ' The increment comes before the read, so sequential reading covers
-                            ' blocks 1 through largeSectorCount inclusive.
+                            ' The increment comes before the read, so reading from -1 covers
+                            ' blocks 0 through largeSectorCount inclusive.
                         Case Else
                             Throw New SignalMath.SignalException()
                     End Select
