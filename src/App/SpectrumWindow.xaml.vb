@@ -756,7 +756,7 @@ Namespace App
             While pos + CurrentPeriod <= pss + 8192
                 ' Block number counted from CurrentOffset, modulo the group width. Example: offset
                 ' 5, period 128, pos 24581 gives 24576 \ 128 = 192, group 0 for a width of 4.
-                Dim group As Long = (pos - CurrentOffset) \ CurrentPeriod Mod ts.GroupWidth()
+                Dim group As Long = ((pos - CurrentOffset) \ CurrentPeriod Mod ts.GroupWidth() + ts.GroupWidth()) Mod ts.GroupWidth()
 
                 For ch As Integer = 0 To CInt(ts.ChannelCount() - 1)
                     For i As Integer = 0 To CInt(CurrentPeriod - 1)
@@ -772,7 +772,7 @@ Namespace App
             Dim fl As Long = first
             Dim cc As Long = first + CurrentPeriod - 1
             Dim fi As Long = first + CurrentPeriod
-            Dim currentGroup As Long = (fl - CurrentOffset) \ CurrentPeriod Mod ts.GroupWidth()
+            Dim currentGroup As Long = ((fl - CurrentOffset) \ CurrentPeriod Mod ts.GroupWidth() + ts.GroupWidth()) Mod ts.GroupWidth()
             Dim nextGroup As Long = (currentGroup + 1) Mod Layout.GroupWidth()
             Dim slidingFl As Long = fl - pss
             Dim slidingCc As Long = cc - pss
