@@ -111,6 +111,7 @@ Namespace Analysis
             ReDim _rowViews(matrix.GetColumns() - 1)
 
             RowsGrid.RowDefinitions.Clear()
+            RowsGrid.Children.Clear()
 
             For n As Integer = 0 To CInt(matrix.GetColumns() - 1)
 
@@ -233,12 +234,11 @@ Namespace Analysis
             Dim line As String
             Dim hitCount As Long
 
-            For w As Integer = 0 To Engine.gxe - 1
-                _accumulators(w) = New Accumulator(_windowSize)
-            Next
-
             For _currentColumn = 0 To CInt(matrix.GetColumns() - 1)
                 profile = New Single(CInt(_windowSize - 1)) {}
+                For w As Integer = 0 To Engine.gxe - 1
+                    _accumulators(w) = New Accumulator(_windowSize)
+                Next
                 Tasks2.frr(Analysis.Resources.jpu(-1552286091), 0, _frames.Count, New Tasks2.se(AddressOf AccumulateGaps), Tasks2.sc.None)
                 For sample = 0 To CInt(_windowSize - 1)
                     For w As Integer = 0 To Engine.gxe - 1
@@ -739,7 +739,7 @@ Namespace Analysis
             Dim blockStart As Long = alignedStart
             Dim position As Long = blockStart
             While position + _blockSize <= firstSector + 8192L
-                Dim rowIndex As Long = (position - _offset) \ _blockSize Mod matrix.Rows
+                Dim rowIndex As Long = ((position - _offset) \ _blockSize Mod matrix.Rows + matrix.Rows) Mod matrix.Rows
                 For c As Integer = 0 To CInt(matrix.GetColumns() - 1)
                     For i As Integer = 0 To CInt(_blockSize - 1)
                         stats._scoreTable(c, CInt(rowIndex)) += ordered._rows(c)(CInt(position + i - firstSector))
@@ -751,7 +751,7 @@ Namespace Analysis
 
             Dim blockEnd As Long = blockStart + _blockSize - 1L
             Dim nextBlock As Long = blockStart + _blockSize
-            Dim currentRow As Long = (blockStart - _offset) \ _blockSize Mod matrix.Rows
+            Dim currentRow As Long = ((blockStart - _offset) \ _blockSize Mod matrix.Rows + matrix.Rows) Mod matrix.Rows
             Dim nextRow As Long = (currentRow + 1L) Mod Board.Rows
             Dim prevPos As Long = blockStart - firstSector
             Dim lastPos As Long = blockEnd - firstSector
@@ -1038,6 +1038,11 @@ Namespace Analysis
                         visited = New Sequence()
                         _readOffset = -1L
                         _previousOffset = -1L
+                        If _readDone IsNot Nothing Then
+                            For Each doneEvent As AutoResetEvent In _readDone
+                                doneEvent.Dispose()
+                            Next
+                        End If
                         _readDone = New AutoResetEvent(ctz.Count - 1) {}
                         For d As Integer = 0 To ctz.Count - 1
                             _readDone(d) = New AutoResetEvent(True)
@@ -1047,7 +1052,7 @@ Namespace Analysis
                             Dim buffer As Byte() = New Byte(511) {}
                             _xorBuffers(w) = buffer
                         Next
-                        blockNumber = 0L
+                        blockNumber = -1L
 
                         While _frameIndex < _maxFrames AndAlso Not _cancelRequested
                             Dim framesTotal As Long = _maxFrames
@@ -1093,9 +1098,6 @@ Namespace Analysis
                                 Loop While Not _cancelRequested
                             ElseIf _searchMode = SearchMode.Sequential Then
                                 blockNumber += 1L
-                                If blockNumber > blockCount Then
-                                    Exit While
-                                End If
                             Else
                                 Throw New Engine.EngineException()
                             End If
@@ -1118,6 +1120,7 @@ Namespace Analysis
                             End If
 
                             _readOffset = blockNumber * 4194304L
+                            If blockNumber <= blockCount Then
                             For d As Integer = 0 To ctz.Count - 1
                                 Tasks2.fsd(Analysis.Resources.jpu(-1552288874), New Tasks2.sh(
                                     Sub(disk As Integer)
@@ -1127,9 +1130,10 @@ Namespace Analysis
                                         _readDone(disk).Set()
                                     End Sub), d)
                             Next
+                            End If
 
                             If _previousOffset >= 0L Then
-                                allZero = False
+                                allZero = True
                                 For d As Integer = 0 To ctz.Count - 1
                                     Dim data As Byte() = _previousBuffers(d)
                                     Dim dataStart As Long = 0L
@@ -1205,6 +1209,10 @@ Namespace Analysis
                                     _frames.Add(frame)
                                     _frameIndex += 1
                                 End If
+                            End If
+
+                            If blockNumber > blockCount Then
+                                Exit While
                             End If
                         End While
 
