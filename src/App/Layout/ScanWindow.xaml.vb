@@ -120,6 +120,7 @@ Partial Public NotInheritable Class ScanWindow
 
         _rowCharts = New SampleChart(CInt(board.GetColumnCount() - 1)) {}
         RowGrid.RowDefinitions.Clear()
+        RowGrid.Children.Clear()
 
         Dim title As String
         Dim box As TextBox
@@ -261,14 +262,13 @@ Partial Public NotInheritable Class ScanWindow
         Dim line As String
         Dim count As Long
 
-        For worker As Integer = 0 To AppState.WorkerCount - 1
-            _accumulators(worker) = New Accumulator(_binCount)
-        Next
-
         Dim lastDisk As Integer = CInt(board.GetColumnCount() - 1L)
         _currentDisk = 0
         While _currentDisk <= lastDisk
             spectrum = New Single(CInt(_binCount - 1L)) {}
+            For worker As Integer = 0 To AppState.WorkerCount - 1
+                _accumulators(worker) = New Accumulator(_binCount)
+            Next
 
             ' Calculate discrepancies for each block & disk
             ParallelRunner.RunFor(Strings.Text(1821408614), 0, _readBlocks.Count, New ParallelRunner.ChannelWork(AddressOf AccumulateBlock), ParallelRunner.ParallelOptions.None)
@@ -886,7 +886,7 @@ Partial Public NotInheritable Class ScanWindow
 
         position = first
         While position + _stride <= blockStart + 8192L
-            row = (position - _phase) \ _stride Mod board.GetRowCount()
+            row = ((position - _phase) \ _stride Mod board.GetRowCount() + board.GetRowCount()) Mod board.GetRowCount()
 
             For disk As Integer = 0 To CInt(board.GetColumnCount() - 1L)
                 For offset As Integer = 0 To CInt(_stride - 1L)
@@ -902,7 +902,7 @@ Partial Public NotInheritable Class ScanWindow
         Dim high As Long = first + _stride - 1L
         Dim beyond As Long = first + _stride
 
-        Dim stripe As Long = (low - _phase) \ _stride Mod board.GetRowCount()
+        Dim stripe As Long = ((low - _phase) \ _stride Mod board.GetRowCount() + board.GetRowCount()) Mod board.GetRowCount()
         Dim nextStripe As Long = (stripe + 1L) Mod LayoutModel.GetRowCount()
         Dim previousIndex As Long = low - blockStart
         Dim currentIndex As Long = high - blockStart
@@ -1242,6 +1242,11 @@ Partial Public NotInheritable Class ScanWindow
             _readOffset = -1L
             _pendingOffset = -1L
 
+            If _readDone IsNot Nothing Then
+                For Each doneEvent As AutoResetEvent In _readDone
+                    doneEvent.Dispose()
+                Next
+            End If
             _readDone = New AutoResetEvent(Sources.Count - 1) {}
             For disk As Integer = 0 To Sources.Count - 1
                 _readDone(disk) = New AutoResetEvent(True)
@@ -1253,7 +1258,7 @@ Partial Public NotInheritable Class ScanWindow
                 _xorBuffers(worker) = buffer
             Next
 
-            position = 0L
+            position = -1L
 
             While _completedRounds < _threadCount AndAlso Not _stopRequested
                 reporter.Report(_completedRounds, _threadCount, String.Empty)
@@ -1275,10 +1280,6 @@ Partial Public NotInheritable Class ScanWindow
                     Loop While Not _stopRequested
                 ElseIf _readMode = ReadMode.Sequential Then
                     position += 1L
-                    If position > limit Then
-                        ' Done
-                        Exit While
-                    End If
                 Else
                     Throw New AppState.CancelException()
                 End If
@@ -1287,6 +1288,7 @@ Partial Public NotInheritable Class ScanWindow
 
                 _readOffset = position * 4194304L
 
+                If position <= limit Then
                 For disk As Integer = 0 To Sources.Count - 1
                     Dim current As Integer = disk
                     ParallelRunner.Queue(Strings.Text(1821394472), New ParallelRunner.IndexAction(
@@ -1298,10 +1300,11 @@ Partial Public NotInheritable Class ScanWindow
                             _readDone(index).Set()
                         End Sub), current)
                 Next
+                End If
 
                 ' Process the previous block
                 If _pendingOffset >= 0L Then
-                    skip = False
+                    skip = True
 
                     For disk As Integer = 0 To Sources.Count - 1
                         If Not AppState.IsZero(_previousBuffers(disk)) Then
@@ -1331,6 +1334,11 @@ Partial Public NotInheritable Class ScanWindow
 
                         _completedRounds += 1
                     End If
+                End If
+
+                If position > limit Then
+                    ' Done
+                    Exit While
                 End If
             End While
 
