@@ -107,6 +107,7 @@ Namespace App.DiskBenchmark
             Dim state = Mapping
             ReDim _diskPanels(CInt(state.GetDiskCount() - 1L))
             DiskRowsGrid.RowDefinitions.Clear()
+            DiskRowsGrid.Children.Clear()
             For row As Integer = 0 To CInt(state.GetDiskCount() - 1L)
                 DiskRowsGrid.RowDefinitions.Add(New RowDefinition)
                 Dim panel As New GraphPanel With {
@@ -192,11 +193,11 @@ Namespace App.DiskBenchmark
             ReDim _averageCurve(CInt(_sampleCount - 1L))
             ReDim _diskCurves(CInt(state.GetDiskCount() - 1L))
             ReDim _sampleBuffers(BenchmarkEngine.ThreadCount - 1)
-            For worker As Integer = 0 To BenchmarkEngine.ThreadCount - 1
-                _sampleBuffers(worker) = New SampleBuffer(_sampleCount)
-            Next
             For _currentDisk = 0 To CInt(state.GetDiskCount() - 1L)
                 Dim curve(CInt(_sampleCount - 1L)) As Single
+                For worker As Integer = 0 To BenchmarkEngine.ThreadCount - 1
+                    _sampleBuffers(worker) = New SampleBuffer(_sampleCount)
+                Next
                 ParallelRunner.ForRange(ResourceStrings.Translate(727027094), 0, _traces.Count,
                     Sub(traceIndex As Integer, worker As Integer)
                         Dim ordered = _traces(traceIndex).Reorder(DiskOrder)
@@ -678,7 +679,7 @@ Namespace App.DiskBenchmark
             'look at all the stripes
             Dim position = aligned
             Do While position + _stride <= firstBlock + 8192L
-                Dim stripe = (position - _offset) \ _stride Mod state.StripeCount
+                Dim stripe = ((position - _offset) \ _stride Mod state.StripeCount + state.StripeCount) Mod state.StripeCount
                 For disk As Integer = 0 To CInt(state.GetDiskCount() - 1L)
                     For sector As Integer = 0 To CInt(_stride - 1L)
                         sampleSet._sums(disk, CInt(stripe)) += ordered._samples(disk)(CInt(position + sector - firstBlock))
@@ -690,7 +691,7 @@ Namespace App.DiskBenchmark
             Dim stripeStart = aligned
             Dim stripeEnd = aligned + _stride - 1L
             Dim nextStart = aligned + _stride
-            Dim column = (stripeStart - _offset) \ _stride Mod state.StripeCount
+            Dim column = ((stripeStart - _offset) \ _stride Mod state.StripeCount + state.StripeCount) Mod state.StripeCount
             Dim nextColumn = (column + 1L) Mod Mapping.StripeCount
             Dim startIndex = stripeStart - firstBlock
             Dim endIndex = stripeEnd - firstBlock
@@ -1006,6 +1007,11 @@ Namespace App.DiskBenchmark
 
                 _readOffset = -1L
                 _workOffset = -1L
+                If _readDone IsNot Nothing Then
+                    For Each doneEvent As AutoResetEvent In _readDone
+                        doneEvent.Dispose()
+                    Next
+                End If
                 ReDim _readDone(Disks.Count - 1)
                 For disk As Integer = 0 To Disks.Count - 1
                     _readDone(disk) = New AutoResetEvent(True)
@@ -1016,7 +1022,7 @@ Namespace App.DiskBenchmark
                     _xorBuffers(worker) = buffer
                 Next
 
-                block = 0L
+                block = -1L
                 While _completedPasses < _totalPasses AndAlso Not _cancelRequested
                     Dim done As Long = _completedPasses
                     Dim total As Long = _totalPasses
@@ -1063,9 +1069,6 @@ Namespace App.DiskBenchmark
                         Loop While Not _cancelRequested
                     ElseIf _orderMode = OrderMode.Sequential Then
                         block += 1L
-                        If block > maxBlock Then
-                            Exit While
-                        End If
                     Else
                         Throw New BenchmarkEngine.EngineException()
                     End If
@@ -1088,6 +1091,7 @@ Namespace App.DiskBenchmark
 
                     _readOffset = block * 4194304L
 
+                    If block <= maxBlock Then
                     For disk As Integer = 0 To Disks.Count - 1
                         ParallelRunner.StartTask(ResourceStrings.Translate(727052488),
                             Sub(diskIndex As Integer)
@@ -1097,6 +1101,7 @@ Namespace App.DiskBenchmark
                                 _readDone(diskIndex).Set()
                             End Sub, disk)
                     Next
+                    End If
                     If _workOffset >= 0L Then
                         allZero = True
                         For disk As Integer = 0 To Disks.Count - 1
@@ -1150,6 +1155,9 @@ Namespace App.DiskBenchmark
                             _traces.Add(newTrace)
                             _completedPasses += 1
                         End If
+                    End If
+                    If block > maxBlock Then
+                        Exit While
                     End If
                 End While
                 If block <= maxBlock Then
