@@ -119,6 +119,7 @@ Partial Public NotInheritable Class NumericValueBox
     End Sub
 
     Private Sub Increment()
+        If LongValue = Long.MaxValue Then Return
         LongValue += 1
     End Sub
 
@@ -165,6 +166,11 @@ Partial Public NotInheritable Class NumericValueBox
 
     Private Sub TextBox_TextChanged(sender As Object, e As TextChangedEventArgs)
         InitValue(ValueTextBox.Text)
+
+        Dim typed = NumericParser.gbi(ValueTextBox.Text)
+        If typed.Item1 AndAlso typed.Item2 <> LongValue Then
+            LongValuePropertyChangedCallback(Me, New DependencyPropertyChangedEventArgs(LongValueProperty, typed.Item2, LongValue))
+        End If
     End Sub
 
     Private Sub MenuItemCopyValueHex_Click(sender As Object, e As RoutedEventArgs)

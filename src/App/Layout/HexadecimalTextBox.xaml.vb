@@ -160,6 +160,7 @@ Namespace App.Layout
         End Sub
 
         Private Sub OnUpButton_Click()
+            If Me.LongValue = Long.MaxValue Then Return
             Me.LongValue += 1
         End Sub
 
@@ -205,6 +206,11 @@ Namespace App.Layout
 
         Private Sub ValueTextBox_OnTextChanged(ByVal sender As Object, ByVal e As TextChangedEventArgs)
             OnTextChanged(ValueTextBox.Text)
+
+            Dim typed As (result As Boolean, value As Long) = OffsetConverter.StringToLong(ValueTextBox.Text)
+            If typed.result AndAlso typed.value <> LongValue Then
+                LongValueProperty_Changed(Me, New DependencyPropertyChangedEventArgs(LongValueProperty, typed.value, LongValue))
+            End If
         End Sub
 
         Private Sub MenuItem_Click(ByVal sender As Object, ByVal e As RoutedEventArgs)
