@@ -127,6 +127,9 @@ Partial Public NotInheritable Class ExportRibbon
                                                TableWriter.WriteFormat(tableFormat, stream, Nothing, rows, Nothing)
                                                stream.Close()
                                            Catch ex As Exception
+                                               If stream IsNot Nothing Then
+                                                   stream.Close()
+                                               End If
                                                TraceLog.LogMessage(StringResolver.Lookup(-2108156170), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                                                Dialogs.CreateMessage(StringResolver.Lookup(-2108156205) & Environment.NewLine & StringResolver.Lookup(-2108156287) & Environment.NewLine & ex.Message, StringResolver.Lookup(-2108086407), System.Windows.MessageBoxImage.Error)
                                            End Try
