@@ -171,7 +171,7 @@ Partial Public NotInheritable Class HistogramView
             ' 4 and 250 bars.
             If (Me.ScaledSamples.Length Mod Me.BarCount) <> 0 Then Me.BarStep += 1
 
-            Me.BarCount = Me.ScaledSamples.Length \ Me.BarStep
+            Me.BarCount = (Me.ScaledSamples.Length + Me.BarStep - 1) \ Me.BarStep
             ' The step is stored negated, so -x * BarStep is the first sample of group x and n is
             ' the last.
             Me.BarStep = -Me.BarStep
