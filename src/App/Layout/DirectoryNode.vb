@@ -52,7 +52,7 @@ Public Class DirectoryNode
 
     Public Property Stats As System.Collections.Generic.List(Of StatItem)
         Get
-            Dim count As Int64 = 1
+            Dim count As Int64 = 0
             Dim skipped As Int64, length As Int64, chosen_but_skipped As Int64, chosen_but_skipped_length As Int64
             ' By position: chosen_but_skipped receives the total file count, length the total
             ' size, chosen_but_skipped_length the checked file count and skipped the checked size.
