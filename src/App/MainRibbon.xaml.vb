@@ -75,7 +75,7 @@ Partial Public NotInheritable Class MainRibbon
 
                     ' Each version gets one row. Its index i runs from 0 within the file, and the
                     ' ticks are shown as DateTime values.
-                    sw.WriteLine(String.Format(Strings2.GetString(-1211201510), IIf(cb.IsChecked.Value, Strings2.GetString(-1211201295), Strings2.GetString(-1211201308)), IIf(cb.GetIsDeleted(), Strings2.GetString(-1211201295), Strings2.GetString(-1211201308)), name, fileName) & String.Format(Strings2.GetString(-1211201304), i, cb.GetSizeBytes(), New DateTime(cb.GetCreationTicks()), New DateTime(cb.GetModifiedTicks()), cb.GetTestState()))
+                    sw.WriteLine(String.Format(Strings2.GetString(-1211201510), IIf(cb.IsChecked.GetValueOrDefault(True), Strings2.GetString(-1211201295), Strings2.GetString(-1211201308)), IIf(cb.GetIsDeleted(), Strings2.GetString(-1211201295), Strings2.GetString(-1211201308)), name, fileName) & String.Format(Strings2.GetString(-1211201304), i, cb.GetSizeBytes(), New DateTime(cb.GetCreationTicks()), New DateTime(cb.GetModifiedTicks()), cb.GetTestState()))
                 End If
             Next
 
