@@ -271,10 +271,15 @@ Partial Public NotInheritable Class ExportPage
 							_failedFiles += 1
 							Exit For
 						End Try
-						file.Open(item, partIndex)
-						file.Prepare(item, partIndex)
+						Try
+							file.Open(item, partIndex)
+						Catch
+							Cleanup.CloseFile(handle)
+							Throw
+						End Try
 
 						Try
+							file.Prepare(item, partIndex)
 							remaining = part.GetSize()
 							offset = 0
 							While remaining > 0
@@ -363,6 +368,7 @@ Partial Public NotInheritable Class ExportPage
 	Private Sub RunCopy()
 		Dim errorMessage As String = String.Empty
 
+		Try
 		_engine.StopScan = True
 
 		While _engine.ScanThread IsNot Nothing
@@ -384,6 +390,9 @@ Partial Public NotInheritable Class ExportPage
 		Cleanup.CreateDirectory(_destinationRoot)
 
 		CopyFolder(_engine.GetRoot(), _destinationRoot)
+		Catch ex As Exception
+			errorMessage = ex.Message
+		End Try
 
 		If Not _engine.IsDeactivated Then _engine.UpdateStatus()
 
