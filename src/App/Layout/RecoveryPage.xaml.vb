@@ -173,11 +173,16 @@ Namespace App.Layout
                         Exit Sub
                     End Try
 
-                    file.BeginRead(source, index)
-                    file.PrepareRead(source, index)
+                    Try
+                        file.BeginRead(source, index)
+                    Catch
+                        FileStore.CloseFile(stream)
+                        Throw
+                    End Try
 
                     ' Запишем файл
                     Try
+                        file.PrepareRead(source, index)
                         Dim remaining As Long = result.GetSizeBytes()
                         Dim position As Long = 0
                         While remaining > 0
@@ -279,6 +284,8 @@ Namespace App.Layout
                 FileStore.BeginSession()
                 FileStore.CreateDirectory(DestinationRoot)
                 SaveFolder(Job.GetRoot(), DestinationRoot)
+            Catch ex As Exception
+                errorMessage = ex.Message
             Finally
                 FileStore.EndSession()
             End Try
@@ -538,8 +545,8 @@ Namespace App.Layout
         Private Sub ModalPanel_IsVisibleChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs)
             Controls.RefreshButton.IsEnabled = ModalPanel.IsVisible
             Controls.MainGroup.IsEnabled = Not ModalPanel.IsVisible
-            SavedStartReason = Controls.StartTip.DisableReason
             If ModalPanel.IsVisible Then
+                SavedStartReason = Controls.StartTip.DisableReason
                 Controls.StartTip.DisableReason = "Дождитесь завершения восстановления файлов"
             Else
                 Controls.StartTip.DisableReason = SavedStartReason
