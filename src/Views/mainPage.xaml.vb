@@ -744,8 +744,8 @@ Partial Public NotInheritable Class ExtractWindow
         Me.Controls.ViewThreeButton.IsEnabled = Me.OptionsGrid.IsVisible
         Me.Controls.FileGroup.IsEnabled = Not Me.OptionsGrid.IsVisible
 
-        Me.previous_disable_reason = Me.Controls.RefreshScreenTip.DisableReason
         If Me.OptionsGrid.IsVisible Then
+            Me.previous_disable_reason = Me.Controls.RefreshScreenTip.DisableReason
             Me.Controls.RefreshScreenTip.DisableReason = "Unallocated space view disabled"
         Else
             Me.Controls.RefreshScreenTip.DisableReason = Me.previous_disable_reason
@@ -1366,9 +1366,14 @@ Partial Public NotInheritable Class ExtractWindow
                                     Exit For
                                 End Try
 
-                                group.BeginRead(source, index)
-                                group.PrepareRead(source, index)
                                 Try
+                                    group.BeginRead(source, index)
+                                Catch
+                                    ExtractionCache.CloseFile(output)
+                                    Throw
+                                End Try
+                                Try
+                                    group.PrepareRead(source, index)
                                     Dim remaining As Long = entry.GetSize()
                                     Dim position As Long = 0
                                     While remaining > 0
