@@ -14,6 +14,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
     Dim _errorLogged As Boolean
 
     Dim _actionTimer As New System.Windows.Threading.DispatcherTimer
+    Dim _actionHandlerAttached As Boolean
     Friend _diskPage As RemoteControlBase
     Friend _partitionPage As RemoteControlBase
     Friend HomeEntry As App.DiskManagement.Views.SettingsWindow
@@ -170,10 +171,13 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
         utb = True
         _actionTimer.Interval = New TimeSpan(0, 0, 1)
-        AddHandler _actionTimer.Tick, New EventHandler(
-            Sub()
-                ProcessNextAction()
-            End Sub)
+        If Not _actionHandlerAttached Then
+            AddHandler _actionTimer.Tick, New EventHandler(
+                Sub()
+                    ProcessNextAction()
+                End Sub)
+            _actionHandlerAttached = True
+        End If
         _actionTimer.Start()
 
     End Sub
