@@ -19,6 +19,7 @@ Namespace Analysis
         Private cpuLastProcesssedTime As TimeSpan
         Private warnedLookingGlass As Boolean
         Private jobTimer As DispatcherTimer = New DispatcherTimer
+        Private jobHandlerAttached As Boolean
         Private jobLastCurrReport As String = String.Empty
 
         Friend ReadOnly _overviewPage As OverviewPage = New OverviewPage()
@@ -230,10 +231,13 @@ Namespace Analysis
             ActionQueue.IsRunning = True
 
             jobTimer.Interval = New TimeSpan(0, 0, 1)
-            AddHandler jobTimer.Tick,
-                Sub()
-                    ProcessScriptQueue()
-                End Sub
+            If Not jobHandlerAttached Then
+                AddHandler jobTimer.Tick,
+                    Sub()
+                        ProcessScriptQueue()
+                    End Sub
+                jobHandlerAttached = True
+            End If
             jobTimer.Start()
 
         End Sub
