@@ -127,6 +127,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         MapCanvas_SizeChanged(Nothing, Nothing)
     End Sub
     Private Sub DrawBlocks(ByVal first As Integer, ByVal last As Integer)
+        If _blockCount = 0 Then Return
         _mapBitmap.Lock()
         For index = first To last - 1
             _blocks(index).DrawBlock(_mapBitmap, _blockRect)
@@ -142,6 +143,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         _fastRanges.AddRange(offset, length)
         _slowRanges.RemoveRange(offset, length)
         _sectorRanges.RemoveRange(offset, length)
+        If _blockCount = 0 Then Return
 
         ' blockStart must be the start of the block holding offset, so within stays below
         ' _bytesPerBlock. With 1000 bytes per block and blockStart 1000, offset 1500 length 1200
@@ -168,6 +170,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         Dim blockStart, count As Long
 
         _slowRanges.AddRange(offset, length)
+        If _blockCount = 0 Then Return
         blockStart = SizeFormatter.AlignDown(offset, _bytesPerBlock)
         firstBlock = CInt(blockStart \ _bytesPerBlock)
         lastBlock = CInt(SizeFormatter.AlignUp(offset + length, _bytesPerBlock) \ _bytesPerBlock)
@@ -190,6 +193,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
 
         _sectorRanges.AddRange(offset, length)
         _slowRanges.RemoveRange(offset, length)
+        If _blockCount = 0 Then Return
         blockStart = SizeFormatter.AlignDown(offset, _bytesPerBlock)
         firstBlock = CInt(blockStart \ _bytesPerBlock)
         lastBlock = CInt(SizeFormatter.AlignUp(offset + length, _bytesPerBlock) \ _bytesPerBlock)
@@ -211,6 +215,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         _badRanges.AddRange(offset, length)
         _slowRanges.RemoveRange(offset, length)
         _sectorRanges.RemoveRange(offset, length)
+        If _blockCount = 0 Then Return
 
         blockStart = SizeFormatter.AlignDown(offset, _bytesPerBlock)
         firstBlock = CInt(blockStart \ _bytesPerBlock)
@@ -839,7 +844,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
             _pass = PassKind.Retries
             ' Retry rounds run only when a retry limit is set. Each round reads _pending(3) and
             ' collects ranges that fail again in _pending(4).
-            While _retryLimit <> RetryLimit.None AndAlso _pending(3).GetElementCount() > 0
+            While _retryLimit <> RetryLimit.None AndAlso _pending(3).GetElementCount() > 0 AndAlso Not Helpers.TraceEnabled AndAlso Not _cancelRequested
                 TraceLog.LogMessage(StringResolver.Lookup(-2108114667), SizeFormatter.FormatSize(_pending(3).GetElementCount()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 _passDone(3) = 0
 
@@ -857,8 +862,6 @@ Partial Public NotInheritable Class SurfaceScanWindow
 
                 TraceLog.LogMessage(StringResolver.Lookup(-2108114448), SizeFormatter.FormatSize(_recoveredLastRetry), _unchangedRetries, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-                ' After cancellation RunPass reads nothing, so _pending(4) is empty and this
-                ' replaces _pending(3) with an empty set, ending the loop.
                 _pending(3) = _pending(4)
                 _passTotals(3) = _pending(4).GetElementCount()
                 _pending(4) = New IntervalSet
