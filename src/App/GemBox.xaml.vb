@@ -79,6 +79,7 @@ Partial Public NotInheritable Class HistogramView
         Me.BarHeight = CInt(Me.ActualHeight - 6.0)
         ' Leaves a 3-pixel margin on each side, so a 206-pixel width gives 200 bars.
         Me.BarCount = CInt(Me.ActualWidth - 6.0)
+        If Me.BarCount <= 0 Then Exit Sub
 
         ' resample data to fill bitmap vertically
         Me.ResampleData(Me.Samples, Me.BarHeight, Me.ScaledSamples)
