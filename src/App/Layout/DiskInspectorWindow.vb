@@ -197,6 +197,7 @@ Partial Public NotInheritable Class DiskInspectorWindow
     '
     For iks As Integer = 0 To 255
       _slots(iks) = New SlotStatus
+      _slotDisks(iks) = Nothing
     Next
     '
     DiskCatalog.crn()
