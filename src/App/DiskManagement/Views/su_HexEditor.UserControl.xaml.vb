@@ -83,6 +83,7 @@ Partial Public NotInheritable Class HexViewer
         If GetStream() IsNot Nothing = True Then
             If GetStream().Length = 0 Then
                 offset = 0L
+                _bufferOffset = offset
             Else
                 offset = Clamp(offset, 0L, Math.Max(0L, GetStream().Length - 16L))
                 offset = Alignment.AlignDown(offset, 16L)
