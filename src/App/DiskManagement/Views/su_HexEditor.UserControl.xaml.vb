@@ -809,7 +809,7 @@ Partial Public NotInheritable Class HexViewer
         End If
 
         ' Moves that would leave the stream are ignored, not clamped.
-        If (lsiPrev >= 0L) And (lsiPrev < GetStream().Length) Then
+        If GetStream() IsNot Nothing AndAlso lsiPrev >= 0L AndAlso lsiPrev < GetStream().Length Then
             ScrollTo(lsiPrev)
         End If
     End Sub
@@ -1245,6 +1245,7 @@ Partial Public NotInheritable Class HexViewer
 
             a.Handled = True
         End If
+        If GetStream() Is Nothing Then Exit Sub
 
 
         If a.Key = Key.Up Then
