@@ -78,9 +78,14 @@ Partial Public NotInheritable Class ExportRibbonPage
 
         Dim rowCount As Integer = dataListView.Items.Count
         For rowIndex As Integer = 0 To dataListView.Items.Count - 1
-            ' ContainerFromIndex returns Nothing for rows that have no generated container, and
-            ' those rows are left out of the output.
+            ' A row without a generated container is scrolled into view so one is generated. Rows
+            ' still without one are left out of the output.
             Dim item As ListViewItem = CType(dataListView.ItemContainerGenerator.ContainerFromIndex(rowIndex), ListViewItem)
+            If item Is Nothing Then
+                dataListView.ScrollIntoView(dataListView.Items(rowIndex))
+                dataListView.UpdateLayout()
+                item = CType(dataListView.ItemContainerGenerator.ContainerFromIndex(rowIndex), ListViewItem)
+            End If
             If item Is Nothing Then
                 Continue For
             End If
