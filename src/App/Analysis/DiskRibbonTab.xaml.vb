@@ -75,6 +75,11 @@ Partial Public NotInheritable Class DiskRibbonTab
 
 		For index As Integer = 0 To list.Items.Count - 1
 			Dim container As ListViewItem = DirectCast(list.ItemContainerGenerator.ContainerFromIndex(index), ListViewItem)
+			If container Is Nothing Then
+				list.ScrollIntoView(list.Items(index))
+				list.UpdateLayout()
+				container = DirectCast(list.ItemContainerGenerator.ContainerFromIndex(index), ListViewItem)
+			End If
 			If container IsNot Nothing Then
 				Dim presenter As GridViewRowPresenter = ListRefresher.FindChild(Of GridViewRowPresenter)(container)
 				Dim cells As String() = New String(columnCount - 1) {}
