@@ -80,10 +80,15 @@ Partial Public NotInheritable Class ToolsRibbon
 
         lvdata = New List(Of ReportWriter.ExportRecord) From {headerRow}
 
-        ' Rows whose container has not been generated return Nothing here and are left out of the
-        ' export.
+        ' A row whose container has not been generated is scrolled into view so one is generated.
+        ' Rows still without one are left out of the export.
         For i = 0 To listView.Items.Count - 1
             Dim thread = DirectCast(listView.ItemContainerGenerator.ContainerFromIndex(i), Controls.ListViewItem)
+            If thread Is Nothing Then
+                listView.ScrollIntoView(listView.Items(i))
+                listView.UpdateLayout()
+                thread = DirectCast(listView.ItemContainerGenerator.ContainerFromIndex(i), Controls.ListViewItem)
+            End If
 
 
             If Not thread Is Nothing Then
