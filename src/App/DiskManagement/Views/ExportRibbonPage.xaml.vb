@@ -125,6 +125,7 @@ Partial Public NotInheritable Class ExportRibbonPage
                     ExportTools.WriteRecords(exportFormatValue, stream, Nothing, rows, Nothing)
                     stream.Close()
                 Catch ex As Exception
+                    stream?.Close()
                     Telemetry.WriteInfo("ERR: Saving the file listing failed", ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Dialogs.Show("The file listing could not be saved." & Environment.NewLine & "Details:" & Environment.NewLine & ex.Message, PublicConstants.ApplicationName, MessageBoxImage.Error)
                 End Try
