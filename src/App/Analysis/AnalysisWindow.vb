@@ -546,12 +546,12 @@ Namespace App.Analysis
             Else
                 ' Otherwise kai is the number of samples per column, rounded up and stored negated
                 ' to mark this mode. Example: 4096 samples on 994 columns gives 5 per column and
-                ' 819 columns, each drawing the largest of its 5 samples.
+                ' 820 columns, each drawing the largest of its samples, the last one partly filled.
                 panel.kai = panel.kaf.Length \ panel.kah
                 If panel.kaf.Length Mod panel.kah <> 0 Then
                     panel.kai += 1
                 End If
-                panel.kah = panel.kaf.Length \ panel.kai
+                panel.kah = (panel.kaf.Length + panel.kai - 1) \ panel.kai
                 panel.kai = 0 - panel.kai
                 If panel.kaj.Length <> panel.kah Then
                     panel.kaj = New Double(panel.kah - 1) {}
