@@ -1114,7 +1114,7 @@ Namespace App.Analysis
                     _parityBuffers(workerIndex) = buffer
                 Next
                 blockIndex = -1L
-                Do While ProgressDone < ProgressTotal AndAlso Not Cancelled
+                Do While ProgressDone < ProgressTotal AndAlso Not Cancelled AndAlso blockIndex <= lastBlock
                     progress.hdl(ProgressDone, ProgressTotal, String.Empty)
 
                     For diskIndex As Integer = 0 To doo.Count - 1
@@ -1149,11 +1149,11 @@ Namespace App.Analysis
                         Loop While Not Cancelled
                     ElseIf Mode = RunMode.Sequential Then
                         blockIndex += 1L
-                        If blockIndex > lastBlock Then Exit Do
                     Else
                         Throw New AppState.AccessFailure
                     End If
 
+                    If blockIndex <= lastBlock Then
                     ' A block equal to the last recorded end is already covered. One past that end
                     ' extends the run in place instead of adding a new pair.
                     Dim runCount As Integer = scanned.dmv.Count
@@ -1190,6 +1190,7 @@ Namespace App.Analysis
                                                                                             _readDone(disk).Set()
                                                                                         End Sub), diskCopy)
                     Next
+                    End If
 
                     If _writtenBlock >= 0L Then
                         allDone = True
