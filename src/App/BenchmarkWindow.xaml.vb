@@ -1007,7 +1007,7 @@ Inherits PageBase
                 _mixBuffers(i) = buffer
             Next
 
-            position = 0
+            position = -1
             Do While _passCount < _maxPasses AndAlso Not _cancelRequested AndAlso position <= lastBlock
                 progress.Update(_passCount, _maxPasses, String.Empty)
                 For i As Integer = 0 To Devices.Count - 1
