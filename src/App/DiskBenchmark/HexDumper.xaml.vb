@@ -1117,7 +1117,7 @@ Partial Public NotInheritable Class HexEditorControl
 
             'Read the block from the stream
             _sourceStream.Seek(i, SeekOrigin.Begin)
-            _sourceStream.Read(b, 0, CInt(bl))
+            Dim rl As Long = _sourceStream.Read(b, 0, CInt(Math.Min(_sourceStream.Length - i, bl + sl)))
 
             If SearchArrays Is Nothing Then
                 'Skip the block at once if it holds only zeros
@@ -1154,7 +1154,7 @@ Partial Public NotInheritable Class HexEditorControl
                     'Check each search until we find a match
                     For z = 0 To SearchArrays.Length - 1
                         sa = SearchArrays(z)
-                        If sa(0) = test Then
+                        If sa(0) = test AndAlso j + sa.Length <= rl Then
                             isFound = True
                             For y = 1 To sa.Length - 1
                                 If b(CInt(j + y)) <> sa(CInt(y)) Then
