@@ -127,6 +127,7 @@ Namespace Analysis
             If ActionQueue.Items.Count = 0 Then
                 Log.WriteLine(Analysis.Resources.GetString(-1552404693), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 jobTimer.Stop()
+                ActionQueue.IsRunning = False
                 Exit Sub
             End If
 

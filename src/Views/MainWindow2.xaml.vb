@@ -110,6 +110,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
         If ActionFileLoader._actions.Count = 0 Then
             TraceLog.WriteToFile("")
             _actionTimer.Stop()
+            utb = False
             Exit Sub
         End If
         Dim action As ReportEntry = ActionFileLoader._actions(0)
