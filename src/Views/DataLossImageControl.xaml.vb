@@ -842,13 +842,19 @@ Partial Public NotInheritable Class SurfaceScanWindow
                 _pass = CType(_pass + 1, PassKind)
             Loop While _pass <= PassKind.SectorPass
             _pass = PassKind.Retries
-            ' Retry rounds run only when a retry limit is set. Each round reads _pending(3) and
-            ' collects ranges that fail again in _pending(4).
-            While _retryLimit <> RetryLimit.None AndAlso _pending(3).GetElementCount() > 0 AndAlso Not Helpers.TraceEnabled AndAlso Not _cancelRequested
+            ' Retry rounds run only when a retry limit is set and no stop was requested. Each
+            ' round reads _pending(3) and collects ranges that fail again in _pending(4).
+            While _retryLimit <> RetryLimit.None AndAlso _pending(3).GetElementCount() > 0 AndAlso Not (Helpers.TraceEnabled OrElse _cancelRequested)
                 TraceLog.LogMessage(StringResolver.Lookup(-2108114667), SizeFormatter.FormatSize(_pending(3).GetElementCount()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 _passDone(3) = 0
 
                 RunPass()
+                ' A stop keeps the unread ranges in _pending(3); those that failed again join them.
+                If Helpers.TraceEnabled OrElse _cancelRequested Then
+                    _pending(3).UnionWith(_pending(4))
+                    _passTotals(3) = _pending(3).GetElementCount()
+                    Exit While
+                End If
 
                 _retryCount += 1
                 ' Bytes recovered this round: with 40960 bytes pending and 36864 failing again,
