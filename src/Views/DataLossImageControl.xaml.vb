@@ -26,6 +26,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
     Private _mapBitmap As WriteableBitmap = Nothing
     Private _activityKind As ResultKind = ResultKind.Empty
     Private _activityLevel As Integer = 1
+    Private ReadOnly _activityLock As New Object
     Private _activityOperation As DispatcherOperation
     Private _activityWatch As New Stopwatch
     Private _activityBitmap As WriteableBitmap
@@ -127,7 +128,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         MapCanvas_SizeChanged(Nothing, Nothing)
     End Sub
     Private Sub DrawBlocks(ByVal first As Integer, ByVal last As Integer)
-        If _blockCount = 0 Then Return
+        If _mapBitmap Is Nothing Then Return
         _mapBitmap.Lock()
         For index = first To last - 1
             _blocks(index).DrawBlock(_mapBitmap, _blockRect)
@@ -341,8 +342,10 @@ Partial Public NotInheritable Class SurfaceScanWindow
         Dim level = elapsed * 30 \ timeout
         If level = 0 Then level = 1
         ' Keeps the longest time and the highest ResultKind value seen since the last draw.
-        _activityLevel = Math.Max(_activityLevel, level)
-        _activityKind = CType(Math.Max(CInt(_activityKind), CInt(kind)), ResultKind)
+        SyncLock _activityLock
+            _activityLevel = Math.Max(_activityLevel, level)
+            _activityKind = CType(Math.Max(CInt(_activityKind), CInt(kind)), ResultKind)
+        End SyncLock
         ' At most one draw is queued, and none sooner than 100 ms after the last draw or resize.
         If _activityOperation Is Nothing OrElse _activityOperation.Status = DispatcherOperationStatus.Completed Then
             If _activityWatch.ElapsedMilliseconds > 100 Then
@@ -388,6 +391,17 @@ Partial Public NotInheritable Class SurfaceScanWindow
 
     Private Sub DrawActivity()
         Dim bitmap = _activityBitmap
+        If bitmap Is Nothing Then Return
+        ' Read and reset together, so a report made during the draw counts in the next one. The
+        ' next ReportActivity raises the level back to at least 1.
+        Dim kind As ResultKind
+        Dim level As Integer
+        SyncLock _activityLock
+            kind = _activityKind
+            level = _activityLevel
+            _activityKind = ResultKind.Empty
+            _activityLevel = 0
+        End SyncLock
         bitmap.Lock()
         ' Move the image down by 2 rows
         Dim top = bitmap.BackBuffer
@@ -398,7 +412,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
         NativeCrypto.MemMove(below, top, CType(size, IntPtr))
 
         Dim color As Integer
-        Select Case _activityKind
+        Select Case kind
             Case ResultKind.Failed
                 color = ThemeColors.HeaderColor
             Case ResultKind.Data
@@ -412,7 +426,6 @@ Partial Public NotInheritable Class SurfaceScanWindow
         Marshal.WriteInt32(IntPtr.Add(top, 4), &HFFFFFF)
 
         ' Short bars jitter: 2 draws in 32 add one and 1 in 32 adds two.
-        Dim level = _activityLevel
         If level < 10 Then
             Select Case _random.Next(32)
                 Case 1, 2
@@ -434,10 +447,6 @@ Partial Public NotInheritable Class SurfaceScanWindow
                 Next
             Next
         Next
-
-        ' The next ReportActivity raises the level back to at least 1.
-        _activityKind = ResultKind.Empty
-        _activityLevel = 0
 
         bitmap.AddDirtyRect(_activityRect)
         bitmap.Unlock()
