@@ -36,6 +36,8 @@ Partial Public NotInheritable Class OptionsWindow
 
         EncodingComboBox.Items.Clear()
         Dim defaultCodePage As Integer = Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage
+        ' A code page saved earlier is preselected instead of the OEM one.
+        defaultCodePage = CInt(RegistryCache.ReadReg(Strings2.GetString(-1211230965), Strings2.GetString(-1211230735), defaultCodePage))
 
         Dim encodingList As New List(Of Integer)
         For Each machineCodePage In Encoding.GetEncodings

@@ -215,9 +215,23 @@ Namespace App.Analysis
             ' and their current state is written back to the registry.
             UpdateOptions()
 
+            section = StringTable.bph(-423635882)
+            SyncLock RegistryCache.dmu
+                If String.IsNullOrEmpty(section) Then
+                    key = RegistryCache.dmt
+                ElseIf RegistryCache.dmu.TryGetValue(section.ToUpperInvariant(), found) Then
+                    key = found
+                Else
+                    found = RegistryCache.dmt.CreateSubKey(section)
+                    RegistryCache.dmu.Add(section.ToUpperInvariant(), found)
+                    key = found
+                End If
+            End SyncLock
             With Me.EncodingComboBox
                 .Items.Clear()
                 Dim sysOEMCP As Integer = CultureInfo.CurrentCulture.TextInfo.OEMCodePage
+                ' A code page saved earlier is preselected instead of the OEM one.
+                Dim savedCodePage As Integer = CInt(key.GetValue(StringTable.bph(-423635808), sysOEMCP))
                 Dim codePageList As New List(Of Integer)()
                 For Each ei As EncodingInfo In Encoding.GetEncodings()
                     codePageList.Add(ei.CodePage)
@@ -225,12 +239,12 @@ Namespace App.Analysis
                 ' Sorting orders the entries numerically by code page, for example 437 before
                 ' 1252, whatever order GetEncodings used.
                 codePageList.Sort()
-                ' Stays 0 if the system OEM code page is not in the list, which selects the lowest
+                ' Stays 0 if that code page is not in the list, which selects the lowest
                 ' code page; if it matched more than once, the last match would win.
                 Dim selectedIndex As Integer = 0
                 For i As Integer = 0 To codePageList.Count - 1
                     Dim myEncoding As Encoding = Encoding.GetEncoding(codePageList(i))
-                    If myEncoding.CodePage = sysOEMCP Then
+                    If myEncoding.CodePage = savedCodePage Then
                         selectedIndex = .Items.Count
                     End If
                     ' Item text is the code page number, the separator from the string table, then

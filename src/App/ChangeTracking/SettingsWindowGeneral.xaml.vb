@@ -51,6 +51,24 @@ Public NotInheritable Class EncodingSettingsPage
         ' Clearing first keeps the list from holding any items given in XAML twice.
         pageBox.Items.Clear()
         Dim oemCodePage As Integer = CultureInfo.CurrentCulture.TextInfo.OEMCodePage
+        ' A code page saved earlier is preselected instead of the OEM one.
+        Dim codePageSection As String = Strings.aem(1409628375)
+        Dim codePageKey As RegistryKey
+        SyncLock RegistryStore.cly
+            If String.IsNullOrEmpty(codePageSection) Then
+                codePageKey = RegistryStore.clx
+            Else
+                Dim cached As RegistryKey = Nothing
+                If RegistryStore.cly.TryGetValue(codePageSection.ToUpperInvariant(), cached) Then
+                    codePageKey = cached
+                Else
+                    cached = RegistryStore.clx.CreateSubKey(codePageSection)
+                    RegistryStore.cly.Add(codePageSection.ToUpperInvariant(), cached)
+                    codePageKey = cached
+                End If
+            End If
+        End SyncLock
+        Dim savedCodePage As Integer = CInt(codePageKey.GetValue(Strings.aem(1409628385), oemCodePage))
         Dim indexToReturnOnDefault As Integer = 0
         Dim codepages As New List(Of Integer)
         For Each info As EncodingInfo In Encoding.GetEncodings()
@@ -60,9 +78,9 @@ Public NotInheritable Class EncodingSettingsPage
         codepages.Sort()
         For i As Integer = 0 To codepages.Count - 1
             Dim enc As Encoding = Encoding.GetEncoding(codepages(i))
-            If enc.CodePage = oemCodePage Then
+            If enc.CodePage = savedCodePage Then
                 ' Items.Count is read before the Add, so it equals the index the matching entry
-                ' will get. If no code page matches the culture's OEM one, the first entry stays
+                ' will get. If no code page matches the saved or OEM one, the first entry stays
                 ' the default.
                 indexToReturnOnDefault = pageBox.Items.Count
             End If
@@ -71,7 +89,7 @@ Public NotInheritable Class EncodingSettingsPage
             pageBox.Items.Add(enc.CodePage.ToString() & Strings.aem(1409631649) & enc.EncodingName)
         Next
         ' The SelectionChanged handler is already attached by Connect, so this assignment runs it
-        ' and stores the default code page when the page opens.
+        ' and stores the preselected code page when the page opens.
         pageBox.SelectedIndex = indexToReturnOnDefault
 
 

@@ -44,9 +44,10 @@ Partial Public NotInheritable Class SettingsWindow
         UpdateMenuOptions()
         EncodingComboBox.Items.Clear()
         Dim selected As Integer = 0
-        ' The current culture's OEM code page picks the preselected entry. If no listed encoding
-        ' matches, the first entry is used.
+        ' The saved code page, else the current culture's OEM one, picks the preselected entry. If
+        ' no listed encoding matches, the first entry is used.
         Dim codepage As Integer = System.Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage
+        codepage = CInt(RegistryAccess.GetValue(ResourceStrings.bmz(-2022184035), ResourceStrings.bmz(-2022184057), codepage))
         Dim cps As New List(Of Integer)
         For Each enc As EncodingInfo In Encoding.GetEncodings
             cps.Add(enc.CodePage)

@@ -187,11 +187,12 @@ Namespace App.DiskManagement.Views
             Me.PathText.Text = folder
 
             ' Items are cleared first so that reloading after a reset does not duplicate them.
-            ' Code pages are listed in ascending order. The current culture's OEM code page is
-            ' preselected, and index 0 is used if it is absent.
+            ' Code pages are listed in ascending order. The saved code page, else the current
+            ' culture's OEM one, is preselected, and index 0 is used if it is absent.
             With Me.EncodingBox
                 .Items.Clear()
                 Dim oemCodePage As Integer = CultureInfo.CurrentCulture.TextInfo.OEMCodePage
+                Dim savedCodePage As Integer = ReadInt(StringLookup.GetString(750665453), StringLookup.GetString(750665443), oemCodePage)
                 Dim codePages As List(Of Integer) = New List(Of Integer)
                 For Each encodingInfo As EncodingInfo In Encoding.GetEncodings()
                     codePages.Add(encodingInfo.CodePage)
@@ -200,7 +201,7 @@ Namespace App.DiskManagement.Views
                 Dim selected As Integer = 0
                 For j As Integer = 0 To codePages.Count - 1
                     Dim currentEncoding As Encoding = Encoding.GetEncoding(codePages(j))
-                    If currentEncoding.CodePage = oemCodePage Then
+                    If currentEncoding.CodePage = savedCodePage Then
                         ' Items.Count read before the Add is the index the next item will get.
                         selected = .Items.Count
                     End If
