@@ -588,7 +588,6 @@ Partial Friend NotInheritable Class RefsScanner
         Dim length As Long = buffer.BytesWritten
         If length <> 0 Then
             For position As Long = 0 To length - 1 Step 512
-                LogBootSector(blockBuffer, position)
                 Try
                     If IsValidCheckpoint(blockBuffer, position) Then
                         QueueIo(buffer, TimeConversion.SignatureKind.RefsV1, position, 65536, Nothing)
@@ -596,6 +595,7 @@ Partial Friend NotInheritable Class RefsScanner
                     If HasMagicSignature(blockBuffer, position) Then
                         QueueIo(buffer, TimeConversion.SignatureKind.RefsV3, position, 65536, Nothing)
                     End If
+                    LogBootSector(blockBuffer, position)
                 Catch ex As Exception
                 End Try
             Next
@@ -604,9 +604,10 @@ Partial Friend NotInheritable Class RefsScanner
 
     ''' <summary>
     ''' Replays the records queued at this scanner's depth in queue 3, in order, then sets
-    ''' ReadyEvent. Only ArgumentOutOfRangeException is caught per record, for example from indexing
-    ''' an empty row list. An unknown record kind throws EngineException out of the loop after
-    ''' earlier records have already filled the maps.
+    ''' ReadyEvent. ArgumentException and IndexOutOfRangeException are caught per record, for
+    ''' example from indexing an empty row list or from a row too short for a read. An unknown
+    ''' record kind throws EngineException out of the loop after earlier records have already
+    ''' filled the maps.
     ''' </summary>
     Friend Overrides Sub Reset()
         For i As Integer = 0 To GetHost()._nextQueues(3)(GetDepth()).Count - 1
@@ -620,7 +621,8 @@ Partial Friend NotInheritable Class RefsScanner
                     Case Else
                         Throw New Helpers.EngineException()
                 End Select
-            Catch ex As ArgumentOutOfRangeException
+            Catch ex As ArgumentException
+            Catch ex As IndexOutOfRangeException
             End Try
         Next
         ReadyEvent.Set()
