@@ -2190,13 +2190,13 @@ Friend NotInheritable Class XfsVolume
         End Function
 
         ''' <summary>
-        ''' The directory bit is tested first, so a mode with both bits counts as a directory.
+        ''' The whole type field is compared, so links, sockets and devices count as neither.
         ''' </summary>
         Friend Function Kind() As FileKind
             Dim result As FileKind
-            If (Mode() And TimeConversion.UnixFileMode.S_IFDIR) <> 0 Then
+            If (Mode() And CType(&HF000, TimeConversion.UnixFileMode)) = TimeConversion.UnixFileMode.S_IFDIR Then
                 result = FileKind.Dir
-            ElseIf (Mode() And TimeConversion.UnixFileMode.S_IFREG) <> 0 Then
+            ElseIf (Mode() And CType(&HF000, TimeConversion.UnixFileMode)) = TimeConversion.UnixFileMode.S_IFREG Then
                 result = FileKind.File
             Else
                 result = FileKind.None
