@@ -56,7 +56,7 @@ Partial Public NotInheritable Class BlockMerger
             handle.Free()
             If (_blockLayout.IsValid()) Then
                 Dim inode As Long = header.ObjectId
-                If (_blockLayout.Mode And TimeConversion.UnixFileMode.S_IFREG) <> 0 Then
+                If (_blockLayout.Mode And &HF000UI) = TimeConversion.UnixFileMode.S_IFREG Then
                     Dim range As New ExtentRange(inode, _runTable.Generation, _blockLayout.Size, _blockLayout.ModifiedTime.Ticks, _blockLayout.ChangedTime.Ticks)
                     Dim kind As UpdateKind = UpdateKind.Normal
                     Dim table As SplitDictionary(Of Long, ExtentRange) = Nothing
@@ -94,7 +94,7 @@ Partial Public NotInheritable Class BlockMerger
                     If added Then
                         SetBusyCount(GetBusyCount() + 1)
                     End If
-                ElseIf (_blockLayout.Mode And TimeConversion.UnixFileMode.S_IFDIR) <> 0 Then
+                ElseIf (_blockLayout.Mode And &HF000UI) = TimeConversion.UnixFileMode.S_IFDIR Then
                     SetDirCount(GetDirCount() + 1)
                 End If
             End If
