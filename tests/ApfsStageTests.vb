@@ -55,6 +55,19 @@ Public Class ApfsStageTests
     End Sub
 
     ''' <summary>
+    ''' The folder's inode has no extended fields (its fixed 92 bytes alone), and the folder holds a
+    ''' symbolic link, whose type code shares a bit with a regular file's: the folder still stands
+    ''' under the volume, and the link is no file.
+    ''' </summary>
+    <Fact>
+    Public Sub FolderInodeWithoutExtendedFieldsIsPlacedAndLinkIsNoFile()
+        Dim host As HostContext = ScanEngineTests.Scan(MakeImage(False, bare:=True))
+        Dim docs As FolderNode = Assert.Single(Assert.Single(host.Stages(4)(0).GetRoot().Subdirs).Subdirs)
+        Assert.Equal("docs", docs.GetName())
+        Assert.Equal("hello.txt", Assert.Single(docs.Files).GetName())
+    End Sub
+
+    ''' <summary>
     ''' Two states of the volume's leaf remain: the file shows both versions, each with its size.
     ''' </summary>
     <Fact>
@@ -170,15 +183,16 @@ Public Class ApfsStageTests
     ''' <summary>
     ''' 4 MiB with 4096-byte blocks: the object map leaf at block 10 (physical), the volume's
     ''' leaf at block 11 (virtual object 1026, transaction 5), the file's data at block 20; an
-    ''' older state of the leaf (transaction 4) with other data at blocks 12 and 21.
+    ''' older state of the leaf (transaction 4) with other data at blocks 12 and 21. bare leaves
+    ''' the folder's inode without extended fields and puts a symbolic link beside the file.
     ''' </summary>
-    Private Shared Function MakeImage(corrupt As Boolean, Optional older As Byte() = Nothing) As String
+    Private Shared Function MakeImage(corrupt As Boolean, Optional older As Byte() = Nothing, Optional bare As Boolean = False) As String
         Dim disk As Byte() = New Byte(4 * 1048576 - 1) {}
         Dim omap As New List(Of Byte())
         omap.Add(Concat(BitConverter.GetBytes(1026UL), BitConverter.GetBytes(5UL)))
         omap.Add(Concat(BitConverter.GetBytes(0UI), BitConverter.GetBytes(4096UI), BitConverter.GetBytes(11L)))
         Node(disk, 10, 10UL, 5UL, &H4000US, 11UI, 7US, omap, corrupt:=False)
-        Leaf(disk, 11, 5UL, Content, 20, corrupt)
+        Leaf(disk, 11, 5UL, Content, 20, corrupt, bare:=bare)
         If older IsNot Nothing Then Leaf(disk, 12, 4UL, older, 21, False)
 
         Dim image As String = Path.Combine(Path.GetTempPath(), "apfs-" & Guid.NewGuid().ToString("N") & ".img")
@@ -186,14 +200,16 @@ Public Class ApfsStageTests
         Return image
     End Function
 
-    Private Shared Sub Leaf(disk As Byte(), block As Integer, transaction As ULong, data As Byte(), dataBlock As Integer, corrupt As Boolean, Optional objectId As ULong = 1026UL, Optional nodeFlags As UShort = 3US, Optional folder As String = "docs", Optional name As String = "hello.txt")
+    Private Shared Sub Leaf(disk As Byte(), block As Integer, transaction As ULong, data As Byte(), dataBlock As Integer, corrupt As Boolean, Optional objectId As ULong = 1026UL, Optional nodeFlags As UShort = 3US, Optional folder As String = "docs", Optional name As String = "hello.txt", Optional bare As Boolean = False)
         Dim records As New List(Of Byte())
         records.AddRange({Key(3, 2UL), Inode(1UL, 2UL, &H41EDUS, "root", 0)})
         records.AddRange({Concat(Key(9, 2UL), BitConverter.GetBytes(CUInt(folder.Length + 1)), Text.Encoding.UTF8.GetBytes(folder & vbNullChar)), Concat(BitConverter.GetBytes(16UL), New Byte(7) {}, BitConverter.GetBytes(4US))})
-        records.AddRange({Key(3, 16UL), Inode(2UL, 16UL, &H41EDUS, folder, 0)})
+        Dim folderInode As Byte() = Inode(2UL, 16UL, &H41EDUS, folder, 0)
+        records.AddRange({Key(3, 16UL), If(bare, folderInode.Take(92).ToArray(), folderInode)})
         records.AddRange({Concat(Key(9, 16UL), BitConverter.GetBytes(CUInt(name.Length + 1)), Text.Encoding.UTF8.GetBytes(name & vbNullChar)), Concat(BitConverter.GetBytes(17UL), New Byte(7) {}, BitConverter.GetBytes(8US))})
         records.AddRange({Key(3, 17UL), Inode(16UL, 17UL, &H81A4US, name, data.Length)})
         records.AddRange({Concat(Key(8, 17UL), BitConverter.GetBytes(0UL)), Concat(BitConverter.GetBytes(4096UL), BitConverter.GetBytes(CULng(dataBlock)), BitConverter.GetBytes(0UL))})
+        If bare Then records.AddRange({Concat(Key(9, 16UL), BitConverter.GetBytes(5UI), Text.Encoding.UTF8.GetBytes("link" & vbNullChar)), Concat(BitConverter.GetBytes(18UL), New Byte(7) {}, BitConverter.GetBytes(10US)), Key(3, 18UL), Inode(16UL, 18UL, &HA1FFUS, "link", 0)})
         Node(disk, block, objectId, transaction, 0US, 14UI, nodeFlags, records, corrupt)
         Array.Copy(data, 0, disk, dataBlock * 4096, data.Length)
     End Sub
