@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 Public Class CoreTypesBTests
 
     ' Index 2 of the export ribbon's selection list turns a file mask into anchored, case-blind
@@ -10,6 +12,8 @@ Public Class CoreTypesBTests
         Assert.DoesNotMatch(filter.Patterns(0), "bad_jpgx")
         Assert.DoesNotMatch(filter.Patterns(0), "bd_jpg")
         Assert.DoesNotMatch(filter.Patterns(0), "xbad_jpg")
+        ' A plus sign, as in c++.txt, is a literal character of the name, not a repeat.
+        Assert.DoesNotMatch(New FileFilter(0, 0, 2, "a+b", 0, Long.MaxValue, 0, False).Patterns(0), "AAB")
     End Sub
 
     ' A boot-sector item saved to the session stream reads back with its data start, cluster
@@ -50,6 +54,19 @@ Public Class TableWriterTests
             New List(Of TableWriter.TableRow) From {Row(0, "a""b,c", "1"), Row(0), Row(1, "x")},
             Nothing)
         Assert.Equal("Name,Size" & vbLf & vbLf & """a""""b,c"",1" & vbLf & ",x" & vbLf, text.Replace(vbCrLf, vbLf))
+        ' A line break inside a cell is quoted too, so it does not end the record.
+        Assert.Equal("""a" & vbLf & "b""" & Environment.NewLine, TableWriter.ToFormattedString(TableWriter.TableFormat.CSV, Nothing,
+            New List(Of TableWriter.TableRow) From {Row(0, "a" & vbLf & "b")}, Nothing))
+    End Sub
+
+    ' Body rows are table rows of cells, and a nested header row closes as many rows as it opens.
+    <Fact>
+    Public Sub HtmlWritesBodyCellsAndBalancesNestedRows()
+        Dim text = TableWriter.ToFormattedString(TableWriter.TableFormat.HTML,
+            New List(Of TableWriter.TableRow) From {Row(0, "Head"), Row(1, "Sub")},
+            New List(Of TableWriter.TableRow) From {Row(0, "a", "b")}, Nothing)
+        Assert.Contains("<tr><td><font>a</font></td><td><font>b</font></td></tr>", text)
+        Assert.Equal(Regex.Matches(text, "<tr>").Count, Regex.Matches(text, "</tr>").Count)
     End Sub
 
     ' Data columns are padded to the widest cell plus one space; the last cell is not padded.

@@ -188,5 +188,8 @@ Public Class MediaCheckTests
         Assert.True(decoder.IsDecodable())
         Assert.Equal(45, image.Pixels.Length)
         Assert.Equal(75, image.Pixels(0).Length)
+        ' The last block row and column stand partly outside the image; their inside pixels are drawn.
+        Assert.Equal(image.Pixels(0)(0), image.Pixels(44)(74))
+        Assert.NotEqual(New Frame.Pixel(), image.Pixels(44)(74))
     End Sub
 End Class

@@ -134,6 +134,15 @@ Public Class NtfsStageTests
         BitConverter.GetBytes(used + grow).CopyTo(record, 24)
     End Sub
 
+    ' The stage keeps found records by byte offset in one list per 2^24 blocks; a disk whose end
+    ' falls inside a list has a list for its last records too.
+    <Fact>
+    Public Sub RecordStoreTakesARecordNearTheEndOfADisk()
+        Dim store As New SparseTable(Of Long)(512L, 12884901888L)
+        store.Add3(12884900864L, 1L)
+        Assert.Equal(1L, store(12884900864L))
+    End Sub
+
     Private Shared Sub Copy(folder As String, image As String, name As String, data As Byte())
         Dim source As String = Path.Combine(folder, name)
         File.WriteAllBytes(source, data)
