@@ -183,10 +183,10 @@ Friend NotInheritable Class SplitDictionary(Of TKey, TValue) 'This class allows 
     End Function
 
     ''' <summary>
-    ''' The pair is removed by its key alone, and its value is not compared.
+    ''' The pair is removed only when the stored value equals its value.
     ''' </summary>
     Public Function Remove(item As KeyValuePair(Of TKey, TValue)) As Boolean Implements ICollection(Of KeyValuePair(Of TKey, TValue)).Remove
-        Return Remove(item.Key)
+        Return Contains(item) AndAlso Remove(item.Key)
     End Function
 
     Public Function Remove(key As TKey) As Boolean Implements IDictionary(Of TKey, TValue).Remove
