@@ -1003,6 +1003,11 @@ Partial Public NotInheritable Class MainWindow3
             _readOffset = -1L
             _workOffset = -1L
 
+            If _readDone IsNot Nothing Then
+                For Each doneEvent As AutoResetEvent In _readDone
+                    doneEvent.Dispose()
+                Next
+            End If
             _readDone = New AutoResetEvent(Items.Count - 1) {}
             For diskIndex As Integer = 0 To Items.Count - 1
                 ' Each event starts signaled so the first WaitOne on every disk passes before any
@@ -1010,7 +1015,7 @@ Partial Public NotInheritable Class MainWindow3
                 _readDone(diskIndex) = New AutoResetEvent(True)
             Next diskIndex
 
-            blockIndex = 0L
+            blockIndex = -1L
 
             Do While Completed < MaxThreads AndAlso Not CancelRequested
                 Dim view As SeriesView
