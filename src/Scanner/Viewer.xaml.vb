@@ -983,13 +983,18 @@ Namespace Scanner
                         previousOffset = -1L
 
                         ' Create availability events.
+                        If readDone IsNot Nothing Then
+                            For Each doneEvent As AutoResetEvent In readDone
+                                doneEvent.Dispose()
+                            Next
+                        End If
                         readDone = New AutoResetEvent(Sources.Count - 1) {}
                         For i = 0 To Sources.Count - 1
                             readDone(i) = New AutoResetEvent(True)
                         Next
 
                         ' Main loop.
-                        index = 0L
+                        index = -1L
                         Do While SampleCount < TargetSamples AndAlso Not CancelRequested
                             Dim pending As Sample
 
@@ -1039,8 +1044,8 @@ Namespace Scanner
                                 End If
                             ElseIf sampling = SamplingMode.Sequential Then
                                 index += 1L
-                                ' index is advanced before use, so sequential sampling reads
-                                ' blocks 1 to blockCount.
+                                ' index starts at -1 and is advanced before use, so sequential sampling
+                                ' reads blocks 0 to blockCount.
                             Else
                                 Throw New InvalidModeException()
                             End If
