@@ -222,6 +222,7 @@ Namespace App.Analysis
 
             ReDim _diskSpectra(sourceRec.igl() - 1)
             GetRowGrid().RowDefinitions.Clear()
+            GetRowGrid().Children.Clear()
             For r As Integer = 0 To sourceRec.igl() - 1
                 GetRowGrid().RowDefinitions.Add(New RowDefinition)
                 Dim panel As New SpectrumPanel() With {
@@ -499,6 +500,7 @@ Namespace App.Analysis
             ' 3 pixels are kept on each side, and every drawing coordinate below adds 3.
             panel.kag = CInt(panel.ActualHeight - 6)
             panel.kah = CInt(panel.ActualWidth - 6)
+            If panel.kah <= 0 Then Return
 
             Dim source() As Double = panel.kac
             Dim targetHeight As Double = panel.kag
