@@ -866,6 +866,7 @@ Namespace App
                 ' 3 pixels of margin on each side; bars are drawn from x = 3.
                 view.BarHeight = CInt(view.ActualHeight - 6)
                 view.BarCount = CInt(view.ActualWidth - 6)
+                If view.BarCount <= 0 Then Return
 
                 'scale the samples to the bar height
                 Dim height As Single = view.BarHeight
@@ -926,7 +927,7 @@ Namespace App
                     If view.ScaledSamples.Length Mod view.BarCount <> 0 Then
                         view.BarStep += 1
                     End If
-                    view.BarCount = view.ScaledSamples.Length \ view.BarStep
+                    view.BarCount = (view.ScaledSamples.Length + view.BarStep - 1) \ view.BarStep
                     view.BarStep = -view.BarStep 'negative marks reduction
 
                     If view.BarValues.Length <> view.BarCount Then
