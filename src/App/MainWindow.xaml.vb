@@ -137,6 +137,7 @@ Partial Public NotInheritable Class MainWindow
         If ActionQueue.Actions.Count = 0 Then 'Om vi inte har något att göra, vänta.
             DiagnosticLog.Write("No commands left, stopping.")
             Me._actionTimer.Stop()
+            ActionQueue.IsRunning = False
 
             Return
         End If
