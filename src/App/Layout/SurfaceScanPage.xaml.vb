@@ -814,6 +814,17 @@ Namespace App.Layout
                 ' set.
                 _passDone(3) = 0
                 RunPass()
+                ' A stop keeps the unread ranges in _pending(3); those that failed again join them.
+                If AppState.IsShuttingDown OrElse _stopRequested Then
+                    Dim position As Long, remaining As Long
+                    While Not _pending(4).IsEmpty
+                        _pending(4).CopyNext(position, remaining)
+                        _pending(3).Include(position, remaining)
+                        _pending(4).Exclude(position, remaining)
+                    End While
+                    _passTotals(3) = _pending(3).Size
+                    Exit While
+                End If
                 _retryRound += 1
                 ' Recovered bytes are the round's starting total minus what failed again. E.g.
                 ' 8192 bytes pending and 1536 failing again gives 6656.
