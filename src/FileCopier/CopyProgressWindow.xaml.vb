@@ -226,9 +226,14 @@ Partial Public NotInheritable Class CopyProgressWindow
                     Dim remaining As Long
                     Dim offset As Long
 
-                    group.igp(Job, forkIndex)
-                    group.igq(Job, forkIndex)
                     Try
+                        group.igp(Job, forkIndex)
+                    Catch
+                        stream.Close()
+                        Throw
+                    End Try
+                    Try
+                        group.igq(Job, forkIndex)
                         remaining = item.GetSizeBytes()
                         offset = 0L
                         Do While remaining > 0
@@ -246,8 +251,8 @@ Partial Public NotInheritable Class CopyProgressWindow
                             CopiedBytes += chunkSize
                         Loop
                     Finally
-                        ' This is paired with the igp and igq calls before the Try, and it runs
-                        ' whatever the read loop does.
+                        ' This is paired with the igp call before the Try, and it runs whatever
+                        ' the read loop does.
                         group.igs(Job, forkIndex)
                         stream.Close()
                     End Try
