@@ -65,7 +65,7 @@ Partial Public NotInheritable Class ExportRibbonView
 
                 ' Fill the list with the statistics data
                 Dim print_statistic As New aps.ExportLine(9)
-                print_statistic.Add(IIf(summary_box.IsChecked.Value, StringTable.jpu(-1552317644), StringTable.jpu(-1552317649)))
+                print_statistic.Add(IIf(summary_box.IsChecked.GetValueOrDefault(True), StringTable.jpu(-1552317644), StringTable.jpu(-1552317649)))
                 print_statistic.Add(IIf(summary_box.__n5c0a6b5ab40bb7ec222ed4a1(), StringTable.jpu(-1552317644), StringTable.jpu(-1552317649)))
                 print_statistic.Add(ped_Path)
                 print_statistic.Add(condition_name)
