@@ -347,6 +347,7 @@ Partial Public NotInheritable Class TransferWindow
         Me.Job.Cancelled = True
         Me.Job.Suspend()
         Me.StopRequested = True
+        Me._refreshTimer.Stop()
     End Sub
 
     ''' <summary>
