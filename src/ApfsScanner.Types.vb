@@ -2,8 +2,8 @@ Imports System.Runtime.InteropServices
 Imports System.Threading
 
 ''' <summary>
-''' The APFS stage's state and its types, written from their uses in ApfsScanner.vb to
-''' ApfsScanner.8.vb and the APFS on-disk format (objects, B-tree nodes, file-system records).
+''' The APFS stage's state and its types, written from their uses in ApfsScanner.vb and its
+''' other pieces and the APFS on-disk format (objects, B-tree nodes, file-system records).
 ''' </summary>
 Partial Friend NotInheritable Class ApfsScanner
     Inherits AnalysisBase
