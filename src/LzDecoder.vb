@@ -80,7 +80,7 @@ Friend NotInheritable Class LzDecoder
 
                     If o >= maxO Then Exit While
 
-                    If d >= dMax Then Return CType(1, DecompressResult)
+                    If d >= dMax Then Return DecompressResult.InputEnded
                 Else
                     ' a literal byte
                     output(o) = input(d)
