@@ -88,7 +88,7 @@ Friend NotInheritable Class BufferPool
                     Return
                 End If
                 ' The stripe comes from the array's identity, so a buffer always lands in the same stripe.
-                stripe = CLng(RuntimeHelpers.GetHashCode(buffer)) And 1023L
+                stripe = RuntimeHelpers.GetHashCode(buffer) And 1023L
                 SyncLock _locks(stripe)
                     _returns(stripe) += 1L
                     ' The duplicate check sees only this stripe's set.

@@ -293,7 +293,7 @@ Friend NotInheritable Class PagedSwapArray(Of T As Structure)
         Dim currentNodeIndex As Int64 = uiDataIndex \ _elementsPerPage
         ' One buffer covers every page from the first to the last touched. Example: elements 2000
         ' to 2099 at 2048 per page span two pages, about 32 KB.
-        Dim fileData As Byte() = BufferPool.RentBuffer(CInt(CInt((uiDataIndex + elementCount - 1) \ _elementsPerPage - currentNodeIndex + 1L) * 16384L))
+        Dim fileData As Byte() = BufferPool.RentBuffer(CInt(((uiDataIndex + elementCount - 1) \ _elementsPerPage - currentNodeIndex + 1L) * 16384L))
         Dim pinnedFileData As GCHandle = GCHandle.Alloc(fileData, GCHandleType.Pinned)
 
         Try

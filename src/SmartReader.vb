@@ -232,7 +232,7 @@ Friend NotInheritable Class SmartReader
                             ' definition's maximum, what the buffer holds and what the one-byte
                             ' count field can carry, which is 255 sectors.
                             Dim sectors = Math.Min(definition.CriticalThreshold, CInt(directory(definition.AttributeId)))
-                            sectors = Math.Min(sectors, Math.Min(sector.Data.Length \ 512, CInt(Byte.MaxValue)))
+                            sectors = Math.Min(sectors, Math.Min(sector.Data.Length \ 512, Byte.MaxValue))
                             Array.Clear(sector.Data, 0, sector.Data.Length)
                             command.CommandCode = &HD5
                             command.SectorIndex = CByte(definition.AttributeId)
