@@ -11,7 +11,7 @@ Friend NotInheritable Class BitPatterns
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
     Public Shared Function AllOnesSByte() As SByte
         ' Not 0 flips every bit, which gives -1 (&HFF).
-        Return CType(Not CType(0, SByte), SByte)
+        Return Not CType(0, SByte)
     End Function
 
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
@@ -21,7 +21,7 @@ Friend NotInheritable Class BitPatterns
 
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
     Public Shared Function AllOnesShort() As Int16
-        Return CType(Not CType(0, Int16), Int16)
+        Return Not CType(0, Int16)
     End Function
 
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
@@ -31,17 +31,17 @@ Friend NotInheritable Class BitPatterns
 
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
     Public Shared Function AllOnesInt() As Int32
-        Return CType(Not CType(0, Int32), Int32)
+        Return Not 0
     End Function
 
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
     Public Shared Function AllOnesULong() As UInt64
-        Return CType(Not CType(0, UInt64), UInt64)
+        Return Not CType(0, UInt64)
     End Function
 
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>
     Public Shared Function AllOnesLong() As Int64
-        Return CType(Not CType(0, Int64), Int64)
+        Return Not CType(0, Int64)
     End Function
 
     <System.Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.AggressiveInlining)>

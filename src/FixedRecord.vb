@@ -71,18 +71,18 @@ Friend NotInheritable Class FixedRecord
             ' Example: &H1234 becomes &H3412.
             Dim temp As UShort = firstWord
             Dim tempByte As UShort = 0
-            Dim temp1 As UShort = CUShort(temp And &HFFUS)
-            tempByte = CUShort(temp >> 8)
-            Return CType(CType(temp1 << 8, UShort) Or tempByte, UShort)
+            Dim temp1 As UShort = temp And &HFFUS
+            tempByte = temp >> 8
+            Return (temp1 << 8) Or tempByte
         End Get
     End Property
     Private ReadOnly Property SecondWordSwapped() As UShort
         Get
             Dim temp As UShort = secondWord
             Dim tempByte As UShort = 0
-            Dim temp1 As UShort = CUShort(temp And &HFFUS)
-            tempByte = CUShort(temp >> 8)
-            Return CType(CType(temp1 << 8, UShort) Or tempByte, UShort)
+            Dim temp1 As UShort = temp And &HFFUS
+            tempByte = temp >> 8
+            Return (temp1 << 8) Or tempByte
         End Get
     End Property
 
@@ -115,16 +115,16 @@ Friend NotInheritable Class FixedRecord
             Dim tempByte6 As ULong = 0
 
             tempByte0 = avi And &HFFUL
-            tempByte1 = CType(avi >> 8, ULong) And &HFFUL
-            tempByte2 = CType(avi >> 16, ULong) And &HFFUL
-            tempByte3 = CType(avi >> 24, ULong) And &HFFUL
-            tempByte4 = CType(avi >> 32, ULong) And &HFFUL
-            tempByte5 = CType(avi >> 40, ULong) And &HFFUL
-            tempByte6 = CType(avi >> 48, ULong) And &HFFUL
+            tempByte1 = (avi >> 8) And &HFFUL
+            tempByte2 = (avi >> 16) And &HFFUL
+            tempByte3 = (avi >> 24) And &HFFUL
+            tempByte4 = (avi >> 32) And &HFFUL
+            tempByte5 = (avi >> 40) And &HFFUL
+            tempByte6 = (avi >> 48) And &HFFUL
 
             ' And binds tighter than Or in VB, so the first term is just the top byte moved to the
             ' bottom.
-            Return CType(avi >> 56, ULong) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
+            Return (avi >> 56) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
                     (tempByte2 << 40) Or (tempByte1 << 48) Or (tempByte0 << 56)
         End Get
     End Property
@@ -144,14 +144,14 @@ Friend NotInheritable Class FixedRecord
             Dim tempByte6 As ULong = 0
 
             tempByte0 = avi And &HFFUL
-            tempByte1 = CType(avi >> 8, ULong) And &HFFUL
-            tempByte2 = CType(avi >> 16, ULong) And &HFFUL
-            tempByte3 = CType(avi >> 24, ULong) And &HFFUL
-            tempByte4 = CType(avi >> 32, ULong) And &HFFUL
-            tempByte5 = CType(avi >> 40, ULong) And &HFFUL
-            tempByte6 = CType(avi >> 48, ULong) And &HFFUL
+            tempByte1 = (avi >> 8) And &HFFUL
+            tempByte2 = (avi >> 16) And &HFFUL
+            tempByte3 = (avi >> 24) And &HFFUL
+            tempByte4 = (avi >> 32) And &HFFUL
+            tempByte5 = (avi >> 40) And &HFFUL
+            tempByte6 = (avi >> 48) And &HFFUL
 
-            Return CType(avi >> 56, ULong) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
+            Return (avi >> 56) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
                     (tempByte2 << 40) Or (tempByte1 << 48) Or (tempByte0 << 56)
         End Get
     End Property
@@ -171,14 +171,14 @@ Friend NotInheritable Class FixedRecord
             Dim tempByte6 As ULong = 0
 
             tempByte0 = avi And &HFFUL
-            tempByte1 = CType(avi >> 8, ULong) And &HFFUL
-            tempByte2 = CType(avi >> 16, ULong) And &HFFUL
-            tempByte3 = CType(avi >> 24, ULong) And &HFFUL
-            tempByte4 = CType(avi >> 32, ULong) And &HFFUL
-            tempByte5 = CType(avi >> 40, ULong) And &HFFUL
-            tempByte6 = CType(avi >> 48, ULong) And &HFFUL
+            tempByte1 = (avi >> 8) And &HFFUL
+            tempByte2 = (avi >> 16) And &HFFUL
+            tempByte3 = (avi >> 24) And &HFFUL
+            tempByte4 = (avi >> 32) And &HFFUL
+            tempByte5 = (avi >> 40) And &HFFUL
+            tempByte6 = (avi >> 48) And &HFFUL
 
-            Return CType(avi >> 56, ULong) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
+            Return (avi >> 56) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
                     (tempByte2 << 40) Or (tempByte1 << 48) Or (tempByte0 << 56)
         End Get
     End Property
@@ -198,14 +198,14 @@ Friend NotInheritable Class FixedRecord
             Dim tempByte6 As ULong = 0
 
             tempByte0 = avi And &HFFUL
-            tempByte1 = CType(avi >> 8, ULong) And &HFFUL
-            tempByte2 = CType(avi >> 16, ULong) And &HFFUL
-            tempByte3 = CType(avi >> 24, ULong) And &HFFUL
-            tempByte4 = CType(avi >> 32, ULong) And &HFFUL
-            tempByte5 = CType(avi >> 40, ULong) And &HFFUL
-            tempByte6 = CType(avi >> 48, ULong) And &HFFUL
+            tempByte1 = (avi >> 8) And &HFFUL
+            tempByte2 = (avi >> 16) And &HFFUL
+            tempByte3 = (avi >> 24) And &HFFUL
+            tempByte4 = (avi >> 32) And &HFFUL
+            tempByte5 = (avi >> 40) And &HFFUL
+            tempByte6 = (avi >> 48) And &HFFUL
 
-            Return CType(avi >> 56, ULong) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
+            Return (avi >> 56) And &HFFUL Or (tempByte6 << 8) Or (tempByte5 << 16) Or (tempByte4 << 24) Or (tempByte3 << 32) Or
                     (tempByte2 << 40) Or (tempByte1 << 48) Or (tempByte0 << 56)
         End Get
     End Property

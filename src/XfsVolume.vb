@@ -868,7 +868,7 @@ Friend NotInheritable Class XfsVolume
 
     Private Shared Function SwapUInt16(value As UShort) As UShort
         Dim low As UShort = CUShort(value And 255)
-        Dim high As UShort = CUShort(value >> 8)
+        Dim high As UShort = value >> 8
         Return CUShort((CInt(low) << 8) Or high)
     End Function
 
