@@ -97,16 +97,16 @@ Partial Friend MustInherit Class FatVolumeBase
         ' The low 16 bits hold the time: seconds/2 in bits 0-4, minutes in 5-10, hours in 11-15.
         ' The high 16 bits hold the date: day in 16-20, month in 21-24, years since 1980 from bit
         ' 25.
-        Dim lhp As Integer = lhr And CInt(31)
-        Dim lhq As Integer = (lhr >> 5) And CInt(63)
-        Dim lho As Integer = (lhr >> 11) And CInt(31)
-        Dim lhn As Integer = (lhr >> 16) And CInt(31)
-        Dim lhm As Integer = (lhr >> 21) And CInt(15)
-        Dim lhj As Integer = CInt(lhr >> 25) + CInt(1980)
+        Dim lhp As Integer = lhr And 31
+        Dim lhq As Integer = (lhr >> 5) And 63
+        Dim lho As Integer = (lhr >> 11) And 31
+        Dim lhn As Integer = (lhr >> 16) And 31
+        Dim lhm As Integer = (lhr >> 21) And 15
+        Dim lhj As Integer = CInt(lhr >> 25) + 1980
         Try
             ' imm counts 10 ms steps added to the even second, so 150 adds 1.5 s. Month 0, day 0
             ' or a day past the month's end throws, and the result is then New Date(0).
-            rezult = New Date(lhj, lhm, lhn, lho, lhq, CInt(lhp) * 2).AddMilliseconds(imm * 10)
+            rezult = New Date(lhj, lhm, lhn, lho, lhq, lhp * 2).AddMilliseconds(imm * 10)
         Catch ex2 As ArgumentOutOfRangeException
             rezult = New Date(0)
         End Try
@@ -115,11 +115,11 @@ Partial Friend MustInherit Class FatVolumeBase
 
 
     Protected Shared Function IsValidDosDateTime(lhe As UInteger) As Boolean
-        Dim lhf As Integer = lhe And CInt(31)
-        Dim lhb As Integer = (lhe >> 5) And CInt(63)
-        Dim lgx As Integer = (lhe >> 11) And CInt(31)
-        Dim lgu As Integer = (lhe >> 16) And CInt(31)
-        Dim lgq As Integer = (lhe >> 21) And CInt(15)
+        Dim lhf As Integer = lhe And 31
+        Dim lhb As Integer = (lhe >> 5) And 63
+        Dim lgx As Integer = (lhe >> 11) And 31
+        Dim lgu As Integer = (lhe >> 16) And 31
+        Dim lgq As Integer = (lhe >> 21) And 15
 
         ' Together with the month check below, every value whose year field is 0 returns False.
         If (lhe >> 25) = 0 Then
@@ -514,7 +514,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         For Each item In _clusterRemap
             Dim voffset = item.Key
-            Dim sector = CType(item.Value, Long)
+            Dim sector = item.Value
             Dim aurora = voffset * _volume.GetScaledTimestamp() + _volume.prn
 
             Dim point, points As FolderNode, pratz As Boolean
