@@ -29,8 +29,8 @@ Partial Friend NotInheritable Class ApfsScanner
             ms.Clear()
             With ms
                ' This field order defines the key, and reordering it changes every hash.
-               .AppendUInt64(CULng(device))
-               .AppendUInt64(CULng(inode))
+               .AppendUInt64(device)
+               .AppendUInt64(inode)
                .AppendUInt64(CULng(kind))
                .AppendInt64(size)
                ' mode must fit in 16 bits for CUShort, and only those bits are hashed.

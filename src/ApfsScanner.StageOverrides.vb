@@ -61,7 +61,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 header = CType(System.Runtime.InteropServices.Marshal.PtrToStructure(New IntPtr(address.ToInt64() + headerOffset), GetType(ExtraHeader)), ExtraHeader)
                 handle.Free()
                 TraceLog.WriteToFile(StringResolver.Lookup(-2108084998), streamId, header, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                Dim reference As New EntryReference(streamId, CULng(header.Size), header.AllocatedSize)
+                Dim reference As New EntryReference(streamId, header.Size, header.AllocatedSize)
                 Dim index As SortedIndex(Of ULong, EntryReference) = _referenceIndex
                 Dim referenceKey As CacheKey = index._resolver.Register(reference)
                 Dim indexKey As SortedIndex(Of ULong, EntryReference).IndexKey

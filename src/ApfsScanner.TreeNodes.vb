@@ -38,7 +38,7 @@ Partial Friend NotInheritable Class ApfsScanner
             Dim keyStart As Integer = CInt(tocStart + _state.Value.Header.TableSpace.Length)
             Dim valueEnd As Integer = CInt(buffer.Length)
             If (_state.Value.Header.Flags And HeaderFlags.Root) <> 0 Then
-                valueEnd = CInt(valueEnd - LayoutHelper.TreeInfoSize())
+                valueEnd = valueEnd - LayoutHelper.TreeInfoSize()
             End If
 
             For index As Integer = 0 To entries.Count - 1
@@ -309,7 +309,7 @@ Partial Friend NotInheritable Class ApfsScanner
                 Dim keyStart As Integer = CInt(tocStart + _state.Value.Header.TableSpace.Length)
                 Dim valueEnd As Integer = CInt(buffer.Length)
                 If (_state.Value.Header.Flags And HeaderFlags.Root) <> 0 Then
-                    valueEnd = CInt(valueEnd - LayoutHelper.TreeInfoSize())
+                    valueEnd = valueEnd - LayoutHelper.TreeInfoSize()
                 End If
 
                 For index As Integer = 0 To entries.Count - 1

@@ -413,7 +413,7 @@ Partial Public NotInheritable Class BlockMerger
 			' sibling choices can reuse it.
 			If Not usedDevices(deviceIndex) Then
 				usedDevices(deviceIndex) = True
-				Dim deviceOffset As Long = CLng(run.Locations.Keys(locationIndex).Offset)
+				Dim deviceOffset As Long = run.Locations.Keys(locationIndex).Offset
 				candidate.DeviceIndexes(column) = deviceIndex
 				Dim rowCount As Long = (run.Position - basePosition) \ 16L
 				Dim dataColumns As Long = plan.Width - plan.ParityCount
@@ -488,7 +488,7 @@ Partial Public NotInheritable Class BlockMerger
 				Dim expectedOffset As Long = candidate.Offsets(CInt(column))
 				For locationIndex As Integer = 0 To run.Locations.Count - 1
 					If CInt(run.Locations.Keys(locationIndex).DeviceIndex) = device Then
-						Dim deviceOffset As Long = CLng(run.Locations.Keys(locationIndex).Offset)
+						Dim deviceOffset As Long = run.Locations.Keys(locationIndex).Offset
 						Dim rowCount As Long = (run.Position - basePosition) \ 16L
 						Dim runColumns As Long = plan.Width - plan.ParityCount
 						Dim stripeRow As Long = rowCount \ runColumns

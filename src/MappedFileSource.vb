@@ -40,7 +40,7 @@ Friend MustInherit Class MappedFileSource
         Handle = NativeMethods3.CreateFile(_deviceId, &H80000000UI, 3UI, IntPtr.Zero, 3UI, &H40000000UI, IntPtr.Zero)
         ' An alignment of 1 allows reads at any offset.
         _alignment = 1L
-        If CType(Handle, IntPtr) = NativeMethods3.InvalidHandleValue Then
+        If Handle = NativeMethods3.InvalidHandleValue Then
             ' Read straight after the failed call, before another call can overwrite the error.
             Dim errorCode As Integer = Marshal.GetLastWin32Error()
             Throw New Helpers.DataException(StringResolver.Lookup(-2108053061) & errorCode)

@@ -66,7 +66,7 @@ Public NotInheritable Class SectorScanner
                     result = New ScanResult
                     result.Label = header.Label
                     result.Source = source
-                    result.Kind = CInt(header.Level)
+                    result.Kind = header.Level
                     result.StartOffset = header.StartOffset
                     result.Capacity = header.Capacity
                     result.Count = CInt(header.MemberCount)
@@ -92,7 +92,7 @@ Public NotInheritable Class SectorScanner
                     info.Source = source
                     info.Kind = volume.Kind
                     info.StartOffset = volume.StartOffset
-                    info.Capacity = CLng(volume.CapacitySectors) * 512
+                    info.Capacity = volume.CapacitySectors * 512
                     info.Count = CInt(volume.MemberCount)
                     info.Depth = volume.Depth
                     info.Size = volume.DataSize * 512
@@ -157,7 +157,7 @@ Public NotInheritable Class SectorScanner
                         result = New ScanResult
                         result.Label = header.Label
                         result.Source = source
-                        result.Kind = CInt(header.Level)
+                        result.Kind = header.Level
                         result.StartOffset = header.StartOffset
                         result.Capacity = header.Capacity
                         result.Count = CInt(header.MemberCount)
@@ -183,7 +183,7 @@ Public NotInheritable Class SectorScanner
                         info.Source = source
                         info.Kind = volume.Kind
                         info.StartOffset = volume.StartOffset
-                        info.Capacity = CLng(volume.CapacitySectors) * 512
+                        info.Capacity = volume.CapacitySectors * 512
                         info.Count = CInt(volume.MemberCount)
                         info.Depth = volume.Depth
                         info.Size = volume.DataSize * 512

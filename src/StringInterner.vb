@@ -132,7 +132,7 @@ Friend NotInheritable Class StringInterner
                 ' Earlier chunks count as full even when their tails were skipped. The count
                 ' assumes each category already holds one chunk. Two chunks with fill 1000 gives
                 ' 8388608 + 1000 = 8389608.
-                Dim used As Long = CLng((StringInterner.chunks(category).Count - 1) * 8388608L + StringInterner.chunkFill(category))
+                Dim used As Long = (StringInterner.chunks(category).Count - 1) * 8388608L + StringInterner.chunkFill(category)
 
                 sizes(category) = SizeFormatter.FormatSize(used)
 

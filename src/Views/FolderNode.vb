@@ -167,7 +167,7 @@ Public Class FolderNode
             Dim zt As FolderNode = Me
             While zt IsNot Nothing
                 visitedSet.Add(zt)
-                zt = DirectCast(zt.GetParent(), FolderNode)
+                zt = zt.GetParent()
             End While
 
             Return visitedSet.Add(a)

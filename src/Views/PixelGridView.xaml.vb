@@ -111,7 +111,7 @@ Partial Public NotInheritable Class PixelGridView
 					Else
 						colors(CInt(cellIndex)) = currentColor
 						Do
-							markSector = CLng(file.BadBlocks(markIndex) >> 1)
+							markSector = file.BadBlocks(markIndex) >> 1
 							markState = CType(file.BadBlocks(markIndex) And 1, BitSymbol)
 							If markSector > lastSector Then
 								Exit Do
