@@ -33,14 +33,14 @@ Friend NotInheritable Class LzDecoder
                     mask = &H1
                     ctrl = input(d)
                     d += 1
-                    If d >= dMax Then Return CType(1, DecompressResult)
+                    If d >= dMax Then Return DecompressResult.InputEnded
                 End If
 
                 If (ctrl And mask) <> 0 Then
                     ' a match: copy from earlier in the decompressed buffer
 
                     If d + 1 >= dMax Then ' we need at least 2 bytes from the compressed buffer
-                        Return CType(1, DecompressResult)
+                        Return DecompressResult.InputEnded
                     End If
 
                     ' Match length is the top six bits of the first byte plus 3, giving 3 to 66.
@@ -53,7 +53,7 @@ Friend NotInheritable Class LzDecoder
 
                     savedO = o - offset
 
-                    If savedO < 0 Then Return CType(3, DecompressResult)
+                    If savedO < 0 Then Return DecompressResult.Failed
 
                     While True
 
@@ -61,7 +61,7 @@ Friend NotInheritable Class LzDecoder
                             Exit While ' Output is full
                         End If
                         If savedO >= maxO Then
-                            Return CType(3, DecompressResult)
+                            Return DecompressResult.Failed
                         End If
 
                         len -= 1
@@ -89,18 +89,18 @@ Friend NotInheritable Class LzDecoder
 
                     If o >= maxO Then Exit While
 
-                    If d >= dMax Then Return CType(1, DecompressResult)
+                    If d >= dMax Then Return DecompressResult.InputEnded
                 End If
             End While
 
-            Return CType(0, DecompressResult)
+            Return DecompressResult.Complete
         Catch ex As Exception
             ' Only the first failure in the process is logged, and later ones return 3 silently.
             If errorLogged = False Then
                 errorLogged = True
                 TraceLog.LogMessage(StringResolver.Lookup(-2108067522), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
-            Return CType(3, DecompressResult)
+            Return DecompressResult.Failed
         End Try
     End Function
 End Class
