@@ -1,6 +1,6 @@
 Namespace Views
 ''' <summary>
-''' Interaction logic for UserControl47.xaml
+''' Interaction logic for ProgressView.xaml
 ''' </summary>
 Public NotInheritable Class ProgressView
 

@@ -1,6 +1,6 @@
 Namespace Views
 ''' <summary>
-''' Interaction logic for UserControl6.xaml
+''' Interaction logic for HistogramControl.xaml
 ''' </summary>
 Public NotInheritable Class HistogramControl
   Dim _samples() As Single = New Single() {}
