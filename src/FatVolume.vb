@@ -362,7 +362,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim previousEntry As Long = -1
         For Each x In _startClusters
             Dim currentEntry As Long = x.Key
-            Dim branchStart As Long = AlignDown(currentEntry, _volume.prn, _volume.GetScaledTimestamp())
+            Dim branchStart As Long = AlignDown(currentEntry, _volume.BaseOffset, _volume.GetScaledTimestamp())
             ' Keys arrive sorted, so the previousEntry test drops repeats within a run;
             ' ContainsKey catches the rest.
             If (branchStart - GetPartitionStart()) \ GetClusterSize() >= 2 AndAlso branchStart <> previousEntry AndAlso Not _candidates.ContainsKey(branchStart) Then
@@ -432,7 +432,7 @@ Partial Friend NotInheritable Class FatVolume
         If GetClusterSize() > 0 Then
             ClassifyCandidateClusters()
             If (_volume.GetBitDepth() = 16 Or _volume.GetMaxValue() > 0) AndAlso _volume.GetMinValue() > 0 Then
-                _zeroCluster = _volume.prn + _volume.GetScaledTimestamp() * _volume.GetMaxValue()
+                _zeroCluster = _volume.BaseOffset + _volume.GetScaledTimestamp() * _volume.GetMaxValue()
                 LoadCachedNodes()
             End If
             ' Deleted names get their first character and checksum back before any pass matches

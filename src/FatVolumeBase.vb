@@ -68,7 +68,7 @@ Partial Friend MustInherit Class FatVolumeBase
         Return _volume.GetScaledTimestamp()
     End Function
     Protected Function GetPartitionStart() As Long
-        Return _volume.prn
+        Return _volume.BaseOffset
     End Function
     Shared Sub New()
         'windows ei hyväksy nimessä kielletyjä :<>"/\|?* tai ascii-ohjausmerkkejä.
@@ -238,15 +238,15 @@ Partial Friend MustInherit Class FatVolumeBase
         Next
         bestVoffset = CLng(matchPaths(0).High)
         bestSector = If(matchPaths(0).Low <= Long.MaxValue, CLng(matchPaths(0).Low), Not CLng(Not matchPaths(0).Low))
-        If _volume.GetScaledTimestamp() <> bestVoffset OrElse _volume.prn <> bestSector Then
+        If _volume.GetScaledTimestamp() <> bestVoffset OrElse _volume.BaseOffset <> bestSector Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051183), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetScaledTimestamp(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestSector, _volume.prn, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestSector, _volume.BaseOffset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' The stored value is the byte figure divided by 512; a cluster of 4096 bytes is
             ' stored as 8.
             _volume.prr(512)
             _volume.SetTimestamp(bestVoffset \ 512)
-            _volume.prn = bestSector
+            _volume.BaseOffset = bestSector
             _volume.SetMinValue(0)
         Else
             TraceLog.LogMessage(StringResolver.Lookup(-2108050957), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -254,14 +254,14 @@ Partial Friend MustInherit Class FatVolumeBase
     End Sub
 
     ''' <summary>
-    ''' Finds where the allocation table starts by voting. The scan covers prn plus two clusters,
-    ''' but never more than 256 MiB (268435456) and never less than two clusters. For example, prn
+    ''' Finds where the allocation table starts by voting. The scan covers BaseOffset plus two clusters,
+    ''' but never more than 256 MiB (268435456) and never less than two clusters. For example, BaseOffset
     ''' 1048576 with 32768-byte clusters scans 1114112 bytes. The 16-bit pass runs only when fakta
     ''' is True.
     ''' </summary>
     Protected Sub ScanDiskForClusters(fakta As Boolean)
         Dim haaga = New UptimeClock
-        Dim sously As Long = Math.Min(268435456L, Me._volume.prn + _volume.GetScaledTimestamp() * 2)
+        Dim sously As Long = Math.Min(268435456L, Me._volume.BaseOffset + _volume.GetScaledTimestamp() * 2)
         sously = Math.Max(sously, _volume.GetScaledTimestamp() * 2)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.FormatSize(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
@@ -420,12 +420,12 @@ Partial Friend MustInherit Class FatVolumeBase
     Protected Sub AddEntry(sektor As Long, puj As EntryAttributes, ysix As FatFileEntry)
 
         Dim RecordOffset As Long = sektor
-        Dim directoryVoffset As Long = (_volume.prn)
+        Dim directoryVoffset As Long = (_volume.BaseOffset)
         Dim SectorsPerRecord As Long = _volume.GetScaledTimestamp()
 
 
         ' Snaps the sector back to the nearest position that lies a whole number of clusters from
-        ' prn, but never below prn. With prn 1000 and 512-byte clusters, sector 3000 gives
+        ' BaseOffset, but never below BaseOffset. With BaseOffset 1000 and 512-byte clusters, sector 3000 gives
         ' (3000+512-1000) Mod 512 = 464, so it maps to 2536.
         Dim remainder As Long = RecordOffset Mod SectorsPerRecord
         Dim penalty2 As Long = (directoryVoffset Mod SectorsPerRecord)
@@ -487,14 +487,14 @@ Partial Friend MustInherit Class FatVolumeBase
             jork.EndRead(Me, 0)
 
             Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.SetDeleted(DirectCast(jork, VersionedItem).IsDeleted())
-            Dim astral = _volume.prn + jork.GetFirstCluster() * _volume.GetScaledTimestamp()
+            Dim astral = _volume.BaseOffset + jork.GetFirstCluster() * _volume.GetScaledTimestamp()
             przevalsky3(astral) = observerlikeNoun
             CreateRoot().Subdirs.Add(observerlikeNoun)
             observerlikeNoun.SetParent(CreateRoot())
             observerlikeNoun.SetName(jork.GetName())
             For i As Integer = 0 To combs.Count - 1
                 Dim yom As FolderNode = Nothing
-                Dim kippur = _volume.prn + combs(i) * _volume.GetScaledTimestamp()
+                Dim kippur = _volume.BaseOffset + combs(i) * _volume.GetScaledTimestamp()
                 postunderfelt(kippur) = observerlikeNoun
                 If _clusterNodes.TryGetValue(kippur, yom) Then
                     Dim daggerized As FatFileEntry
@@ -515,7 +515,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each item In _clusterRemap
             Dim voffset = item.Key
             Dim sector = CType(item.Value, Long)
-            Dim aurora = voffset * _volume.GetScaledTimestamp() + _volume.prn
+            Dim aurora = voffset * _volume.GetScaledTimestamp() + _volume.BaseOffset
 
             Dim point, points As FolderNode, pratz As Boolean
             point = Nothing
@@ -564,7 +564,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 ' there straight into the root. Existing mappings are kept.
                 For Each pafz In moo
 
-                    Dim plok As Long = (_volume.prn + pafz * _volume.GetScaledTimestamp())
+                    Dim plok As Long = (_volume.BaseOffset + pafz * _volume.GetScaledTimestamp())
 
                     If Not _clusterNodes.ContainsKey(plok) Then
                         _clusterNodes.Add(plok, CreateRoot())
@@ -594,7 +594,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         For Each stonzer As FatFileEntry In dock.Files
             Dim table = GetHost().qvm(GetDepth())
-            Dim cluster As Long = _volume.prn + _volume.GetScaledTimestamp() * stonzer.GetFirstCluster()
+            Dim cluster As Long = _volume.BaseOffset + _volume.GetScaledTimestamp() * stonzer.GetFirstCluster()
             Dim clusterSet = table.grl(CInt(c))
             Dim slot As Integer = CInt(cluster.GetHashCode() And CLng(ThreadSlot.SlotMask))
             Dim gate As Object = clusterSet._partitions(slot)
@@ -883,11 +883,11 @@ Partial Friend MustInherit Class FatVolumeBase
                         ' 3192 bytes. The second is index 2, offset 0, 2808 bytes.
                         Dim clusterIndex As Long = position \ info.GetScaledTimestamp()
                         Dim within As Long = position Mod info.GetScaledTimestamp()
-                        ' Cluster n is placed at prn + n * cluster size, with no shift for the two
-                        ' reserved entries, so prn is where cluster 0 would begin. RelinkEntries,
+                        ' Cluster n is placed at BaseOffset + n * cluster size, with no shift for the two
+                        ' reserved entries, so BaseOffset is where cluster 0 would begin. RelinkEntries,
                         ' LoadCachedNodes, htt and the branch below use the same formula, so they
                         ' must change together.
-                        Dim target As Long = _chain._clusterNumbers(CInt(clusterIndex)) * info.GetScaledTimestamp() + info.prn + within
+                        Dim target As Long = _chain._clusterNumbers(CInt(clusterIndex)) * info.GetScaledTimestamp() + info.BaseOffset + within
                         Dim length As Long = Math.Min(count, info.GetScaledTimestamp() - within)
                         segments.AddSegment(target, dataOffset, length)
                         position += length
@@ -901,7 +901,7 @@ Partial Friend MustInherit Class FatVolumeBase
                     SegmentCollector.SegmentPool.[Return](segments)
                 End Try
             Else
-                Dim start As Long = GetFirstCluster() * info.GetScaledTimestamp() + info.prn + position
+                Dim start As Long = GetFirstCluster() * info.GetScaledTimestamp() + info.BaseOffset + position
                 fat._scope.TryReadCached(start, data, count, CInt(dataOffset), 0)
             End If
         End Sub

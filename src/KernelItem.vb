@@ -1,11 +1,11 @@
 ''' <summary>
-''' A recognized boot sector or volume header: where the data area starts (prn), the bytes per
+''' A recognized boot sector or volume header: where the data area starts (BaseOffset), the bytes per
 ''' sector and the sectors per cluster. GetName names its kind. Serialize writes these fields to
 ''' the session stream and __n2b7deda6e0cf05cd6d2c36d6 reads them back in the same order;
 ''' subclasses add their own fields after them.
 ''' </summary>
 Public MustInherit Class KernelItem
-    Friend prn As Long
+    Friend BaseOffset As Long
     Private _bytesPerSector As Long
     Private _sectorsPerCluster As Long
 
@@ -13,7 +13,7 @@ Public MustInherit Class KernelItem
     End Sub
 
     Public Sub New(source As KernelItem)
-        prn = source.prn
+        BaseOffset = source.BaseOffset
         _bytesPerSector = source._bytesPerSector
         _sectorsPerCluster = source._sectorsPerCluster
     End Sub
@@ -40,7 +40,7 @@ Public MustInherit Class KernelItem
     End Function
 
     Friend Overridable Sub Serialize()
-        For Each value As Long In New Long() {prn, _bytesPerSector, _sectorsPerCluster}
+        For Each value As Long In New Long() {BaseOffset, _bytesPerSector, _sectorsPerCluster}
             For i As Integer = 0 To 7
                 BinaryIo.Buffer(i) = CByte((value >> (8 * i)) And 255L)
             Next
@@ -50,7 +50,7 @@ Public MustInherit Class KernelItem
 
     Friend Overridable Sub __n2b7deda6e0cf05cd6d2c36d6()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-        prn = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BaseOffset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
         _bytesPerSector = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)

@@ -33,7 +33,7 @@ Public NotInheritable Class Tracer
     ''' FAT: the BIOS parameter block, with the 32-bit counts where the 16-bit ones are zero. The
     ''' cluster count tells the table width, as the format defines it: under 4085 FAT12, which the
     ''' FAT stage does not read (it reads 16- and 32-bit tables), under 65525 FAT16, else FAT32.
-    ''' Cluster n lies at prn + n * cluster size, so prn is two clusters before the data area.
+    ''' Cluster n lies at BaseOffset + n * cluster size, so BaseOffset is two clusters before the data area.
     ''' </summary>
     Private Shared Function TryReadFat(buffer As Byte()) As KernelItem
         Dim bytesPerSector As Long = BitConverter.ToUInt16(buffer, 11)
@@ -59,7 +59,7 @@ Public NotInheritable Class Tracer
         info.prr(bytesPerSector)
         info.SetTimestamp(sectorsPerCluster)
         info.SetMinValue(bytesPerSector * reservedSectors)
-        info.prn = dataStart - 2L * info.GetScaledTimestamp()
+        info.BaseOffset = dataStart - 2L * info.GetScaledTimestamp()
         If info.GetBitDepth() = 32 Then
             info.SetMaxValue(BitConverter.ToUInt32(buffer, 44))
         Else
@@ -67,7 +67,7 @@ Public NotInheritable Class Tracer
             ' cluster grid as the FAT stage takes a found entry, maps to the root.
             Dim places As New HashSet(Of Long)
             For entry As Long = 0 To rootEntries - 1
-                places.Add(FatVolume.AlignDown(rootStart + 32L * entry, info.prn, info.GetScaledTimestamp()))
+                places.Add(FatVolume.AlignDown(rootStart + 32L * entry, info.BaseOffset, info.GetScaledTimestamp()))
             Next
             info.Values = places.ToArray()
         End If
@@ -92,7 +92,7 @@ Public NotInheritable Class Tracer
     ''' <summary>
     ''' exFAT: bytes 11 to 63, where FAT keeps its parameter block, are zero, and the sizes are
     ''' powers of two (shift 9 is 512 bytes). Tried at 0, then at 6144 and 49152, the backup boot
-    ''' sector of 512- and 4096-byte sectors. The heap offset is in sectors; prn is two clusters
+    ''' sector of 512- and 4096-byte sectors. The heap offset is in sectors; BaseOffset is two clusters
     ''' before it, so cluster 2 maps to the heap's start.
     ''' </summary>
     Private Shared Function TryReadExFat(buffer As Byte()) As KernelItem
@@ -103,7 +103,7 @@ Public NotInheritable Class Tracer
                 info.prr(1L << buffer(start + 108))
                 info.SetTimestamp(1L << buffer(start + 109))
                 info.SetMinValue(BitConverter.ToUInt32(buffer, start + 80) * info.prq())
-                info.prn = BitConverter.ToUInt32(buffer, start + 88) * info.prq() - 2L * info.GetScaledTimestamp()
+                info.BaseOffset = BitConverter.ToUInt32(buffer, start + 88) * info.prq() - 2L * info.GetScaledTimestamp()
                 info.SetMaxValue(BitConverter.ToUInt32(buffer, start + 96))
                 Return info
             End If

@@ -85,11 +85,11 @@ Public NotInheritable Class RecordBase
 
     ''' <summary>
     ''' Decimal arithmetic keeps index * Stride from overflowing partway through. The final
-    ''' conversion throws OverflowException if the sum does not fit in a Long. For example, prn
+    ''' conversion throws OverflowException if the sum does not fit in a Long. For example, BaseOffset
     ''' 4096, index 3 and Stride 512 give 5632.
     ''' </summary>
     Friend Function ComputeOffset(index As ULong) As Long
-        Return CType(CDec(MyBase.prn) + CDec(index) * CDec(Me.Stride), Long)
+        Return CType(CDec(MyBase.BaseOffset) + CDec(index) * CDec(Me.Stride), Long)
     End Function
 
     Private _kindName As String = StringResolver.Lookup(-2108075406)

@@ -21,7 +21,7 @@ Public Class CoreTypesBTests
     <Fact>
     Public Sub KernelItemReadsBackWhatItWrote()
         Dim item As New LengthPrefixedText("abc")
-        item.prn = 4096
+        item.BaseOffset = 4096
         item.prr(512)
         item.SetTimestamp(8)
         BinaryIo.Output = New MemoryStream()
@@ -30,7 +30,7 @@ Public Class CoreTypesBTests
         Dim copy As New LengthPrefixedText()
         copy.__n2b7deda6e0cf05cd6d2c36d6()
         Assert.Equal("[abc]", copy.GetName())
-        Assert.Equal(4096L, copy.prn)
+        Assert.Equal(4096L, copy.BaseOffset)
         Assert.Equal(4096L, copy.GetScaledTimestamp())
         Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
     End Sub
