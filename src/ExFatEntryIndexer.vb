@@ -35,7 +35,7 @@ Friend NotInheritable Class ExFatEntryIndexer
 
         If volume Is Nothing Then
             Dim info As New TextureInfo()
-            info.prr(512L)
+            info.SetBytesPerSector(512L)
             _volume = info
         Else
             _volume = New TextureInfo(volume)

@@ -99,7 +99,7 @@ Partial Friend NotInheritable Class FatVolume
         ' limit.
         If oemFields Is Nothing Then
             Dim info As New TextureInfo()
-            info.prr(512)
+            info.SetBytesPerSector(512)
             info.SetBitDepth(0)
             _volume = info
         Else
@@ -698,7 +698,7 @@ Partial Friend NotInheritable Class FatVolume
         If Not CanRead() Then
             If GetClusterSize() = 0 Then
                 TraceLog.LogMessage(StringResolver.Lookup(-2108079036), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                _volume.prr(512)
+                _volume.SetBytesPerSector(512)
                 _volume.SetTimestamp(1)
             End If
             ' This pass does not remove entries, so ReportStatus still finds them.

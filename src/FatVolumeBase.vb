@@ -244,7 +244,7 @@ Partial Friend MustInherit Class FatVolumeBase
             TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestSector, _volume.BaseOffset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' The stored value is the byte figure divided by 512; a cluster of 4096 bytes is
             ' stored as 8.
-            _volume.prr(512)
+            _volume.SetBytesPerSector(512)
             _volume.SetTimestamp(bestVoffset \ 512)
             _volume.BaseOffset = bestSector
             _volume.SetMinValue(0)
@@ -292,9 +292,9 @@ Partial Friend MustInherit Class FatVolumeBase
                     ' 4*(value - 1). For example, a word at byte 20496 holding 5 votes for 20480.
                     ' A real table start collects many votes, while random words scatter theirs.
                     Dim start As Long = offset - 4 * (value - 1)
-                    ' Only starts that are a multiple of prq() are counted, so prq() must not
+                    ' Only starts that are a multiple of GetBytesPerSector() are counted, so GetBytesPerSector() must not
                     ' return 0.
-                    If start Mod _volume.prq() = 0 Then
+                    If start Mod _volume.GetBytesPerSector() = 0 Then
                         hits32.Add(start)
                     End If
                 End If
@@ -310,7 +310,7 @@ Partial Friend MustInherit Class FatVolumeBase
                         ' This is the same vote with 2-byte entries: a word at byte 20490 holding
                         ' 6 votes for 20480. Values at or above &HFF00 cast no vote.
                         Dim start As Long = offset16 - 2 * (value - 1)
-                        If start Mod _volume.prq() = 0 Then
+                        If start Mod _volume.GetBytesPerSector() = 0 Then
                             hits16.Add(start)
                         End If
                     End If

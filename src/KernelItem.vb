@@ -20,11 +20,11 @@ Public MustInherit Class KernelItem
 
     Friend MustOverride Function GetName() As String
 
-    Friend Function prq() As Long
+    Friend Function GetBytesPerSector() As Long
         Return _bytesPerSector
     End Function
 
-    Friend Sub prr(value As Long)
+    Friend Sub SetBytesPerSector(value As Long)
         _bytesPerSector = value
     End Sub
 

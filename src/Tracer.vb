@@ -56,7 +56,7 @@ Public NotInheritable Class Tracer
 
         Dim info As New TextureInfo With {.Format = StringResolver.Lookup(-2108079322)}
         info.SetBitDepth(If(clusters < 65525, 16, 32))
-        info.prr(bytesPerSector)
+        info.SetBytesPerSector(bytesPerSector)
         info.SetTimestamp(sectorsPerCluster)
         info.SetMinValue(bytesPerSector * reservedSectors)
         info.BaseOffset = dataStart - 2L * info.GetScaledTimestamp()
@@ -84,7 +84,7 @@ Public NotInheritable Class Tracer
             Return Nothing
         End If
         Dim info As New ByteBuffer2 With {.Capacity = bytesPerSector}
-        info.prr(bytesPerSector)
+        info.SetBytesPerSector(bytesPerSector)
         info.SetTimestamp(If(buffer(13) <= 128, CLng(buffer(13)), 1L << (256 - buffer(13))))
         Return info
     End Function
@@ -100,10 +100,10 @@ Public NotInheritable Class Tracer
             If BitConverter.ToUInt16(buffer, start + 510) = &HAA55 AndAlso buffer(start + 108) >= 9 AndAlso buffer(start + 108) <= 12 AndAlso
                buffer.Skip(start + 11).Take(53).All(Function(b) b = 0) Then
                 Dim info As New TextureInfo With {.Format = StringResolver.Lookup(-2108073853)}
-                info.prr(1L << buffer(start + 108))
+                info.SetBytesPerSector(1L << buffer(start + 108))
                 info.SetTimestamp(1L << buffer(start + 109))
-                info.SetMinValue(BitConverter.ToUInt32(buffer, start + 80) * info.prq())
-                info.BaseOffset = BitConverter.ToUInt32(buffer, start + 88) * info.prq() - 2L * info.GetScaledTimestamp()
+                info.SetMinValue(BitConverter.ToUInt32(buffer, start + 80) * info.GetBytesPerSector())
+                info.BaseOffset = BitConverter.ToUInt32(buffer, start + 88) * info.GetBytesPerSector() - 2L * info.GetScaledTimestamp()
                 info.SetMaxValue(BitConverter.ToUInt32(buffer, start + 96))
                 Return info
             End If

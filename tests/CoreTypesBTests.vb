@@ -22,7 +22,7 @@ Public Class CoreTypesBTests
     Public Sub KernelItemReadsBackWhatItWrote()
         Dim item As New LengthPrefixedText("abc")
         item.BaseOffset = 4096
-        item.prr(512)
+        item.SetBytesPerSector(512)
         item.SetTimestamp(8)
         BinaryIo.Output = New MemoryStream()
         item.Serialize()
