@@ -349,7 +349,7 @@ Friend NotInheritable Class ExFatEntryIndexer
         chainBytes = (secondaryCount + 1) * 32
 
         Dim heapOffset As Long = _volume.BaseOffset
-        Dim clusterSize As Long = _volume.GetScaledTimestamp()
+        Dim clusterSize As Long = _volume.GetClusterSize()
         Dim value As Long = start
         Dim reference As Long = heapOffset
 
@@ -390,7 +390,7 @@ Friend NotInheritable Class ExFatEntryIndexer
             For Each pair As KeyValuePair(Of Long, EntryState) In entryStates
                 ' A tail candidate begins at a cluster start with the given state and is followed
                 ' by remainderEntries - 1 name entries.
-                If pair.Value = state AndAlso pair.Key Mod _volume.GetScaledTimestamp() = _volume.BaseOffset Mod _volume.GetScaledTimestamp() Then
+                If pair.Value = state AndAlso pair.Key Mod _volume.GetClusterSize() = _volume.BaseOffset Mod _volume.GetClusterSize() Then
                     Dim matches As Boolean = True
                     For i As Integer = 1 To remainderEntries - 1
                         Dim key As Long = pair.Key + i * 32
@@ -529,7 +529,7 @@ Friend NotInheritable Class ExFatEntryIndexer
         For Each pair As KeyValuePair(Of Long, EntryState) In entryStates
             ' Only entries at cluster starts can be the tail of a split set, so only those
             ' clusters are read.
-            If pair.Key Mod _volume.GetScaledTimestamp() = _volume.BaseOffset Mod _volume.GetScaledTimestamp() Then
+            If pair.Key Mod _volume.GetClusterSize() = _volume.BaseOffset Mod _volume.GetClusterSize() Then
                 If pair.Value = EntryState.Name OrElse pair.Value = EntryState.Stream Then
                     Dim data(607) As Byte
                     clusterData.Add(pair.Key, data)
@@ -547,14 +547,14 @@ Friend NotInheritable Class ExFatEntryIndexer
         SetIdle(True)
 
         If _volume.GetMaxValue() > 0L AndAlso _volume.GetMinValue() > 0L Then
-            _zeroCluster = _volume.BaseOffset + _volume.GetScaledTimestamp() * _volume.GetMaxValue()
+            _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetMaxValue()
             LoadCachedNodes()
         End If
 
         TraceLog.LogMessage(StringResolver.Lookup(-2108072693), _volume, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         ' Cluster size 0 would make the alignment arithmetic divide by zero.
-        If _volume.GetScaledTimestamp() = 0L Then
+        If _volume.GetClusterSize() = 0L Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108072459), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return
         End If

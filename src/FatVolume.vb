@@ -362,7 +362,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim previousEntry As Long = -1
         For Each x In _startClusters
             Dim currentEntry As Long = x.Key
-            Dim branchStart As Long = AlignDown(currentEntry, _volume.BaseOffset, _volume.GetScaledTimestamp())
+            Dim branchStart As Long = AlignDown(currentEntry, _volume.BaseOffset, _volume.GetClusterSize())
             ' Keys arrive sorted, so the previousEntry test drops repeats within a run;
             ' ContainsKey catches the rest.
             If (branchStart - GetPartitionStart()) \ GetClusterSize() >= 2 AndAlso branchStart <> previousEntry AndAlso Not _candidates.ContainsKey(branchStart) Then
@@ -427,12 +427,12 @@ Partial Friend NotInheritable Class FatVolume
         ' And 3071 = 2048.
         If (clusterSize And (clusterSize - 1)) <> 0 Then
             TraceLog.WriteToFile(StringResolver.Lookup(-2108078708), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _volume.SetTimestamp(0)
+            _volume.SetSectorsPerCluster(0)
         End If
         If GetClusterSize() > 0 Then
             ClassifyCandidateClusters()
             If (_volume.GetBitDepth() = 16 Or _volume.GetMaxValue() > 0) AndAlso _volume.GetMinValue() > 0 Then
-                _zeroCluster = _volume.BaseOffset + _volume.GetScaledTimestamp() * _volume.GetMaxValue()
+                _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetMaxValue()
                 LoadCachedNodes()
             End If
             ' Deleted names get their first character and checksum back before any pass matches
@@ -699,7 +699,7 @@ Partial Friend NotInheritable Class FatVolume
             If GetClusterSize() = 0 Then
                 TraceLog.LogMessage(StringResolver.Lookup(-2108079036), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 _volume.SetBytesPerSector(512)
-                _volume.SetTimestamp(1)
+                _volume.SetSectorsPerCluster(1)
             End If
             ' This pass does not remove entries, so ReportStatus still finds them.
             ProcessEntries(AddressOf RegisterEntryName, True, False)

@@ -65,7 +65,7 @@ Partial Friend MustInherit Class FatVolumeBase
     End Function
 
     Protected Function GetClusterSize() As Long
-        Return _volume.GetScaledTimestamp()
+        Return _volume.GetClusterSize()
     End Function
     Protected Function GetPartitionStart() As Long
         Return _volume.BaseOffset
@@ -204,7 +204,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each match In matches
             ' Only places matched more than 3 times count. With none, the layout is left as it
             ' was: a boot sector's stays, since its table start is set (GetMinValue above 0), and
-            ' a guessed one is dropped by storing SetTimestamp(0).
+            ' a guessed one is dropped by storing SetSectorsPerCluster(0).
             If match.Value > 3 Then
 
                 i += 1
@@ -213,7 +213,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         If i = 0 Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051159), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            If _volume.GetMinValue() = 0 Then _volume.SetTimestamp(0)
+            If _volume.GetMinValue() = 0 Then _volume.SetSectorsPerCluster(0)
             Return
         End If
         Dim matchPaths(i - 1) As CacheKey, matchVals(i - 1) As Long
@@ -238,14 +238,14 @@ Partial Friend MustInherit Class FatVolumeBase
         Next
         bestVoffset = CLng(matchPaths(0).High)
         bestSector = If(matchPaths(0).Low <= Long.MaxValue, CLng(matchPaths(0).Low), Not CLng(Not matchPaths(0).Low))
-        If _volume.GetScaledTimestamp() <> bestVoffset OrElse _volume.BaseOffset <> bestSector Then
+        If _volume.GetClusterSize() <> bestVoffset OrElse _volume.BaseOffset <> bestSector Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051183), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetScaledTimestamp(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetClusterSize(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestSector, _volume.BaseOffset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' The stored value is the byte figure divided by 512; a cluster of 4096 bytes is
             ' stored as 8.
             _volume.SetBytesPerSector(512)
-            _volume.SetTimestamp(bestVoffset \ 512)
+            _volume.SetSectorsPerCluster(bestVoffset \ 512)
             _volume.BaseOffset = bestSector
             _volume.SetMinValue(0)
         Else
@@ -261,8 +261,8 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' </summary>
     Protected Sub ScanDiskForClusters(fakta As Boolean)
         Dim haaga = New UptimeClock
-        Dim sously As Long = Math.Min(268435456L, Me._volume.BaseOffset + _volume.GetScaledTimestamp() * 2)
-        sously = Math.Max(sously, _volume.GetScaledTimestamp() * 2)
+        Dim sously As Long = Math.Min(268435456L, Me._volume.BaseOffset + _volume.GetClusterSize() * 2)
+        sously = Math.Max(sously, _volume.GetClusterSize() * 2)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.FormatSize(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 
@@ -421,7 +421,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         Dim RecordOffset As Long = sektor
         Dim directoryVoffset As Long = (_volume.BaseOffset)
-        Dim SectorsPerRecord As Long = _volume.GetScaledTimestamp()
+        Dim SectorsPerRecord As Long = _volume.GetClusterSize()
 
 
         ' Snaps the sector back to the nearest position that lies a whole number of clusters from
@@ -487,14 +487,14 @@ Partial Friend MustInherit Class FatVolumeBase
             jork.EndRead(Me, 0)
 
             Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.SetDeleted(DirectCast(jork, VersionedItem).IsDeleted())
-            Dim astral = _volume.BaseOffset + jork.GetFirstCluster() * _volume.GetScaledTimestamp()
+            Dim astral = _volume.BaseOffset + jork.GetFirstCluster() * _volume.GetClusterSize()
             przevalsky3(astral) = observerlikeNoun
             CreateRoot().Subdirs.Add(observerlikeNoun)
             observerlikeNoun.SetParent(CreateRoot())
             observerlikeNoun.SetName(jork.GetName())
             For i As Integer = 0 To combs.Count - 1
                 Dim yom As FolderNode = Nothing
-                Dim kippur = _volume.BaseOffset + combs(i) * _volume.GetScaledTimestamp()
+                Dim kippur = _volume.BaseOffset + combs(i) * _volume.GetClusterSize()
                 postunderfelt(kippur) = observerlikeNoun
                 If _clusterNodes.TryGetValue(kippur, yom) Then
                     Dim daggerized As FatFileEntry
@@ -515,7 +515,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each item In _clusterRemap
             Dim voffset = item.Key
             Dim sector = CType(item.Value, Long)
-            Dim aurora = voffset * _volume.GetScaledTimestamp() + _volume.BaseOffset
+            Dim aurora = voffset * _volume.GetClusterSize() + _volume.BaseOffset
 
             Dim point, points As FolderNode, pratz As Boolean
             point = Nothing
@@ -564,7 +564,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 ' there straight into the root. Existing mappings are kept.
                 For Each pafz In moo
 
-                    Dim plok As Long = (_volume.BaseOffset + pafz * _volume.GetScaledTimestamp())
+                    Dim plok As Long = (_volume.BaseOffset + pafz * _volume.GetClusterSize())
 
                     If Not _clusterNodes.ContainsKey(plok) Then
                         _clusterNodes.Add(plok, CreateRoot())
@@ -594,7 +594,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         For Each stonzer As FatFileEntry In dock.Files
             Dim table = GetHost().qvm(GetDepth())
-            Dim cluster As Long = _volume.BaseOffset + _volume.GetScaledTimestamp() * stonzer.GetFirstCluster()
+            Dim cluster As Long = _volume.BaseOffset + _volume.GetClusterSize() * stonzer.GetFirstCluster()
             Dim clusterSet = table.grl(CInt(c))
             Dim slot As Integer = CInt(cluster.GetHashCode() And CLng(ThreadSlot.SlotMask))
             Dim gate As Object = clusterSet._partitions(slot)
@@ -794,7 +794,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 ' a read.
                 Dim cacheStart As Long = -32768
                 Try
-                    Dim remaining As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                    Dim remaining As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetClusterSize()) \ info.GetClusterSize()
                     Dim cluster As Long = GetFirstCluster()
                     ' When IsMarked is True the chain is followed to its end, whatever the file
                     ' size says. _seenClusters stops the walk on a loop.
@@ -881,14 +881,14 @@ Partial Friend MustInherit Class FatVolumeBase
                         ' Each piece stops at a cluster boundary. With 4096-byte clusters,
                         ' position 5000 and count 6000, the first piece is index 1, offset 904,
                         ' 3192 bytes. The second is index 2, offset 0, 2808 bytes.
-                        Dim clusterIndex As Long = position \ info.GetScaledTimestamp()
-                        Dim within As Long = position Mod info.GetScaledTimestamp()
+                        Dim clusterIndex As Long = position \ info.GetClusterSize()
+                        Dim within As Long = position Mod info.GetClusterSize()
                         ' Cluster n is placed at BaseOffset + n * cluster size, with no shift for the two
                         ' reserved entries, so BaseOffset is where cluster 0 would begin. RelinkEntries,
                         ' LoadCachedNodes, htt and the branch below use the same formula, so they
                         ' must change together.
-                        Dim target As Long = _chain._clusterNumbers(CInt(clusterIndex)) * info.GetScaledTimestamp() + info.BaseOffset + within
-                        Dim length As Long = Math.Min(count, info.GetScaledTimestamp() - within)
+                        Dim target As Long = _chain._clusterNumbers(CInt(clusterIndex)) * info.GetClusterSize() + info.BaseOffset + within
+                        Dim length As Long = Math.Min(count, info.GetClusterSize() - within)
                         segments.AddSegment(target, dataOffset, length)
                         position += length
                         dataOffset += length
@@ -901,7 +901,7 @@ Partial Friend MustInherit Class FatVolumeBase
                     SegmentCollector.SegmentPool.[Return](segments)
                 End Try
             Else
-                Dim start As Long = GetFirstCluster() * info.GetScaledTimestamp() + info.BaseOffset + position
+                Dim start As Long = GetFirstCluster() * info.GetClusterSize() + info.BaseOffset + position
                 fat._scope.TryReadCached(start, data, count, CInt(dataOffset), 0)
             End If
         End Sub
@@ -914,7 +914,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 clusters.AddRange(_chain._clusterNumbers)
             Else
                 ' Assumes the file occupies consecutive clusters from its first cluster.
-                Dim total As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                Dim total As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetClusterSize()) \ info.GetClusterSize()
                 clusters.Capacity = CInt(total)
                 For k As Long = 0 To total - 1
                     clusters.Add(GetFirstCluster() + k)

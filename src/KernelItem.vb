@@ -28,14 +28,14 @@ Public MustInherit Class KernelItem
         _bytesPerSector = value
     End Sub
 
-    Friend Sub SetTimestamp(value As Long)
+    Friend Sub SetSectorsPerCluster(value As Long)
         _sectorsPerCluster = value
     End Sub
 
     ''' <summary>
     ''' The cluster size in bytes: sectors per cluster times bytes per sector.
     ''' </summary>
-    Friend Function GetScaledTimestamp() As Long
+    Friend Function GetClusterSize() As Long
         Return _sectorsPerCluster * _bytesPerSector
     End Function
 

@@ -249,7 +249,7 @@ Public NotInheritable Class TextureInfo
     End Function
 
     Public Overrides Function ToString() As String
-        Return String.Format(StringResolver.Lookup(-2108078145), GetBytesPerSector(), GetScaledTimestamp(), GetMinValue(), GetMaxValue(), BaseOffset)
+        Return String.Format(StringResolver.Lookup(-2108078145), GetBytesPerSector(), GetClusterSize(), GetMinValue(), GetMaxValue(), BaseOffset)
     End Function
 
 End Class

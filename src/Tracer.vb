@@ -57,9 +57,9 @@ Public NotInheritable Class Tracer
         Dim info As New TextureInfo With {.Format = StringResolver.Lookup(-2108079322)}
         info.SetBitDepth(If(clusters < 65525, 16, 32))
         info.SetBytesPerSector(bytesPerSector)
-        info.SetTimestamp(sectorsPerCluster)
+        info.SetSectorsPerCluster(sectorsPerCluster)
         info.SetMinValue(bytesPerSector * reservedSectors)
-        info.BaseOffset = dataStart - 2L * info.GetScaledTimestamp()
+        info.BaseOffset = dataStart - 2L * info.GetClusterSize()
         If info.GetBitDepth() = 32 Then
             info.SetMaxValue(BitConverter.ToUInt32(buffer, 44))
         Else
@@ -67,7 +67,7 @@ Public NotInheritable Class Tracer
             ' cluster grid as the FAT stage takes a found entry, maps to the root.
             Dim places As New HashSet(Of Long)
             For entry As Long = 0 To rootEntries - 1
-                places.Add(FatVolume.AlignDown(rootStart + 32L * entry, info.BaseOffset, info.GetScaledTimestamp()))
+                places.Add(FatVolume.AlignDown(rootStart + 32L * entry, info.BaseOffset, info.GetClusterSize()))
             Next
             info.Values = places.ToArray()
         End If
@@ -85,7 +85,7 @@ Public NotInheritable Class Tracer
         End If
         Dim info As New ByteBuffer2 With {.Capacity = bytesPerSector}
         info.SetBytesPerSector(bytesPerSector)
-        info.SetTimestamp(If(buffer(13) <= 128, CLng(buffer(13)), 1L << (256 - buffer(13))))
+        info.SetSectorsPerCluster(If(buffer(13) <= 128, CLng(buffer(13)), 1L << (256 - buffer(13))))
         Return info
     End Function
 
@@ -101,9 +101,9 @@ Public NotInheritable Class Tracer
                buffer.Skip(start + 11).Take(53).All(Function(b) b = 0) Then
                 Dim info As New TextureInfo With {.Format = StringResolver.Lookup(-2108073853)}
                 info.SetBytesPerSector(1L << buffer(start + 108))
-                info.SetTimestamp(1L << buffer(start + 109))
+                info.SetSectorsPerCluster(1L << buffer(start + 109))
                 info.SetMinValue(BitConverter.ToUInt32(buffer, start + 80) * info.GetBytesPerSector())
-                info.BaseOffset = BitConverter.ToUInt32(buffer, start + 88) * info.GetBytesPerSector() - 2L * info.GetScaledTimestamp()
+                info.BaseOffset = BitConverter.ToUInt32(buffer, start + 88) * info.GetBytesPerSector() - 2L * info.GetClusterSize()
                 info.SetMaxValue(BitConverter.ToUInt32(buffer, start + 96))
                 Return info
             End If

@@ -23,7 +23,7 @@ Public Class CoreTypesBTests
         Dim item As New LengthPrefixedText("abc")
         item.BaseOffset = 4096
         item.SetBytesPerSector(512)
-        item.SetTimestamp(8)
+        item.SetSectorsPerCluster(8)
         BinaryIo.Output = New MemoryStream()
         item.Serialize()
         BinaryIo.Output.Position = 0
@@ -31,7 +31,7 @@ Public Class CoreTypesBTests
         copy.__n2b7deda6e0cf05cd6d2c36d6()
         Assert.Equal("[abc]", copy.GetName())
         Assert.Equal(4096L, copy.BaseOffset)
-        Assert.Equal(4096L, copy.GetScaledTimestamp())
+        Assert.Equal(4096L, copy.GetClusterSize())
         Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
     End Sub
 End Class
