@@ -208,21 +208,21 @@ Partial Public NotInheritable Class BlockMerger
                 ' Items keyed 256 or parented to 256 get no placeholder, because parent 256
                 ' attaches straight to the tree node below. lastParent only skips consecutive
                 ' repeats; ContainsKey still guards against duplicates that are not adjacent.
-                If itemPair.Key = 256 OrElse item.nsq = 256 OrElse lastParent = item.nsq Then
+                If itemPair.Key = 256 OrElse item.ParentId = 256 OrElse lastParent = item.ParentId Then
                     Continue For
                 End If
 
-                lastParent = item.nsq
-                If treeNodes.ContainsKey(item.nsq) = False Then
+                lastParent = item.ParentId
+                If treeNodes.ContainsKey(item.ParentId) = False Then
                     Dim parentNode As New ReadCursor(Me, treeId)
-                    treeNodes.Add(item.nsq, parentNode)
+                    treeNodes.Add(item.ParentId, parentNode)
 
                     Dim parentEntry As DirEntry = Nothing
                     If context.Source.DirTables.TryGetValue(treeId, Nothing) AndAlso
-                            context.Source.DirTables(treeId).TryGetValue(item.nsq, parentEntry) Then
-                        parentNode.SetName(parentEntry.nsr)
+                            context.Source.DirTables(treeId).TryGetValue(item.ParentId, parentEntry) Then
+                        parentNode.SetName(parentEntry.Name)
                     Else
-                        parentNode.SetName(String.Format(StringResolver.Lookup(-2108090999), item.nsq))
+                        parentNode.SetName(String.Format(StringResolver.Lookup(-2108090999), item.ParentId))
                     End If
                 End If
             Next
@@ -311,11 +311,11 @@ Partial Public NotInheritable Class BlockMerger
                         context.Source.DirTables(treeId).TryGetValue(nodeId, entry) Then
                     ' A node whose parent is itself, or whose parent has no node in this tree,
                     ' falls through to the tree's orphan node.
-                    If entry.nsq = 256 Then
+                    If entry.ParentId = 256 Then
                         parentNode = context.Results(treeId)
-                    ElseIf entry.nsq <> nodeId AndAlso
-                        nodes(treeId).ContainsKey(entry.nsq) Then
-                        parentNode = nodes(treeId)(entry.nsq)
+                    ElseIf entry.ParentId <> nodeId AndAlso
+                        nodes(treeId).ContainsKey(entry.ParentId) Then
+                        parentNode = nodes(treeId)(entry.ParentId)
                     End If
                 End If
 

@@ -344,23 +344,23 @@ Partial Public NotInheritable Class BlockMerger
         End Sub
     End Class
 
-    ''' <summary>A name in a folder: nsr the name, nsq the folder's object id.</summary>
+    ''' <summary>A name in a folder: Name the name, ParentId the folder's object id.</summary>
     Friend NotInheritable Class DirEntry
         Friend Generation As Long
-        Friend nsr As String
-        Friend nsq As Long
+        Friend Name As String
+        Friend ParentId As Long
 
         Public Sub New(generation As Long, name As String, parentId As Long)
             Me.Generation = generation
-            nsr = name
-            nsq = parentId
+            Me.Name = name
+            Me.ParentId = parentId
         End Sub
 
         Friend Sub Serialize()
             Dim writer As New IO.BinaryWriter(BinaryIo.Output)
             writer.Write(Generation)
-            writer.Write(nsq)
-            writer.Write(nsr)
+            writer.Write(ParentId)
+            writer.Write(Name)
             writer.Flush()
         End Sub
 
@@ -699,16 +699,16 @@ Partial Public NotInheritable Class BlockMerger
             Dim name As DirEntry = Nothing
             Dim parent As ReadCursor = Nothing
             If Names.TryGetValue(objectId, name) Then
-                If name.nsq = 256 Then
+                If name.ParentId = 256 Then
                     parent = Context.Results(TreeId)
                 Else
-                    Nodes.TryGetValue(name.nsq, parent)
+                    Nodes.TryGetValue(name.ParentId, parent)
                 End If
             End If
             If parent Is Nothing Then parent = Context.Mirrors(TreeId)
 
             Dim file As New DeviceEntry(Context.Owner, Context.Target)
-            file.SetName(If(name IsNot Nothing, name.nsr, String.Format(StringResolver.Lookup(-2108090999), objectId)))
+            file.SetName(If(name IsNot Nothing, name.Name, String.Format(StringResolver.Lookup(-2108090999), objectId)))
             Dim mapping As New ChunkMapping(file)
             mapping.Key2 = TreeId
             mapping.SubKey = objectId
