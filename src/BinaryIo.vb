@@ -15,7 +15,7 @@ Friend NotInheritable Class BinaryIo
     ''' <summary>
     ''' Exactly 16 bytes, the size that New Guid takes.
     ''' </summary>
-    Friend Shared ReadOnly fwp As Byte() = New Byte(15) {}
+    Friend Shared ReadOnly GuidBuffer As Byte() = New Byte(15) {}
 
     ''' <summary>
     ''' The running record number. Writer and reader each advance it after a record and wrap

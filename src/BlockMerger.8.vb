@@ -402,8 +402,8 @@ Partial Public NotInheritable Class BlockMerger
 
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         For arrayIndex As Integer = 0 To BitConverter.ToInt32(BinaryIo.Buffer, 0) - 1
-            BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
-            Dim arrayId As New Guid(BinaryIo.fwp)
+            BinaryIo.ReadExact(BinaryIo.GuidBuffer, 0, 16)
+            Dim arrayId As New Guid(BinaryIo.GuidBuffer)
             Dim geometry As New ArrayGeometry(arrayId, Me)
             geometry.Load()
 

@@ -19,8 +19,8 @@ Partial Public NotInheritable Class BlockMerger
 
             ' The sections below must be read in the same order the writer emitted them, each led
             ' by a 4-byte count; a zero count reads nothing.
-            BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
-            Id = New Guid(BinaryIo.fwp)
+            BinaryIo.ReadExact(BinaryIo.GuidBuffer, 0, 16)
+            Id = New Guid(BinaryIo.GuidBuffer)
             Table = DirectCast(StorageDevice2.ReadDisk(), MergeResult)
             Table.Geometry = Me
 
@@ -235,8 +235,8 @@ Partial Public NotInheritable Class BlockMerger
 
         Friend Overrides Sub Deserialize(scanner As IScanner)
             MyBase.Deserialize(scanner)
-            BinaryIo.ReadExact(BinaryIo.fwp, 0, 16)
-            Position = New Guid(BinaryIo.fwp)
+            BinaryIo.ReadExact(BinaryIo.GuidBuffer, 0, 16)
+            Position = New Guid(BinaryIo.GuidBuffer)
         End Sub
 
         Friend Overrides Function ForceCheck() As Boolean
