@@ -92,7 +92,7 @@ Partial Friend NotInheritable Class ApfsScanner
     End Sub
 
     Friend Overrides Sub SetIdle(ByVal clearAll As Boolean)
-        Dim table As AgTable = GetHost().qvm(GetDepth())
+        Dim table As AgTable = GetHost().RawStages(GetDepth())
         Dim fsType As TimeConversion.FileSystemType = TimeConversion.FileSystemType.APFS
         Dim sets As PartitionedHashSet(Of Long) = table.grl(CInt(fsType))
         For slot As Integer = 0 To ThreadSlot.SlotCount - 1

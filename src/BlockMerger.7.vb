@@ -486,7 +486,7 @@ Partial Public NotInheritable Class BlockMerger
                                     ' Only 512-byte aligned physical offsets are recorded; 4096
                                     ' passes and 4100 does not.
                                     If device >= 0 AndAlso (offset And 511L) = 0 Then
-                                        Dim table As AgTable = GetHost().qvm(device)
+                                        Dim table As AgTable = GetHost().RawStages(device)
                                         Dim hashSet As PartitionedHashSet(Of Long) = table.grl(CInt(TimeConversion.FileSystemType.BTRFS))
                                         ' Locking only the hash slot's partition lets threads
                                         ' adding different offsets proceed without waiting on each
@@ -557,7 +557,7 @@ Partial Public NotInheritable Class BlockMerger
                                             ' Array.IndexOf gives -1 when the first member is not
                                             ' among Me.Devices, and such offsets are skipped.
                                             If device >= 0 Then
-                                                Dim agTable As AgTable = GetHost().qvm(device)
+                                                Dim agTable As AgTable = GetHost().RawStages(device)
                                                 Dim hashSet As PartitionedHashSet(Of Long) = agTable.grl(CInt(TimeConversion.FileSystemType.BTRFS))
                                                 Dim slot As Integer = CInt(offset.GetHashCode() And ThreadSlot.SlotMask)
                                                 Dim setLock As Object = hashSet._partitions(slot)

@@ -144,7 +144,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each d In _extensionClusters.Values
             ops += d.Count
         Next
-        For Each d In GetHost().qvm(GetDepth()).gru.Values
+        For Each d In GetHost().RawStages(GetDepth()).gru.Values
             knownOps += d.Count
         Next
         TraceLog.LogMessage(StringResolver.Lookup(-2108047651), knownOps, ops, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -173,9 +173,9 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim bestVoffset As Long
         Dim matches As New SplitDictionary(Of CacheKey, Long)
         For Each extension As String In _extensionClusters.Keys
-            If GetHost().qvm(GetDepth()).gru.ContainsKey(extension) Then
+            If GetHost().RawStages(GetDepth()).gru.ContainsKey(extension) Then
                 _currentOffsets = _extensionClusters(extension)
-                _currentPaths = GetHost().qvm(GetDepth()).gru(extension)
+                _currentPaths = GetHost().RawStages(GetDepth()).gru(extension)
                 If _currentOffsets.Count <> 0 AndAlso _currentPaths.Count <> 0 Then
                     ' CollectMatches reads _currentOffsets and _currentPaths. The loop over
                     ' extensions must therefore stay sequential, since each pass replaces both
@@ -593,7 +593,7 @@ Partial Friend MustInherit Class FatVolumeBase
         Parallel.ForEach(dock.Subdirs, Sub(e) htt(e, c))
 
         For Each stonzer As FatFileEntry In dock.Files
-            Dim table = GetHost().qvm(GetDepth())
+            Dim table = GetHost().RawStages(GetDepth())
             Dim cluster As Long = _volume.BaseOffset + _volume.GetClusterSize() * stonzer.GetFirstCluster()
             Dim clusterSet = table.grl(CInt(c))
             Dim slot As Integer = CInt(cluster.GetHashCode() And CLng(ThreadSlot.SlotMask))
@@ -611,7 +611,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
     Protected Sub ResetClusterCache(g As TimeConversion.FileSystemType)
         Dim som As Boolean
-        Dim yrttit = GetHost().qvm(GetDepth()).grl(CInt(g))
+        Dim yrttit = GetHost().RawStages(GetDepth()).grl(CInt(g))
         Dim parsilat = yrttit._partitions
         Dim hpuh As Object
 

@@ -17,7 +17,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
   Private Const LastFileSystemType As TimeConversion.FileSystemType = CType(10, TimeConversion.FileSystemType)
 
   Friend Drives() As StorageDevice2
-  Friend qvm() As AgTable
+  Friend RawStages() As AgTable
   Private _label As String
 
   Friend ProcessedBytes As Long
@@ -80,7 +80,7 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
 
     ReDim _needsFlush(driveCount - 1)
 
-    ReDim qvm(driveCount - 1)
+    ReDim RawStages(driveCount - 1)
 
     Stages(10) = New StorageDevice(driveCount - 1) {}
     Stages(0) = New StorageDevice(driveCount - 1) {}
@@ -101,8 +101,8 @@ Partial Public NotInheritable Class HostContext : Inherits ScanTask
       _readStates(by) = New TimeConversion.PinnedScanBuffer(by, devices(by))
       _readFlags(by) = New StorageDevice2.BoolFlag
 
-      qvm(by) = New AgTable(Me, devices(by), by)
-      Stages(10)(by) = qvm(by)
+      RawStages(by) = New AgTable(Me, devices(by), by)
+      Stages(10)(by) = RawStages(by)
       Stages(0)(by) = New FatVolume(Me, devices(by), by, TryCast(CObj(kernels(by)), TextureInfo))
       Stages(1)(by) = New ExFatEntryIndexer(Me, devices(by), by, TryCast(CObj(kernels(by)), TextureInfo))
       Stages(2)(by) = New BlockTreeReader(Me, devices(by), by, TryCast(CObj(kernels(by)), ByteBuffer2))

@@ -479,7 +479,7 @@ Friend NotInheritable Class XfsVolume
             Dim ranges As EntryList = EntryList.Registry.Rent()
             file.CollectExtents(Me, file, ranges, True)
             If ranges.Count > 0 AndAlso ranges(0).Offset = 0L Then
-                Dim table As AgTable = GetHost().qvm(GetDepth())
+                Dim table As AgTable = GetHost().RawStages(GetDepth())
                 Dim address As Long = ranges(0).Address
                 Dim hashes As PartitionedHashSet(Of Long) = table.grl(CInt(GetStatusCode()))
                 Dim slot As Integer = CInt(address.GetHashCode() And CLng(ThreadSlot.SlotMask))
