@@ -2,8 +2,8 @@ Imports Views
 
 ''' <summary>
 ''' Stage 10 (RAW), one per drive. While the drive is read it looks at the start of every sector
-''' for a known file signature (Detect) and keeps where each kind of file starts (gru, by
-''' extension). The file-system stages put the positions of the files they found into grl, one
+''' for a known file signature (Detect) and keeps where each kind of file starts (PositionsByExtension, by
+''' extension). The file-system stages put the positions of the files they found into ClaimedPositions, one
 ''' set per file-system type. At the end every signature hit that no file system claimed becomes
 ''' a found file in a folder per kind: the files that no file system lists.
 ''' </summary>
@@ -13,20 +13,20 @@ Friend NotInheritable Class AgTable
     ''' <summary>
     ''' Per file-system type, the byte positions where that stage found the start of a file.
     ''' </summary>
-    Friend grl(10) As PartitionedHashSet(Of Long)
+    Friend ClaimedPositions(10) As PartitionedHashSet(Of Long)
     ''' <summary>
-    ''' Upper-case extension with its dot (".JPG"), or a whole name from gsc, to the positions
+    ''' Upper-case extension with its dot (".JPG"), or a whole name from KindFileNames, to the positions
     ''' where a file of that kind starts.
     ''' </summary>
-    Friend gru As New Dictionary(Of String, List(Of Long))
+    Friend PositionsByExtension As New Dictionary(Of String, List(Of Long))
     ''' <summary>
     ''' Whole file names that stand for a kind by themselves; none of the known kinds needs one.
     ''' </summary>
-    Friend Shared ReadOnly gsc As New HashSet(Of String)
+    Friend Shared ReadOnly KindFileNames As New HashSet(Of String)
     ''' <summary>
     ''' The extensions of the known kinds, upper case with the dot.
     ''' </summary>
-    Friend Shared ReadOnly gsd As New HashSet(Of String)
+    Friend Shared ReadOnly KindExtensions As New HashSet(Of String)
     Friend Shared ReadOnly ResultPool As New ObjectPool(Of CountedList(Of LaunchOptions))("AgTable.ResultPool")
     Friend Shared ReadOnly Signatures As LaunchOptions()
     Private Shared ReadOnly _searchStates As New List(Of SearchState)
@@ -45,7 +45,7 @@ Friend NotInheritable Class AgTable
             Kind("MPEG-4 media", 1073741824, {"mp4", "mov", "m4a", "3gp"}, 4, &H66, &H74, &H79, &H70)}
         For Each options As LaunchOptions In Signatures
             For Each extension As String In options.Inputs
-                gsd.Add("." & extension.ToUpperInvariant())
+                KindExtensions.Add("." & extension.ToUpperInvariant())
             Next
             For Each prefix As PrefixNode In options.Modules
                 AddSearchState(prefix.CreateTable())
@@ -127,11 +127,11 @@ Friend NotInheritable Class AgTable
 
     Public Sub New(host As HostContext, device As StorageDevice2, index As Integer)
         MyBase.New(host, device, index)
-        For i As Integer = 0 To grl.Length - 1
-            grl(i) = New PartitionedHashSet(Of Long)()
-            grl(i)._partitions = New HashSet(Of Long)(ThreadSlot.SlotCount - 1) {}
+        For i As Integer = 0 To ClaimedPositions.Length - 1
+            ClaimedPositions(i) = New PartitionedHashSet(Of Long)()
+            ClaimedPositions(i)._partitions = New HashSet(Of Long)(ThreadSlot.SlotCount - 1) {}
             For slot As Integer = 0 To ThreadSlot.SlotCount - 1
-                grl(i)._partitions(slot) = New HashSet(Of Long)
+                ClaimedPositions(i)._partitions(slot) = New HashSet(Of Long)
             Next
         Next
         _root = New FolderNode(Me)
@@ -189,9 +189,9 @@ Friend NotInheritable Class AgTable
                 For Each extension As String In found(0).Inputs
                     Dim key As String = "." & extension.ToUpperInvariant()
                     Dim positions As List(Of Long) = Nothing
-                    If Not gru.TryGetValue(key, positions) Then
+                    If Not PositionsByExtension.TryGetValue(key, positions) Then
                         positions = New List(Of Long)
-                        gru.Add(key, positions)
+                        PositionsByExtension.Add(key, positions)
                     End If
                     positions.Add(position)
                 Next
@@ -243,8 +243,8 @@ Friend NotInheritable Class AgTable
     End Sub
 
     Private Function IsClaimed(position As Long) As Boolean
-        For i As Integer = 0 To grl.Length - 1
-            If i <> CInt(TimeConversion.FileSystemType.RAW) AndAlso grl(i).Contains3(position) Then Return True
+        For i As Integer = 0 To ClaimedPositions.Length - 1
+            If i <> CInt(TimeConversion.FileSystemType.RAW) AndAlso ClaimedPositions(i).Contains3(position) Then Return True
         Next
         Return False
     End Function

@@ -94,7 +94,7 @@ Partial Friend NotInheritable Class ApfsScanner
     Friend Overrides Sub SetIdle(ByVal clearAll As Boolean)
         Dim table As AgTable = GetHost().RawStages(GetDepth())
         Dim fsType As TimeConversion.FileSystemType = TimeConversion.FileSystemType.APFS
-        Dim sets As PartitionedHashSet(Of Long) = table.grl(CInt(fsType))
+        Dim sets As PartitionedHashSet(Of Long) = table.ClaimedPositions(CInt(fsType))
         For slot As Integer = 0 To ThreadSlot.SlotCount - 1
             SyncLock sets._partitions(slot)
                 sets._partitions(slot).Clear()

@@ -229,7 +229,7 @@ Partial Friend NotInheritable Class ApfsScanner
                         ' size 4096 and base offset 1048576, the position is 1458176.
                         Dim position As Long = blockPool.GetItem(entry.Extents(0)).PhysicalBlock * owner.BlockSize + owner.BaseOffset
                         Dim table As AgTable = owner.GetHost().RawStages(owner.GetDepth())
-                        Dim hits As PartitionedHashSet(Of Long) = table.grl(CInt(TimeConversion.FileSystemType.APFS))
+                        Dim hits As PartitionedHashSet(Of Long) = table.ClaimedPositions(CInt(TimeConversion.FileSystemType.APFS))
                         ' Only the partition picked by the hash is locked, so threads adding to
                         ' other partitions do not wait.
                         Dim slot As Integer = CInt(position.GetHashCode() And ThreadSlot.SlotMask)

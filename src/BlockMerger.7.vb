@@ -487,7 +487,7 @@ Partial Public NotInheritable Class BlockMerger
                                     ' passes and 4100 does not.
                                     If device >= 0 AndAlso (offset And 511L) = 0 Then
                                         Dim table As AgTable = GetHost().RawStages(device)
-                                        Dim hashSet As PartitionedHashSet(Of Long) = table.grl(CInt(TimeConversion.FileSystemType.BTRFS))
+                                        Dim hashSet As PartitionedHashSet(Of Long) = table.ClaimedPositions(CInt(TimeConversion.FileSystemType.BTRFS))
                                         ' Locking only the hash slot's partition lets threads
                                         ' adding different offsets proceed without waiting on each
                                         ' other.
@@ -558,7 +558,7 @@ Partial Public NotInheritable Class BlockMerger
                                             ' among Me.Devices, and such offsets are skipped.
                                             If device >= 0 Then
                                                 Dim agTable As AgTable = GetHost().RawStages(device)
-                                                Dim hashSet As PartitionedHashSet(Of Long) = agTable.grl(CInt(TimeConversion.FileSystemType.BTRFS))
+                                                Dim hashSet As PartitionedHashSet(Of Long) = agTable.ClaimedPositions(CInt(TimeConversion.FileSystemType.BTRFS))
                                                 Dim slot As Integer = CInt(offset.GetHashCode() And ThreadSlot.SlotMask)
                                                 Dim setLock As Object = hashSet._partitions(slot)
                                                 SyncLock setLock

@@ -144,7 +144,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each d In _extensionClusters.Values
             ops += d.Count
         Next
-        For Each d In GetHost().RawStages(GetDepth()).gru.Values
+        For Each d In GetHost().RawStages(GetDepth()).PositionsByExtension.Values
             knownOps += d.Count
         Next
         TraceLog.LogMessage(StringResolver.Lookup(-2108047651), knownOps, ops, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -173,9 +173,9 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim bestVoffset As Long
         Dim matches As New SplitDictionary(Of CacheKey, Long)
         For Each extension As String In _extensionClusters.Keys
-            If GetHost().RawStages(GetDepth()).gru.ContainsKey(extension) Then
+            If GetHost().RawStages(GetDepth()).PositionsByExtension.ContainsKey(extension) Then
                 _currentOffsets = _extensionClusters(extension)
-                _currentPaths = GetHost().RawStages(GetDepth()).gru(extension)
+                _currentPaths = GetHost().RawStages(GetDepth()).PositionsByExtension(extension)
                 If _currentOffsets.Count <> 0 AndAlso _currentPaths.Count <> 0 Then
                     ' CollectMatches reads _currentOffsets and _currentPaths. The loop over
                     ' extensions must therefore stay sequential, since each pass replaces both
@@ -378,8 +378,8 @@ Partial Friend MustInherit Class FatVolumeBase
 
     Protected Delegate Sub ReadSectorCallback(offzet As Long, bafer() As Byte, count As Integer, qusz As Long)
     ''' <summary>
-    ''' Names are uppercased. A whole name listed in gsc is its own key; otherwise an extension
-    ''' listed in gsd, with its dot (for example ".JPG"), becomes the key. Any other extension is
+    ''' Names are uppercased. A whole name listed in KindFileNames is its own key; otherwise an extension
+    ''' listed in KindExtensions, with its dot (for example ".JPG"), becomes the key. Any other extension is
     ''' only counted, and names without one are ignored.
     ''' </summary>
     Protected Sub RegisterExtension(name As String, offset As Long)
@@ -389,13 +389,13 @@ Partial Friend MustInherit Class FatVolumeBase
 
         Try
             tepa = tepa.ToUpperInvariant()
-            If AgTable.gsc.Contains(tepa) Then
+            If AgTable.KindFileNames.Contains(tepa) Then
                 skol = tepa
             Else
                 Dim ext As String = Path.GetExtension(tepa)
                 If String.IsNullOrWhiteSpace(ext) Then
                     skol = Nothing
-                ElseIf AgTable.gsd.Contains(ext) Then
+                ElseIf AgTable.KindExtensions.Contains(ext) Then
                     skol = ext
                 Else
                     Dim seen As Integer = 0
@@ -595,7 +595,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each stonzer As FatFileEntry In dock.Files
             Dim table = GetHost().RawStages(GetDepth())
             Dim cluster As Long = _volume.BaseOffset + _volume.GetClusterSize() * stonzer.GetFirstCluster()
-            Dim clusterSet = table.grl(CInt(c))
+            Dim clusterSet = table.ClaimedPositions(CInt(c))
             Dim slot As Integer = CInt(cluster.GetHashCode() And CLng(ThreadSlot.SlotMask))
             Dim gate As Object = clusterSet._partitions(slot)
             Dim taken As Boolean = False
@@ -611,7 +611,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
     Protected Sub ResetClusterCache(g As TimeConversion.FileSystemType)
         Dim som As Boolean
-        Dim yrttit = GetHost().RawStages(GetDepth()).grl(CInt(g))
+        Dim yrttit = GetHost().RawStages(GetDepth()).ClaimedPositions(CInt(g))
         Dim parsilat = yrttit._partitions
         Dim hpuh As Object
 

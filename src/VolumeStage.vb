@@ -170,7 +170,7 @@ Friend MustInherit Class VolumeStage
         parent.Files.Add(file)
         SetBusyCount(GetBusyCount() + 1)
         If ranges.Count > 0 AndAlso ranges(0).Address >= 0 Then
-            Dim claimed As PartitionedHashSet(Of Long) = GetHost().RawStages(GetDepth()).grl(CInt(_kind))
+            Dim claimed As PartitionedHashSet(Of Long) = GetHost().RawStages(GetDepth()).ClaimedPositions(CInt(_kind))
             Dim slot As Integer = CInt(ranges(0).Address.GetHashCode() And CLng(ThreadSlot.SlotMask))
             SyncLock claimed._partitions(slot)
                 claimed._partitions(slot).Add(ranges(0).Address)

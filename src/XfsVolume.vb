@@ -481,7 +481,7 @@ Friend NotInheritable Class XfsVolume
             If ranges.Count > 0 AndAlso ranges(0).Offset = 0L Then
                 Dim table As AgTable = GetHost().RawStages(GetDepth())
                 Dim address As Long = ranges(0).Address
-                Dim hashes As PartitionedHashSet(Of Long) = table.grl(CInt(GetStatusCode()))
+                Dim hashes As PartitionedHashSet(Of Long) = table.ClaimedPositions(CInt(GetStatusCode()))
                 Dim slot As Integer = CInt(address.GetHashCode() And CLng(ThreadSlot.SlotMask))
                 SyncLock hashes._partitions(slot)
                     hashes._partitions(slot).Add(address)
