@@ -16,7 +16,7 @@ Friend NotInheritable Class MemoryPressureMonitor
     Private Shared _lastBackoff As Date = Date.UtcNow
 
     Shared Sub New()
-        _totalMemory = CLng(SystemInformation.pfw().Info.TotalPhysicalMemory)
+        _totalMemory = CLng(SystemInformation.GetComputer().Info.TotalPhysicalMemory)
         ' With 16e9 bytes of RAM: low 1.6e9, high 3.2e9, critical 14.4e9, emergency 12.8e9.
         _lowThreshold = _totalMemory \ 10
         _highThreshold = _totalMemory \ 5
@@ -102,7 +102,7 @@ Friend NotInheritable Class MemoryPressureMonitor
 
             Dim mode As MemoryMode = MemoryMode.Steady
             Dim heapSize As Long = GC.GetTotalMemory(False)
-            Dim available As Long = CLng(SystemInformation.pfw().Info.AvailablePhysicalMemory)
+            Dim available As Long = CLng(SystemInformation.GetComputer().Info.AvailablePhysicalMemory)
             ' Between the two bands the mode stays Steady. The gap between the emergency and
             ' critical limits, and between the low and high thresholds, keeps it from flapping.
             If heapSize > _criticalLimit OrElse available < _lowThreshold Then
@@ -130,7 +130,7 @@ Friend NotInheritable Class MemoryPressureMonitor
                     Dim heapExcess As Long = heapSize - _heapTarget
                     Dim toRelease As Long = Math.Max(0, Math.Max(availableShortfall, heapExcess))
                     Dim clock As New UptimeClock
-                    TraceLog.WriteToFile("backing off at a total: {0}", SizeFormatter.FormatSize(CLng(SystemInformation.pfw().Info.AvailablePhysicalMemory)),
+                    TraceLog.WriteToFile("backing off at a total: {0}", SizeFormatter.FormatSize(CLng(SystemInformation.GetComputer().Info.AvailablePhysicalMemory)),
                             Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                     SyncLock _lock
@@ -193,7 +193,7 @@ Friend NotInheritable Class MemoryPressureMonitor
 
     Friend Shared Sub CheckMinimumMemory()
         ' Below this fixed size a message is shown and the current device is closed.
-        If CLng(SystemInformation.pfw().Info.TotalPhysicalMemory) < 8283750400L Then
+        If CLng(SystemInformation.GetComputer().Info.TotalPhysicalMemory) < 8283750400L Then
             Dialogs.CreateMessage(StringResolver.Lookup(-2108033165), StringResolver.Lookup(-2108033240), System.Windows.MessageBoxImage.Hand)
             TraceLog.LogMessage("must have at least 8GB of RAM to operate",
                     Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -204,7 +204,7 @@ Friend NotInheritable Class MemoryPressureMonitor
 
     Friend Shared Function HasEnoughMemory() As Boolean
         ' A separate, higher bar than CheckMinimumMemory.
-        Return SystemInformation.pfw().Info.TotalPhysicalMemory >= 15728640000L
+        Return SystemInformation.GetComputer().Info.TotalPhysicalMemory >= 15728640000L
     End Function
 
     Friend Enum MemoryMode

@@ -6,7 +6,7 @@ Imports Microsoft.VisualBasic.Devices
 Friend NotInheritable Class SystemInformation
     Private Shared ReadOnly _computer As New Computer()
 
-    Friend Shared Function pfw() As Computer
+    Friend Shared Function GetComputer() As Computer
         Return _computer
     End Function
 End Class

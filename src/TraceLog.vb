@@ -318,7 +318,7 @@ Module TraceLog
         Try
             ' Commas in these free-text values are replaced with underscores, so the summary
             ' contains no commas from them.
-            Dim summary As String = header + String.Format(StringResolver.Lookup(-2108060200), arch, cpuName.Replace(","c, "_"c), processorCount, SizeFormatter.FormatSize(CLng(SystemInformation.pfw().Info.TotalPhysicalMemory)), osName.Trim().Replace(","c, "_"c), locale.Replace(","c, "_"c))
+            Dim summary As String = header + String.Format(StringResolver.Lookup(-2108060200), arch, cpuName.Replace(","c, "_"c), processorCount, SizeFormatter.FormatSize(CLng(SystemInformation.GetComputer().Info.TotalPhysicalMemory)), osName.Trim().Replace(","c, "_"c), locale.Replace(","c, "_"c))
 
             LogMessage(StringResolver.Lookup(-2108060273), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             LogMessage(summary, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
