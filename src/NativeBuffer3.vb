@@ -28,7 +28,7 @@ Friend MustInherit Class NativeBuffer3
     Private _disposed As Boolean
 
     Friend Sub New()
-        Request.gzx = NativeMethods3.CreateEvent(IntPtr.Zero, False, False, Nothing)
+        Request.EventHandle = NativeMethods3.CreateEvent(IntPtr.Zero, False, False, Nothing)
         RequestPtr = Marshal.AllocHGlobal(Marshal.SizeOf(Of NativeMethods3.NativeRequest)(Request))
         ' Points 16 bytes into the unmanaged request copy; ReadChunk writes the 64-bit offset
         ' there directly instead of re-marshalling the whole structure.
@@ -98,9 +98,9 @@ Friend MustInherit Class NativeBuffer3
 
             started = DateTime.UtcNow
             Try
-                Request.gzw = alignedOffset
+                Request.Offset = alignedOffset
                 ' The native call receives RequestPtr, so the offset must be written into that
-                ' unmanaged copy; updating Request.gzw alone would not change it.
+                ' unmanaged copy; updating Request.Offset alone would not change it.
                 Marshal.WriteInt64(RequestSizePtr, alignedOffset)
                 bytesRead = 0
                 If Not NativeMethods3.ReadFile(Handle, target, CInt(length), bytesRead, RequestPtr) Then
@@ -109,7 +109,7 @@ Friend MustInherit Class NativeBuffer3
                         ' 997 is ERROR_IO_PENDING, the overlapped read is still in flight; a
                         ' nonzero WaitForSingleObject result, a failed GetOverlappedResult or a short transfer fails the chunk.
                         Case 997
-                            If NativeMethods3.WaitForSingleObject(Request.gzx, timeout) <> 0UI Then
+                            If NativeMethods3.WaitForSingleObject(Request.EventHandle, timeout) <> 0UI Then
                                 NativeMethods3.CancelIo(Handle)
                                 Return False
                             End If
@@ -270,7 +270,7 @@ Friend MustInherit Class NativeBuffer3
     End Function
 
     Private Function WriteBlock(ByVal offset As Long, ByVal source As IntPtr, ByVal length As Long, ByVal timeout As Integer) As Boolean
-        Request.gzw = offset
+        Request.Offset = offset
         ' Unlike ReadChunk, the whole request is re-marshalled here, which also overwrites the
         ' offset field ReadChunk wrote directly.
         Marshal.StructureToPtr(Of NativeMethods3.NativeRequest)(Request, RequestPtr, False)
@@ -279,7 +279,7 @@ Friend MustInherit Class NativeBuffer3
             Select Case Marshal.GetLastWin32Error()
                 Case 0
                 Case 997
-                    If NativeMethods3.WaitForSingleObject(Request.gzx, timeout) <> 0UI Then
+                    If NativeMethods3.WaitForSingleObject(Request.EventHandle, timeout) <> 0UI Then
                         NativeMethods3.CancelIo(Handle)
                         Return False
                     End If
@@ -341,7 +341,7 @@ Friend MustInherit Class NativeBuffer3
                 timeout = Math.Max(_timeoutMs, _pollIntervalMs)
             End If
 
-            Request.gzw = 0L
+            Request.Offset = 0L
             Marshal.StructureToPtr(Of NativeMethods3.NativeRequest)(Request, RequestPtr, False)
             inputPtr = IntPtr.Zero
             outputPtr = IntPtr.Zero
@@ -384,7 +384,7 @@ Friend MustInherit Class NativeBuffer3
                 End If
                 ' When WaitForSingleObject returns nonzero, CancelIo is called on the device and False returned; the
                 ' two log lines bracket that call.
-                If NativeMethods3.WaitForSingleObject(Request.gzx, timeout) <> 0UL Then
+                If NativeMethods3.WaitForSingleObject(Request.EventHandle, timeout) <> 0UL Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108140842), code, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     NativeMethods3.CancelIo(device)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108140870), code, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)

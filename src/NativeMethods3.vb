@@ -25,18 +25,18 @@ Friend NotInheritable Class NativeMethods3
     End Enum
 
     ''' <summary>
-    ''' OVERLAPPED: gzw is the file offset of the request, gzx its event.
+    ''' OVERLAPPED: Offset is the file offset of the request, EventHandle its event.
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)>
     Friend Structure NativeRequest
         Friend Internal As IntPtr
         Friend InternalHigh As IntPtr
-        Friend gzw As Long
-        Friend gzx As IntPtr
+        Friend Offset As Long
+        Friend EventHandle As IntPtr
 
         Friend Sub Dispose()
-            If gzx <> IntPtr.Zero Then CloseHandle(gzx)
-            gzx = IntPtr.Zero
+            If EventHandle <> IntPtr.Zero Then CloseHandle(EventHandle)
+            EventHandle = IntPtr.Zero
         End Sub
     End Structure
 
