@@ -229,8 +229,8 @@ Partial Friend NotInheritable Class ByteMaskFilter
                 Dim bytesReturned As UInteger
                 Dim req As IoControlRequest
                 req = Nothing
-                req.tpi = rangeOffset
-                req.tpj = rangeLength
+                req.FileOffset = rangeOffset
+                req.Length = rangeLength
 
                 inBufferSize = Marshal.SizeOf(Of IoControlRequest)()
                 inBuffer = Marshal.AllocHGlobal(inBufferSize)
@@ -286,8 +286,8 @@ Partial Friend NotInheritable Class ByteMaskFilter
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)>
     Private Structure IoControlRequest
-        Friend tpi As Long
-        Friend tpj As Long
+        Friend FileOffset As Long
+        Friend Length As Long
     End Structure
 
 End Class
