@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Stand-in for the SSD-cached volume stage of the Analyze chain and its device. The layout of the
-''' cache metadata is not in the sources, so Scan and hwq find nothing, and a cached volume loaded
+''' cache metadata is not in the sources, so Scan and HasCacheMetadata find nothing, and a cached volume loaded
 ''' from a saved session reads its origin member, Members(0), as it is.
 ''' </summary>
 Friend NotInheritable Class PartitionTableWriter
@@ -12,7 +12,7 @@ Friend NotInheritable Class PartitionTableWriter
     ''' <summary>
     ''' True when device holds cache metadata, with its description in text.
     ''' </summary>
-    Friend Shared Function hwq(device As StorageDevice2, ByRef text As String) As Boolean
+    Friend Shared Function HasCacheMetadata(device As StorageDevice2, ByRef text As String) As Boolean
         Return False
     End Function
 

@@ -936,7 +936,7 @@ Partial Public MustInherit Class StorageDevice2
                     End If
 
                     Dim s As String = String.Empty
-                    If PartitionTableWriter.hwq(Me, s) Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141479), s)
+                    If PartitionTableWriter.HasCacheMetadata(Me, s) Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141479), s)
                 Catch ex As Exception
                     TraceLog.LogMessage(StringResolver.Lookup(-2108141512), ex.Message, ex.StackTrace, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End Try
