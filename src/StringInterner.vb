@@ -216,7 +216,7 @@ Friend NotInheritable Class StringInterner
 
                 End If
 
-                Dim newIndex As Integer = CInt(entryList.pfp()) ' Index of the new entry
+                Dim newIndex As Integer = CInt(entryList.GetCount()) ' Index of the new entry
                 Dim chunkList As Generic.List(Of Byte()) = StringInterner.chunks(category) ' Get Target Chunk list
 
                 Dim target() As Byte
@@ -236,7 +236,7 @@ Friend NotInheritable Class StringInterner
                 Array.Copy(buffer, 0, target, StringInterner.chunkFill(category), byteCount)
 
                 Dim packed As ULong = PackEntry(CInt(StringInterner.chunkFill(category)), chunkList.Count - 1, byteCount, category) ' (Offset, Chunk, Length, Category)
-                entryList.pfq(packed)
+                entryList.AddValue(packed)
                 StringInterner.chunkFill(category) += byteCount
 
                 If sharedIndexes IsNot Nothing Then
