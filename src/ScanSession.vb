@@ -3,7 +3,7 @@
 ''' </summary>
 Friend NotInheritable Class ScanSession
 
-    Friend Shared Sub rhn()
+    Friend Shared Sub NotifyFinished()
         System.Media.SystemSounds.Asterisk.Play()
     End Sub
 

@@ -544,7 +544,7 @@ Partial Public NotInheritable Class SurfaceScanWindow
             If MessageLabel.Text <> message Then
                 MessageLabel.Text = message
                 If Not _cancelRequested AndAlso Not Helpers.TraceEnabled Then
-                    ScanSession.rhn()
+                    ScanSession.NotifyFinished()
                     Application.Current.Dispatcher.Invoke(New Action(Sub()
                                                                          CType(_options.btnTogglePower, UIElement).IsEnabled = False
                                                                          CType(_options.btnPower, UIElement).IsEnabled = False
