@@ -197,7 +197,7 @@ Friend NotInheritable Class MemoryPressureMonitor
             Dialogs.CreateMessage(StringResolver.Lookup(-2108033165), StringResolver.Lookup(-2108033240), System.Windows.MessageBoxImage.Hand)
             TraceLog.LogMessage("must have at least 8GB of RAM to operate",
                     Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            DisplayHelpers._currentDevice.utb = True
+            DisplayHelpers._currentDevice.CloseWithoutAsking = True
             DisplayHelpers._currentDevice.Close()
         End If
     End Sub

@@ -19,7 +19,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
     Friend _partitionPage As RemoteControlBase
     Friend HomeEntry As App.DiskManagement.Views.SettingsWindow
     ''' <summary>Set to close without asking: by a running script or a forced close.</summary>
-    Friend utb As Boolean
+    Friend CloseWithoutAsking As Boolean
     Friend Shadows ReadOnly Owner As New PanelOwner
     Friend Delegate Sub KeyPreviewHandler(e As System.Windows.Input.KeyEventArgs)
     Private Event KeyPreview As KeyPreviewHandler
@@ -110,7 +110,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
         If ActionFileLoader._actions.Count = 0 Then
             TraceLog.WriteToFile("")
             _actionTimer.Stop()
-            utb = False
+            CloseWithoutAsking = False
             Exit Sub
         End If
         Dim action As ReportEntry = ActionFileLoader._actions(0)
@@ -153,7 +153,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
             Case ExecutionContext.ConfigReset : ActionFileLoader.ResetConfig() : HomeEntry.ResetDefaults()
             Case ExecutionContext.ConfigSetBoolFalse : ActionFileLoader.SetConfigBool(action.Title, action.Source, False) : HomeEntry.LoadSettings()
             Case ExecutionContext.ConfigSetBoolTrue : ActionFileLoader.SetConfigBool(action.Title, action.Source, True) : HomeEntry.LoadSettings()
-            ' MainWindow_Closing then skips its confirmation because utb is set.
+            ' MainWindow_Closing then skips its confirmation because CloseWithoutAsking is set.
             Case ExecutionContext.CloseApp : Application.Current.Shutdown()
             ' Ticks the settings tab's LimitCheck and then LimitDetailCheck, which it enables only
             ' while LimitCheck is on.
@@ -170,7 +170,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
         If ActionFileLoader._actions.Count = 0 Then Return
 
-        utb = True
+        CloseWithoutAsking = True
         _actionTimer.Interval = New TimeSpan(0, 0, 1)
         If Not _actionHandlerAttached Then
             AddHandler _actionTimer.Tick, New EventHandler(
@@ -341,7 +341,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
     Private Sub MainWindow_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
 
         ' Ask user for confirmation if not in debug mode and not unattended
-        If Not System.Diagnostics.Debugger.IsAttached AndAlso Not utb Then
+        If Not System.Diagnostics.Debugger.IsAttached AndAlso Not CloseWithoutAsking Then
             Dim Response = MessageBox.Show(Me, "Are you sure you want to quit?", "Wait", MessageBoxButton.YesNo, MessageBoxImage.Question)
             If Response <> MessageBoxResult.Yes Then
                 e.Cancel = True
