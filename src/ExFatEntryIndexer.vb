@@ -236,7 +236,7 @@ Friend NotInheritable Class ExFatEntryIndexer
         If chars(0) = 0 Then Return False
 
         For i As Integer = 0 To chars.Length - 1
-            If _validNameChars(chars(i)) Then Return False
+            If _forbiddenNameChars(chars(i)) Then Return False
         Next
 
         For i As Integer = 1 To 15

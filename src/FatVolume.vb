@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class FatVolume
     ''' <summary>
     ''' Indexed by raw byte: True for a byte that a short name may hold.
     ''' </summary>
-    Private Shared Shadows _validNameChars(255) As Boolean
+    Private Shared _validNameChars(255) As Boolean
 
     Shared Sub New()
         InvokeHostScript(StringResolver.Lookup(-2108079131))
@@ -995,7 +995,7 @@ Partial Friend NotInheritable Class FatVolume
                 End If
                 Return False
             End If
-            If FatVolumeBase._validNameChars(_nameUnits(i)) Then
+            If FatVolumeBase._forbiddenNameChars(_nameUnits(i)) Then
                 Return False
             End If
         Next

@@ -20,7 +20,7 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' </summary>
     Protected _clusterNodes As New Dictionary(Of Long, FolderNode), _pendingEntries As New Dictionary(Of Long, FatFileEntry)
     Protected _zeroCluster As Long
-    Protected Shared _validNameChars As Boolean()
+    Protected Shared _forbiddenNameChars As Boolean()
     Protected _extensionCounts As New Dictionary(Of String, Integer), _extensionClusters As New Dictionary(Of String, List(Of Long))
     Private _currentOffsets As List(Of Long) = Nothing
     Private _currentPaths As List(Of Long) = Nothing
@@ -72,20 +72,20 @@ Partial Friend MustInherit Class FatVolumeBase
     End Function
     Shared Sub New()
         'windows ei hyväksy nimessä kielletyjä :<>"/\|?* tai ascii-ohjausmerkkejä.
-        _validNameChars = New Boolean(65535) {}
+        _forbiddenNameChars = New Boolean(65535) {}
         ' Code 0 is not marked. The 65536-entry table lets any Char index it directly.
         For i = 1 To 31
-            _validNameChars(i) = True
+            _forbiddenNameChars(i) = True
         Next
-        _validNameChars(Asc(""""c)) = True
-        _validNameChars(Asc("*"c)) = True
-        _validNameChars(Asc("/"c)) = True
-        _validNameChars(Asc(":"c)) = True
-        _validNameChars(Asc("<"c)) = True
-        _validNameChars(Asc(">"c)) = True
-        _validNameChars(Asc("?"c)) = True
-        _validNameChars(Asc("\"c)) = True
-        _validNameChars(Asc("|"c)) = True
+        _forbiddenNameChars(Asc(""""c)) = True
+        _forbiddenNameChars(Asc("*"c)) = True
+        _forbiddenNameChars(Asc("/"c)) = True
+        _forbiddenNameChars(Asc(":"c)) = True
+        _forbiddenNameChars(Asc("<"c)) = True
+        _forbiddenNameChars(Asc(">"c)) = True
+        _forbiddenNameChars(Asc("?"c)) = True
+        _forbiddenNameChars(Asc("\"c)) = True
+        _forbiddenNameChars(Asc("|"c)) = True
     End Sub
 
     Friend Overrides Sub Submit(buffer As TimeConversion.PinnedScanBuffer)
