@@ -198,7 +198,7 @@ Partial Public NotInheritable Class BlockTreeReader
             End If
 
             If bsVolumeBoot.IsHidden() Then
-                bsMftParse.AddRecord(0, bsVolumeBoot.IsArchive(), MftSectorOffset, lRecordSize, bsVolumeBoot.MinorVersion, bsVolumeBoot.NameLength)
+                bsMftParse.AddRecord(0, bsVolumeBoot.IsArchive(), MftSectorOffset, lRecordSize, bsVolumeBoot.MinorVersion, bsVolumeBoot.DataLength)
             End If
 
             If bsVolumeBoot.BackupUtc > 0 Then
@@ -229,7 +229,7 @@ Partial Public NotInheritable Class BlockTreeReader
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108040641), iDiffDataOffset(iIndexDiffOffset))
                     Continue For
                 End If
-                bsMftParse.AddRecord(bsMetadataFileRecord.Attributes, bsMetadataFileRecord.IsArchive(), lPrevMetadataFileRecordOffset, lRecordSize, bsMetadataFileRecord.MinorVersion, bsMetadataFileRecord.NameLength)
+                bsMftParse.AddRecord(bsMetadataFileRecord.Attributes, bsMetadataFileRecord.IsArchive(), lPrevMetadataFileRecordOffset, lRecordSize, bsMetadataFileRecord.MinorVersion, bsMetadataFileRecord.DataLength)
                 If bsMetadataFileRecord.BackupUtc > bsMftParse.GetVersionId() Then
                     bsMftParse.SetVersionId(bsMetadataFileRecord.BackupUtc)
                 End If
@@ -384,7 +384,7 @@ Partial Public NotInheritable Class BlockTreeReader
                                         bsMainNotResidentRecord.SetVersionId(bsFileRecord.BackupUtc)
                                     End If
                                     If bsFileRecord.IsHidden() Then
-                                        bsMainNotResidentRecord.AddRecord(bsFileRecord.Attributes, bsFileRecord.IsArchive(), iiFirstRecordToRead, bsContext.RecordSize, bsFileRecord.MinorVersion, bsFileRecord.NameLength)
+                                        bsMainNotResidentRecord.AddRecord(bsFileRecord.Attributes, bsFileRecord.IsArchive(), iiFirstRecordToRead, bsContext.RecordSize, bsFileRecord.MinorVersion, bsFileRecord.DataLength)
                                         If bsFileRecord.ChangedUtc > 0 Then
                                             Dim lChangedUtc As Long = bsFileRecord.ChangedUtc
                                             Dim iSlot As Integer = CInt(lChangedUtc.GetHashCode() And ThreadSlot.SlotMask)

@@ -139,7 +139,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 2)
 
-            ushortValue = NameLength
+            ushortValue = DataLength
             BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
             BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 2)
@@ -219,7 +219,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
             result.MinorVersion = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
-            result.NameLength = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
+            result.DataLength = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 1)
             ' Any byte is accepted here; nothing checks that it names a defined EntryKind.
@@ -251,12 +251,12 @@ Partial Public NotInheritable Class BlockTreeReader
 
         ''' <summary>
         ''' Hashes CreatedUtc, ModifiedUtc, AccessedUtc, BackupUtc, Revision, NameIndex, Attributes,
-        ''' Length, MajorVersion, MinorVersion and NameLength in that order, then the name bytes.
+        ''' Length, MajorVersion, MinorVersion and DataLength in that order, then the data bytes.
         ''' ChangedUtc, ExpiresUtc, Identifier, PayloadOffset, Kind, SectorCount, Flags2 and
         ''' SegmentIndex are not covered, so changing them leaves the result unchanged. The result
         ''' is also stored in Checksum.
         ''' </summary>
-        Friend Function ComputeChecksum(nameData() As Byte) As ULong
+        Friend Function ComputeChecksum(recordData() As Byte) As ULong
             Dim data() As Byte = ByteArrayUtil.ConcatBytes(BitConverter.GetBytes(CreatedUtc), BitConverter.GetBytes(ModifiedUtc))
             data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(AccessedUtc))
             data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(BackupUtc))
@@ -266,14 +266,14 @@ Partial Public NotInheritable Class BlockTreeReader
             data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(Length))
             data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(MajorVersion))
             data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(MinorVersion))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(NameLength))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(DataLength))
 
-            Dim nameBytes() As Byte
-            ' When NameLength is 0, nothing is appended and nameData is never read.
-            If NameLength > 0 Then
-                nameBytes = New Byte(NameLength - 1) {}
-                Array.Copy(nameData, CInt(MinorVersion), nameBytes, 0, CInt(NameLength))
-                data = ByteArrayUtil.ConcatBytes(data, nameBytes)
+            Dim dataBytes() As Byte
+            ' When DataLength is 0, nothing is appended and recordData is never read.
+            If DataLength > 0 Then
+                dataBytes = New Byte(DataLength - 1) {}
+                Array.Copy(recordData, CInt(MinorVersion), dataBytes, 0, CInt(DataLength))
+                data = ByteArrayUtil.ConcatBytes(data, dataBytes)
             End If
 
             ' SHA-1 yields 20 bytes; only the first 8 feed the checksum.

@@ -7,7 +7,7 @@ Partial Public NotInheritable Class BlockTreeReader
     ''' Fields: Attributes is the record number, Length the base record (its own number for a
     ''' base record), Revision the parent folder, BackupUtc the data size, ExpiresUtc the last
     ''' cluster of the data, MinorVersion..MajorVersion the data runs (or resident data) in the
-    ''' record and NameLength their length; the times are local DateTime ticks.
+    ''' record and DataLength their length; the times are local DateTime ticks.
     ''' </summary>
     Private Function ParseRecord(data() As Byte, length As Long, offset As Long, ByRef recordSize As Long) As BlockHeader
         If length < 48 OrElse data(0) <> 70 OrElse data(1) <> 73 OrElse data(2) <> 76 OrElse data(3) <> 69 Then Return Nothing
@@ -78,7 +78,7 @@ Partial Public NotInheritable Class BlockTreeReader
                             header.MajorVersion = CUShort(Math.Min(value + BitConverter.ToUInt32(data, position + 16), recordSize))
                             header.BackupUtc = header.MajorVersion - header.MinorVersion
                         End If
-                        header.NameLength = header.MajorVersion - header.MinorVersion
+                        header.DataLength = header.MajorVersion - header.MinorVersion
                     End If
             End Select
             position += attributeLength
@@ -170,7 +170,7 @@ Partial Public NotInheritable Class BlockTreeReader
         Friend PayloadOffset As Integer
         Friend MajorVersion As UShort
         Friend MinorVersion As UShort
-        Friend NameLength As UShort
+        Friend DataLength As UShort
         Friend Kind As EntryKind
         Friend SectorCount As Byte
         Friend Checksum As ULong
