@@ -319,7 +319,7 @@ Partial Public NotInheritable Class BlockTreeReader
         ' Defaults is replaced, not read into, so any template passed to the constructor is
         ' discarded.
         Me.Defaults = New ByteBuffer2
-        Me.Defaults.__n2b7deda6e0cf05cd6d2c36d6()
+        Me.Defaults.Deserialize()
         Me.recordCache.Deserialize()
 
         Dim source() As Byte = Nothing

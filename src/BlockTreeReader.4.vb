@@ -486,8 +486,8 @@ Public NotInheritable Class ByteBuffer2
         BlockTreeReader.WriteLong(Capacity)
     End Sub
 
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub Deserialize()
+        MyBase.Deserialize()
         Capacity = BlockTreeReader.ReadLong()
     End Sub
 End Class

@@ -637,7 +637,7 @@ Partial Friend MustInherit Class FatVolumeBase
     End Sub
     Friend Overrides Sub ReadHeader()
         MyBase.ReadHeader()
-        _volume = New TextureInfo : _volume.__n2b7deda6e0cf05cd6d2c36d6()
+        _volume = New TextureInfo : _volume.Deserialize()
     End Sub
 
     ''' <summary>

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A recognized boot sector or volume header: where the data area starts (BaseOffset), the bytes per
 ''' sector and the sectors per cluster. GetName names its kind. Serialize writes these fields to
-''' the session stream and __n2b7deda6e0cf05cd6d2c36d6 reads them back in the same order;
+''' the session stream and Deserialize reads them back in the same order;
 ''' subclasses add their own fields after them.
 ''' </summary>
 Public MustInherit Class KernelItem
@@ -48,7 +48,7 @@ Public MustInherit Class KernelItem
         Next
     End Sub
 
-    Friend Overridable Sub __n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overridable Sub Deserialize()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
         BaseOffset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)

@@ -51,8 +51,8 @@ Public NotInheritable Class LengthPrefixedText
             BinaryIo.Output.Write(data, 0, data.Length)
         End If
     End Sub
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub Deserialize()
+        MyBase.Deserialize()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         ' BitConverter uses the machine byte order, which matches the low-byte-first header only
         ' on little-endian hosts. A negative length restores null and zero restores an empty

@@ -169,8 +169,8 @@ Public NotInheritable Class TextureInfo
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub Deserialize()
+        MyBase.Deserialize()
 
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         SetBitDepth(BitConverter.ToInt32(BinaryIo.Buffer, 0))

@@ -63,8 +63,8 @@ Public NotInheritable Class RecordBase
     ''' Reads in the same order the fields were written. A flag byte other than 0 or 1 throws, so
     ''' corrupt data is not taken as True.
     ''' </summary>
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub Deserialize()
+        MyBase.Deserialize()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
         Me.Stride = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 

@@ -28,7 +28,7 @@ Public Class CoreTypesBTests
         item.Serialize()
         BinaryIo.Output.Position = 0
         Dim copy As New LengthPrefixedText()
-        copy.__n2b7deda6e0cf05cd6d2c36d6()
+        copy.Deserialize()
         Assert.Equal("[abc]", copy.GetName())
         Assert.Equal(4096L, copy.BaseOffset)
         Assert.Equal(4096L, copy.GetClusterSize())
