@@ -9,7 +9,7 @@ Partial Public NotInheritable Class BlockMerger
     Private Shared DefaultOptions As ScanOptions
     ''' <summary>Powers of two from 512 bytes to 1 MiB: the sector sizes a volume may use.</summary>
     Private Shared SectorSizes As Long()
-    Private Shared ReadOnly nls As IComparer(Of ExtentRecord) = Comparer(Of ExtentRecord).Create(Function(first, second) first.Begin2.CompareTo(second.Begin2))
+    Private Shared ReadOnly BeginComparer As IComparer(Of ExtentRecord) = Comparer(Of ExtentRecord).Create(Function(first, second) first.Begin2.CompareTo(second.Begin2))
 
     Private _checksumRecords As PagedSwapArray(Of ChecksumRecord)()
     Private _headerCache As BlockHeader()

@@ -348,7 +348,7 @@ Partial Public NotInheritable Class BlockMerger
             While length > 0
                 Dim record As ExtentRecord = Nothing
                 result.ofc.Begin2 = start
-                Dim index = entry.oes.BinarySearch(result.ofc, nls)
+                Dim index = entry.oes.BinarySearch(result.ofc, BeginComparer)
                 ' A negative result is the bitwise complement of the insertion point, so this
                 ' yields the last record starting at or before start.
                 If index < 0 Then index = (index Xor -1) - 1
