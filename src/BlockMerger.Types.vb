@@ -458,39 +458,39 @@ Partial Public NotInheritable Class BlockMerger
     Partial Private NotInheritable Class DeviceEntry
         ''' <summary>The id of the file system (its ArrayGeometry) the file was found in.</summary>
         Friend Position As Guid
-        Private oeq As Dictionary(Of Integer, avf)
+        Private _openVersions As Dictionary(Of Integer, OpenedVersion)
 
         ''' <summary>Serves the reads a read of a version queued; counts the bytes no device gave.</summary>
-        Private Shared Function Complete(result As avh) As Views.ArchiveFolder.SelectionState
+        Private Shared Function Complete(result As ReadResult) As Views.ArchiveFolder.SelectionState
             Dim state As New Views.ArchiveFolder.SelectionState()
-            For Each request As avg In result.ofb
-                request.oew.FlushItems(request.oev)
-                If Not request.oew.IsItemDone(request.oev) Then state.MissingBytes += request.Length
-                request.oew.ReturnItem(request.oev)
+            For Each request As QueuedRead In result.Requests
+                request.Device.FlushItems(request.Item)
+                If Not request.Device.IsItemDone(request.Item) Then state.MissingBytes += request.Length
+                request.Device.ReturnItem(request.Item)
             Next
             Return state
         End Function
     End Class
 
     ''' <summary>An open version: its file system, size and runs, gaps filled.</summary>
-    Friend NotInheritable Class avf
-        Friend oer As ArrayGeometry
-        Friend oet As Long
-        Friend oes As List(Of ExtentRecord)
+    Friend NotInheritable Class OpenedVersion
+        Friend Geometry As ArrayGeometry
+        Friend Size As Long
+        Friend Runs As List(Of ExtentRecord)
     End Class
 
     ''' <summary>A queued read of a run: the device, its pooled request and the codec.</summary>
-    Friend NotInheritable Class avg
+    Friend NotInheritable Class QueuedRead
         Friend Length As Long
-        Friend oex As CodecKind
-        Friend oew As StorageDevice2
-        Friend oev As StorageDevice2.PooledItem
+        Friend Codec As CodecKind
+        Friend Device As StorageDevice2
+        Friend Item As StorageDevice2.PooledItem
     End Class
 
     ''' <summary>What a read of a version queued, and the probe its run search uses.</summary>
-    Friend NotInheritable Class avh
-        Friend ReadOnly ofc As New ExtentRecord(0L, BlockFlag.Regular)
-        Friend ReadOnly ofb As New List(Of avg)
+    Friend NotInheritable Class ReadResult
+        Friend ReadOnly Probe As New ExtentRecord(0L, BlockFlag.Regular)
+        Friend ReadOnly Requests As New List(Of QueuedRead)
     End Class
 
     ''' <summary>One Btrfs file system found on the drives, by its fsid.</summary>

@@ -244,14 +244,14 @@ Partial Public NotInheritable Class BlockMerger
         End Function
 
         Protected Overrides Sub OpenCore(owner As Object, slot As Integer)
-            Dim entry As New avf, mapping As ChunkMapping = Nothing
-            If oeq Is Nothing Then oeq = New Dictionary(Of Integer, avf)
+            Dim entry As New OpenedVersion, mapping As ChunkMapping = Nothing
+            If _openVersions Is Nothing Then _openVersions = New Dictionary(Of Integer, OpenedVersion)
             ' Dictionary.Add throws if this slot has already been prepared.
-            oeq.Add(slot, entry)
+            _openVersions.Add(slot, entry)
             mapping = DirectCast(GetEntry(slot), ChunkMapping)
             With DirectCast(owner, BlockMerger)
-                entry.oer = ._geometries(Position)
-                entry.oet = mapping.GetSize()
+                entry.Geometry = ._geometries(Position)
+                entry.Size = mapping.GetSize()
             End With
 
             Dim geometry As ArrayGeometry = DirectCast(mapping.Group.GetTag(), BlockMerger)._geometries(DirectCast(mapping.Group, DeviceEntry).Position)
@@ -317,14 +317,14 @@ Partial Public NotInheritable Class BlockMerger
                 gap.IsGap = True
                 records.Add(gap)
             End If
-            entry.oes = records
+            entry.Runs = records
         End Sub
 
         Protected Overrides Sub LoadCore(owner As Object, slot As Integer)
         End Sub
 
         Protected Overrides Sub CloseCore(owner As Object, slot As Integer)
-            oeq.Remove(slot)
+            _openVersions.Remove(slot)
         End Sub
 
         Protected Overrides Sub ReadCore(owner As Object, start As Long, length As Long, buffer As Byte(), bufferOffset As Long, slot As Integer)
@@ -332,32 +332,32 @@ Partial Public NotInheritable Class BlockMerger
         End Sub
 
         Friend Overrides Function QueryCore(owner As Object, start As Long, length As Long, buffer As Byte(), bufferOffset As Long, slot As Integer) As Views.ArchiveFolder.SelectionState
-            Dim result As avh = New avh()
+            Dim result As ReadResult = New ReadResult()
             Dim geometry As ArrayGeometry = DirectCast(owner, BlockMerger)._geometries(Position)
-            Dim entry As avf = oeq(slot)
+            Dim entry As OpenedVersion = _openVersions(slot)
             ' Reads starting past the mapped size, or with no records, return all zeros.
-            If (start > entry.oet OrElse entry.oes.Count = 0) Then
+            If (start > entry.Size OrElse entry.Runs.Count = 0) Then
                 Array.Clear(buffer, bufferOffset, length)
                 Return Complete(result)
-            ElseIf (start + length) > entry.oet Then
-                Dim available = entry.oet - start
+            ElseIf (start + length) > entry.Size Then
+                Dim available = entry.Size - start
                 Array.Clear(buffer, bufferOffset + available, length - available)
                 length = available
             End If
 
             While length > 0
                 Dim record As ExtentRecord = Nothing
-                result.ofc.Begin2 = start
-                Dim index = entry.oes.BinarySearch(result.ofc, BeginComparer)
+                result.Probe.Begin2 = start
+                Dim index = entry.Runs.BinarySearch(result.Probe, BeginComparer)
                 ' A negative result is the bitwise complement of the insertion point, so this
                 ' yields the last record starting at or before start.
                 If index < 0 Then index = (index Xor -1) - 1
-                Dim candidate = entry.oes(index)
+                Dim candidate = entry.Runs(index)
                 If start >= candidate.Begin2 AndAlso start < candidate.End2 Then record = candidate
                 If record Is Nothing Then
                     ' With no covering record, zeros are written up to the end of the last record,
                     ' capped at length.
-                    Dim skip = Math.Min(entry.oes(entry.oes.Count - 1).End2 - start, length)
+                    Dim skip = Math.Min(entry.Runs(entry.Runs.Count - 1).End2 - start, length)
                     Array.Clear(buffer, bufferOffset, skip)
                     length -= skip
                     start += skip
@@ -369,22 +369,22 @@ Partial Public NotInheritable Class BlockMerger
                     If record.Offset = Nothing Then
                         Array.Clear(buffer, bufferOffset, take)
                     ElseIf record.Codec = Nothing Then
-                        Dim request = New avg()
-                        request.oex = CodecKind.None
-                        ' Uncompressed data sits at Offset plus the in-record position plus nvi;
-                        ' the read is issued through the request, which is tracked in result.ofb.
+                        Dim request = New QueuedRead()
+                        request.Codec = CodecKind.None
+                        ' Uncompressed data sits at Offset plus the in-record position plus Physical;
+                        ' the read is issued through the request, which is tracked in result.Requests.
                         Dim diskOffset = record.Offset + inner + record.Physical
                         ' Records with no Type2 and a nonnegative Origin read from the device at
                         ' that Origin; all others read from Table.
                         If record.Type2 = Nothing AndAlso record.Origin >= 0 Then
-                            request.oew = geometry.Owner.Devices(record.Origin)
+                            request.Device = geometry.Owner.Devices(record.Origin)
                         Else
-                            request.oew = geometry.Table
+                            request.Device = geometry.Table
                         End If
-                        request.oev = request.oew.RentItem()
+                        request.Item = request.Device.RentItem()
                         request.Length = take
-                        request.oew.WriteOutputHandle(request.oev, diskOffset, take, buffer, bufferOffset)
-                        result.ofb.Add(request)
+                        request.Device.WriteOutputHandle(request.Item, diskOffset, take, buffer, bufferOffset)
+                        result.Requests.Add(request)
                     Else
                         Dim packed(record.Mask - 1) As Byte
                         ' Decompressed output goes into a fixed 131072-byte buffer; a slice
@@ -397,7 +397,7 @@ Partial Public NotInheritable Class BlockMerger
                         End If
                         Select Case record.Codec
                             Case CodecKind.LZO
-                                Dim source As ArrayGeometry = entry.oer
+                                Dim source As ArrayGeometry = entry.Geometry
                                 Dim packedLength As Integer = CInt(record.Mask)
                                 ' Overflow and argument errors from damaged data are swallowed;
                                 ' unpacked starts zeroed, so any part not decoded reads back as
