@@ -15,16 +15,16 @@ Friend NotInheritable Class PartitionView
     End Sub
 
 #Region "Feed properties"
-    Private dpn As String
+    Private _displayPartitionName As String
 #End Region
 
 #Region "TagItemGroup properties overrides"
     Public Overrides Property DisplayPartitionName As String
         Get
-            Return dpn
+            Return _displayPartitionName
         End Get
         Set(ByVal value As String)
-            dpn = value
+            _displayPartitionName = value
         End Set
     End Property
 
