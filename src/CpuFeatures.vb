@@ -12,7 +12,7 @@ Friend NotInheritable Class CpuFeatures
         AVX2 = 1
     End Enum
 
-    Friend Shared ReadOnly icg As CpuFlags
+    Friend Shared ReadOnly Features As CpuFlags
 
     ''' <summary>
     ''' Set by TraceLog when the processor name contains the vendor it looks for; SMART logs are
@@ -26,12 +26,12 @@ Friend NotInheritable Class CpuFeatures
 
     Shared Sub New()
         ' 40 is PF_AVX2_INSTRUCTIONS_AVAILABLE.
-        If IsProcessorFeaturePresent(40) Then icg = icg Or CpuFlags.AVX2
+        If IsProcessorFeaturePresent(40) Then Features = Features Or CpuFlags.AVX2
     End Sub
 
     Friend Shared ReadOnly Property Summary As String
         Get
-            Return icg.ToString()
+            Return Features.ToString()
         End Get
     End Property
 End Class

@@ -17,7 +17,7 @@ Friend NotInheritable Class Sha256Native
     ''' per slot. results needs at least eight elements.
     ''' </summary>
     Friend Shared Sub Hash8Way(ByVal data As Byte(), offset As Integer, results As ULong())
-        If (CpuFeatures.icg And CpuFeatures.CpuFlags.AVX2) <> 0 Then
+        If (CpuFeatures.Features And CpuFeatures.CpuFlags.AVX2) <> 0 Then
             Sha256x8Btrfs(data, offset, results)
 
             Return
