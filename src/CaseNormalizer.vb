@@ -11,8 +11,8 @@ Friend Module CaseNormalizer
   ''' The adjusted string.
   ''' </returns>
   Friend Function NormalizeCase(value As String) As String
-    ' If() evaluates only one branch, so when pbi is True even a null value is returned unchanged.
-    Return If(ConfigFlags.pbi, value, value.ToUpperInvariant)
+    ' If() evaluates only one branch, so when KeepCase is True even a null value is returned unchanged.
+    Return If(ConfigFlags.KeepCase, value, value.ToUpperInvariant)
   End Function
 #End Region
 End Module

@@ -1,7 +1,7 @@
 ''' <summary>
-''' Configuration flags. pbi set keeps strings as they are in CaseNormalizer.NormalizeCase;
+''' Configuration flags. KeepCase set keeps strings as they are in CaseNormalizer.NormalizeCase;
 ''' clear, they are upper-cased.
 ''' </summary>
 Friend NotInheritable Class ConfigFlags
-    Friend Shared pbi As Boolean
+    Friend Shared KeepCase As Boolean
 End Class
