@@ -19,7 +19,7 @@ Friend Structure CacheKey
     ''' <summary>
     ''' The key that stands for a negative (invalid) id; no widened id reaches it.
     ''' </summary>
-    Friend Shared ReadOnly rgo As New CacheKey(ULong.MaxValue, ULong.MaxValue)
+    Friend Shared ReadOnly Invalid As New CacheKey(ULong.MaxValue, ULong.MaxValue)
 
     Friend Sub New(high As ULong, low As ULong)
         Me.High = high

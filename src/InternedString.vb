@@ -26,10 +26,10 @@ Friend NotInheritable Class InternedString
 
     Public Function ToUnsignedHandle() As CacheKey
         Dim key As CacheKey
-        ' Negative ids all map to CacheKey.rgo, and other ids widen unchanged, so id 5 becomes key
+        ' Negative ids all map to CacheKey.Invalid, and other ids widen unchanged, so id 5 becomes key
         ' 5.
         If GetValue() < 0 Then
-            key = CacheKey.rgo
+            key = CacheKey.Invalid
         Else
             key = CType(CULng(GetValue()), CacheKey)
         End If
