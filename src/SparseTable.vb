@@ -92,11 +92,11 @@ Friend NotInheritable Class SparseTable(Of TValue)
     Private NotInheritable Class BlockEnumerator
         Implements IEnumerator(Of KeyValuePair(Of Long, TValue))
 
-        Private pc As SparseTable(Of TValue)
+        Private _table As SparseTable(Of TValue)
         Private SumEnumerator As IEnumerator(Of KeyValuePair(Of Long, TValue)) = Nothing
-        Private seccur As Integer = -1
+        Private _blockIndex As Integer = -1
         Public Sub New(parent As SparseTable(Of TValue))
-            pc = parent
+            _table = parent
         End Sub
 
         Public ReadOnly Property Current As KeyValuePair(Of Long, TValue) Implements IEnumerator(Of KeyValuePair(Of Long, TValue)).Current
@@ -113,7 +113,7 @@ Friend NotInheritable Class SparseTable(Of TValue)
 
         Public Sub Reset() Implements IEnumerator.Reset
             SumEnumerator = Nothing
-            seccur = -1
+            _blockIndex = -1
         End Sub
 
         Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
@@ -124,11 +124,11 @@ Friend NotInheritable Class SparseTable(Of TValue)
                     End If
                 End If
                 ' After the last list is exhausted, every further call returns False.
-                If seccur >= pc.dataLinien.Length - 1 Then
+                If _blockIndex >= _table.dataLinien.Length - 1 Then
                     Exit While
                 End If
-                seccur += 1
-                SumEnumerator = pc.dataLinien(seccur).GetEnumerator
+                _blockIndex += 1
+                SumEnumerator = _table.dataLinien(_blockIndex).GetEnumerator
             End While
             Return False
         End Function
