@@ -75,8 +75,8 @@ Friend NotInheritable Class PartitionView
         Return StorageDevice2.DiskKind.SimplePartition
     End Function
 
-    Friend Overrides Sub AttachChild(ByVal ad As String, ByVal tt As StorageDevice2.AccessMode, _
-                                     ByVal ts As StorageDevice2.AccessMode2, ByVal so As Long, ByVal p As StorageDevice2)
+    Friend Overrides Sub AttachChild(ByVal name As String, ByVal mode As StorageDevice2.AccessMode, _
+                                     ByVal mode2 As StorageDevice2.AccessMode2, ByVal size As Long, ByVal parent As StorageDevice2)
         Throw New InvalidOperationException
     End Sub
 
