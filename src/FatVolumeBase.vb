@@ -92,21 +92,21 @@ Partial Friend MustInherit Class FatVolumeBase
         ReadEntry(buffer)
     End Sub
 
-    Protected Shared Function DecodeDateTime(lhr As UInteger, imm As Integer) As Date
+    Protected Shared Function DecodeDateTime(dosDateTime As UInteger, centiseconds As Integer) As Date
         Dim rezult As Date
         ' The low 16 bits hold the time: seconds/2 in bits 0-4, minutes in 5-10, hours in 11-15.
         ' The high 16 bits hold the date: day in 16-20, month in 21-24, years since 1980 from bit
         ' 25.
-        Dim lhp As Integer = lhr And CInt(31)
-        Dim lhq As Integer = (lhr >> 5) And CInt(63)
-        Dim lho As Integer = (lhr >> 11) And CInt(31)
-        Dim lhn As Integer = (lhr >> 16) And CInt(31)
-        Dim lhm As Integer = (lhr >> 21) And CInt(15)
-        Dim lhj As Integer = CInt(lhr >> 25) + CInt(1980)
+        Dim lhp As Integer = dosDateTime And CInt(31)
+        Dim lhq As Integer = (dosDateTime >> 5) And CInt(63)
+        Dim lho As Integer = (dosDateTime >> 11) And CInt(31)
+        Dim lhn As Integer = (dosDateTime >> 16) And CInt(31)
+        Dim lhm As Integer = (dosDateTime >> 21) And CInt(15)
+        Dim lhj As Integer = CInt(dosDateTime >> 25) + CInt(1980)
         Try
-            ' imm counts 10 ms steps added to the even second, so 150 adds 1.5 s. Month 0, day 0
+            ' centiseconds counts 10 ms steps added to the even second, so 150 adds 1.5 s. Month 0, day 0
             ' or a day past the month's end throws, and the result is then New Date(0).
-            rezult = New Date(lhj, lhm, lhn, lho, lhq, CInt(lhp) * 2).AddMilliseconds(imm * 10)
+            rezult = New Date(lhj, lhm, lhn, lho, lhq, CInt(lhp) * 2).AddMilliseconds(centiseconds * 10)
         Catch ex2 As ArgumentOutOfRangeException
             rezult = New Date(0)
         End Try
@@ -114,15 +114,15 @@ Partial Friend MustInherit Class FatVolumeBase
     End Function
 
 
-    Protected Shared Function IsValidDosDateTime(lhe As UInteger) As Boolean
-        Dim lhf As Integer = lhe And CInt(31)
-        Dim lhb As Integer = (lhe >> 5) And CInt(63)
-        Dim lgx As Integer = (lhe >> 11) And CInt(31)
-        Dim lgu As Integer = (lhe >> 16) And CInt(31)
-        Dim lgq As Integer = (lhe >> 21) And CInt(15)
+    Protected Shared Function IsValidDosDateTime(dosDateTime As UInteger) As Boolean
+        Dim lhf As Integer = dosDateTime And CInt(31)
+        Dim lhb As Integer = (dosDateTime >> 5) And CInt(63)
+        Dim lgx As Integer = (dosDateTime >> 11) And CInt(31)
+        Dim lgu As Integer = (dosDateTime >> 16) And CInt(31)
+        Dim lgq As Integer = (dosDateTime >> 21) And CInt(15)
 
         ' Together with the month check below, every value whose year field is 0 returns False.
-        If (lhe >> 25) = 0 Then
+        If (dosDateTime >> 25) = 0 Then
             If lhf > 0 Then Return False
             If lhb > 0 Then Return False
             If lgx > 0 Then Return False
