@@ -256,10 +256,10 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' <summary>
     ''' Finds where the allocation table starts by voting. The scan covers BaseOffset plus two clusters,
     ''' but never more than 256 MiB (268435456) and never less than two clusters. For example, BaseOffset
-    ''' 1048576 with 32768-byte clusters scans 1114112 bytes. The 16-bit pass runs only when fakta
+    ''' 1048576 with 32768-byte clusters scans 1114112 bytes. The 16-bit pass runs only when includeFat16
     ''' is True.
     ''' </summary>
-    Protected Sub ScanDiskForClusters(fakta As Boolean)
+    Protected Sub ScanDiskForClusters(includeFat16 As Boolean)
         Dim haaga = New UptimeClock
         Dim sously As Long = Math.Min(268435456L, Me._volume.BaseOffset + _volume.GetClusterSize() * 2)
         sously = Math.Max(sously, _volume.GetClusterSize() * 2)
@@ -300,7 +300,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 End If
                 offset += 4
             Next
-            If fakta Then
+            If includeFat16 Then
                 Dim offset16 As Long = position
                 Dim count16 As Integer = CInt(chunk \ 2)
                 Buffer.BlockCopy(searchBuffer, 0, words16, 0, CInt(chunk))
