@@ -628,7 +628,7 @@ Partial Friend NotInheritable Class FatVolume
     ''' fragments matched. With recoverRoot False nothing is removed, so later passes still see the
     ''' entries.
     ''' </summary>
-    Private Sub ProcessEntries(pnk As ReadSectorCallback, findTombs As Boolean, recoverRoot As Boolean)
+    Private Sub ProcessEntries(callback As ReadSectorCallback, findTombs As Boolean, recoverRoot As Boolean)
         Dim foundBranches As New List(Of Long)
         For Each x In _entries
             Dim deBranchStart As Long = x.Key
@@ -675,7 +675,7 @@ Partial Friend NotInheritable Class FatVolume
             Dim newBranch() As Byte = BufferPool.RentBuffer(CInt(recordSz))
 
             _scope.TryReadCached(deBranchStart - offsetInBlocks * 32, newBranch, recordSz, 0, 0)
-            pnk.Invoke(deBranchStart, newBranch, CInt(recordSz), offsetInBlocks)
+            callback.Invoke(deBranchStart, newBranch, CInt(recordSz), offsetInBlocks)
             BufferPool.ReturnBuffer(newBranch)
 
             If recoverRoot Then

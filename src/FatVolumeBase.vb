@@ -376,7 +376,7 @@ Partial Friend MustInherit Class FatVolumeBase
         Return local
     End Function
 
-    Protected Delegate Sub ReadSectorCallback(offzet As Long, bafer() As Byte, count As Integer, qusz As Long)
+    Protected Delegate Sub ReadSectorCallback(start As Long, buffer() As Byte, count As Integer, entryIndex As Long)
     ''' <summary>
     ''' Names are uppercased. A whole name listed in KindFileNames is its own key; otherwise an extension
     ''' listed in KindExtensions, with its dot (for example ".JPG"), becomes the key. Any other extension is
