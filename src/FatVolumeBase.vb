@@ -417,9 +417,9 @@ Partial Friend MustInherit Class FatVolumeBase
 
     End Sub
 
-    Protected Sub AddEntry(sektor As Long, puj As EntryAttributes, ysix As FatFileEntry)
+    Protected Sub AddEntry(position As Long, attributes As EntryAttributes, entry As FatFileEntry)
 
-        Dim RecordOffset As Long = sektor
+        Dim RecordOffset As Long = position
         Dim directoryVoffset As Long = (_volume.BaseOffset)
         Dim SectorsPerRecord As Long = _volume.GetClusterSize()
 
@@ -449,7 +449,7 @@ Partial Friend MustInherit Class FatVolumeBase
             nam_t = CreateRoot()
         ElseIf Not _clusterNodes.TryGetValue(astral, nam_t) Then
             nam_t = New FolderNode(Me) : nam_t.SetName(astral.ToString(StringResolver.Lookup(-2108051296)))
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), astral, sektor, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), astral, position, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             _clusterNodes(astral) = nam_t
             CreateRoot().Subdirs.Add(nam_t)
@@ -457,14 +457,14 @@ Partial Friend MustInherit Class FatVolumeBase
         ' A directory is not placed here. It is kept by its first cluster, so a later entry with
         ' the same first cluster replaces it. RelinkEntries then builds its folder and attaches
         ' it.
-        If CInt(puj) And CInt(EntryAttributes.Directory) Then
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), ysix.GetName(), ysix.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _pendingEntries(ysix.GetFirstCluster()) = ysix : _clusterRemap(ysix.GetFirstCluster()) = astral
+        If CInt(attributes) And CInt(EntryAttributes.Directory) Then
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), entry.GetName(), entry.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            _pendingEntries(entry.GetFirstCluster()) = entry : _clusterRemap(entry.GetFirstCluster()) = astral
         Else
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), ysix.GetName(), nam_t.GetName(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            nam_t.Files.Add(ysix)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), entry.GetName(), nam_t.GetName(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            nam_t.Files.Add(entry)
             SetBusyCount(GetBusyCount() + 1)
-            ysix.SetParent(nam_t)
+            entry.SetParent(nam_t)
         End If
     End Sub
 
