@@ -589,10 +589,10 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' Subfolders run in parallel, so several calls add to the same set at once. Each position goes
     ''' to the partition picked by its hash masked with SlotMask, and only that partition is locked.
     ''' </summary>
-    Private Sub htt(dock As FolderNode, c As TimeConversion.FileSystemType)
-        Parallel.ForEach(dock.Subdirs, Sub(e) htt(e, c))
+    Private Sub ClaimFileClusters(folder As FolderNode, c As TimeConversion.FileSystemType)
+        Parallel.ForEach(folder.Subdirs, Sub(e) ClaimFileClusters(e, c))
 
-        For Each stonzer As FatFileEntry In dock.Files
+        For Each stonzer As FatFileEntry In folder.Files
             Dim table = GetHost().RawStages(GetDepth())
             Dim cluster As Long = _volume.BaseOffset + _volume.GetClusterSize() * stonzer.GetFirstCluster()
             Dim clusterSet = table.ClaimedPositions(CInt(c))
@@ -628,7 +628,7 @@ Partial Friend MustInherit Class FatVolumeBase
             End Try
         Next
 
-        htt(CreateRoot(), g)
+        ClaimFileClusters(CreateRoot(), g)
     End Sub
 
     Friend Overrides Sub WriteHeader()
@@ -885,7 +885,7 @@ Partial Friend MustInherit Class FatVolumeBase
                         Dim within As Long = position Mod info.GetClusterSize()
                         ' Cluster n is placed at BaseOffset + n * cluster size, with no shift for the two
                         ' reserved entries, so BaseOffset is where cluster 0 would begin. RelinkEntries,
-                        ' LoadCachedNodes, htt and the branch below use the same formula, so they
+                        ' LoadCachedNodes, ClaimFileClusters and the branch below use the same formula, so they
                         ' must change together.
                         Dim target As Long = _chain._clusterNumbers(CInt(clusterIndex)) * info.GetClusterSize() + info.BaseOffset + within
                         Dim length As Long = Math.Min(count, info.GetClusterSize() - within)
