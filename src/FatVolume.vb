@@ -67,8 +67,8 @@ Partial Friend NotInheritable Class FatVolume
     ''' value falls back to the current culture's OEM code page. An unsupported number makes
     ''' GetEncoding throw.
     ''' </summary>
-    Public Sub New(volume As HostContext, reader As StorageDevice2, clusterBase As Integer, oemFields As TextureInfo)
-        MyBase.New(volume, reader, clusterBase)
+    Public Sub New(host As HostContext, device As StorageDevice2, depth As Integer, oemFields As TextureInfo)
+        MyBase.New(host, device, depth)
         Dim sectionName As String = StringResolver.Lookup(-2108079322)
         Dim keyName As String = StringResolver.Lookup(-2108079320)
         Dim defaultCodePage As Integer = Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage
