@@ -591,23 +591,23 @@ Partial Friend NotInheritable Class FatVolume
     ''' ... because a deleted fragment's sequence byte 0xE5 reads as ordinal 0xE5 And &amp;H1F = 5.
     ''' Both types are classes, so the changes reach the stored objects.
     ''' </summary>
-    Private Sub RestoreFirstCharacter(deBranchStart As Long, ByVal sd As DirectoryEntryInfo)
+    Private Sub RestoreFirstCharacter(deBranchStart As Long, ByVal shortEntry As DirectoryEntryInfo)
         Dim foundEntry As ClusterSlot = Nothing
         Dim offsetInClusters As Integer = 1
 
         Dim deEntry = deBranchStart - 32
         If (Not _clusterSlots.TryGetValue(deEntry, foundEntry)) OrElse (Not foundEntry.HasLongName) Then
-            sd.ShortName(0) = AscW("_"c)
+            shortEntry.ShortName(0) = AscW("_"c)
             Return
         End If
 
-        sd.ShortName(0) = ToUpperAscii(foundEntry.FirstCharacter)
-        Dim deFatFilenameTimeHash As Byte = ShortNameChecksum(sd.ShortName, 0)
+        shortEntry.ShortName(0) = ToUpperAscii(foundEntry.FirstCharacter)
+        Dim deFatFilenameTimeHash As Byte = ShortNameChecksum(shortEntry.ShortName, 0)
         If foundEntry.NameChecksum <> deFatFilenameTimeHash Then
-            sd.ShortName(0) = AscW("_"c)
+            shortEntry.ShortName(0) = AscW("_"c)
             Return
         End If
-        sd.Checksum = deFatFilenameTimeHash
+        shortEntry.Checksum = deFatFilenameTimeHash
 
         Do
             foundEntry.Ordinal2 = offsetInClusters
