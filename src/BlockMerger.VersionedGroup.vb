@@ -427,7 +427,7 @@ Partial Public NotInheritable Class BlockMerger
                                             ' Each block appends to unpacked at writePosition; a
                                             ' nonzero result ends decoding, and whatever was
                                             ' decoded so far is kept.
-                                            If CInt(jn.evo(packed, unpacked, readPosition, writePosition, blockLength, space)) <> 0 Then Exit While
+                                            If CInt(Lzo1xDecoder.Decompress(packed, unpacked, readPosition, writePosition, blockLength, space)) <> 0 Then Exit While
                                         End While
                                     End If
                                 Catch ex As OverflowException

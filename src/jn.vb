@@ -1,7 +1,7 @@
 ''' <summary>
 ''' LZO1X decoder for the compressed segments of Btrfs file extents (BlockMerger.DeviceEntry).
 ''' </summary>
-Friend NotInheritable Class jn
+Friend NotInheritable Class Lzo1xDecoder
 
     ''' <summary>
     ''' Decodes the LZO1X block of <paramref name="length"/> bytes at <paramref name="sourcePosition"/>
@@ -10,7 +10,7 @@ Friend NotInheritable Class jn
     ''' when the block ends where it should, else a negative code (-4 input overrun, -5 output
     ''' overrun, -6 match before the output start, -8 input left over).
     ''' </summary>
-    Friend Shared Function evo(source As Byte(), target As Byte(), ByRef sourcePosition As Integer, ByRef targetPosition As Integer, length As Integer, space As Integer) As Integer
+    Friend Shared Function Decompress(source As Byte(), target As Byte(), ByRef sourcePosition As Integer, ByRef targetPosition As Integer, length As Integer, space As Integer) As Integer
         Dim ip As Integer = sourcePosition
         Dim inputEnd As Integer = sourcePosition + length
         Dim op As Integer = targetPosition
