@@ -459,7 +459,7 @@ Partial Public NotInheritable Class BlockMerger
                                     End Using
                                 End Using
                             Case CodecKind.Zstd
-                                kq.fes(packed, unpacked, Nothing, Nothing, record.Mask, 131072, True)
+                                ZstdDecoder.Decompress(packed, unpacked, Nothing, Nothing, record.Mask, 131072, True)
                                 If record.Physical + inner >= 0 AndAlso record.Physical + inner + take <= unpacked.Length Then
                                     Array.Copy(unpacked, record.Physical + inner, buffer, bufferOffset, take)
                                 Else

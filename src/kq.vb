@@ -2,7 +2,7 @@
 ''' Zstandard decoder for compressed Btrfs file extents (BlockMerger.DeviceEntry), handed on to
 ''' the ZstdSharp.Port package.
 ''' </summary>
-Friend NotInheritable Class kq
+Friend NotInheritable Class ZstdDecoder
 
     ''' <summary>
     ''' Decodes the frame at the start of the first <paramref name="sourceLength"/> bytes of
@@ -11,7 +11,7 @@ Friend NotInheritable Class kq
     ''' decoding stops at the frame's end; with <paramref name="keepPartial"/> damaged data keeps
     ''' what was decoded before the damage. Returns the number of bytes written.
     ''' </summary>
-    Friend Shared Function fes(source As Byte(), target As Byte(), dictionary As Byte(), workspace As Object, sourceLength As Long, capacity As Integer, keepPartial As Boolean) As Integer
+    Friend Shared Function Decompress(source As Byte(), target As Byte(), dictionary As Byte(), workspace As Object, sourceLength As Long, capacity As Integer, keepPartial As Boolean) As Integer
         Dim written As Integer = 0
         Using input As New IO.MemoryStream(source, 0, CInt(Math.Min(sourceLength, source.Length)))
             Using decoder As New ZstdSharp.DecompressionStream(input)
