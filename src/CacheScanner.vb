@@ -330,7 +330,7 @@ Public NotInheritable Class CacheScanner
                 raid.ParityLayout = Layouts.ParityMode.Asymmetric
                 volume = raid
             Else
-                volume = New aqu()
+                volume = New SpannedVolume()
             End If
             If component.Kind = 1 OrElse component.Kind = 3 Then volume.SetBlockSize(CLng(component.Offset) * 512)
             For Each part As RankedItem In parts
@@ -346,7 +346,7 @@ Public NotInheritable Class CacheScanner
                 partition.Length = CLng(part.Evictions) * 512
                 volume.Members.Add(partition)
             Next
-            If volume.Members.Count = 1 AndAlso TypeOf volume Is aqu Then
+            If volume.Members.Count = 1 AndAlso TypeOf volume Is SpannedVolume Then
                 copies.Add(volume.Members(0))
             ElseIf volume.Members.Count > 0 Then
                 copies.Add(volume)

@@ -620,7 +620,7 @@ Partial Public MustInherit Class StorageDevice2
                 raid6.LoadID()
                 ret = raid6
             Case DiskKind.RaidSpan
-                Dim span = New aqu
+                Dim span = New SpannedVolume
                 span.LoadID()
                 ret = span
             Case DiskKind.CustomRaid

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A spanned volume: the members one after another, each in full.
 ''' </summary>
-Friend NotInheritable Class aqu
+Friend NotInheritable Class SpannedVolume
     Inherits RaidArray
 
 
