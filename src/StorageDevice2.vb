@@ -632,7 +632,7 @@ Partial Public MustInherit Class StorageDevice2
                 btrfs.LoadID()
                 ret = btrfs
             Case DiskKind.DmThin
-                Dim thin = New bcp
+                Dim thin = New ThinVolume
                 thin.LoadID()
                 ret = thin
             Case DiskKind.DmSnap

@@ -2,7 +2,7 @@
 ''' A thin device: Entries maps its block numbers to block numbers of the pool's data device
 ''' Members(0). Blocks without an entry were never written and read as zeros.
 ''' </summary>
-Friend NotInheritable Class bcp
+Friend NotInheritable Class ThinVolume
     Inherits RaidArray
 
     Friend Entries As New Dictionary(Of Long, Long)
