@@ -120,10 +120,10 @@ Partial Friend NotInheritable Class ByteMaskFilter
         Return StorageDevice2.DiskKind.RawImage
     End Function
 
-    Friend Overrides Sub PopulateListView(ByVal plv As System.Windows.Forms.ListView)
+    Friend Overrides Sub PopulateListView(ByVal listView As System.Windows.Forms.ListView)
         Dim args As Object() = New Object(1) {}
         args(0) = Me
-        args(1) = plv
+        args(1) = listView
         ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "Gab%fT:VVR", args)
     End Sub
 

@@ -1065,12 +1065,12 @@ Partial Public MustInherit Class StorageDevice2
         Return Me.GetSize() \ 512
     End Function
 
-    Protected Sub ShowInListView(lvi As System.Windows.Forms.ListView, addgroup As Integer, modelAndSize_Text As String, iodevInfo1_Text As String, spare_Text As String)
-        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "hOBq#T:VU8", New Object() {Me, lvi, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
+    Protected Sub ShowInListView(listView As System.Windows.Forms.ListView, addgroup As Integer, modelAndSize_Text As String, iodevInfo1_Text As String, spare_Text As String)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "hOBq#T:VU8", New Object() {Me, listView, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
     End Sub
 
-    Friend Overridable Sub PopulateListView(lvi As System.Windows.Forms.ListView)
-        ShowInListView(lvi, 0, StringResolver.Lookup(-2108141416), GetThisOrSourceDriveCompactPath(), String.Empty)
+    Friend Overridable Sub PopulateListView(listView As System.Windows.Forms.ListView)
+        ShowInListView(listView, 0, StringResolver.Lookup(-2108141416), GetThisOrSourceDriveCompactPath(), String.Empty)
     End Sub
 
     Friend Function GetLogicalBlockSize() As Long
