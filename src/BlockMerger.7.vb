@@ -2,11 +2,11 @@ Partial Public NotInheritable Class BlockMerger
     Inherits Base
     Implements IScanner
 
-    Private Sub ReduceDuplicateNodes(lay As Views.FolderNode)
+    Private Sub ReduceDuplicateNodes(folder As Views.FolderNode)
         Dim lcn2 As DeviceEntry
         Dim removeindices As List(Of Integer)
         Dim l1sparse As Long
-        Dim count As Integer = lay.Files.Count
+        Dim count As Integer = folder.Files.Count
 
         ' With fewer than two files there is nothing to merge.
         If count >= 2 Then
@@ -25,14 +25,14 @@ Partial Public NotInheritable Class BlockMerger
 
         ' Collects the Ids that have an entry whose first item carries weight. A zero-weight entry
         ' is dropped only when such a weighted entry shares its Id.
-        For i = 0 To lay.Files.Count - 1
-            If lay.Files(i).GetEntry(0).GetSize() > 0 Then
-                compressedsize.Add(lay.Files(i).GetName().GetHashCode())
+        For i = 0 To folder.Files.Count - 1
+            If folder.Files(i).GetEntry(0).GetSize() > 0 Then
+                compressedsize.Add(folder.Files(i).GetName().GetHashCode())
             End If
         Next
 
-        For i = 0 To lay.Files.Count - 1
-            If lay.Files(i).GetEntry(0).GetSize() = 0 AndAlso compressedsize.Contains(lay.Files(i).GetName().GetHashCode()) Then
+        For i = 0 To folder.Files.Count - 1
+            If folder.Files(i).GetEntry(0).GetSize() = 0 AndAlso compressedsize.Contains(folder.Files(i).GetName().GetHashCode()) Then
                 removeindices.Add(i)
             End If
         Next
@@ -41,15 +41,15 @@ Partial Public NotInheritable Class BlockMerger
             removeindices.Sort(ComparerCache.IntComparer)
 
             For i = 0 To removeindices.Count - 1
-                Dim fragment As DeviceEntry = DirectCast(lay.Files(removeindices(i)), DeviceEntry)
-                lay.Files.RemoveAt(removeindices(i))
+                Dim fragment As DeviceEntry = DirectCast(folder.Files(removeindices(i)), DeviceEntry)
+                folder.Files.RemoveAt(removeindices(i))
             Next
 
             removeindices.Clear()
         End If
 
         ' Recounted because the removals above may leave fewer than two files.
-        count = lay.Files.Count
+        count = folder.Files.Count
         If count < 2 Then
             Return
         End If
@@ -58,11 +58,11 @@ Partial Public NotInheritable Class BlockMerger
         Dim lcns = New Integer(count - 1) {}
 
         For i = 0 To count - 1
-            sparsetailindices(i) = lay.Files(i).GetName().GetHashCode()
+            sparsetailindices(i) = folder.Files(i).GetName().GetHashCode()
             lcns(i) = i
         Next
         ' Sorting the Ids with the index array as items puts equal Ids next to each other. lcns
-        ' still points each sorted slot back to its position in lay.Files.
+        ' still points each sorted slot back to its position in folder.Files.
         Array.Sort(sparsetailindices, lcns)
 
         For i = 0 To count - 2
@@ -72,8 +72,8 @@ Partial Public NotInheritable Class BlockMerger
             ' holding every mapping.
             If sparsetailindices(i) = sparsetailindices(i + 1) Then
 
-                lcn1 = DirectCast(lay.Files(lcns(i + 0)), DeviceEntry)
-                lcn2 = DirectCast(lay.Files(lcns(i + 1)), DeviceEntry)
+                lcn1 = DirectCast(folder.Files(lcns(i + 0)), DeviceEntry)
+                lcn2 = DirectCast(folder.Files(lcns(i + 1)), DeviceEntry)
 
                 ns = lcn1.GetEntryCount() + lcn2.GetEntryCount()
 
@@ -155,12 +155,12 @@ Partial Public NotInheritable Class BlockMerger
         removeindices.Sort(ComparerCache.IntComparer)
 
         For i = 0 To removeindices.Count - 1
-            lay.Files.RemoveAt(removeindices(i))
+            folder.Files.RemoveAt(removeindices(i))
         Next
 
         ' Each remaining entry is deduplicated on its own thread. A call changes only the list of
         ' the entry it was given.
-        Parallel.For(0, lay.Files.Count, Sub(idx) MergeEquivalentNodes(DirectCast(lay.Files(idx), DeviceEntry)))
+        Parallel.For(0, folder.Files.Count, Sub(idx) MergeEquivalentNodes(DirectCast(folder.Files(idx), DeviceEntry)))
 
     End Sub
 
@@ -443,18 +443,18 @@ Partial Public NotInheritable Class BlockMerger
 
     End Sub
 
-    Private Sub ProcessTreeInParallel(lw As ReadCursor)
+    Private Sub ProcessTreeInParallel(node As ReadCursor)
 
         ' Parallel.ForEach returns only after every child subtree has finished, so children are
         ' recorded before this node's own items.
-        Parallel.ForEach(Of Views.FolderNode)(lw.Subdirs, Sub(child) ProcessTreeInParallel(DirectCast(child, ReadCursor)))
+        Parallel.ForEach(Of Views.FolderNode)(node.Subdirs, Sub(child) ProcessTreeInParallel(DirectCast(child, ReadCursor)))
 
-        If lw.Files.Count > 0 Then
+        If node.Files.Count > 0 Then
             Dim devices As New List(Of Integer)
             Dim offsets As New List(Of Long)
 
-            For lcni = 0 To lw.Files.Count - 1
-                Dim entry As DeviceEntry = DirectCast(lw.Files(lcni), DeviceEntry)
+            For lcni = 0 To node.Files.Count - 1
+                Dim entry As DeviceEntry = DirectCast(node.Files(lcni), DeviceEntry)
                 Dim chunks As SplitDictionary(Of Long, List(Of ExtentRecord)) = Nothing
                 Dim geometry As ArrayGeometry = DirectCast(entry.GetTag(), BlockMerger)._geometries(entry.Position)
 
