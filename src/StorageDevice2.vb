@@ -1014,9 +1014,9 @@ Partial Public MustInherit Class StorageDevice2
 
     ''' <summary>
     ''' Only validates the range; no device read happens here. The range is in range when it lies
-    ''' within [0, bs). Out of range, the whole request is filled only for devRoot.
+    ''' within [0, size). Out of range, the whole request is filled only for devRoot.
     ''' </summary>
-    Private Shared Function ReadData_NotSectorAligned(offset As Int64, buffer() As Byte, length As Int64, index As Long, isRoot As AccessMode, bs As Int64) As Boolean
+    Private Shared Function ReadData_NotSectorAligned(offset As Int64, buffer() As Byte, length As Int64, index As Long, isRoot As AccessMode, size As Int64) As Boolean
         Trace.Assert(buffer IsNot Nothing, StringResolver.Lookup(-2108060422))
         Trace.Assert(index >= 0, StringResolver.Lookup(-2108141435))
         Trace.Assert(index + length <= buffer.Length, StringResolver.Lookup(-2108141426))
@@ -1027,7 +1027,7 @@ Partial Public MustInherit Class StorageDevice2
         If offset < 0 Then
             outOfRange = True
         End If
-        If offset + length > bs Then
+        If offset + length > size Then
             outOfRange = True
         End If
         If outOfRange Then
