@@ -312,7 +312,7 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
         AddHandler _performanceTimer.Tick,
                 New EventHandler(
-                Sub(xs As Object, xw As EventArgs)
+                Sub(tickSender As Object, tickArgs As EventArgs)
                     UpdatePerformanceInfo()
                 End Sub)
         _performanceTimer.Start()
