@@ -47,22 +47,22 @@ Partial Public NotInheritable Class ExtractWindow
 
 #Region "Initialization"
 
-    Public Sub New(ByVal fss() As Object, ByVal surfaces() As KernelItem, ByVal smode As ArchiveExtraction.ExtractionKind, ByVal restored As Boolean)
+    Public Sub New(ByVal devices() As Object, ByVal surfaces() As KernelItem, ByVal kind As ArchiveExtraction.ExtractionKind, ByVal restored As Boolean)
         MyBase.New()
 
         Me.InitializeComponent()
 
         Me.ViewModeSelector._containerWindow = Me
 
-        Me.fslist = New StorageDevice2(fss.Length - 1) {}
-        For i As Integer = 0 To fss.Length - 1
-            Me.fslist(i) = CType(fss(i), StorageDevice2)
+        Me.fslist = New StorageDevice2(devices.Length - 1) {}
+        For i As Integer = 0 To devices.Length - 1
+            Me.fslist(i) = CType(devices(i), StorageDevice2)
         Next
 
         Dim totalBytes As Long, doneBytes As Long
 
-        If smode <> ArchiveExtraction.ExtractionKind.None Then
-            Me.archive_extraction = New ArchiveExtraction(Me, fss, smode)
+        If kind <> ArchiveExtraction.ExtractionKind.None Then
+            Me.archive_extraction = New ArchiveExtraction(Me, devices, kind)
 
             Me.RootGrid.Visibility = Visibility.Collapsed
             Me.ArchiveGrid.Visibility = Visibility.Visible
