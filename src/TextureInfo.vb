@@ -15,25 +15,25 @@ Public NotInheritable Class TextureInfo
     Public Sub New()
     End Sub
 
-    Public Sub New(ptrn As TextureInfo)
-        MyBase.New(CType(ptrn, KernelItem))
-        SetBitDepth(ptrn.GetBitDepth())
-        Me.Format = ptrn.Format
-        Me.Origin = ptrn.Origin
-        Me.Extent = ptrn.Extent
-        Me.Spacing = ptrn.Spacing
+    Public Sub New(source As TextureInfo)
+        MyBase.New(CType(source, KernelItem))
+        SetBitDepth(source.GetBitDepth())
+        Me.Format = source.Format
+        Me.Origin = source.Origin
+        Me.Extent = source.Extent
+        Me.Spacing = source.Spacing
 
-        If ptrn.Values Is Nothing Then
+        If source.Values Is Nothing Then
             Me.Values = Nothing
         Else
-            ReDim Me.Values(ptrn.Values.Length - 1)
+            ReDim Me.Values(source.Values.Length - 1)
             If Me.Values.Length > 0 Then
-                Array.Copy(ptrn.Values, Me.Values, Me.Values.Length)
+                Array.Copy(source.Values, Me.Values, Me.Values.Length)
             End If
         End If
 
-        SetMinValue(ptrn.GetMinValue())
-        SetMaxValue(ptrn.GetMaxValue())
+        SetMinValue(source.GetMinValue())
+        SetMaxValue(source.GetMaxValue())
     End Sub
 
     Friend Function GetBitDepth() As Integer
