@@ -75,7 +75,7 @@ Friend NotInheritable Class ExFatEntryIndexer
 
         CheckClusterAlignment()
 
-        If _volume.GetMinValue() = 0L Then
+        If _volume.GetTableOffset() = 0L Then
             ScanDiskForClusters(False)
         End If
 
@@ -546,8 +546,8 @@ Friend NotInheritable Class ExFatEntryIndexer
         ' SetIdle runs first so the volume geometry used below is settled.
         SetIdle(True)
 
-        If _volume.GetMaxValue() > 0L AndAlso _volume.GetMinValue() > 0L Then
-            _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetMaxValue()
+        If _volume.GetRootCluster() > 0L AndAlso _volume.GetTableOffset() > 0L Then
+            _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetRootCluster()
             LoadCachedNodes()
         End If
 

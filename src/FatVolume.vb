@@ -289,7 +289,7 @@ Partial Friend NotInheritable Class FatVolume
                 Exit Do
             End If
             processedEntries.Add(nextEntry)
-            entryBase = nextEntry * _volume.GetElementSize() + _volume.GetMinValue()
+            entryBase = nextEntry * _volume.GetElementSize() + _volume.GetTableOffset()
             _scope.TryReadCached(entryBase, sectorBuf, sectorBuf.Length, 0, 0)
             If _volume.GetElementSize() = 2 Then
                 nextEntry = BitConverter.ToUInt16(sectorBuf, 0)
@@ -431,14 +431,14 @@ Partial Friend NotInheritable Class FatVolume
         End If
         If GetClusterSize() > 0 Then
             ClassifyCandidateClusters()
-            If (_volume.GetBitDepth() = 16 Or _volume.GetMaxValue() > 0) AndAlso _volume.GetMinValue() > 0 Then
-                _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetMaxValue()
+            If (_volume.GetBitDepth() = 16 Or _volume.GetRootCluster() > 0) AndAlso _volume.GetTableOffset() > 0 Then
+                _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetRootCluster()
                 LoadCachedNodes()
             End If
             ' Deleted names get their first character and checksum back before any pass matches
             ' fragments by checksum.
             RestoreDeletedNames()
-            If _volume.GetMinValue() > 0 Then
+            If _volume.GetTableOffset() > 0 Then
                 FollowPendingChains()
             End If
             ' The passes run in a set order. Complete records go first; a lone short entry at a
@@ -705,7 +705,7 @@ Partial Friend NotInheritable Class FatVolume
             ProcessEntries(AddressOf RegisterEntryName, True, False)
             CheckClusterAlignment()
         End If
-        If _volume.GetMinValue() = 0 Then
+        If _volume.GetTableOffset() = 0 Then
             ScanDiskForClusters(True)
         End If
         TraceLog.LogMessage(StringResolver.Lookup(-2108079049), callStack.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)

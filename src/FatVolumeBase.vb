@@ -203,7 +203,7 @@ Partial Friend MustInherit Class FatVolumeBase
         TraceLog.LogMessage(StringResolver.Lookup(-2108051136), matches.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         For Each match In matches
             ' Only places matched more than 3 times count. With none, the layout is left as it
-            ' was: a boot sector's stays, since its table start is set (GetMinValue above 0), and
+            ' was: a boot sector's stays, since its table start is set (GetTableOffset above 0), and
             ' a guessed one is dropped by storing SetSectorsPerCluster(0).
             If match.Value > 3 Then
 
@@ -213,7 +213,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         If i = 0 Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051159), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            If _volume.GetMinValue() = 0 Then _volume.SetSectorsPerCluster(0)
+            If _volume.GetTableOffset() = 0 Then _volume.SetSectorsPerCluster(0)
             Return
         End If
         Dim matchPaths(i - 1) As CacheKey, matchVals(i - 1) As Long
@@ -247,7 +247,7 @@ Partial Friend MustInherit Class FatVolumeBase
             _volume.SetBytesPerSector(512)
             _volume.SetSectorsPerCluster(bestVoffset \ 512)
             _volume.BaseOffset = bestSector
-            _volume.SetMinValue(0)
+            _volume.SetTableOffset(0)
         Else
             TraceLog.LogMessage(StringResolver.Lookup(-2108050957), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End If
@@ -343,8 +343,8 @@ Partial Friend MustInherit Class FatVolumeBase
                 minValue = Math.Min(best.FirstKey(), best.LastKey())
             End If
             TraceLog.LogMessage(StringResolver.Lookup(-2108051373), minValue, bits, best.FirstCount(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108051446), _volume.GetMinValue(), _volume.GetBitDepth(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _volume.SetMinValue(minValue)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108051446), _volume.GetTableOffset(), _volume.GetBitDepth(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            _volume.SetTableOffset(minValue)
             _volume.SetBitDepth(bits)
         End If
         TraceLog.LogMessage(StringResolver.Lookup(-2108051208), haaga.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -538,23 +538,23 @@ Partial Friend MustInherit Class FatVolumeBase
         If _volume.GetBitDepth() = 32 Then
 
 
-            If _volume.GetMaxValue() Then
-                pek = _volume.GetMaxValue()
+            If _volume.GetRootCluster() Then
+                pek = _volume.GetRootCluster()
 
 
                 Dim moo As New HashSet(Of Long)
                 Dim bo As Integer = 0
                 Dim ass(0 To 3) As Byte
-                ' Follows the chain from GetMaxValue. The loop stops on a repeat, on a value below
+                ' Follows the chain from GetRootCluster. The loop stops on a repeat, on a value below
                 ' 2 or above &HFFFFFFF7, or after 100 reads. Each entry is 4 bytes from
-                ' GetMinValue, so with the table at 16384, cluster 2 is read at 16392.
+                ' GetTableOffset, so with the table at 16384, cluster 2 is read at 16392.
                 Do While pek >= 2 AndAlso
         Not moo.Contains(pek) AndAlso
         bo < 100
                     bo += 1
                     If pek > &HFFFFFFF7UL Then Exit Do
                     moo.Add(pek)
-                    Dim vloha As Long = (_volume.GetMinValue() + pek * 4)
+                    Dim vloha As Long = (_volume.GetTableOffset() + pek * 4)
 
                     Me._scope.TryReadCached(vloha, ass, 4, 0, 0)
                     pek = BitConverter.ToUInt32(ass, 0)
@@ -806,7 +806,7 @@ Partial Friend MustInherit Class FatVolumeBase
                         chain._clusterNumbers.Add(cluster)
                         chain._seenClusters.Add(cluster)
                         remaining -= 1
-                        Dim position As Long = cluster * entrySize + info.GetMinValue()
+                        Dim position As Long = cluster * entrySize + info.GetTableOffset()
                         ' Reloads the 16 KiB window whenever the whole entry does not fit inside
                         ' it.
                         If position < cacheStart Or position > cacheStart + 16384 - entrySize Then

@@ -9,8 +9,8 @@ Public NotInheritable Class TextureInfo
     Friend Extent As Long
     Friend Spacing As Long
     Friend Values As Long() = New Long() {}
-    Private minValue As Long
-    Private maxValue As Long
+    Private tableOffset As Long
+    Private rootCluster As Long
 
     Public Sub New()
     End Sub
@@ -32,8 +32,8 @@ Public NotInheritable Class TextureInfo
             End If
         End If
 
-        SetMinValue(source.GetMinValue())
-        SetMaxValue(source.GetMaxValue())
+        SetTableOffset(source.GetTableOffset())
+        SetRootCluster(source.GetRootCluster())
     End Sub
 
     Friend Function GetBitDepth() As Integer
@@ -44,20 +44,20 @@ Public NotInheritable Class TextureInfo
         bitDepth = value
     End Sub
 
-    Friend Function GetMinValue() As Long
-        Return minValue
+    Friend Function GetTableOffset() As Long
+        Return tableOffset
     End Function
 
-    Friend Sub SetMinValue(value As Long)
-        minValue = value
+    Friend Sub SetTableOffset(value As Long)
+        tableOffset = value
     End Sub
 
-    Friend Function GetMaxValue() As Long
-        Return maxValue
+    Friend Function GetRootCluster() As Long
+        Return rootCluster
     End Function
 
-    Friend Sub SetMaxValue(value As Long)
-        maxValue = value
+    Friend Sub SetRootCluster(value As Long)
+        rootCluster = value
     End Sub
 
     Friend Overrides Sub Serialize()
@@ -146,7 +146,7 @@ Public NotInheritable Class TextureInfo
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, items.Length * 8)
         End If
 
-        number = GetMinValue()
+        number = GetTableOffset()
         BinaryIo.Buffer(0) = CByte(number And 255L)
         BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
         BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
@@ -157,7 +157,7 @@ Public NotInheritable Class TextureInfo
         BinaryIo.Buffer(7) = CByte((number >> 56) And 255L)
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-        number = GetMaxValue()
+        number = GetRootCluster()
         BinaryIo.Buffer(0) = CByte(number And 255L)
         BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
         BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
@@ -218,9 +218,9 @@ Public NotInheritable Class TextureInfo
         End If
 
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-        SetMinValue(BitConverter.ToInt64(BinaryIo.Buffer, 0))
+        SetTableOffset(BitConverter.ToInt64(BinaryIo.Buffer, 0))
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-        SetMaxValue(BitConverter.ToInt64(BinaryIo.Buffer, 0))
+        SetRootCluster(BitConverter.ToInt64(BinaryIo.Buffer, 0))
     End Sub
 
     Friend Overrides Function GetName() As String
@@ -249,7 +249,7 @@ Public NotInheritable Class TextureInfo
     End Function
 
     Public Overrides Function ToString() As String
-        Return String.Format(StringResolver.Lookup(-2108078145), GetBytesPerSector(), GetClusterSize(), GetMinValue(), GetMaxValue(), BaseOffset)
+        Return String.Format(StringResolver.Lookup(-2108078145), GetBytesPerSector(), GetClusterSize(), GetTableOffset(), GetRootCluster(), BaseOffset)
     End Function
 
 End Class

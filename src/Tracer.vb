@@ -58,10 +58,10 @@ Public NotInheritable Class Tracer
         info.SetBitDepth(If(clusters < 65525, 16, 32))
         info.SetBytesPerSector(bytesPerSector)
         info.SetSectorsPerCluster(sectorsPerCluster)
-        info.SetMinValue(bytesPerSector * reservedSectors)
+        info.SetTableOffset(bytesPerSector * reservedSectors)
         info.BaseOffset = dataStart - 2L * info.GetClusterSize()
         If info.GetBitDepth() = 32 Then
-            info.SetMaxValue(BitConverter.ToUInt32(buffer, 44))
+            info.SetRootCluster(BitConverter.ToUInt32(buffer, 44))
         Else
             ' The root directory lies before the clusters: each entry's place, taken down to the
             ' cluster grid as the FAT stage takes a found entry, maps to the root.
@@ -102,9 +102,9 @@ Public NotInheritable Class Tracer
                 Dim info As New TextureInfo With {.Format = StringResolver.Lookup(-2108073853)}
                 info.SetBytesPerSector(1L << buffer(start + 108))
                 info.SetSectorsPerCluster(1L << buffer(start + 109))
-                info.SetMinValue(BitConverter.ToUInt32(buffer, start + 80) * info.GetBytesPerSector())
+                info.SetTableOffset(BitConverter.ToUInt32(buffer, start + 80) * info.GetBytesPerSector())
                 info.BaseOffset = BitConverter.ToUInt32(buffer, start + 88) * info.GetBytesPerSector() - 2L * info.GetClusterSize()
-                info.SetMaxValue(BitConverter.ToUInt32(buffer, start + 96))
+                info.SetRootCluster(BitConverter.ToUInt32(buffer, start + 96))
                 Return info
             End If
         Next
