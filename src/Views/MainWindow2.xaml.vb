@@ -215,8 +215,8 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
 
         ' Removal is queued so it runs after this handler and can wait for BeginClose to finish.
         Dispatcher.BeginInvoke(New Action(Of TabEntry)(
-        Sub(ctb As TabEntry)
-            RemoveClosedTab(ctb)
+        Sub(closedTab As TabEntry)
+            RemoveClosedTab(closedTab)
         End Sub), CType(tab, Object))
     End Sub
     ''' <summary>
