@@ -120,14 +120,14 @@ Module TraceLog
         Trace.Listeners.Insert(0, New ThrowingTraceListener())
     End Sub
 
-    Friend Sub WriteToFile(heading As String, Optional messageObject As Object = Nothing, Optional Z As Object = Nothing, Optional AA As Object = Nothing, Optional AB As Object = Nothing, Optional AC As Object = Nothing, Optional AD As Object = Nothing, Optional AE As Object = Nothing, Optional AF As Object = Nothing, Optional AG As Object = Nothing, Optional AH As Object = Nothing)
+    Friend Sub WriteToFile(heading As String, Optional messageObject As Object = Nothing, Optional arg1 As Object = Nothing, Optional arg2 As Object = Nothing, Optional arg3 As Object = Nothing, Optional arg4 As Object = Nothing, Optional arg5 As Object = Nothing, Optional arg6 As Object = Nothing, Optional arg7 As Object = Nothing, Optional arg8 As Object = Nothing, Optional arg9 As Object = Nothing)
         ' Returns silently without a log file, and any write error is swallowed, so logging never
         ' throws into the caller. WriteLock serializes writers.
         If Not IsLogging Then Return
 
         Try
             SyncLock WriteLock
-                LogWriter.WriteLine(FormatMessage(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH))
+                LogWriter.WriteLine(FormatMessage(heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9))
             End SyncLock
         Catch
         End Try
@@ -145,13 +145,13 @@ Module TraceLog
         ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "A=ApRT:VUk", New Object() {text})
     End Sub
 
-    Friend Sub LogPrefixed(heading As String, messageObject As Object, Z As Object, AA As Object, AB As Object, AC As Object, AD As Object, AE As Object, AF As Object, AG As Object, AH As Object)
+    Friend Sub LogPrefixed(heading As String, messageObject As Object, arg1 As Object, arg2 As Object, arg3 As Object, arg4 As Object, arg5 As Object, arg6 As Object, arg7 As Object, arg8 As Object, arg9 As Object)
         ' The prefix becomes part of the format string, so any braces it contains count as format
         ' items.
-        Dim line As String = FormatMessage(StringResolver.Lookup(-2108060746) + heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+        Dim line As String = FormatMessage(StringResolver.Lookup(-2108060746) + heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
 
         Try
-            WriteToFile(StringResolver.Lookup(-2108060746) + heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+            WriteToFile(StringResolver.Lookup(-2108060746) + heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
         Catch
         End Try
 
@@ -160,13 +160,13 @@ Module TraceLog
         End SyncLock
     End Sub
 
-    Friend Sub LogMessage(heading As String, Optional messageObject As Object = Nothing, Optional Z As Object = Nothing, Optional AA As Object = Nothing, Optional AB As Object = Nothing, Optional AC As Object = Nothing, Optional AD As Object = Nothing, Optional AE As Object = Nothing, Optional AF As Object = Nothing, Optional AG As Object = Nothing, Optional AH As Object = Nothing)
+    Friend Sub LogMessage(heading As String, Optional messageObject As Object = Nothing, Optional arg1 As Object = Nothing, Optional arg2 As Object = Nothing, Optional arg3 As Object = Nothing, Optional arg4 As Object = Nothing, Optional arg5 As Object = Nothing, Optional arg6 As Object = Nothing, Optional arg7 As Object = Nothing, Optional arg8 As Object = Nothing, Optional arg9 As Object = Nothing)
         ' The file copy is formatted again inside WriteToFile, so its elapsed time and memory
         ' figure can differ slightly from the buffered copy.
-        Dim line As String = FormatMessage(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+        Dim line As String = FormatMessage(heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
 
         Try
-            WriteToFile(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+            WriteToFile(heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
         Catch
         End Try
 
@@ -175,13 +175,13 @@ Module TraceLog
         End SyncLock
     End Sub
 
-    Friend Sub LogOnce(heading As String, messageObject As Object, Z As Object, AA As Object, AB As Object, AC As Object, AD As Object, AE As Object, AF As Object, AG As Object, AH As Object)
-        Dim line As String = FormatMessage(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+    Friend Sub LogOnce(heading As String, messageObject As Object, arg1 As Object, arg2 As Object, arg3 As Object, arg4 As Object, arg5 As Object, arg6 As Object, arg7 As Object, arg8 As Object, arg9 As Object)
+        Dim line As String = FormatMessage(heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
 
         ' The duplicate key is the formatted message without the timestamp prefix.
         Dim key As String
         Try
-            key = String.Format(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+            key = String.Format(heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
         Catch
             key = line
         End Try
@@ -194,7 +194,7 @@ Module TraceLog
         If isNew Then
 
             Try
-                WriteToFile(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+                WriteToFile(heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
             Catch
             End Try
 
@@ -208,7 +208,7 @@ Module TraceLog
     ''' heading is a composite format string taking up to eleven arguments, {0} to {10}. A bad
     ''' format returns a line describing the error instead of throwing.
     ''' </summary>
-    Private Function FormatMessage(heading As String, messageObject As Object, Z As Object, AA As Object, AB As Object, AC As Object, AD As Object, AE As Object, AF As Object, AG As Object, AH As Object) As String
+    Private Function FormatMessage(heading As String, messageObject As Object, arg1 As Object, arg2 As Object, arg3 As Object, arg4 As Object, arg5 As Object, arg6 As Object, arg7 As Object, arg8 As Object, arg9 As Object) As String
 
         Try
             Dim now As Date = Date.Now
@@ -222,7 +222,7 @@ Module TraceLog
                 prefix = String.Format(StringResolver.Lookup(-2108060795), elapsed.Days, elapsed.Hours, elapsed.Minutes, elapsed.Seconds, elapsed.Milliseconds, SizeFormatter.FormatSize(GC.GetTotalMemory(False)))
             End If
 
-            Dim text As String = String.Format(heading, messageObject, Z, AA, AB, AC, AD, AE, AF, AG, AH)
+            Dim text As String = String.Format(heading, messageObject, arg1, arg2, arg3, arg4, arg5, arg6, arg7, arg8, arg9)
             Return prefix + text
         Catch ex As Exception
             Return String.Format(StringResolver.Lookup(-2108061066), ex.Message, heading, ex.StackTrace)
