@@ -278,9 +278,9 @@ Public Class FolderNode
     ''' Order: name ascending by ordinal comparison, then larger timestamp first, then larger
     ''' first-entry size first. Groups that tie on name and timestamp need at least one entry.
     ''' </summary>
-    Friend Shared Sub SortFiles(ByVal ms As List(Of ArchiveFolder))
-        If ms Is Nothing OrElse ms.Count < 2 Then Return
-        ms.Sort(Function(x As ArchiveFolder, y As ArchiveFolder) As Integer
+    Friend Shared Sub SortFiles(ByVal files As List(Of ArchiveFolder))
+        If files Is Nothing OrElse files.Count < 2 Then Return
+        files.Sort(Function(x As ArchiveFolder, y As ArchiveFolder) As Integer
                     Dim cmp As Integer = String.CompareOrdinal(x.GetName(), y.GetName())
                     If cmp <> 0 Then Return cmp
                     ' For example, timestamps 10 (x) and 20 (y) give 20 - 10 = 10, sign +1, so y
