@@ -362,8 +362,8 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
             closingEntry = CloseTabs(i)
             closingEntry.BeginClose()
             Dispatcher.BeginInvoke(New Action(Of TabEntry)(
-                Sub(ctb As TabEntry)
-                    RemoveClosedTab(ctb)
+                Sub(closedTab As TabEntry)
+                    RemoveClosedTab(closedTab)
                 End Sub), CType(closingEntry, Object))
         Next
 
