@@ -9,7 +9,7 @@ Partial Public NotInheritable Class BlockMerger
     Private Shared DefaultOptions As ScanOptions
     ''' <summary>Powers of two from 512 bytes to 1 MiB: the sector sizes a volume may use.</summary>
     Private Shared SectorSizes As Long()
-    Private Shared ReadOnly nls As IComparer(Of ExtentRecord) = Comparer(Of ExtentRecord).Create(Function(first, second) first.Begin2.CompareTo(second.Begin2))
+    Private Shared ReadOnly BeginComparer As IComparer(Of ExtentRecord) = Comparer(Of ExtentRecord).Create(Function(first, second) first.Begin2.CompareTo(second.Begin2))
 
     Private _checksumRecords As PagedSwapArray(Of ChecksumRecord)()
     Private _headerCache As BlockHeader()
@@ -344,23 +344,23 @@ Partial Public NotInheritable Class BlockMerger
         End Sub
     End Class
 
-    ''' <summary>A name in a folder: nsr the name, nsq the folder's object id.</summary>
+    ''' <summary>A name in a folder: Name the name, ParentId the folder's object id.</summary>
     Friend NotInheritable Class DirEntry
         Friend Generation As Long
-        Friend nsr As String
-        Friend nsq As Long
+        Friend Name As String
+        Friend ParentId As Long
 
         Public Sub New(generation As Long, name As String, parentId As Long)
             Me.Generation = generation
-            nsr = name
-            nsq = parentId
+            Me.Name = name
+            Me.ParentId = parentId
         End Sub
 
         Friend Sub Serialize()
             Dim writer As New IO.BinaryWriter(BinaryIo.Output)
             writer.Write(Generation)
-            writer.Write(nsq)
-            writer.Write(nsr)
+            writer.Write(ParentId)
+            writer.Write(Name)
             writer.Flush()
         End Sub
 
@@ -458,39 +458,39 @@ Partial Public NotInheritable Class BlockMerger
     Partial Private NotInheritable Class DeviceEntry
         ''' <summary>The id of the file system (its ArrayGeometry) the file was found in.</summary>
         Friend Position As Guid
-        Private oeq As Dictionary(Of Integer, avf)
+        Private _openVersions As Dictionary(Of Integer, OpenedVersion)
 
         ''' <summary>Serves the reads a read of a version queued; counts the bytes no device gave.</summary>
-        Private Shared Function Complete(result As avh) As Views.ArchiveFolder.SelectionState
+        Private Shared Function Complete(result As ReadResult) As Views.ArchiveFolder.SelectionState
             Dim state As New Views.ArchiveFolder.SelectionState()
-            For Each request As avg In result.ofb
-                request.oew.FlushItems(request.oev)
-                If Not request.oew.IsItemDone(request.oev) Then state.MissingBytes += request.Length
-                request.oew.ReturnItem(request.oev)
+            For Each request As QueuedRead In result.Requests
+                request.Device.FlushItems(request.Item)
+                If Not request.Device.IsItemDone(request.Item) Then state.MissingBytes += request.Length
+                request.Device.ReturnItem(request.Item)
             Next
             Return state
         End Function
     End Class
 
     ''' <summary>An open version: its file system, size and runs, gaps filled.</summary>
-    Friend NotInheritable Class avf
-        Friend oer As ArrayGeometry
-        Friend oet As Long
-        Friend oes As List(Of ExtentRecord)
+    Friend NotInheritable Class OpenedVersion
+        Friend Geometry As ArrayGeometry
+        Friend Size As Long
+        Friend Runs As List(Of ExtentRecord)
     End Class
 
     ''' <summary>A queued read of a run: the device, its pooled request and the codec.</summary>
-    Friend NotInheritable Class avg
+    Friend NotInheritable Class QueuedRead
         Friend Length As Long
-        Friend oex As CodecKind
-        Friend oew As StorageDevice2
-        Friend oev As StorageDevice2.PooledItem
+        Friend Codec As CodecKind
+        Friend Device As StorageDevice2
+        Friend Item As StorageDevice2.PooledItem
     End Class
 
     ''' <summary>What a read of a version queued, and the probe its run search uses.</summary>
-    Friend NotInheritable Class avh
-        Friend ReadOnly ofc As New ExtentRecord(0L, BlockFlag.Regular)
-        Friend ReadOnly ofb As New List(Of avg)
+    Friend NotInheritable Class ReadResult
+        Friend ReadOnly Probe As New ExtentRecord(0L, BlockFlag.Regular)
+        Friend ReadOnly Requests As New List(Of QueuedRead)
     End Class
 
     ''' <summary>One Btrfs file system found on the drives, by its fsid.</summary>
@@ -699,16 +699,16 @@ Partial Public NotInheritable Class BlockMerger
             Dim name As DirEntry = Nothing
             Dim parent As ReadCursor = Nothing
             If Names.TryGetValue(objectId, name) Then
-                If name.nsq = 256 Then
+                If name.ParentId = 256 Then
                     parent = Context.Results(TreeId)
                 Else
-                    Nodes.TryGetValue(name.nsq, parent)
+                    Nodes.TryGetValue(name.ParentId, parent)
                 End If
             End If
             If parent Is Nothing Then parent = Context.Mirrors(TreeId)
 
             Dim file As New DeviceEntry(Context.Owner, Context.Target)
-            file.SetName(If(name IsNot Nothing, name.nsr, String.Format(StringResolver.Lookup(-2108090999), objectId)))
+            file.SetName(If(name IsNot Nothing, name.Name, String.Format(StringResolver.Lookup(-2108090999), objectId)))
             Dim mapping As New ChunkMapping(file)
             mapping.Key2 = TreeId
             mapping.SubKey = objectId

@@ -120,10 +120,10 @@ Partial Friend NotInheritable Class ByteMaskFilter
         Return StorageDevice2.DiskKind.RawImage
     End Function
 
-    Friend Overrides Sub PopulateListView(ByVal plv As System.Windows.Forms.ListView)
+    Friend Overrides Sub PopulateListView(ByVal listView As System.Windows.Forms.ListView)
         Dim args As Object() = New Object(1) {}
         args(0) = Me
-        args(1) = plv
+        args(1) = listView
         ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "Gab%fT:VVR", args)
     End Sub
 
@@ -229,8 +229,8 @@ Partial Friend NotInheritable Class ByteMaskFilter
                 Dim bytesReturned As UInteger
                 Dim req As IoControlRequest
                 req = Nothing
-                req.tpi = rangeOffset
-                req.tpj = rangeLength
+                req.FileOffset = rangeOffset
+                req.Length = rangeLength
 
                 inBufferSize = Marshal.SizeOf(Of IoControlRequest)()
                 inBuffer = Marshal.AllocHGlobal(inBufferSize)
@@ -286,8 +286,8 @@ Partial Friend NotInheritable Class ByteMaskFilter
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)>
     Private Structure IoControlRequest
-        Friend tpi As Long
-        Friend tpj As Long
+        Friend FileOffset As Long
+        Friend Length As Long
     End Structure
 
 End Class

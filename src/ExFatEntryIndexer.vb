@@ -35,7 +35,7 @@ Friend NotInheritable Class ExFatEntryIndexer
 
         If volume Is Nothing Then
             Dim info As New TextureInfo()
-            info.prr(512L)
+            info.SetBytesPerSector(512L)
             _volume = info
         Else
             _volume = New TextureInfo(volume)
@@ -75,7 +75,7 @@ Friend NotInheritable Class ExFatEntryIndexer
 
         CheckClusterAlignment()
 
-        If _volume.GetMinValue() = 0L Then
+        If _volume.GetTableOffset() = 0L Then
             ScanDiskForClusters(False)
         End If
 
@@ -236,7 +236,7 @@ Friend NotInheritable Class ExFatEntryIndexer
         If chars(0) = 0 Then Return False
 
         For i As Integer = 0 To chars.Length - 1
-            If _validNameChars(chars(i)) Then Return False
+            If _forbiddenNameChars(chars(i)) Then Return False
         Next
 
         For i As Integer = 1 To 15
@@ -348,8 +348,8 @@ Friend NotInheritable Class ExFatEntryIndexer
     Private Sub RebuildChain(start As Long, state As EntryState, secondaryCount As Integer)
         chainBytes = (secondaryCount + 1) * 32
 
-        Dim heapOffset As Long = _volume.prn
-        Dim clusterSize As Long = _volume.GetScaledTimestamp()
+        Dim heapOffset As Long = _volume.BaseOffset
+        Dim clusterSize As Long = _volume.GetClusterSize()
         Dim value As Long = start
         Dim reference As Long = heapOffset
 
@@ -390,7 +390,7 @@ Friend NotInheritable Class ExFatEntryIndexer
             For Each pair As KeyValuePair(Of Long, EntryState) In entryStates
                 ' A tail candidate begins at a cluster start with the given state and is followed
                 ' by remainderEntries - 1 name entries.
-                If pair.Value = state AndAlso pair.Key Mod _volume.GetScaledTimestamp() = _volume.prn Mod _volume.GetScaledTimestamp() Then
+                If pair.Value = state AndAlso pair.Key Mod _volume.GetClusterSize() = _volume.BaseOffset Mod _volume.GetClusterSize() Then
                     Dim matches As Boolean = True
                     For i As Integer = 1 To remainderEntries - 1
                         Dim key As Long = pair.Key + i * 32
@@ -529,7 +529,7 @@ Friend NotInheritable Class ExFatEntryIndexer
         For Each pair As KeyValuePair(Of Long, EntryState) In entryStates
             ' Only entries at cluster starts can be the tail of a split set, so only those
             ' clusters are read.
-            If pair.Key Mod _volume.GetScaledTimestamp() = _volume.prn Mod _volume.GetScaledTimestamp() Then
+            If pair.Key Mod _volume.GetClusterSize() = _volume.BaseOffset Mod _volume.GetClusterSize() Then
                 If pair.Value = EntryState.Name OrElse pair.Value = EntryState.Stream Then
                     Dim data(607) As Byte
                     clusterData.Add(pair.Key, data)
@@ -546,29 +546,29 @@ Friend NotInheritable Class ExFatEntryIndexer
         ' SetIdle runs first so the volume geometry used below is settled.
         SetIdle(True)
 
-        If _volume.GetMaxValue() > 0L AndAlso _volume.GetMinValue() > 0L Then
-            _zeroCluster = _volume.prn + _volume.GetScaledTimestamp() * _volume.GetMaxValue()
+        If _volume.GetRootCluster() > 0L AndAlso _volume.GetTableOffset() > 0L Then
+            _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetRootCluster()
             LoadCachedNodes()
         End If
 
         TraceLog.LogMessage(StringResolver.Lookup(-2108072693), _volume, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         ' Cluster size 0 would make the alignment arithmetic divide by zero.
-        If _volume.GetScaledTimestamp() = 0L Then
+        If _volume.GetClusterSize() = 0L Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108072459), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Return
         End If
 
         ' Entries before the heap offset are dropped.
         For Each key As Long In chainInfos.Keys
-            If key < _volume.prn Then
+            If key < _volume.BaseOffset Then
                 completedChains.Add(key)
             End If
         Next
         ApplyRemovals()
 
         For Each key As Long In entryStates.Keys
-            If key < _volume.prn Then
+            If key < _volume.BaseOffset Then
                 pendingRemovals.Add(key)
             End If
         Next

@@ -40,7 +40,7 @@ Partial Friend NotInheritable Class FatVolume
     ''' <summary>
     ''' Indexed by raw byte: True for a byte that a short name may hold.
     ''' </summary>
-    Private Shared Shadows _validNameChars(255) As Boolean
+    Private Shared _validNameChars(255) As Boolean
 
     Shared Sub New()
         InvokeHostScript(StringResolver.Lookup(-2108079131))
@@ -67,8 +67,8 @@ Partial Friend NotInheritable Class FatVolume
     ''' value falls back to the current culture's OEM code page. An unsupported number makes
     ''' GetEncoding throw.
     ''' </summary>
-    Public Sub New(volume As HostContext, reader As StorageDevice2, clusterBase As Integer, oemFields As TextureInfo)
-        MyBase.New(volume, reader, clusterBase)
+    Public Sub New(host As HostContext, device As StorageDevice2, depth As Integer, oemFields As TextureInfo)
+        MyBase.New(host, device, depth)
         Dim sectionName As String = StringResolver.Lookup(-2108079322)
         Dim keyName As String = StringResolver.Lookup(-2108079320)
         Dim defaultCodePage As Integer = Globalization.CultureInfo.CurrentCulture.TextInfo.OEMCodePage
@@ -99,7 +99,7 @@ Partial Friend NotInheritable Class FatVolume
         ' limit.
         If oemFields Is Nothing Then
             Dim info As New TextureInfo()
-            info.prr(512)
+            info.SetBytesPerSector(512)
             info.SetBitDepth(0)
             _volume = info
         Else
@@ -289,7 +289,7 @@ Partial Friend NotInheritable Class FatVolume
                 Exit Do
             End If
             processedEntries.Add(nextEntry)
-            entryBase = nextEntry * _volume.GetElementSize() + _volume.GetMinValue()
+            entryBase = nextEntry * _volume.GetElementSize() + _volume.GetTableOffset()
             _scope.TryReadCached(entryBase, sectorBuf, sectorBuf.Length, 0, 0)
             If _volume.GetElementSize() = 2 Then
                 nextEntry = BitConverter.ToUInt16(sectorBuf, 0)
@@ -362,7 +362,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim previousEntry As Long = -1
         For Each x In _startClusters
             Dim currentEntry As Long = x.Key
-            Dim branchStart As Long = AlignDown(currentEntry, _volume.prn, _volume.GetScaledTimestamp())
+            Dim branchStart As Long = AlignDown(currentEntry, _volume.BaseOffset, _volume.GetClusterSize())
             ' Keys arrive sorted, so the previousEntry test drops repeats within a run;
             ' ContainsKey catches the rest.
             If (branchStart - GetPartitionStart()) \ GetClusterSize() >= 2 AndAlso branchStart <> previousEntry AndAlso Not _candidates.ContainsKey(branchStart) Then
@@ -427,18 +427,18 @@ Partial Friend NotInheritable Class FatVolume
         ' And 3071 = 2048.
         If (clusterSize And (clusterSize - 1)) <> 0 Then
             TraceLog.WriteToFile(StringResolver.Lookup(-2108078708), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _volume.SetTimestamp(0)
+            _volume.SetSectorsPerCluster(0)
         End If
         If GetClusterSize() > 0 Then
             ClassifyCandidateClusters()
-            If (_volume.GetBitDepth() = 16 Or _volume.GetMaxValue() > 0) AndAlso _volume.GetMinValue() > 0 Then
-                _zeroCluster = _volume.prn + _volume.GetScaledTimestamp() * _volume.GetMaxValue()
+            If (_volume.GetBitDepth() = 16 Or _volume.GetRootCluster() > 0) AndAlso _volume.GetTableOffset() > 0 Then
+                _zeroCluster = _volume.BaseOffset + _volume.GetClusterSize() * _volume.GetRootCluster()
                 LoadCachedNodes()
             End If
             ' Deleted names get their first character and checksum back before any pass matches
             ' fragments by checksum.
             RestoreDeletedNames()
-            If _volume.GetMinValue() > 0 Then
+            If _volume.GetTableOffset() > 0 Then
                 FollowPendingChains()
             End If
             ' The passes run in a set order. Complete records go first; a lone short entry at a
@@ -591,23 +591,23 @@ Partial Friend NotInheritable Class FatVolume
     ''' ... because a deleted fragment's sequence byte 0xE5 reads as ordinal 0xE5 And &amp;H1F = 5.
     ''' Both types are classes, so the changes reach the stored objects.
     ''' </summary>
-    Private Sub RestoreFirstCharacter(deBranchStart As Long, ByVal sd As DirectoryEntryInfo)
+    Private Sub RestoreFirstCharacter(deBranchStart As Long, ByVal shortEntry As DirectoryEntryInfo)
         Dim foundEntry As ClusterSlot = Nothing
         Dim offsetInClusters As Integer = 1
 
         Dim deEntry = deBranchStart - 32
         If (Not _clusterSlots.TryGetValue(deEntry, foundEntry)) OrElse (Not foundEntry.HasLongName) Then
-            sd.ShortName(0) = AscW("_"c)
+            shortEntry.ShortName(0) = AscW("_"c)
             Return
         End If
 
-        sd.ShortName(0) = ToUpperAscii(foundEntry.FirstCharacter)
-        Dim deFatFilenameTimeHash As Byte = ShortNameChecksum(sd.ShortName, 0)
+        shortEntry.ShortName(0) = ToUpperAscii(foundEntry.FirstCharacter)
+        Dim deFatFilenameTimeHash As Byte = ShortNameChecksum(shortEntry.ShortName, 0)
         If foundEntry.NameChecksum <> deFatFilenameTimeHash Then
-            sd.ShortName(0) = AscW("_"c)
+            shortEntry.ShortName(0) = AscW("_"c)
             Return
         End If
-        sd.Checksum = deFatFilenameTimeHash
+        shortEntry.Checksum = deFatFilenameTimeHash
 
         Do
             foundEntry.Ordinal2 = offsetInClusters
@@ -628,7 +628,7 @@ Partial Friend NotInheritable Class FatVolume
     ''' fragments matched. With recoverRoot False nothing is removed, so later passes still see the
     ''' entries.
     ''' </summary>
-    Private Sub ProcessEntries(pnk As ReadSectorCallback, findTombs As Boolean, recoverRoot As Boolean)
+    Private Sub ProcessEntries(callback As ReadSectorCallback, findTombs As Boolean, recoverRoot As Boolean)
         Dim foundBranches As New List(Of Long)
         For Each x In _entries
             Dim deBranchStart As Long = x.Key
@@ -675,7 +675,7 @@ Partial Friend NotInheritable Class FatVolume
             Dim newBranch() As Byte = BufferPool.RentBuffer(CInt(recordSz))
 
             _scope.TryReadCached(deBranchStart - offsetInBlocks * 32, newBranch, recordSz, 0, 0)
-            pnk.Invoke(deBranchStart, newBranch, CInt(recordSz), offsetInBlocks)
+            callback.Invoke(deBranchStart, newBranch, CInt(recordSz), offsetInBlocks)
             BufferPool.ReturnBuffer(newBranch)
 
             If recoverRoot Then
@@ -698,14 +698,14 @@ Partial Friend NotInheritable Class FatVolume
         If Not CanRead() Then
             If GetClusterSize() = 0 Then
                 TraceLog.LogMessage(StringResolver.Lookup(-2108079036), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                _volume.prr(512)
-                _volume.SetTimestamp(1)
+                _volume.SetBytesPerSector(512)
+                _volume.SetSectorsPerCluster(1)
             End If
             ' This pass does not remove entries, so ReportStatus still finds them.
             ProcessEntries(AddressOf RegisterEntryName, True, False)
             CheckClusterAlignment()
         End If
-        If _volume.GetMinValue() = 0 Then
+        If _volume.GetTableOffset() = 0 Then
             ScanDiskForClusters(True)
         End If
         TraceLog.LogMessage(StringResolver.Lookup(-2108079049), callStack.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -995,7 +995,7 @@ Partial Friend NotInheritable Class FatVolume
                 End If
                 Return False
             End If
-            If FatVolumeBase._validNameChars(_nameUnits(i)) Then
+            If FatVolumeBase._forbiddenNameChars(_nameUnits(i)) Then
                 Return False
             End If
         Next

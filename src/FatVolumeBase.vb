@@ -20,7 +20,7 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' </summary>
     Protected _clusterNodes As New Dictionary(Of Long, FolderNode), _pendingEntries As New Dictionary(Of Long, FatFileEntry)
     Protected _zeroCluster As Long
-    Protected Shared _validNameChars As Boolean()
+    Protected Shared _forbiddenNameChars As Boolean()
     Protected _extensionCounts As New Dictionary(Of String, Integer), _extensionClusters As New Dictionary(Of String, List(Of Long))
     Private _currentOffsets As List(Of Long) = Nothing
     Private _currentPaths As List(Of Long) = Nothing
@@ -65,48 +65,48 @@ Partial Friend MustInherit Class FatVolumeBase
     End Function
 
     Protected Function GetClusterSize() As Long
-        Return _volume.GetScaledTimestamp()
+        Return _volume.GetClusterSize()
     End Function
     Protected Function GetPartitionStart() As Long
-        Return _volume.prn
+        Return _volume.BaseOffset
     End Function
     Shared Sub New()
         'windows ei hyväksy nimessä kielletyjä :<>"/\|?* tai ascii-ohjausmerkkejä.
-        _validNameChars = New Boolean(65535) {}
+        _forbiddenNameChars = New Boolean(65535) {}
         ' Code 0 is not marked. The 65536-entry table lets any Char index it directly.
         For i = 1 To 31
-            _validNameChars(i) = True
+            _forbiddenNameChars(i) = True
         Next
-        _validNameChars(Asc(""""c)) = True
-        _validNameChars(Asc("*"c)) = True
-        _validNameChars(Asc("/"c)) = True
-        _validNameChars(Asc(":"c)) = True
-        _validNameChars(Asc("<"c)) = True
-        _validNameChars(Asc(">"c)) = True
-        _validNameChars(Asc("?"c)) = True
-        _validNameChars(Asc("\"c)) = True
-        _validNameChars(Asc("|"c)) = True
+        _forbiddenNameChars(Asc(""""c)) = True
+        _forbiddenNameChars(Asc("*"c)) = True
+        _forbiddenNameChars(Asc("/"c)) = True
+        _forbiddenNameChars(Asc(":"c)) = True
+        _forbiddenNameChars(Asc("<"c)) = True
+        _forbiddenNameChars(Asc(">"c)) = True
+        _forbiddenNameChars(Asc("?"c)) = True
+        _forbiddenNameChars(Asc("\"c)) = True
+        _forbiddenNameChars(Asc("|"c)) = True
     End Sub
 
     Friend Overrides Sub Submit(buffer As TimeConversion.PinnedScanBuffer)
         ReadEntry(buffer)
     End Sub
 
-    Protected Shared Function DecodeDateTime(lhr As UInteger, imm As Integer) As Date
+    Protected Shared Function DecodeDateTime(dosDateTime As UInteger, centiseconds As Integer) As Date
         Dim rezult As Date
         ' The low 16 bits hold the time: seconds/2 in bits 0-4, minutes in 5-10, hours in 11-15.
         ' The high 16 bits hold the date: day in 16-20, month in 21-24, years since 1980 from bit
         ' 25.
-        Dim lhp As Integer = lhr And 31
-        Dim lhq As Integer = (lhr >> 5) And 63
-        Dim lho As Integer = (lhr >> 11) And 31
-        Dim lhn As Integer = (lhr >> 16) And 31
-        Dim lhm As Integer = (lhr >> 21) And 15
-        Dim lhj As Integer = CInt(lhr >> 25) + 1980
+        Dim lhp As Integer = dosDateTime And 31
+        Dim lhq As Integer = (dosDateTime >> 5) And 63
+        Dim lho As Integer = (dosDateTime >> 11) And 31
+        Dim lhn As Integer = (dosDateTime >> 16) And 31
+        Dim lhm As Integer = (dosDateTime >> 21) And 15
+        Dim lhj As Integer = CInt(dosDateTime >> 25) + 1980
         Try
-            ' imm counts 10 ms steps added to the even second, so 150 adds 1.5 s. Month 0, day 0
+            ' centiseconds counts 10 ms steps added to the even second, so 150 adds 1.5 s. Month 0, day 0
             ' or a day past the month's end throws, and the result is then New Date(0).
-            rezult = New Date(lhj, lhm, lhn, lho, lhq, lhp * 2).AddMilliseconds(imm * 10)
+            rezult = New Date(lhj, lhm, lhn, lho, lhq, lhp * 2).AddMilliseconds(centiseconds * 10)
         Catch ex2 As ArgumentOutOfRangeException
             rezult = New Date(0)
         End Try
@@ -114,15 +114,15 @@ Partial Friend MustInherit Class FatVolumeBase
     End Function
 
 
-    Protected Shared Function IsValidDosDateTime(lhe As UInteger) As Boolean
-        Dim lhf As Integer = lhe And 31
-        Dim lhb As Integer = (lhe >> 5) And 63
-        Dim lgx As Integer = (lhe >> 11) And 31
-        Dim lgu As Integer = (lhe >> 16) And 31
-        Dim lgq As Integer = (lhe >> 21) And 15
+    Protected Shared Function IsValidDosDateTime(dosDateTime As UInteger) As Boolean
+        Dim lhf As Integer = dosDateTime And 31
+        Dim lhb As Integer = (dosDateTime >> 5) And 63
+        Dim lgx As Integer = (dosDateTime >> 11) And 31
+        Dim lgu As Integer = (dosDateTime >> 16) And 31
+        Dim lgq As Integer = (dosDateTime >> 21) And 15
 
         ' Together with the month check below, every value whose year field is 0 returns False.
-        If (lhe >> 25) = 0 Then
+        If (dosDateTime >> 25) = 0 Then
             If lhf > 0 Then Return False
             If lhb > 0 Then Return False
             If lgx > 0 Then Return False
@@ -144,7 +144,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each d In _extensionClusters.Values
             ops += d.Count
         Next
-        For Each d In GetHost().qvm(GetDepth()).gru.Values
+        For Each d In GetHost().RawStages(GetDepth()).PositionsByExtension.Values
             knownOps += d.Count
         Next
         TraceLog.LogMessage(StringResolver.Lookup(-2108047651), knownOps, ops, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -173,9 +173,9 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim bestVoffset As Long
         Dim matches As New SplitDictionary(Of CacheKey, Long)
         For Each extension As String In _extensionClusters.Keys
-            If GetHost().qvm(GetDepth()).gru.ContainsKey(extension) Then
+            If GetHost().RawStages(GetDepth()).PositionsByExtension.ContainsKey(extension) Then
                 _currentOffsets = _extensionClusters(extension)
-                _currentPaths = GetHost().qvm(GetDepth()).gru(extension)
+                _currentPaths = GetHost().RawStages(GetDepth()).PositionsByExtension(extension)
                 If _currentOffsets.Count <> 0 AndAlso _currentPaths.Count <> 0 Then
                     ' CollectMatches reads _currentOffsets and _currentPaths. The loop over
                     ' extensions must therefore stay sequential, since each pass replaces both
@@ -203,8 +203,8 @@ Partial Friend MustInherit Class FatVolumeBase
         TraceLog.LogMessage(StringResolver.Lookup(-2108051136), matches.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         For Each match In matches
             ' Only places matched more than 3 times count. With none, the layout is left as it
-            ' was: a boot sector's stays, since its table start is set (GetMinValue above 0), and
-            ' a guessed one is dropped by storing SetTimestamp(0).
+            ' was: a boot sector's stays, since its table start is set (GetTableOffset above 0), and
+            ' a guessed one is dropped by storing SetSectorsPerCluster(0).
             If match.Value > 3 Then
 
                 i += 1
@@ -213,7 +213,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
         If i = 0 Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051159), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            If _volume.GetMinValue() = 0 Then _volume.SetTimestamp(0)
+            If _volume.GetTableOffset() = 0 Then _volume.SetSectorsPerCluster(0)
             Return
         End If
         Dim matchPaths(i - 1) As CacheKey, matchVals(i - 1) As Long
@@ -238,31 +238,31 @@ Partial Friend MustInherit Class FatVolumeBase
         Next
         bestVoffset = CLng(matchPaths(0).High)
         bestSector = If(matchPaths(0).Low <= Long.MaxValue, CLng(matchPaths(0).Low), Not CLng(Not matchPaths(0).Low))
-        If _volume.GetScaledTimestamp() <> bestVoffset OrElse _volume.prn <> bestSector Then
+        If _volume.GetClusterSize() <> bestVoffset OrElse _volume.BaseOffset <> bestSector Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051183), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetScaledTimestamp(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestSector, _volume.prn, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetClusterSize(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestSector, _volume.BaseOffset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' The stored value is the byte figure divided by 512; a cluster of 4096 bytes is
             ' stored as 8.
-            _volume.prr(512)
-            _volume.SetTimestamp(bestVoffset \ 512)
-            _volume.prn = bestSector
-            _volume.SetMinValue(0)
+            _volume.SetBytesPerSector(512)
+            _volume.SetSectorsPerCluster(bestVoffset \ 512)
+            _volume.BaseOffset = bestSector
+            _volume.SetTableOffset(0)
         Else
             TraceLog.LogMessage(StringResolver.Lookup(-2108050957), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End If
     End Sub
 
     ''' <summary>
-    ''' Finds where the allocation table starts by voting. The scan covers prn plus two clusters,
-    ''' but never more than 256 MiB (268435456) and never less than two clusters. For example, prn
-    ''' 1048576 with 32768-byte clusters scans 1114112 bytes. The 16-bit pass runs only when fakta
+    ''' Finds where the allocation table starts by voting. The scan covers BaseOffset plus two clusters,
+    ''' but never more than 256 MiB (268435456) and never less than two clusters. For example, BaseOffset
+    ''' 1048576 with 32768-byte clusters scans 1114112 bytes. The 16-bit pass runs only when includeFat16
     ''' is True.
     ''' </summary>
-    Protected Sub ScanDiskForClusters(fakta As Boolean)
+    Protected Sub ScanDiskForClusters(includeFat16 As Boolean)
         Dim haaga = New UptimeClock
-        Dim sously As Long = Math.Min(268435456L, Me._volume.prn + _volume.GetScaledTimestamp() * 2)
-        sously = Math.Max(sously, _volume.GetScaledTimestamp() * 2)
+        Dim sously As Long = Math.Min(268435456L, Me._volume.BaseOffset + _volume.GetClusterSize() * 2)
+        sously = Math.Max(sously, _volume.GetClusterSize() * 2)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.FormatSize(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 
@@ -292,15 +292,15 @@ Partial Friend MustInherit Class FatVolumeBase
                     ' 4*(value - 1). For example, a word at byte 20496 holding 5 votes for 20480.
                     ' A real table start collects many votes, while random words scatter theirs.
                     Dim start As Long = offset - 4 * (value - 1)
-                    ' Only starts that are a multiple of prq() are counted, so prq() must not
+                    ' Only starts that are a multiple of GetBytesPerSector() are counted, so GetBytesPerSector() must not
                     ' return 0.
-                    If start Mod _volume.prq() = 0 Then
+                    If start Mod _volume.GetBytesPerSector() = 0 Then
                         hits32.Add(start)
                     End If
                 End If
                 offset += 4
             Next
-            If fakta Then
+            If includeFat16 Then
                 Dim offset16 As Long = position
                 Dim count16 As Integer = CInt(chunk \ 2)
                 Buffer.BlockCopy(searchBuffer, 0, words16, 0, CInt(chunk))
@@ -310,7 +310,7 @@ Partial Friend MustInherit Class FatVolumeBase
                         ' This is the same vote with 2-byte entries: a word at byte 20490 holding
                         ' 6 votes for 20480. Values at or above &HFF00 cast no vote.
                         Dim start As Long = offset16 - 2 * (value - 1)
-                        If start Mod _volume.prq() = 0 Then
+                        If start Mod _volume.GetBytesPerSector() = 0 Then
                             hits16.Add(start)
                         End If
                     End If
@@ -343,8 +343,8 @@ Partial Friend MustInherit Class FatVolumeBase
                 minValue = Math.Min(best.FirstKey(), best.LastKey())
             End If
             TraceLog.LogMessage(StringResolver.Lookup(-2108051373), minValue, bits, best.FirstCount(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108051446), _volume.GetMinValue(), _volume.GetBitDepth(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _volume.SetMinValue(minValue)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108051446), _volume.GetTableOffset(), _volume.GetBitDepth(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            _volume.SetTableOffset(minValue)
             _volume.SetBitDepth(bits)
         End If
         TraceLog.LogMessage(StringResolver.Lookup(-2108051208), haaga.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -376,10 +376,10 @@ Partial Friend MustInherit Class FatVolumeBase
         Return local
     End Function
 
-    Protected Delegate Sub ReadSectorCallback(offzet As Long, bafer() As Byte, count As Integer, qusz As Long)
+    Protected Delegate Sub ReadSectorCallback(start As Long, buffer() As Byte, count As Integer, entryIndex As Long)
     ''' <summary>
-    ''' Names are uppercased. A whole name listed in gsc is its own key; otherwise an extension
-    ''' listed in gsd, with its dot (for example ".JPG"), becomes the key. Any other extension is
+    ''' Names are uppercased. A whole name listed in KindFileNames is its own key; otherwise an extension
+    ''' listed in KindExtensions, with its dot (for example ".JPG"), becomes the key. Any other extension is
     ''' only counted, and names without one are ignored.
     ''' </summary>
     Protected Sub RegisterExtension(name As String, offset As Long)
@@ -389,13 +389,13 @@ Partial Friend MustInherit Class FatVolumeBase
 
         Try
             tepa = tepa.ToUpperInvariant()
-            If AgTable.gsc.Contains(tepa) Then
+            If AgTable.KindFileNames.Contains(tepa) Then
                 skol = tepa
             Else
                 Dim ext As String = Path.GetExtension(tepa)
                 If String.IsNullOrWhiteSpace(ext) Then
                     skol = Nothing
-                ElseIf AgTable.gsd.Contains(ext) Then
+                ElseIf AgTable.KindExtensions.Contains(ext) Then
                     skol = ext
                 Else
                     Dim seen As Integer = 0
@@ -417,15 +417,15 @@ Partial Friend MustInherit Class FatVolumeBase
 
     End Sub
 
-    Protected Sub AddEntry(sektor As Long, puj As EntryAttributes, ysix As FatFileEntry)
+    Protected Sub AddEntry(position As Long, attributes As EntryAttributes, entry As FatFileEntry)
 
-        Dim RecordOffset As Long = sektor
-        Dim directoryVoffset As Long = (_volume.prn)
-        Dim SectorsPerRecord As Long = _volume.GetScaledTimestamp()
+        Dim RecordOffset As Long = position
+        Dim directoryVoffset As Long = (_volume.BaseOffset)
+        Dim SectorsPerRecord As Long = _volume.GetClusterSize()
 
 
         ' Snaps the sector back to the nearest position that lies a whole number of clusters from
-        ' prn, but never below prn. With prn 1000 and 512-byte clusters, sector 3000 gives
+        ' BaseOffset, but never below BaseOffset. With BaseOffset 1000 and 512-byte clusters, sector 3000 gives
         ' (3000+512-1000) Mod 512 = 464, so it maps to 2536.
         Dim remainder As Long = RecordOffset Mod SectorsPerRecord
         Dim penalty2 As Long = (directoryVoffset Mod SectorsPerRecord)
@@ -449,7 +449,7 @@ Partial Friend MustInherit Class FatVolumeBase
             nam_t = CreateRoot()
         ElseIf Not _clusterNodes.TryGetValue(astral, nam_t) Then
             nam_t = New FolderNode(Me) : nam_t.SetName(astral.ToString(StringResolver.Lookup(-2108051296)))
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), astral, sektor, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), astral, position, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             _clusterNodes(astral) = nam_t
             CreateRoot().Subdirs.Add(nam_t)
@@ -457,14 +457,14 @@ Partial Friend MustInherit Class FatVolumeBase
         ' A directory is not placed here. It is kept by its first cluster, so a later entry with
         ' the same first cluster replaces it. RelinkEntries then builds its folder and attaches
         ' it.
-        If CInt(puj) And CInt(EntryAttributes.Directory) Then
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), ysix.GetName(), ysix.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _pendingEntries(ysix.GetFirstCluster()) = ysix : _clusterRemap(ysix.GetFirstCluster()) = astral
+        If CInt(attributes) And CInt(EntryAttributes.Directory) Then
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), entry.GetName(), entry.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            _pendingEntries(entry.GetFirstCluster()) = entry : _clusterRemap(entry.GetFirstCluster()) = astral
         Else
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), ysix.GetName(), nam_t.GetName(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            nam_t.Files.Add(ysix)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), entry.GetName(), nam_t.GetName(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            nam_t.Files.Add(entry)
             SetBusyCount(GetBusyCount() + 1)
-            ysix.SetParent(nam_t)
+            entry.SetParent(nam_t)
         End If
     End Sub
 
@@ -487,14 +487,14 @@ Partial Friend MustInherit Class FatVolumeBase
             jork.EndRead(Me, 0)
 
             Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.SetDeleted(DirectCast(jork, VersionedItem).IsDeleted())
-            Dim astral = _volume.prn + jork.GetFirstCluster() * _volume.GetScaledTimestamp()
+            Dim astral = _volume.BaseOffset + jork.GetFirstCluster() * _volume.GetClusterSize()
             przevalsky3(astral) = observerlikeNoun
             CreateRoot().Subdirs.Add(observerlikeNoun)
             observerlikeNoun.SetParent(CreateRoot())
             observerlikeNoun.SetName(jork.GetName())
             For i As Integer = 0 To combs.Count - 1
                 Dim yom As FolderNode = Nothing
-                Dim kippur = _volume.prn + combs(i) * _volume.GetScaledTimestamp()
+                Dim kippur = _volume.BaseOffset + combs(i) * _volume.GetClusterSize()
                 postunderfelt(kippur) = observerlikeNoun
                 If _clusterNodes.TryGetValue(kippur, yom) Then
                     Dim daggerized As FatFileEntry
@@ -515,7 +515,7 @@ Partial Friend MustInherit Class FatVolumeBase
         For Each item In _clusterRemap
             Dim voffset = item.Key
             Dim sector = item.Value
-            Dim aurora = voffset * _volume.GetScaledTimestamp() + _volume.prn
+            Dim aurora = voffset * _volume.GetClusterSize() + _volume.BaseOffset
 
             Dim point, points As FolderNode, pratz As Boolean
             point = Nothing
@@ -538,23 +538,23 @@ Partial Friend MustInherit Class FatVolumeBase
         If _volume.GetBitDepth() = 32 Then
 
 
-            If _volume.GetMaxValue() Then
-                pek = _volume.GetMaxValue()
+            If _volume.GetRootCluster() Then
+                pek = _volume.GetRootCluster()
 
 
                 Dim moo As New HashSet(Of Long)
                 Dim bo As Integer = 0
                 Dim ass(0 To 3) As Byte
-                ' Follows the chain from GetMaxValue. The loop stops on a repeat, on a value below
+                ' Follows the chain from GetRootCluster. The loop stops on a repeat, on a value below
                 ' 2 or above &HFFFFFFF7, or after 100 reads. Each entry is 4 bytes from
-                ' GetMinValue, so with the table at 16384, cluster 2 is read at 16392.
+                ' GetTableOffset, so with the table at 16384, cluster 2 is read at 16392.
                 Do While pek >= 2 AndAlso
         Not moo.Contains(pek) AndAlso
         bo < 100
                     bo += 1
                     If pek > &HFFFFFFF7UL Then Exit Do
                     moo.Add(pek)
-                    Dim vloha As Long = (_volume.GetMinValue() + pek * 4)
+                    Dim vloha As Long = (_volume.GetTableOffset() + pek * 4)
 
                     Me._scope.TryReadCached(vloha, ass, 4, 0, 0)
                     pek = BitConverter.ToUInt32(ass, 0)
@@ -564,7 +564,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 ' there straight into the root. Existing mappings are kept.
                 For Each pafz In moo
 
-                    Dim plok As Long = (_volume.prn + pafz * _volume.GetScaledTimestamp())
+                    Dim plok As Long = (_volume.BaseOffset + pafz * _volume.GetClusterSize())
 
                     If Not _clusterNodes.ContainsKey(plok) Then
                         _clusterNodes.Add(plok, CreateRoot())
@@ -589,13 +589,13 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' Subfolders run in parallel, so several calls add to the same set at once. Each position goes
     ''' to the partition picked by its hash masked with SlotMask, and only that partition is locked.
     ''' </summary>
-    Private Sub htt(dock As FolderNode, c As TimeConversion.FileSystemType)
-        Parallel.ForEach(dock.Subdirs, Sub(e) htt(e, c))
+    Private Sub ClaimFileClusters(folder As FolderNode, c As TimeConversion.FileSystemType)
+        Parallel.ForEach(folder.Subdirs, Sub(e) ClaimFileClusters(e, c))
 
-        For Each stonzer As FatFileEntry In dock.Files
-            Dim table = GetHost().qvm(GetDepth())
-            Dim cluster As Long = _volume.prn + _volume.GetScaledTimestamp() * stonzer.GetFirstCluster()
-            Dim clusterSet = table.grl(CInt(c))
+        For Each stonzer As FatFileEntry In folder.Files
+            Dim table = GetHost().RawStages(GetDepth())
+            Dim cluster As Long = _volume.BaseOffset + _volume.GetClusterSize() * stonzer.GetFirstCluster()
+            Dim clusterSet = table.ClaimedPositions(CInt(c))
             Dim slot As Integer = CInt(cluster.GetHashCode() And CLng(ThreadSlot.SlotMask))
             Dim gate As Object = clusterSet._partitions(slot)
             Dim taken As Boolean = False
@@ -611,7 +611,7 @@ Partial Friend MustInherit Class FatVolumeBase
 
     Protected Sub ResetClusterCache(g As TimeConversion.FileSystemType)
         Dim som As Boolean
-        Dim yrttit = GetHost().qvm(GetDepth()).grl(CInt(g))
+        Dim yrttit = GetHost().RawStages(GetDepth()).ClaimedPositions(CInt(g))
         Dim parsilat = yrttit._partitions
         Dim hpuh As Object
 
@@ -628,7 +628,7 @@ Partial Friend MustInherit Class FatVolumeBase
             End Try
         Next
 
-        htt(CreateRoot(), g)
+        ClaimFileClusters(CreateRoot(), g)
     End Sub
 
     Friend Overrides Sub WriteHeader()
@@ -637,7 +637,7 @@ Partial Friend MustInherit Class FatVolumeBase
     End Sub
     Friend Overrides Sub ReadHeader()
         MyBase.ReadHeader()
-        _volume = New TextureInfo : _volume.__n2b7deda6e0cf05cd6d2c36d6()
+        _volume = New TextureInfo : _volume.Deserialize()
     End Sub
 
     ''' <summary>
@@ -794,7 +794,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 ' a read.
                 Dim cacheStart As Long = -32768
                 Try
-                    Dim remaining As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                    Dim remaining As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetClusterSize()) \ info.GetClusterSize()
                     Dim cluster As Long = GetFirstCluster()
                     ' When IsMarked is True the chain is followed to its end, whatever the file
                     ' size says. _seenClusters stops the walk on a loop.
@@ -806,7 +806,7 @@ Partial Friend MustInherit Class FatVolumeBase
                         chain._clusterNumbers.Add(cluster)
                         chain._seenClusters.Add(cluster)
                         remaining -= 1
-                        Dim position As Long = cluster * entrySize + info.GetMinValue()
+                        Dim position As Long = cluster * entrySize + info.GetTableOffset()
                         ' Reloads the 16 KiB window whenever the whole entry does not fit inside
                         ' it.
                         If position < cacheStart Or position > cacheStart + 16384 - entrySize Then
@@ -881,14 +881,14 @@ Partial Friend MustInherit Class FatVolumeBase
                         ' Each piece stops at a cluster boundary. With 4096-byte clusters,
                         ' position 5000 and count 6000, the first piece is index 1, offset 904,
                         ' 3192 bytes. The second is index 2, offset 0, 2808 bytes.
-                        Dim clusterIndex As Long = position \ info.GetScaledTimestamp()
-                        Dim within As Long = position Mod info.GetScaledTimestamp()
-                        ' Cluster n is placed at prn + n * cluster size, with no shift for the two
-                        ' reserved entries, so prn is where cluster 0 would begin. RelinkEntries,
-                        ' LoadCachedNodes, htt and the branch below use the same formula, so they
+                        Dim clusterIndex As Long = position \ info.GetClusterSize()
+                        Dim within As Long = position Mod info.GetClusterSize()
+                        ' Cluster n is placed at BaseOffset + n * cluster size, with no shift for the two
+                        ' reserved entries, so BaseOffset is where cluster 0 would begin. RelinkEntries,
+                        ' LoadCachedNodes, ClaimFileClusters and the branch below use the same formula, so they
                         ' must change together.
-                        Dim target As Long = _chain._clusterNumbers(CInt(clusterIndex)) * info.GetScaledTimestamp() + info.prn + within
-                        Dim length As Long = Math.Min(count, info.GetScaledTimestamp() - within)
+                        Dim target As Long = _chain._clusterNumbers(CInt(clusterIndex)) * info.GetClusterSize() + info.BaseOffset + within
+                        Dim length As Long = Math.Min(count, info.GetClusterSize() - within)
                         segments.AddSegment(target, dataOffset, length)
                         position += length
                         dataOffset += length
@@ -901,7 +901,7 @@ Partial Friend MustInherit Class FatVolumeBase
                     SegmentCollector.SegmentPool.[Return](segments)
                 End Try
             Else
-                Dim start As Long = GetFirstCluster() * info.GetScaledTimestamp() + info.prn + position
+                Dim start As Long = GetFirstCluster() * info.GetClusterSize() + info.BaseOffset + position
                 fat._scope.TryReadCached(start, data, count, CInt(dataOffset), 0)
             End If
         End Sub
@@ -914,7 +914,7 @@ Partial Friend MustInherit Class FatVolumeBase
                 clusters.AddRange(_chain._clusterNumbers)
             Else
                 ' Assumes the file occupies consecutive clusters from its first cluster.
-                Dim total As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetScaledTimestamp()) \ info.GetScaledTimestamp()
+                Dim total As Long = SizeFormatter.AlignUp(GetFileSize(), info.GetClusterSize()) \ info.GetClusterSize()
                 clusters.Capacity = CInt(total)
                 For k As Long = 0 To total - 1
                     clusters.Add(GetFirstCluster() + k)

@@ -1,11 +1,11 @@
 ''' <summary>
-''' A recognized boot sector or volume header: where the data area starts (prn), the bytes per
+''' A recognized boot sector or volume header: where the data area starts (BaseOffset), the bytes per
 ''' sector and the sectors per cluster. GetName names its kind. Serialize writes these fields to
-''' the session stream and __n2b7deda6e0cf05cd6d2c36d6 reads them back in the same order;
+''' the session stream and Deserialize reads them back in the same order;
 ''' subclasses add their own fields after them.
 ''' </summary>
 Public MustInherit Class KernelItem
-    Friend prn As Long
+    Friend BaseOffset As Long
     Private _bytesPerSector As Long
     Private _sectorsPerCluster As Long
 
@@ -13,34 +13,34 @@ Public MustInherit Class KernelItem
     End Sub
 
     Public Sub New(source As KernelItem)
-        prn = source.prn
+        BaseOffset = source.BaseOffset
         _bytesPerSector = source._bytesPerSector
         _sectorsPerCluster = source._sectorsPerCluster
     End Sub
 
     Friend MustOverride Function GetName() As String
 
-    Friend Function prq() As Long
+    Friend Function GetBytesPerSector() As Long
         Return _bytesPerSector
     End Function
 
-    Friend Sub prr(value As Long)
+    Friend Sub SetBytesPerSector(value As Long)
         _bytesPerSector = value
     End Sub
 
-    Friend Sub SetTimestamp(value As Long)
+    Friend Sub SetSectorsPerCluster(value As Long)
         _sectorsPerCluster = value
     End Sub
 
     ''' <summary>
     ''' The cluster size in bytes: sectors per cluster times bytes per sector.
     ''' </summary>
-    Friend Function GetScaledTimestamp() As Long
+    Friend Function GetClusterSize() As Long
         Return _sectorsPerCluster * _bytesPerSector
     End Function
 
     Friend Overridable Sub Serialize()
-        For Each value As Long In New Long() {prn, _bytesPerSector, _sectorsPerCluster}
+        For Each value As Long In New Long() {BaseOffset, _bytesPerSector, _sectorsPerCluster}
             For i As Integer = 0 To 7
                 BinaryIo.Buffer(i) = CByte((value >> (8 * i)) And 255L)
             Next
@@ -48,9 +48,9 @@ Public MustInherit Class KernelItem
         Next
     End Sub
 
-    Friend Overridable Sub __n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overridable Sub Deserialize()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-        prn = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+        BaseOffset = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
         _bytesPerSector = BitConverter.ToInt64(BinaryIo.Buffer, 0)
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)

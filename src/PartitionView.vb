@@ -15,16 +15,16 @@ Friend NotInheritable Class PartitionView
     End Sub
 
 #Region "Feed properties"
-    Private dpn As String
+    Private _displayPartitionName As String
 #End Region
 
 #Region "TagItemGroup properties overrides"
     Public Overrides Property DisplayPartitionName As String
         Get
-            Return dpn
+            Return _displayPartitionName
         End Get
         Set(ByVal value As String)
-            dpn = value
+            _displayPartitionName = value
         End Set
     End Property
 
@@ -75,8 +75,8 @@ Friend NotInheritable Class PartitionView
         Return StorageDevice2.DiskKind.SimplePartition
     End Function
 
-    Friend Overrides Sub AttachChild(ByVal ad As String, ByVal tt As StorageDevice2.AccessMode, _
-                                     ByVal ts As StorageDevice2.AccessMode2, ByVal so As Long, ByVal p As StorageDevice2)
+    Friend Overrides Sub AttachChild(ByVal name As String, ByVal mode As StorageDevice2.AccessMode, _
+                                     ByVal mode2 As StorageDevice2.AccessMode2, ByVal size As Long, ByVal parent As StorageDevice2)
         Throw New InvalidOperationException
     End Sub
 

@@ -63,8 +63,8 @@ Public NotInheritable Class RecordBase
     ''' Reads in the same order the fields were written. A flag byte other than 0 or 1 throws, so
     ''' corrupt data is not taken as True.
     ''' </summary>
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub Deserialize()
+        MyBase.Deserialize()
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
         Me.Stride = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
@@ -85,11 +85,11 @@ Public NotInheritable Class RecordBase
 
     ''' <summary>
     ''' Decimal arithmetic keeps index * Stride from overflowing partway through. The final
-    ''' conversion throws OverflowException if the sum does not fit in a Long. For example, prn
+    ''' conversion throws OverflowException if the sum does not fit in a Long. For example, BaseOffset
     ''' 4096, index 3 and Stride 512 give 5632.
     ''' </summary>
     Friend Function ComputeOffset(index As ULong) As Long
-        Return CType(CDec(MyBase.prn) + CDec(index) * CDec(Me.Stride), Long)
+        Return CType(CDec(MyBase.BaseOffset) + CDec(index) * CDec(Me.Stride), Long)
     End Function
 
     Private _kindName As String = StringResolver.Lookup(-2108075406)

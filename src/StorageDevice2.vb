@@ -620,7 +620,7 @@ Partial Public MustInherit Class StorageDevice2
                 raid6.LoadID()
                 ret = raid6
             Case DiskKind.RaidSpan
-                Dim span = New aqu
+                Dim span = New SpannedVolume
                 span.LoadID()
                 ret = span
             Case DiskKind.CustomRaid
@@ -632,7 +632,7 @@ Partial Public MustInherit Class StorageDevice2
                 btrfs.LoadID()
                 ret = btrfs
             Case DiskKind.DmThin
-                Dim thin = New bcp
+                Dim thin = New ThinVolume
                 thin.LoadID()
                 ret = thin
             Case DiskKind.DmSnap
@@ -936,7 +936,7 @@ Partial Public MustInherit Class StorageDevice2
                     End If
 
                     Dim s As String = String.Empty
-                    If PartitionTableWriter.hwq(Me, s) Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141479), s)
+                    If PartitionTableWriter.HasCacheMetadata(Me, s) Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141479), s)
                 Catch ex As Exception
                     TraceLog.LogMessage(StringResolver.Lookup(-2108141512), ex.Message, ex.StackTrace, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End Try
@@ -1014,9 +1014,9 @@ Partial Public MustInherit Class StorageDevice2
 
     ''' <summary>
     ''' Only validates the range; no device read happens here. The range is in range when it lies
-    ''' within [0, bs). Out of range, the whole request is filled only for devRoot.
+    ''' within [0, size). Out of range, the whole request is filled only for devRoot.
     ''' </summary>
-    Private Shared Function ReadData_NotSectorAligned(offset As Int64, buffer() As Byte, length As Int64, index As Long, isRoot As AccessMode, bs As Int64) As Boolean
+    Private Shared Function ReadData_NotSectorAligned(offset As Int64, buffer() As Byte, length As Int64, index As Long, isRoot As AccessMode, size As Int64) As Boolean
         Trace.Assert(buffer IsNot Nothing, StringResolver.Lookup(-2108060422))
         Trace.Assert(index >= 0, StringResolver.Lookup(-2108141435))
         Trace.Assert(index + length <= buffer.Length, StringResolver.Lookup(-2108141426))
@@ -1027,7 +1027,7 @@ Partial Public MustInherit Class StorageDevice2
         If offset < 0 Then
             outOfRange = True
         End If
-        If offset + length > bs Then
+        If offset + length > size Then
             outOfRange = True
         End If
         If outOfRange Then
@@ -1065,12 +1065,12 @@ Partial Public MustInherit Class StorageDevice2
         Return Me.GetSize() \ 512
     End Function
 
-    Protected Sub ShowInListView(lvi As System.Windows.Forms.ListView, addgroup As Integer, modelAndSize_Text As String, iodevInfo1_Text As String, spare_Text As String)
-        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "hOBq#T:VU8", New Object() {Me, lvi, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
+    Protected Sub ShowInListView(listView As System.Windows.Forms.ListView, addgroup As Integer, modelAndSize_Text As String, iodevInfo1_Text As String, spare_Text As String)
+        ScriptHost.GetDispatcher().csh(ScriptHost.GetResourceStream(), "hOBq#T:VU8", New Object() {Me, listView, addgroup, modelAndSize_Text, iodevInfo1_Text, spare_Text})
     End Sub
 
-    Friend Overridable Sub PopulateListView(lvi As System.Windows.Forms.ListView)
-        ShowInListView(lvi, 0, StringResolver.Lookup(-2108141416), GetThisOrSourceDriveCompactPath(), String.Empty)
+    Friend Overridable Sub PopulateListView(listView As System.Windows.Forms.ListView)
+        ShowInListView(listView, 0, StringResolver.Lookup(-2108141416), GetThisOrSourceDriveCompactPath(), String.Empty)
     End Sub
 
     Friend Function GetLogicalBlockSize() As Long

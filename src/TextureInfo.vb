@@ -9,31 +9,31 @@ Public NotInheritable Class TextureInfo
     Friend Extent As Long
     Friend Spacing As Long
     Friend Values As Long() = New Long() {}
-    Private minValue As Long
-    Private maxValue As Long
+    Private tableOffset As Long
+    Private rootCluster As Long
 
     Public Sub New()
     End Sub
 
-    Public Sub New(ptrn As TextureInfo)
-        MyBase.New(CType(ptrn, KernelItem))
-        SetBitDepth(ptrn.GetBitDepth())
-        Me.Format = ptrn.Format
-        Me.Origin = ptrn.Origin
-        Me.Extent = ptrn.Extent
-        Me.Spacing = ptrn.Spacing
+    Public Sub New(source As TextureInfo)
+        MyBase.New(CType(source, KernelItem))
+        SetBitDepth(source.GetBitDepth())
+        Me.Format = source.Format
+        Me.Origin = source.Origin
+        Me.Extent = source.Extent
+        Me.Spacing = source.Spacing
 
-        If ptrn.Values Is Nothing Then
+        If source.Values Is Nothing Then
             Me.Values = Nothing
         Else
-            ReDim Me.Values(ptrn.Values.Length - 1)
+            ReDim Me.Values(source.Values.Length - 1)
             If Me.Values.Length > 0 Then
-                Array.Copy(ptrn.Values, Me.Values, Me.Values.Length)
+                Array.Copy(source.Values, Me.Values, Me.Values.Length)
             End If
         End If
 
-        SetMinValue(ptrn.GetMinValue())
-        SetMaxValue(ptrn.GetMaxValue())
+        SetTableOffset(source.GetTableOffset())
+        SetRootCluster(source.GetRootCluster())
     End Sub
 
     Friend Function GetBitDepth() As Integer
@@ -44,20 +44,20 @@ Public NotInheritable Class TextureInfo
         bitDepth = value
     End Sub
 
-    Friend Function GetMinValue() As Long
-        Return minValue
+    Friend Function GetTableOffset() As Long
+        Return tableOffset
     End Function
 
-    Friend Sub SetMinValue(value As Long)
-        minValue = value
+    Friend Sub SetTableOffset(value As Long)
+        tableOffset = value
     End Sub
 
-    Friend Function GetMaxValue() As Long
-        Return maxValue
+    Friend Function GetRootCluster() As Long
+        Return rootCluster
     End Function
 
-    Friend Sub SetMaxValue(value As Long)
-        maxValue = value
+    Friend Sub SetRootCluster(value As Long)
+        rootCluster = value
     End Sub
 
     Friend Overrides Sub Serialize()
@@ -146,7 +146,7 @@ Public NotInheritable Class TextureInfo
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, items.Length * 8)
         End If
 
-        number = GetMinValue()
+        number = GetTableOffset()
         BinaryIo.Buffer(0) = CByte(number And 255L)
         BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
         BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
@@ -157,7 +157,7 @@ Public NotInheritable Class TextureInfo
         BinaryIo.Buffer(7) = CByte((number >> 56) And 255L)
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-        number = GetMaxValue()
+        number = GetRootCluster()
         BinaryIo.Buffer(0) = CByte(number And 255L)
         BinaryIo.Buffer(1) = CByte((number >> 8) And 255L)
         BinaryIo.Buffer(2) = CByte((number >> 16) And 255L)
@@ -169,8 +169,8 @@ Public NotInheritable Class TextureInfo
         BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
     End Sub
 
-    Friend Overrides Sub __n2b7deda6e0cf05cd6d2c36d6()
-        MyBase.__n2b7deda6e0cf05cd6d2c36d6()
+    Friend Overrides Sub Deserialize()
+        MyBase.Deserialize()
 
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
         SetBitDepth(BitConverter.ToInt32(BinaryIo.Buffer, 0))
@@ -218,9 +218,9 @@ Public NotInheritable Class TextureInfo
         End If
 
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-        SetMinValue(BitConverter.ToInt64(BinaryIo.Buffer, 0))
+        SetTableOffset(BitConverter.ToInt64(BinaryIo.Buffer, 0))
         BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-        SetMaxValue(BitConverter.ToInt64(BinaryIo.Buffer, 0))
+        SetRootCluster(BitConverter.ToInt64(BinaryIo.Buffer, 0))
     End Sub
 
     Friend Overrides Function GetName() As String
@@ -249,7 +249,7 @@ Public NotInheritable Class TextureInfo
     End Function
 
     Public Overrides Function ToString() As String
-        Return String.Format(StringResolver.Lookup(-2108078145), prq(), GetScaledTimestamp(), GetMinValue(), GetMaxValue(), prn)
+        Return String.Format(StringResolver.Lookup(-2108078145), GetBytesPerSector(), GetClusterSize(), GetTableOffset(), GetRootCluster(), BaseOffset)
     End Function
 
 End Class

@@ -33,7 +33,7 @@ Public NotInheritable Class Tracer
     ''' FAT: the BIOS parameter block, with the 32-bit counts where the 16-bit ones are zero. The
     ''' cluster count tells the table width, as the format defines it: under 4085 FAT12, which the
     ''' FAT stage does not read (it reads 16- and 32-bit tables), under 65525 FAT16, else FAT32.
-    ''' Cluster n lies at prn + n * cluster size, so prn is two clusters before the data area.
+    ''' Cluster n lies at BaseOffset + n * cluster size, so BaseOffset is two clusters before the data area.
     ''' </summary>
     Private Shared Function TryReadFat(buffer As Byte()) As KernelItem
         Dim bytesPerSector As Long = BitConverter.ToUInt16(buffer, 11)
@@ -56,18 +56,18 @@ Public NotInheritable Class Tracer
 
         Dim info As New TextureInfo With {.Format = StringResolver.Lookup(-2108079322)}
         info.SetBitDepth(If(clusters < 65525, 16, 32))
-        info.prr(bytesPerSector)
-        info.SetTimestamp(sectorsPerCluster)
-        info.SetMinValue(bytesPerSector * reservedSectors)
-        info.prn = dataStart - 2L * info.GetScaledTimestamp()
+        info.SetBytesPerSector(bytesPerSector)
+        info.SetSectorsPerCluster(sectorsPerCluster)
+        info.SetTableOffset(bytesPerSector * reservedSectors)
+        info.BaseOffset = dataStart - 2L * info.GetClusterSize()
         If info.GetBitDepth() = 32 Then
-            info.SetMaxValue(BitConverter.ToUInt32(buffer, 44))
+            info.SetRootCluster(BitConverter.ToUInt32(buffer, 44))
         Else
             ' The root directory lies before the clusters: each entry's place, taken down to the
             ' cluster grid as the FAT stage takes a found entry, maps to the root.
             Dim places As New HashSet(Of Long)
             For entry As Long = 0 To rootEntries - 1
-                places.Add(FatVolume.AlignDown(rootStart + 32L * entry, info.prn, info.GetScaledTimestamp()))
+                places.Add(FatVolume.AlignDown(rootStart + 32L * entry, info.BaseOffset, info.GetClusterSize()))
             Next
             info.Values = places.ToArray()
         End If
@@ -84,15 +84,15 @@ Public NotInheritable Class Tracer
             Return Nothing
         End If
         Dim info As New ByteBuffer2 With {.Capacity = bytesPerSector}
-        info.prr(bytesPerSector)
-        info.SetTimestamp(If(buffer(13) <= 128, CLng(buffer(13)), 1L << (256 - buffer(13))))
+        info.SetBytesPerSector(bytesPerSector)
+        info.SetSectorsPerCluster(If(buffer(13) <= 128, CLng(buffer(13)), 1L << (256 - buffer(13))))
         Return info
     End Function
 
     ''' <summary>
     ''' exFAT: bytes 11 to 63, where FAT keeps its parameter block, are zero, and the sizes are
     ''' powers of two (shift 9 is 512 bytes). Tried at 0, then at 6144 and 49152, the backup boot
-    ''' sector of 512- and 4096-byte sectors. The heap offset is in sectors; prn is two clusters
+    ''' sector of 512- and 4096-byte sectors. The heap offset is in sectors; BaseOffset is two clusters
     ''' before it, so cluster 2 maps to the heap's start.
     ''' </summary>
     Private Shared Function TryReadExFat(buffer As Byte()) As KernelItem
@@ -100,11 +100,11 @@ Public NotInheritable Class Tracer
             If BitConverter.ToUInt16(buffer, start + 510) = &HAA55 AndAlso buffer(start + 108) >= 9 AndAlso buffer(start + 108) <= 12 AndAlso
                buffer.Skip(start + 11).Take(53).All(Function(b) b = 0) Then
                 Dim info As New TextureInfo With {.Format = StringResolver.Lookup(-2108073853)}
-                info.prr(1L << buffer(start + 108))
-                info.SetTimestamp(1L << buffer(start + 109))
-                info.SetMinValue(BitConverter.ToUInt32(buffer, start + 80) * info.prq())
-                info.prn = BitConverter.ToUInt32(buffer, start + 88) * info.prq() - 2L * info.GetScaledTimestamp()
-                info.SetMaxValue(BitConverter.ToUInt32(buffer, start + 96))
+                info.SetBytesPerSector(1L << buffer(start + 108))
+                info.SetSectorsPerCluster(1L << buffer(start + 109))
+                info.SetTableOffset(BitConverter.ToUInt32(buffer, start + 80) * info.GetBytesPerSector())
+                info.BaseOffset = BitConverter.ToUInt32(buffer, start + 88) * info.GetBytesPerSector() - 2L * info.GetClusterSize()
+                info.SetRootCluster(BitConverter.ToUInt32(buffer, start + 96))
                 Return info
             End If
         Next

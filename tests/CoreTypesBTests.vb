@@ -21,17 +21,17 @@ Public Class CoreTypesBTests
     <Fact>
     Public Sub KernelItemReadsBackWhatItWrote()
         Dim item As New LengthPrefixedText("abc")
-        item.prn = 4096
-        item.prr(512)
-        item.SetTimestamp(8)
+        item.BaseOffset = 4096
+        item.SetBytesPerSector(512)
+        item.SetSectorsPerCluster(8)
         BinaryIo.Output = New MemoryStream()
         item.Serialize()
         BinaryIo.Output.Position = 0
         Dim copy As New LengthPrefixedText()
-        copy.__n2b7deda6e0cf05cd6d2c36d6()
+        copy.Deserialize()
         Assert.Equal("[abc]", copy.GetName())
-        Assert.Equal(4096L, copy.prn)
-        Assert.Equal(4096L, copy.GetScaledTimestamp())
+        Assert.Equal(4096L, copy.BaseOffset)
+        Assert.Equal(4096L, copy.GetClusterSize())
         Assert.Equal(BinaryIo.Output.Length, BinaryIo.Output.Position)
     End Sub
 End Class
