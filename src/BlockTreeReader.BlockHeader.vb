@@ -21,7 +21,7 @@ Partial Public NotInheritable Class BlockTreeReader
             Dim ushortValue As UShort
             Dim ulongValue As ULong
 
-            longValue = CreatedUtc
+            longValue = CreatedTicks
             ' Shifting a negative Long fills with sign bits, but the And 255L mask keeps each
             ' value in 0..255, so CByte cannot overflow. For example, -1 writes eight FF bytes.
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
@@ -34,7 +34,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-            longValue = ModifiedUtc
+            longValue = ModifiedTicks
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
             BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
             BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
@@ -45,7 +45,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-            longValue = ChangedUtc
+            longValue = ChangedTicks
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
             BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
             BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
@@ -56,7 +56,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-            longValue = AccessedUtc
+            longValue = AccessedTicks
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
             BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
             BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
@@ -67,7 +67,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-            longValue = ExpiresUtc
+            longValue = LastCluster
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
             BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
             BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
@@ -78,7 +78,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(7) = CByte((longValue >> 56) And 255L)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-            longValue = BackupUtc
+            longValue = DataSize
             BinaryIo.Buffer(0) = CByte(longValue And 255L)
             BinaryIo.Buffer(1) = CByte((longValue >> 8) And 255L)
             BinaryIo.Buffer(2) = CByte((longValue >> 16) And 255L)
@@ -93,7 +93,7 @@ Partial Public NotInheritable Class BlockTreeReader
             ' EntryList writes here.
             EntryList.Write(Identifier)
 
-            uintValue = Revision
+            uintValue = ParentRecord
             BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
@@ -107,34 +107,34 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(3) = CByte((intValue >> 24) And 255)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-            uintValue = Attributes
+            uintValue = RecordNumber
             BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
             BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-            uintValue = Length
+            uintValue = BaseRecord
             BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
             BinaryIo.Buffer(3) = CByte((uintValue >> 24) And 255UI)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-            intValue = PayloadOffset
+            intValue = UseCount
             BinaryIo.Buffer(0) = CByte(intValue And 255)
             BinaryIo.Buffer(1) = CByte((intValue >> 8) And 255)
             BinaryIo.Buffer(2) = CByte((intValue >> 16) And 255)
             BinaryIo.Buffer(3) = CByte((intValue >> 24) And 255)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 4)
 
-            ushortValue = MajorVersion
+            ushortValue = DataEnd
             BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
             ' A UShort shifted right by 8 is at most 255, so the high byte needs no mask.
             BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 2)
 
-            ushortValue = MinorVersion
+            ushortValue = DataStart
             BinaryIo.Buffer(0) = CByte(ushortValue And 255US)
             BinaryIo.Buffer(1) = CByte(ushortValue >> 8)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 2)
@@ -162,7 +162,7 @@ Partial Public NotInheritable Class BlockTreeReader
             BinaryIo.Buffer(7) = CByte((ulongValue >> 56) And 255UL)
             BinaryIo.Output.Write(BinaryIo.Buffer, 0, 8)
 
-            uintValue = CUInt(Flags2)
+            uintValue = CUInt(Flags)
             BinaryIo.Buffer(0) = CByte(uintValue And 255UI)
             BinaryIo.Buffer(1) = CByte((uintValue >> 8) And 255UI)
             BinaryIo.Buffer(2) = CByte((uintValue >> 16) And 255UI)
@@ -187,37 +187,37 @@ Partial Public NotInheritable Class BlockTreeReader
             Dim result As New BlockHeader
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-            result.CreatedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            result.CreatedTicks = BitConverter.ToInt64(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-            result.ModifiedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            result.ModifiedTicks = BitConverter.ToInt64(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-            result.ChangedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            result.ChangedTicks = BitConverter.ToInt64(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-            result.AccessedUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            result.AccessedTicks = BitConverter.ToInt64(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-            result.ExpiresUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            result.LastCluster = BitConverter.ToInt64(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 8)
-            result.BackupUtc = BitConverter.ToInt64(BinaryIo.Buffer, 0)
+            result.DataSize = BitConverter.ToInt64(BinaryIo.Buffer, 0)
 
             ' This must sit at the same point as EntryList.Write in Write, or every later field is
             ' read from the wrong offset.
             result.Identifier = EntryList.ReadEntries(Of EntryList.RangeEntry)()
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
-            result.Revision = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            result.ParentRecord = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.NameIndex = BitConverter.ToInt32(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
-            result.Attributes = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            result.RecordNumber = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
-            result.Length = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
+            result.BaseRecord = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
-            result.PayloadOffset = BitConverter.ToInt32(BinaryIo.Buffer, 0)
+            result.UseCount = BitConverter.ToInt32(BinaryIo.Buffer, 0)
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
-            result.MajorVersion = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
+            result.DataEnd = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
-            result.MinorVersion = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
+            result.DataStart = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 2)
             result.DataLength = BitConverter.ToUInt16(BinaryIo.Buffer, 0)
 
@@ -242,7 +242,7 @@ Partial Public NotInheritable Class BlockTreeReader
 
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             ' Any bit pattern is accepted, including bits that no EntryFlags member defines.
-            result.Flags2 = CType(BitConverter.ToUInt32(BinaryIo.Buffer, 0), EntryFlags)
+            result.Flags = CType(BitConverter.ToUInt32(BinaryIo.Buffer, 0), EntryFlags)
             BinaryIo.ReadExact(BinaryIo.Buffer, 0, 4)
             result.SegmentIndex = BitConverter.ToUInt32(BinaryIo.Buffer, 0)
 
@@ -250,29 +250,29 @@ Partial Public NotInheritable Class BlockTreeReader
         End Function
 
         ''' <summary>
-        ''' Hashes CreatedUtc, ModifiedUtc, AccessedUtc, BackupUtc, Revision, NameIndex, Attributes,
-        ''' Length, MajorVersion, MinorVersion and DataLength in that order, then the data bytes.
-        ''' ChangedUtc, ExpiresUtc, Identifier, PayloadOffset, Kind, SectorCount, Flags2 and
+        ''' Hashes CreatedTicks, ModifiedTicks, AccessedTicks, DataSize, ParentRecord, NameIndex, RecordNumber,
+        ''' BaseRecord, DataEnd, DataStart and DataLength in that order, then the data bytes.
+        ''' ChangedTicks, LastCluster, Identifier, UseCount, Kind, SectorCount, Flags and
         ''' SegmentIndex are not covered, so changing them leaves the result unchanged. The result
         ''' is also stored in Checksum.
         ''' </summary>
         Friend Function ComputeChecksum(recordData() As Byte) As ULong
-            Dim data() As Byte = ByteArrayUtil.ConcatBytes(BitConverter.GetBytes(CreatedUtc), BitConverter.GetBytes(ModifiedUtc))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(AccessedUtc))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(BackupUtc))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(Revision))
+            Dim data() As Byte = ByteArrayUtil.ConcatBytes(BitConverter.GetBytes(CreatedTicks), BitConverter.GetBytes(ModifiedTicks))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(AccessedTicks))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(DataSize))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(ParentRecord))
             data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(NameIndex))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(Attributes))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(Length))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(MajorVersion))
-            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(MinorVersion))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(RecordNumber))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(BaseRecord))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(DataEnd))
+            data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(DataStart))
             data = ByteArrayUtil.ConcatBytes(data, BitConverter.GetBytes(DataLength))
 
             Dim dataBytes() As Byte
             ' When DataLength is 0, nothing is appended and recordData is never read.
             If DataLength > 0 Then
                 dataBytes = New Byte(DataLength - 1) {}
-                Array.Copy(recordData, CInt(MinorVersion), dataBytes, 0, CInt(DataLength))
+                Array.Copy(recordData, CInt(DataStart), dataBytes, 0, CInt(DataLength))
                 data = ByteArrayUtil.ConcatBytes(data, dataBytes)
             End If
 
@@ -298,7 +298,7 @@ Partial Public NotInheritable Class BlockTreeReader
         ''' Size in bytes, counted in 512-byte sectors held in one byte, so it reads as 0 to 130560
         ''' (255 × 512).
         ''' </summary>
-        Friend Property SectorSize As Long
+        Friend Property RecordSize As Long
             Get
                 Return CLng(SectorCount) * 512L
             End Get
@@ -316,63 +316,63 @@ Partial Public NotInheritable Class BlockTreeReader
 
         Private Function HasFlag(flag As EntryFlags) As Boolean
             ' If flag has more than one bit, this returns True when any one of them is set.
-            Return (CUInt(Flags2) And CUInt(flag)) <> 0UI
+            Return (CUInt(Flags) And CUInt(flag)) <> 0UI
         End Function
 
         Private Sub SetFlag(flag As EntryFlags, value As Boolean)
             ' Clearing first means False removes the bit and True leaves it set, whatever its
             ' previous state.
-            Flags2 = CType(CUInt(Flags2) And Not CUInt(flag), EntryFlags)
+            Flags = CType(CUInt(Flags) And Not CUInt(flag), EntryFlags)
             If value Then
-                Flags2 = Flags2 Or flag
+                Flags = Flags Or flag
             End If
         End Sub
 
-        Friend Function IsReadOnly() As Boolean
+        Friend Function IsFolder() As Boolean
             Return HasFlag(EntryFlags.[ReadOnly])
         End Function
 
-        Friend Sub SetReadOnly(value As Boolean)
+        Friend Sub SetFolder(value As Boolean)
             SetFlag(EntryFlags.[ReadOnly], value)
         End Sub
 
-        Friend Function IsHidden() As Boolean
+        Friend Function HasData() As Boolean
             Return HasFlag(EntryFlags.Hidden)
         End Function
 
-        Friend Sub SetHidden(value As Boolean)
+        Friend Sub SetHasData(value As Boolean)
             SetFlag(EntryFlags.Hidden, value)
         End Sub
 
-        Friend Function IsSystem() As Boolean
+        Friend Function HasAttributeList() As Boolean
             Return HasFlag(EntryFlags.System)
         End Function
 
-        Friend Sub SetSystem(value As Boolean)
+        Friend Sub SetHasAttributeList(value As Boolean)
             SetFlag(EntryFlags.System, value)
         End Sub
 
-        Friend Function IsArchive() As Boolean
+        Friend Function IsResident() As Boolean
             Return HasFlag(EntryFlags.Archive)
         End Function
 
-        Friend Sub SetArchive(value As Boolean)
+        Friend Sub SetResident(value As Boolean)
             SetFlag(EntryFlags.Archive, value)
         End Sub
 
-        Friend Function IsEncrypted() As Boolean
+        Friend Function HasTimes() As Boolean
             Return HasFlag(EntryFlags.Encrypted)
         End Function
 
-        Friend Sub SetEncrypted(value As Boolean)
+        Friend Sub SetHasTimes(value As Boolean)
             SetFlag(EntryFlags.Encrypted, value)
         End Sub
 
-        Friend Sub AddSegment(entries As EntryList, entryOffset As Long)
+        Friend Sub AddSegment(entries As EntryList, size As Long)
             ' Taken before Add, so SegmentIndex points at the segment just appended; after the empty
             ' slot 0, the first call gives 1.
             SegmentIndex = CUInt(Segments.Count)
-            Segments.Add(New SegmentLink(entries, entryOffset))
+            Segments.Add(New SegmentLink(entries, size))
         End Sub
 
         Friend Function HasSegments() As Boolean
@@ -386,8 +386,8 @@ Partial Public NotInheritable Class BlockTreeReader
             Return Segments(CInt(SegmentIndex)).Segment
         End Function
 
-        Friend Function CurrentSegmentOffset() As Long
-            Return Segments(CInt(SegmentIndex)).Offset
+        Friend Function CurrentSegmentSize() As Long
+            Return Segments(CInt(SegmentIndex)).Size
         End Function
 
         ''' <summary>
@@ -402,23 +402,23 @@ Partial Public NotInheritable Class BlockTreeReader
             NameIndex = StringInterner.Intern(name)
         End Sub
 
-        Friend Function IsDirty() As Boolean
+        Friend Function IsDeleted() As Boolean
             Return HasFlag(EntryFlags.Dirty)
         End Function
 
-        Friend Sub SetDirty(value As Boolean)
+        Friend Sub SetDeleted(value As Boolean)
             SetFlag(EntryFlags.Dirty, value)
         End Sub
 
         Public Overrides Function ToString() As String
             ' The argument order must match the placeholders of the looked-up format string.
-            Return String.Format(StringResolver.Lookup(-2108036019), Attributes, Length, If(IsReadOnly(), StringResolver.Lookup(-2108036094), StringResolver.Lookup(-2108036033)), GetName(), Kind, BackupUtc)
+            Return String.Format(StringResolver.Lookup(-2108036019), RecordNumber, BaseRecord, If(IsFolder(), StringResolver.Lookup(-2108036094), StringResolver.Lookup(-2108036033)), GetName(), Kind, DataSize)
         End Function
 
         Partial Friend NotInheritable Class SegmentLink
-            Public Sub New(entries As EntryList, entryOffset As Long)
+            Public Sub New(entries As EntryList, size As Long)
                 Segment = entries
-                Offset = entryOffset
+                Me.Size = size
             End Sub
         End Class
 

@@ -4,9 +4,9 @@ Partial Public NotInheritable Class BlockTreeReader
     ''' Checks a FILE record (signature, sizes and the update sequence in the last two bytes of
     ''' every 512-byte step), puts the saved bytes back, and reads its attributes. Returns Nothing
     ''' when a check fails. recordSize gets the record's allocated size.
-    ''' Fields: Attributes is the record number, Length the base record (its own number for a
-    ''' base record), Revision the parent folder, BackupUtc the data size, ExpiresUtc the last
-    ''' cluster of the data, MinorVersion..MajorVersion the data runs (or resident data) in the
+    ''' Fields: RecordNumber is the record number, BaseRecord the base record (its own number for a
+    ''' base record), ParentRecord the parent folder, DataSize the data size, LastCluster the last
+    ''' cluster of the data, DataStart..DataEnd the data runs (or resident data) in the
     ''' record and DataLength their length; the times are local DateTime ticks.
     ''' </summary>
     Private Function ParseRecord(data() As Byte, length As Long, offset As Long, ByRef recordSize As Long) As BlockHeader
@@ -24,13 +24,13 @@ Partial Public NotInheritable Class BlockTreeReader
         Next
 
         Dim header As New BlockHeader
-        header.SectorSize = recordSize
+        header.RecordSize = recordSize
         Dim flags As Integer = BitConverter.ToUInt16(data, 22)
-        header.SetDirty((flags And 1) = 0)
-        header.SetReadOnly((flags And 2) <> 0)
-        header.Attributes = BitConverter.ToUInt32(data, 44)
+        header.SetDeleted((flags And 1) = 0)
+        header.SetFolder((flags And 2) <> 0)
+        header.RecordNumber = BitConverter.ToUInt32(data, 44)
         Dim baseRecord As Long = BitConverter.ToInt64(data, 32) And &HFFFFFFFFFFFFL
-        header.Length = If(baseRecord = 0, header.Attributes, CUInt(baseRecord))
+        header.BaseRecord = If(baseRecord = 0, header.RecordNumber, CUInt(baseRecord))
 
         Dim position As Integer = BitConverter.ToUInt16(data, 20)
         While position + 24 <= recordSize
@@ -42,14 +42,14 @@ Partial Public NotInheritable Class BlockTreeReader
             Select Case type
                 Case &H10UI
                     If Not nonResident AndAlso value + 32 <= recordSize Then
-                        header.CreatedUtc = epoch.AddTicks(BitConverter.ToInt64(data, value)).Add(utcOffset).Ticks
-                        header.ModifiedUtc = epoch.AddTicks(BitConverter.ToInt64(data, value + 8)).Add(utcOffset).Ticks
-                        header.ChangedUtc = epoch.AddTicks(BitConverter.ToInt64(data, value + 16)).Add(utcOffset).Ticks
-                        header.AccessedUtc = epoch.AddTicks(BitConverter.ToInt64(data, value + 24)).Add(utcOffset).Ticks
-                        header.SetEncrypted(True)
+                        header.CreatedTicks = epoch.AddTicks(BitConverter.ToInt64(data, value)).Add(utcOffset).Ticks
+                        header.ModifiedTicks = epoch.AddTicks(BitConverter.ToInt64(data, value + 8)).Add(utcOffset).Ticks
+                        header.ChangedTicks = epoch.AddTicks(BitConverter.ToInt64(data, value + 16)).Add(utcOffset).Ticks
+                        header.AccessedTicks = epoch.AddTicks(BitConverter.ToInt64(data, value + 24)).Add(utcOffset).Ticks
+                        header.SetHasTimes(True)
                     End If
                 Case &H20UI
-                    header.SetSystem(True)
+                    header.SetHasAttributeList(True)
                     If nonResident Then
                         Dim runs As New EntryList
                         DecodeRuns(data, position + BitConverter.ToUInt16(data, position + 32), runs, position + attributeLength)
@@ -58,27 +58,27 @@ Partial Public NotInheritable Class BlockTreeReader
                 Case &H30UI
                     ' A DOS name (namespace 2) gives way to any other name of the record.
                     If Not nonResident AndAlso value + 66 <= recordSize AndAlso value + 66 + data(value + 64) * 2 <= recordSize AndAlso (header.NameIndex = -1 OrElse header.Kind = EntryKind.Dos) Then
-                        header.Revision = BitConverter.ToUInt32(data, value)
+                        header.ParentRecord = BitConverter.ToUInt32(data, value)
                         header.Kind = CType(data(value + 65), EntryKind)
                         header.SetName(Text.Encoding.Unicode.GetString(data, value + 66, data(value + 64) * 2))
                     End If
                 Case &H80UI
                     If data(position + 9) = 0 Then
-                        header.SetHidden(True)
-                        header.SetArchive(Not nonResident)
+                        header.SetHasData(True)
+                        header.SetResident(Not nonResident)
                         If nonResident Then
                             If BitConverter.ToInt64(data, position + 16) = 0 Then
-                                header.BackupUtc = BitConverter.ToInt64(data, position + 48)
-                                header.ExpiresUtc = BitConverter.ToInt64(data, position + 24)
+                                header.DataSize = BitConverter.ToInt64(data, position + 48)
+                                header.LastCluster = BitConverter.ToInt64(data, position + 24)
                             End If
-                            header.MinorVersion = CUShort(Math.Min(position + BitConverter.ToUInt16(data, position + 32), position + attributeLength))
-                            header.MajorVersion = CUShort(position + attributeLength)
+                            header.DataStart = CUShort(Math.Min(position + BitConverter.ToUInt16(data, position + 32), position + attributeLength))
+                            header.DataEnd = CUShort(position + attributeLength)
                         Else
-                            header.MinorVersion = CUShort(value)
-                            header.MajorVersion = CUShort(Math.Min(value + BitConverter.ToUInt32(data, position + 16), recordSize))
-                            header.BackupUtc = header.MajorVersion - header.MinorVersion
+                            header.DataStart = CUShort(value)
+                            header.DataEnd = CUShort(Math.Min(value + BitConverter.ToUInt32(data, position + 16), recordSize))
+                            header.DataSize = header.DataEnd - header.DataStart
                         End If
-                        header.DataLength = header.MajorVersion - header.MinorVersion
+                        header.DataLength = header.DataEnd - header.DataStart
                     End If
             End Select
             position += attributeLength
@@ -156,25 +156,25 @@ Partial Public NotInheritable Class BlockTreeReader
     End Enum
 
     Partial Friend NotInheritable Class BlockHeader
-        Friend CreatedUtc As Long
-        Friend ModifiedUtc As Long
-        Friend ChangedUtc As Long
-        Friend AccessedUtc As Long
-        Friend ExpiresUtc As Long
-        Friend BackupUtc As Long
+        Friend CreatedTicks As Long
+        Friend ModifiedTicks As Long
+        Friend ChangedTicks As Long
+        Friend AccessedTicks As Long
+        Friend LastCluster As Long
+        Friend DataSize As Long
         Friend Identifier As EntryList
-        Friend Revision As UInteger
+        Friend ParentRecord As UInteger
         Friend NameIndex As Integer = -1
-        Friend Attributes As UInteger
-        Friend Length As UInteger
-        Friend PayloadOffset As Integer
-        Friend MajorVersion As UShort
-        Friend MinorVersion As UShort
+        Friend RecordNumber As UInteger
+        Friend BaseRecord As UInteger
+        Friend UseCount As Integer
+        Friend DataEnd As UShort
+        Friend DataStart As UShort
         Friend DataLength As UShort
         Friend Kind As EntryKind
         Friend SectorCount As Byte
         Friend Checksum As ULong
-        Friend Flags2 As EntryFlags
+        Friend Flags As EntryFlags
         ''' <summary>
         ''' Slot 0 stands for no attribute list, so HasSegments tells whether one was found.
         ''' </summary>
@@ -190,7 +190,7 @@ Partial Public NotInheritable Class BlockTreeReader
         ''' </summary>
         Partial Friend NotInheritable Class SegmentLink
             Friend Segment As EntryList
-            Friend Offset As Long
+            Friend Size As Long
         End Class
     End Class
 

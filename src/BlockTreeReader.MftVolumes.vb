@@ -19,7 +19,7 @@ Partial Public NotInheritable Class BlockTreeReader
             Exit Sub
         End If
 
-        DecodeRuns(bFirstRecord, bsFirstRecord.MinorVersion, alColDiskSectors, bsFirstRecord.MajorVersion)
+        DecodeRuns(bFirstRecord, bsFirstRecord.DataStart, alColDiskSectors, bsFirstRecord.DataEnd)
         _scope.TryReadCached(iInMftOffset + iFoundHeadMftOffset, bFirstRecord, lReadLength, 0, 0)
         Dim lRecordSpacing As Long
         Dim bsMirrorMftRecord As BlockHeader = ParseRecord(bFirstRecord, lReadLength, iInMftOffset + iFoundHeadMftOffset, lRecordSpacing)
@@ -31,7 +31,7 @@ Partial Public NotInheritable Class BlockTreeReader
             TraceLog.WriteToFile(StringResolver.Lookup(-2108037345))
             Exit Sub
         End If
-        DecodeRuns(bFirstRecord, bsMirrorMftRecord.MinorVersion, alColMirrorDiskSector, bsMirrorMftRecord.MajorVersion)
+        DecodeRuns(bFirstRecord, bsMirrorMftRecord.DataStart, alColMirrorDiskSector, bsMirrorMftRecord.DataEnd)
 
         _scope.TryReadCached(iInMftOffset + 2 * iFoundHeadMftOffset, bFirstRecord, lReadLength, 0, 0)
         Dim bsVolumeRecord As BlockHeader = ParseRecord(bFirstRecord, lReadLength, iInMftOffset + 2 * iFoundHeadMftOffset, lRecordSpacing)
@@ -43,14 +43,14 @@ Partial Public NotInheritable Class BlockTreeReader
             TraceLog.WriteToFile(StringResolver.Lookup(-2108037247))
             Exit Sub
         End If
-        DecodeRuns(bFirstRecord, bsVolumeRecord.MinorVersion, alColVolumeSectors, bsVolumeRecord.MajorVersion)
+        DecodeRuns(bFirstRecord, bsVolumeRecord.DataStart, alColVolumeSectors, bsVolumeRecord.DataEnd)
 
         TraceLog.WriteToFile(StringResolver.Lookup(-2108037509), bsFirstRecord)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108037580), bsMirrorMftRecord)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108037403), bsVolumeRecord)
 
-        Dim iFirstRecMftOffset As Long = bsVolumeRecord.BackupUtc \ (bsVolumeRecord.ExpiresUtc + 1)
-        Dim iMirrorRecMftOffset As Long = bsMirrorMftRecord.BackupUtc \ (bsMirrorMftRecord.ExpiresUtc + 1)
+        Dim iFirstRecMftOffset As Long = bsVolumeRecord.DataSize \ (bsVolumeRecord.LastCluster + 1)
+        Dim iMirrorRecMftOffset As Long = bsMirrorMftRecord.DataSize \ (bsMirrorMftRecord.LastCluster + 1)
         TraceLog.WriteToFile(StringResolver.Lookup(-2108037418), iFirstRecMftOffset, iMirrorRecMftOffset)
         If iFirstRecMftOffset <> iMirrorRecMftOffset Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108037489), iFirstRecMftOffset, iMirrorRecMftOffset)
@@ -101,8 +101,8 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim bImage As BlockHeader = Nothing
         Dim bImageMir As BlockHeader = Nothing
 
-        Dim bVolumeMirr As Boolean = recordStore.TryGetValue2(iMftcheck_Point, bImage) AndAlso recordStore.TryGetValue2(iMirrcheck_Point, bImageMir) AndAlso bImage.Attributes = 0 AndAlso bImage.Length = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.Attributes = 0 AndAlso bImageMir.Length = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
-        Dim bVolume As Boolean = recordStore.TryGetValue2(iMftcheck_PointMir, bImage) AndAlso recordStore.TryGetValue2(iMirrcheck_PointMir, bImageMir) AndAlso bImage.Attributes = 0 AndAlso bImage.Length = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.Attributes = 0 AndAlso bImageMir.Length = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
+        Dim bVolumeMirr As Boolean = recordStore.TryGetValue2(iMftcheck_Point, bImage) AndAlso recordStore.TryGetValue2(iMirrcheck_Point, bImageMir) AndAlso bImage.RecordNumber = 0 AndAlso bImage.BaseRecord = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.RecordNumber = 0 AndAlso bImageMir.BaseRecord = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
+        Dim bVolume As Boolean = recordStore.TryGetValue2(iMftcheck_PointMir, bImage) AndAlso recordStore.TryGetValue2(iMirrcheck_PointMir, bImageMir) AndAlso bImage.RecordNumber = 0 AndAlso bImage.BaseRecord = 0 AndAlso bImage.GetName() = StringResolver.Lookup(-2108041105) AndAlso bImageMir.RecordNumber = 0 AndAlso bImageMir.BaseRecord = 0 AndAlso bImageMir.GetName() = StringResolver.Lookup(-2108041105)
 
         If bVolumeMirr And bVolume Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108041102))
@@ -147,9 +147,9 @@ Partial Public NotInheritable Class BlockTreeReader
             If bsVolumeBoot.HasSegments() Then
                 Dim bData() As Byte = {}
                 If bsVolumeBoot.CurrentSegment() IsNot Nothing Then
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040219), bsVolumeBoot.CurrentSegmentOffset())
-                    ReDim bData(bsVolumeBoot.CurrentSegmentOffset() - 1)
-                    Views.ArchiveFolder.CopyRanges(bsVolumeBoot.CurrentSegment(), _scope, lClusterSize, lPartitionOffset, 0, bsVolumeBoot.CurrentSegmentOffset(), bData, 0, New EntryList.RangeEntry(), Nothing)
+                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040219), bsVolumeBoot.CurrentSegmentSize())
+                    ReDim bData(bsVolumeBoot.CurrentSegmentSize() - 1)
+                    Views.ArchiveFolder.CopyRanges(bsVolumeBoot.CurrentSegment(), _scope, lClusterSize, lPartitionOffset, 0, bsVolumeBoot.CurrentSegmentSize(), bData, 0, New EntryList.RangeEntry(), Nothing)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108083500), TraceLog.HexDump(bData))
                 End If
                 Dim iPosition As Integer = 0
@@ -197,12 +197,12 @@ Partial Public NotInheritable Class BlockTreeReader
                 End If
             End If
 
-            If bsVolumeBoot.IsHidden() Then
-                bsMftParse.AddRecord(0, bsVolumeBoot.IsArchive(), MftSectorOffset, lRecordSize, bsVolumeBoot.MinorVersion, bsVolumeBoot.DataLength)
+            If bsVolumeBoot.HasData() Then
+                bsMftParse.AddRecord(0, bsVolumeBoot.IsResident(), MftSectorOffset, lRecordSize, bsVolumeBoot.DataStart, bsVolumeBoot.DataLength)
             End If
 
-            If bsVolumeBoot.BackupUtc > 0 Then
-                bsMftParse.SetVersionId(bsVolumeBoot.BackupUtc)
+            If bsVolumeBoot.DataSize > 0 Then
+                bsMftParse.SetVersionId(bsVolumeBoot.DataSize)
             End If
 
             For iIndexDiffOffset As Integer = 1 To iDiffDataOffset.Count - 1
@@ -221,17 +221,17 @@ Partial Public NotInheritable Class BlockTreeReader
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108040303), iDiffDataOffset(iIndexDiffOffset))
                     Continue For
                 End If
-                If bsMetadataFileRecord.Attributes <> iDiffDataOffset(iIndexDiffOffset) Then
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040582), iDiffDataOffset(iIndexDiffOffset), bsMetadataFileRecord.Attributes)
+                If bsMetadataFileRecord.RecordNumber <> iDiffDataOffset(iIndexDiffOffset) Then
+                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040582), iDiffDataOffset(iIndexDiffOffset), bsMetadataFileRecord.RecordNumber)
                     Continue For
                 End If
-                If bsMetadataFileRecord.IsHidden() = False Then
+                If bsMetadataFileRecord.HasData() = False Then
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108040641), iDiffDataOffset(iIndexDiffOffset))
                     Continue For
                 End If
-                bsMftParse.AddRecord(bsMetadataFileRecord.Attributes, bsMetadataFileRecord.IsArchive(), lPrevMetadataFileRecordOffset, lRecordSize, bsMetadataFileRecord.MinorVersion, bsMetadataFileRecord.DataLength)
-                If bsMetadataFileRecord.BackupUtc > bsMftParse.GetVersionId() Then
-                    bsMftParse.SetVersionId(bsMetadataFileRecord.BackupUtc)
+                bsMftParse.AddRecord(bsMetadataFileRecord.RecordNumber, bsMetadataFileRecord.IsResident(), lPrevMetadataFileRecordOffset, lRecordSize, bsMetadataFileRecord.DataStart, bsMetadataFileRecord.DataLength)
+                If bsMetadataFileRecord.DataSize > bsMftParse.GetVersionId() Then
+                    bsMftParse.SetVersionId(bsMetadataFileRecord.DataSize)
                 End If
             Next
 
@@ -295,70 +295,70 @@ Partial Public NotInheritable Class BlockTreeReader
                         bsFileRecord = Nothing
                         Try
                             If recordStore.TryGetValue2(iiFirstRecordToRead, bsFileRecord) Then
-                                If bsFileRecord.Attributes <> lAttrDiskOffset Then
-                                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040526), iiFirstRecordToRead, lAttrDiskOffset, bsFileRecord.Attributes)
+                                If bsFileRecord.RecordNumber <> lAttrDiskOffset Then
+                                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040526), iiFirstRecordToRead, lAttrDiskOffset, bsFileRecord.RecordNumber)
                                     Continue For
                                 End If
-                                Dim bIsEmptyRecord As Boolean = Not (bsFileRecord.IsHidden() OrElse bsFileRecord.IsSystem() OrElse bsFileRecord.IsReadOnly() OrElse bsFileRecord.BackupUtc > 0 OrElse bsFileRecord.IsEncrypted() OrElse Not String.IsNullOrEmpty(bsFileRecord.GetName()))
+                                Dim bIsEmptyRecord As Boolean = Not (bsFileRecord.HasData() OrElse bsFileRecord.HasAttributeList() OrElse bsFileRecord.IsFolder() OrElse bsFileRecord.DataSize > 0 OrElse bsFileRecord.HasTimes() OrElse Not String.IsNullOrEmpty(bsFileRecord.GetName()))
                                 If bIsEmptyRecord Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes < 11 Then
+                                If bsFileRecord.RecordNumber < 11 Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 11 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039868) Then
+                                If bsFileRecord.RecordNumber = 11 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039868) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 24 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039862) Then
+                                If bsFileRecord.RecordNumber = 24 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039862) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 25 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039841) Then
+                                If bsFileRecord.RecordNumber = 25 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039841) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 26 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039892) Then
+                                If bsFileRecord.RecordNumber = 26 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039892) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 27 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039885) Then
+                                If bsFileRecord.RecordNumber = 27 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039885) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 28 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039923) Then
+                                If bsFileRecord.RecordNumber = 28 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039923) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 29 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039917) Then
+                                If bsFileRecord.RecordNumber = 29 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039917) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 30 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039710) Then
+                                If bsFileRecord.RecordNumber = 30 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039710) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 31 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039696) Then
+                                If bsFileRecord.RecordNumber = 31 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039696) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 32 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039685) Then
+                                If bsFileRecord.RecordNumber = 32 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039685) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 33 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039729) Then
+                                If bsFileRecord.RecordNumber = 33 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039729) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 34 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039719) Then
+                                If bsFileRecord.RecordNumber = 34 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039719) Then
                                     Continue For
                                 End If
-                                If bsFileRecord.Attributes = 35 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039796) Then
+                                If bsFileRecord.RecordNumber = 35 AndAlso bsFileRecord.GetName() = StringResolver.Lookup(-2108039796) Then
                                     Continue For
                                 End If
                                 Dim bsResidentAttrData As Views.GroupNode = Nothing
                                 Dim bsMainResidentAttrData As Views.FolderNode = Nothing
                                 Dim bsMainNotResidentRecord As NodeWriter = Nothing
 
-                                If bsFileRecord.IsReadOnly() Then
-                                    If alNotResidentAttrData.TryGetValue(bsFileRecord.Length, bsMainResidentAttrData) = False Then
+                                If bsFileRecord.IsFolder() Then
+                                    If alNotResidentAttrData.TryGetValue(bsFileRecord.BaseRecord, bsMainResidentAttrData) = False Then
                                         bsMainResidentAttrData = New Views.FolderNode(Me)
-                                        alNotResidentAttrData.Add(bsFileRecord.Length, bsMainResidentAttrData)
+                                        alNotResidentAttrData.Add(bsFileRecord.BaseRecord, bsMainResidentAttrData)
                                     End If
                                     bsResidentAttrData = bsMainResidentAttrData
                                 Else
-                                    If alResidentAttrData.TryGetValue(bsFileRecord.Length, bsMainNotResidentRecord) = False Then
+                                    If alResidentAttrData.TryGetValue(bsFileRecord.BaseRecord, bsMainNotResidentRecord) = False Then
                                         bsMainNotResidentRecord = New NodeWriter(Me)
-                                        alResidentAttrData.Add(bsFileRecord.Length, bsMainNotResidentRecord)
+                                        alResidentAttrData.Add(bsFileRecord.BaseRecord, bsMainNotResidentRecord)
 
                                         Dim bsRecordOwner As BlockTreeReader = DirectCast(bsMainNotResidentRecord.GetTag(), BlockTreeReader)
                                         If bsRecordOwner.trees(bsRecordOwner.nextId).Low = bsContext.PartitionOffset AndAlso bsRecordOwner.trees(bsRecordOwner.nextId).High = bsContext.ClusterSize Then
@@ -380,38 +380,38 @@ Partial Public NotInheritable Class BlockTreeReader
                                             End If
                                         End If
                                     End If
-                                    If bsFileRecord.BackupUtc > 0 Then
-                                        bsMainNotResidentRecord.SetVersionId(bsFileRecord.BackupUtc)
+                                    If bsFileRecord.DataSize > 0 Then
+                                        bsMainNotResidentRecord.SetVersionId(bsFileRecord.DataSize)
                                     End If
-                                    If bsFileRecord.IsHidden() Then
-                                        bsMainNotResidentRecord.AddRecord(bsFileRecord.Attributes, bsFileRecord.IsArchive(), iiFirstRecordToRead, bsContext.RecordSize, bsFileRecord.MinorVersion, bsFileRecord.DataLength)
-                                        If bsFileRecord.ChangedUtc > 0 Then
-                                            Dim lChangedUtc As Long = bsFileRecord.ChangedUtc
+                                    If bsFileRecord.HasData() Then
+                                        bsMainNotResidentRecord.AddRecord(bsFileRecord.RecordNumber, bsFileRecord.IsResident(), iiFirstRecordToRead, bsContext.RecordSize, bsFileRecord.DataStart, bsFileRecord.DataLength)
+                                        If bsFileRecord.ChangedTicks > 0 Then
+                                            Dim lChangedUtc As Long = bsFileRecord.ChangedTicks
                                             Dim iSlot As Integer = CInt(lChangedUtc.GetHashCode() And ThreadSlot.SlotMask)
                                             SyncLock bReadOperators._partitions(iSlot)
                                                 bReadOperators._partitions(iSlot).Add(lChangedUtc)
                                             End SyncLock
                                         End If
                                     End If
-                                    If bsFileRecord.IsEncrypted() Then
-                                        bsMainNotResidentRecord.SetCreateTime(bsFileRecord.CreatedUtc)
-                                        bsMainNotResidentRecord.SetModifyTime(bsFileRecord.ModifiedUtc)
+                                    If bsFileRecord.HasTimes() Then
+                                        bsMainNotResidentRecord.SetCreateTime(bsFileRecord.CreatedTicks)
+                                        bsMainNotResidentRecord.SetModifyTime(bsFileRecord.ModifiedTicks)
                                     End If
                                     bsResidentAttrData = bsMainNotResidentRecord
                                 End If
                                 If bsFileRecord.NameIndex >= 0 Then
                                     bsResidentAttrData.SetName(bsFileRecord.GetName())
-                                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040073), bsFileRecord.Attributes, bsFileRecord.GetName())
+                                    TraceLog.WriteToFile(StringResolver.Lookup(-2108040073), bsFileRecord.RecordNumber, bsFileRecord.GetName())
                                 End If
-                                bsResidentAttrData.SetDeleted(bsFileRecord.IsDirty())
-                                If bsFileRecord.Revision > 0 Then
+                                bsResidentAttrData.SetDeleted(bsFileRecord.IsDeleted())
+                                If bsFileRecord.ParentRecord > 0 Then
                                     Dim bsDirectory As Views.FolderNode = Nothing
-                                    If alNotResidentAttrData.TryGetValue(bsFileRecord.Revision, bsDirectory) = False Then
+                                    If alNotResidentAttrData.TryGetValue(bsFileRecord.ParentRecord, bsDirectory) = False Then
                                         bsDirectory = New Views.FolderNode(Me)
-                                        bsDirectory.SetName(String.Format(StringResolver.Lookup(-2108040117), bsFileRecord.Revision))
-                                        alNotResidentAttrData.Add(bsFileRecord.Revision, bsDirectory)
+                                        bsDirectory.SetName(String.Format(StringResolver.Lookup(-2108040117), bsFileRecord.ParentRecord))
+                                        alNotResidentAttrData.Add(bsFileRecord.ParentRecord, bsDirectory)
                                     End If
-                                    If bsFileRecord.IsReadOnly() Then
+                                    If bsFileRecord.IsFolder() Then
                                         If bsMainResidentAttrData.GetParent() IsNot Nothing Then
                                             bsMainResidentAttrData.GetParent().Subdirs.Remove(bsMainResidentAttrData)
                                         End If
@@ -524,7 +524,7 @@ Partial Public NotInheritable Class BlockTreeReader
         Dim iCount As Integer
         Dim bsRecord As BlockHeader = Nothing
         If recordStore.TryGetValue2(lAddress, bsRecord) Then
-            bsRecord.PayloadOffset += 1
+            bsRecord.UseCount += 1
             If extents.Count = 0 Then
                 extents.Add(New Extent(lAddress, lSectorCount, lRecordSize, lRecordSize))
                 Exit Sub

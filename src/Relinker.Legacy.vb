@@ -106,28 +106,28 @@ Partial Class BlockTreeReader
                         record = Me.ParseRecord(data, length, offset, consumed)
                         If record IsNot Nothing Then
                             checksum = record.ComputeChecksum(mro.Data)
-                            ' Only records with Attributes above 3 are indexed by checksum, while
+                            ' Only records with RecordNumber above 3 are indexed by checksum, while
                             ' offsetMap gets every parsed record.
-                            If record.Attributes > 3L Then
+                            If record.RecordNumber > 3L Then
                                 Me.sizeMap.Add(checksum, offset)
                             End If
                             Me.offsetMap.Add(offset, checksum)
                             Me.recordStore.Add3(offset, record)
 
-                            ' A record is blank only if it has no hidden, system, read-only or
-                            ' encrypted flag, no BackupUtc and no name.
+                            ' A record is blank only if it has no data, attribute list, folder or
+                            ' times flag, no DataSize and no name.
                             Dim isBlank As Boolean
                             Dim header As BlockHeader = record
                             isBlank = False
-                            If header.IsHidden() Then
+                            If header.HasData() Then
                                 isBlank = False
-                            ElseIf header.IsSystem() Then
+                            ElseIf header.HasAttributeList() Then
                                 isBlank = False
-                            ElseIf header.IsReadOnly() Then
+                            ElseIf header.IsFolder() Then
                                 isBlank = False
-                            ElseIf header.BackupUtc > 0L Then
+                            ElseIf header.DataSize > 0L Then
                                 isBlank = False
-                            ElseIf header.IsEncrypted() Then
+                            ElseIf header.HasTimes() Then
                                 isBlank = False
                             ElseIf Not String.IsNullOrEmpty(header.GetName()) Then
                                 isBlank = False
@@ -135,18 +135,18 @@ Partial Class BlockTreeReader
                                 isBlank = True
                             End If
 
-                            ' Counted only when the record is not blank and Length equals
-                            ' Attributes. Read-only takes precedence, so a record that is
-                            ' read-only and has a BackupUtc raises only the ref count.
-                            If Not isBlank And record.Length = record.Attributes Then
-                                If record.IsReadOnly() Then
+                            ' Counted only when the record is not blank and BaseRecord equals
+                            ' RecordNumber. Folder takes precedence, so a record that is
+                            ' a folder and has a DataSize raises only the ref count.
+                            If Not isBlank And record.BaseRecord = record.RecordNumber Then
+                                If record.IsFolder() Then
                                     Me.SetRefCount(Me.GetRefCount() + 1)
-                                ElseIf record.BackupUtc > 0L Then
+                                ElseIf record.DataSize > 0L Then
                                     Me.SetBusyCount(Me.GetBusyCount() + 1)
                                 End If
                             End If
 
-                            If record.GetName() = StringResolver.Lookup(-2108041105) AndAlso record.Attributes = 0UL AndAlso record.Length = 0UL Then
+                            If record.GetName() = StringResolver.Lookup(-2108041105) AndAlso record.RecordNumber = 0UL AndAlso record.BaseRecord = 0UL Then
                                 Me.offsets.Add(offset)
                             End If
                         End If
