@@ -93,48 +93,48 @@ Partial Friend MustInherit Class FatVolumeBase
     End Sub
 
     Protected Shared Function DecodeDateTime(dosDateTime As UInteger, centiseconds As Integer) As Date
-        Dim rezult As Date
+        Dim result As Date
         ' The low 16 bits hold the time: seconds/2 in bits 0-4, minutes in 5-10, hours in 11-15.
         ' The high 16 bits hold the date: day in 16-20, month in 21-24, years since 1980 from bit
         ' 25.
-        Dim lhp As Integer = dosDateTime And 31
-        Dim lhq As Integer = (dosDateTime >> 5) And 63
-        Dim lho As Integer = (dosDateTime >> 11) And 31
-        Dim lhn As Integer = (dosDateTime >> 16) And 31
-        Dim lhm As Integer = (dosDateTime >> 21) And 15
-        Dim lhj As Integer = CInt(dosDateTime >> 25) + 1980
+        Dim halfSeconds As Integer = dosDateTime And 31
+        Dim minutes As Integer = (dosDateTime >> 5) And 63
+        Dim hours As Integer = (dosDateTime >> 11) And 31
+        Dim day As Integer = (dosDateTime >> 16) And 31
+        Dim month As Integer = (dosDateTime >> 21) And 15
+        Dim year As Integer = CInt(dosDateTime >> 25) + 1980
         Try
             ' centiseconds counts 10 ms steps added to the even second, so 150 adds 1.5 s. Month 0, day 0
             ' or a day past the month's end throws, and the result is then New Date(0).
-            rezult = New Date(lhj, lhm, lhn, lho, lhq, lhp * 2).AddMilliseconds(centiseconds * 10)
+            result = New Date(year, month, day, hours, minutes, halfSeconds * 2).AddMilliseconds(centiseconds * 10)
         Catch ex2 As ArgumentOutOfRangeException
-            rezult = New Date(0)
+            result = New Date(0)
         End Try
-        Return rezult
+        Return result
     End Function
 
 
     Protected Shared Function IsValidDosDateTime(dosDateTime As UInteger) As Boolean
-        Dim lhf As Integer = dosDateTime And 31
-        Dim lhb As Integer = (dosDateTime >> 5) And 63
-        Dim lgx As Integer = (dosDateTime >> 11) And 31
-        Dim lgu As Integer = (dosDateTime >> 16) And 31
-        Dim lgq As Integer = (dosDateTime >> 21) And 15
+        Dim halfSeconds As Integer = dosDateTime And 31
+        Dim minutes As Integer = (dosDateTime >> 5) And 63
+        Dim hours As Integer = (dosDateTime >> 11) And 31
+        Dim day As Integer = (dosDateTime >> 16) And 31
+        Dim month As Integer = (dosDateTime >> 21) And 15
 
         ' Together with the month check below, every value whose year field is 0 returns False.
         If (dosDateTime >> 25) = 0 Then
-            If lhf > 0 Then Return False
-            If lhb > 0 Then Return False
-            If lgx > 0 Then Return False
-            If lgu > 0 Then Return False
-            If lgq > 0 Then Return False
+            If halfSeconds > 0 Then Return False
+            If minutes > 0 Then Return False
+            If hours > 0 Then Return False
+            If day > 0 Then Return False
+            If month > 0 Then Return False
         End If
         ' The seconds field goes up to 29, that is 58 s. The day is not checked, so day 0 or 31 in
         ' a short month passes here and only fails in DecodeDateTime.
-        If lhf > 29 Then Return False
-        If lhb > 59 Then Return False
-        If lgx > 23 Then Return False
-        If lgq = 0 OrElse lgq > 12 Then Return False
+        If halfSeconds > 29 Then Return False
+        If minutes > 59 Then Return False
+        If hours > 23 Then Return False
+        If month = 0 OrElse month > 12 Then Return False
         Return True
     End Function
 
