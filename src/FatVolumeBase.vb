@@ -139,38 +139,38 @@ Partial Friend MustInherit Class FatVolumeBase
     End Function
 
     Protected Sub CheckClusterAlignment()
-        Dim ops As Long = 0
-        Dim knownOps As Long = 0
+        Dim clusterTotal As Long = 0
+        Dim positionTotal As Long = 0
         For Each d In _extensionClusters.Values
-            ops += d.Count
+            clusterTotal += d.Count
         Next
         For Each d In GetHost().RawStages(GetDepth()).PositionsByExtension.Values
-            knownOps += d.Count
+            positionTotal += d.Count
         Next
-        TraceLog.LogMessage(StringResolver.Lookup(-2108047651), knownOps, ops, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogMessage(StringResolver.Lookup(-2108047651), positionTotal, clusterTotal, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         Dim i As Integer = 0
         If _extensionCounts.Count Then
-            Dim vals(_extensionCounts.Count - 1) As String
-            Dim exts(_extensionCounts.Count - 1) As Integer
+            Dim extensions(_extensionCounts.Count - 1) As String
+            Dim counts(_extensionCounts.Count - 1) As Integer
             Dim index As Integer = 0
             For Each kv In _extensionCounts
-                vals(index) = kv.Key
-                exts(index) = kv.Value
+                extensions(index) = kv.Key
+                counts(index) = kv.Value
                 index += 1
             Next
             ' Sorted by count and reversed, so up to five of the most frequent extensions are
             ' logged.
-            Array.Sort(exts, vals)
-            Array.Reverse(vals)
-            Array.Reverse(exts)
-            For i2 = 0 To Math.Min(4, vals.Length - 1)
-                TraceLog.LogMessage(StringResolver.Lookup(-2108051084), vals(i2), exts(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Array.Sort(counts, extensions)
+            Array.Reverse(extensions)
+            Array.Reverse(counts)
+            For i2 = 0 To Math.Min(4, extensions.Length - 1)
+                TraceLog.LogMessage(StringResolver.Lookup(-2108051084), extensions(i2), counts(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Next
         End If
 
-        Dim bestSector As Long
-        Dim bestVoffset As Long
+        Dim bestBaseOffset As Long
+        Dim bestClusterSize As Long
         Dim matches As New SplitDictionary(Of CacheKey, Long)
         For Each extension As String In _extensionClusters.Keys
             If GetHost().RawStages(GetDepth()).PositionsByExtension.ContainsKey(extension) Then
@@ -216,12 +216,12 @@ Partial Friend MustInherit Class FatVolumeBase
             If _volume.GetTableOffset() = 0 Then _volume.SetSectorsPerCluster(0)
             Return
         End If
-        Dim matchPaths(i - 1) As CacheKey, matchVals(i - 1) As Long
+        Dim matchKeys(i - 1) As CacheKey, matchVals(i - 1) As Long
 
         i = 0
         For Each match In matches
             If match.Value > 3 Then
-                matchPaths(i) = match.Key
+                matchKeys(i) = match.Key
                 matchVals(i) = match.Value
                 i += 1
             End If
@@ -229,24 +229,24 @@ Partial Friend MustInherit Class FatVolumeBase
 
         ' Sorted by count, then reversed, so index 0 holds the most matched place. Array.Sort is
         ' not stable, so the order of equal counts is arbitrary.
-        Array.Sort(matchVals, matchPaths)
+        Array.Sort(matchVals, matchKeys)
         Array.Reverse(matchVals)
-        Array.Reverse(matchPaths)
+        Array.Reverse(matchKeys)
 
-        For i2 = 0 To Math.Min(matchPaths.Length - 1, 4)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078929), matchPaths(i2).High, matchPaths(i2).Low, matchVals(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        For i2 = 0 To Math.Min(matchKeys.Length - 1, 4)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078929), matchKeys(i2).High, matchKeys(i2).Low, matchVals(i2), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
-        bestVoffset = CLng(matchPaths(0).High)
-        bestSector = If(matchPaths(0).Low <= Long.MaxValue, CLng(matchPaths(0).Low), Not CLng(Not matchPaths(0).Low))
-        If _volume.GetClusterSize() <> bestVoffset OrElse _volume.BaseOffset <> bestSector Then
+        bestClusterSize = CLng(matchKeys(0).High)
+        bestBaseOffset = If(matchKeys(0).Low <= Long.MaxValue, CLng(matchKeys(0).Low), Not CLng(Not matchKeys(0).Low))
+        If _volume.GetClusterSize() <> bestClusterSize OrElse _volume.BaseOffset <> bestBaseOffset Then
             TraceLog.LogMessage(StringResolver.Lookup(-2108051183), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestVoffset, _volume.GetClusterSize(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestSector, _volume.BaseOffset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078260), bestClusterSize, _volume.GetClusterSize(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            TraceLog.LogMessage(StringResolver.Lookup(-2108078284), bestBaseOffset, _volume.BaseOffset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' The stored value is the byte figure divided by 512; a cluster of 4096 bytes is
             ' stored as 8.
             _volume.SetBytesPerSector(512)
-            _volume.SetSectorsPerCluster(bestVoffset \ 512)
-            _volume.BaseOffset = bestSector
+            _volume.SetSectorsPerCluster(bestClusterSize \ 512)
+            _volume.BaseOffset = bestBaseOffset
             _volume.SetTableOffset(0)
         Else
             TraceLog.LogMessage(StringResolver.Lookup(-2108050957), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -260,10 +260,10 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' is True.
     ''' </summary>
     Protected Sub ScanDiskForClusters(includeFat16 As Boolean)
-        Dim haaga = New UptimeClock
-        Dim sously As Long = Math.Min(268435456L, Me._volume.BaseOffset + _volume.GetClusterSize() * 2)
-        sously = Math.Max(sously, _volume.GetClusterSize() * 2)
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), sously, SizeFormatter.FormatSize(sously), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Dim clock = New UptimeClock
+        Dim scanLength As Long = Math.Min(268435456L, Me._volume.BaseOffset + _volume.GetClusterSize() * 2)
+        scanLength = Math.Max(scanLength, _volume.GetClusterSize() * 2)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108050991), scanLength, SizeFormatter.FormatSize(scanLength), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 
         Dim searchBufferSize = 128 * 1024
@@ -274,7 +274,7 @@ Partial Friend MustInherit Class FatVolumeBase
         Dim words16 As UShort() = New UShort(searchBuffer.Length \ 2 - 1) {}
         Dim hits32 As New FrequencyTable(Of Long)
         Dim hits16 As New FrequencyTable(Of Long)
-        Dim remaining As Long = sously
+        Dim remaining As Long = scanLength
         Dim position As Long = 0
 
         While remaining > 0
@@ -347,7 +347,7 @@ Partial Friend MustInherit Class FatVolumeBase
             _volume.SetTableOffset(minValue)
             _volume.SetBitDepth(bits)
         End If
-        TraceLog.LogMessage(StringResolver.Lookup(-2108051208), haaga.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogMessage(StringResolver.Lookup(-2108051208), clock.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
 
     ''' <summary>
