@@ -384,19 +384,19 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' </summary>
     Protected Sub RegisterExtension(name As String, offset As Long)
         If String.IsNullOrEmpty(name) Then Return
-        Dim tepa As String = name
-        Dim skol As String = Nothing
+        Dim fileName As String = name
+        Dim kind As String = Nothing
 
         Try
-            tepa = tepa.ToUpperInvariant()
-            If AgTable.KindFileNames.Contains(tepa) Then
-                skol = tepa
+            fileName = fileName.ToUpperInvariant()
+            If AgTable.KindFileNames.Contains(fileName) Then
+                kind = fileName
             Else
-                Dim ext As String = Path.GetExtension(tepa)
+                Dim ext As String = Path.GetExtension(fileName)
                 If String.IsNullOrWhiteSpace(ext) Then
-                    skol = Nothing
+                    kind = Nothing
                 ElseIf AgTable.KindExtensions.Contains(ext) Then
-                    skol = ext
+                    kind = ext
                 Else
                     Dim seen As Integer = 0
                     _extensionCounts.TryGetValue(ext, seen)
@@ -406,11 +406,11 @@ Partial Friend MustInherit Class FatVolumeBase
         Catch ex As ArgumentException
         End Try
 
-        If Not String.IsNullOrEmpty(skol) Then
+        If Not String.IsNullOrEmpty(kind) Then
             Dim offsets As List(Of Long) = Nothing
-            If Not _extensionClusters.TryGetValue(skol, offsets) Then
+            If Not _extensionClusters.TryGetValue(kind, offsets) Then
                 offsets = New List(Of Long)
-                _extensionClusters.Add(skol, offsets)
+                _extensionClusters.Add(kind, offsets)
             End If
             offsets.Add(offset)
         End If
@@ -420,51 +420,51 @@ Partial Friend MustInherit Class FatVolumeBase
     Protected Sub AddEntry(position As Long, attributes As EntryAttributes, entry As FatFileEntry)
 
         Dim RecordOffset As Long = position
-        Dim directoryVoffset As Long = (_volume.BaseOffset)
-        Dim SectorsPerRecord As Long = _volume.GetClusterSize()
+        Dim baseOffset As Long = (_volume.BaseOffset)
+        Dim clusterSize As Long = _volume.GetClusterSize()
 
 
         ' Snaps the sector back to the nearest position that lies a whole number of clusters from
         ' BaseOffset, but never below BaseOffset. With BaseOffset 1000 and 512-byte clusters, sector 3000 gives
         ' (3000+512-1000) Mod 512 = 464, so it maps to 2536.
-        Dim remainder As Long = RecordOffset Mod SectorsPerRecord
-        Dim penalty2 As Long = (directoryVoffset Mod SectorsPerRecord)
-        Dim aginor As Long = 0
-        Dim lognor As Long = 0
+        Dim remainder As Long = RecordOffset Mod clusterSize
+        Dim baseRemainder As Long = (baseOffset Mod clusterSize)
+        Dim excess As Long = 0
+        Dim snapped As Long = 0
         Dim trueStartSector As Long = 0
-        If remainder = penalty2 Then
+        If remainder = baseRemainder Then
             trueStartSector = RecordOffset
         Else
-            aginor = (RecordOffset + SectorsPerRecord - directoryVoffset) Mod SectorsPerRecord
-            lognor = RecordOffset - aginor
-            If lognor < directoryVoffset Then lognor = directoryVoffset
-            trueStartSector = lognor
+            excess = (RecordOffset + clusterSize - baseOffset) Mod clusterSize
+            snapped = RecordOffset - excess
+            If snapped < baseOffset Then snapped = baseOffset
+            trueStartSector = snapped
         End If
-        Dim astral = trueStartSector
-        Dim nam_t As FolderNode = Nothing
+        Dim clusterStart = trueStartSector
+        Dim folder As FolderNode = Nothing
         ' Entries in a cluster already mapped in _clusterNodes, or at _zeroCluster, go to the
         ' folder that mapping holds. Any other cluster gets a placeholder folder under the root,
         ' named by its position.
-        If astral = _zeroCluster Then
-            nam_t = CreateRoot()
-        ElseIf Not _clusterNodes.TryGetValue(astral, nam_t) Then
-            nam_t = New FolderNode(Me) : nam_t.SetName(astral.ToString(StringResolver.Lookup(-2108051296)))
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), astral, position, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        If clusterStart = _zeroCluster Then
+            folder = CreateRoot()
+        ElseIf Not _clusterNodes.TryGetValue(clusterStart, folder) Then
+            folder = New FolderNode(Me) : folder.SetName(clusterStart.ToString(StringResolver.Lookup(-2108051296)))
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108051286), clusterStart, position, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-            _clusterNodes(astral) = nam_t
-            CreateRoot().Subdirs.Add(nam_t)
+            _clusterNodes(clusterStart) = folder
+            CreateRoot().Subdirs.Add(folder)
         End If
         ' A directory is not placed here. It is kept by its first cluster, so a later entry with
         ' the same first cluster replaces it. RelinkEntries then builds its folder and attaches
         ' it.
         If CInt(attributes) And CInt(EntryAttributes.Directory) Then
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), entry.GetName(), entry.GetFirstCluster(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            _pendingEntries(entry.GetFirstCluster()) = entry : _clusterRemap(entry.GetFirstCluster()) = astral
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050584), entry.GetName(), entry.GetFirstCluster(), clusterStart, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            _pendingEntries(entry.GetFirstCluster()) = entry : _clusterRemap(entry.GetFirstCluster()) = clusterStart
         Else
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), entry.GetName(), nam_t.GetName(), astral, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-            nam_t.Files.Add(entry)
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108050646), entry.GetName(), folder.GetName(), clusterStart, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            folder.Files.Add(entry)
             SetBusyCount(GetBusyCount() + 1)
-            entry.SetParent(nam_t)
+            entry.SetParent(folder)
         End If
     End Sub
 
@@ -475,99 +475,99 @@ Partial Friend MustInherit Class FatVolumeBase
     ''' </summary>
     Protected Sub RelinkEntries()
         TraceLog.WriteToFile(StringResolver.Lookup(-2108050444), GetName(), _pendingEntries.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-        Dim postunderfelt As New Dictionary(Of Long, FolderNode)
-        Dim przevalsky3 As New Dictionary(Of Long, FolderNode)
+        Dim chainFolders As New Dictionary(Of Long, FolderNode)
+        Dim firstClusterFolders As New Dictionary(Of Long, FolderNode)
         For Each item In _pendingEntries
-            Dim jork = item.Value
-            jork.BeginRead(Me, 0)
-            jork.PrepareRead(Me, 0)
+            Dim pending = item.Value
+            pending.BeginRead(Me, 0)
+            pending.PrepareRead(Me, 0)
             ' For chain-following entries GetClusterList asserts that _chain is set, so the chain
             ' must be built before this call.
-            Dim combs = jork.GetClusterList(Me)
-            jork.EndRead(Me, 0)
+            Dim clusters = pending.GetClusterList(Me)
+            pending.EndRead(Me, 0)
 
-            Dim observerlikeNoun As New FolderNode(Me) : observerlikeNoun.SetDeleted(DirectCast(jork, VersionedItem).IsDeleted())
-            Dim astral = _volume.BaseOffset + jork.GetFirstCluster() * _volume.GetClusterSize()
-            przevalsky3(astral) = observerlikeNoun
-            CreateRoot().Subdirs.Add(observerlikeNoun)
-            observerlikeNoun.SetParent(CreateRoot())
-            observerlikeNoun.SetName(jork.GetName())
-            For i As Integer = 0 To combs.Count - 1
-                Dim yom As FolderNode = Nothing
-                Dim kippur = _volume.BaseOffset + combs(i) * _volume.GetClusterSize()
-                postunderfelt(kippur) = observerlikeNoun
-                If _clusterNodes.TryGetValue(kippur, yom) Then
-                    Dim daggerized As FatFileEntry
-                    For j = 0 To yom.Files.Count - 1
-                        daggerized = CType(yom.Files(j), FatFileEntry)
-                        daggerized.SetParent(observerlikeNoun)
-                        observerlikeNoun.Files.Add(daggerized)
+            Dim folder As New FolderNode(Me) : folder.SetDeleted(DirectCast(pending, VersionedItem).IsDeleted())
+            Dim start = _volume.BaseOffset + pending.GetFirstCluster() * _volume.GetClusterSize()
+            firstClusterFolders(start) = folder
+            CreateRoot().Subdirs.Add(folder)
+            folder.SetParent(CreateRoot())
+            folder.SetName(pending.GetName())
+            For i As Integer = 0 To clusters.Count - 1
+                Dim placeholder As FolderNode = Nothing
+                Dim clusterPosition = _volume.BaseOffset + clusters(i) * _volume.GetClusterSize()
+                chainFolders(clusterPosition) = folder
+                If _clusterNodes.TryGetValue(clusterPosition, placeholder) Then
+                    Dim file As FatFileEntry
+                    For j = 0 To placeholder.Files.Count - 1
+                        file = CType(placeholder.Files(j), FatFileEntry)
+                        file.SetParent(folder)
+                        folder.Files.Add(file)
                     Next
 
-                    yom.Files.Clear()
-                    CreateRoot().Subdirs.Remove(yom)
-                    _clusterNodes.Remove(kippur)
+                    placeholder.Files.Clear()
+                    CreateRoot().Subdirs.Remove(placeholder)
+                    _clusterNodes.Remove(clusterPosition)
                 End If
 
             Next
         Next
 
         For Each item In _clusterRemap
-            Dim voffset = item.Key
+            Dim firstCluster = item.Key
             Dim sector = item.Value
-            Dim aurora = voffset * _volume.GetClusterSize() + _volume.BaseOffset
+            Dim firstClusterPosition = firstCluster * _volume.GetClusterSize() + _volume.BaseOffset
 
-            Dim point, points As FolderNode, pratz As Boolean
-            point = Nothing
-            points = Nothing
+            Dim folder, parent As FolderNode, found As Boolean
+            folder = Nothing
+            parent = Nothing
             ' Moves a directory under the folder whose chain contains the cluster its entry was
             ' found in. A folder is never made its own parent.
-            pratz = przevalsky3.TryGetValue(aurora, point)
-            If pratz Then pratz = postunderfelt.TryGetValue(sector, points)
-            If pratz AndAlso Not points.Equals(point) Then
-                point.GetParent()?.Subdirs.Remove(point)
-                points.Subdirs.Add(point)
+            found = firstClusterFolders.TryGetValue(firstClusterPosition, folder)
+            If found Then found = chainFolders.TryGetValue(sector, parent)
+            If found AndAlso Not parent.Equals(folder) Then
+                folder.GetParent()?.Subdirs.Remove(folder)
+                parent.Subdirs.Add(folder)
 
-                point.SetParent(points)
+                folder.SetParent(parent)
             End If
         Next
     End Sub
 
     Protected Sub LoadCachedNodes()
-        Dim pek As Long
+        Dim cluster As Long
         If _volume.GetBitDepth() = 32 Then
 
 
             If _volume.GetRootCluster() Then
-                pek = _volume.GetRootCluster()
+                cluster = _volume.GetRootCluster()
 
 
-                Dim moo As New HashSet(Of Long)
-                Dim bo As Integer = 0
-                Dim ass(0 To 3) As Byte
+                Dim visited As New HashSet(Of Long)
+                Dim reads As Integer = 0
+                Dim entryBytes(0 To 3) As Byte
                 ' Follows the chain from GetRootCluster. The loop stops on a repeat, on a value below
                 ' 2 or above &HFFFFFFF7, or after 100 reads. Each entry is 4 bytes from
                 ' GetTableOffset, so with the table at 16384, cluster 2 is read at 16392.
-                Do While pek >= 2 AndAlso
-        Not moo.Contains(pek) AndAlso
-        bo < 100
-                    bo += 1
-                    If pek > &HFFFFFFF7UL Then Exit Do
-                    moo.Add(pek)
-                    Dim vloha As Long = (_volume.GetTableOffset() + pek * 4)
+                Do While cluster >= 2 AndAlso
+        Not visited.Contains(cluster) AndAlso
+        reads < 100
+                    reads += 1
+                    If cluster > &HFFFFFFF7UL Then Exit Do
+                    visited.Add(cluster)
+                    Dim entryPosition As Long = (_volume.GetTableOffset() + cluster * 4)
 
-                    Me._scope.TryReadCached(vloha, ass, 4, 0, 0)
-                    pek = BitConverter.ToUInt32(ass, 0)
+                    Me._scope.TryReadCached(entryPosition, entryBytes, 4, 0, 0)
+                    cluster = BitConverter.ToUInt32(entryBytes, 0)
                 Loop
 
                 ' Every visited cluster is mapped to the root, so AddEntry puts entries found
                 ' there straight into the root. Existing mappings are kept.
-                For Each pafz In moo
+                For Each visitedCluster In visited
 
-                    Dim plok As Long = (_volume.BaseOffset + pafz * _volume.GetClusterSize())
+                    Dim clusterPosition As Long = (_volume.BaseOffset + visitedCluster * _volume.GetClusterSize())
 
-                    If Not _clusterNodes.ContainsKey(plok) Then
-                        _clusterNodes.Add(plok, CreateRoot())
+                    If Not _clusterNodes.ContainsKey(clusterPosition) Then
+                        _clusterNodes.Add(clusterPosition, CreateRoot())
                     End If
                 Next
 
@@ -592,9 +592,9 @@ Partial Friend MustInherit Class FatVolumeBase
     Private Sub ClaimFileClusters(folder As FolderNode, c As TimeConversion.FileSystemType)
         Parallel.ForEach(folder.Subdirs, Sub(e) ClaimFileClusters(e, c))
 
-        For Each stonzer As FatFileEntry In folder.Files
+        For Each file As FatFileEntry In folder.Files
             Dim table = GetHost().RawStages(GetDepth())
-            Dim cluster As Long = _volume.BaseOffset + _volume.GetClusterSize() * stonzer.GetFirstCluster()
+            Dim cluster As Long = _volume.BaseOffset + _volume.GetClusterSize() * file.GetFirstCluster()
             Dim clusterSet = table.ClaimedPositions(CInt(c))
             Dim slot As Integer = CInt(cluster.GetHashCode() And CLng(ThreadSlot.SlotMask))
             Dim gate As Object = clusterSet._partitions(slot)
@@ -610,21 +610,21 @@ Partial Friend MustInherit Class FatVolumeBase
     End Sub
 
     Protected Sub ResetClusterCache(g As TimeConversion.FileSystemType)
-        Dim som As Boolean
-        Dim yrttit = GetHost().RawStages(GetDepth()).ClaimedPositions(CInt(g))
-        Dim parsilat = yrttit._partitions
-        Dim hpuh As Object
+        Dim taken As Boolean
+        Dim clusterSet = GetHost().RawStages(GetDepth()).ClaimedPositions(CInt(g))
+        Dim partitions = clusterSet._partitions
+        Dim gate As Object
 
         ' Every partition is emptied under its own lock before the tree is walked again. Otherwise
         ' stale positions would remain next to the new ones.
         For i2 = 0 To ThreadSlot.SlotCount - 1
-            hpuh = parsilat(i2)
-            som = False
+            gate = partitions(i2)
+            taken = False
             Try
-                Monitor.Enter(hpuh, som)
-                yrttit._partitions(i2).Clear()
+                Monitor.Enter(gate, taken)
+                clusterSet._partitions(i2).Clear()
             Finally
-                If som Then Monitor.Exit(hpuh)
+                If taken Then Monitor.Exit(gate)
             End Try
         Next
 
