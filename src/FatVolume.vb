@@ -180,7 +180,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim foundEntries As New List(Of Long)
         For Each x In _entries
             Dim deRecordAddress = x.Key
-            Dim deFatTimeHash As Long = x.Value.Checksum
+            Dim nameChecksum As Long = x.Value.Checksum
             Dim offsetInBlocks As Long = 0
             Dim offsetInClusters As Long = 1
             Dim branchStart As Long = 0
@@ -191,7 +191,7 @@ Partial Friend NotInheritable Class FatVolume
                 Dim previousEntry As ClusterSlot = Nothing
                 branchStart = deRecordAddress - (offsetInClusters * 32)
                 If Not _clusterSlots.TryGetValue(branchStart, previousEntry) OrElse
-                    previousEntry.NameChecksum <> deFatTimeHash OrElse
+                    previousEntry.NameChecksum <> nameChecksum OrElse
                     previousEntry.Ordinal2 <> offsetInClusters Then
                     ' Confirmed only when the walk stopped on the last slot before a cluster
                     ' boundary, meaning the fragments fill the cluster from its start. With no
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class FatVolume
                         Do
                             ' The ordinals from both clusters together may not pass 20.
                             If offsetInBlocks + length > 20 OrElse
-                                nextEntry.NameChecksum <> deFatTimeHash OrElse
+                                nextEntry.NameChecksum <> nameChecksum OrElse
                                 nextEntry.Ordinal2 <> offset Then
                                 Exit Do
                             End If
@@ -258,14 +258,14 @@ Partial Friend NotInheritable Class FatVolume
     Private Sub FollowPendingChains()
         Dim foundEntries As New List(Of Long)
         For Each x In _pendingStarts
-            Dim deSaved = x.Key
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108079138), deSaved, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Dim start = x.Key
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108079138), start, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             ' Only cluster-aligned addresses are followed; the others are just logged.
-            Dim deFixed As Long = AlignUp(deSaved, GetPartitionStart(), GetClusterSize())
-            If deFixed <> deSaved Then
-                TraceLog.WriteToFile(StringResolver.Lookup(-2108079217), deSaved, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Dim aligned As Long = AlignUp(start, GetPartitionStart(), GetClusterSize())
+            If aligned <> start Then
+                TraceLog.WriteToFile(StringResolver.Lookup(-2108079217), start, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
-                FollowClusterChain(deSaved, foundEntries)
+                FollowClusterChain(start, foundEntries)
             End If
         Next
         RemoveProcessed(foundEntries)
@@ -532,17 +532,17 @@ Partial Friend NotInheritable Class FatVolume
         Return Text.Encoding.Unicode.GetString(_nameBuffer, 0, index + 2)
     End Function
     Private Sub RegisterEntryName(start As Long, buf() As Byte, sz As Integer, entryIndex As Long)
-        Dim voffset As Long
+        Dim firstCluster As Long
         Dim name As String
         Dim offset As Long = entryIndex * 32
         ' The first cluster is built from the high word at offset 20 and the low word at offset
         ' 26. Example: &H0001 and &H0002 give 65538.
-        voffset = (CLng(BitConverter.ToUInt16(buf, offset + 20)) << 16) Or BitConverter.ToUInt16(buf, offset + 26)
+        firstCluster = (CLng(BitConverter.ToUInt16(buf, offset + 20)) << 16) Or BitConverter.ToUInt16(buf, offset + 26)
         name = GetLongName(buf, 0, CInt(entryIndex * 32))
         If String.IsNullOrEmpty(name) Then
             name = GetShortName(buf, offset)
         End If
-        RegisterExtension(name, voffset)
+        RegisterExtension(name, firstCluster)
     End Sub
     ''' <summary>
     ''' entryIndex is the slot of the short entry; every slot before it is a fragment. Byte 13 is
@@ -551,7 +551,7 @@ Partial Friend NotInheritable Class FatVolume
     Private Sub AddDirectoryEntry(start As Long, buf() As Byte, sz As Integer, entryIndex As Long)
         Dim offset As Long = entryIndex * 32
         Dim free As Boolean = buf(offset + 0) = &HE5
-        Dim voffset As Long = (CLng(BitConverter.ToUInt16(buf, offset + 20)) << 16) Or CLng(BitConverter.ToUInt16(buf, offset + 26))
+        Dim firstCluster As Long = (CLng(BitConverter.ToUInt16(buf, offset + 20)) << 16) Or CLng(BitConverter.ToUInt16(buf, offset + 26))
         Dim flags As Integer = buf(offset + 13)
         Dim created, modified As UInt32
         created = BitConverter.ToUInt32(buf, offset + 14)
@@ -562,15 +562,15 @@ Partial Friend NotInheritable Class FatVolume
         If String.IsNullOrEmpty(name) Then
             name = GetShortName(buf, offset)
         End If
-        Dim vent As New FatFileEntry(Me, voffset, True, name, free, fileSize, fileSize, (attributes And EntryAttributes.Directory) <> 0, DecodeDateTime(created, flags).Ticks, DecodeDateTime(modified, 0).Ticks)
-        AddEntry(start, attributes, vent)
+        Dim entry As New FatFileEntry(Me, firstCluster, True, name, free, fileSize, fileSize, (attributes And EntryAttributes.Directory) <> 0, DecodeDateTime(created, flags).Ticks, DecodeDateTime(modified, 0).Ticks)
+        AddEntry(start, attributes, entry)
     End Sub
     Private Sub RestoreDeletedNames()
         For Each x In _entries
-            Dim stream As Long = x.Key
-            Dim sd As DirectoryEntryInfo = x.Value
-            If sd.IsPending Then
-                RestoreFirstCharacter(stream, sd)
+            Dim position As Long = x.Key
+            Dim entry As DirectoryEntryInfo = x.Value
+            If entry.IsPending Then
+                RestoreFirstCharacter(position, entry)
             End If
         Next
     End Sub
@@ -602,12 +602,12 @@ Partial Friend NotInheritable Class FatVolume
         End If
 
         shortEntry.ShortName(0) = ToUpperAscii(foundEntry.FirstCharacter)
-        Dim deFatFilenameTimeHash As Byte = ShortNameChecksum(shortEntry.ShortName, 0)
-        If foundEntry.NameChecksum <> deFatFilenameTimeHash Then
+        Dim nameChecksum As Byte = ShortNameChecksum(shortEntry.ShortName, 0)
+        If foundEntry.NameChecksum <> nameChecksum Then
             shortEntry.ShortName(0) = AscW("_"c)
             Return
         End If
-        shortEntry.Checksum = deFatFilenameTimeHash
+        shortEntry.Checksum = nameChecksum
 
         Do
             foundEntry.Ordinal2 = offsetInClusters
@@ -619,7 +619,7 @@ Partial Friend NotInheritable Class FatVolume
                 Exit Do
             End If
             deEntry -= 32
-        Loop While _clusterSlots.TryGetValue(deEntry, foundEntry) AndAlso foundEntry.HasLongName AndAlso foundEntry.NameChecksum = deFatFilenameTimeHash
+        Loop While _clusterSlots.TryGetValue(deEntry, foundEntry) AndAlso foundEntry.HasLongName AndAlso foundEntry.NameChecksum = nameChecksum
 
     End Sub
     ''' <summary>
@@ -632,7 +632,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim foundBranches As New List(Of Long)
         For Each x In _entries
             Dim deBranchStart As Long = x.Key
-            Dim deFatTimeHash As Long = x.Value.Checksum
+            Dim nameChecksum As Long = x.Value.Checksum
 
             Dim offsetInBlocks As Long = 0
             Dim offsetInClusters As Long = 1
@@ -644,7 +644,7 @@ Partial Friend NotInheritable Class FatVolume
                     confirmed = (offsetInBlocks = 0)
                     Exit While
                 End If
-                If prevEntry.NameChecksum <> deFatTimeHash OrElse prevEntry.Ordinal2 <> offsetInClusters Then
+                If prevEntry.NameChecksum <> nameChecksum OrElse prevEntry.Ordinal2 <> offsetInClusters Then
                     Exit While
                 End If
                 If prevEntry.IsLastFragment Then
@@ -694,7 +694,7 @@ Partial Friend NotInheritable Class FatVolume
         Next
     End Sub
     Friend Overrides Sub SetIdle(ByVal restore As Boolean)
-        Dim callStack As New UptimeClock
+        Dim clock As New UptimeClock
         If Not CanRead() Then
             If GetClusterSize() = 0 Then
                 TraceLog.LogMessage(StringResolver.Lookup(-2108079036), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -708,7 +708,7 @@ Partial Friend NotInheritable Class FatVolume
         If _volume.GetTableOffset() = 0 Then
             ScanDiskForClusters(True)
         End If
-        TraceLog.LogMessage(StringResolver.Lookup(-2108079049), callStack.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.LogMessage(StringResolver.Lookup(-2108079049), clock.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Sub
     ''' <summary>
     ''' Checks each 512-byte sector in three stages. A sector whose first byte is 0 is skipped. A
@@ -719,7 +719,7 @@ Partial Friend NotInheritable Class FatVolume
         Dim summitReached As Boolean = False
         _sectorData = part.Buffer
         For i As Long = 0 To part.BytesWritten - 1 Step 512
-            Dim bofs = part.LastOffset + i
+            Dim sectorStart = part.LastOffset + i
             If _sectorData(i) = 0 Then
                 Continue For
             End If
@@ -824,7 +824,7 @@ Partial Friend NotInheritable Class FatVolume
                     Continue For
                 End If
                 ' A slot that neither parser accepts drops every record taken from this sector.
-                RemoveRange(bofs, 512)
+                RemoveRange(sectorStart, 512)
                 Exit For
             Next
         Next
@@ -917,7 +917,7 @@ Partial Friend NotInheritable Class FatVolume
             Return False
         End If
         Dim name As String = GetShortName(_sectorData, offset)
-        Dim ft As Byte = ShortNameChecksum(_sectorData, offset)
+        Dim checksum As Byte = ShortNameChecksum(_sectorData, offset)
         _entryCount += 1
         ' The reserved names are kept only as seen records. The one at sector offset 0 also queues
         ' its first cluster for FollowPendingChains. Volume labels never become entries.
@@ -930,7 +930,7 @@ Partial Friend NotInheritable Class FatVolume
             _startClusters.Add(entryAddress, 0)
         Else
             _startClusters.Add(entryAddress, 0)
-            _entries(entryAddress) = New DirectoryEntryInfo(ft, free, _sectorData, offset)
+            _entries(entryAddress) = New DirectoryEntryInfo(checksum, free, _sectorData, offset)
         End If
         Return True
     End Function
