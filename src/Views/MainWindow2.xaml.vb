@@ -239,20 +239,20 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
     End Sub
     Private Sub InsertEntryAfterPage(title As String, page As RemoteControlBase, closable As Boolean, selectEntry As Boolean, afterPage As RemoteControlBase)
 
-        Dim ctb As New TabEntry(title, page, closable)
+        Dim tab As New TabEntry(title, page, closable)
 
-        Dim e = PageTabs.Items.Count
-        If e > 1 Then e -= 1 ' set insert position to last item before settings
+        Dim index = PageTabs.Items.Count
+        If index > 1 Then index -= 1 ' set insert position to last item before settings
 
-        If afterPage IsNot Nothing Then e = IndexOfContent(afterPage)
-        If e < 0 Then
-            e = PageTabs.Items.Count - 1
+        If afterPage IsNot Nothing Then index = IndexOfContent(afterPage)
+        If index < 0 Then
+            index = PageTabs.Items.Count - 1
         Else
-            e = PageTabs.Items.Count
-            If e > 1 Then e -= 1 ' set insert position to last item before settings
+            index = PageTabs.Items.Count
+            If index > 1 Then index -= 1 ' set insert position to last item before settings
         End If
-        PageTabs.Items.Insert(e, ctb)
-        If selectEntry Then PageTabs.SelectedIndex = e
+        PageTabs.Items.Insert(index, tab)
+        If selectEntry Then PageTabs.SelectedIndex = index
     End Sub
     ''' <summary>
     ''' With no afterEntry the tab goes after all others. An afterEntry not in the list puts it
@@ -260,19 +260,19 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
     ''' </summary>
     Public Sub InsertEntryAfter(title As String, page As RemoteControlBase, closable As Boolean, selectEntry As Boolean, afterEntry As TabEntry)
 
-        Dim ctb As New TabEntry(title, page, closable)
+        Dim tab As New TabEntry(title, page, closable)
 
-        Dim e = PageTabs.Items.Count
+        Dim index = PageTabs.Items.Count
         If afterEntry IsNot Nothing Then
-            e = PageTabs.Items.IndexOf(afterEntry)
-            If e < 0 Then
-                e = PageTabs.Items.Count - 1
+            index = PageTabs.Items.IndexOf(afterEntry)
+            If index < 0 Then
+                index = PageTabs.Items.Count - 1
             Else
-                e += 1
+                index += 1
             End If
         End If
-        PageTabs.Items.Insert(e, ctb)
-        If selectEntry Then PageTabs.SelectedIndex = e
+        PageTabs.Items.Insert(index, tab)
+        If selectEntry Then PageTabs.SelectedIndex = index
     End Sub
     ''' <summary>
     ''' Inserts before the last tab, or at 0 when there are none. Loaded relies on this: Settings is
@@ -280,11 +280,11 @@ Public NotInheritable Class MainWindow2 : Inherits Fluent.RibbonWindow
     ''' </summary>
     Public Sub AddEntry(title As String, page As RemoteControlBase, closable As Boolean, selectEntry As Boolean)
 
-        Dim ctb As New TabEntry(title, page, closable)
+        Dim tab As New TabEntry(title, page, closable)
         Dim position = PageTabs.Items.Count - 1
         If position < 0 Then position = 0
 
-        PageTabs.Items.Insert(position, ctb)
+        PageTabs.Items.Insert(position, tab)
 
         If selectEntry Then PageTabs.SelectedIndex = position
 
