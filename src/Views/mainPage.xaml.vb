@@ -76,11 +76,11 @@ Partial Public NotInheritable Class ExtractWindow
             Me.Controls.ViewZeroButton.Visibility = Visibility.Visible
             Me.Controls.ViewOneButton.Visibility = Visibility.Collapsed
 
-            Dim a As String = If(Me.fslist.Length = 1, Me.fslist(0).DisplayName, String.Format("{0} file systems", Me.fslist.Length))
+            Dim fs_name As String = If(Me.fslist.Length = 1, Me.fslist(0).DisplayName, String.Format("{0} file systems", Me.fslist.Length))
 
             Me.fileset_extraction.MeasureProgress(doneBytes, totalBytes, Long.MaxValue)
 
-            Me.StatusText.Text = String.Format("Acquiring {0} ({1})", a, SizeFormatter.FormatSize(totalBytes))
+            Me.StatusText.Text = String.Format("Acquiring {0} ({1})", fs_name, SizeFormatter.FormatSize(totalBytes))
 
             Me.EntryList.ItemsSource = Me.Entries
 
@@ -233,15 +233,15 @@ Partial Public NotInheritable Class ExtractWindow
 #Region "Page"
 
     Friend Function Host() As ScanTask
-        Dim a As ScanTask
+        Dim scan_task As ScanTask
         If Not Me.fileset_extraction Is Nothing Then
-            a = Me.fileset_extraction
+            scan_task = Me.fileset_extraction
         ElseIf Not Me.archive_extraction Is Nothing Then
-            a = Me.archive_extraction
+            scan_task = Me.archive_extraction
         Else
             Throw New InvalidOperationException()
         End If
-        Return a
+        Return scan_task
     End Function
 
     Public Overrides Function GetRibbonTab() As RibbonPartitionTab
@@ -293,19 +293,19 @@ Partial Public NotInheritable Class ExtractWindow
     End Sub
 
     Public Overrides Function TryStart() As Boolean
-        Dim a As Boolean
+        Dim can_start As Boolean
         If Not Me.extract_job.Worker Is Nothing Then
-            a = False
+            can_start = False
         ElseIf Not Me.Host().Worker Is Nothing Then
-            a = False
+            can_start = False
         ElseIf Not Me.fileset_extraction Is Nothing AndAlso Not Me.fileset_extraction._workerThread Is Nothing Then
-            a = False
+            can_start = False
         ElseIf Not Me.archive_extraction Is Nothing AndAlso Not Me.archive_extraction.WorkerThread Is Nothing Then
-            a = False
+            can_start = False
         Else
-            a = True
+            can_start = True
         End If
-        Return a
+        Return can_start
     End Function
 
     Public Overrides Function TryGetKey(ByRef a As String) As Boolean
@@ -317,13 +317,13 @@ Partial Public NotInheritable Class ExtractWindow
             a = "Archive extraction is in progress."
         End If
 
-        Dim e As Boolean
+        Dim idle As Boolean
         If a <> String.Empty Then
-            e = False
+            idle = False
         Else
-            e = True
+            idle = True
         End If
-        Return e
+        Return idle
     End Function
 
     Public Overrides Sub CollectItems(ByVal a As HashSet(Of StorageDevice2))
@@ -686,22 +686,22 @@ Partial Public NotInheritable Class ExtractWindow
         update_graph()
 
         If Me.extract_job.TotalFiles > 0 AndAlso Me.extract_job.TotalBytes > 0 Then
-            Dim a As Double = Me.extract_job.DoneBytes / Me.extract_job.TotalBytes
+            Dim bytes_ratio As Double = Me.extract_job.DoneBytes / Me.extract_job.TotalBytes
 
-            Dim nsl As String = String.Format("{0:0%} ({1}/{2})", a, SizeFormatter.FormatSize(Me.extract_job.DoneBytes), SizeFormatter.FormatSize(Me.extract_job.TotalBytes))
-            If Me.BytesLabel.Content.ToString() <> nsl Then
-                Me.BytesLabel.Content = nsl
+            Dim bytes_text As String = String.Format("{0:0%} ({1}/{2})", bytes_ratio, SizeFormatter.FormatSize(Me.extract_job.DoneBytes), SizeFormatter.FormatSize(Me.extract_job.TotalBytes))
+            If Me.BytesLabel.Content.ToString() <> bytes_text Then
+                Me.BytesLabel.Content = bytes_text
 
-                Me.BytesProgress.Value = a * Me.BytesProgress.Maximum
+                Me.BytesProgress.Value = bytes_ratio * Me.BytesProgress.Maximum
             End If
 
-            Dim b As Double = Me.extract_job.DoneFiles / Me.extract_job.TotalFiles
+            Dim files_ratio As Double = Me.extract_job.DoneFiles / Me.extract_job.TotalFiles
 
-            Dim s As String = String.Format("{0:0%} ({1}/{2})", b, Me.extract_job.DoneFiles, Me.extract_job.TotalFiles)
-            If Me.FilesLabel.Content.ToString() <> s Then
-                Me.FilesLabel.Content = s
+            Dim files_text As String = String.Format("{0:0%} ({1}/{2})", files_ratio, Me.extract_job.DoneFiles, Me.extract_job.TotalFiles)
+            If Me.FilesLabel.Content.ToString() <> files_text Then
+                Me.FilesLabel.Content = files_text
 
-                Me.FilesProgress.Value = b * Me.FilesProgress.Maximum
+                Me.FilesProgress.Value = files_ratio * Me.FilesProgress.Maximum
             End If
 
             Me.TotalLabel.Content = String.Format("Done {0} files, {1}", Me.extract_job.DoneFiles, SizeFormatter.FormatSize(Me.extract_job.DoneBytes))
@@ -1243,10 +1243,10 @@ Partial Public NotInheritable Class ExtractWindow
         End Sub
 
         Friend Function RefreshMessage() As Boolean
-            Dim a As String = Source.DescribeState()
+            Dim message As String = Source.DescribeState()
             Dim changed As Boolean
-            If Msg <> a Then
-                Msg = a
+            If Msg <> message Then
+                Msg = message
                 changed = True
             Else
                 changed = False
