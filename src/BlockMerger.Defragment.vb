@@ -21,14 +21,14 @@ Partial Public NotInheritable Class BlockMerger
 
         Dim buffersize As Long
         Dim lasttarget As Long
-        Dim totto As Long
+        Dim totalLength As Long
 
-        Dim curin As New UptimeClock
+        Dim clock As New UptimeClock
 
         usedBlocks.GetTotalLength()
         ' MinValue lets the first pass accept every interval.
         lasttarget = Long.MinValue
-        totto = usedBlocks.GetTotalLength()
+        totalLength = usedBlocks.GetTotalLength()
 
         Do
 
@@ -68,11 +68,11 @@ Partial Public NotInheritable Class BlockMerger
 
                 Dim FirstSourceSector As Block = Nothing
                 Dim AllDone As Boolean = False
-                Dim isdone As Long = 0
+                Dim intervalStart As Long = 0
                 Dim header As BlockHeader = Nothing
                 Dim FirstTargetSector As Long = 0
                 Dim resind As List(Of Integer) = Nothing
-                Dim s8d As List(Of Long) = Nothing
+                Dim physOffsets As List(Of Long) = Nothing
                 Dim lastSourceIndex As Integer = 0
                 Dim maxreqsize As Long = 0
                 Dim partialmatchCounter As Long = 0
@@ -91,9 +91,9 @@ Partial Public NotInheritable Class BlockMerger
                     ' After sorting, only the last candidate is extended in this pass.
                     FirstSourceSector = CandidateSourceList(CandidateSourceList.Count - 1)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108093340), FirstSourceSector, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                    For cnnt = 0 To FirstSourceSector.Stripes.Length - 1
+                    For stripeIndex = 0 To FirstSourceSector.Stripes.Length - 1
 
-                        TraceLog.WriteToFile(StringResolver.Lookup(-2108093372), cnnt, FirstSourceSector.Stripes(cnnt), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        TraceLog.WriteToFile(StringResolver.Lookup(-2108093372), stripeIndex, FirstSourceSector.Stripes(stripeIndex), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Next
                     ComputeStripeGeometry(FirstSourceSector, stripeFirst, SecToRead, stripeLast, True)
 
@@ -117,43 +117,43 @@ Partial Public NotInheritable Class BlockMerger
                         FirstTargetSector = FirstSourceSector.End2 >> 12
                         LastTargetSectors = (FirstSourceSector.End2 + maxreqsize) >> 12
                         resind = New List(Of Integer)
-                        s8d = New List(Of Long)
+                        physOffsets = New List(Of Long)
 
                         For Each GarbageKeyPair In usedBlocks
-                            isdone = GarbageKeyPair.Key
+                            intervalStart = GarbageKeyPair.Key
                             ' Exiting here relies on intervals arriving in ascending start order.
-                            If isdone >= LastTargetSectors Then Exit For
+                            If intervalStart >= LastTargetSectors Then Exit For
 
                             partialmatchCounter = GarbageKeyPair.Value
-                            SourceEndAddressModulo = isdone + partialmatchCounter
+                            SourceEndAddressModulo = intervalStart + partialmatchCounter
                             If (SourceEndAddressModulo > FirstTargetSector) Then
                                 ' Clips the head of an interval that begins before the current
                                 ' target unit.
-                                If (isdone < FirstTargetSector) Then
-                                    FixupSectorsLeft = FirstTargetSector - isdone
+                                If (intervalStart < FirstTargetSector) Then
+                                    FixupSectorsLeft = FirstTargetSector - intervalStart
 
-                                    isdone = isdone + FixupSectorsLeft
+                                    intervalStart = intervalStart + FixupSectorsLeft
 
                                     partialmatchCounter = partialmatchCounter - FixupSectorsLeft
                                 End If
 
                                 AllDone = False
 
-                                For this = isdone To SourceEndAddressModulo - 1
-                                    If this >= LastTargetSectors Then
+                                For unit = intervalStart To SourceEndAddressModulo - 1
+                                    If unit >= LastTargetSectors Then
                                         Exit For
                                     End If
                                     resind.Clear()
-                                    s8d.Clear()
+                                    physOffsets.Clear()
 
-                                    FirstSourceSector.Resolve(this << 12, Nothing, resind, s8d)
-                                    Trace.Assert(resind.Count = s8d.Count)
+                                    FirstSourceSector.Resolve(unit << 12, Nothing, resind, physOffsets)
+                                    Trace.Assert(resind.Count = physOffsets.Count)
 
 
                                     ' A unit with no mapping is skipped. If every unit of the
                                     ' interval is skipped, AllDone stays False and the outer walk
                                     ' stops.
-                                    If s8d.Count = 0 Then
+                                    If physOffsets.Count = 0 Then
                                         Continue For
                                     End If
                                     lastSourceIndex = -1
@@ -162,9 +162,9 @@ Partial Public NotInheritable Class BlockMerger
 
                                     ' Uses the first mapping with a device index of zero or more,
                                     ' passing over negative indexes.
-                                    For re2 = 0 To resind.Count - 1
-                                        lastSourceIndex = resind(re2)
-                                        physOffset = s8d(re2)
+                                    For mappingIndex = 0 To resind.Count - 1
+                                        lastSourceIndex = resind(mappingIndex)
+                                        physOffset = physOffsets(mappingIndex)
                                         If lastSourceIndex >= 0 Then
                                             Exit For
                                         End If
@@ -175,7 +175,7 @@ Partial Public NotInheritable Class BlockMerger
                                         ' 512-byte sector number.
                                         _checksumRecords(lastSourceIndex).ReadElement(physOffset >> 9, checksum)
 
-                                        pVolumeSession.HeaderStore.ReadElement(this, header)
+                                        pVolumeSession.HeaderStore.ReadElement(unit, header)
 
                                         AllDone = False
 
@@ -230,7 +230,7 @@ Partial Public NotInheritable Class BlockMerger
                                         End If
                                         ' Holds the unit after the last one that matched, which
                                         ' also moves the clipping point for later intervals.
-                                        FirstTargetSector = this + 1
+                                        FirstTargetSector = unit + 1
                                     End If
                                 Next
                                 If Not AllDone Then
@@ -267,17 +267,17 @@ Partial Public NotInheritable Class BlockMerger
 
             ' The fraction is remaining units over the starting total, so it falls from 1 toward
             ' 0.
-            RecordMetric(StringResolver.Lookup(-2108090962), String.Format(StringResolver.Lookup(-2108092956), pStart + 1, pStop), usedBlocks.GetTotalLength() / totto)
+            RecordMetric(StringResolver.Lookup(-2108090962), String.Format(StringResolver.Lookup(-2108092956), pStart + 1, pStop), usedBlocks.GetTotalLength() / totalLength)
 
         Loop While CandidateSourceList.Count <> 0
 
         buf.Sort()
 
-        For cnti = 0 To buf.Count - 1
-            TraceLog.WriteToFile(StringResolver.Lookup(-2108092981), cnti, buf(cnti), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        For bufferIndex = 0 To buf.Count - 1
+            TraceLog.WriteToFile(StringResolver.Lookup(-2108092981), bufferIndex, buf(bufferIndex), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
 
-        TraceLog.WriteToFile(StringResolver.Lookup(-2108093002), curin.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        TraceLog.WriteToFile(StringResolver.Lookup(-2108093002), clock.ElapsedSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
     End Sub
 
