@@ -15,27 +15,27 @@ Partial Public NotInheritable Class BlockMerger
         TraceLog.WriteToFile(StringResolver.Lookup(-2108095943), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         Dim runClusters As New Dictionary(Of Long, List(Of ExtentItem))(pVolumeSession.ExtentItems.Count)
-        Dim vs5 = pVolumeSession
+        Dim geometry = pVolumeSession
 
         Dim TEST_DEFRAG_BREAK As Boolean = False
-        If TEST_DEFRAG_BREAK OrElse vs5.ExtentItems.Count >= 1000000 Then ThinExtentItems(vs5)
+        If TEST_DEFRAG_BREAK OrElse geometry.ExtentItems.Count >= 1000000 Then ThinExtentItems(geometry)
 
 
         ' Sorting first keeps each per-cluster list in runClusters in sorted order.
-        vs5.ExtentItems.Sort()
+        geometry.ExtentItems.Sort()
 
-        For i = 0 To vs5.ExtentItems.Count - 1
-            Dim cl = vs5.ExtentItems(i)
-            Dim cil As List(Of ExtentItem) = Nothing
-            If runClusters.TryGetValue(cl.Start, cil) = False Then
-                cil = New List(Of ExtentItem)
-                runClusters.Add(cl.Start, cil)
+        For i = 0 To geometry.ExtentItems.Count - 1
+            Dim cl = geometry.ExtentItems(i)
+            Dim clusterItems As List(Of ExtentItem) = Nothing
+            If runClusters.TryGetValue(cl.Start, clusterItems) = False Then
+                clusterItems = New List(Of ExtentItem)
+                runClusters.Add(cl.Start, clusterItems)
             End If
-            cil.Add(cl)
+            clusterItems.Add(cl)
         Next
 
 
-        buf.AddRange(vs5.Blocks)
+        buf.AddRange(geometry.Blocks)
 
         MergeRanges(buf)
 
@@ -44,25 +44,25 @@ Partial Public NotInheritable Class BlockMerger
 
         ' usedBlocks counts in 4096-byte units. Ranges from buf are removed from it by dividing
         ' byte addresses by 4096.
-        usedBlocks = IntervalSet2.Intersect(vs5.AllocatedSpace, BuildExtentSummary(vs5))
+        usedBlocks = IntervalSet2.Intersect(geometry.AllocatedSpace, BuildExtentSummary(geometry))
 
 
         If _strictMode = True Then
-            RemoveDamagedChunks(vs5, buf, usedBlocks)
+            RemoveDamagedChunks(geometry, buf, usedBlocks)
         End If
 
         Dim ClusterMap As Dictionary(Of Guid, Integer) = Nothing
         Dim newUIDL As List(Of StorageDevice2) = Nothing
         ' ClusterMap and newUIDL are read after this call with no null check, so the call must
         ' assign both.
-        BuildRepairPlan(vs5, buf, runClusters, ClusterMap, newUIDL)
+        BuildRepairPlan(geometry, buf, runClusters, ClusterMap, newUIDL)
 
         For Each Current In buf
 
             If Current.Stripes IsNot Nothing Then
-                Dim tis = Current.Stripes
-                For this = 0 To tis.Length - 1
-                    Dim f = tis(this)
+                Dim stripes = Current.Stripes
+                For stripeIndex = 0 To stripes.Length - 1
+                    Dim f = stripes(stripeIndex)
                     ' A reference whose Id has no entry in ClusterMap gets Slot -1.
                     If ClusterMap.TryGetValue(f.DeviceId, f.DeviceIndex) Then
                         TraceLog.WriteToFile(StringResolver.Lookup(-2108095981), f.DeviceId, f.DeviceIndex, Current, f, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -92,7 +92,7 @@ Partial Public NotInheritable Class BlockMerger
                 usedBlocks.RemoveRange(b.Begin2 \ 4096L, b.Length \ 4096L)
             Next
 
-            Defragment2(pStart, pStop, vs5, usedBlocks, buf)
+            Defragment2(pStart, pStop, geometry, usedBlocks, buf)
 
             ReduceUntilStable(buf)
         End If
@@ -135,7 +135,7 @@ Partial Public NotInheritable Class BlockMerger
 
         LogExtentRanges(StringResolver.Lookup(-2108095810), buf)
 
-        vs5.Table = New MergeResult(vs5, newUIDL.ToArray(), buf.ToArray())
+        geometry.Table = New MergeResult(geometry, newUIDL.ToArray(), buf.ToArray())
 
     End Sub
 
@@ -152,34 +152,34 @@ Partial Public NotInheritable Class BlockMerger
             For Each c In BufferList
                 If c.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
                 Else
-                    Dim fs = c.Raid
-                    Dim dif = c.Length
+                    Dim level = c.Raid
+                    Dim length = c.Length
                     Dim tot As Long = 0
-                    SizeBuf.TryGetValue(fs, tot)
-                    SizeBuf.Item(fs) = tot + dif
+                    SizeBuf.TryGetValue(level, tot)
+                    SizeBuf.Item(level) = tot + length
                 End If
             Next
             If SizeBuf.Count <> 0 Then
-                Dim sizea = SizeBuf.Keys.ToArray
-                Dim data = SizeBuf.Values.ToArray()
+                Dim levels = SizeBuf.Keys.ToArray
+                Dim sizes = SizeBuf.Values.ToArray()
 
-                Array.Sort(data, sizea)
-                Array.Reverse(data)
-                Array.Reverse(sizea)
+                Array.Sort(sizes, levels)
+                Array.Reverse(sizes)
+                Array.Reverse(levels)
 
 
-                For i = 0 To data.Length - 1
-                    TraceLog.WriteToFile(StringResolver.Lookup(-2108095844), sizea(i), SizeFormatter.FormatSize(data(i)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                For i = 0 To sizes.Length - 1
+                    TraceLog.WriteToFile(StringResolver.Lookup(-2108095844), levels(i), SizeFormatter.FormatSize(sizes(i)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Next
 
                 'Create New List
-                Dim ndl As New List(Of Block)(BufferList.Count)
+                Dim newList As New List(Of Block)(BufferList.Count)
                 For Each r In BufferList
-                    If r.Raid = sizea(0) Or r.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
-                        ndl.Add(r)
+                    If r.Raid = levels(0) Or r.OwnerKind = Block.ChunkOwnerKind.Filesystem Then
+                        newList.Add(r)
                     End If
                 Next
-                Helpers.CopyListContents(ndl, BufferList)
+                Helpers.CopyListContents(newList, BufferList)
 
             End If
         End If
