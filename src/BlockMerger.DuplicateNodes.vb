@@ -462,17 +462,17 @@ Partial Public NotInheritable Class BlockMerger
                     Dim mapping As ChunkMapping = DirectCast(entry.GetEntry(i), ChunkMapping)
 
                     If geometry.Index.Map.TryGetValue(mapping.Key2, chunks) Then
-                        Dim attched As List(Of ExtentRecord) = Nothing
-                        If chunks.TryGetValue(mapping.SubKey, attched) AndAlso attched.Count <> 0 Then
+                        Dim attached As List(Of ExtentRecord) = Nothing
+                        If chunks.TryGetValue(mapping.SubKey, attached) AndAlso attached.Count <> 0 Then
 
-                            Dim atc As ExtentRecord = attched(0)
+                            Dim record As ExtentRecord = attached(0)
                             ' Only the first extent record of a mapping is used, and only when it
                             ' starts at offset 0 of the mapping.
-                            If atc.Begin2 = 0 Then
+                            If record.Begin2 = 0 Then
 
-                                If atc.Type2 = BlockFlag.Inline AndAlso atc.Origin >= 0 Then
-                                    Dim device As Integer = atc.Origin
-                                    Dim offset As Long = atc.Offset
+                                If record.Type2 = BlockFlag.Inline AndAlso record.Origin >= 0 Then
+                                    Dim device As Integer = record.Origin
+                                    Dim offset As Long = record.Offset
 
                                     ' Device indexes past the plain devices refer to combined
                                     ' partitions in the table groups. They are mapped to the first
@@ -498,7 +498,7 @@ Partial Public NotInheritable Class BlockMerger
                                         End SyncLock
                                     End If
 
-                                ElseIf atc.Type2 = BlockFlag.Regular Then
+                                ElseIf record.Type2 = BlockFlag.Regular Then
                                     ' The device and offset lists are reused for each mapping and
                                     ' filled in parallel by Dispatch.
                                     devices.Clear()
@@ -508,7 +508,7 @@ Partial Public NotInheritable Class BlockMerger
                                     ' recorded.
                                     Try
                                         Dim table As MergeResult = geometry.Table
-                                        Dim logical As Long = atc.Offset + atc.Physical
+                                        Dim logical As Long = record.Offset + record.Physical
 
                                         If logical >= 0 AndAlso logical < table.GetSize() Then
                                             Dim block As Block
