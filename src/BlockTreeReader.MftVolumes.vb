@@ -123,15 +123,15 @@ Partial Public NotInheritable Class BlockTreeReader
     End Sub
 
     Private Sub IndexEntryBlock(ByVal lClusterSize As Long, ByVal lPartitionOffset As Long, ByVal iMFTHeadOffset As Long, ByVal iMirrorHeadMftOffset As Long, ByVal lRecordSize As Long)
-        Dim barry(lRecordSize - 1) As Byte
-        Dim barry2(lRecordSize - 1) As Byte
+        Dim mftRecord(lRecordSize - 1) As Byte
+        Dim mirrorRecord(lRecordSize - 1) As Byte
         Dim MftSectorOffset As Long = lPartitionOffset + lClusterSize * iMFTHeadOffset
         Dim MirrorSectorOffset As Long = lPartitionOffset + lClusterSize * iMirrorHeadMftOffset
 
         'Read from both the MFT Record and MFTMIRROR Record
-        _scope.TryReadCached(MftSectorOffset, barry, lRecordSize, 0, 0) 'Mft True Record
-        _scope.TryReadCached(MirrorSectorOffset, barry2, lRecordSize, 0, 0) 'Mftmirror True Record
-        If NativeCrypto.Compare(barry, barry2, New IntPtr(lRecordSize)) <> 0 Then 'Records differ
+        _scope.TryReadCached(MftSectorOffset, mftRecord, lRecordSize, 0, 0) 'Mft True Record
+        _scope.TryReadCached(MirrorSectorOffset, mirrorRecord, lRecordSize, 0, 0) 'Mftmirror True Record
+        If NativeCrypto.Compare(mftRecord, mirrorRecord, New IntPtr(lRecordSize)) <> 0 Then 'Records differ
             TraceLog.LogMessage(StringResolver.Lookup(-2108041070))
         End If
         Dim sVolumeKey As String = String.Format(StringResolver.Lookup(-2108040323), lClusterSize, lPartitionOffset, iMFTHeadOffset, iMirrorHeadMftOffset, lRecordSize)
@@ -140,7 +140,7 @@ Partial Public NotInheritable Class BlockTreeReader
             Exit Sub
         End If
         TraceLog.WriteToFile(StringResolver.Lookup(-2108040446), sVolumeKey)
-        Dim bsVolumeBoot As BlockHeader = ParseRecord(barry, lRecordSize, MftSectorOffset, 0)
+        Dim bsVolumeBoot As BlockHeader = ParseRecord(mftRecord, lRecordSize, MftSectorOffset, 0)
 
         If bsVolumeBoot IsNot Nothing Then
             Dim iDiffDataOffset As New List(Of Long) From {0}
