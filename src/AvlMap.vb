@@ -341,9 +341,9 @@ Friend NotInheritable Class AvlMap(Of TValue)
             Dim successor As AvlNode = nodeToDelete.GetLeft()
 
             Do While successor.GetRight() IsNot Nothing
-                Dim bypuntatore As AvlNode = successor.GetRight()
+                Dim rightChild As AvlNode = successor.GetRight()
 
-                successor = bypuntatore
+                successor = rightChild
 
             Loop
 
