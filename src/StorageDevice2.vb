@@ -419,12 +419,12 @@ Partial Public MustInherit Class StorageDevice2
         Dim othersSig As New HashSet(Of String)
         Dim otherPhysicals As New List(Of StorageDevice2)
 
-        For Each zdisk In PageGroups.PendingPages
+        For Each device In PageGroups.PendingPages
             ' This device is always put in the unreadable group, without a probe.
-            If zdisk.Equals(Me) OrElse Not zdisk.CanRead() Then
-                otherPhysicals.Add(zdisk)
+            If device.Equals(Me) OrElse Not device.CanRead() Then
+                otherPhysicals.Add(device)
             Else
-                othersSig.Add(zdisk._deviceId)
+                othersSig.Add(device._deviceId)
             End If
         Next
         TraceLog.WriteToFile(StringResolver.Lookup(-2108138358), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -851,13 +851,13 @@ Partial Public MustInherit Class StorageDevice2
             ' The cheap first-byte test avoids marshalling two structures at every scanned offset.
             If dataBlock(CInt(offset)) <> &HFC AndAlso dataBlock(CInt(offset)) <> &HA9 Then Return
             Dim candidate As New FileEntryHeader
-            Dim interl As New VolumeHeader
+            Dim header As New VolumeHeader
             ReadStructure(dataBlock, offset, candidate)
-            ReadStructure(dataBlock, offset, interl)
+            ReadStructure(dataBlock, offset, header)
             Dim ok1 = candidate.IsValid
             If ok1 Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), candidate.Label)
             ' When both layouts match, the VolumeHeader text wins because it is set last.
-            If interl.IsValid Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), interl.Label)
+            If header.IsValid Then Me.RescueInfo = String.Format(StringResolver.Lookup(-2108141319), header.Label)
         Catch
         End Try
     End Sub
@@ -923,12 +923,12 @@ Partial Public MustInherit Class StorageDevice2
                     CheckFixedRecordAt(dataBlock, dataBlock.Length - 4096)
 
                     If Not TypeOf Me Is Views.PartitionGroup Then
-                        Dim lmc As New PackedRecord
+                        Dim record As New PackedRecord
                         ' Checks the last 64 sectors, from length − 512 down to length − 32768.
                         For pass = 1 To 64
                             Dim look = dataBlock.Length - pass * 512
-                            ReadStructure(dataBlock, look, lmc)
-                            If IsPackedRecordMagic(lmc) Then
+                            ReadStructure(dataBlock, look, record)
+                            If IsPackedRecordMagic(record) Then
                                 RescueInfo = StringResolver.Lookup(-2108141496)
                                 Exit Try
                             End If
