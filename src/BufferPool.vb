@@ -11,7 +11,6 @@ Friend NotInheritable Class BufferPool
     Private Shared _pooledBytes As Long
     Private Shared _unmatchedReturns As Long
     Private Shared _rentCounter As Long
-    Private Shared _returnCounter As Long
     Private Shared _softLimit As Long
     Private Shared ReadOnly _bucketSizes As Long()
     Private Shared ReadOnly _bucketCount As Integer
