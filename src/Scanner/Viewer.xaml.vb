@@ -274,13 +274,13 @@ Namespace Scanner
             averageCoefficients = New Single(CInt(BinCount - 1L)) {}
             coefficients = New Single(CInt(x.DiskCount - 1L))() {}
             accumulators = New BinAccumulator(Globals.WorkerCount - 1) {}
-            For i = 0 To Globals.WorkerCount - 1
-                accumulators(i) = New BinAccumulator(BinCount)
-            Next
             ' currentChannel is a field that AccumulateSample reads, so this loop decides which
             ' channel the workers process. RunRange must finish before the next channel starts.
             For currentChannel = 0 To CInt(x.DiskCount - 1L)
                 Dim w = New Single(CInt(BinCount - 1L)) {}
+                For i = 0 To Globals.WorkerCount - 1
+                    accumulators(i) = New BinAccumulator(BinCount)
+                Next
                 Work.RunRange("Retrieving coefficients", 0, Samples.Count, AddressOf AccumulateSample, Work.RunFlags.None)
                 For gamma = 0 To CInt(BinCount - 1L)
                     ' A worker with no count in a bin adds nothing but still counts in the
