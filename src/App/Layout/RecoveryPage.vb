@@ -64,7 +64,7 @@ Namespace App.Layout
                 Set(ByVal value As String)
                     msgValue = value
 
-                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Status"))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Msg"))
                 End Set
             End Property
         End Class
