@@ -155,6 +155,8 @@ Namespace App.Layout
                             Case ConflictMode.KeepBoth
                                 Continue For
                             Case ConflictMode.Rewrite
+                                ' Файл перезаписывается ниже
+                            Case ConflictMode.Skip
                                 Exit For
                             Case Else
                                 Throw New AppState.CancelException
