@@ -32,7 +32,7 @@ Friend MustInherit Class EventSource
             End If
             ' Under the lock, a new subscriber either receives the recorded outcome here or is
             ' attached before OnNativeEvent raises it.
-            If _lastArgs IsNot Nothing AndAlso CInt(_lastArgs.GetPayload()) <> 0 Then
+            If _lastArgs IsNot Nothing AndAlso CInt(_lastArgs.GetPayload()) = 0 Then
                 callback.Invoke(Me, _lastArgs)
             End If
             AddHandler Completed, callback
@@ -49,7 +49,7 @@ Friend MustInherit Class EventSource
             If Not _started Then
                 Start()
             End If
-            If _lastArgs IsNot Nothing AndAlso CInt(_lastArgs.GetPayload()) = 0 Then
+            If _lastArgs IsNot Nothing AndAlso CInt(_lastArgs.GetPayload()) <> 0 Then
                 callback.Invoke(Me, _lastArgs)
             End If
             AddHandler Faulted, callback
@@ -112,12 +112,12 @@ Friend MustInherit Class EventSource
     Private Sub OnNativeEvent(eventHandle As NativeHandle3, status As Integer, userData As IntPtr)
         SyncLock _syncRoot
             _lastArgs = New NotifyEventArgs(Me, CType(status, EventKind))
-            ' Status 0 raises Faulted, and any other status raises Completed. AddCompleted and
-            ' AddFaulted use the same split.
+            ' Status 0 (CL_COMPLETE) raises Completed, and any other (an error code) raises Faulted.
+            ' AddCompleted and AddFaulted use the same split.
             If status = 0 Then
-                OnFaulted(Me, _lastArgs)
-            Else
                 OnCompleted(Me, _lastArgs)
+            Else
+                OnFaulted(Me, _lastArgs)
             End If
         End SyncLock
         ' Freed after the handlers have run, once the callback has fired.
