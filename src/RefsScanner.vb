@@ -1112,7 +1112,7 @@ Partial Friend NotInheritable Class RefsScanner
             If ClipRange(proxy.GetSize(), position, count, bufferOffset, buffer) Then
                 With context
                     Dim scanner As RefsScanner = DirectCast(sender, RefsScanner)
-                    Views.ArchiveFolder.CopyRanges(.ranges, proxy.Extent.volume.reader, proxy.Extent.volume.GetRecordSize(), 0, position, count, buffer, bufferOffset, .writeBuffer, Nothing)
+                    Views.ArchiveFolder.CopyRanges(.ranges, proxy.Extent.volume.reader, proxy.Extent.volume.GetBlockSize(), 0, position, count, buffer, bufferOffset, .writeBuffer, Nothing)
                 End With
             End If
         End Sub

@@ -800,7 +800,7 @@ Partial Friend NotInheritable Class RefsVolumeReader
             If Me.ClipRange(entry.GetLength(), offset, length, bufferOffset, buffer) Then
                 With state
                     Dim reader As RefsVolumeReader = CType(sender, RefsVolumeReader)
-                    ReportCell.ReadRanges(.Ranges, entry.Extent.Owner.Mapper, entry.Extent.Owner.BlockSize(), 0, offset, length, buffer, bufferOffset, .Tail, Nothing)
+                    ReportCell.ReadRanges(.Ranges, entry.Extent.Owner.Mapper, entry.Extent.Owner.ClusterSize(), 0, offset, length, buffer, bufferOffset, .Tail, Nothing)
                 End With
             End If
         End Sub
