@@ -126,6 +126,27 @@ Public Class XfsRefsStageTests
     End Sub
 
     ''' <summary>
+    ''' A version 3 volume with 4 KiB blocks: the node at disk block 10 names itself block 40
+    ''' and holds all three slices, and report.txt's data lies at block 400.
+    ''' </summary>
+    <Fact>
+    Public Sub RefsFileOfAVolumeWith4KiBBlocksReadsItsData()
+        Dim text As Byte() = Encoding.ASCII.GetBytes(String.Join(" ", Enumerable.Range(0, 900)))
+        Dim disk As Byte() = New Byte(2 * 1048576 - 1) {}
+        Array.Copy(text, 0, disk, 400 * 4096, text.Length)
+        Node(disk, 10, 0, 5, FolderName("Documents"), FileRow("report.txt", text.Length, 400))
+        For i As Integer = 0 To 3
+            BitConverter.GetBytes(40L + i).CopyTo(disk, 10 * 16384 + 32 + 8 * i)
+        Next
+        Dim image As String = Path.Combine(ScanEngineTests.NewFolder(), "refs4k.img")
+        File.WriteAllBytes(image, disk)
+
+        Dim files As Dictionary(Of String, ArchiveFolder) = ScanEngineTests.FilesByName(ScanEngineTests.Scan(image).Stages(3)(0).GetRoot())
+
+        Assert.Equal(text, ScanEngineTests.ReadAll(files("report.txt")))
+    End Sub
+
+    ''' <summary>
     ''' A node of the folder 1792 at block: its header, then the row table that starts 32 bytes
     ''' after the 80-byte header, its rows and the index of their offsets. slice is the first of
     ''' the three block numbers after the node's own; 0 leaves them out.
