@@ -709,7 +709,8 @@ Partial Friend MustInherit Class TiffDirectoryReader
         Try
 
             ' Get Directory
-            While ifdOffset > 0 AndAlso ifdOffset < data.Length
+            Dim seen As New HashSet(Of Long)
+            While ifdOffset > 0 AndAlso ifdOffset < data.Length AndAlso seen.Add(ifdOffset)
 
                 Dim entryCount As Integer = ReadUInt16(order, data, CInt(ifdOffset))
                 If entryCount > 100 Then Exit While

@@ -217,8 +217,9 @@ Friend NotInheritable Class TiffMetadataReader
 
             startOffsetTiffMetadata = getFromBytes_ConvertToInt(aFileReadBytes, 4)
 
-            '/* Read each directory until the offset of the next one is 0. */
-            While startOffsetTiffMetadata <> 0
+            '/* Read each directory until the offset of the next one is 0 or names one already read. */
+            Dim seen As New HashSet(Of Long)
+            While startOffsetTiffMetadata <> 0 AndAlso seen.Add(startOffsetTiffMetadata)
                 startOffsetTiffMetadata = readImageHeader(aFileReadBytes, startOffsetTiffMetadata)
             End While
 
