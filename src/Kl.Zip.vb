@@ -123,7 +123,7 @@ Partial Friend NotInheritable Class ArchiveReader
                 ' Read the number of files
                 stream.Seek(pos + 76, SeekOrigin.Begin)
                 stream.Read(headerData, 0, 4)
-                fileCount = BitConverter.ToUInt16(headerData, 0)
+                fileCount = BitConverter.ToUInt32(headerData, 0)
                 Logger.Write(StringTable.GetString(36938264), fileCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 stream.Seek(pos + 76 + 24, SeekOrigin.Begin)
                 data = New Byte(CInt(fileCount * 4 - 1)) {}

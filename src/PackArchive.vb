@@ -144,7 +144,7 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
                 Case StringResolver.Lookup(-2108070887)
                     stream.Seek(position + 76, System.IO.SeekOrigin.Begin)
                     stream.Read(buffer, 0, 4)
-                    Dim entryCount As Long = BitConverter.ToUInt16(buffer, 0)
+                    Dim entryCount As Long = BitConverter.ToUInt32(buffer, 0)
                     TraceLog.WriteToFile(StringResolver.Lookup(-2108070675), entryCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     stream.Seek(position + 76 + 24, IO.SeekOrigin.Begin)
                     Dim tableBytes(entryCount * 4 - 1) As Byte
