@@ -71,6 +71,41 @@ Public Class DiskImageTests
         Return name
     End Function
 
+    ' An evidence image whose chunks all stand in one table, as other writers may make it: the
+    ' program writes one chunk of bytes that repeat every 251, which is then laid down chunkCount
+    ' times and listed in a single table.
+    Private Function MakeEvidenceOfOneTable(chunkCount As Integer) As String
+        Dim name = Path.Combine(_folder, "large.e01")
+        Dim image As New PackArchive()
+        image.AttachChild(name, StorageDevice2.AccessMode.Write, StorageDevice2.AccessMode2.None, chunkCount * 32768L, Nothing)
+        image.TryReadRaw(0, Enumerable.Range(0, 32768).Select(Function(i) CByte(i Mod 251)).ToArray(), 32768, 0, 0)
+        image.Initialize()
+        ' The file header and the layout record, then the sectors record, its chunk and the table record.
+        Dim written = File.ReadAllBytes(name)
+        Dim sectorsRecord = CInt(BitConverter.ToInt64(written, 13 + 16))
+        Dim chunksStart = sectorsRecord + 76
+        Dim tableRecord = CInt(BitConverter.ToInt64(written, sectorsRecord + 16))
+        Dim chunk = written.Skip(chunksStart).Take(tableRecord - chunksStart).ToArray()
+        Dim table(24 + 4 * chunkCount + 4 - 1) As Byte
+        BitConverter.GetBytes(chunkCount).CopyTo(table, 0)
+        Dim record = written.Skip(tableRecord).Take(76).ToArray()
+        Using output As New FileStream(name, FileMode.Create)
+            output.Write(written, 0, chunksStart)
+            For i = 0 To chunkCount - 1
+                BitConverter.GetBytes(CUInt(output.Position) Or &H80000000UI).CopyTo(table, 24 + 4 * i)
+                output.Write(chunk, 0, chunk.Length)
+            Next
+            BitConverter.GetBytes(output.Position).CopyTo(written, sectorsRecord + 16)
+            BitConverter.GetBytes(output.Position + 76 + table.Length).CopyTo(record, 16)
+            BitConverter.GetBytes(CLng(table.Length)).CopyTo(record, 24)
+            output.Write(record, 0, 76)
+            output.Write(table, 0, table.Length)
+            output.Position = sectorsRecord
+            output.Write(written, sectorsRecord, 76)
+        End Using
+        Return name
+    End Function
+
     Private Sub AssertReadsRaw(device As StorageDevice2)
         Assert.Equal(CLng(ImageSize), device.GetSize())
         For Each range In {({0, 512}), ({65436, 200}), ({100000, 4096}), ({700001, 3000}), ({ImageSize - 4096, 4096}), ({1000, 300000})}
@@ -95,6 +130,12 @@ Public Class DiskImageTests
             AssertReadsRaw(device.Partitions.Single())
             device.Initialize()
         Next
+        ' A table of more than 65535 chunks is read whole, up to its last chunk.
+        Dim large = FillPattern.OpenImage(MakeEvidenceOfOneTable(65537))
+        Dim data(4095) As Byte
+        Assert.True(large.TryReadCached(65536L * 32768 + 251, data, data.Length, 0, 0))
+        Assert.Equal(Enumerable.Range(0, 4096).Select(Function(i) CByte(i Mod 251)).ToArray(), data)
+        large.Initialize()
     End Sub
 
     ' Opened devices and a missing-disk placeholder are saved to the session stream and restored
