@@ -100,5 +100,15 @@ Public Class PagesTests
     Public Sub DriveSlotThatCannotBeOpenedThrows()
         Dim drive As New RemovableVolume()
         Assert.Throws(Of Helpers.DataException)(Sub() drive.AttachChild("\\.\PhysicalDrive0", StorageDevice2.AccessMode.None, StorageDevice2.AccessMode2.None, 0L, Nothing))
+        ' A path that opens but does not answer as the stored drive (a file gives no drive length)
+        ' is refused, and the handle it opened is closed again.
+        drive._deviceId = MakeImage("slot.img", 3)
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Dim openHandles = Directory.GetFileSystemEntries("/proc/self/fd").Length
+        For i = 1 To 20
+            Assert.False(drive.ReadRawUnreadableCheckEveryLevel())
+        Next
+        Assert.Equal(openHandles, Directory.GetFileSystemEntries("/proc/self/fd").Length)
     End Sub
 End Class
