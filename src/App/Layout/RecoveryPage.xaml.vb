@@ -414,7 +414,7 @@ Namespace App.Layout
             If isPaused Then
                 text = "Сканирование файловой системы"
             ElseIf Job.GetLastMessage = String.Empty Then
-                text = String.Format("Завершено {0}%", Job.GetAnalysisProgress)
+                text = String.Format("Завершено {0:0%}", Job.GetAnalysisProgress)
                 StatusProgress.Value = Job.GetAnalysisProgress * StatusProgress.Maximum
             Else
                 ' Текст последней команды при сканировании
