@@ -440,7 +440,7 @@ Namespace App.Layout
             Else
                 Dim progress As Double = 0
                 If Job.TotalBlocks > 0 Then progress = Job.ScannedBlocks / Job.TotalBlocks
-                Dim percentText As String = String.Format("Завершено {0}%", progress)
+                Dim percentText As String = String.Format("Завершено {0:0%}", progress)
                 If Controls.PercentLabel.Content.ToString <> percentText Then
                     Controls.PercentLabel.Content = percentText
                     Controls.ProgressIndicator.Value = progress * Controls.ProgressIndicator.Maximum
@@ -452,7 +452,7 @@ Namespace App.Layout
             Dim fileShare As Double = 0
             If Job.ScannedBlocks > 0 Then entryShare = Job.FoundEntries / Job.ScannedBlocks
             If Job.FoundEntries > 0 Then fileShare = Job.FoundFiles / Job.FoundEntries
-            Controls.ProgressLabel.Content = String.Format("Просканировано {0} файл(ов) ({1}%) и {2} подкаталог(ов)", Job.FoundFiles, fileShare,
+            Controls.ProgressLabel.Content = String.Format("Просканировано {0} файл(ов) ({1:0%}) и {2} подкаталог(ов)", Job.FoundFiles, fileShare,
                                                            Job.FoundEntries)
             Controls.StatusLabel.Content = String.Format("Найдено {0} файл(ов) общим объёмом {1}", Job.FoundEntries, entryShare, Job.ScannedBlocks)
 
