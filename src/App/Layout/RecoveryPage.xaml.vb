@@ -459,7 +459,7 @@ Namespace App.Layout
             ' Восстановление
             If FileCount > 0 AndAlso TotalBytes > 0 Then
                 Dim done As Double = Math.Min(FilesDone / FileCount, BytesDone / TotalBytes)
-                Dim doneText As String = String.Format("Завершено {0}%", done)
+                Dim doneText As String = String.Format("Завершено {0:0%}", done)
                 If TotalPercentLabel.Content.ToString <> doneText Then
                     TotalPercentLabel.Content = doneText
                     TotalProgress.Value = done * TotalProgress.Maximum
