@@ -338,7 +338,7 @@ Partial Public NotInheritable Class ExportPage
 						If IsPlainName(folderName) AndAlso Cleanup.CreateDirectory(GcStats.NormalizePath(targetDir & folderName)) Then
 							Cleanup.GetNames(targetDir.ToUpperInvariant()).Add(folderName.ToUpperInvariant())
 							created = True
-						ElseIf folderName.Substring(0, 1) = StringTable.GetString(-1552377710) Then
+						ElseIf folderName.Length > 0 AndAlso folderName.Substring(0, 1) = StringTable.GetString(-1552377710) Then
 							folderName = StringTable.GetString(-1552369646) & folderName.Substring(1)
 							If IsPlainName(folderName) AndAlso Cleanup.CreateDirectory(GcStats.NormalizePath(targetDir & folderName)) Then
 								Cleanup.GetNames(targetDir.ToUpperInvariant()).Add(folderName.ToUpperInvariant())
