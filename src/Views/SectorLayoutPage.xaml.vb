@@ -62,7 +62,9 @@ Partial Public NotInheritable Class SectorLayoutPage
         Return Long.Parse(CType(ribbonTab.GetSortFieldCombo().SelectedItem, ComboBoxItem).Tag.ToString()) * 512L
     End Function
     Protected Overrides Function GetBlockSize() As Long
-        Return Long.Parse(ribbonTab.GetSortTextBox().Text.Trim()) * 512L
+        Dim sectors As Long
+        Long.TryParse(ribbonTab.GetSortTextBox().Text.Trim(), sectors)
+        Return sectors * 512L
     End Function
     Friend Sub MoveUp()
         Dim ss As Integer = LayoutList.SelectedIndex
