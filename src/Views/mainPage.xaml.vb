@@ -462,6 +462,7 @@ Partial Public NotInheritable Class ExtractWindow
             group.EndRead(group.GetTag(), 0)
         Catch ex As Exception
             TraceLog.LogMessage("Page.acquire.2 {0}", ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Dialogs.CreateMessage("The file could not be saved." & Environment.NewLine & ex.Message, "File Extraction", MessageBoxImage.Hand)
         Finally
             BufferPool.ReturnBuffer(readbuf)
             BufferPool.ReturnBuffer(writebuf)
