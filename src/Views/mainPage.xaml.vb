@@ -478,7 +478,11 @@ Partial Public NotInheritable Class ExtractWindow
         ProgressRunner.UpdateStatus("Saving")
 
         Me.archive_extraction.StopWorker()
-        Me.archive_extraction.ExportSelection(CType(Me.clicked_node, ArchiveExtraction.ArchiveSelection), CType(a, FileIo.NativeFileStream))
+        Try
+            Me.archive_extraction.ExportSelection(CType(Me.clicked_node, ArchiveExtraction.ArchiveSelection), CType(a, FileIo.NativeFileStream))
+        Catch ex As Exception
+            Dialogs.CreateMessage("The file could not be saved." & Environment.NewLine & ex.Message, "File Extraction", MessageBoxImage.Hand)
+        End Try
         Me.archive_extraction.StartWorker()
     End Sub
 
@@ -873,6 +877,7 @@ Partial Public NotInheritable Class ExtractWindow
                 End Select
                 output.Close()
             Catch ex As Exception
+                Dialogs.CreateMessage("The file could not be saved." & Environment.NewLine & ex.Message, "File Extraction", MessageBoxImage.Hand)
             End Try
         End If
     End Sub
