@@ -11,6 +11,12 @@ Friend NotInheritable Class FrequencyTable(Of T)
         _counts(key) = current + count
     End Sub
 
+    Friend Sub AddAll(other As FrequencyTable(Of T))
+        For Each pair In other._counts
+            Add(pair.Key, pair.Value)
+        Next
+    End Sub
+
     Friend Function FirstKey() As T
         Return Pick(True).Key
     End Function

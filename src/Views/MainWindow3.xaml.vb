@@ -515,9 +515,7 @@ Partial Public NotInheritable Class MainWindow3
                         Next row
                     Next column
                     For cell As Integer = 0 To CInt(arrows.CellCount - 1)
-                        ' Only each partial table's FirstKey and FirstCount are merged, not its
-                        ' full contents.
-                        tallies(cell).Add(part.Tallies(cell).FirstKey(), part.Tallies(cell).FirstCount())
+                        tallies(cell).AddAll(part.Tallies(cell))
                     Next cell
                 End SyncLock
             End Sub)
