@@ -322,7 +322,11 @@ Friend NotInheritable Class PackArchive : Inherits VirtualDiskBase
                             Using compressed = New System.IO.MemoryStream(_storedChunk, 2, _chunkStoredSize(chunk) - 2, False)
                                 Using output = New System.IO.MemoryStream()
                                     Using inflater = New System.IO.Compression.DeflateStream(compressed, System.IO.Compression.CompressionMode.Decompress)
-                                        inflater.Read(_inflatedChunk, 0, _inflatedChunk.Length)
+                                        Dim inflated = 0, read = 0
+                                        Do
+                                            read = inflater.Read(_inflatedChunk, inflated, _inflatedChunk.Length - inflated)
+                                            inflated += read
+                                        Loop While read > 0 AndAlso inflated < _inflatedChunk.Length
                                     End Using
                                 End Using
                             End Using
