@@ -604,8 +604,9 @@ Partial Friend NotInheritable Class RefsScanner
 
     ''' <summary>
     ''' Replays the records queued at this scanner's depth in queue 3, in order, then sets
-    ''' ReadyEvent. ArgumentException and IndexOutOfRangeException are caught per record, for
-    ''' example from indexing an empty row list or from a row too short for a read. An unknown
+    ''' ReadyEvent. ArgumentException, IndexOutOfRangeException and OverflowException are caught
+    ''' per record, for example from indexing an empty row list, from a row too short for a read or
+    ''' from an id too large for a Long; the record is dropped and the next one read. An unknown
     ''' record kind throws EngineException out of the loop after earlier records have already
     ''' filled the maps.
     ''' </summary>
@@ -623,6 +624,7 @@ Partial Friend NotInheritable Class RefsScanner
                 End Select
             Catch ex As ArgumentException
             Catch ex As IndexOutOfRangeException
+            Catch ex As OverflowException
             End Try
         Next
         ReadyEvent.Set()

@@ -544,8 +544,8 @@ Partial Friend NotInheritable Class RefsVolumeReader
     Friend Overrides Sub ProcessEntries()
         For i As Integer = 0 To Me.GetStore().Lists(3)(Me.GetStage()).Count - 1
             Dim candidate As FeatureFlags.StorageEntry = Me.GetStore().Lists(3)(Me.GetStage())(i)
-            ' Only ArgumentException and IndexOutOfRangeException are caught here; any other
-            ' exception from a candidate propagates out of the loop.
+            ' Only ArgumentException, IndexOutOfRangeException and OverflowException are caught
+            ' here; any other exception from a candidate propagates out of the loop.
             Try
                 Select Case candidate.Kind
                     Case FeatureFlags.EntryKind.RefsV1
@@ -557,6 +557,7 @@ Partial Friend NotInheritable Class RefsVolumeReader
                 End Select
             Catch ex As ArgumentException
             Catch ex As IndexOutOfRangeException
+            Catch ex As OverflowException
             End Try
         Next
         ' Set after all candidates are processed, whether or not any of them succeeded.

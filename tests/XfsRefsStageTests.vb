@@ -83,7 +83,8 @@ Public Class XfsRefsStageTests
     ''' name the folder "Documents", link it under the volume's root 1536 and hold report.txt; block
     ''' 11 is an object table; block 12, of generation 4, names the folder otherwise and holds an
     ''' older report.txt; block 13 names stale.txt, but its own block numbers disagree with where it
-    ''' lies, so it is passed over.
+    ''' lies, so it is passed over. Block 9, whose folder id is too large for a Long, is dropped and
+    ''' the blocks after it are still read.
     ''' </summary>
     <Fact>
     Public Sub RefsScanFindsTheVolumeItsFileAndAnOlderVersionAndPassesOverABadBlock()
@@ -104,6 +105,8 @@ Public Class XfsRefsStageTests
         Node(disk, 11, 0, 5, RowWithKey(objectRow.Take(16).ToArray(), objectRow))
         Node(disk, 12, 0, 4, FolderName("Old name"), FileRow("report.txt", older.Length, 101))
         Node(disk, 13, 99, 5, FileRow("stale.txt", text.Length, 100))
+        Node(disk, 9, 0, 5, FileRow("huge.txt", text.Length, 100))
+        BitConverter.GetBytes(-1L).CopyTo(disk, 9 * 16384 + 72)
         Dim image As String = Path.Combine(ScanEngineTests.NewFolder(), "refs.img")
         File.WriteAllBytes(image, disk)
 
