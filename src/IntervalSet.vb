@@ -804,7 +804,8 @@ Partial Friend NotInheritable Class IntervalSet
 
         For Each item As Interval In Me
             first = AlignDown(item.Start(), offset, stride)
-            last = AlignUp(item.[End](), offset, stride)
+            ' End + 1 is the first point past the run, so the widened range keeps its last point.
+            last = AlignUp(item.[End]() + 1, offset, stride)
             aligned.AddRange(first, last - first)
         Next
 

@@ -73,6 +73,13 @@ Public Class CoreTypesTests
         Assert.Equal("10-11 15-19", RunText(target))
         target.RemoveRange(0, 100)
         Assert.True(target.IsEmpty())
+
+        ' Widened to the grid 2 + 8k, a one-point run on a grid point and a run ending on one keep
+        ' their last point.
+        target.AddRange(2, 1)
+        target.AddRange(35, 8)
+        target.AlignToStride(2, 8)
+        Assert.Equal("2-9 34-49", RunText(target))
     End Sub
 
 End Class
