@@ -390,7 +390,7 @@ Partial Public NotInheritable Class BlockMerger
                         ' Decompressed output goes into a fixed 131072-byte buffer; a slice
                         ' reaching past it is zero-filled instead of copied.
                         Dim unpacked(131071) As Byte
-                        If record.Type2 = Nothing Then
+                        If record.Type2 = Nothing AndAlso record.Origin >= 0 Then
                             geometry.Owner.Devices(record.Origin).TryReadCached(record.Offset, packed, record.Mask, Nothing, Nothing)
                         Else
                             geometry.Table.TryReadCached(record.Offset, packed, record.Mask, Nothing, Nothing)
