@@ -145,6 +145,11 @@ Public Class BtrfsStageTests
                     ScanEngineTests.Run("btrfs", "property set " & Path.Combine(mount, codec) & " compression " & codec)
                     content(codec & ".txt") = Text.Encoding.ASCII.GetBytes(String.Concat(Enumerable.Range(0, 20000).Select(Function(row) String.Format("row {0} of {1}" & vbLf, row, codec))))
                     File.WriteAllBytes(Path.Combine(mount, codec, codec & ".txt"), content(codec & ".txt"))
+                    ' Small files that compress are stored compressed inside the leaves.
+                    For Each letter As Char In "abcdefghijklmnopqrstuvwxyz"
+                        content(codec & letter & ".txt") = Text.Encoding.ASCII.GetBytes(String.Concat(Enumerable.Repeat(codec & " row" & vbLf, 100)))
+                        File.WriteAllBytes(Path.Combine(mount, codec, codec & letter & ".txt"), content(codec & letter & ".txt"))
+                    Next
                 Next
                 content("random.bin") = ScanEngineTests.Jpeg(9, 500000)
                 File.WriteAllBytes(Path.Combine(mount, "random.bin"), content("random.bin"))
